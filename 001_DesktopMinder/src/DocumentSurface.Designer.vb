@@ -1,0 +1,4 @@
+Partial Class DocumentSurface
+    Inherits UserControl
+
+End Class

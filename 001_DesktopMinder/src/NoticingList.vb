@@ -1,0 +1,95 @@
+Imports System.Runtime.InteropServices
+
+Friend Class NoticingList
+    Inherits FenreVel.WallpaperListView
+
+    ' A child window's scrollbar delivers its position messages straight to that child's window procedure,
+    ' which the embedding trick does not hand to the parent window - so the owner's position memory never
+    ' hears about a scroll the user makes with a scrollbar or the keyboard.  Owning the message loop itself
+    ' is the only seam left: narrate the movement from here, paint the scroll-family you choose from here,
+    ' and deflect the shortcut menu that Windows would otherwise raise all over a borderless embedded list.
+
+    Private Const WM_VSCROLL As Integer = &H115
+    Private Const WM_HSCROLL As Integer = &H114
+    Private Const WM_MOUSEWHEEL As Integer = &H20A
+    Private Const WM_KEYUP As Integer = &H101
+    Private Const WM_CONTEXTMENU As Integer = &H7B
+    Private Const WM_DESTROY As Integer = &H2
+    Private Const LVM_GETHEADER As Integer = &H101F
+    Private Const WM_PAINT As Integer = &HF
+    Private Const LVM_GETTOPINDEX As Integer = 4135
+    Private Const LVM_GETCOUNTPERPAGE As Integer = 4136
+    Private Const MostIconRows As Integer = 4000
+
+    <DllImport("user32.dll", EntryPoint:="SendMessage")>
+    Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal Msg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
+    End Function
+
+    Public Event Scrolled()
+    Public Event HeaderMenuWanted(ByVal Where As Point)
+    ' The home card of the shadowed file's mark, keyed by the raw name.
+    Public ReadOnly Cloud As New Dictionary(Of String, CloudMarks.Mark)(StringComparer.OrdinalIgnoreCase)
+
+    Private Sub PaintCloud()
+        Try
+            Dim Count As Integer = Items.Count
+            If Count = 0 Then Exit Sub
+            Dim First As Integer = 0
+            ' Icon views sweep at most MostIconRows items; with 10000 items, indices 0 to 3999.
+            Dim Last As Integer = Math.Min(Count, MostIconRows) - 1
+            If (View = View.Details OrElse View = View.List) Then
+                ' LVM_GETTOPINDEX is honest about how far the list has been scrolled sideways, unlike
+                ' the old rectangle arithmetic - and the items per page bounds the row sweep underneath
+                First = Math.Max(0, SendMessage(Handle, LVM_GETTOPINDEX, IntPtr.Zero, IntPtr.Zero).ToInt32())
+                ' The +1 takes in a partly shown row; with top 20 and 15 per page, rows 20 to 36,
+                ' cut to the last item.
+                Last = Math.Min(Count - 1, First + SendMessage(Handle, LVM_GETCOUNTPERPAGE, IntPtr.Zero, IntPtr.Zero).ToInt32() + 1)
+            End If
+            Dim Viewport As Rectangle = ClientRectangle
+            ' This draws straight onto the window, outside a paint event, so the clip keeps badges
+            ' inside the client area.
+            Using Graph As Graphics = Graphics.FromHwnd(Handle)
+                Graph.SetClip(Viewport)
+                For Index As Integer = First To Last
+                    Dim Thing As ListViewItem = Items(Index)
+                    Dim What As CloudMarks.Mark = CloudMarks.Mark.None
+                    ' Only items whose Tag is a String can carry a badge; the lookup ignores case.
+                    Dim Name As String = TryCast(Thing.Tag, String)
+                    If Name IsNot Nothing AndAlso Cloud.TryGetValue(Name, What) Then
+                        Dim Box As Rectangle = Thing.GetBounds(ItemBoundsPortion.Icon)
+                        ' Items with no icon area or wholly out of view are skipped.
+                        If Box.Width > 0 AndAlso Box.IntersectsWith(Viewport) Then
+                            Dim Wide As Integer = CloudMarks.SideFor(Math.Min(Box.Width, Box.Height))
+                            CloudMarks.Draw(Graph, Box.Left, Box.Bottom - Wide, Wide, What)
+                        End If
+                    End If
+                Next
+            End Using
+        Catch Er As Exception
+        End Try
+    End Sub
+
+    Private Function AncestorIsGoing() As Boolean
+        Dim Seek As Control = Parent
+        Do While Seek IsNot Nothing
+            ' True as soon as any parent is being torn down; false for a list with no parent.
+            If Seek.Disposing OrElse Seek.IsDisposed Then Return True
+            Seek = Seek.Parent
+        Loop
+        Return False
+    End Function
+
+    Private Function Spot(ByVal Packed As IntPtr) As Point
+        Dim Value As Long = Packed.ToInt64()
+        ' An lParam of -1 means the menu was asked for from the keyboard and carries no position,
+        ' so the badge-free corner 8,8 of the list stands in, turned to screen coordinates.
+        If Value = -1L OrElse Value = &HFFFFFFFFL Then Return PointToScreen(New Point(8, 8))
+        Dim GraceX As Integer = CInt(Value And &HFFFFL)
+        Dim GraceY As Integer = CInt((Value >> 16) And &HFFFFL)
+        ' Each 16-bit half is signed, since screens left of or above the main one have negative
+        ' coordinates; 0xFFF6 becomes 65526, then -10.
+        If GraceX > 32767 Then GraceX -= 65536
+        If GraceY > 32767 Then GraceY -= 65536
+        Return New Point(GraceX, GraceY)
+    End Function
+End Class

@@ -1,0 +1,3 @@
+Option Strict On
+Imports System.Security.Cryptography
+Imports MimeKit

@@ -1,0 +1,5 @@
+Option Strict On
+
+Imports MailKit.Net.Smtp
+Imports MailKit.Security
+Imports MimeKit

@@ -1,0 +1,2 @@
+Option Strict On
+Imports System.Windows.Forms

@@ -1,0 +1,7 @@
+Option Strict On
+
+Imports System.Windows
+Imports System.Windows.Forms
+
+Namespace WordHtml
+End Namespace

@@ -1,0 +1,4 @@
+Option Strict On
+
+Namespace WordHtml
+End Namespace

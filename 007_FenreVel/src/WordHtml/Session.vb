@@ -1,0 +1,5 @@
+Option Strict On
+
+
+Namespace WordHtml
+End Namespace

@@ -1,0 +1,6 @@
+Option Strict On
+
+Imports System.Windows.Forms
+
+Namespace WordHtml
+End Namespace
