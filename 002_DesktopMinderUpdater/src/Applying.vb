@@ -127,12 +127,14 @@ Public NotInheritable Class Applying
 
     ''' <summary>
     ''' UpdaterOnly is the components named in the plan's UpdaterNames, Rest is all the others, and
-    ''' All is both.
+    ''' All is both. Other and ProgramOnly, as the entrance names them, are the Rest.
     ''' </summary>
     Public Enum Subset
         UpdaterOnly
         Rest
         All
+        Other = Rest
+        ProgramOnly = Rest
     End Enum
 
     ''' <summary>
@@ -317,7 +319,7 @@ Public NotInheritable Class Applying
         Using Stream As FileStream = File.OpenRead(FilePath)
             Using Sha As SHA256 = SHA256.Create()
                 ' 64 lowercase hex characters.
-                Return Convert.ToHexString(Sha.ComputeHash(Stream)).ToLowerInvariant()
+                Return BitConverter.ToString(Sha.ComputeHash(Stream)).Replace("-", "").ToLowerInvariant()
             End Using
         End Using
     End Function

@@ -26,7 +26,7 @@ Public Module Program
 
     Public Function Main(Args As String()) As Integer
         ' By default the copy to update is the folder the Updater itself runs from.
-        Dim Install As String = System.IO.Path.TrimEndingDirectorySeparator(System.AppContext.BaseDirectory)
+        Dim Install As String = System.AppContext.BaseDirectory.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
         Dim ListAt As Uri = Nothing
         Dim Command As String = ""
         Dim Restart As Boolean = False
@@ -37,7 +37,7 @@ Public Module Program
 
         For Each Argument As String In Args
             If Argument.StartsWith("/install:", StringComparison.OrdinalIgnoreCase) Then
-                Install = System.IO.Path.TrimEndingDirectorySeparator(Argument.Substring(9).Trim(""""c))
+                Install = Argument.Substring(9).Trim(""""c).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
             ElseIf Argument.StartsWith("/list:", StringComparison.OrdinalIgnoreCase) Then
                 ' An address that cannot be parsed leaves ListAt as Nothing.
                 Uri.TryCreate(Argument.Substring(6).Trim(""""c), UriKind.Absolute, ListAt)
@@ -183,13 +183,10 @@ Public Module Program
             ' If the new Updater is not there, this run goes on and puts the program's pieces
             ' in place itself.
             If File.Exists(NewESelf) Then
-                ' ArgumentList quotes each argument as needed, so paths with spaces reach the
-                ' new Updater intact. /restart travels along with the rest.
+                ' Each argument is quoted, so paths with spaces reach the new Updater intact.
+                ' /restart travels along with the rest.
                 Dim Next_ As New ProcessStartInfo(NewESelf) With {.UseShellExecute = False, .CreateNoWindow = True}
-                For Each Argument As String In Args
-                    Next_.ArgumentList.Add(Argument)
-                Next
-                Next_.ArgumentList.Add("/continue")
+                Next_.Arguments = String.Join(" ", Args.Concat({"/continue"}).Select(AddressOf Quoted))
                 ' This run ends at once with success. The result line and any restart come
                 ' from the new process.
                 Process.Start(Next_)
@@ -216,6 +213,12 @@ Public Module Program
         Result("Applied", "Desktop Minder " & Plan.Version & " is in place.")
         If Restart Then StartProgram(Place)
         Return AppliedOk
+    End Function
+
+    ''' <summary>One argument in quotes, its quotes and the backslashes before them
+    ''' escaped, so the new process reads it back as it was.</summary>
+    Private Function Quoted(Argument As String) As String
+        Return """" & Text.RegularExpressions.Regex.Replace(Text.RegularExpressions.Regex.Replace(Argument, "(\\*)""", "$1$1\"""), "(\\+)$", "$1$1") & """"
     End Function
 
     Private Sub StartProgram(Place As Workplace)

@@ -287,7 +287,7 @@ Public NotInheritable Class Staging
       File.WriteAllText(Temp, Plan.ToJson(), New UTF8Encoding(False))
       ' The plan is written beside the ready file and then moved over it, so a reader never sees a
       ' half-written plan.
-      File.Move(Temp, Place.ReadyFile, True)
+      If File.Exists(Place.ReadyFile) Then File.Replace(Temp, Place.ReadyFile, Nothing) Else File.Move(Temp, Place.ReadyFile)
       Say(Options, 100, "Ready to finish updating.")
       Return New StageResult(UpdateOutcome.Staged, Words, Plan)
     Catch Ex As OperationCanceledException
@@ -314,7 +314,7 @@ Public NotInheritable Class Staging
           ' runs over the cap fills that extra byte, so the check after the loop catches it.
           Dim Kept(MaxListBytes) As Byte
           Dim Total As Integer = 0
-          Using Stream As Stream = Await Reply.Content.ReadAsStreamAsync(Borrow.Token).ConfigureAwait(False)
+          Using Stream As Stream = Await Reply.Content.ReadAsStreamAsync().ConfigureAwait(False)
             Do While Total < Kept.Length
               Dim Came As Integer = Await Stream.ReadAsync(Kept, Total, Kept.Length - Total, Borrow.Token).ConfigureAwait(False)
               If Came = 0 Then Exit Do
@@ -347,9 +347,9 @@ Public NotInheritable Class Staging
             Return C.Zip & " is not the size the list says."
           End If
           Dim Moved As Long = 0
-          Dim Pace As Long = Environment.TickCount64
+          Dim Pace As Long = DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond
           Using Poured As IncrementalHash = IncrementalHash.CreateHash(HashAlgorithmName.SHA256)
-            Using Stream As Stream = Await Reply.Content.ReadAsStreamAsync(Borrow.Token).ConfigureAwait(False)
+            Using Stream As Stream = Await Reply.Content.ReadAsStreamAsync().ConfigureAwait(False)
               Using Kept As New FileStream(Target, FileMode.Create, FileAccess.Write, FileShare.None, 81920, useAsync:=True)
                 Dim Buffer As Byte() = New Byte(81919) {}
                 Do
@@ -365,14 +365,14 @@ Public NotInheritable Class Staging
                   ' This cap holds even when the website sent no Content-Length.
                   If Moved > MaxZipBytes Then Return C.Zip & " is far bigger than expected."
                   ' Progress is reported at most every 200 ms.
-                  If Environment.TickCount64 - Pace >= 200 Then Pace = Environment.TickCount64 : Told(Moved)
+                  If (DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond) - Pace >= 200 Then Pace = DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond : Told(Moved)
                 Loop
               End Using
             End Using
             ' The exact listed size is required, so a short or padded body is refused.
             If Moved <> C.ZipSize Then Return "The download of " & C.Zip & " stopped short."
             ' The list's hash must be lowercase hex to match.
-            If Convert.ToHexString(Poured.GetHashAndReset()).ToLowerInvariant() <> C.ZipSha256 Then Return C.Zip & " does not match the SHA-256 the list gives for it."
+            If BitConverter.ToString(Poured.GetHashAndReset()).Replace("-", "").ToLowerInvariant() <> C.ZipSha256 Then Return C.Zip & " does not match the SHA-256 the list gives for it."
           End Using
         End Using
       End Using

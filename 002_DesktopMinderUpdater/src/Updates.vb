@@ -55,9 +55,9 @@ Public NotInheritable Class UpdateSigning
     End Function
 
     Public Shared Function Sign(Content As Byte(), Key As ECDsa) As String
-        ' The fixed-field format gives 64 bytes (r then s). Verify expects exactly this, so a
-        ' DER signature would fail its length check.
-        Return Convert.ToBase64String(Key.SignData(Content, HashAlgorithmName.SHA256, DSASignatureFormat.IeeeP1363FixedFieldConcatenation))
+        ' ECDsa signs in the fixed-field format, 64 bytes (r then s). Verify expects exactly
+        ' this, so a DER signature would fail its length check.
+        Return Convert.ToBase64String(Key.SignData(Content, HashAlgorithmName.SHA256))
     End Function
 
     Public Shared Function Verify(Content As Byte(), SignatureText As String, PublicKey As String) As Boolean
@@ -76,7 +76,7 @@ Public NotInheritable Class UpdateSigning
                 If key Is Nothing Then
                     Return False
                 End If
-                Return key.VerifyData(Content, signature, HashAlgorithmName.SHA256, DSASignatureFormat.IeeeP1363FixedFieldConcatenation)
+                Return key.VerifyData(Content, signature, HashAlgorithmName.SHA256)
             End Using
         Catch ex As Exception
             Return False
@@ -123,7 +123,7 @@ Public NotInheritable Class ZipEntryNames
         End If
 
         ' An entry such as "dir/" or "a//b" yields an empty part and is rejected.
-        For Each part As String In EntryPath.Split("/"c, StringSplitOptions.None)
+        For Each part As String In EntryPath.Split("/"c)
             If part = "" Then
                 Return "an empty part in " & EntryPath
             End If

@@ -86,7 +86,7 @@ Public NotInheritable Class Workplace
         Dim combined = IO.Path.Combine(Base, Relative.Replace("/"c, IO.Path.DirectorySeparatorChar))
         ' The root ends in a separator so that a sibling such as "Update2" cannot pass a prefix
         ' test against "Update". Case is ignored.
-        Dim root = IO.Path.TrimEndingDirectorySeparator(IO.Path.GetFullPath(Base)) & IO.Path.DirectorySeparatorChar
+        Dim root = IO.Path.GetFullPath(Base).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
         If Not IO.Path.GetFullPath(combined).StartsWith(root, StringComparison.OrdinalIgnoreCase) Then _
             Throw New IO.InvalidDataException("Path outside its folder: " & Relative)
         Return combined
@@ -125,7 +125,7 @@ Public NotInheritable Class Workplace
         ' The text goes to a side file first and then replaces the state file. A crash during the
         ' write leaves the old state readable. It is written as UTF-8 without a byte order mark.
         IO.File.WriteAllText(tmp, JsonSerializer.Serialize(State), New UTF8Encoding(False))
-        IO.File.Move(tmp, StateFile, True)
+        If IO.File.Exists(StateFile) Then IO.File.Replace(tmp, StateFile, Nothing) Else IO.File.Move(tmp, StateFile)
     End Sub
 
     'Add the date and time to the log, truncate when it gets too long
@@ -169,7 +169,7 @@ Public NotInheritable Class Workplace
                         hash.AppendData(buffer, 0, read)
                     Loop
                     ' The hash is 64 lowercase hex characters.
-                    Dim sha = Convert.ToHexString(hash.GetHashAndReset()).ToLowerInvariant()
+                    Dim sha = BitConverter.ToString(hash.GetHashAndReset()).Replace("-", "").ToLowerInvariant()
                     ' This changes State in memory only. It lasts only if the caller saves the
                     ' state afterwards.
                     State.Hashes(Relative) = New SeenHash With {.Size = info.Length,

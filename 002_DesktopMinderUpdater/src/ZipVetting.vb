@@ -124,7 +124,7 @@ Public NotInheritable Class ZipVetting
                         End If
                         ' The computed hex is lowercased, so a listed hash must be lowercase
                         ' to match.
-                        If Convert.ToHexString(Hasher.GetHashAndReset()).ToLowerInvariant() <>
+                        If BitConverter.ToString(Hasher.GetHashAndReset()).Replace("-", "").ToLowerInvariant() <>
                             File.Sha256 Then
                             Return File.Path & " does not match its SHA-256 in the list"
                         End If
