@@ -39,9 +39,9 @@ Public NotInheritable Class UpdateSigning
             parameters.Curve = ECCurve.NamedCurves.nistP256
             parameters.Q.X = keyBytes.Take(32).ToArray()
             parameters.Q.Y = keyBytes.Skip(32).ToArray()
-            ' A point that is off the curve makes Create throw. The Catch turns that into
-            ' Nothing.
-            Return ECDsa.Create(parameters)
+            ' A point that is off the curve makes the key throw. The Catch turns that into
+            ' Nothing. ECDsa.Create is not there under Mono, so the key is BouncyCastle's.
+            Return New P256Ecdsa(parameters)
         Catch ex As Exception
             Return Nothing
         End Try
