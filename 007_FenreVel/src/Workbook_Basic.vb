@@ -1,3 +1,4 @@
+Imports Math = System.Math
 Imports System.Globalization
 Imports System.IO
 Imports System.IO.Compression
@@ -1084,7 +1085,7 @@ Public NotInheritable Class Workbook_Basic
         If LastRow < 0 Then Return
         Dimension = Sheet.SheetDimension
         If Dimension Is Nothing OrElse Dimension.Reference Is Nothing OrElse Not Dimension.Reference.HasValue Then Return
-        Parts = Dimension.Reference.Value.Split(":"c, StringSplitOptions.None)
+        Parts = Dimension.Reference.Value.Split({":"c}, StringSplitOptions.None)
         If Not TryParseRef(Parts(0), TopRow, LeftColumn) Then Return
         If Parts.Length > 1 Then
             If Not TryParseRef(Parts(1), BottomRow, RightColumn) Then Return
@@ -1398,7 +1399,7 @@ Public NotInheritable Class Workbook_Basic
                 Result.NumberFormatId.Add(Id)
                 Result.Code.Add(FormatCode)
                 Result.IsDate.Add(NumberFormats.IsDate(Id, FormatCode))
-                Dim FirstSection = FormatCode.Split(";"c, StringSplitOptions.None)(0).Trim()
+                Dim FirstSection = FormatCode.Split({";"c}, StringSplitOptions.None)(0).Trim()
                 ' A style counts as text when its custom code's first section is "@", or when
                 ' it has no custom code and uses built-in id 49.
                 Result.IsText.Add(If(FormatCode.Length = 0, Id = 49UI, FirstSection = "@"))

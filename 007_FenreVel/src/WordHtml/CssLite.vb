@@ -1,3 +1,4 @@
+Imports Math = System.Math
 Imports DocumentFormat.OpenXml
 Imports System.Globalization
 Imports System.Xml.Linq
@@ -265,7 +266,7 @@ Friend NotInheritable Class ParaLook
         ' The result is a new element. Children that already have a parent are cloned when added,
         ' so pPr is not modified.
         Dim r As New XElement(pPr.Name)
-        For Each a In pPr.Attributes
+        For Each a As XAttribute In pPr.Attributes
             r.SetAttributeValue(a.Name, a.Value)
         Next
         For Each k In ranked

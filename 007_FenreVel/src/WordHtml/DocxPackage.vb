@@ -32,7 +32,7 @@ Friend NotInheritable Class DocxPackage
    ''' Gives 64 uppercase hex characters.
    ''' </summary>
    Public Shared Function HashOf(bytes As Byte()) As String
-      Return Convert.ToHexString(SHA256.HashData(bytes))
+      Return BitConverter.ToString(SHA256.Create().ComputeHash(bytes)).Replace("-", "")
    End Function
 
    Public Path As String
@@ -174,7 +174,7 @@ Friend NotInheritable Class DocxPackage
       Dim i As Integer = fromPart.LastIndexOf("/"c)
       Dim dir As String = If(i < 0, "", fromPart.Substring(0, i + 1))
       Dim segs As New List(Of String)(dir.Split(New Char() {"/"c}, StringSplitOptions.RemoveEmptyEntries))
-      For Each p As String In target.Split("/"c, StringSplitOptions.None)
+      For Each p As String In target.Split({"/"c}, StringSplitOptions.None)
          If p = ".." Then
             If segs.Count > 0 Then segs.RemoveAt(segs.Count - 1)
          ElseIf p <> "." AndAlso p <> "" Then

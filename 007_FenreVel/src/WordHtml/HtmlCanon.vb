@@ -330,7 +330,7 @@ Friend NotInheritable Class HtmlCanon
 
     Private Shared Function Hash(s As String) As String
         ' A SHA-1 digest is 20 bytes, so the result is always 28 Base64 characters.
-        Return Convert.ToBase64String(SHA1.HashData(Encoding.UTF8.GetBytes(s)))
+        Return Convert.ToBase64String(SHA1.Create().ComputeHash(Encoding.UTF8.GetBytes(s)))
     End Function
 
     ' Own-text = all text of the block, including nested elements,

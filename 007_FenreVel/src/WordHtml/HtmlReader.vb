@@ -1,3 +1,4 @@
+Imports IO = System.IO
 Imports System.Text
 Imports AngleSharp
 Imports AngleSharp.Dom
@@ -588,7 +589,7 @@ Namespace WordHtml
                     ' extension is png.
                     Dim head As String = src.Substring(5, comma - 5).ToLowerInvariant()
                     If Not head.Contains(";base64") Then Return Nothing
-                    ext = ExtOfMime(head.Split(";"c, StringSplitOptions.None)(0))
+                    ext = ExtOfMime(head.Split({";"c}, StringSplitOptions.None)(0))
                     If ext = "" Then Return Nothing
                     Return Convert.FromBase64String(src.Substring(comma + 1))
                 End If
@@ -621,7 +622,8 @@ Namespace WordHtml
             ' A path outside the folder comes back as "..", starts with a ".." step, or is rooted
             ' when it lies on another drive. A name like "..x" inside the folder is not a ".."
             ' step, hence the separator in the test.
-            Dim rel As String = IO.Path.GetRelativePath(baseDir, fullPath)
+            Dim root As String = baseDir.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+            Dim rel As String = If(fullPath.StartsWith(root, StringComparison.OrdinalIgnoreCase), fullPath.Substring(root.Length), "..")
             If rel = ".." OrElse IO.Path.IsPathRooted(rel) Then Return False
             Return Not (rel.StartsWith(".." & IO.Path.DirectorySeparatorChar) OrElse rel.StartsWith(".." & IO.Path.AltDirectorySeparatorChar))
         End Function
@@ -916,7 +918,7 @@ Namespace WordHtml
             For Each n In nodes
                 Dim el As XElement = TryCast(n, XElement)
                 If el Is Nothing Then Continue For
-                For Each m In el.DescendantsAndSelf()
+                For Each m As XElement In el.DescendantsAndSelf()
                     If m.Name = W + "commentRangeStart" OrElse m.Name = W + "commentRangeEnd" OrElse m.Name = W + "commentReference" Then
                         MarkersNow.Add(ToInt(WAttr(m, "id"), -1))
                     End If
@@ -1320,7 +1322,7 @@ Namespace WordHtml
         Private Sub Sweep(body As XElement, removedComments As HashSet(Of Integer))
 
             ' Drop the marks and references of removed comments and notes.
-            For Each m In body.Descendants().ToList()
+            For Each m As XElement In body.Descendants().ToList()
                 If m.Parent Is Nothing Then Continue For
                 Select Case m.Name
                     Case W + "commentRangeStart", W + "commentRangeEnd"

@@ -169,7 +169,7 @@ Private Sub Table(tbl As XElement, sb As StringBuilder, lead As List(Of XNode))
     ' This holds the grid column where each cell starts. gridBefore 1 with spans 2 and 1 gives
     ' starts 1 and 3.
     Dim jCol(rows.Count - 1)() As Integer
-    For r = 0 To rows.Count - 1
+    For r As Integer = 0 To rows.Count - 1
         Dim row As New List(Of Integer)
         Dim col = Ox.ToInt(Ox.Val(rows(r).Element(Ox.W + "trPr")?.Element(Ox.W + "gridBefore")), 0)
         For Each cell In rows(r).Elements(Ox.W + "tc")
@@ -181,7 +181,7 @@ Private Sub Table(tbl As XElement, sb As StringBuilder, lead As List(Of XNode))
     Next
 
     Dim skel As New StringBuilder
-    For r = 0 To rows.Count - 1
+    For r As Integer = 0 To rows.Count - 1
         Dim rowEl = rows(r)
         Dim u2 = Side.Add("r", UnitKind.Row, rowEl)
         u2.RowIndex = r

@@ -476,7 +476,7 @@ Partial Friend NotInheritable Class HtmlWriter
         End If
         ' The unit is an Image only when a source was produced. Unsupported formats fall through
         ' to a labelled object.
-        Dim u = Side.Add("x", If(src <> "", UnitKind.Image, UnitKind.[Object]), Nothing)
+        Dim u = Side.Add("x", If(src <> "", UnitKind.Picture, UnitKind.Inline), Nothing)
         u.Nodes = New List(Of XNode) From {ownRun}
         Dim sb As New StringBuilder()
         If src <> "" Then

@@ -39,7 +39,7 @@ Private Sub LoadComments(pkg As DocxPackage)
     Dim cdoc = pkg.Xml(commentsPath)
     ' This maps w15:paraId to the parent paraId and the done flag.
     Dim ext As New Dictionary(Of String, Tuple(Of String, Boolean)) ' paraId -> (parent, done)
-    For Each r In pkg.RelsOf(MainPart).Values
+    For Each r As Rel In pkg.RelsOf(MainPart).Values
         ' commentsExtended is found by the type suffix among the main part's relationships.
         ' External targets are skipped.
         If r.Type.EndsWith("/commentsExtended") AndAlso Not r.External Then

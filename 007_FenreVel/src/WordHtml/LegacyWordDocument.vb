@@ -94,7 +94,7 @@ Namespace WordHtml
                 problem = conversion.Message
 
                 ' WordMissing is checked before HasMacros, so it wins if both are reported.
-                failure = If(conversion.WordMissing, LegacyFailure.WordUnavailable,
+                failure = If(conversion.WordMissing, LegacyFailure.WordMissing,
                                   If(conversion.HasMacros, LegacyFailure.HasMacros,
                                    LegacyFailure.Other))
 

@@ -253,7 +253,7 @@ Namespace WordHtml
             ' abstractNum gets 0, while numId starts at 1. For example, abstractNums 0 and 3 with
             ' nums 1 and 2 give abstractNumId 4 and numId 3.
             Dim maxAb = -1, maxNum = 0
-            For Each a In NumberingDoc.Root.Elements(W + "abstractNum") : maxAb = Math.Max(maxAb, ToInt(WAttr(a, "abstractNumId"), 0)) : Next
+            For Each a As XElement In NumberingDoc.Root.Elements(W + "abstractNum") : maxAb = Math.Max(maxAb, ToInt(WAttr(a, "abstractNumId"), 0)) : Next
             For Each n In NumberingDoc.Root.Elements(W + "num") : maxNum = Math.Max(maxNum, ToInt(WAttr(n, "numId"), 0)) : Next
             Dim ab2 = New XElement(W + "abstractNum", New XAttribute(W + "abstractNumId", maxAb + 1), New XElement(W + "multiLevelType", New XAttribute(W + "val", "hybridMultilevel")))
             ' Nine levels are built, 0 to 8. Ordered lists cycle decimal, lowerLetter, lowerRoman,
@@ -386,7 +386,7 @@ Namespace WordHtml
             ' is left alone even if its target differs.
             If Not RootRelsDoc.Root.Elements().Any(Function(r) r.Attribute("Type")?.Value = relType) Then
                 Dim mx = 0
-                For Each r In RootRelsDoc.Root.Elements()
+                For Each r As XElement In RootRelsDoc.Root.Elements()
                     Dim id = r.Attribute("Id")?.Value
                     If id IsNot Nothing AndAlso id.StartsWith("rId") Then mx = Math.Max(mx, ToInt(id.Substring(3), 0))
                 Next

@@ -207,7 +207,7 @@ Friend NotInheritable Class RunProps
         Dim np As New XElement(Ox.W + "rPr")
         If base IsNot Nothing Then
             ' Attributes on the base rPr carry over to the rebuilt element.
-            For Each a In base.Attributes : np.SetAttributeValue(a.Name, a.Value) : Next
+            For Each a As XAttribute In base.Attributes : np.SetAttributeValue(a.Name, a.Value) : Next
         End If
         For Each el In ordered : np.Add(el) : Next
         Return np

@@ -101,7 +101,7 @@ Namespace WordHtml
                     Dim relE = zip.GetEntry("_rels/.rels")
                     If relE IsNot Nothing Then
                         Using s = relE.Open()
-                            For Each r In XDocument.Load(s).Root.Elements(Ox.PkgRel + "Relationship")
+                            For Each r As XElement In XDocument.Load(s).Root.Elements(Ox.PkgRel + "Relationship")
                                 ' Here the last relationship of the core type wins, and an
                                 ' External target is not skipped as it is in PartOf. Package
                                 ' targets may start with "/", but zip entry names carry none,
@@ -167,7 +167,7 @@ Namespace WordHtml
         Friend Shared Function PartOf(pkg As DocxPackage, relType As String, fallback As String) As String
             Dim doc As XDocument = pkg.Xml("_rels/.rels")
             If doc IsNot Nothing Then
-                For Each r In doc.Root.Elements(Ox.PkgRel + "Relationship")
+                For Each r As XElement In doc.Root.Elements(Ox.PkgRel + "Relationship")
                     ' An External target points outside the package, so it cannot be a part. The
                     ' first internal match wins.
                     If CStr(r.Attribute("Type")) = relType _

@@ -27,7 +27,7 @@ Friend NotInheritable Class Xc
         sb.Append("<"c).Append(el.Name.NamespaceName).Append("|"c).Append(el.Name.LocalName)
         ' Ordinal ordering makes the result independent of culture and of the attribute order in
         ' the source.
-        For Each a In el.Attributes().Where(Function(x) Not x.IsNamespaceDeclaration).OrderBy(Function(x) x.Name.NamespaceName, StringComparer.Ordinal).ThenBy(Function(x) x.Name.LocalName, StringComparer.Ordinal).ToList()
+        For Each a As XAttribute In el.Attributes().Where(Function(x) Not x.IsNamespaceDeclaration).OrderBy(Function(x) x.Name.NamespaceName, StringComparer.Ordinal).ThenBy(Function(x) x.Name.LocalName, StringComparer.Ordinal).ToList()
             sb.Append(" "c).Append(a.Name.NamespaceName).Append("|"c).Append(a.Name.LocalName).Append("=""").Append(a.Value.Replace("&", "&amp;").Replace("""", "&quot;")).Append(""""c)
         Next
         sb.Append(">"c)
