@@ -93,4 +93,28 @@ Public Class WordTests
         Console.WriteLine(r.Succeeded & " " & r.Message)
         Console.WriteLine(TextOf(Path.Combine(Folder, "b.docx")))
     End Sub
+    <Fact>
+    Public Sub ExploreLegacy()
+        Dim file = MakeDocx("old.docx")
+        Dim doc = Path.Combine(Folder, "old.doc")
+        IO.File.Move(file, doc)
+        Dim sw = Diagnostics.Stopwatch.StartNew()
+        Console.WriteLine("available " & WordDoc.IsWordAvailable & " " & sw.ElapsedMilliseconds)
+        Dim problem As String = Nothing
+        Dim failure As LegacyFailure
+        Using older = LegacyWordDocument.TryOpen(doc, problem, failure)
+            Console.WriteLine("problem " & problem & " " & failure.ToString())
+            Dim r = older.Save(older.Html.Replace("Second point", "Second changed point"), New WordSaveOptions With {.BackupFolder = Path.Combine(Folder, "bak")})
+            Console.WriteLine(r.Succeeded & " " & r.Message & " " & r.BackupPath)
+        End Using
+        Console.WriteLine(TextOf(doc))
+        Dim tags = WordTags.Read(doc)
+        Console.WriteLine(tags.Format & " " & String.Join(";", tags.Tags.Select(Function(t) t.Key & "=" & t.Value)) & " / " & String.Join(";", tags.Facts.Select(Function(f) f.Caption & "=" & f.Value)))
+        Dim w = WordTags.Write(doc, {New WordTag With {.Key = "title", .Value = "Old one"}, WordTag.Custom("Client", TagKind.Number, "42")}, StampPolicy.WordLike, "", Path.Combine(Folder, "bak"))
+        Console.WriteLine(w.Succeeded & " " & w.Message)
+        tags = WordTags.Read(doc)
+        Console.WriteLine(tags.Format & " " & String.Join(";", tags.Tags.Select(Function(t) t.Key & "=" & t.Value)))
+        Console.WriteLine(String.Join(";", WordDoc.CountsWithWord({doc})(doc).Select(Function(k) k.Key & "=" & k.Value)))
+        Console.WriteLine(WordDoc.TextWithWord(doc, problem))
+    End Sub
 End Class

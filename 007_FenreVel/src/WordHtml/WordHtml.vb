@@ -3,8 +3,8 @@ Imports System.IO
 Namespace WordHtml
 
     ' =================================================================
-    '  Microsoft Word, driven late.  The type comes from its ProgID
-    '  (System.Type.GetTypeFromProgID and Activator) and every member
+    '  Microsoft Word, driven late.  The object comes from its ProgID
+    '  (CreateObject) and every member
     '  is called by name (InvokeMember), so no Word library is
     '  referenced.  Documents are opened invisibly.
     ' =================================================================
@@ -46,7 +46,7 @@ Namespace WordHtml
             ' afterwards is counted as ours.
             Dim have As New HashSet(Of Integer)(existing.Select(Function(p) p.Id))
 
-            App = System.Activator.CreateInstance(System.Type.GetTypeFromProgID("Word.Application", True))
+            App = CreateObject("Word.Application")
 
             For Each p In Process.GetProcessesByName("WINWORD")
                 If Not have.Contains(p.Id) Then Ours.Add(p)
@@ -159,6 +159,9 @@ Namespace WordHtml
                 Try
                     ' With False, an unregistered ProgID gives Nothing instead of throwing.
                     Return System.Type.GetTypeFromProgID("Word.Application", False) IsNot Nothing
+                Catch ex As NotImplementedException
+                    ' Without COM (Mono) the class of the program that carries the ProgID stands in.
+                    Try : Return CreateObject("Word.Application") IsNot Nothing : Catch : Return False : End Try
                 Catch ex As Exception
                     Return False
                 End Try
