@@ -2,11 +2,13 @@ Imports System.IO
 Imports DocumentFormat.OpenXml
 Imports DocumentFormat.OpenXml.Packaging
 Imports DocumentFormat.OpenXml.Wordprocessing
+Imports FenreVel
 Imports FenreVel.WordHtml
 Imports Xunit
 Imports A = DocumentFormat.OpenXml.Drawing
 Imports DW = DocumentFormat.OpenXml.Drawing.Wordprocessing
 Imports PIC = DocumentFormat.OpenXml.Drawing.Pictures
+Imports X = DocumentFormat.OpenXml.Spreadsheet
 
 ''' <summary>
 ''' The Word side of FenreVel: a .docx read as HTML and written back, and its tags.
@@ -83,38 +85,298 @@ Public Class WordTests
     End Function
 
     <Fact>
-    Public Sub Explore()
+    Public Sub DocxBecomesHtmlAndSavesBackWithTheSameText()
         Dim file = MakeDocx("a.docx")
-        Dim media = Path.Combine(Folder, "media-a")
+        Dim media = Path.Combine(Folder, "media")
         Dim doc = WordHtmlDocument.Open(file, New WordOpenOptions With {.MediaFolder = media})
-        Console.WriteLine(doc.Html)
-        Console.WriteLine(TextOf(file))
-        Dim r = doc.Save(doc.Html.Replace("First point", "First changed point"), Path.Combine(Folder, "b.docx"), New WordSaveOptions With {.BaseFolder = media})
-        Console.WriteLine(r.Succeeded & " " & r.Message)
-        Console.WriteLine(TextOf(Path.Combine(Folder, "b.docx")))
+        Assert.Contains("<h1 data-w=""p1"">The Heading</h1>", doc.Html)
+        Assert.Contains("<ol data-num=""1"">", doc.Html)
+        Assert.Contains("<td data-w=", doc.Html)
+        Assert.Contains("<aside class=""footnote""", doc.Html)
+        Assert.Contains("src=""media/", doc.Html)
+        Assert.False(doc.IsBlank)
+
+        ' One item edited; everything else is kept as it was, the picture included.
+        Dim copy = Path.Combine(Folder, "b.docx")
+        Dim result = doc.Save(doc.Html.Replace("First point", "First changed point"), copy, New WordSaveOptions With {.BaseFolder = media})
+        Assert.True(result.Succeeded, result.Message)
+        Assert.Equal(TextOf(file).Replace("First point", "First changed point"), TextOf(copy))
+        Using saved = WordprocessingDocument.Open(copy, False)
+            Assert.Single(saved.MainDocumentPart.ImageParts)
+            Assert.Single(saved.MainDocumentPart.Document.Body.Descendants(Of Drawing)())
+        End Using
+
+        ' Every paragraph written anew from the HTML still reads the same.
+        Dim rebuilt = Path.Combine(Folder, "c.docx")
+        Assert.True(doc.Save(doc.Html, rebuilt, New WordSaveOptions With {.BaseFolder = media, .ForceRebuild = True}).Succeeded)
+        Assert.Equal(TextOf(file), TextOf(rebuilt))
     End Sub
+
     <Fact>
-    Public Sub ExploreLegacy()
-        Dim file = MakeDocx("old.docx")
+    Public Sub NotesAndCommentsMadeInTheEditorAreWritten()
+        Dim file = MakeDocx("n.docx")
+        Dim doc = WordHtmlDocument.Open(file)
+        ' The marks the editor puts in for a new footnote and a new comment.
+        Dim html = doc.Html.Replace("<p data-w=""p19"">The end.</p>",
+            "<p data-w=""p19"">The <data class=""w-x comment-start"" data-comment-id=""new1""></data>end<data class=""w-x comment-end"" data-comment-id=""new1""></data>" &
+            "<data class=""w-x comment-ref"" data-comment-id=""new1""></data>.<sup class=""footnote-ref"" data-footnote-id=""new2"" contenteditable=""false"">*</sup></p>" &
+            "<aside class=""comment"" data-comment-id=""new1"" data-author=""Ann Lee"" data-initials=""AL"" data-date=""2024-01-02T03:04:05Z""><p>A remark.</p></aside>")
+        html = html.Replace("</aside>" & vbLf & "</section>", "</aside><aside class=""footnote"" data-footnote-id=""new2""><p>Second note.</p></aside></section>")
+        Assert.True(doc.Save(html, file).Succeeded)
+
+        Using saved = WordprocessingDocument.Open(file, False)
+            Dim main = saved.MainDocumentPart
+            Dim remark = main.WordprocessingCommentsPart.Comments.Elements(Of Comment)().Single()
+            Assert.Equal("A remark.", remark.InnerText)
+            Assert.Equal("Ann Lee", remark.Author.Value)
+            Assert.Equal("end", main.Document.Body.Descendants(Of CommentRangeStart)().Single().ElementsAfter().TakeWhile(Function(e) Not TypeOf e Is CommentRangeEnd).Single().InnerText)
+            Dim refs = main.Document.Body.Descendants(Of FootnoteReference)().Select(Function(r) r.Id.Value).ToList()
+            Assert.Equal(2, refs.Count)
+            Assert.Equal(" Second note.", main.FootnotesPart.Footnotes.Elements(Of Footnote)().Single(Function(f) f.Id.Value = refs(1)).InnerText)
+        End Using
+        Dim again = WordHtmlDocument.Open(file)
+        Assert.Contains("data-label=""2""", again.Html)
+    End Sub
+
+    <Fact>
+    Public Sub SavingOverTheDocumentKeepsItsVersions()
+        Dim file = MakeDocx("v.docx")
+        Dim before = TextOf(file)
+        Dim doc = WordHtmlDocument.Open(file)
+        WordBackups.FolderOverride = Path.Combine(Folder, "versions")
+        Try
+            Dim edited = doc.Html.Replace("The end.", "The very end.")
+            Dim first = doc.Save(edited, file, New WordSaveOptions With {.BackupFolder = WordBackups.Folder, .TagChanges = {New WordTag With {.Key = "title", .Value = "Kept"}}})
+            Assert.True(first.Succeeded, first.Message)
+            Assert.True(IO.File.Exists(first.BackupPath))
+            Assert.Equal("Kept", WordTags.QuickTitle(file))
+
+            ' The same page again has nothing to write; a later save still carries the tag.
+            Assert.True(doc.Save(edited, file).Unchanged)
+            Assert.True(doc.Save(edited.Replace("A1", "A-one"), file).Succeeded)
+            Assert.Equal("Kept", WordTags.QuickTitle(file))
+
+            ' Restoring the version puts the original back, and keeps the one it replaces.
+            Dim versions = WordBackups.ListFor(file)
+            Assert.Single(versions)
+            Dim restored = WordBackups.Restore(file, versions(0))
+            Assert.True(restored.Succeeded, restored.Message)
+            Assert.Equal(before, TextOf(file))
+            Assert.Equal(2, WordBackups.ListFor(file).Count)
+
+            ' The document changed behind this one's back is not written over.
+            Dim stale = doc.Save(edited.Replace("B2", "B-two"), file)
+            Assert.False(stale.Succeeded)
+            Assert.Equal(before, TextOf(file))
+        Finally
+            WordBackups.FolderOverride = ""
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub TagsWrittenAreReadBack()
+        Dim file = MakeDocx("t.docx")
+        Dim result = WordTags.Write(file, {
+            New WordTag With {.Key = "title", .Value = "Report"},
+            New WordTag With {.Key = "company", .Value = "Acme"},
+            WordTag.Custom("Client", TagKind.Text, "Ann"),
+            WordTag.Custom("Copies", TagKind.Number, "3"),
+            WordTag.Custom("Weight", TagKind.Number, "2.5"),
+            WordTag.Custom("Signed", TagKind.YesNo, "yes"),
+            WordTag.Custom("Due", TagKind.Date, "2024-05-06T07:08:09Z")}, StampPolicy.WordLike, "Bo")
+        Assert.True(result.Succeeded, result.Message)
+
+        Dim tags = WordTags.Read(file)
+        Dim value = Function(key As String) tags.Tags.Single(Function(t) t.Key = key).Value
+        Assert.Equal("Report", value("title"))
+        Assert.Equal("Acme", value("company"))
+        Assert.Equal("Ann", value("custom:Client"))
+        Assert.Equal("3", value("custom:Copies"))
+        Assert.Equal("2.5", value("custom:Weight"))
+        Assert.Equal("true", value("custom:Signed"))
+        Assert.Equal("2024-05-06T07:08:09Z", value("custom:Due"))
+        Assert.Equal(TagKind.Date, tags.Tags.Single(Function(t) t.Key = "custom:Due").Kind)
+        Assert.Equal("Bo", tags.Facts.Single(Function(f) f.Caption = "Last modified by").Value)
+
+        ' The same values again change nothing; an emptied tag and a removed one are gone.
+        Assert.True(WordTags.Write(file, {New WordTag With {.Key = "title", .Value = "Report"}}).Unchanged)
+        Assert.True(WordTags.Write(file, {New WordTag With {.Key = "title", .Value = ""}, New WordTag With {.Key = "custom:Client", .Remove = True}}).Succeeded)
+        tags = WordTags.Read(file)
+        Assert.Equal("", value("title"))
+        Assert.DoesNotContain(tags.Tags, Function(t) t.Key = "custom:Client")
+        Assert.Equal("3", value("custom:Copies"))
+    End Sub
+
+    <Fact>
+    Public Sub OldWordDocumentOpensAndSavesThroughWord()
         Dim doc = Path.Combine(Folder, "old.doc")
-        IO.File.Move(file, doc)
-        Dim sw = Diagnostics.Stopwatch.StartNew()
-        Console.WriteLine("available " & WordDoc.IsWordAvailable & " " & sw.ElapsedMilliseconds)
+        IO.File.Move(MakeDocx("old.docx"), doc)
+        Assert.True(WordDoc.IsWordAvailable)
         Dim problem As String = Nothing
         Dim failure As LegacyFailure
         Using older = LegacyWordDocument.TryOpen(doc, problem, failure)
-            Console.WriteLine("problem " & problem & " " & failure.ToString())
-            Dim r = older.Save(older.Html.Replace("Second point", "Second changed point"), New WordSaveOptions With {.BackupFolder = Path.Combine(Folder, "bak")})
-            Console.WriteLine(r.Succeeded & " " & r.Message & " " & r.BackupPath)
+            Assert.True(older IsNot Nothing, problem)
+            Dim result = older.Save(older.Html.Replace("Second point", "Second changed point"), New WordSaveOptions With {.BackupFolder = Path.Combine(Folder, "bak")})
+            Assert.True(result.Succeeded, result.Message)
+            Assert.True(IO.File.Exists(result.BackupPath))
         End Using
-        Console.WriteLine(TextOf(doc))
+        Assert.Contains("Second changed point", WordDoc.TextWithWord(doc, problem))
+
+        Assert.True(WordTags.Write(doc, {New WordTag With {.Key = "title", .Value = "Old one"}, WordTag.Custom("Copies", TagKind.Number, "4")}).Succeeded)
         Dim tags = WordTags.Read(doc)
-        Console.WriteLine(tags.Format & " " & String.Join(";", tags.Tags.Select(Function(t) t.Key & "=" & t.Value)) & " / " & String.Join(";", tags.Facts.Select(Function(f) f.Caption & "=" & f.Value)))
-        Dim w = WordTags.Write(doc, {New WordTag With {.Key = "title", .Value = "Old one"}, WordTag.Custom("Client", TagKind.Number, "42")}, StampPolicy.WordLike, "", Path.Combine(Folder, "bak"))
-        Console.WriteLine(w.Succeeded & " " & w.Message)
-        tags = WordTags.Read(doc)
-        Console.WriteLine(tags.Format & " " & String.Join(";", tags.Tags.Select(Function(t) t.Key & "=" & t.Value)))
-        Console.WriteLine(String.Join(";", WordDoc.CountsWithWord({doc})(doc).Select(Function(k) k.Key & "=" & k.Value)))
-        Console.WriteLine(WordDoc.TextWithWord(doc, problem))
+        Assert.Equal("doc", tags.Format)
+        Assert.Equal("Old one", tags.Tags.Single(Function(t) t.Key = "title").Value)
+        Assert.Equal("4", tags.Tags.Single(Function(t) t.Key = "custom:Copies").Value)
+    End Sub
+
+    <Fact>
+    Public Sub AFileThatIsNoWordDocumentIsRefused()
+        Dim doc = Path.Combine(Folder, "plain.doc")
+        IO.File.WriteAllText(doc, "just text")
+        Dim problem As String = Nothing
+        Dim failure As LegacyFailure
+        Assert.Null(LegacyWordDocument.TryOpen(doc, problem, failure))
+        Assert.Equal(LegacyFailure.Other, failure)
+        Assert.Contains("plain.doc", problem)
+        Assert.ThrowsAny(Of Exception)(Function() WordHtmlDocument.Open(doc))
+    End Sub
+End Class
+
+''' <summary>
+''' The workbook back end: an .xlsx changed through Workbook_Basic reads back with its values
+''' shown through their number formats.
+''' </summary>
+Public Class WorkbookTests
+    Implements IDisposable
+
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "booktests-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(Folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try : Directory.Delete(Folder, True) : Catch : End Try
+    End Sub
+
+    ''' <summary>A sheet whose first row is styled: A1 a date (built-in 14), B1 a percentage, C1
+    ''' thousands with two places, D1 text ("@").</summary>
+    Private Function MakeXlsx() As String
+        Dim file = Path.Combine(Folder, "book.xlsx")
+        Workbook_Basic.Create(file)
+        Using doc = SpreadsheetDocument.Open(file, True)
+            Dim book = doc.WorkbookPart
+            book.WorkbookStylesPart.Stylesheet = New X.Stylesheet(
+                New X.NumberingFormats(New X.NumberingFormat With {.NumberFormatId = 164UI, .FormatCode = "0.0%"}) With {.Count = 1UI},
+                New X.Fonts(New Spreadsheet.Font()) With {.Count = 1UI},
+                New X.Fills(New X.Fill(New X.PatternFill With {.PatternType = X.PatternValues.None}), New X.Fill(New X.PatternFill With {.PatternType = X.PatternValues.Gray125})) With {.Count = 2UI},
+                New X.Borders(New X.Border()) With {.Count = 1UI},
+                New X.CellFormats(
+                    New X.CellFormat With {.NumberFormatId = 0UI},
+                    New X.CellFormat With {.NumberFormatId = 14UI, .ApplyNumberFormat = True},
+                    New X.CellFormat With {.NumberFormatId = 164UI, .ApplyNumberFormat = True},
+                    New X.CellFormat With {.NumberFormatId = 4UI, .ApplyNumberFormat = True},
+                    New X.CellFormat With {.NumberFormatId = 49UI, .ApplyNumberFormat = True}) With {.Count = 5UI})
+            Dim data = book.WorksheetParts.First().Worksheet.GetFirstChild(Of X.SheetData)()
+            data.AppendChild(New X.Row(
+                New X.Cell With {.CellReference = "A1", .StyleIndex = 1UI},
+                New X.Cell With {.CellReference = "B1", .StyleIndex = 2UI},
+                New X.Cell With {.CellReference = "C1", .StyleIndex = 3UI},
+                New X.Cell With {.CellReference = "D1", .StyleIndex = 4UI}) With {.RowIndex = 1UI})
+        End Using
+        Return file
+    End Function
+
+    <Fact>
+    Public Sub WrittenWorkbookReadsBackWithValuesAndFormats()
+        Dim file = MakeXlsx()
+        Dim book = Workbook_Basic.Read(file)
+        Assert.Equal("Sheet1", book.Sheets.Single().Name)
+        Dim day = New Date(2024, 3, 5).ToString("d", Globalization.CultureInfo.CurrentCulture)
+        Dim held = book.Sheets(0).Held.Clone()
+        held(0, 0) = day
+        held(0, 1) = "0.125"
+        held(0, 2) = "1234.5"
+        held(0, 3) = "007"
+        held(1, 0) = "=C1*2"
+        held(1, 1) = "TRUE"
+        held(1, 2) = "'42"
+        Assert.True(Workbook_Basic.Write(file, book.Sheets, {held}))
+
+        Dim sheet = Workbook_Basic.Read(file).Sheets(0)
+        Assert.Equal(day, sheet.Held(0, 0))
+        Assert.Equal(day, sheet.Shown(0, 0))
+        Assert.Equal((12.5).ToString("0.0", Globalization.CultureInfo.CurrentCulture) & "%", sheet.Shown(0, 1))
+        Assert.Equal((1234.5).ToString("#,##0.00", Globalization.CultureInfo.CurrentCulture), sheet.Shown(0, 2))
+        Assert.Equal(SheetAlignment.Right, sheet.Alignment(0, 2))
+        ' Text stays text: in a text-styled cell, and behind an apostrophe.
+        Assert.Equal("007", sheet.Shown(0, 3))
+        Assert.Equal("'42", sheet.Held(1, 2))
+        Assert.Equal(SheetAlignment.Left, sheet.Alignment(1, 2))
+        Assert.Equal("=C1*2", sheet.Held(1, 0))
+        Assert.True(sheet.IsFormula(1, 0))
+        Assert.Equal("TRUE", sheet.Shown(1, 1))
+        Assert.Equal(SheetAlignment.Center, sheet.Alignment(1, 1))
+        ' Held text read back as it was written changes nothing.
+        Assert.False(Workbook_Basic.Write(file, {sheet}, {sheet.Held.Clone()}))
+    End Sub
+End Class
+
+''' <summary>
+''' Table_Basic's delimited files: what is written reads back the same, in the same form.
+''' </summary>
+Public Class TableTests
+    Implements IDisposable
+
+    Private ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "tabletests-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        Directory.CreateDirectory(Folder)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try : Directory.Delete(Folder, True) : Catch : End Try
+    End Sub
+
+    <Fact>
+    Public Sub CsvWrittenReadsBackTheSame()
+        Dim table As New Table_Basic()
+        table(0, 0) = "Name" : table(0, 1) = "Note"
+        table(1, 0) = "Smith, Ann" : table(1, 1) = "said ""hi"""
+        table(2, 0) = "Two" & vbLf & "lines" : table(2, 1) = ""
+        Dim file = Path.Combine(Folder, "t.csv")
+        Dim format = TableFileFormat.ForPath(file)
+        format.LineEnd = vbLf
+        format.EndsWithLine = False
+        Table_Basic.WriteFile(file, table, format)
+        Assert.Equal("Name,Note" & vbLf & """Smith, Ann"",""said """"hi""""""" & vbLf & """Two" & vbLf & "lines"",", IO.File.ReadAllText(file))
+
+        Dim read = Table_Basic.ReadFile(file)
+        Assert.True(read.Table.SameAs(table))
+        Assert.Equal(","c, read.Format.Delimiter)
+        Assert.Equal(vbLf, read.Format.LineEnd)
+        Assert.False(read.Format.EndsWithLine)
+        Assert.Equal(TableEncoding.Utf8, read.Format.Encoding)
+    End Sub
+
+    <Fact>
+    Public Sub TsvKeepsItsEncoding()
+        ' Bytes that are not UTF-8 are read as Windows-1252 and written back the same way.
+        Dim file = Path.Combine(Folder, "t.tsv")
+        IO.File.WriteAllBytes(file, New Byte() {&H63, &H61, &H66, &HE9, 9, &H31, 13, 10})
+        Dim read = Table_Basic.ReadFile(file)
+        Assert.Equal("caf" & ChrW(&HE9), read.Table(0, 0))
+        Assert.Equal("1", read.Table(0, 1))
+        Assert.Equal(TableEncoding.Windows1252, read.Format.Encoding)
+        Table_Basic.WriteFile(file, read.Table, read.Format)
+        Assert.Equal(New Byte() {&H63, &H61, &H66, &HE9, 9, &H31, 13, 10}, IO.File.ReadAllBytes(file))
+
+        ' A character 1252 cannot hold turns the file into UTF-8 with a byte order mark.
+        read.Table(0, 1) = ChrW(&H2713)
+        Table_Basic.WriteFile(file, read.Table, read.Format)
+        Assert.Equal(TableEncoding.Utf8Bom, read.Format.Encoding)
+        Dim again = Table_Basic.ReadFile(file)
+        Assert.Equal(ChrW(&H2713).ToString(), again.Table(0, 1))
+        Assert.Equal(TableEncoding.Utf8Bom, again.Format.Encoding)
     End Sub
 End Class
