@@ -151,7 +151,7 @@ Public NotInheritable Class SetupUpdates
         Try
             Using Stream As FileStream = File.OpenRead(FullPath)
                 Using Hasher As SHA256 = SHA256.Create()
-                    Return BitConverter.ToString(Hasher.ComputeHash(Stream)).Replace("-", "").ToLowerInvariant()
+                    Return Convert.ToHexString(Hasher.ComputeHash(Stream)).ToLowerInvariant()
                 End Using
             End Using
         Catch
@@ -292,7 +292,7 @@ Public NotInheritable Class SetupUpdates
             End If
             Dim Taken As Byte() = New Byte(MaxManifestBytes) {}
             Dim Filled As Integer = 0
-            Using Stream As Stream = Await Response.Content.ReadAsStreamAsync().ConfigureAwait(False)
+            Using Stream As Stream = Await Response.Content.ReadAsStreamAsync(Token).ConfigureAwait(False)
                 Do While Filled < Taken.Length
                     Dim Big As Integer = Await Stream.ReadAsync(Taken, Filled, Taken.Length - Filled, Token).ConfigureAwait(False)
                     If Big = 0 Then Exit Do
@@ -352,10 +352,10 @@ Public NotInheritable Class SetupUpdates
                     If GivesSize = 0 Then GivesSize = Offer.Size
 
                     Dim Done As Long = 0
-                    Dim LastShown As Long = DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond
+                    Dim LastShown As Long = Environment.TickCount64
                     Using Hasher As IncrementalHash =
                         IncrementalHash.CreateHash(HashAlgorithmName.SHA256)
-                        Using Stream As Stream = Await Response.Content.ReadAsStreamAsync().ConfigureAwait(False)
+                        Using Stream As Stream = Await Response.Content.ReadAsStreamAsync(Source.Token).ConfigureAwait(False)
                             Using Output As New FileStream(ProtoFile, FileMode.CreateNew,
                                                             FileAccess.Write, FileShare.None, 81920, True)
                                 Dim Filled As Byte() = New Byte(81919) {}
@@ -369,8 +369,8 @@ Public NotInheritable Class SetupUpdates
                                     If Done > MaxSetupBytes Then _
                                         Return Failure(Offer, "The Setup is far bigger than expected, " &
                                                            "so it was not taken.")
-                                    If (DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond) - LastShown >= 120 Then
-                                        LastShown = DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond
+                                    If Environment.TickCount64 - LastShown >= 120 Then
+                                        LastShown = Environment.TickCount64
                                         Report(Progress, Done, GivesSize)
                                     End If
                                 Loop
@@ -379,7 +379,7 @@ Public NotInheritable Class SetupUpdates
                         End Using
                         If (GivesSize > 0 AndAlso Done <> GivesSize) OrElse Done = 0 Then _
                             Return Failure(Offer, "The download stopped short, so the Setup was not kept.")
-                        Dim Shown As String = BitConverter.ToString(Hasher.GetHashAndReset()).Replace("-", "").ToLowerInvariant()
+                        Dim Shown As String = Convert.ToHexString(Hasher.GetHashAndReset()).ToLowerInvariant()
                         If Offer.Sha256 <> "" AndAlso Shown <> Offer.Sha256 Then _
                             Return Failure(Offer, "The download does not match the checksum the " &
                                               "website gives for it, so it was thrown away and " &

@@ -39,9 +39,9 @@ Public NotInheritable Class UpdateSigning
             parameters.Curve = ECCurve.NamedCurves.nistP256
             parameters.Q.X = keyBytes.Take(32).ToArray()
             parameters.Q.Y = keyBytes.Skip(32).ToArray()
-            ' A point that is off the curve makes the key throw. The Catch turns that into
-            ' Nothing. ECDsa.Create is not there under Mono, so the key is BouncyCastle's.
-            Return New P256Ecdsa(parameters)
+            ' A point that is off the curve makes Create throw. The Catch turns that into
+            ' Nothing.
+            Return ECDsa.Create(parameters)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -55,9 +55,9 @@ Public NotInheritable Class UpdateSigning
     End Function
 
     Public Shared Function Sign(Content As Byte(), Key As ECDsa) As String
-        ' ECDsa signs in the fixed-field format, 64 bytes (r then s). Verify expects exactly
-        ' this, so a DER signature would fail its length check.
-        Return Convert.ToBase64String(Key.SignData(Content, HashAlgorithmName.SHA256))
+        ' The fixed-field format gives 64 bytes (r then s). Verify expects exactly this, so a
+        ' DER signature would fail its length check.
+        Return Convert.ToBase64String(Key.SignData(Content, HashAlgorithmName.SHA256, DSASignatureFormat.IeeeP1363FixedFieldConcatenation))
     End Function
 
     Public Shared Function Verify(Content As Byte(), SignatureText As String, PublicKey As String) As Boolean
@@ -76,7 +76,7 @@ Public NotInheritable Class UpdateSigning
                 If key Is Nothing Then
                     Return False
                 End If
-                Return key.VerifyData(Content, signature, HashAlgorithmName.SHA256)
+                Return key.VerifyData(Content, signature, HashAlgorithmName.SHA256, DSASignatureFormat.IeeeP1363FixedFieldConcatenation)
             End Using
         Catch ex As Exception
             Return False
@@ -123,7 +123,7 @@ Public NotInheritable Class ZipEntryNames
         End If
 
         ' An entry such as "dir/" or "a//b" yields an empty part and is rejected.
-        For Each part As String In EntryPath.Split("/"c)
+        For Each part As String In EntryPath.Split("/"c, StringSplitOptions.None)
             If part = "" Then
                 Return "an empty part in " & EntryPath
             End If
@@ -140,17 +140,6 @@ Public NotInheritable Class ZipEntryNames
     End Function
 
 End Class
-
-Public Enum UpdateOutcome
-    UpToDate
-    Staged
-    NotNewer
-    FullSetup
-    Unreachable
-    Rejected
-    Failed
-    Available
-End Enum
 
 Public Enum UpdateState
     Newer

@@ -80,7 +80,8 @@ Public NotInheritable Class UpdateSigning
             P.Q.X = blob.Take(32).ToArray()
             P.Q.Y = blob.Skip(32).ToArray()
 
-            Return ECDsa.Create(P)
+            ' ECDsa.Create is not there under Mono, so the key is BouncyCastle's.
+            Return New P256Ecdsa(P)
         Catch ex As Exception
 
             Return Nothing
@@ -96,8 +97,7 @@ Public NotInheritable Class UpdateSigning
     Public Shared Function Sign(Content() As Byte, Key As ECDsa) As String
 
         Return Convert.ToBase64String(
-            Key.SignData(Content,
-                         HashAlgorithmName.SHA256, DSASignatureFormat.IeeeP1363FixedFieldConcatenation))
+            Key.SignData(Content, HashAlgorithmName.SHA256))
     End Function
 
     Public Shared Function Verify(Content() As Byte, SignatureText As String,
@@ -111,8 +111,7 @@ Public NotInheritable Class UpdateSigning
             Using Key As ECDsa = KeyFrom(PublicKey)
                 If Key Is Nothing Then Return False
 
-                Return Key.VerifyData(Content, signature, HashAlgorithmName.SHA256,
-                                      DSASignatureFormat.IeeeP1363FixedFieldConcatenation)
+                Return Key.VerifyData(Content, signature, HashAlgorithmName.SHA256)
             End Using
         Catch ex As Exception
 

@@ -167,7 +167,7 @@ Public NotInheritable Class SetupUpdates
         Try
 
             Using File = IO.File.OpenRead(FullPath), Hasher As SHA256 = SHA256.Create()
-                Return Convert.ToHexString(Hasher.ComputeHash(File)).ToLowerInvariant()
+                Return BitConverter.ToString(Hasher.ComputeHash(File)).Replace("-", "").ToLowerInvariant()
             End Using
 
         Catch ex As Exception
@@ -328,7 +328,7 @@ Public NotInheritable Class SetupUpdates
             Dim Buffer(0 To MaxManifestBytes) As Byte
             Dim FileFilled = 0
 
-            Using Grab = Await Answer.Content.ReadAsStreamAsync(Token).ConfigureAwait(False)
+            Using Grab = Await Answer.Content.ReadAsStreamAsync().ConfigureAwait(False)
                 Do While FileFilled < Buffer.Length
                     Dim Bit = Await Grab.ReadAsync(Buffer, FileFilled, Buffer.Length - FileFilled, Token).ConfigureAwait(False)
                     If Bit = 0 Then Exit Do
@@ -388,11 +388,11 @@ Public NotInheritable Class SetupUpdates
                     If Size = 0 Then Size = Offer.Size
 
                     Dim Filled As Long = 0
-                    Dim Shown As Long = Environment.TickCount64
+                    Dim Shown As Long = DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond
 
                     Using HashWork As IncrementalHash = IncrementalHash.CreateHash(HashAlgorithmName.SHA256)
 
-                        Using Grab = Await Answer.Content.ReadAsStreamAsync(Timer.Token).ConfigureAwait(False)
+                        Using Grab = Await Answer.Content.ReadAsStreamAsync().ConfigureAwait(False)
 
                             Using Collect As New IO.FileStream(Kept, IO.FileMode.CreateNew, IO.FileAccess.Write, IO.FileShare.None, 81920, True)
 
@@ -411,9 +411,9 @@ Public NotInheritable Class SetupUpdates
 
                                     Filled += Bit
                                     If Filled > MaxSetupBytes Then Return Failure(Offer, "The Setup is far bigger than expected, so it was not taken.")
-                                    If Environment.TickCount64 - Shown < 120 Then Continue Do
+                                    If DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond - Shown < 120 Then Continue Do
 
-                                    Shown = Environment.TickCount64
+                                    Shown = DateTime.UtcNow.Ticks \ TimeSpan.TicksPerMillisecond
                                     Report(Progress, Filled, Size)
 
                                 Loop
@@ -427,7 +427,7 @@ Public NotInheritable Class SetupUpdates
                         ' The download must be as long as was said, and not empty.
                         If (Size > 0 AndAlso Filled <> Size) OrElse Filled = 0 Then Return Failure(Offer, "The download stopped short, so the Setup was not kept.")
 
-                        Dim Calculated = Convert.ToHexString(HashWork.GetHashAndReset()).ToLowerInvariant()
+                        Dim Calculated = BitConverter.ToString(HashWork.GetHashAndReset()).Replace("-", "").ToLowerInvariant()
 
                         If Offer.Sha256 <> "" AndAlso Calculated <> Offer.Sha256 Then Return Failure(Offer, "The download does not match the checksum the website gives for it, so it was thrown away and not run.")
 

@@ -5,6 +5,7 @@ Imports System.Net.Sockets
 Imports System.Security.Cryptography
 Imports System.Text
 Imports DesktopMinderUpdater
+Imports FenreVel
 Imports Org.BouncyCastle.Asn1.Nist
 Imports Org.BouncyCastle.Security
 Imports Org.BouncyCastle.Utilities
