@@ -31,7 +31,7 @@ Public Class AboutBox
         ' case into a skipped blank.
         Dim Guessing As Func(Of String)() = _
             {Function() System.Windows.Forms.Application.ExecutablePath, _
-             Function() System.Environment.ProcessPath, _
+             Function() System.Diagnostics.Process.GetCurrentProcess().MainModule.FileName, _
              Function() Reflection.Assembly.GetEntryAssembly()?.Location}
         For Each Method As Func(Of String) In Guessing
             Try

@@ -42,7 +42,7 @@ Public Class BandListBox
             Dim Spot As New Point((yx << 16) >> 16, yx >> 16)
             ' A band starts on empty space, or on a row for a plain press. A double-click or
             ' Ctrl-press on a row goes to the list box's own selection handling.
-            If IndexFromPoint(Spot) < 0 OrElse (m.Msg <> WM_LBUTTONDBLCLK AndAlso (RubberBand.Modifiers() And Keys.Control) <> Keys.Control) Then
+            If IndexFromPoint(Spot) < 0 OrElse (m.Msg <> WM_LBUTTONDBLCLK AndAlso (RubberBand.Modifiers.Invoke() And Keys.Control) <> Keys.Control) Then
                 If StartsBand(Spot) Then
                     Focus()
                     RaiseEvent BandPressed(Spot)

@@ -7,7 +7,7 @@ Imports System.Drawing
 Imports System.Windows.Forms
 
 <DesignerCategory("Code")>
-<DefaultEvent(NameOf(SectionOpenChanged))>
+<DefaultEvent(NameOf(CollapsibleStack.SectionOpenChanged))>
 Public Class CollapsibleStack
     Inherits FlowLayoutPanel
 

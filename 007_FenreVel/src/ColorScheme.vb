@@ -32,7 +32,7 @@ Public Class ColorScheme
                     ' under the old kind's rules. Assigning _kind first would make Shade read the
                     ' still-empty custom bases.
                     Dim PrimaryNow As Color = Shade(SchemeSlot.Primary, 0)
-                    For Each Slot In [Enum].GetValues(Of SchemeSlot)
+                    For Each Slot As SchemeSlot In [Enum].GetValues(GetType(SchemeSlot))
                         'Save defined colors instead
                         Dim ThisColor As Color = Shade(Slot, 0)
                         ' Only slots whose colour differs from the primary are stored, so slots

@@ -335,7 +335,7 @@ Public Class SuperToolStrip
         End If
         ' With no tip the reason stands alone, capitalised.
         If First = "" Then Return Char.ToUpperInvariant(Second(0)) & Second.Substring(1)
-        Dim Lead = Second.Split(" "c, StringSplitOptions.None)(0)
+        Dim Lead = Second.Split(" "c)(0)
         ' A first word of "I" or in capitals keeps its case; any other is lowered to fit after
         ' "but".
         If Lead <> "I" AndAlso Lead.ToUpperInvariant <> Lead Then

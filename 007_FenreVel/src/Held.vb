@@ -39,7 +39,33 @@ Partial Public NotInheritable Class Held
         ' Holds nest per window: two holds on one form leave a count of 2.
         Depths(Handle) = Depth + 1
         ' Only the first hold on a window turns its redraw off
-        If Depth = 0 Then SendMessage(Handle, WM_SETREDRAW, IntPtr.Zero, IntPtr.Zero)
+        If Depth = 0 Then Send(False)
+    End Sub
+
+    ''' <summary>Ends the hold; the last hold on a window lets it paint again and repaints it,
+    ''' children and all, at once for a whole form.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If Done Then Return
+        Done = True
+        Dim Depth As Integer = Depths(Handle) - 1
+        If Depth > 0 Then
+            Depths(Handle) = Depth
+            Return
+        End If
+        Depths.Remove(Handle)
+        If Held_.IsDisposed OrElse Not Held_.IsHandleCreated Then Return
+        Send(True)
+    End Sub
+
+    ''' <summary>Turns the window's redraw off, or on again with a repaint. Without user32
+    ''' (Mono) nothing is held, and the repaint is asked of the control itself.</summary>
+    Private Sub Send(ByVal Redraw As Boolean)
+        Try
+            SendMessage(Handle, WM_SETREDRAW, New IntPtr(If(Redraw, 1, 0)), IntPtr.Zero)
+            If Redraw Then RedrawWindow(Handle, IntPtr.Zero, IntPtr.Zero, RDW_INVALIDATE Or RDW_ERASE Or RDW_ALLCHILDREN Or If(Whole, RDW_UPDATENOW, 0UI))
+        Catch ex As DllNotFoundException
+            If Redraw Then Held_.Invalidate(True)
+        End Try
     End Sub
 
 #Region "Con"

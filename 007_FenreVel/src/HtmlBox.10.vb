@@ -32,7 +32,7 @@ Partial Public Class HtmlBox
                     ' decoded must not be written out as text, so both cases fail.
                     If Header < 0 OrElse Address.Substring(0, Header).EndsWith(";base64", StringComparison.OrdinalIgnoreCase) Then Return False
                     ' The payload is taken as percent-encoded text and saved as UTF-8 bytes.
-                    Data = Text.Encoding.UTF8.GetBytes(Uri.UnescapeDataString(Address.Substring(Header + 1)))
+                    Data = System.Text.Encoding.UTF8.GetBytes(Uri.UnescapeDataString(Address.Substring(Header + 1)))
                 End If
                 IO.File.WriteAllBytes(Target, Data)
                 Return True

@@ -244,7 +244,7 @@ Partial Public Class HtmlBox
                                     AddHandler TableItem.CustomItemSelected,
                                         Sub(s As Object, a As Object)
                                             Try
-                                                BeginInvoke(New Action(Sub() Execute(Verb)))
+                                                BeginInvoke(New Action(Sub() Perform(Verb)))
                                             Catch
                                             End Try
                                         End Sub
@@ -407,7 +407,7 @@ Partial Public Class HtmlBox
             AddHandler Save.CustomItemSelected,
                 Sub(s As Object, a As Object)
                     Try
-                        BeginInvoke(New Action(Sub() SavePictureAs(Address)))
+                        BeginInvoke(New Action(Sub() SaveImageAs(Address)))
                     Catch
                     End Try
                 End Sub

@@ -172,7 +172,7 @@ Partial Public Class HtmlBox
     ''' <summary> The support level as the editor page knows it. </summary>
     Private Function SupportName() As String
         ' Every level other than Plain reads as "formatted" on the page.
-        Return If(_Support <> HtmlSupport.Plain, "formatted", "plain")
+        Return If(_Support <> TextSupport.Plain, "formatted", "plain")
     End Function
     ''' <summary> Handles a message the editor script posted. </summary>
     Private Sub OnWebMessage(sender As Object, e As CoreWebView2WebMessageReceivedEventArgs)
@@ -296,7 +296,7 @@ Partial Public Class HtmlBox
                                 If(EventArgs.Choice = HtmlScopeChoice.Paragraph, "this", "cancel"))
         ' Remember is sent as false whenever the choice is Cancel. Any choice other than Style or
         ' Paragraph is sent as "cancel".
-        Send("hb.answerScope(" & Quoted(Id) & "," & Quoted(Command) & "," & Flag(EventArgs.Remember AndAlso EventArgs.Choice <> HtmlScopeChoice.Cancel) & ");")
+        Send("hb.answerScope(" & Quoted(Id) & "," & Quoted(Command) & "," & Flag(EventArgs.Remember AndAlso EventArgs.Choice <> HtmlScopeChoice.Cancelled) & ");")
         ' Focus goes back to the editor because the prompt or a handler may have taken it.
         FocusEditor()
     End Sub

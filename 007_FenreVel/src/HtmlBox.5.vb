@@ -12,7 +12,6 @@ Partial Public Class HtmlBox
     ' The bridge settings and document are applied the moment the page
     ' is ready; callers may assign before or after.
 
-    Private _FileRoots As (Source As String, Save As String)
 
 #End Region
 

@@ -161,4 +161,47 @@ Partial Public Class HtmlBox
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Puts a new element of the given tag on the ground, as the ground's Insert menu offers: an
+    ''' empty block or a two by two table, or a picture chosen from a file.
+    ''' </summary>
+    Private Async Sub InsertOnTheGround(Tag As String)
+        Try
+            If Tag = "img" Then
+                Using Dialog As New OpenFileDialog()
+                    Dialog.Title = "Insert image"
+                    Dialog.Filter = "Pictures|*.png;*.jpg;*.jpeg;*.gif;*.webp;*.bmp;*.svg;*.ico|All files (*.*)|*.*"
+                    If Dialog.ShowDialog(FindForm()) <> DialogResult.OK Then Exit Sub
+                    Await InsertPictureAsync(System.IO.File.ReadAllBytes(Dialog.FileName), ContentTypeOf(Dialog.FileName), Nothing, "", False, True)
+                End Using
+            ElseIf Tag = "table" Then
+                Await PasteMarkupAsync("<table><tr><td><br></td><td><br></td></tr><tr><td><br></td><td><br></td></tr></table>", "", True)
+            Else
+                Await PasteMarkupAsync("<" & Tag & "><br></" & Tag & ">", "", True)
+            End If
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Hands a missing picture to the host, which picks the file that replaces it.
+    ''' </summary>
+    Private Sub ReplaceMissingPicture(Src As String)
+        RaiseEvent PictureReplacing(Src)
+    End Sub
+
+    ''' <summary>
+    ''' Sets the alignment (Left, Center or Right) of the picture under the context click.
+    ''' </summary>
+    Private Async Sub AlignPicture(Side As String)
+        Try
+            Dim Json As String = Await Ask("hb.pictureInfo()")
+            If Json = "" Then Exit Sub
+            Dim Info As HtmlPictureInfo = HtmlPictureInfo.FromJson(Json)
+            Info.Align = Side
+            Send("hb.setPictureInfo(" & Quoted(Info.ToJson()) & ");")
+        Catch
+        End Try
+    End Sub
+
 End Class

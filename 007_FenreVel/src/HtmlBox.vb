@@ -72,7 +72,6 @@ Partial Public Class HtmlBox
     Private ReadOnly Placing As New Dictionary(Of String, TaskCompletionSource(Of Boolean))
     Private Marked As Point? = Nothing
     Private _MissingPictures As Boolean = False
-    Private _FileRoots As (Live As String, Relocated As String) = ("", "")
     Private _UnclassedCenter As Boolean = False
     Private _InsertOnGround As Boolean = False
     Private _ContextSrc As String = ""

@@ -28,7 +28,7 @@ Public NotInheritable Class HtmlClip
 
     Public Shared Function Read() As HtmlClip
         ' A set Reader replaces the system clipboard entirely, and nothing below runs.
-        If Reader IsNot Nothing Then Return Reader()
+        If Reader IsNot Nothing Then Return Reader.Invoke()
 
         Dim Clip As New HtmlClip
         ' Each format is read in its own Try, so one failing format leaves only its field empty
@@ -75,7 +75,7 @@ Public NotInheritable Class HtmlClip
     End Function
 
     Public Shared Function Offered() As Boolean
-        If Reader IsNot Nothing Then Return Reader().Any
+        If Reader IsNot Nothing Then Return Reader.Invoke().Any
         Try
             ' This checks only which formats exist, so it can disagree with Read().Any.
             Return Clipboard.ContainsText() OrElse Clipboard.ContainsImage() OrElse Clipboard.ContainsFileDropList()

@@ -7,7 +7,7 @@ Imports System.Drawing.Drawing2D
 ''' of its children.
 ''' </summary>
 <DesignerCategory("Code"),
- DefaultEvent(NameOf(NodeSelected))>
+ DefaultEvent(NameOf(OrgChart.NodeSelected))>
 Public Class OrgChart
     Inherits ScrollableControl
 

@@ -2,7 +2,7 @@ Imports System.ComponentModel
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Text
 
-<DesignerCategory("Code"), DefaultProperty(NameOf(Value))>
+<DesignerCategory("Code"), DefaultProperty(NameOf(RingGauge.Value))>
 Public Class RingGauge : Inherits Control
     Private Value_ As Double = 0, Least As Double = 0, Most As Double = 100
     Private RingColor_ As Color = Color.FromArgb(0, 120, 215),

@@ -39,6 +39,22 @@ Partial Public MustInherit Class RowBand : Inherits NativeWindow : Implements IR
         If Handle = IntPtr.Zero Then AssignHandle(Target.Handle)
     End Sub
 
+    Private Sub Destroyed(sender As Object, e As EventArgs)
+        ' A handle made again is taken up by Created.
+        ReleaseHandle()
+    End Sub
+
+    ''' <summary>
+    ''' Lets go of the list and ends the lasso.
+    ''' </summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        RemoveHandler Target.HandleCreated, AddressOf Created
+        RemoveHandler Target.HandleDestroyed, AddressOf Destroyed
+        RemoveHandler Target.Disposed, AddressOf Gone
+        If Handle <> IntPtr.Zero Then ReleaseHandle()
+        Lasso.Dispose()
+    End Sub
+
     ''' <summary>
     ''' When the list goes, so does its usefulness to us.
     ''' </summary>

@@ -39,6 +39,15 @@ Public NotInheritable Class RubberBand
 	Private _Active As Boolean
 	Private Finishing As Boolean
 
+	''' <summary>
+	''' The band is drawn over Owner, and the pointer is polled about 60 times a second while a
+	''' drag is on.
+	''' </summary>
+	Public Sub New(Owner As Control)
+		Owner_ = Owner
+		Tick = New Timer With {.Interval = 16}
+	End Sub
+
     Public ReadOnly Property Active As Boolean
         Get
             Return _Active

@@ -9,7 +9,7 @@ Partial Public Class Stage
 	Private WithEvents Still As New Timer With {.Interval = 250}
 	Private Hidden As Boolean = False
 	Private LastAt As Point = Point.Empty
-	Private LastMoved As Long = Environment.TickCount64
+	Private LastMoved As Long = Net48.TickCount64
 	Private Floating As Control = Nothing
 	Private Const Lingers As Integer = 5000
 
@@ -20,7 +20,7 @@ Partial Public Class Stage
 	Private Const VK_RIGHT As Integer = &H27
 	Private ReadOnly Watched() As Integer = {VK_ESCAPE, VK_SPACE, VK_LEFT, VK_RIGHT}
 	Private ReadOnly WasDown As New HashSet(Of Integer)
-	Private ReadOnly Raised As Long = Environment.TickCount64
+	Private ReadOnly Raised As Long = Net48.TickCount64
 
 	Public Sub New(ByVal Over As Control)
 		MyBase.New
@@ -168,6 +168,54 @@ Partial Public Class Stage
 		Next
 		Return False
 	End Function
+
+	''' <summary>
+	''' Shows the pointer and the floating strip again when the mouse moves, and hides both once it
+	''' has rested for Lingers, unless it rests over a part docked to an edge.
+	''' </summary>
+	Private Sub Still_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Still.Tick
+		Dim At As Point = Cursor.Position
+		If At <> LastAt Then
+			LastAt = At
+			LastMoved = Net48.TickCount64
+			Reveal()
+			Surfaced()
+		ElseIf Not Hidden AndAlso Net48.TickCount64 - LastMoved >= Lingers AndAlso Not OverAnEdge(PointToClient(At)) Then
+			Cursor.Hide()
+			Hidden = True
+			Submerged()
+		End If
+	End Sub
+
+	''' <summary>
+	''' Watches Escape, Space, Left and Right even while a hosted window has the keyboard: Escape
+	''' closes the stage, Space toggles, Left and Right skip. A key counts as it goes down, while the
+	''' stage is in front, and not in the first half second, so the key that raised the stage does
+	''' nothing.
+	''' </summary>
+	Private Sub Escaping_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Escaping.Tick
+		Dim Front As Boolean
+		Try
+			Front = GetForegroundWindow() = Handle
+		Catch ex As DllNotFoundException
+			' Without user32 (Mono) the keys cannot be watched.
+			Escaping.Stop()
+			Return
+		End Try
+		For Each Key As Integer In Watched
+			Dim Down As Boolean = (GetAsyncKeyState(Key) And &H8000) <> 0
+			If Not Down Then
+				WasDown.Remove(Key)
+			ElseIf WasDown.Add(Key) AndAlso Front AndAlso Net48.TickCount64 - Raised >= 500 Then
+				Select Case Key
+					Case VK_ESCAPE : Close() : Return
+					Case VK_SPACE : RaiseEvent Toggled()
+					Case VK_LEFT : RaiseEvent Skipped(False)
+					Case VK_RIGHT : RaiseEvent Skipped(True)
+				End Select
+			End If
+		Next
+	End Sub
 
 	Private Sub Reveal()
 		If Not Hidden Then
