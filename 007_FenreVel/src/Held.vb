@@ -57,13 +57,13 @@ Partial Public NotInheritable Class Held
         Send(True)
     End Sub
 
-    ''' <summary>Turns the window's redraw off, or on again with a repaint. Without user32
-    ''' (Mono) nothing is held, and the repaint is asked of the control itself.</summary>
+    ''' <summary>Turns the window's redraw off, or on again with a repaint. Where user32 or its
+    ''' entry is missing (Mono), the repaint is asked of the control itself.</summary>
     Private Sub Send(ByVal Redraw As Boolean)
         Try
             SendMessage(Handle, WM_SETREDRAW, New IntPtr(If(Redraw, 1, 0)), IntPtr.Zero)
             If Redraw Then RedrawWindow(Handle, IntPtr.Zero, IntPtr.Zero, RDW_INVALIDATE Or RDW_ERASE Or RDW_ALLCHILDREN Or If(Whole, RDW_UPDATENOW, 0UI))
-        Catch ex As DllNotFoundException
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
             If Redraw Then Held_.Invalidate(True)
         End Try
     End Sub

@@ -197,7 +197,7 @@ Partial Public Class Stage
 		Dim Front As Boolean
 		Try
 			Front = GetForegroundWindow() = Handle
-		Catch ex As DllNotFoundException
+		Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
 			' Without user32 (Mono) the keys cannot be watched.
 			Escaping.Stop()
 			Return
