@@ -235,4 +235,28 @@ Public Class ControlsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub HtmlBoxSaysWhyItsEditorCannotStartAndKeepsWorking()
+        Using Host As New Form With {.ClientSize = New Size(500, 300)}
+            Dim Box As New HtmlBox With {.Dock = DockStyle.Fill}
+            Host.Controls.Add(Box)
+            Host.Show()
+            ' The browser engine cannot start here; the box says so instead of failing.
+            Dim Waited As Task = Box.WhenReady()
+            Dim Until As Date = Date.Now.AddSeconds(10)
+            Do While Not Waited.IsCompleted AndAlso Date.Now < Until
+                Application.DoEvents()
+                Threading.Thread.Sleep(10)
+            Loop
+            Assert.True(Waited.IsFaulted)
+            Assert.NotEqual("", Box.StartupError)
+            ' Settings that reach for the editor's own stylesheet still work.
+            Assert.Contains("blockquote", HtmlBox.DefaultStylesheet)
+            Box.Support = TextSupport.Plain
+            Box.Html = "<p>Kept</p>"
+            Assert.Equal("<p>Kept</p>", Box.Html)
+            Assert.False(Box.Modified)
+        End Using
+    End Sub
+
 End Class
