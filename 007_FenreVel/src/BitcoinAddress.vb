@@ -79,7 +79,7 @@ Public NotInheritable Class BitcoinAddress
             Total = Total * 58 + Where
         Next
         ' Unsigned and big-endian, so no sign byte is added, but leading zero bytes are lost.
-        Dim Bytes As Byte() = Total.ToByteArray(True, True)
+        Dim Bytes As Byte() = Total.ToByteArray().Reverse().SkipWhile(Function(B) B = 0).ToArray()
         Dim Zeros As Integer = 0
         ' Each leading "1" stands for one of those lost zero bytes.
         Do While Zeros < Said.Length AndAlso Said(Zeros) = "1"c
@@ -92,7 +92,7 @@ Public NotInheritable Class BitcoinAddress
         If All(0) <> 0 AndAlso All(0) <> 5 Then Return False
         ' The first four bytes of a double SHA-256 over the first 21 bytes must equal the last
         ' four.
-        Dim Sum As Byte() = SHA256.HashData(SHA256.HashData(All.AsSpan(0, 21)))
+        Dim Sum As Byte() = Sha256Data(Sha256Data(All.Take(21).ToArray()))
         Return Sum(0) = All(21) AndAlso Sum(1) = All(22) AndAlso Sum(2) = All(23) AndAlso Sum(3) = All(24)
     End Function
 

@@ -112,13 +112,13 @@ Public Class Contact
         If FormattedName.Contains(","c) Then
             Dim parts = FormattedName.Split(","c)
             Family = parts(0).Trim
-            Dim rest = parts(1).Trim.Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+            Dim rest = parts(1).Trim.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
             If rest.Length > 0 Then Given = rest(0)
             If rest.Length > 1 Then Additional = String.Join(" ", rest.Skip(1))
             FormattedName = ComposedName
             Return
         End If
-        Dim words = FormattedName.Split(" "c, StringSplitOptions.RemoveEmptyEntries).ToList
+        Dim words = FormattedName.Split({" "c}, StringSplitOptions.RemoveEmptyEntries).ToList
         ' A title is taken only when more words follow, so a lone "Dr" stays the given name; the
         ' same holds for a suffix.
         If words.Count > 1 AndAlso IsPrefix(words(0)) Then

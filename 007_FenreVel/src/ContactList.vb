@@ -820,7 +820,7 @@ Public Class ContactList
     End Function
 
     Private Shared Function Fingerprint(Bytes As Byte()) As String
-        Return Convert.ToHexString(SHA1.HashData(Bytes))
+        Return ToHexString(SHA1.Create().ComputeHash(Bytes))
     End Function
 
     Private Shared Function Today() As String
@@ -1524,7 +1524,7 @@ Public Class ContactList
             Using Response As HttpResponseMessage = Await Web.SendAsync(Request, HttpCompletionOption.ResponseHeadersRead, Cancel).ConfigureAwait(False)
                 If Not Response.IsSuccessStatusCode Then Return Nothing
                 If Response.Content.Headers.ContentLength.HasValue AndAlso Response.Content.Headers.ContentLength.Value > LongestPicture Then Return Nothing
-                Return Await Response.Content.ReadAsByteArrayAsync(Cancel).ConfigureAwait(False)
+                Return Await Response.Content.ReadAsByteArrayAsync().ConfigureAwait(False)
             End Using
         End Using
     End Function

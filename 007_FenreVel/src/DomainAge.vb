@@ -161,7 +161,7 @@ Public Class DomainAge
             ' Written beside the file and then moved over it, so a failed write leaves the
             ' previous cache whole.
             IO.File.WriteAllLines(Temp, Rows)
-            IO.File.Move(Temp, Where, True)
+            MoveFile(Temp, Where, True)
 
         Catch Ex As Exception
 

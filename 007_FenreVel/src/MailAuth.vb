@@ -1,4 +1,5 @@
 Imports MimeKit
+Imports Text = System.Text
 
 Public NotInheritable Class MailAuth
 

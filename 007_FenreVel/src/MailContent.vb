@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
 Imports MimeKit
+Imports IO = System.IO
 
 Public NotInheritable Class MailContent
     Private Sub New()

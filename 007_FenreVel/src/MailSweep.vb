@@ -101,7 +101,7 @@ Public NotInheritable Class MailSweep
                           ByVal Report As SweepReport, ByVal Saying As Action(Of String), _
                           ByVal Stopping As CancellationToken, Optional ByVal Just As ICollection(Of String) = Nothing)
         Try
-            If Mode = SweepMode.None Then Return
+            If Mode = SweepMode.Off Then Return
             If Box Is Nothing OrElse Report Is Nothing Then Return
             If Box.Account.LeaveOnServer Then Return
             Dim Unsafe As String = FenreVel.MailSweep.Unsafe(Port, Live)
@@ -365,7 +365,7 @@ Public NotInheritable Class MailSweep
                     ' The hash is only final after the last block is flushed.
                     Sink.FlushFinalBlock()
                 End Using
-                Return Convert.ToHexString(Hasher.Hash).ToLowerInvariant()
+                Return ToHexString(Hasher.Hash).ToLowerInvariant()
             End Using
         Catch ex As Exception
             Return ""

@@ -45,7 +45,7 @@ Public NotInheritable Class MailTidy
 
     ' Has the host let go of its copy of this row's message?
     Private  Shared Function HostLetGo(Row As MailRow, Account As MailAccount) As Boolean
-        If Row.ServerState = MailServerState.HostDeleted Then Return True
+        If Row.ServerState = HostState.Gone Then Return True
         Return Account IsNot Nothing AndAlso Not Account.LeaveOnServer AndAlso
                Pop3Transport.Googles(Account.Host) AndAlso Row.ServerUid <> ""
     End Function

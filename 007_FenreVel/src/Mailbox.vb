@@ -192,7 +192,7 @@ Public Class Mailbox : Implements IDisposable
         Dim Known As String = OnDisk(Summary)
         If Known <> "" Then
             Index.Heard(Summary.Print, Summary.Uid)
-            Return New StoreResult With {.Ok = True, .Already = True, .RelativePath = Path.GetRelativePath(Root, Known), .Bytes = New FileInfo(Known).Length}
+            Return New StoreResult With {.Ok = True, .Already = True, .RelativePath = GetRelativePath(Root, Known), .Bytes = New FileInfo(Known).Length}
         End If
         ' The index notes the message before its file is written
         Index.Remember(Summary)
@@ -235,14 +235,14 @@ Public Class Mailbox : Implements IDisposable
                 If Recorded IsNot Nothing AndAlso Recorded.Present Then Index.Lost(Summary.Print)
                 Return ""
             End If
-            Dim Moved As MailBasket? = MailStore.BasketOf(Path.GetRelativePath(Root, Where))
+            Dim Moved As MailBasket? = MailStore.BasketOf(GetRelativePath(Root, Where))
             If Recorded Is Nothing OrElse Not Recorded.Present Then
                 ' The basket comes from the folder the file was found in. Failing that, it comes
                 ' from the row, and last from the summary.
                 Adopted(Where, If(Moved, If(Recorded IsNot Nothing, Recorded.Basket, Summary.Basket)))
             ElseIf Moved IsNot Nothing Then
                 ' The file moved into a basket folder; the index follows it
-                Index.Relocate(Summary.Print, Moved.Value, Path.GetRelativePath(Root, Where))
+                Index.Relocate(Summary.Print, Moved.Value, GetRelativePath(Root, Where))
             End If
             Return Where
         Catch
@@ -315,9 +315,9 @@ Public Class Mailbox : Implements IDisposable
             Dim Kept As MailKept = Index.Kept(Print)
             Dim Moved As String = MailStore.Located(Root, Print, If(Kept Is Nothing, "", Kept.MessageId))
             If Moved <> "" Then
-                Dim MovedBasket As MailBasket? = MailStore.BasketOf(Path.GetRelativePath(Root, Moved))
+                Dim MovedBasket As MailBasket? = MailStore.BasketOf(GetRelativePath(Root, Moved))
                 ' A file found outside any basket folder keeps the row's basket.
-                Index.Relocate(Print, If(MovedBasket, Recorded.Basket), Path.GetRelativePath(Root, Moved))
+                Index.Relocate(Print, If(MovedBasket, Recorded.Basket), GetRelativePath(Root, Moved))
                 Return Moved
             End If
             Index.Lost(Print)
@@ -363,12 +363,12 @@ Public Class Mailbox : Implements IDisposable
             Directory.CreateDirectory(Destination)
             ' Already in the basket's folder
             If String.Equals(Path.GetDirectoryName(Source), Destination, StringComparison.OrdinalIgnoreCase) Then
-                Index.Relocate(Print, Into, Path.GetRelativePath(Root, Source))
+                Index.Relocate(Print, Into, GetRelativePath(Root, Source))
                 Return True
             End If
             Dim Target As String = Placed(Source, Into)
             If Target = "" Then Return False
-            Index.Relocate(Print, Into, Path.GetRelativePath(Root, Target))
+            Index.Relocate(Print, Into, GetRelativePath(Root, Target))
             ' The file now lives in another folder, so the shelf would be wrong
             Tags = Nothing
             Return True
@@ -389,7 +389,7 @@ Public Class Mailbox : Implements IDisposable
             If Not File.Exists(Try3) Then
                 Try
                     ' Overwrite is False, so an existing file is never replaced.
-                    File.Move(Source, Try3, False)
+                    File.Move(Source, Try3)
                     Return Try3
                 Catch Ex As IOException
                     ' The source is still there and the name still free: the move itself failed
@@ -515,7 +515,7 @@ Public Class Mailbox : Implements IDisposable
             For Try2 As Integer = 1 To 9
                 Dim Try3 As String = If(Try2 = 1, Path.Combine(Folder, Made), MailStore.Spaced(Path.Combine(Folder, Made), Try2))
                 If Not File.Exists(Try3) Then
-                    File.Move(FullPath, Try3, False)
+                    File.Move(FullPath, Try3)
                     Return Try3
                 End If
             Next
@@ -572,7 +572,7 @@ Public Class Mailbox : Implements IDisposable
                 Dim Everything As List(Of MailRow) = Index.Everything()
                 Dim FullPathByRel As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
                 For Each FullPath In Files
-                    FullPathByRel(Path.GetRelativePath(Root, FullPath)) = FullPath
+                    FullPathByRel(GetRelativePath(Root, FullPath)) = FullPath
                 Next
                 ' Relative paths of the files that an index row already accounts for
                 Dim Claimed As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -606,13 +606,13 @@ Public Class Mailbox : Implements IDisposable
                             Dim Naming As String = ""
                             If Tags.TryGetValue(MailStore.TagFor(Row.Print), Candidates) Then
                                 Dim Kept As MailKept = Index.Kept(Row.Print)
-                                Dim Correct As List(Of String) = Candidates.Where(Function(H) Not Claimed.Contains(Path.GetRelativePath(Root, H)) AndAlso Same(H, Kept)).ToList()
+                                Dim Correct As List(Of String) = Candidates.Where(Function(H) Not Claimed.Contains(GetRelativePath(Root, H)) AndAlso Same(H, Kept)).ToList()
                                 ' Exactly one match is needed. Two or more unclaimed copies of the
                                 ' same message leave the row marked lost rather than picking one.
                                 If Correct.Count = 1 Then Naming = Correct(0)
                             End If
                             If Naming <> "" Then
-                                Dim Rel As String = Path.GetRelativePath(Root, Naming)
+                                Dim Rel As String = GetRelativePath(Root, Naming)
                                 Dim Became As MailBasket? = MailStore.BasketOf(Rel)
                                 Index.Relocate(Row.Print, If(Became, Row.Basket), Rel)
                                 Claimed.Add(Rel)
@@ -686,7 +686,7 @@ Public Class Mailbox : Implements IDisposable
                     Next
                     Index.Batched(Sub()
                         For Each Sort In Strays
-                            Dim Rel As String = Path.GetRelativePath(Root, Sort.Key)
+                            Dim Rel As String = GetRelativePath(Root, Sort.Key)
                             Dim Record As MailRow = Nothing
                             ByRel.TryGetValue(Rel, Record)                      ' The row's basket when the index knows the file, otherwise the old folder's
                             Dim Basket As MailBasket = If(Record IsNot Nothing, Record.Basket, Sort.Value)
@@ -713,7 +713,7 @@ Public Class Mailbox : Implements IDisposable
                             If Basket = MailBasket.Deleted Then Basket = MailBasket.Inbox
                             Dim Moved As String = Landed(Landing, Basket)
                             If Moved <> "" Then
-                                Index.Relocate(Record.Print, Basket, Path.GetRelativePath(Root, Moved))
+                                Index.Relocate(Record.Print, Basket, GetRelativePath(Root, Moved))
                                 Done += 1
                             End If
                         Next
@@ -786,7 +786,7 @@ Public Class Mailbox : Implements IDisposable
                 End If
                 ' Overwrite is False, so a name taken in the meantime throws, and the Catch
                 ' returns empty.
-                File.Move(Source, Try3, False)
+                File.Move(Source, Try3)
                 Return Try3
             Next
         Catch : End Try
@@ -922,7 +922,7 @@ Public Class Mailbox : Implements IDisposable
             Summary.Print = MailStore.Printed(Summary, "")
             Dim Recorded As MailRow = Index.Row(Summary.Print)
             If Guessing AndAlso Recorded IsNot Nothing Then Summary.Basket = Recorded.Basket ' A known row keeps its basket
-            Dim Rel As String = Path.GetRelativePath(Root, FullPath)
+            Dim Rel As String = GetRelativePath(Root, FullPath)
             ' The row already points at another file that exists; this one is left alone
             If Leaving AndAlso Recorded IsNot Nothing AndAlso Recorded.Present AndAlso Recorded.Path <> "" AndAlso Not String.Equals(Recorded.Path, Rel, StringComparison.OrdinalIgnoreCase) AndAlso File.Exists(Path.Combine(Root, Recorded.Path)) Then Return ""
             ' A hash that differs from the recorded one is not stored

@@ -130,7 +130,7 @@ Public NotInheritable Class PasswordBook
 
     ''' <summary>A hash of the file as it is, so a save can spot when the file on the disk is not the one the book was read from.</summary>
     Private Shared Function Fingerprint(Bytes() As Byte) As String
-        Return Convert.ToHexString(SHA256.HashData(Bytes))
+        Return ToHexString(Sha256Data(Bytes))
     End Function
 
     ''' <summary>The keys and the records in one read of the shared file; what could not be read leaves a reason to be shown.</summary>
@@ -284,7 +284,7 @@ Public NotInheritable Class PasswordBook
     ''' <summary>The number of entries with a field that would not open.</summary>
     Public ReadOnly Property DamagedCount As Integer
         Get
-            Return _Entries.Count(Function(E) E.Damaged)
+            Return _Entries.Where(Function(E) E.Damaged).Count()
         End Get
     End Property
 
@@ -306,7 +306,7 @@ Public NotInheritable Class PasswordBook
         If Not GoodPassphrase(Passphrase, Why) Then Return False
         ' A fresh random 32-byte key for the records; only the roads hold it, each sealed under
         ' its own key.
-        Dim FileKey() As Byte = RandomNumberGenerator.GetBytes(KeySize)
+        Dim FileKey() As Byte = RandomBytes(KeySize)
         _FileKey = FileKey
         _Keys.Add(PassphraseSlot(Passphrase, FileKey))
         _Unlocked = True
@@ -327,13 +327,13 @@ Public NotInheritable Class PasswordBook
 
     Private Shared Function PassphraseSlot(Passphrase As String, FileKey() As Byte) As Slot
         Dim One As New Slot With {.Kind = KindPassphrase,
-                                  .Salt = RandomNumberGenerator.GetBytes(SaltSize),
+                                  .Salt = RandomBytes(SaltSize),
                                   .Turns = Rounds, .Changed = Date.UtcNow}
-        Dim Base() As Byte = Rfc2898DeriveBytes.Pbkdf2(Encoding.UTF8.GetBytes(Passphrase.Trim()),
-                                                       One.Salt, One.Turns, HashAlgorithmName.SHA256, KeySize)
+        Dim Base() As Byte = New Rfc2898DeriveBytes(Encoding.UTF8.GetBytes(Passphrase.Trim()),
+                                                       One.Salt, One.Turns, HashAlgorithmName.SHA256).GetBytes(KeySize)
         ' The seal binds only Kind and Machine; Salt and Turns are outside it.
         One.Wrapped = Seal(Base, FileKey, SlotBinding(One))
-        CryptographicOperations.ZeroMemory(Base)
+        Array.Clear(Base, 0, Base.Length)
         Return One
     End Function
 
@@ -356,13 +356,13 @@ Public NotInheritable Class PasswordBook
             Try
                 ' The passphrase is trimmed here exactly as when the road was made, so spaces at
                 ' either end never matter.
-                Base = Rfc2898DeriveBytes.Pbkdf2(Encoding.UTF8.GetBytes(Passphrase.Trim()), One.Salt, One.Turns,
-                                                 HashAlgorithmName.SHA256, KeySize)
+                Base = New Rfc2898DeriveBytes(Encoding.UTF8.GetBytes(Passphrase.Trim()), One.Salt, One.Turns,
+                                                 HashAlgorithmName.SHA256).GetBytes(KeySize)
                 Dim FileKey() As Byte = Unseal(Base, One.Wrapped, SlotBinding(One))
                 ' The unsealed array becomes _FileKey itself; Dispose zeroes it.
                 If FileKey IsNot Nothing AndAlso FileKey.Length = KeySize Then Return Opened(FileKey)
             Finally
-                If Base IsNot Nothing Then CryptographicOperations.ZeroMemory(Base)
+                If Base IsNot Nothing Then Array.Clear(Base, 0, Base.Length)
             End Try
         Next
         Return False
@@ -558,7 +558,7 @@ Public NotInheritable Class PasswordBook
             ' fails partway leaves the old file as it was.
             Dim Place As String = _Path & ".new"
             File.WriteAllBytes(Place, Bytes)
-            File.Move(Place, _Path, True)
+            MoveFile(Place, _Path, True)
             _Seen = Fingerprint(Bytes)
             _Read = True
             _Dirty = False
@@ -706,7 +706,7 @@ Public NotInheritable Class PasswordBook
     Private Shared Function Seal(Key() As Byte, Plain() As Byte, Binding() As Byte) As Blob
         ' Every seal gets a fresh random 12-byte nonce, so the same text sealed twice gives
         ' different cipher. The cipher is the same length as the plain text.
-        Dim One As New Blob With {.Nonce = RandomNumberGenerator.GetBytes(NonceSize),
+        Dim One As New Blob With {.Nonce = RandomBytes(NonceSize),
                                   .Cipher = New Byte(Plain.Length - 1) {}, .Tag = New Byte(TagSize - 1) {}}
         Using Cipher As New AesGcm(Key, TagSize)
             Cipher.Encrypt(One.Nonce, Plain, One.Cipher, One.Tag, Binding)
@@ -835,15 +835,15 @@ Public NotInheritable Class PasswordBook
         Dim All As String = String.Concat(Sets)
         Dim Chosen As New List(Of Char)
         For Each SetOfLetters As String In Sets
-            Chosen.Add(SetOfLetters(RandomNumberGenerator.GetInt32(SetOfLetters.Length)))
+            Chosen.Add(SetOfLetters(RandomInt(SetOfLetters.Length)))
         Next
         While Chosen.Count < Size
-            Chosen.Add(All(RandomNumberGenerator.GetInt32(All.Length)))
+            Chosen.Add(All(RandomInt(All.Length)))
         End While
         ' A Fisher-Yates shuffle, so the four sure characters are not always at the front.
         ' GetInt32's bound is exclusive, hence Step1 + 1.
         For Step1 As Integer = Chosen.Count - 1 To 1 Step -1
-            Dim Step2 As Integer = RandomNumberGenerator.GetInt32(Step1 + 1)
+            Dim Step2 As Integer = RandomInt(Step1 + 1)
             Dim HeldAway As Char = Chosen(Step1)
             Chosen(Step1) = Chosen(Step2)
             Chosen(Step2) = HeldAway
@@ -854,7 +854,7 @@ Public NotInheritable Class PasswordBook
     ''' <summary>The key for the records and every opened password and note are cleared, and the book is locked.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         ' The key's bytes are zeroed before the array is let go.
-        If _FileKey IsNot Nothing Then CryptographicOperations.ZeroMemory(_FileKey)
+        If _FileKey IsNot Nothing Then Array.Clear(_FileKey, 0, _FileKey.Length)
         _FileKey = Nothing
         _Unlocked = False
         For Each One As PasswordEntry In _Entries

@@ -149,7 +149,7 @@ Public Class ScamFeeds
             ' list under the real name.
             Dim Wait = File_ & ".part"
             File.WriteAllText(Wait, Got)
-            File.Move(Wait, File_, True)
+            MoveFile(Wait, File_, True)
             ' The stamp is written after the move. If writing the stamp fails, the list counts as
             ' old next time and is fetched again.
             File.WriteAllText(Stamp, Date.UtcNow.Ticks.ToString)

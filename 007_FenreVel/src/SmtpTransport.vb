@@ -3,6 +3,7 @@ Imports MailKit
 Imports MailKit.Net.Smtp
 Imports MailKit.Security
 Imports MimeKit
+Imports IO = System.IO
 
 ''' <summary>
 ''' Carry a letter out through an SMTP server: connect, sign in when the server asks

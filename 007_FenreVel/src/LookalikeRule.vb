@@ -1,0 +1,2 @@
+Public Class LookalikeRule
+End Class

@@ -1,0 +1,2 @@
+Public Class LookalikeVocabulary
+End Class

@@ -1,0 +1,2 @@
+Public Class MailJudgment
+End Class

@@ -1,0 +1,56 @@
+Imports System.IO
+Imports System.Security.Cryptography
+
+''' <summary>
+''' The calls of a newer .NET that .NET Framework 4.8 (and Mono) lack, done the net48 way, for the
+''' code of every part that was written against them.
+''' </summary>
+Public Module Net48
+
+    ''' <summary>Convert.ToHexString: the bytes as upper-case hex digits.</summary>
+    Public Function ToHexString(Bytes As Byte()) As String
+        Return BitConverter.ToString(Bytes).Replace("-", "")
+    End Function
+
+    ''' <summary>Path.GetRelativePath: the path of Target as seen from the folder RelativeTo; Target itself when they share no root.</summary>
+    Public Function GetRelativePath(RelativeTo As String, Target As String) As String
+        Dim Base As String = Path.GetFullPath(RelativeTo).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
+        Dim Full As String = Path.GetFullPath(Target)
+        If String.Equals(Full.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, Base, StringComparison.OrdinalIgnoreCase) Then Return "."
+        Dim Relative As String = Uri.UnescapeDataString(New Uri(Base).MakeRelativeUri(New Uri(Full)).ToString())
+        If Relative.Contains(":") Then Return Full
+        Return Relative.Replace("/"c, Path.DirectorySeparatorChar)
+    End Function
+
+    ''' <summary>File.Move(Source, Target, Overwrite).</summary>
+    Public Sub MoveFile(Source As String, Target As String, Overwrite As Boolean)
+        If Overwrite AndAlso File.Exists(Target) Then File.Delete(Target)
+        File.Move(Source, Target)
+    End Sub
+
+    ''' <summary>RandomNumberGenerator.GetBytes(Count).</summary>
+    Public Function RandomBytes(Count As Integer) As Byte()
+        Dim Bytes(Count - 1) As Byte
+        Using Source As RandomNumberGenerator = RandomNumberGenerator.Create()
+            Source.GetBytes(Bytes)
+        End Using
+        Return Bytes
+    End Function
+
+    ''' <summary>RandomNumberGenerator.GetInt32(Bound): a number from 0 to Bound - 1, without bias.</summary>
+    Public Function RandomInt(Bound As Integer) As Integer
+        Dim Ceiling As UInteger = CUInt(UInteger.MaxValue - (UInteger.MaxValue Mod CUInt(Bound)))
+        Do
+            Dim Drawn As UInteger = BitConverter.ToUInt32(RandomBytes(4), 0)
+            If Drawn < Ceiling Then Return CInt(Drawn Mod CUInt(Bound))
+        Loop
+    End Function
+
+    ''' <summary>SHA256.HashData(Bytes).</summary>
+    Public Function Sha256Data(Bytes As Byte()) As Byte()
+        Using Hasher As SHA256 = SHA256.Create()
+            Return Hasher.ComputeHash(Bytes)
+        End Using
+    End Function
+
+End Module
