@@ -14,12 +14,17 @@ Public Module Net48
 
     ''' <summary>Path.GetRelativePath: the path of Target as seen from the folder RelativeTo; Target itself when they share no root.</summary>
     Public Function GetRelativePath(RelativeTo As String, Target As String) As String
-        Dim Base As String = Path.GetFullPath(RelativeTo).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
-        Dim Full As String = Path.GetFullPath(Target)
-        If String.Equals(Full.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar, Base, StringComparison.OrdinalIgnoreCase) Then Return "."
-        Dim Relative As String = Uri.UnescapeDataString(New Uri(Base).MakeRelativeUri(New Uri(Full)).ToString())
-        If Relative.Contains(":") Then Return Full
-        Return Relative.Replace("/"c, Path.DirectorySeparatorChar)
+        Dim Separators As Char() = {Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar}
+        Dim Base As String() = Path.GetFullPath(RelativeTo).Split(Separators, StringSplitOptions.RemoveEmptyEntries)
+        Dim Full As String() = Path.GetFullPath(Target).Split(Separators, StringSplitOptions.RemoveEmptyEntries)
+        Dim Same As Integer = 0
+        While Same < Base.Length AndAlso Same < Full.Length AndAlso String.Equals(Base(Same), Full(Same), StringComparison.OrdinalIgnoreCase)
+            Same += 1
+        End While
+        ' Two paths on different drives share nothing a relative path could climb to.
+        If Same = 0 AndAlso Path.IsPathRooted(Target) AndAlso Path.GetPathRoot(Target) <> Path.DirectorySeparatorChar.ToString() Then Return Path.GetFullPath(Target)
+        Dim Steps As IEnumerable(Of String) = Enumerable.Repeat("..", Base.Length - Same).Concat(Full.Skip(Same))
+        Return If(Steps.Any(), String.Join(Path.DirectorySeparatorChar.ToString(), Steps), ".")
     End Function
 
     ''' <summary>File.Move(Source, Target, Overwrite).</summary>

@@ -140,7 +140,7 @@ Public Class MailTests
             Assert.True(Judged.Marks.Accuse(SpamMark.Address, "crook@bad.example"))
 
             Dim Port As New FakePort()
-            Port.Hold("1", Message("Jane Friend <jane@friends.example>", "Lunch on Friday?"))
+            Port.Hold("1", Message("Jane Friend <jane@friends.example>", "Lunch #2 on Friday?"))
             Port.Hold("2", Message("crook@bad.example", "You have won"))
             Port.Hold("3", Message("Weekly News <news@weekly.example>", "This week in gardening", Bulk:=True))
             Port.Hold("4", Message("Someone New <new@stranger.example>", "A question about the bike"))
