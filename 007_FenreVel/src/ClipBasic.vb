@@ -230,7 +230,7 @@ Friend NotInheritable Class ClipRegistry
     ''' for this file; its Takes decides the exact kind.</summary>
     Public Shared Function ClipTypeFor(FilePath As String) As Type
         Dim FileKind As FileKind = FileKinds.KindOf(FilePath, False)
-        If FileKind = FileKind.None Then Return Nothing
+        If FileKind = FileKind.Unknown Then Return Nothing
         ' When several types claim the same file kind, the first one in assembly order whose Takes
         ' accepts the file wins.
         For Each One As Type In All()

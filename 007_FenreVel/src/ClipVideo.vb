@@ -12,7 +12,7 @@ Public Class ClipVideo
         ' its own.
         MyBase.New(NewStart, NewFinish, NewText, 0)
         'Carry the given channels, or the normal ones of a video
-        Carries = If(NewCarries, ChannelSet.Of(ChannelId.Left, ChannelId.Right, ChannelId.Centre))
+        Carries = If(NewCarries, ChannelSet.Of(1, 2, 0))
         ' Set after the base constructor, so this colour replaces any fill the base set.
         Fill = Drawing.Color.FromArgb(92, 74, 140)
     End Sub

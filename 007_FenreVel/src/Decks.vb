@@ -591,10 +591,10 @@ Public Class Decks
 
         Public Function Read(Buffer() As Byte, Offset As Integer, Count As Integer) As Integer Implements IWaveProvider.Read
             SoundPriority.ThisThread()
-            Dim Started As Long = Environment.TickCount64
+            Dim Started As Long = Net48.TickCount64
             Try
                 Dim Got As Integer = Inner.Read(Buffer, Offset, Count)
-                Timed(Environment.TickCount64 - Started)
+                Timed(Net48.TickCount64 - Started)
                 Return Got
             Catch ex As Exception
                 Logged("output read failed: " & ex.GetType().Name & ": " & ex.Message & Environment.NewLine & ex.StackTrace)

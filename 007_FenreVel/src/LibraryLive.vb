@@ -129,7 +129,7 @@ Public NotInheritable Class LibraryLive
     ' enclosing folder (time-bounded), so classifying never depends on a
     ' marker parse having succeeded.
     Private Shared Function HasLibrary(Folder As String) As Boolean
-        Dim Now_ As Long = Environment.TickCount64
+        Dim Now_ As Long = Net48.TickCount64
         Dim Hit As KeyValuePair(Of String, Long) = Nothing
         ' The key holds the folder when a marker was found and "" when not; the value is the tick
         ' at which the answer expires.

@@ -82,7 +82,7 @@ Public NotInheritable Class LyricsText
 
         Dim Entries As New List(Of TimedLine)()
         Dim TimedCount As Integer = 0
-        For Each Line As String In TextNormalized.Split(vbLf(0), StringSplitOptions.None)
+        For Each Line As String In TextNormalized.Split({vbLf(0)}, StringSplitOptions.None)
             Dim LineMatch As Match = LinePattern.Match(Line)
             If Not LineMatch.Success Then Continue For
 

@@ -736,6 +736,18 @@ Partial Public Class MediaBox : Inherits UserControl
 
     <DllImport("user32.dll")> Private Shared Function GetForegroundWindow() As IntPtr : End Function
 
+    ''' <summary>
+    ''' The keys are polled from the whole desktop, so they are listened to only while this box
+    ''' shows and its form, or its full-screen stage, is the window in front.
+    ''' </summary>
+    Private Function Listening() As Boolean
+        If IsDisposed OrElse Not Visible Then Return False
+        Dim Front As IntPtr = GetForegroundWindow()
+        Dim Form As Form = FindForm()
+        If Form IsNot Nothing AndAlso Form.IsHandleCreated AndAlso Form.Handle = Front Then Return True
+        Return IsFullScreen AndAlso Stage_.IsHandleCreated AndAlso Stage_.Handle = Front
+    End Function
+
     Private Sub Keys_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Keys_.Tick
         Try
             ' Clearing the held keys means a key still held when listening resumes counts as one
@@ -857,7 +869,7 @@ Partial Public Class MediaBox : Inherits UserControl
         ' so a seek that changes Player.Time drops the estimate. For example, 10000 ms reported
         ' 250 ms ago gives 10250; reported 900 ms ago it gives 10600, the cap.
         If Player.IsPlaying AndAlso H IsNot Nothing AndAlso H.Item1 = T Then
-            Dim Since As Long = CLng(Stopwatch.GetElapsedTime(H.Item2).TotalMilliseconds)
+            Dim Since As Long = CLng(Net48.GetElapsedTime(H.Item2).TotalMilliseconds)
             Return T + Math.Max(0L, Math.Min(Since, 600L))
         End If
         Return T

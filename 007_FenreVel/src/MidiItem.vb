@@ -103,7 +103,7 @@ Public NotInheritable Class MidiItem
         Get
             ' Only these channel-voice kinds use Channel; every other kind leaves it meaningless.
             Select Case Kind
-                Case MidiItemKind.Note, MidiItemKind.Instrument, MidiItemKind.Pedal, MidiItemKind.Control, MidiItemKind.Aftertouch, MidiItemKind.PolyAftertouch
+                Case MidiItemKind.Note, MidiItemKind.ProgramChange, MidiItemKind.PitchBend, MidiItemKind.ControlChange, MidiItemKind.ChannelPressure, MidiItemKind.KeyPressure
                     Return True
                 Case Else
                     Return False

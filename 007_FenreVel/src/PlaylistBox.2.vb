@@ -5,7 +5,7 @@ Partial Public Class PlaylistBox
 
 
     'THE BUTTONS BAR DOWN BELOW AND THE TRACK/TIME INFO
-    Friend WithEvents Never_, Auto_, Always_ As RadioButton  'Beside the JOINS button
+    Friend WithEvents Never_ As RadioButton  'Beside the JOINS button
 
     'The music player to use
     Private WithEvents Engine As Decks
@@ -83,10 +83,10 @@ Partial Public Class PlaylistBox
         AddHandler FileChanges.Gone, AddressOf Track_Gone
         AddHandler FileChanges.Releasing, AddressOf Track_Releasing
         AddHandler FileChanges.Stayed, AddressOf Track_Stayed
-        AddHandler Joins.Resize, AddressOf Lay_
+        AddHandler Joins.Resize, AddressOf Spread_
         Told_()
         Spread_()
-        AddHandler Sleeve.DoubleClick, AddressOf Zoom_
+        AddHandler Sleeve.DoubleClick, AddressOf FullScreen
         AddHandler Bar.Pressed, AddressOf Toggle
         AddHandler Bar.Sought, AddressOf SeekTo
         AddHandler Bar.Turned, AddressOf SetLoudness

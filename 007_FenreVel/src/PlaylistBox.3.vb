@@ -8,7 +8,7 @@ Partial Public Class PlaylistBox
 
     'The playlist is the heart of the player; these fields are its state
 
-    Private WithEvents Clock As Timer
+    Private WithEvents Clock As New Timer With {.Interval = 250}
 
 #End Region
 
@@ -32,6 +32,21 @@ Partial Public Class PlaylistBox
         Return True
 
     End Function
+
+    ''' <summary>
+    ''' Off the drawing thread: finds what the folders hold, then puts it in the queue on the
+    ''' drawing thread.
+    ''' </summary>
+    Private Sub Load_(ByVal Directories As List(Of String))
+
+        Dim Found = Directories.SelectMany(AddressOf Gathered).ToList
+        BeginInvoke(Sub()
+                        Waiting(False)
+                        Keep(Found, Queue.Count)
+                        Cover()
+                    End Sub)
+
+    End Sub
 
     Private Sub Waiting(ByVal Yes As Boolean)
 
@@ -165,7 +180,7 @@ Partial Public Class PlaylistBox
         Try
 
             Select Case ReplayGain.Mode
-                Case ReplayGain.Modes.None, ReplayGain.Modes.Track : Return False
+                Case ReplayGain.Modes.Off, ReplayGain.Modes.Track : Return False
                 Case ReplayGain.Modes.Album : Return True
             End Select 'neither, continue
 
@@ -200,7 +215,7 @@ Partial Public Class PlaylistBox
         Dim Busy_ = Engine
         If Busy_ Is Nothing Then Exit Sub
         Task.Run(Sub()
-                     Busy_.Want_()
+                     For Deck = 0 To 1 : Busy_.Retrim(Deck, InAlbum(Busy_.FileOn(Deck))) : Next
                  End Sub)
 
     End Sub
@@ -224,8 +239,9 @@ Partial Public Class PlaylistBox
         WasAt = At
 
         Dim Indexes = New List(Of Integer)(Enumerable.Range(0, Queue.Count))
+        Dim Dice As New Random
         For I = Indexes.Count - 1 To 1 Step -1
-            Dim J = Random.Shared.Next(I + 1)
+            Dim J = Dice.Next(I + 1)
             Dim Swap = Indexes(I)
             Indexes(I) = Indexes(J)
             Indexes(J) = Swap
@@ -528,6 +544,28 @@ Partial Public Class PlaylistBox
         Task.Run(Sub()
                      Remember_(Wanted_, Get_)
                  End Sub)
+
+    End Sub
+
+    ''' <summary>
+    ''' Off the drawing thread: keeps the title the host gives each track, then shows the titles.
+    ''' </summary>
+    Private Sub Remember_(ByVal Wanted As List(Of String), ByVal Get_ As Func(Of String, String))
+
+        For Each Track In Wanted
+            Dim Title As String = ""
+            ' A title the host cannot give leaves the tidied file name showing.
+            Try : Title = Get_(Track) : Catch Ex As Exception : End Try
+            If String.IsNullOrEmpty(Title) Then Continue For
+            SyncLock Named
+                Named(Track) = Title
+            End SyncLock
+        Next
+        If IsDisposed OrElse Not IsHandleCreated Then Exit Sub
+        BeginInvoke(Sub()
+                        Redraw()
+                        Said()
+                    End Sub)
 
     End Sub
 

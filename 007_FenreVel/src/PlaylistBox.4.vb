@@ -92,7 +92,7 @@ Partial Public Class PlaylistBox
         End Get
     End Property
 
-    Private WithEvents Hush As Timer
+    Private WithEvents Hush As New Timer
 
     Private Sub Hush_Tick(ByVal sender As Object, ByVal e As EventArgs) _
             Handles Hush.Tick
@@ -404,8 +404,8 @@ Partial Public Class PlaylistBox
     End Sub
 
 
-    Private WithEvents Ticks, Cue As Timer
-    Private WithEvents Rest As Timer    'The quiet between tracks when there's a gap. [VGAP]
+    Private WithEvents Ticks As New Timer
+    Private WithEvents Rest As New Timer    'The quiet between tracks when there's a gap. [VGAP]
 
     Private ReadOnly Property Gap() As Double
         Get

@@ -295,7 +295,7 @@ Partial Public Class PlaylistBox
             If Film.IsPlaying Then
                 ' The interval has a floor of one second. A FilmBeatSeconds of 0 or less still
                 ' reports at most once a second.
-                If Stopwatch.GetElapsedTime(BeatAt).TotalSeconds >= Math.Max(1, FilmBeatSeconds) Then
+                If Net48.GetElapsedTime(BeatAt).TotalSeconds >= Math.Max(1, FilmBeatSeconds) Then
                     ' The interval is measured from the last report, not from the start of
                     ' playback.
                     BeatAt = Stopwatch.GetTimestamp()
@@ -413,6 +413,11 @@ Partial Public Class PlaylistBox
         Stage_ = New_
         ' Shown owned by the form, so it stays in front of it.
         New_.Show(Me.FindForm())
+    End Sub
+
+    ' The stage window has closed, so the next full screen makes a new one
+    Private Sub sn(ByVal sender As Object, ByVal e As FormClosedEventArgs)
+        Stage_ = Nothing
     End Sub
 
     ' True while the playlist fills a screen, on its stage window or its film

@@ -15,7 +15,7 @@ Partial Public Class PlaylistBox
 
 #End Region
 
-    Private WithEvents Creeping As Timer
+    Private WithEvents Creeping As New Timer With {.Interval = 100}
 
 #End Region
 
@@ -294,8 +294,8 @@ Partial Public Class PlaylistBox
 
     Private Sub Choice_Changed(sender As Object, e As EventArgs) Handles Never_.CheckedChanged, Auto_.CheckedChanged, Always_.CheckedChanged
         If Quiet_ Then Return
-        ' Anything neither Never nor Always is Timed.
-        Dim Chosen As Crossings = If(Never_.Checked, Crossings.Off, If(Always_.Checked, Crossings.All, Crossings.Timed))
+        ' Anything neither Never nor Always is Auto.
+        Dim Chosen As Crossings = If(Never_.Checked, Crossings.Never, If(Always_.Checked, Crossings.Always, Crossings.Auto))
         ' CheckedChanged fires for both the button losing its check and the one gaining it, so a
         ' second call finds nothing new and raises no event.
         If Chosen = Fades Then Return
@@ -311,6 +311,18 @@ Partial Public Class PlaylistBox
         Dim Menu As New ContextMenuStrip
         AddHandler Menu.Opening, AddressOf Sheet_Opening
         Songs.ContextMenuStrip = Menu
+    End Sub
+
+    ''' <summary>
+    ''' The menu is filled afresh on each opening, by the host's Verbs for the picked tracks; an
+    ''' empty one is not shown.
+    ''' </summary>
+    Private Sub Sheet_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs)
+        Dim Menu = DirectCast(sender, ContextMenuStrip)
+        Menu.Items.Clear()
+        Dim Paths = SelectedPaths
+        If Verbs IsNot Nothing AndAlso Paths.Count > 0 Then Verbs.Invoke(Menu.Items, Paths)
+        e.Cancel = Menu.Items.Count = 0
     End Sub
 
 #End Region

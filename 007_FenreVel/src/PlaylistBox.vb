@@ -9,7 +9,7 @@ Partial Public Class PlaylistBox
     Private Was As List(Of String)
     Private Const Dip As Integer = 300
     Public Event SettingsChanged As SettingsChangedEventHandler
-    Friend WithEvents Cue As System.Windows.Forms.Timer
+    Friend WithEvents Cue As New System.Windows.Forms.Timer
     Private Film As MediaBox
     Public Event FilmMade As FilmMadeEventHandler
     Public Event FilmBegan As FilmBeganEventHandler
