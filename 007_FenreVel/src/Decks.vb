@@ -34,7 +34,7 @@ Public Class Decks
     Private Places As Layout = Layout.Stereo
     Private Table As MixingSampleProvider
     Private Loudness As VolumeSampleProvider
-    Private Speaker As WaveOutEvent
+    Private Speaker As IWavePlayer
     Private Level_ As Single = 0.8F
 
     'the two arms, 1 for the deck and 1 for the headphones
@@ -100,10 +100,7 @@ Public Class Decks
             For Each Jump As (Format As WaveFormat, Target As Layout) In Branch
                 Try
                     Dim Writer As IWaveProvider = Wire(Jump.Format, Jump.Target)
-                    Dim Player As New WaveOutEvent With {
-                        .DesiredLatency = 120,
-                        .NumberOfBuffers = 3
-                    }
+                    Dim Player As IWavePlayer = Outlet(120, 3)
                     Player.Init(Writer)
                     Player.Play()
                     AddHandler Player.PlaybackStopped, AddressOf Speaker_Stopped
@@ -121,6 +118,15 @@ Public Class Decks
             Logged("the output could not be opened at " & Shape.SampleRate & " Hz " & Places.ToString() & ", nor in stereo, nor at 44100 stereo")
             Return False
         End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' The output device: Windows' waveOut, with its latency split over its buffers; away from
+    ''' Windows (as under Mono), the stand-in that plays at the pace of sound and is heard nowhere.
+    ''' </summary>
+    Friend Shared Function Outlet(Latency As Integer, Buffers As Integer) As IWavePlayer
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return New SoundOutputStandIn()
+        Return New WaveOutEvent With {.DesiredLatency = Latency, .NumberOfBuffers = Buffers}
     End Function
 
     Private Function Wire(Format As WaveFormat, Target As Layout) As IWaveProvider
@@ -182,7 +188,7 @@ Public Class Decks
     Private Sub Hush()
         ' Speaker is cleared first so Awake sees the output as closed, and the handler is
         ' removed before Stop so closing it schedules no reopen.
-        Dim Player As WaveOutEvent = Speaker
+        Dim Player As IWavePlayer = Speaker
         Speaker = Nothing
         If Player Is Nothing Then Return
         Try

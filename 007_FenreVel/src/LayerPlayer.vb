@@ -16,7 +16,7 @@ Public NotInheritable Class LayerPlayer : Implements IDisposable
     Private ReadOnly Follower As New System.Windows.Forms.Timer With {.Interval = 30}
 
     'Play what's on the audio layers
-    Private Output As WaveOutEvent 'The playing output
+    Private Output As IWavePlayer 'The playing output
     Private Mixer As LayerMixer 'The mixer that is feeding it
 
     'Note what is playing for the follower
@@ -127,7 +127,7 @@ Public NotInheritable Class LayerPlayer : Implements IDisposable
         If Output IsNot Nothing Then
             Try
                 'Read where the play has got to from the driver, the moment the audio is actually leaving the machine
-                Dim Elapsed As Double = Output.GetPosition() / 384000.0
+                Dim Elapsed As Double = DirectCast(Output, IWavePosition).GetPosition() / 384000.0
                 View.Position = StartedAt + Elapsed
                 Ticks += 1
                 ' At 30 ms a tick, every 15 ticks notes the status about every 0.45 s.
@@ -266,7 +266,7 @@ Public NotInheritable Class LayerPlayer : Implements IDisposable
 
             'Play through waveOut, the plain Windows output
             'The latency and the buffers are set a little wide to steady the first and last bumps of the sound
-            Output = New WaveOutEvent() With {.DesiredLatency = 120, .NumberOfBuffers = 3}
+            Output = Decks.Outlet(120, 3)
 
             'Note what the play is of, the one time when a glitch is being looked into
             Journal("---- play from " & LayerBasic.TimeText(StartedAt, 0.01) & ", " & CStr(Mixes.Sum(Function(One As MixLayer) One.Clips.Count)) & " clip(s) on " & CStr(Mixes.Count) & " layer(s); " &
