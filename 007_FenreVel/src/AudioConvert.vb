@@ -156,7 +156,7 @@ Public NotInheritable Class AudioConvert
                     Return False
                 End If
             End Using
-            Net48.FileMove(Part, Target, True)
+            Net48.MoveFile(Part, Target, True)
             Return True
         Catch ex As Exception
             LastComplaint = ex.Message

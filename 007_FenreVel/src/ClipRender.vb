@@ -86,7 +86,7 @@ Public NotInheritable Class ClipRender
                     Return If(Said, "The converter could not make it.")
                 End If
             End Using
-            Net48.FileMove(Part, Target, True)
+            Net48.MoveFile(Part, Target, True)
             Return ""
         Catch ex As Exception
             Return ex.Message

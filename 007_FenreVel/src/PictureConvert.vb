@@ -115,7 +115,7 @@ Public NotInheritable Class PictureConvert
 				' The format is passed explicitly because the ".part" suffix would not select it.
 				Stack.Write(Part, Island.Format)
 				' Overwriting is allowed, so an existing Target is replaced in one move.
-				Net48.FileMove(Part, Target, True)
+				Net48.MoveFile(Part, Target, True)
 			End Using
 			Return File.Exists(Target)
 
@@ -166,7 +166,7 @@ Public NotInheritable Class PictureConvert
 						Next
 						Dim Part = Target & ".part"
 						Icon.Write(Part, MagickFormat.Ico)
-						Net48.FileMove(Part, Target, True)
+						Net48.MoveFile(Part, Target, True)
 					End Using
 				End Using
 			End Using
