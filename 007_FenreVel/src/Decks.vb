@@ -829,8 +829,9 @@ Public Class Decks
             End If
 
             ' This last path-based open is not caught, so if it fails the Arm constructor
-            ' throws and Load returns False.
-            Return New NAudio.Wave.MediaFoundationReader(FullPath)
+            ' throws and Load returns False. It reads a WAV itself, where Media Foundation is not
+            ' (as under Mono), and any other file with Media Foundation.
+            Return AudioReaders.Open(FullPath)
         End Function
 
         Public ReadOnly Property Position() As Long

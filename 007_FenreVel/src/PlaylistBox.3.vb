@@ -153,9 +153,10 @@ Partial Public Class PlaylistBox
 
         Try
 
-            ' A pending preload is awaited first so two loads never run on a deck at once.
+            ' A pending preload is awaited first so two loads never run on a deck at once; the
+            ' preload itself, running this, does not wait on itself.
             If Ahead_ IsNot Nothing Then
-                If Ahead_.IsCompleted = False Then
+                If Ahead_.IsCompleted = False AndAlso Task.CurrentId.GetValueOrDefault(-1) <> Ahead_.Id Then
                     Try
                         Ahead_.Wait()
                     Catch Ex As Exception

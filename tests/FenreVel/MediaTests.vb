@@ -1,5 +1,6 @@
 Imports System.Drawing
 Imports System.IO
+Imports System.Windows.Forms
 Imports FenreVel
 Imports NAudio.Midi
 Imports NAudio.Wave
@@ -212,6 +213,44 @@ Public Class MediaTests
             Assert.Equal("Not scanned yet.", LibraryScan.Sync(Here.Folder).Trouble)
             Assert.Equal("No such folder.", LibraryScan.Run(Path.Combine(Here.Folder, "nowhere")).Trouble)
             Assert.False(MusicLibrary.Exists(Here.Folder))
+        End Using
+    End Sub
+
+    ' ---- Jukebox ------------------------------------------------------------------------
+
+    <Fact>
+    Public Sub TheJukeboxPlaysItsQueueOneTrackAfterAnother()
+        Using Here As New Scratch
+            Dim First = Here.Within("01 First.wav"), Second = Here.Within("02 Second.wav")
+            Recording(First, (0.4, 0.5F))
+            Recording(Second, (5.0, 0.5F))
+            Dim Seen As New List(Of String)
+            Dim Done As New Threading.ManualResetEventSlim(False)
+            ' The box lives on a window thread of its own, its messages pumped while it plays.
+            Dim Window As New Threading.Thread(
+                Sub()
+                    Using Form As New Form With {.Size = New Size(400, 700)}, Box As New PlaylistBox With {.Dock = DockStyle.Fill}
+                        Form.Controls.Add(Box)
+                        Dim Ticks As New Timer With {.Interval = 100}, Count = 0
+                        AddHandler Ticks.Tick, Sub()
+                                                   Count += 1
+                                                   If Count = 1 Then Box.PlayNow({First, Second})
+                                                   Seen.Add(Box.Playing & " " & Path.GetFileName(Box.OnDecks))
+                                                   If Box.Playing = 1 OrElse Count > 60 Then Ticks.Stop() : Form.Close()
+                                               End Sub
+                        AddHandler Form.Shown, Sub() Ticks.Start()
+                        Application.Run(Form)
+                    End Using
+                    Done.Set()
+                End Sub)
+            Window.SetApartmentState(Threading.ApartmentState.STA)
+            Window.IsBackground = True
+            Window.Start()
+            Assert.True(Done.Wait(30000), "The jukebox stopped answering.")
+            ' The first track plays on the first deck, then the box moves on to the second.
+            Assert.Contains("0 01 First.wav", Seen)
+            Assert.Equal(1, CInt(Seen.Last().Split(" "c)(0)))
+            Assert.Contains("02 Second.wav", Seen.Last())
         End Using
     End Sub
 
