@@ -44,9 +44,9 @@ Public NotInheritable Class ChannelMap
             Case Speaker.LowFrequency
                 Return
             Case Speaker.FrontLeft, Speaker.FrontLeftOfCenter, Speaker.BackLeft, Speaker.SideLeft, Speaker.TopFrontLeft, Speaker.TopBackLeft
-                If Side(Target, Into, {Speaker.FrontLeft, Speaker.SideLeft, Speaker.BackLeft}, 1) Then Return
+                If Side(Target, Into, {Speaker.FrontLeft, Speaker.SideLeft, Speaker.BackLeft}) Then Return
             Case Speaker.FrontRight, Speaker.FrontRightOfCenter, Speaker.BackRight, Speaker.SideRight, Speaker.TopFrontRight, Speaker.TopBackRight
-                If Side(Target, Into, {Speaker.FrontRight, Speaker.SideRight, Speaker.BackRight}, 1) Then Return
+                If Side(Target, Into, {Speaker.FrontRight, Speaker.SideRight, Speaker.BackRight}) Then Return
         End Select
         ' A centre, or a side the target has nothing of, goes into left and right, else the centre.
         If Target.Has(Speaker.FrontLeft) AndAlso Target.Has(Speaker.FrontRight) Then
@@ -58,10 +58,10 @@ Public NotInheritable Class ChannelMap
     End Sub
 
     ' The first of the places the target has takes the channel.
-    Private Shared Function Side(Target As Layout, Into As Single(), Places As Speaker(), Gain As Single) As Boolean
+    Private Shared Function Side(Target As Layout, Into As Single(), Places As Speaker()) As Boolean
         For Each Place In Places
             If Target.Has(Place) Then
-                Into(Target.ChannelOf(Place)) = Gain
+                Into(Target.ChannelOf(Place)) = 1
                 Return True
             End If
         Next
