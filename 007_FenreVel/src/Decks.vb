@@ -34,7 +34,7 @@ Public Class Decks
     Private Places As Layout = Layout.Stereo
     Private Table As MixingSampleProvider
     Private Loudness As VolumeSampleProvider
-    Private Speaker As WaveOutEvent
+    Private Speaker As IWavePlayer
     Private Level_ As Single = 0.8F
 
     'the two arms, 1 for the deck and 1 for the headphones
@@ -100,10 +100,7 @@ Public Class Decks
             For Each Jump As (Format As WaveFormat, Target As Layout) In Branch
                 Try
                     Dim Writer As IWaveProvider = Wire(Jump.Format, Jump.Target)
-                    Dim Player As New WaveOutEvent With {
-                        .DesiredLatency = 120,
-                        .NumberOfBuffers = 3
-                    }
+                    Dim Player As IWavePlayer = Outlet(120, 3)
                     Player.Init(Writer)
                     Player.Play()
                     AddHandler Player.PlaybackStopped, AddressOf Speaker_Stopped
@@ -121,6 +118,15 @@ Public Class Decks
             Logged("the output could not be opened at " & Shape.SampleRate & " Hz " & Places.ToString() & ", nor in stereo, nor at 44100 stereo")
             Return False
         End SyncLock
+    End Function
+
+    ''' <summary>
+    ''' The output device: Windows' waveOut, with its latency split over its buffers; away from
+    ''' Windows (as under Mono), the stand-in that plays at the pace of sound and is heard nowhere.
+    ''' </summary>
+    Friend Shared Function Outlet(Latency As Integer, Buffers As Integer) As IWavePlayer
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return New SoundOutputStandIn()
+        Return New WaveOutEvent With {.DesiredLatency = Latency, .NumberOfBuffers = Buffers}
     End Function
 
     Private Function Wire(Format As WaveFormat, Target As Layout) As IWaveProvider
@@ -182,7 +188,7 @@ Public Class Decks
     Private Sub Hush()
         ' Speaker is cleared first so Awake sees the output as closed, and the handler is
         ' removed before Stop so closing it schedules no reopen.
-        Dim Player As WaveOutEvent = Speaker
+        Dim Player As IWavePlayer = Speaker
         Speaker = Nothing
         If Player Is Nothing Then Return
         Try
@@ -591,10 +597,10 @@ Public Class Decks
 
         Public Function Read(Buffer() As Byte, Offset As Integer, Count As Integer) As Integer Implements IWaveProvider.Read
             SoundPriority.ThisThread()
-            Dim Started As Long = Environment.TickCount64
+            Dim Started As Long = Net48.TickCount64
             Try
                 Dim Got As Integer = Inner.Read(Buffer, Offset, Count)
-                Timed(Environment.TickCount64 - Started)
+                Timed(Net48.TickCount64 - Started)
                 Return Got
             Catch ex As Exception
                 Logged("output read failed: " & ex.GetType().Name & ": " & ex.Message & Environment.NewLine & ex.StackTrace)
@@ -823,8 +829,9 @@ Public Class Decks
             End If
 
             ' This last path-based open is not caught, so if it fails the Arm constructor
-            ' throws and Load returns False.
-            Return New NAudio.Wave.MediaFoundationReader(FullPath)
+            ' throws and Load returns False. It reads a WAV itself, where Media Foundation is not
+            ' (as under Mono), and any other file with Media Foundation.
+            Return AudioReaders.Open(FullPath)
         End Function
 
         Public ReadOnly Property Position() As Long
