@@ -1,10 +1,6 @@
-<<<<<<< HEAD
-Imports System.IO
-=======
 Imports System.Collections.ObjectModel
 Imports System.IO
 Imports System.Runtime.CompilerServices
->>>>>>> fv-media
 Imports System.Security.Cryptography
 
 ''' <summary>
@@ -71,8 +67,6 @@ Public Module Net48
         End Using
     End Function
 
-<<<<<<< HEAD
-=======
     ''' <summary>
     ''' ProcessStartInfo.ArgumentList of newer .NET: each argument added goes onto Arguments,
     ''' quoted as a command line is read back into its arguments.
@@ -103,11 +97,10 @@ Public Module Net48
     End Function
 
     ''' <summary>
-    ''' One argument as a command line carries it: as it is when it holds no space or quote,
-    ''' else in quotes, with its quotes and the backslashes before them escaped.
+    ''' One argument as a command line carries it: in quotes, with its quotes and the
+    ''' backslashes before them escaped (Mono reads an unquoted ' as quoting).
     ''' </summary>
     Public Function Quoted(Argument As String) As String
-        If Argument <> "" AndAlso Argument.IndexOfAny({" "c, ControlChars.Tab, """"c}) < 0 Then Return Argument
         Dim Said As New System.Text.StringBuilder("""")
         Dim Slashes As Integer = 0
         For Each C As Char In Argument
@@ -125,5 +118,4 @@ Public Module Net48
         Return Said.Append(""""c).ToString()
     End Function
 
->>>>>>> fv-media
 End Module
