@@ -212,7 +212,7 @@ Public Class QualityTally
                 If Edge >= CoverFromEdge AndAlso Cover IsNot Nothing Then
                     Frames.Add(CoverFrame(Cover, Edge))
                 Else
-                    Frames.Add(_Chart(New Size(Edge, Edge), _Chart.Overlay))
+                    Frames.Add(_Chart.Image(New Size(Edge, Edge), _Chart.Overlay))
                 End If
             Next
             ' An icon from an earlier stamp was left Hidden by ApplyAttributes. Resetting it

@@ -21,7 +21,7 @@ Public Class UpdaterJobsTests
     Private ReadOnly Install As String = Path.Combine(Path.GetTempPath(), "dm-upd-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly Site As New Dictionary(Of String, Byte())
     Private ReadOnly Asked As New List(Of String)
-    Private ReadOnly Listener As New HttpListener()
+    Private ReadOnly Listener As New TcpListener(IPAddress.Loopback, 0)
     Private ReadOnly Address As String
     Private ReadOnly Key As ECDsa = MadeKey()
 
@@ -29,13 +29,11 @@ Public Class UpdaterJobsTests
         Directory.CreateDirectory(Install)
         File.WriteAllText(Path.Combine(Install, "app.txt"), "old program")
         File.WriteAllText(Path.Combine(Install, "same.txt"), "unchanged")
-        Dim Port As Integer
-        Dim Probe As New TcpListener(IPAddress.Loopback, 0)
-        Probe.Start() : Port = CType(Probe.LocalEndpoint, IPEndPoint).Port : Probe.Stop()
-        Address = "http://127.0.0.1:" & Port & "/"
-        Listener.Prefixes.Add(Address)
+        ' A plain HTTP server on a socket: Mono's HttpListener fails once a test has registered
+        ' the code pages provider.
         Listener.Start()
-        Listener.BeginGetContext(AddressOf Serve, Nothing)
+        Address = "http://127.0.0.1:" & CType(Listener.LocalEndpoint, IPEndPoint).Port & "/"
+        Listener.BeginAcceptTcpClient(AddressOf Serve, Nothing)
         Dim Program As Byte() = Zipped("app.txt", "new program")
         Dim Data As Byte() = Zipped("same.txt", "unchanged")
         Dim List As String = "{""ListVersion"": 1, ""Version"": ""2.0.0"", ""Made"": ""2030-01-01T00:00:00Z"", ""Components"": [" &
@@ -48,7 +46,7 @@ Public Class UpdaterJobsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Listener.Close()
+        Listener.Stop()
     End Sub
 
     ''' <summary>A P-256 key pair made for the test.</summary>
@@ -63,24 +61,30 @@ Public Class UpdaterJobsTests
     End Function
 
     Private Sub Serve(Result As IAsyncResult)
-        Dim Context As HttpListenerContext
+        Dim Client As TcpClient
         Try
-            Context = Listener.EndGetContext(Result)
-            Listener.BeginGetContext(AddressOf Serve, Nothing)
+            Client = Listener.EndAcceptTcpClient(Result)
+            Listener.BeginAcceptTcpClient(AddressOf Serve, Nothing)
         Catch
             Return
         End Try
-        SyncLock Asked
-            Asked.Add(Context.Request.Url.AbsolutePath)
-        End SyncLock
-        Dim Body As Byte() = Nothing
-        If Site.TryGetValue(Context.Request.Url.AbsolutePath, Body) Then
-            Context.Response.ContentLength64 = Body.Length
-            Context.Response.OutputStream.Write(Body, 0, Body.Length)
-        Else
-            Context.Response.StatusCode = 404
-        End If
-        Context.Response.Close()
+        Using Client
+            Dim Stream As NetworkStream = Client.GetStream()
+            Dim Reader As New StreamReader(Stream, Encoding.ASCII)
+            Dim Asking As String = Reader.ReadLine().Split(" "c)(1)
+            Do While Reader.ReadLine() <> ""
+            Loop
+            SyncLock Asked
+                Asked.Add(Asking)
+            End SyncLock
+            Dim Body As Byte() = Nothing
+            Dim Found As Boolean = Site.TryGetValue(Asking, Body)
+            If Not Found Then Body = {}
+            Dim Head As Byte() = Encoding.ASCII.GetBytes(If(Found, "HTTP/1.1 200 OK", "HTTP/1.1 404 Not Found") & vbCrLf &
+                                                        "Content-Length: " & Body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+            Stream.Write(Head, 0, Head.Length)
+            Stream.Write(Body, 0, Body.Length)
+        End Using
     End Sub
 
     Private Shared Function Hex(Bytes As Byte()) As String
