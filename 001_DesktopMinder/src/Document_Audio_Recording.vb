@@ -713,11 +713,11 @@ Public Class Document_Audio_Recording
         SaveDocument()
     End Sub
 
-    Public Function Undo() As Boolean
+    Public Function Undo() As Boolean Implements IHistoryOwner.Undo
         Return Session_ IsNot Nothing AndAlso Session_.Undo
     End Function
 
-    Public Function Redo() As Boolean
+    Public Function Redo() As Boolean Implements IHistoryOwner.Redo
         Return Session_ IsNot Nothing AndAlso Session_.Redo
     End Function
 

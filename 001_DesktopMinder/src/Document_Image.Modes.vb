@@ -320,13 +320,13 @@ Partial Public Class Document_Image
         RaiseEvent LayersChanged(Me, EventArgs.Empty)
     End Sub
 
-    Public Function Undo() As Boolean
+    Public Function Undo() As Boolean Implements IHistoryOwner.Undo
         If _History Is Nothing OrElse Not _History.CanUndo Then Return False
         Using New Busy(False) : _History.Undo() : End Using
         After() : Return True
     End Function
 
-    Public Function Redo() As Boolean
+    Public Function Redo() As Boolean Implements IHistoryOwner.Redo
         If _History Is Nothing OrElse Not _History.CanRedo Then Return False
         Using New Busy(False) : _History.Redo() : End Using
         After() : Return True

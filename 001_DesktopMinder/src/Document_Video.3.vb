@@ -382,11 +382,11 @@ Partial Public Class Document_Video
         SaveDocument()
     End Sub
 
-    Public Function Undo() As Boolean
+    Public Function Undo() As Boolean Implements IHistoryOwner.Undo
         Return Session_ IsNot Nothing AndAlso Session_.Undo()
     End Function
 
-    Public Function Redo() As Boolean
+    Public Function Redo() As Boolean Implements IHistoryOwner.Redo
         Return Session_ IsNot Nothing AndAlso Session_.Redo()
     End Function
 

@@ -80,28 +80,28 @@ Public Class Edits(Of T)
     End Property
 
     ''' <summary>The number of steps currently in the sequence.</summary>
-    Public ReadOnly Property Length As Integer
+    Public ReadOnly Property Length As Integer Implements IHistory.Length
         Get
             Return Steps.Count
         End Get
     End Property
 
     ''' <summary>The number of steps currently applied.</summary>
-    Public ReadOnly Property Count As Integer
+    Public ReadOnly Property Count As Integer Implements IHistory.Count
         Get
             Return Applied
         End Get
     End Property
 
     ''' <summary>True when at least one step is applied and can be undone.</summary>
-    Public ReadOnly Property CanUndo As Boolean
+    Public ReadOnly Property CanUndo As Boolean Implements IHistory.CanUndo
         Get
             Return Applied > 0
         End Get
     End Property
 
     ''' <summary>True when a later step is available and can be redone.</summary>
-    Public ReadOnly Property CanRedo As Boolean
+    Public ReadOnly Property CanRedo As Boolean Implements IHistory.CanRedo
         Get
             Return Applied < Steps.Count
         End Get
@@ -127,7 +127,7 @@ Public Class Edits(Of T)
     Private Kept As List(Of IEditStep(Of T)) = New List(Of IEditStep(Of T))
 
     ''' <summary>True when there are changes not yet marked saved.</summary>
-    Public ReadOnly Property IsDirty As Boolean
+    Public ReadOnly Property IsDirty As Boolean Implements IHistory.IsDirty
         Get
             ' Steps are compared by reference and in order. Undoing below the saved point makes it
             ' dirty, and redoing back makes it clean again.
@@ -177,7 +177,7 @@ Public Class Edits(Of T)
     End Function
 
     ''' <summary>The words the step at the given place is identified by, or the empty string when there is none.</summary>
-    Public Function SummaryOf(Index As Integer) As String
+    Public Function SummaryOf(Index As Integer) As String Implements IHistory.SummaryOf
         If Index < 0 OrElse Index >= Steps.Count Then Return ""
         Return Steps(Index).Summary
     End Function
@@ -354,7 +354,7 @@ Public Class Edits(Of T)
     End Function
 
     ''' <summary>Why a step may not be removed, or the empty string when it may. Shown to the user.</summary>
-    Public Function WhyNotRemove(Index As Integer) As String
+    Public Function WhyNotRemove(Index As Integer) As String Implements IHistory.WhyNotRemove
         If Index < 0 OrElse Index >= Steps.Count Then Return "There is no such step."
         ' A rule that returns Nothing counts as allowing the removal.
         If Rule IsNot Nothing Then Return If(Rule(Steps, Index), "")

@@ -586,7 +586,7 @@ Public NotInheritable Class WebFindTarget : Implements IFindTarget
         End Try
     End Function
 
-    Public Async Function InfoAsync() As Task(Of String) Implements IFindTarget.InfoAsync
+    Public Async Function InfoAsync() As Task(Of String)
         Await Gate.WaitAsync()
         Try
             Dim Told As New List(Of String)

@@ -121,14 +121,14 @@ Public NotInheritable Class TextBoxFindTarget
         End Get
     End Property
 
-    Public ReadOnly Property LockWhy As String Implements IFindTarget.LockWhy
+    Public ReadOnly Property LockWhy As String Implements IFindTargetNotes.LockWhy
         Get
             Return "This box can only be read, so there is nothing to replace."
 
         End Get
     End Property
 
-    Public Property SeedsFromClipboard As Boolean Implements IFindTarget.SeedsFromClipboard
+    Public Property SeedsFromClipboard As Boolean Implements IFindTargetNotes.SeedsFromClipboard
         Get
             Return _ClipboardSeeds
         End Get
@@ -137,7 +137,7 @@ Public NotInheritable Class TextBoxFindTarget
         End Set
     End Property
 
-    Public ReadOnly Property MarkWhy As String Implements IFindTarget.MarkWhy
+    Public ReadOnly Property MarkWhy As String Implements IFindTargetNotes.MarkWhy
         Get  ' A TextBox paints no color at all, so no matches can show in one.
             If Rich Is Nothing Then Return "A plain text box cannot show the matches in color."
             Return ""
@@ -235,7 +235,7 @@ Public NotInheritable Class TextBoxFindTarget
     End Sub
 
 
-    Public Sub Settle() Implements IFindTarget.Settle
+    Public Sub Settle() Implements IFindTargetNotes.Settle
         ' The box hides its selection again as it did before the search.
         Try
             ' With Hiding Nothing this does nothing, so Settle may be called without a ShowAsync
