@@ -415,8 +415,8 @@ Public Class ComposeSheet
         RaiseEvent Edited()
     End Sub
 
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Formatted As Boolean
         Get
             Return box_Body.Support = FenreVel.TextSupport.Independent

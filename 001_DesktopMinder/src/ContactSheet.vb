@@ -66,8 +66,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     '''     A category a new contact gets when it is applied.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property NewCategory As String = ""
     ''' <summary>The web address of the picture shown as a web link, or empty.</summary>
     Private WebPicture As String = ""
@@ -150,8 +150,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' The contacts the sheet is going to change, in order.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Shown As IReadOnlyList(Of Contact)
         Get
             Return Cards
@@ -161,8 +161,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' The new contact, or nothing when one is not being made.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Made As Contact
         Get
             Return Fresh
@@ -172,8 +172,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' True for a new contact, before it is applied.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IsNew As Boolean
         Get
             Return Fresh IsNot Nothing AndAlso Not Added
@@ -183,8 +183,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' A caption for the sheet's pane: the name of the one contact, or of the first and how many more.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Caption As String
         Get
             If IsNew Then Return "New Contact"
@@ -327,8 +327,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' True when any box, category, link or the picture has been changed.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IsChanged As Boolean
         Get
             If PhotoChanged OrElse LinksChanged() Then Return True
@@ -364,8 +364,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' The text of a box, by name; empty for a name that is not a box.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Default Public Property Field(Name As String) As String
         Get
             Dim Box As Control = Nothing
@@ -605,8 +605,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' True when the contact can have links, so when there is a book.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property LinksAvailable As Boolean
         Get
             Return grp_Links.Visible
@@ -616,8 +616,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' True when a link can be made now, a single contact being looked at and a book there.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property CanLink As Boolean
         Get
             Return cmd_LinkAdd.Enabled
@@ -872,8 +872,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' True when a web picture can be brought into the card here.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property CanBringIn As Boolean
         Get
             ' Bring In is disabled while a fetch runs, so the button's state counts as well as the
@@ -885,8 +885,8 @@ Public Partial Class ContactSheet
     ''' <summary>
     ''' The line shown under the picture.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property PictureNote As String
         Get
             Return lbl_PhotoInfo.Text

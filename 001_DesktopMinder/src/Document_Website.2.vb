@@ -13,8 +13,6 @@ Partial Public Class Document_Website
 
     ' The function that, handed a wording and a title, asks the person to confirm. Its answer is whether they did.
 
-    Public ReadOnly Property Site As String
-
     Private Shared Function ChildrenOf(Model_ As WebSite_Basic, Info As NodeInfo) As List(Of ChartNode)
         ' Every call is counted, across all windows, even one that returns an empty list.
         Threading.Interlocked.Increment(FillsMade)

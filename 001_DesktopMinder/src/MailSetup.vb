@@ -35,7 +35,6 @@ Public NotInheritable Class MailSetup
             Dim Made As IWshRuntimeLibrary.WshShortcut = CType(Shell.CreateShortcut(Link), IWshRuntimeLibrary.WshShortcut)
             Made.TargetPath = Program
             Made.WorkingDirectory = Path.GetDirectoryName(Program)
-            Made.Description = "Set up a new mailbox."
             Made.Save()
             Return Link
         Catch ex As Exception

@@ -119,8 +119,8 @@ Public NotInheritable Class SearchEngineDialog
     ''' Replaceable, so callers can supply a draft without showing the dialog. The default shows the
     ''' dialog and gives Nothing when it is not confirmed.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Shared Property Asker As Func(Of IWin32Window, SearchEngineDraft) = AddressOf AskPerson
 
 
@@ -134,8 +134,8 @@ Public NotInheritable Class SearchEngineDialog
     End Function
 
 
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Draft As SearchEngineDraft
         Get
             ' The name is trimmed as in WhyNot. The address goes through SearchRules.Normalized,

@@ -4,8 +4,8 @@ Public Class SiteFolders
     Inherits FileViewer
 
     Private _Parts As IReadOnlyCollection(Of String) = Array.Empty(Of String)()
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Parts As IReadOnlyCollection(Of String)
         Get
             Return _Parts
@@ -98,8 +98,8 @@ Public Class SiteFolders
             Return False
         End Try
     End Function
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Chosen As String
         Get
             Dim Picked As List(Of String) = SelectedPaths()
