@@ -304,6 +304,21 @@ Partial Public Class Document_Website
         Return Menu
     End Function
 
+    ' The View and Sort buttons drop their menus under themselves.
+    Private Sub ShowViewMenu(sender As Object, e As EventArgs)
+        Dropped(ViewMenu(), cmd_View)
+    End Sub
+
+    Private Sub ShowSortMenu(sender As Object, e As EventArgs)
+        Dropped(SortMenu(), cmd_Sort)
+    End Sub
+
+    Private Sub Dropped(Menu As ContextMenuStrip, Under As ToolStripItem)
+        ' Disposal goes through Later so the menu is not disposed from inside its own Closed event.
+        AddHandler Menu.Closed, Sub() Later(Sub() Menu.Dispose())
+        Menu.Show(Bar, New Point(Under.Bounds.Left, Under.Bounds.Bottom))
+    End Sub
+
     ' The way the pages of the chart are ordered.
     Public ReadOnly Property SortedBy As WebSite_Basic.SiteSorts
         Get

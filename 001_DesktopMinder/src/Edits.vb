@@ -278,7 +278,7 @@ Public Class Edits(Of T)
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         If Not Disposes Then Return
         'Each distinct value is released once: the current value, each kept value, and the source.
-        Dim Seen As New HashSet(Of Object)(Collections.Generic.ReferenceEqualityComparer.Instance)
+        Dim Seen As New HashSet(Of Object)(Net48.SameObjects)
         Dim Owned As New List(Of T) From {Now_}
         If KeepsEach Then Owned.AddRange(States)
         ' The source is disposed too, so the opened value is unusable after the machine is
