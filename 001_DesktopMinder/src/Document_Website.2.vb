@@ -13,8 +13,6 @@ Partial Public Class Document_Website
 
     ' The function that, handed a wording and a title, asks the person to confirm. Its answer is whether they did.
 
-    Public ReadOnly Property Site As String
-
     Private Shared Function ChildrenOf(Model_ As WebSite_Basic, Info As NodeInfo) As List(Of ChartNode)
         ' Every call is counted, across all windows, even one that returns an empty list.
         Threading.Interlocked.Increment(FillsMade)
@@ -305,6 +303,21 @@ Partial Public Class Document_Website
         AddSort("Date", WebSite_Basic.SiteSorts.Date, "By the latest of each page's Posted, Occurred and Updated dates. Pages that say none come first, by name.")
         Return Menu
     End Function
+
+    ' The View and Sort buttons drop their menus under themselves.
+    Private Sub ShowViewMenu(sender As Object, e As EventArgs)
+        Dropped(ViewMenu(), cmd_View)
+    End Sub
+
+    Private Sub ShowSortMenu(sender As Object, e As EventArgs)
+        Dropped(SortMenu(), cmd_Sort)
+    End Sub
+
+    Private Sub Dropped(Menu As ContextMenuStrip, Under As ToolStripItem)
+        ' Disposal goes through Later so the menu is not disposed from inside its own Closed event.
+        AddHandler Menu.Closed, Sub() Later(Sub() Menu.Dispose())
+        Menu.Show(Bar, New Point(Under.Bounds.Left, Under.Bounds.Bottom))
+    End Sub
 
     ' The way the pages of the chart are ordered.
     Public ReadOnly Property SortedBy As WebSite_Basic.SiteSorts
