@@ -118,7 +118,7 @@ Public NotInheritable Class PitchRender
     ''' <summary>
     ''' The name of the channel layout that suits <paramref name="Channels"/>.
     ''' </summary>
-    Private Shared Function LayoutOf(Channels As Integer) As String
+    Friend Shared Function LayoutOf(Channels As Integer) As String
         ' Any count not listed, such as 0, 2, 7, a negative number or more than 8, falls to
         ' stereo.
         Select Case Channels
