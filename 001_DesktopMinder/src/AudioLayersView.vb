@@ -17,14 +17,14 @@ Friend Event SelectionChanged() Implements ILayerSurface.SelectionChanged
 Friend Event ViewChanged() Implements ILayerSurface.ViewChanged
 
 ''' <summary>I ask for a mix change (this class never changes a project).</summary>
-Friend Event MixAsked(Steps As AudioStep) Implements ILayerSurface.MixAsked
+Friend Event MixAsked(Layer As Integer, What As String, Value As Double) Implements ILayerSurface.MixAsked
 
 ''' <summary>I ask for a layer menu shown at this client position. The layer rides along, and InRange says
 ''' whether the selection covers where you clicked. My host owns the menu.</summary>
 Friend Event LayerMenuAsked(LayerOn As Integer, At As Point, InRange As Boolean) Implements ILayerSurface.LayerMenuAsked
 
 ''' <summary>I ask for a clip trim; my host owns the clip.</summary>
-Friend Event TrimAsked() Implements ILayerSurface.TrimAsked
+Friend Event TrimAsked(Layer As Integer, AtEnd As Boolean, From As Long, [To] As Long) Implements ILayerSurface.TrimAsked
 
 ''' <summary>I ask for a step.</summary>
 Friend Event StepAsked(Step_ As AudioStep) Implements ILayerSurface.StepAsked
@@ -580,7 +580,7 @@ End Sub
 
 #Region "The selection"
 
-Friend Function Selection() As (From As Long, [To] As Long) Implements ILayerSurface.Selection
+Friend Function Selection() As (Start As Long, [End] As Long) Implements ILayerSurface.Selection
 
     If View.HasSelection Then Return (Frames(View.SelectionStart), Frames(View.SelectionFinish))
     ' With no range, both ends sit at the playhead.

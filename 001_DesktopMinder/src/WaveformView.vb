@@ -100,8 +100,8 @@ Public NotInheritable Class WaveformView
   Private HeaderTipShown As String
 
   Friend Event StepAsked(ByVal S As AudioStep) Implements ILayerSurface.StepAsked
-  Friend Event FilesDropped(Files As String()) Implements ILayerSurface.FilesDropped
-  Friend Event StretchAsked(ByVal Layer As Integer, ByVal Into As Double) Implements ILayerSurface.StretchAsked
+  Friend Event FilesDropped(Paths As String(), Layer As Integer, At As Long) Implements ILayerSurface.FilesDropped
+  Friend Event StretchAsked(ByVal MomentId As String, ByVal Start As Long, ByVal Length As Long) Implements ILayerSurface.StretchAsked
   Friend Event Said(ByVal Note As String) Implements ILayerSurface.Said
 
   ''' <summary>Shows an arrangement; <paramref name="Peaks"/> works out a source's peaks.</summary>
@@ -143,7 +143,7 @@ Public NotInheritable Class WaveformView
     RaiseEvent ViewChanged()
   End Sub
 
-  Private Sub ILayerSurface_ShowLive(ByVal Take As PeakSet, ByVal Frames As Func(Of Long), ByVal Layer As Integer, ByVal At As Long) Implements ILayerSurface.ShowLive
+  Private Sub ILayerSurface_ShowLive(ByVal Take As PeakSet, ByVal Frames As Func(Of Long), Optional ByVal Layer As Integer = 0, Optional ByVal At As Long = -1) Implements ILayerSurface.ShowLive
     Me.ShowLive(Take, Frames, Layer, At)
   End Sub
 
@@ -356,7 +356,7 @@ Public NotInheritable Class WaveformView
   Friend Function Selection() As (From As Long, [To] As Long)
     Return (SelFrom, SelTo)
   End Function
-  Private Function ILayerSurface_Selection() As (From As Long, [To] As Long) Implements ILayerSurface.Selection
+  Private Function ILayerSurface_Selection() As (Start As Long, [End] As Long) Implements ILayerSurface.Selection
     Return Me.Selection()
   End Function
 
@@ -1105,7 +1105,7 @@ Public NotInheritable Class WaveformView
     Return Me.SelectedClip()
   End Function
 
-  Friend ReadOnly Property UsesScrollBars As Boolean
+  Friend ReadOnly Property UsesScrollBars As Boolean Implements ILayerSurface.UsesScrollBars
     Get
       Return True
     End Get
