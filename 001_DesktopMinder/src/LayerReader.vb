@@ -1,8 +1,8 @@
-Imports naudio = NAudio.Wave
+Imports Wave = NAudio.Wave
 
 ''' <summary>A project as one interleaved float stream - its heard layers under their clips, from a frame.</summary>
 Public NotInheritable Class LayerReader
-    Implements naudio.ISampleProvider, IDisposable
+    Implements Wave.ISampleProvider, IDisposable
 
 
     ''' <summary>
@@ -10,7 +10,7 @@ Public NotInheritable Class LayerReader
     ''' count.
     ''' </summary>
     Private ReadOnly Project As AudioProject
-    Private ReadOnly Format As naudio.WaveFormat
+    Private ReadOnly Format As Wave.WaveFormat
     Private ReadOnly Runs As New List(Of Run)
     Private ReadOnly Where As Func(Of AudioSource, String)
     Private Place As Long = 0
@@ -19,7 +19,7 @@ Public NotInheritable Class LayerReader
     ''' </summary>
     Private Scratch() As Single = {}
     ''' <summary>The wave behind each source and run - kept open through the block.</summary>
-    Private ReadOnly Streams As New Dictionary(Of String, naudio.WaveStream)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly Streams As New Dictionary(Of String, Wave.WaveStream)(StringComparer.OrdinalIgnoreCase)
 
 
     ''' <summary>One layer's reading: its clips in turn, the voice under the current one.</summary>
@@ -41,7 +41,7 @@ Public NotInheritable Class LayerReader
         Private ClipAt As Long = 0
 
         ''' <summary>The voice narrating the current clip.</summary>
-        Private Voice As naudio.ISampleProvider = Nothing
+        Private Voice As Wave.ISampleProvider = Nothing
 
         ''' <summary>The clip the voice narrates - to survive a cursor step.</summary>
         Private VoiceFor As Integer = -1
@@ -144,7 +144,7 @@ Public NotInheritable Class LayerReader
                 Dim Source As AudioSource = Owner.Project.SourceOf(One.SourceId)
                 ' A missing source or file reads as silence through the caller's padding.
                 If Source Is Nothing Then Return 0
-                Dim File As naudio.WaveStream = Owner.OpeningFor(Source, Me)
+                Dim File As Wave.WaveStream = Owner.OpeningFor(Source, Me)
                 If File Is Nothing Then Return 0
                 Dim NativeAt As Long = One.Start + ClipAt
                 ' Clip offsets are project frames. At project 48000 and source 44100, frame 48000
@@ -153,8 +153,8 @@ Public NotInheritable Class LayerReader
                 ' Frames become bytes through BlockAlign, clamped so a clip past the file's end
                 ' reads nothing.
                 File.Position = Math.Min(AtNative * File.WaveFormat.BlockAlign, File.Length)
-                Dim Played As naudio.ISampleProvider = FenreVel.AudioReaders.Shaped(naudio.WaveExtensionMethods.ToSampleProvider(File), Owner.Project.Channels)
-                If Played.WaveFormat.SampleRate <> Owner.Project.Rate Then Played = New naudio.SampleProviders.WdlResamplingSampleProvider(Played, Owner.Project.Rate)
+                Dim Played As Wave.ISampleProvider = FenreVel.AudioReaders.Shaped(Wave.WaveExtensionMethods.ToSampleProvider(File), Owner.Project.Channels)
+                If Played.WaveFormat.SampleRate <> Owner.Project.Rate Then Played = New Wave.SampleProviders.WdlResamplingSampleProvider(Played, Owner.Project.Rate)
                 Voice = Played
             End If
             Dim Done As Integer = 0
@@ -174,7 +174,7 @@ Public NotInheritable Class LayerReader
     Public Sub New(Opened_ As AudioProject, Located As Func(Of AudioSource, String), Optional FromFrame As Long = 0)
         Project = Opened_
         Where = Located
-        Format = naudio.WaveFormat.CreateIeeeFloatWaveFormat(Project.Rate, Project.Channels)
+        Format = Wave.WaveFormat.CreateIeeeFloatWaveFormat(Project.Rate, Project.Channels)
         For Index = 0 To Project.Layers.Count - 1
             ' Muted layers and layers without clips get no run and cost nothing per read.
             If Project.IsHeard(Index) AndAlso Project.Layers(Index).Clips.Count > 0 Then Runs.Add(New Run(Me, Project.Layers(Index)))
@@ -184,7 +184,7 @@ Public NotInheritable Class LayerReader
 
 
     ''' <summary>The stream's wave shape - the project's rate and channels, as floats.</summary>
-    Public ReadOnly Property WaveFormat As naudio.WaveFormat Implements naudio.ISampleProvider.WaveFormat
+    Public ReadOnly Property WaveFormat As Wave.WaveFormat Implements Wave.ISampleProvider.WaveFormat
         Get
             Return Format
         End Get
@@ -207,7 +207,7 @@ Public NotInheritable Class LayerReader
     End Sub
 
     ''' <summary>Lays the heard layers into Buffer under their faders, clips, envelopes and pan.</summary>
-    Public Function Read(Buffer() As Single, Offset As Integer, Count As Integer) As Integer Implements naudio.ISampleProvider.Read
+    Public Function Read(Buffer() As Single, Offset As Integer, Count As Integer) As Integer Implements Wave.ISampleProvider.Read
         Dim Channels As Integer = Project.Channels
         Dim Left As Long = (Project.Length - Place) * Channels
         Dim Take As Integer = CInt(Math.Max(0, Math.Min(CLng(Count), Left)))
@@ -259,18 +259,18 @@ Public NotInheritable Class LayerReader
     End Sub
 
     ''' <summary>The open wave for a source - one per run, kept for the block - or Nothing.</summary>
-    Private Function OpeningFor(Source As AudioSource, Asker As Run) As naudio.WaveStream
+    Private Function OpeningFor(Source As AudioSource, Asker As Run) As Wave.WaveStream
         ' The run index gives each layer its own stream, so two layers on one source keep separate
         ' read positions.
         Dim Cache As String = Source.Id & "#" & Runs.IndexOf(Asker).ToString(Globalization.CultureInfo.InvariantCulture)
-        Dim Open As naudio.WaveStream = Nothing
+        Dim Open As Wave.WaveStream = Nothing
         If Streams.TryGetValue(Cache, Open) Then Return Open
         Try
             Dim Resolved As String = Where(Source)
             ' A source with no existing file is cached as Nothing and stays silent for this
             ' reader's life, even if the file appears later.
             If String.IsNullOrEmpty(Resolved) OrElse Not IO.File.Exists(Resolved) Then Streams(Cache) = Nothing : Return Nothing
-            Dim File As naudio.WaveStream = FenreVel.AudioReaders.Open(Resolved)
+            Dim File As Wave.WaveStream = FenreVel.AudioReaders.Open(Resolved)
             Streams(Cache) = File : Return File
         Catch Ex As Exception
             ' An open that throws is cached as Nothing the same way.

@@ -105,24 +105,24 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     Public Event MenuAsked(At As Point) Implements IVideoSurface.MenuAsked
 
     ' tells the footage of an asset, used when trimming a clip.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Footage As Func(Of VideoAsset, SourceSpan) Implements IVideoSurface.Footage
 
     ' draws the thumbnail of a clip.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Thumbnails As Func(Of VideoMoment, Image) Implements IVideoSurface.Thumbnails
 
     ' tells the present condition of an asset, so that clips of missing or changed assets
     ' can be marked.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Marks As Func(Of String, AssetMark) Implements IVideoSurface.Marks
 
     ' the shared decoder reading frames.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Frames As IFrameSource Implements IVideoSurface.Frames
 
     ' finds the file of an asset.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Finder As Func(Of VideoAsset, String) Implements IVideoSurface.Finder
 
     ' asks the presenter to stretch a clip.
@@ -181,7 +181,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The project shown.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property Project As VideoProject
         Get
             Return _Project
@@ -226,7 +226,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The place on the time ruler being played now, measured in frames.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Playhead As Long Implements IVideoSurface.Playhead
         Get
             Return _Playhead
@@ -245,7 +245,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' How many pixels a second takes on the time ruler.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property PixelsPerSecond As Double
         Get
             Return _PixelsPerSecond
@@ -255,7 +255,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The amount of time this surface is scrolled from the start.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property ScrollSeconds As Double
         Get
             Return _ScrollX
@@ -265,7 +265,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The amount of pixels this is scrolled into the stack of layers.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property ScrollRows As Integer
         Get
             Return _ScrollY
@@ -660,7 +660,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The ids of the chosen clips.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property Selected As IReadOnlyList(Of String) Implements IVideoSurface.Selected
         Get
             ' A copy, so callers cannot change the chosen ids through it.
@@ -671,7 +671,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The ids of the chosen layers.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property SelectedLayers As IReadOnlyList(Of String) Implements IVideoSurface.SelectedLayers
         Get
             Return ChosenLayers.ToList()
@@ -1018,7 +1018,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' If the mouse is being dragged now.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property IsDragging As Boolean Implements IVideoSurface.IsDragging
         Get
             ' A press that has not yet drifted DragAfter pixels does not count as dragging.
@@ -1029,7 +1029,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The reason why the present drag is refused, or else "".
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DragRefusal As String Implements IVideoSurface.DragRefusal
         Get
             If Dragging Is Nothing OrElse
@@ -1041,7 +1041,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' While dragging a move, the frames the clips move in time and the layers they move.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DragMoved As (Long, Integer) Implements IVideoSurface.DragMoved
         Get
             If Dragging Is Nothing Then Return (0, 0)
@@ -1052,7 +1052,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' While dragging a trim, the frame the edge would go to.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DragEdge As Long Implements IVideoSurface.DragEdge
         Get
             If Dragging Is Nothing Then Return 0
@@ -1063,7 +1063,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' While dragging, the frame the drag snaps to, or nothing.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DragSnappedTo As Long? Implements IVideoSurface.DragSnappedTo
         Get
             If Dragging Is Nothing Then Return Nothing
@@ -1338,7 +1338,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The ghost clips shown, or Nothing.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DropShown As IReadOnlyList(Of GhostBlock) Implements IVideoSurface.DropShown
         Get
             Return DropGhosts
@@ -1348,7 +1348,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' If the item shown can't be dropped here.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibilityAttribute(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibilityAttribute(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DropIsRefused As Boolean Implements IVideoSurface.DropIsRefused
         Get
             Return DropRefused_

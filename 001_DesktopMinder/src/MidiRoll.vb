@@ -72,7 +72,7 @@ Public Class MidiRoll : Inherits Control
 
     ''' <summary>When not empty, every edit is refused with this reason, which is also shown
     ''' over the lane.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property FrozenWhy As String = ""
 
     ''' <summary>The notes sounded and hushed, newest last, at most a hundred.</summary>
@@ -114,7 +114,7 @@ Public Class MidiRoll : Inherits Control
     End Sub
 
     ''' <summary>The shared time view; replace it and the roll follows.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property View As TimeView
         Get
             Return _View
@@ -141,7 +141,7 @@ Public Class MidiRoll : Inherits Control
     End Property
 
     ''' <summary>Which channel you are editing.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Channel As Integer
         Get
             Return _Channel
@@ -188,7 +188,7 @@ Public Class MidiRoll : Inherits Control
     End Function
 
     ''' <summary>The division of the whole note each grid line falls on.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property GridDivision As Integer
         Get
             Return _Division
@@ -219,7 +219,7 @@ Public Class MidiRoll : Inherits Control
         Return CLng(Math.Round(Tick / CDbl(Size), MidpointRounding.AwayFromZero)) * Size
     End Function
 
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property RowHeight As Integer
         Get
             Return _RowHeight
@@ -233,7 +233,7 @@ Public Class MidiRoll : Inherits Control
     End Property
 
     ''' <summary>How many pixels the lane is scrolled down from the highest pitch.</summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property ScrollTop As Integer
         Get
             Return _Scroll
@@ -410,7 +410,7 @@ Public Class MidiRoll : Inherits Control
         Return Under(At, False, OnEnd)
     End Function
 
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property LastWhy As String
         Get
             Return _LastWhy

@@ -289,7 +289,7 @@ Public Class MidiSourceView
         AddHandler Redo_.Click, Sub() Redo()
         Menu.Items.AddRange({New_, Delete_, New ToolStripSeparator, Undo_, Redo_})
         Dim AllItems = {New_, Delete_, Undo_, Redo_}
-        AddHandler Menu.Opening, Sub(Ignore As Object, E As ComponentModel.CancelEventArgs)
+        AddHandler Menu.Opening, Sub(Ignore As Object, E As System.ComponentModel.CancelEventArgs)
                                      ' The same text-keyed WhyNot lights the menu, so these labels
                                      ' must match the toolbar's. "New Event" is only shut when
                                      ' there is no score or it is read-only.

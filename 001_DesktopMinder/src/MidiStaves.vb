@@ -54,7 +54,7 @@ Public Class MidiStaves
 
     Friend Hushing As Action
     ''' <summary> While not empty, every step is refused with this reason, and it is shown over the staves. </summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Property FrozenWhy As String = ""
 
     '''<summary> The last hundred soundings, oldest first: "on channel:pitch" when a note starts, "off" when the sound stops. </summary>
@@ -97,7 +97,7 @@ Public Class MidiStaves
         MyBase.Dispose(Disposing)
     End Sub
 
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property View As TimeView
         Get
             Return _View
@@ -132,7 +132,7 @@ Public Class MidiStaves
     End Property
 
     '''<summary> The distance between two staff lines, for the whole song. </summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Space As Integer
         Get
             Return _Space
@@ -207,7 +207,7 @@ Public Class MidiStaves
     End Sub
 
     '''<summary> How far down the staves are scrolled, in pixels. The editor reads it to run its ruler. </summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property ScrollTop As Integer
         Get
             Return _Scroll
@@ -385,7 +385,7 @@ Public Class MidiStaves
     End Sub
 
     '''<summary> Why the last step offered was refused, or "" if it was taken. </summary>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Property LastWhy As String = ""
 
     '''<summary> Offers a step to the page, says why it was refused if it was, and returns that reason. </summary>

@@ -32,8 +32,8 @@ Partial Class PictureChoiceDialog
         cmd_KeepMine = New Button()
         cmd_UseTheirs = New Button()
         cmd_Later = New Button()
-        CType(pic_Mine, ComponentModel.ISupportInitialize).BeginInit()
-        CType(pic_Theirs, ComponentModel.ISupportInitialize).BeginInit()
+        CType(pic_Mine, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(pic_Theirs, System.ComponentModel.ISupportInitialize).BeginInit()
         SuspendLayout()
         ' 
         ' lbl_Question
@@ -145,8 +145,8 @@ Partial Class PictureChoiceDialog
         ShowInTaskbar = False
         StartPosition = FormStartPosition.CenterParent
         Text = "Which Picture?"
-        CType(pic_Mine, ComponentModel.ISupportInitialize).EndInit()
-        CType(pic_Theirs, ComponentModel.ISupportInitialize).EndInit()
+        CType(pic_Mine, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(pic_Theirs, System.ComponentModel.ISupportInitialize).EndInit()
         ResumeLayout(False)
         PerformLayout()
     End Sub

@@ -34,7 +34,7 @@ Partial Class TagSheet
         RemoveCover = New Button()
         MetadataBox.SuspendLayout()
         CoverBox.SuspendLayout()
-        CType(Cover, ComponentModel.ISupportInitialize).BeginInit()
+        CType(Cover, System.ComponentModel.ISupportInitialize).BeginInit()
         SuspendLayout()
         ' 
         ' MetadataBox
@@ -155,7 +155,7 @@ Partial Class TagSheet
         MetadataBox.ResumeLayout(False)
         MetadataBox.PerformLayout()
         CoverBox.ResumeLayout(False)
-        CType(Cover, ComponentModel.ISupportInitialize).EndInit()
+        CType(Cover, System.ComponentModel.ISupportInitialize).EndInit()
         ResumeLayout(False)
     End Sub
 

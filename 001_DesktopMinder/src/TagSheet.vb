@@ -130,8 +130,8 @@ Partial Public Class TagSheet
     End Sub
 
     ''' <summary>The keys of the recordings shown, in their order.</summary>
-    <ComponentModel.Browsable(False),
-        ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False),
+        System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Recordings As IReadOnlyList(Of String)
         Get
             Return Paths
@@ -139,8 +139,8 @@ Partial Public Class TagSheet
     End Property
 
     ''' <summary>The caption of the source shown</summary>
-    <ComponentModel.Browsable(False),
-        ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False),
+        System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Caption As String
         Get
             Return Source.Caption
@@ -554,8 +554,8 @@ Partial Public Class TagSheet
 
     ''' <summary>True when something on the page was changed since it was filled.
     ''' Guessed values left as they are do not count.</summary>
-    <ComponentModel.Browsable(False),
-        ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False),
+        System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IsChanged As Boolean
         Get
             If CoverChanged Then Return True
@@ -748,8 +748,8 @@ Partial Public Class TagSheet
     End Function
 
     ''' <summary>Why tags were not written at the last Apply, one reason for each failure.</summary>
-    <ComponentModel.Browsable(False),
-        ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False),
+        System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property LastReasons As List(Of String)
         Get
             ' A copy, so callers can not change the kept reasons.

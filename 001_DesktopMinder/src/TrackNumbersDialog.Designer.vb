@@ -15,7 +15,7 @@ Partial Class TrackNumbersDialog
   End Sub
 
   'Required by the Windows Form Designer
-  Private components As ComponentModel.IContainer
+  Private components As System.ComponentModel.IContainer
 
   'NOTE: The following procedure is required by the Windows Form Designer
   'It can be modified using the Windows Form Designer.  
@@ -43,13 +43,13 @@ Partial Class TrackNumbersDialog
     OK = New Button()
     Cancel = New Button()
     TrackGroup.SuspendLayout()
-    CType(TrackBegin, ComponentModel.ISupportInitialize).BeginInit()
-    CType(TrackCount, ComponentModel.ISupportInitialize).BeginInit()
-    CType(TrackDigits, ComponentModel.ISupportInitialize).BeginInit()
+    CType(TrackBegin, System.ComponentModel.ISupportInitialize).BeginInit()
+    CType(TrackCount, System.ComponentModel.ISupportInitialize).BeginInit()
+    CType(TrackDigits, System.ComponentModel.ISupportInitialize).BeginInit()
     DiscGroup.SuspendLayout()
-    CType(DiscBegin, ComponentModel.ISupportInitialize).BeginInit()
-    CType(DiscCount, ComponentModel.ISupportInitialize).BeginInit()
-    CType(DiscDigits, ComponentModel.ISupportInitialize).BeginInit()
+    CType(DiscBegin, System.ComponentModel.ISupportInitialize).BeginInit()
+    CType(DiscCount, System.ComponentModel.ISupportInitialize).BeginInit()
+    CType(DiscDigits, System.ComponentModel.ISupportInitialize).BeginInit()
     SuspendLayout()
     ' 
     ' TrackGroup
@@ -299,14 +299,14 @@ Partial Class TrackNumbersDialog
     Text = "Set Track Numbers"
     TrackGroup.ResumeLayout(False)
     TrackGroup.PerformLayout()
-    CType(TrackBegin, ComponentModel.ISupportInitialize).EndInit()
-    CType(TrackCount, ComponentModel.ISupportInitialize).EndInit()
-    CType(TrackDigits, ComponentModel.ISupportInitialize).EndInit()
+    CType(TrackBegin, System.ComponentModel.ISupportInitialize).EndInit()
+    CType(TrackCount, System.ComponentModel.ISupportInitialize).EndInit()
+    CType(TrackDigits, System.ComponentModel.ISupportInitialize).EndInit()
     DiscGroup.ResumeLayout(False)
     DiscGroup.PerformLayout()
-    CType(DiscBegin, ComponentModel.ISupportInitialize).EndInit()
-    CType(DiscCount, ComponentModel.ISupportInitialize).EndInit()
-    CType(DiscDigits, ComponentModel.ISupportInitialize).EndInit()
+    CType(DiscBegin, System.ComponentModel.ISupportInitialize).EndInit()
+    CType(DiscCount, System.ComponentModel.ISupportInitialize).EndInit()
+    CType(DiscDigits, System.ComponentModel.ISupportInitialize).EndInit()
     ResumeLayout(False)
     PerformLayout()
   End Sub
