@@ -22,7 +22,7 @@ Public NotInheritable Class AssetPointsStep : Inherits VideoStep
 
     End Sub
 
-    Public ReadOnly Property Summary As String
+    Public Overrides ReadOnly Property Summary As String
         Get
             Return "Found " & LayerRows.NameOfFile(ToName)
         End Get

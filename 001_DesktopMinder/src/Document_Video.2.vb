@@ -9,7 +9,6 @@ Partial Public Class Document_Video
     ''' Receives a path and a start time in milliseconds and reports whether it was shown.
     ''' </summary>
     Public Shared Property Showing_ As Func(Of String, Long, Boolean)
-    Private Shared LastShown_ As (String, Long)
     Public Shared ReadOnly Property LastShown As (String, Long)
         Get
             Return LastShown_

@@ -429,7 +429,7 @@ Public NotInheritable Class DropPlan
                 createdMoments.Add(Nothing) : frameStretches.Add(0)
                 Continue For
             End If
-            Dim Time = If(MomentVerbs.RateDiffers(videoNow, E.Asset), MomentTiming.OtherRates, MomentTiming.AsTheFilm)
+            Dim Time = If(MomentVerbs.RateDiffers(videoNow, E.Asset), videoNow.OtherRates, MomentTiming.Rate)
             Dim placed As New VideoMoment("m" & nextMoment.ToString(CultureInfo.InvariantCulture),
                                       E.Asset.Id, E.Facts.Start, VideoFolder.WholeFrames(E.Facts), Instant.Zero,
                                       E.Facts.HasPicture, E.Facts.HasSound, Time, Nothing)

@@ -12,7 +12,7 @@ Partial Public NotInheritable Class DropStep : Inherits VideoStep
 
     End Sub
 
-    Public ReadOnly Property Summary As String
+    Public Overrides ReadOnly Property Summary As String
         Get
             Return Said_
         End Get

@@ -191,7 +191,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' Show a project, dropping chosen clips and layers that it no longer holds.
     ''' </summary>
-    Public Sub Show(Video As VideoProject, Optional Fit As Boolean = False)
+    Public Sub Show(Video As VideoProject, Optional Fit As Boolean = False) Implements IVideoSurface.Show
         ' Fit happens before ClampScroll, so the scroll is kept within the fitted length.
         _Project = Video
         If Fit Then FitToVideo()
@@ -344,7 +344,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The frame lying under an x coordinate.
     ''' </summary>
-    Public Function FrameAtX(X As Integer) As Long
+    Public Function FrameAtX(X As Integer) As Long Implements IVideoSurface.FrameAtX
         ' The half pixel measures from the middle of the pixel. The tiny addition keeps a product
         ' such as 2.9999999 from flooring one frame low. With scroll 1, 20 pixels a second and 30
         ' frames a second, X 82 gives 1.525 s, which is frame 45.75, so frame 45.
@@ -537,7 +537,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' Move the playhead to a frame, no further than the last frame of the video.
     ''' </summary>
-    Public Sub MoveTo(Frame As Long)
+    Public Sub MoveTo(Frame As Long) Implements IVideoSurface.MoveTo
         ' The frame is clamped to 0 through LastFrame. PlayheadMoved is raised only on a real
         ' move, after the setter, so handlers read the new Playhead.
         Dim Last As Long = Math.Max(0, LastFrame)
@@ -550,7 +550,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The last frame the playhead can go to.
     ''' </summary>
-    Public ReadOnly Property LastFrame As Long Implements IVideoSurface.LastFrame
+    Public ReadOnly Property LastFrame As Long
         Get
             If _Project Is Nothing Then Return 0
             Dim total As Long = Planner.FrameCount(_Project)
@@ -565,7 +565,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' Act on the wheel: scroll the rows, scroll the time, or zoom the time around the
     ''' mouse, as the held keys tell.
     ''' </summary>
-    Public Sub Wheeled(At As Point, Delta As Integer, Modifiers As Keys) Implements IVideoSurface.Wheeled
+    Public Sub Wheeled(At As Point, Delta As Integer, Modifiers As Keys)
         ' One notch of the wheel is a Delta of 120. Sideways, a notch moves 60 pixels of time, 3 s
         ' at 20 pixels a second. Up and down, a notch moves half a row, 28 pixels.
         Dim Clicks As Double = Delta / 120
@@ -586,7 +586,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' Zoom the time by Factor, keeping the time under AroundX in its place.
     ''' </summary>
-    Public Sub ZoomBy(Factor As Double, AroundX As Integer) Implements IVideoSurface.ZoomBy
+    Public Sub ZoomBy(Factor As Double, AroundX As Integer)
         ' The time under AroundX stays in its place. With scroll 10, 20 pixels a second and
         ' AroundX 172, that time is 15 s. Doubling the zoom gives 40 pixels a second and a scroll
         ' of 12.5. ClampScroll may still shift it near the start.
@@ -1019,7 +1019,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' If the mouse is being dragged now.
     ''' </summary>
     <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property IsDragging As Boolean Implements IVideoSurface.IsDragging
+    Public ReadOnly Property IsDragging As Boolean
         Get
             ' A press that has not yet drifted DragAfter pixels does not count as dragging.
             Return Dragging IsNot Nothing AndAlso Dragging.Armed
@@ -1030,7 +1030,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' The reason why the present drag is refused, or else "".
     ''' </summary>
     <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragRefusal As String Implements IVideoSurface.DragRefusal
+    Public ReadOnly Property DragRefusal As String
         Get
             If Dragging Is Nothing OrElse
                Dragging.Plan Is Nothing Then Return ""
@@ -1042,7 +1042,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' While dragging a move, the frames the clips move in time and the layers they move.
     ''' </summary>
     <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragMoved As (Long, Integer) Implements IVideoSurface.DragMoved
+    Public ReadOnly Property DragMoved As (Long, Integer)
         Get
             If Dragging Is Nothing Then Return (0, 0)
             Return (Dragging.MoveFrames, Dragging.MoveLayers)
@@ -1053,7 +1053,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' While dragging a trim, the frame the edge would go to.
     ''' </summary>
     <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragEdge As Long Implements IVideoSurface.DragEdge
+    Public ReadOnly Property DragEdge As Long
         Get
             If Dragging Is Nothing Then Return 0
             Return Dragging.EdgeFrame
@@ -1064,7 +1064,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' While dragging, the frame the drag snaps to, or nothing.
     ''' </summary>
     <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragSnappedTo As Long? Implements IVideoSurface.DragSnappedTo
+    Public ReadOnly Property DragSnappedTo As Long?
         Get
             If Dragging Is Nothing Then Return Nothing
             Return Dragging.Snapped

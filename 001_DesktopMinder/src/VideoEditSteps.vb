@@ -13,7 +13,7 @@ Public NotInheritable Class RateStep
     Public ReadOnly Property From As Instant
     Public ReadOnly Property To_ As Instant
 
-    Public ReadOnly Property Summary As String
+    Public Overrides ReadOnly Property Summary As String
         Get
             Return "Frame rate set to " & FrameRates.Named(Me.To_)
         End Get
@@ -96,7 +96,7 @@ Public NotInheritable Class OtherRatesStep
     Public ReadOnly Property From As MomentTiming
     Public ReadOnly Property To_ As MomentTiming
 
-    Public ReadOnly Property Summary As String
+    Public Overrides ReadOnly Property Summary As String
         Get
             Return "Other frame rates set to " & FrameRates.TimingName(Me.To_).ToLowerInvariant()
         End Get
@@ -129,7 +129,7 @@ Public NotInheritable Class BackgroundStep
     Public ReadOnly Property From As Color
     Public ReadOnly Property To_ As Color
 
-    Public ReadOnly Property Summary As String
+    Public Overrides ReadOnly Property Summary As String
         Get
             Return "Background set to " & Hex(Me.To_)
         End Get
@@ -161,7 +161,7 @@ Public NotInheritable Class LayerCountStep
     Public ReadOnly Property From As Integer
     Public ReadOnly Property To_ As Integer
 
-    Public ReadOnly Property Summary As String
+    Public Overrides ReadOnly Property Summary As String
         Get
             Return "Layers set to " & Me.To_.ToString(Globalization.CultureInfo.InvariantCulture)
         End Get
@@ -283,7 +283,7 @@ Public NotInheritable Class MixStep
 
     Public ReadOnly Property Changes As IReadOnlyList(Of Change)
 
-    Public ReadOnly Property Summary As String
+    Public Overrides ReadOnly Property Summary As String
         Get
             ' Only the first change is described. Included wins over excluded, excluded over
             ' pan, and pan over volume.

@@ -140,7 +140,7 @@ Partial Public Class VideoEditView
         ElseIf Said = "" OrElse Note = Said Then
             ' Back to nothing said about the footage (while the check's word
             ' still stands, it is left be)
-            If Not If(Session_ Is Nothing, False, Session_.Project.Assets.Any(Function(A) Session_.MarkOf(A.Id) <> AssetMark.Ok)) Then
+            If Not If(Session_ Is Nothing, False, Session_.Project.Assets.Any(Function(A) Session_.MarkOf(A.Id) <> AssetMark.Fine)) Then
                 ' Only this method's own words are cleared. "Changed: " is left for the check, and
                 ' nothing is cleared while any asset is marked.
                 If Note.StartsWith("Missing: ", StringComparison.Ordinal) OrElse Note.StartsWith("Needs ", StringComparison.Ordinal) OrElse Note.EndsWith("is not on this PC yet.", StringComparison.Ordinal) Then Note = ""

@@ -74,7 +74,7 @@ Public NotInheritable Class VideoLayersView
 
     ' -- The data: external readers -----------------------------------------------------
     <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
-    Public Property Footage As Func(Of VideoAsset, SourceSpan)
+    Public Property Footage As Func(Of VideoAsset, SourceSpan) Implements IVideoSurface.Footage
 
     ''' <summary>The INSTANT at which the VIDEO begins in the moment's FILE -- read live, per
     ''' asset, exactly as Footage.</summary>
@@ -89,10 +89,10 @@ Public NotInheritable Class VideoLayersView
     End Function
 
     <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
-    Public Property Thumbnails As Func(Of VideoMoment, Image)
+    Public Property Thumbnails As Func(Of VideoMoment, Image) Implements IVideoSurface.Thumbnails
 
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
-    Public Property Marks As Func(Of String, AssetMark)
+    Public Property Marks As Func(Of String, AssetMark) Implements IVideoSurface.Marks
 
         Get
             Return _Marks
@@ -109,7 +109,7 @@ Public NotInheritable Class VideoLayersView
     End Property
 
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
-    Public Property Frames As IFrameSource
+    Public Property Frames As IFrameSource Implements IVideoSurface.Frames
 
         Get
             Return _Frames
@@ -128,7 +128,7 @@ Public NotInheritable Class VideoLayersView
     ''' <summary>Finds the path of an asset's footage.  It is called off the UI thread; what it
     ''' returns is used only if the file exists and is not cloud-only.</summary>
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
-    Public Property Finder As Func(Of VideoAsset, String)
+    Public Property Finder As Func(Of VideoAsset, String) Implements IVideoSurface.Finder
 
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Project As VideoProject
@@ -180,7 +180,7 @@ Public NotInheritable Class VideoLayersView
 
     ''' <summary>Show a project: one row per layer, its mix and its clips; the selection is kept
     ''' where it still stands.</summary>
-    Public Overloads Sub Show(Video As VideoProject, Optional Fit As Boolean = False)
+    Public Overloads Sub Show(Video As VideoProject, Optional Fit As Boolean = False) Implements IVideoSurface.Show
 
         _Project = Video
         ' With no project the rows are left as they are; only _Project is cleared.
@@ -728,7 +728,7 @@ Public NotInheritable Class VideoLayersView
 #Region "One playhead, one time axis"
 
     <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
-    Public Property Playhead As Long
+    Public Property Playhead As Long Implements IVideoSurface.Playhead
 
         Get
             Return _Playhead
@@ -808,7 +808,7 @@ Public NotInheritable Class VideoLayersView
     End Sub
 
     ''' <summary>Move the playhead, clamped to the project, and tell the host.</summary>
-    Public Sub MoveTo(Frame As Long)
+    Public Sub MoveTo(Frame As Long) Implements IVideoSurface.MoveTo
 
         Frame = Math.Max(0L, Math.Min(Frame, LastFrame()))
         If Frame = _Playhead Then Return
@@ -830,7 +830,7 @@ Public NotInheritable Class VideoLayersView
         Return Math.Max(0L, Length - 1L)
     End Function
 
-    Public Function Keyed(Key As Keys) As Boolean
+    Public Function Keyed(Key As Keys) As Boolean Implements IVideoSurface.Keyed
 
         Dim Verb As KeyVerb = KeyMap.VerbOf(EditorKind.Video, Key)
         ' Unmapped keys return False, so the caller can pass them on.
@@ -838,7 +838,7 @@ Public NotInheritable Class VideoLayersView
     End Function
 
     ''' <summary>Keys, in FRAMES.</summary>
-    Public Function Keyed(Verb As KeyVerb) As Boolean
+    Public Function Keyed(Verb As KeyVerb) As Boolean Implements IVideoSurface.Keyed
 
         Select Case Verb
 
@@ -909,7 +909,7 @@ Public NotInheritable Class VideoLayersView
 
     ''' <summary>The selected moment, as a list of none or one id.</summary>
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
-    Public ReadOnly Property Selected As IReadOnlyList(Of String)
+    Public ReadOnly Property Selected As IReadOnlyList(Of String) Implements IVideoSurface.Selected
         Get
             For Each Lay In Layers
                 Dim Clip = TryCast(Lay.Selected, VideoEditClip)
@@ -922,7 +922,7 @@ Public NotInheritable Class VideoLayersView
     End Property
 
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
-    Public ReadOnly Property SelectedLayers As IReadOnlyList(Of String)
+    Public ReadOnly Property SelectedLayers As IReadOnlyList(Of String) Implements IVideoSurface.SelectedLayers
         Get
             Return Layers.Where(Function(L) L.LayerSelected).Select(Function(L) L.LayerId).ToList()
         End Get
@@ -930,7 +930,7 @@ Public NotInheritable Class VideoLayersView
 
     ''' <summary>Select the first of the ids that names a moment of the project; the layers are
     ''' deselected.</summary>
-    Public Sub Choose(Ids As IEnumerable(Of String))
+    Public Sub Choose(Ids As IEnumerable(Of String)) Implements IVideoSurface.Choose
 
         ' Ids that name no moment of the project are skipped. A null list, or one without a
         ' match, clears the moment selection.
@@ -982,7 +982,7 @@ Public NotInheritable Class VideoLayersView
 
 #End Region
 
-    Public Function LayerAt(At As Point) As Integer
+    Public Function LayerAt(At As Point) As Integer Implements IVideoSurface.LayerAt
 
         Dim Inside As Point
         Dim Lay As VideoEditLayer = LayerUnder(At, Inside)
@@ -1023,7 +1023,7 @@ Public NotInheritable Class VideoLayersView
         Return Math.Max(1, Wide - 104)
     End Function
 
-    Public Function FrameAtX(X As Integer) As Long
+    Public Function FrameAtX(X As Integer) As Long Implements IVideoSurface.FrameAtX
 
         ' The +0.5 takes the pixel's centre. Left of the key edge the result clamps to frame
         ' 0.
@@ -1038,7 +1038,7 @@ Public NotInheritable Class VideoLayersView
     End Function
 
     ''' <summary>The snapping reach, in frames, at the present zoom.</summary>
-    Public Function SnapFramesWide() As Long
+    Public Function SnapFramesWide() As Long Implements IVideoSurface.SnapFramesWide
         ' For example, with 6 pixels, a 10 s span, a 1000-pixel lane and 30 fps: 0.06 s is 1.8
         ' frames, which gives 2. The result is never below 1.
         Return Math.Max(1L, CLng(SnapReach * View.Span / LaneWidth() * Rate))
@@ -1047,7 +1047,7 @@ Public NotInheritable Class VideoLayersView
     ''' <summary>What a click at a point hits: the layer, the moment, a seam or a gap.  A click on
     ''' the key selects the layer, a click on the ruler moves the playhead, a click elsewhere moves
     ''' it too unless it is near it, and selects the moment under it.</summary>
-    Public Function PointedAt(At As Point) As VideoSurfaceHit
+    Public Function PointedAt(At As Point) As VideoSurfaceHit Implements IVideoSurface.PointedAt
 
         Dim Hit As New VideoSurfaceHit()
 
@@ -1118,7 +1118,7 @@ Public NotInheritable Class VideoLayersView
     Private DropRefused_ As Boolean                      'The drop is refused here.
 
     ''' <summary>The height [Count] layers require.</summary>
-    Public Function HeightFor(Count As Integer) As Integer
+    Public Function HeightFor(Count As Integer) As Integer Implements IVideoSurface.HeightFor
         ' 24 pixels are the first row's ruler. Even zero layers are given room for one row.
         Return Zoom.Height + Scroller.Height + 24 + Math.Max(1, Count) * LayerHeight() + 4
     End Function
@@ -1140,7 +1140,7 @@ Public NotInheritable Class VideoLayersView
     End Function
 
     ''' <summary>Lay the ghosts of the running drag on their layers, refused or not.</summary>
-    Public Sub ShowDrop(Ghosts As IReadOnlyList(Of GhostBlock), Refused As Boolean)
+    Public Sub ShowDrop(Ghosts As IReadOnlyList(Of GhostBlock), Refused As Boolean) Implements IVideoSurface.ShowDrop
 
         DropGhosts = Ghosts
         DropRefused_ = Refused
@@ -1162,7 +1162,7 @@ Public NotInheritable Class VideoLayersView
         Next
     End Sub
 
-    Public Sub ClearDrop()
+    Public Sub ClearDrop() Implements IVideoSurface.ClearDrop
 
         ' Called on every DragLeave and DragDrop; with no drag shown there is nothing to
         ' clear.
@@ -1177,14 +1177,14 @@ Public NotInheritable Class VideoLayersView
     End Sub
 
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
-    Public ReadOnly Property DropShown As IReadOnlyList(Of GhostBlock)
+    Public ReadOnly Property DropShown As IReadOnlyList(Of GhostBlock) Implements IVideoSurface.DropShown
         Get
             Return DropGhosts
         End Get
     End Property
 
     <Browsable(False), DesignerSerializationVisibilityAttribute(DesignerSerializationVisibility.Hidden)>
-    Public ReadOnly Property DropIsRefused As Boolean
+    Public ReadOnly Property DropIsRefused As Boolean Implements IVideoSurface.DropIsRefused
         Get
             Return DropRefused_
         End Get
