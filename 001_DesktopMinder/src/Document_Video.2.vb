@@ -97,7 +97,7 @@ Partial Public Class Document_Video
                        Return ""
                    End If
                    Found(Tag.Field) = If(Text, "")
-                   If TagFields.Overwrite(FullPath, Found) Then
+                   If TagFields.Write(FullPath, Found) Then
                        Return ""
                    End If
                    Return Tag.Caption & " could not be written to the file."
