@@ -9,7 +9,6 @@ Partial Public Class Document_Video
     ''' Receives a path and a start time in milliseconds and reports whether it was shown.
     ''' </summary>
     Public Shared Property Showing_ As Func(Of String, Long, Boolean)
-    Private Shared LastShown_ As (String, Long)
     Public Shared ReadOnly Property LastShown As (String, Long)
         Get
             Return LastShown_
@@ -98,7 +97,7 @@ Partial Public Class Document_Video
                        Return ""
                    End If
                    Found(Tag.Field) = If(Text, "")
-                   If TagFields.Overwrite(FullPath, Found) Then
+                   If TagFields.Write(FullPath, Found) Then
                        Return ""
                    End If
                    Return Tag.Caption & " could not be written to the file."

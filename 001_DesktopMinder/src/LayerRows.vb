@@ -105,24 +105,24 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     Public Event MenuAsked(At As Point) Implements IVideoSurface.MenuAsked
 
     ' tells the footage of an asset, used when trimming a clip.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Footage As Func(Of VideoAsset, SourceSpan) Implements IVideoSurface.Footage
 
     ' draws the thumbnail of a clip.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Thumbnails As Func(Of VideoMoment, Image) Implements IVideoSurface.Thumbnails
 
     ' tells the present condition of an asset, so that clips of missing or changed assets
     ' can be marked.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Marks As Func(Of String, AssetMark) Implements IVideoSurface.Marks
 
     ' the shared decoder reading frames.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Frames As IFrameSource Implements IVideoSurface.Frames
 
     ' finds the file of an asset.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Finder As Func(Of VideoAsset, String) Implements IVideoSurface.Finder
 
     ' asks the presenter to stretch a clip.
@@ -181,7 +181,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The project shown.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property Project As VideoProject
         Get
             Return _Project
@@ -191,7 +191,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' Show a project, dropping chosen clips and layers that it no longer holds.
     ''' </summary>
-    Public Sub Show(Video As VideoProject, Optional Fit As Boolean = False)
+    Public Sub Show(Video As VideoProject, Optional Fit As Boolean = False) Implements IVideoSurface.Show
         ' Fit happens before ClampScroll, so the scroll is kept within the fitted length.
         _Project = Video
         If Fit Then FitToVideo()
@@ -226,7 +226,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The place on the time ruler being played now, measured in frames.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public Property Playhead As Long Implements IVideoSurface.Playhead
         Get
             Return _Playhead
@@ -245,7 +245,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' How many pixels a second takes on the time ruler.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property PixelsPerSecond As Double
         Get
             Return _PixelsPerSecond
@@ -255,7 +255,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The amount of time this surface is scrolled from the start.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property ScrollSeconds As Double
         Get
             Return _ScrollX
@@ -265,7 +265,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The amount of pixels this is scrolled into the stack of layers.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property ScrollRows As Integer
         Get
             Return _ScrollY
@@ -344,7 +344,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The frame lying under an x coordinate.
     ''' </summary>
-    Public Function FrameAtX(X As Integer) As Long
+    Public Function FrameAtX(X As Integer) As Long Implements IVideoSurface.FrameAtX
         ' The half pixel measures from the middle of the pixel. The tiny addition keeps a product
         ' such as 2.9999999 from flooring one frame low. With scroll 1, 20 pixels a second and 30
         ' frames a second, X 82 gives 1.525 s, which is frame 45.75, so frame 45.
@@ -537,7 +537,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' Move the playhead to a frame, no further than the last frame of the video.
     ''' </summary>
-    Public Sub MoveTo(Frame As Long)
+    Public Sub MoveTo(Frame As Long) Implements IVideoSurface.MoveTo
         ' The frame is clamped to 0 through LastFrame. PlayheadMoved is raised only on a real
         ' move, after the setter, so handlers read the new Playhead.
         Dim Last As Long = Math.Max(0, LastFrame)
@@ -550,7 +550,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The last frame the playhead can go to.
     ''' </summary>
-    Public ReadOnly Property LastFrame As Long Implements IVideoSurface.LastFrame
+    Public ReadOnly Property LastFrame As Long
         Get
             If _Project Is Nothing Then Return 0
             Dim total As Long = Planner.FrameCount(_Project)
@@ -565,7 +565,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' Act on the wheel: scroll the rows, scroll the time, or zoom the time around the
     ''' mouse, as the held keys tell.
     ''' </summary>
-    Public Sub Wheeled(At As Point, Delta As Integer, Modifiers As Keys) Implements IVideoSurface.Wheeled
+    Public Sub Wheeled(At As Point, Delta As Integer, Modifiers As Keys)
         ' One notch of the wheel is a Delta of 120. Sideways, a notch moves 60 pixels of time, 3 s
         ' at 20 pixels a second. Up and down, a notch moves half a row, 28 pixels.
         Dim Clicks As Double = Delta / 120
@@ -586,7 +586,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' Zoom the time by Factor, keeping the time under AroundX in its place.
     ''' </summary>
-    Public Sub ZoomBy(Factor As Double, AroundX As Integer) Implements IVideoSurface.ZoomBy
+    Public Sub ZoomBy(Factor As Double, AroundX As Integer)
         ' The time under AroundX stays in its place. With scroll 10, 20 pixels a second and
         ' AroundX 172, that time is 15 s. Doubling the zoom gives 40 pixels a second and a scroll
         ' of 12.5. ClampScroll may still shift it near the start.
@@ -660,7 +660,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The ids of the chosen clips.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property Selected As IReadOnlyList(Of String) Implements IVideoSurface.Selected
         Get
             ' A copy, so callers cannot change the chosen ids through it.
@@ -671,7 +671,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The ids of the chosen layers.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property SelectedLayers As IReadOnlyList(Of String) Implements IVideoSurface.SelectedLayers
         Get
             Return ChosenLayers.ToList()
@@ -1018,8 +1018,8 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' If the mouse is being dragged now.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property IsDragging As Boolean Implements IVideoSurface.IsDragging
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    Public ReadOnly Property IsDragging As Boolean
         Get
             ' A press that has not yet drifted DragAfter pixels does not count as dragging.
             Return Dragging IsNot Nothing AndAlso Dragging.Armed
@@ -1029,8 +1029,8 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The reason why the present drag is refused, or else "".
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragRefusal As String Implements IVideoSurface.DragRefusal
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    Public ReadOnly Property DragRefusal As String
         Get
             If Dragging Is Nothing OrElse
                Dragging.Plan Is Nothing Then Return ""
@@ -1041,8 +1041,8 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' While dragging a move, the frames the clips move in time and the layers they move.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragMoved As (Long, Integer) Implements IVideoSurface.DragMoved
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    Public ReadOnly Property DragMoved As (Long, Integer)
         Get
             If Dragging Is Nothing Then Return (0, 0)
             Return (Dragging.MoveFrames, Dragging.MoveLayers)
@@ -1052,8 +1052,8 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' While dragging a trim, the frame the edge would go to.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragEdge As Long Implements IVideoSurface.DragEdge
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    Public ReadOnly Property DragEdge As Long
         Get
             If Dragging Is Nothing Then Return 0
             Return Dragging.EdgeFrame
@@ -1063,8 +1063,8 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' While dragging, the frame the drag snaps to, or nothing.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
-    Public ReadOnly Property DragSnappedTo As Long? Implements IVideoSurface.DragSnappedTo
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    Public ReadOnly Property DragSnappedTo As Long?
         Get
             If Dragging Is Nothing Then Return Nothing
             Return Dragging.Snapped
@@ -1338,7 +1338,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' The ghost clips shown, or Nothing.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DropShown As IReadOnlyList(Of GhostBlock) Implements IVideoSurface.DropShown
         Get
             Return DropGhosts
@@ -1348,7 +1348,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' <summary>
     ''' If the item shown can't be dropped here.
     ''' </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibilityAttribute(ComponentModel.DesignerSerializationVisibility.Hidden)> _
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibilityAttribute(System.ComponentModel.DesignerSerializationVisibility.Hidden)> _
     Public ReadOnly Property DropIsRefused As Boolean Implements IVideoSurface.DropIsRefused
         Get
             Return DropRefused_
