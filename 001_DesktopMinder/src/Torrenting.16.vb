@@ -12,13 +12,13 @@ Imports SharpCompress
 Imports AngleSharp
 Imports ReusableTasks
 
-Partial Public Module Torrenting
+Partial Public NotInheritable Class Torrenting
 
     ''' <summary>
     ''' Adds a manager, clearing leftover managers of the same infohash and retrying if it's already registered.
     ''' Throws if this is already being downloaded to a folder.
     ''' </summary>
-    Private Async Function AddClearingAsync(Running As ClientEngine, Hashes As InfoHashes, Add As Func(Of Task(Of TorrentManager))) As Task(Of TorrentManager)
+    Private Shared Async Function AddClearingAsync(Running As ClientEngine, Hashes As InfoHashes, Add As Func(Of Task(Of TorrentManager))) As Task(Of TorrentManager)
 
         Dim Attempts = 0
 Start:
@@ -60,7 +60,7 @@ Start:
     ''' Starts a manager for the magnet link and returns the torrent's metadata once it has arrived, reading it from disk.
     ''' Returns Nothing if the metadata couldn't be fetched.
     ''' </summary>
-    Private Async Function FetchWithEngine(Magnet As String, Token As CancellationToken) As Task(Of Byte())
+    Private Shared Async Function FetchWithEngine(Magnet As String, Token As CancellationToken) As Task(Of Byte())
         Dim SelfMagnet = MagnetLink.Parse(Magnet)
         Await Door.WaitAsync(Token).ConfigureAwait(False)
         Dim Running As ClientEngine = Nothing
@@ -90,7 +90,7 @@ Start:
     ''' <summary>
     ''' Stops and removes this manager from Running, ignoring any errors.
     ''' </summary>
-    Private Async Function LetGoOfAsync(Running As ClientEngine, Manager As TorrentManager) As Task
+    Private Shared Async Function LetGoOfAsync(Running As ClientEngine, Manager As TorrentManager) As Task
         Try
             Await Manager.StopAsync(TimeSpan.FromSeconds(2)).ConfigureAwait(False)
             Await Running.RemoveAsync(Manager).ConfigureAwait(False)
@@ -98,4 +98,4 @@ Start:
         End Try
     End Function
 
-End Module
+End Class

@@ -6,8 +6,6 @@ Imports System.Threading
 
 Partial Public NotInheritable Class Torrenting
 
-    Private Const PauseTip As String = "Stop fetching the files until Download is pressed again."
-
     ''' <summary>
     ''' The settings that downloads are made with.
     ''' </summary>
