@@ -75,3 +75,141 @@ Public NotInheritable Class BulkOutcome
     Public Said As String = ""
     Public ReadOnly Done As New List(Of BulkMove)
 End Class
+
+''' <summary>
+''' What is done with the name as a whole (2).
+''' </summary>
+Public Enum BulkNameMode
+    Keep
+    Remove
+    Fixed
+    Reverse
+End Enum
+
+''' <summary>
+''' How the letters of the name (4), or of a number (10), are written.
+''' </summary>
+Public Enum BulkCaseMode
+    Same
+    Lower
+    Upper
+    Title
+    Sentence
+End Enum
+
+''' <summary>
+''' Which side of the crop text is taken away (5); the text itself stays.
+''' </summary>
+Public Enum BulkCrop
+    None
+    Before
+    After
+End Enum
+
+''' <summary>
+''' What is done with the dots at the head of the name (5).
+''' </summary>
+Public Enum BulkLeadDots
+    None
+    Remove
+End Enum
+
+''' <summary>
+''' Which characters are moved or copied (6).
+''' </summary>
+Public Enum BulkMovePart
+    None
+    CopyFirst
+    CopyLast
+    MoveFirst
+    MoveLast
+End Enum
+
+''' <summary>
+''' Where the moved or copied characters go (6).
+''' </summary>
+Public Enum BulkMoveTo
+    None
+    Start
+    [End]
+    Position
+End Enum
+
+''' <summary>
+''' Where the date goes (8).
+''' </summary>
+Public Enum BulkPlace
+    None
+    Prefix
+    Suffix
+    Insert
+End Enum
+
+''' <summary>
+''' Which date of the item is put in its name (8).
+''' </summary>
+Public Enum BulkDateType
+    Created
+    Modified
+    Accessed
+    Today
+End Enum
+
+''' <summary>
+''' In which order the parts of the date (and time) are written (8).
+''' </summary>
+Public Enum BulkDateFormat
+    DMY
+    MDY
+    YMD
+    DMYHMS
+    MDYHMS
+    YMDHMS
+    Custom
+End Enum
+
+''' <summary>
+''' Where the folder's name goes (9).
+''' </summary>
+Public Enum BulkFolderPlace
+    None
+    Prefix
+    Suffix
+End Enum
+
+''' <summary>
+''' Where the number goes (10): before the name, in it, after it, or at the very end,
+''' after the extension.
+''' </summary>
+Public Enum BulkNumberPlace
+    None
+    Prefix
+    Insert
+    Suffix
+    [End]
+End Enum
+
+''' <summary>
+''' The kind of number (10).
+''' </summary>
+Public Enum BulkBase
+    [Decimal]
+    Binary
+    Octal
+    Hexadecimal
+    Alpha26
+    Alpha52
+End Enum
+
+''' <summary>
+''' What is done with the extension (11).
+''' </summary>
+Public Enum BulkExtensionMode
+    Same
+    Lower
+    Upper
+    Title
+    Remove
+    Fixed
+    Extra
+End Enum

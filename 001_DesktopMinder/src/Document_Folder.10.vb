@@ -31,11 +31,6 @@ Partial Public Class Document_Folder
 	End Structure
 
 	''' <summary>
-	''' Handlers get only the folder path, not which item changed.
-	''' </summary>
-	Public Delegate Sub WatchedChangedEventHandler(FolderPath As String)
-
-	''' <summary>
 	''' All is zero, so an unset WatchedShows value means show all items.
 	''' </summary>
 	Public Enum WatchedShows As Integer

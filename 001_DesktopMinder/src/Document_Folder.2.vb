@@ -6,7 +6,6 @@ Partial Public Class Document_Folder
     Inherits Document_Base
 
 
-    Friend Const MediumSide = 32, ExtraLargeSide = 256
 
     Private Sub Furnish()
         Bar = New Windows.Forms.Panel

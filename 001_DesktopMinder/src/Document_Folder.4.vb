@@ -7,7 +7,6 @@ Imports FenreVel
 Partial Public Class Document_Folder
     Inherits Document_Base
 
-    Friend Const MediumSide As Integer = 32
 
     Public Shared Function HidingWatched(FolderPath As String) As Boolean
         Try

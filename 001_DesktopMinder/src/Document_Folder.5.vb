@@ -455,7 +455,6 @@ Partial Public Class Document_Folder
         End Set
     End Property
 
-    Friend Const MediumSide As Integer = 32
     Private Const SidePrefix As String = "Icons:"
 
     ''' <summary>

@@ -161,7 +161,6 @@ Partial Public Class Document_Folder
     Private Shared Function SendMessage(hWnd As IntPtr, Msg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
     End Function
     Private Const LVM_GETEDITCONTROL As Integer = &H1018
-    Private Const EM_SETSEL = 177
     Private Naming As Boolean = False
     Private CellBox As TextBox = Nothing
     Private CellRow As ListViewItem = Nothing

@@ -1,4 +1,5 @@
 Imports System.Runtime.InteropServices
+Imports nint = System.IntPtr
 
 Public NotInheritable Class IconDll
 

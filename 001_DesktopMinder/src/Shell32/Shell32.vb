@@ -48,5 +48,39 @@ Namespace Global.Shell32
 
     End Interface
 
+    ''' <summary>
+    ''' The shell's automation object (Shell.Application): it opens a folder, or a special folder
+    ''' by its CSIDL number, as a Folder.
+    ''' </summary>
+    <ComImport>
+    <Guid("D8F015C0-C278-11CE-A49E-444553540000")>
+    <InterfaceType(ComInterfaceType.InterfaceIsIDispatch)>
+    Public Interface Shell
+
+        <DispId(1610743810)>
+        Function [NameSpace](<MarshalAs(UnmanagedType.Struct)> vDir As Object) As Folder
+
+    End Interface
+
+    ''' <summary>
+    ''' A folder as the shell sees it: its items, one item by name, and the text of any column of
+    ''' the Details view for an item (or the column's heading, for no item).
+    ''' </summary>
+    <ComImport>
+    <Guid("BBCBDE60-C3FF-11CE-8350-444553540000")>
+    <InterfaceType(ComInterfaceType.InterfaceIsIDispatch)>
+    Public Interface Folder
+
+        <DispId(1610743812)>
+        Function Items() As FolderItems
+
+        <DispId(1610743813)>
+        Function ParseName(<MarshalAs(UnmanagedType.BStr)> bName As String) As FolderItem
+
+        <DispId(1610743817)>
+        Function GetDetailsOf(<MarshalAs(UnmanagedType.Struct)> vItem As Object, iColumn As Integer) As <MarshalAs(UnmanagedType.BStr)> String
+
+    End Interface
+
 End Namespace
 #End If
