@@ -24,7 +24,7 @@ Public NotInheritable Class ClosedFolders
         ' Trailing separators are trimmed and keys ignore case, so "D:\T\" and "d:\t" share
         ' one kept answer.
         Dim key As String = Folder.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar)
-        Dim at As Long = Environment.TickCount64
+        Dim at As Long = FenreVel.Net48.TickCount64
         SyncLock Kept
             Dim remembered As KeyValuePair(Of Boolean, Long)
             ' An answer is reused for under 2000 ms of TickCount64. Asked at 10000 and again

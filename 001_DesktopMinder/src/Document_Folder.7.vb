@@ -35,7 +35,7 @@ Partial Public Class Document_Folder
 
     Private Sub List_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles List.MouseDown
         If e.Button = MouseButtons.Left Then
-            Dim Now As Long = Environment.TickCount64
+            Dim Now As Long = Net48.TickCount64
             ' A press within the double-click time of the previous one counts as quick, and
             ' Poise then refuses to start an edit.
             PressedQuickly = (Now - LastPress) < SystemInformation.DoubleClickTime

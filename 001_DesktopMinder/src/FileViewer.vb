@@ -1695,8 +1695,8 @@ Public Class FileViewer
                      Not IsControlPressed() AndAlso Not IsShiftPressed()
     ' Since is the time in milliseconds since the previous click on any tile. Example: with a 500
     ' ms double-click time, a second click 700 ms later sets up a rename after a 550 ms wait.
-    Dim Since = Environment.TickCount64 - LastClickAt
-    LastClickAt = Environment.TickCount64
+    Dim Since = Net48.TickCount64 - LastClickAt
+    LastClickAt = Net48.TickCount64
 
     MyBase.OnItemLeftClicked(Sender, e)
     ' Every click cancels a rename that was set up earlier.

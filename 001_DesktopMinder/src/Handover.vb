@@ -365,7 +365,7 @@ Public NotInheritable Class Handover
         ' For example, Butterflies under Limit = Move leave 0, and no drag starts.
         If Load.Allowed = 0 Then Return   ' nothing left that may be done
 
-        Began = Environment.TickCount64
+        Began = FenreVel.Net48.TickCount64
         Dim Carried As String = ""
         Try
             ' A cut Load carries no words, and a WordsOf failure leaves "".

@@ -183,7 +183,7 @@ Public NotInheritable Class IconDll
             Dim Tmp As String = Dll & ".tmp"
             IO.File.WriteAllBytes(Tmp, TheDll)
             Try
-                IO.File.Move(Tmp, Dll, True)
+                FenreVel.Net48.MoveFile(Tmp, Dll, True)
             Catch Ex As Exception
                 Try
                     IO.File.Delete(Tmp)

@@ -259,7 +259,7 @@ Public NotInheritable Class NetworkGuard
             ' The list handed back is the cached one itself, so callers only read it and never
             ' change it. TickCount64 does not go backwards when the clock is changed, so an answer
             ' is at most KeepFor milliseconds old.
-            If Seen IsNot Nothing AndAlso Environment.TickCount64 - SeenAt < KeepFor Then Return Seen
+            If Seen IsNot Nothing AndAlso FenreVel.Net48.TickCount64 - SeenAt < KeepFor Then Return Seen
         End SyncLock
 
         ' The read runs outside the lock, so two callers arriving together may both read the
@@ -284,7 +284,7 @@ Public NotInheritable Class NetworkGuard
         End Try
         SyncLock Gate
             Seen = Gotten
-            SeenAt = Environment.TickCount64
+            SeenAt = FenreVel.Net48.TickCount64
         End SyncLock
         Return Gotten
     End Function

@@ -183,7 +183,7 @@ Public Structure TileProgress
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return HashCode.Combine(Shown, Running, Fraction)
+        Return (Shown, Running, Fraction).GetHashCode()
     End Function
 
 End Structure

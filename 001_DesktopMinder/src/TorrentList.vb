@@ -439,7 +439,7 @@ Public Class TorrentList
         ' Within 1.5 seconds of the last thumb drag the thumb counts as held even with the button
         ' up, so rows coming just after the release still wait. After that the mark is cleared and
         ' Show goes ahead.
-        If Environment.TickCount64 - ThumbSeen < 1500 Then Return True
+        If FenreVel.Net48.TickCount64 - ThumbSeen < 1500 Then Return True
         ThumbSeen = 0
         Return False
     End Function
@@ -455,7 +455,7 @@ Public Class TorrentList
             Select Case CInt(m.WParam.ToInt64() And &HFFFFL)
                 Case SB_THUMBTRACK
                     ' Zero means "not held", so the mark is kept at 1 or more.
-                    ThumbSeen = Math.Max(1, Environment.TickCount64)
+                    ThumbSeen = Math.Max(1, FenreVel.Net48.TickCount64)
                 Case SB_THUMBPOSITION, SB_ENDSCROLL
                     ' The finger is up, show the last rows that came.
                     ThumbSeen = 0

@@ -107,7 +107,7 @@ Partial Public NotInheritable Class Torrenting
             ' partial resume file.
             Dim Temp As String = Path & ".tmp"
             IO.File.WriteAllBytes(Temp, [Resume].Encode())
-            IO.File.Move(Temp, Path, True)
+            FenreVel.Net48.MoveFile(Temp, Path, True)
             IO.File.SetAttributes(Path, IO.File.GetAttributes(Path) Or IO.FileAttributes.Hidden)
             Account(One)
             If One.Sent <> One.SentSaved Then

@@ -66,7 +66,7 @@ Partial Public NotInheritable Class Torrenting
 
             ' An empty recipe skips the read entirely. The file is parsed on a worker thread so
             ' the form stays responsive.
-            Dim Saved As Torrent = If(Recipe = "", Nothing, Await Task.Run(Function() ReadTorrentFile(Recipe)))
+            Dim Saved As Torrent = If(Recipe = "", Nothing, Await Task.Run(Function() Torrenting.Recipe(Recipe)))
             If Saved Is Nothing Then
                 ThisAccept.Why = "The torrent file in it cannot be read, so there is no telling which files are which."
                 Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
@@ -84,7 +84,7 @@ Partial Public NotInheritable Class Torrenting
             End If
 
             '  The parts to let go of: whatever is not wanted.
-            Dim NotWanted As List(Of Integer) = SkippedOf(Folder)
+            Dim NotWanted As HashSet(Of Integer) = SkippedOf(Folder)
 
             '  The names the files were given in the folder, by their place in the torrent.
             Dim Names As Dictionary(Of Integer, String) = TorrentFolder.ReadNames(Folder)

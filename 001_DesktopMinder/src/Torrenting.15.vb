@@ -13,7 +13,7 @@ Partial Public NotInheritable Class Torrenting
     Private Shared Async Function LetGoForAcceptAsync(Where As String) As Task(Of String)
         Await Door.WaitAsync().ConfigureAwait(False)
         Try
-            Dim ThisOne As TorrentSpot = Nothing
+            Dim ThisOne As Entry = Nothing
             SyncLock Lock
                 ' The entry is taken out before stopping, so other callers no longer see it while
                 ' it is let go.

@@ -33,9 +33,9 @@ Start:
         'If the torrent is one of our own downloads, say where it's going.
         Dim RunningFolder As String = ""
         SyncLock Lock
-            ' Reference equality keeps every manager held by Entries out of the cleanup, even one
-            ' that compares equal to a leftover.
-            Known = New HashSet(Of TorrentManager)(Entries.Values.Select(Function(E) E.Manager), ReferenceEqualityComparer.Instance)
+            ' Managers compare by reference, which keeps every manager held by Entries out of the
+            ' cleanup, even one for the same torrent as a leftover.
+            Known = New HashSet(Of TorrentManager)(Entries.Values.Select(Function(E) E.Manager))
             Dim Found = Entries.Values.FirstOrDefault(Function(E) Object.Equals(E.Manager?.InfoHashes, Hashes))
             If Found IsNot Nothing Then RunningFolder = Found.Folder
         End SyncLock
@@ -85,6 +85,16 @@ Start:
         'The manager is stopped and removed in the background.
         LetGoOfAsync(Running, R)
         Return Bytes
+    End Function
+
+    ''' <summary>
+    ''' The folder a manager fetching only a magnet link's metadata is given: a place of its own in
+    ''' the engine's cache, as nothing is downloaded into it.
+    ''' </summary>
+    Private Shared Function BatchCoordinator(Hashes As InfoHashes) As String
+        Dim Settings As EngineSettings = CurrentEngine?.Settings
+        Dim Cache As String = If(Settings Is Nothing OrElse Settings.CacheDirectory = "", System.IO.Path.GetTempPath(), Settings.CacheDirectory)
+        Return System.IO.Path.Combine(Cache, "Finding", Hashes.V1OrV2.ToHex())
     End Function
 
     ''' <summary>

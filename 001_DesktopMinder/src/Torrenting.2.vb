@@ -173,6 +173,36 @@ Partial Public NotInheritable Class Torrenting
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Something under a download is about to be moved or deleted: the downloads it touches are
+    ''' let go of and parked, so the shell finds the files free; a moment at most is waited.
+    ''' </summary>
+    Private Shared Sub Heard_Releasing(FullPath As String)
+        Try
+            Dim Touched As Boolean
+            SyncLock Lock
+                Touched = Entries.Values.Any(Function(E) E.Matches(FullPath))
+            End SyncLock
+            If Not Touched Then Return
+            Task.Run(Function() ReleaseAsync(FullPath, True)).Wait(StopLimit + StopLimit + TimeSpan.FromSeconds(1))
+        Catch ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' What was let go of stayed where it was: the downloads parked for it start again.
+    ''' </summary>
+    Private Shared Sub Heard_Stayed(FullPath As String)
+        Try
+            Dim Following As Task = StartParkedAsync(Function(Parked) PathsMatch(Parked.Folder, FullPath), Nothing, Nothing)
+            SyncLock Followers
+                Followers.RemoveAll(Function(T) T.IsCompleted)
+                Followers.Add(Following)
+            End SyncLock
+        Catch ex As Exception
+        End Try
+    End Sub
+
     Public Shared Function Settled() As Task
         Dim All As Task()
         SyncLock Followers

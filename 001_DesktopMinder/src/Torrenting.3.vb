@@ -592,6 +592,25 @@ Partial Public NotInheritable Class Torrenting
     End Function
 
     ''' <summary>
+    ''' The last part of a path, a folder's name included.
+    ''' </summary>
+    Private Shared Function FileName(FullPath As String) As String
+        Return IO.Path.GetFileName(If(FullPath, "").TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar))
+    End Function
+
+    ''' <summary>
+    ''' A command's key is the folder it holds, or "*" for every folder at once.
+    ''' </summary>
+    Private NotInheritable Class SplitNegative
+        ''' <summary>
+        ''' The folder the command holds; Nothing for the command on every folder.
+        ''' </summary>
+        Public Shared Function Lock(Key As String) As String
+            Return If(Key = EveryDownload, Nothing, Key)
+        End Function
+    End Class
+
+    ''' <summary>
     ''' Ends the hold taken for a shell operation
     ''' once the operation is done.
     ''' </summary>

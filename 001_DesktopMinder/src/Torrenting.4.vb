@@ -211,6 +211,13 @@ Partial Public NotInheritable Class Torrenting
     End Sub
 
     ''' <summary>
+    ''' Whether one path is the other, or lies in it.
+    ''' </summary>
+    Private Shared Function PathsMatch(Where As String, Other As String) As Boolean
+        Return FileChanges.Within(Where, Other) OrElse FileChanges.Within(Other, Where)
+    End Function
+
+    ''' <summary>
     ''' The longest time left among those of
     ''' <paramref name="Everything_"/> that are running.
     ''' </summary>
@@ -285,7 +292,7 @@ Partial Public NotInheritable Class Torrenting
             Select Case Seen.Phase
                 ' This range depends on the order of Phases. Reordering that enum changes which
                 ' phases offer Accept.
-                Case Phases.Blocked To Phases.Finished
+                Case Phases.Sharing To Phases.SharingEnded
                     State.Verb = Verbs.Accept
                     State.Label = AcceptLabel
 
@@ -466,6 +473,25 @@ Partial Public NotInheritable Class Torrenting
             Return File_ & " cannot be deleted: " & ex.Message
         End If
 
+    End Function
+
+    ''' <summary>
+    ''' Deletes one file: "" when it is gone or was never there, else why it cannot be.
+    ''' </summary>
+    ''' <param name="Deleted">
+    ''' Whether this call deleted it.
+    ''' </param>
+    Private Shared Function TryDelete(FullPath As String, Optional ByRef Deleted As Boolean = False) As String
+        Deleted = False
+        Try
+            If Not IO.File.Exists(FullPath) Then Return ""
+            IO.File.SetAttributes(FullPath, IO.FileAttributes.Normal)
+            IO.File.Delete(FullPath)
+            Deleted = True
+            Return ""
+        Catch ex As Exception
+            Return Unable(IO.Path.GetDirectoryName(FullPath), FullPath, ex)
+        End Try
     End Function
 
     ''' <summary>

@@ -128,6 +128,17 @@ Partial Public NotInheritable Class Torrenting
     End Class
 
     Private NotInheritable Class FileTrack
+        ''' <summary>
+        ''' The track of file Index of the download: its name within the folder, as the engine
+        ''' places it, and its length.
+        ''' </summary>
+        Public Sub New(One As Entry, Index As Integer, Size As Long)
+            Dim Live As ITorrentManagerFile = One.Manager.Files(Index)
+            FullPath = Live.DownloadCompleteFullPath
+            Dim Inside As String = One.Folder.TrimEnd(IO.Path.DirectorySeparatorChar) & IO.Path.DirectorySeparatorChar
+            Name = If(FullPath.StartsWith(Inside, StringComparison.OrdinalIgnoreCase), FullPath.Substring(Inside.Length), Live.Path.Replace("/"c, "\"c))
+            Length = Size
+        End Sub
         Public ReadOnly Rate As New RateTracker
         Public Name As String = ""
         Public Length As Long = 0
@@ -205,6 +216,20 @@ Partial Public NotInheritable Class Torrenting
         ''' Starts at -1, below any byte count, so it cannot equal the first count compared with it.
         ''' </summary>
         Public SentSaved As Long = -1
+        ''' <summary>
+        ''' Where its files were moved to by the shell, by where they were; Nothing when none.
+        ''' </summary>
+        Public Landed As Dictionary(Of String, String) = Nothing
+        ''' <summary>
+        ''' A path the shell is working on inside it right now, or "".
+        ''' </summary>
+        Public Attack As String = ""
+        ''' <summary>
+        ''' Whether the path is its folder, lies in it, or holds it.
+        ''' </summary>
+        Public Function Matches(FullPath As String) As Boolean
+            Return TouchedBy(Me, FullPath)
+        End Function
     End Class
 
     Private NotInheritable Class Parked

@@ -26,8 +26,7 @@ Partial Public NotInheritable Class Torrenting
             Remember(Root)
             Dim Skipped = TorrentFolder.ReadSkipped(Root)
             Dim File = Recipe(RecipePath)
-            ' Every piece is already in the folder, so the shared bytes are worth
-            ' nothing; a tracker announce handed over for them only gets us added as a seed.
+            ' Every file is left out, so there is nothing to fetch or share.
             If File IsNot Nothing AndAlso File.Files.Count > 0 _
                 AndAlso Enumerable.All(
                     Enumerable.Range(0, File.Files.Count),
@@ -55,7 +54,7 @@ Partial Public NotInheritable Class Torrenting
                 Dim Current = Torrenting.EngineNow()
                 Dim Manager = Await AddClearingAsync(Current, Created.InfoHashes,
                     Function() Current.AddAsync(Created, Root, New TorrentSettingsBuilder() With {
-                        .AllowWebSeeds = True
+                        .AllowWebSeeds = True, .CreateContainingDirectory = False
                     }.ToSettings())).ConfigureAwait(False)
                 Dim [Resume] = If(Facts.Shortcut <> "",
                     TorrentFolder.MagnetOf(IO.Path.Combine(Root, Facts.Shortcut)), "")
@@ -99,7 +98,7 @@ Partial Public NotInheritable Class Torrenting
                 End SyncLock
                 Dim Hashing = Entry
                 ' PieceComplete runs on the pool, so the engine's event is not held up by it.
-                AddHandler Manager.PieceHashed, Sub(Sender, Hashed) Pool.QueueUserWorkItem(
+                AddHandler Manager.PieceHashed, Sub(Sender, Hashed) Threading.ThreadPool.QueueUserWorkItem(
                     Sub(Ignored) PieceComplete(Hashing, Hashed))
             End If
             ' Cleared on disk so a later run does not bring it back paused.
@@ -170,6 +169,13 @@ Partial Public NotInheritable Class Torrenting
         Finally
             Door.Release()
         End Try
+    End Function
+
+    ''' <summary>
+    ''' Whether file Index of the torrent asks for nothing: it is left out.
+    ''' </summary>
+    Private Shared Function Complete(Root As String, Index As Integer, Skipped As ISet(Of Integer)) As Boolean
+        Return Skipped IsNot Nothing AndAlso Skipped.Contains(Index)
     End Function
 
     ''' <summary>

@@ -17,11 +17,11 @@ Partial Public NotInheritable Class Torrenting
         = Function(Hashes) Enumerable.Empty(Of Uri)()
 
     ''' <summary>Gets the metadata of a download.</summary>
-    Public Shared Property MetadataFetcher As Func(Of String, CancellationToken, Task(Of Byte())) _
+    Public Shared MetadataFetcher As Func(Of String, CancellationToken, Task(Of Byte())) _
         = AddressOf FetchWithEngine
 
     ''' <summary>Passes on a note.</summary>
-    Public Shared Property Say As Action(Of String, Boolean) = AddressOf SaidOnStrip
+    Public Shared Say As Action(Of String, Boolean) = AddressOf SaidOnStrip
 
     ''' <summary>Where the list of folders is kept.</summary>
     Public Shared Property KnownPath As String = IO.Path.Combine(IconLibrary.Norbenia(), "Desktop Minder Downloads.dmini")
@@ -43,7 +43,7 @@ Partial Public NotInheritable Class Torrenting
     Public Shared Property TickEvery As Integer = 1000
 
     ''' <summary>What time is it, in UTC.</summary>
-    Public Shared Property AskClock As Func(Of DateTime) = Function() DateTime.UtcNow
+    Public Shared AskClock As Func(Of DateTime) = Function() DateTime.UtcNow
 
     ''' <summary>How long is too long when Stop does not work.</summary>
     Public Shared Property StopLimit As TimeSpan = TimeSpan.FromSeconds(2)
@@ -185,7 +185,8 @@ Partial Public NotInheritable Class Torrenting
     ''' </summary>
     Private Shared Function Normal(Folder As String) As String
 
-        Return IO.Path.TrimEndingDirectorySeparator(IO.Path.GetFullPath(Folder))
+        Dim Full As String = IO.Path.GetFullPath(Folder)
+        Return If(Full.Length > IO.Path.GetPathRoot(Full).Length, Full.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar), Full)
 
     End Function
 
@@ -621,6 +622,109 @@ Partial Public NotInheritable Class Torrenting
 
         End Try
 
+    End Function
+
+#End Region
+
+#Region "The beat"
+
+    ''' <summary>
+    ''' Takes the downloads of last time up again once the program has settled: the download
+    ''' settings as kept reach the engine first (and the connection is guarded), renames are
+    ''' heard, and after StartUpDelay, or ShellStartUpDelay when this is the Windows shell, the
+    ''' known folders are resumed.
+    ''' </summary>
+    Public Shared Sub ResumeAtStart()
+        Try
+            DownloadSettings.Apply()
+            HearRenames()
+            Dim Delay As Integer = If(ShellDetection.IsShellMode(), ShellStartUpDelay, StartUpDelay)
+            Task.Run(Async Function()
+                         Await Task.Delay(Math.Max(0, Delay)).ConfigureAwait(False)
+                         Await ResumeKnownAsync().ConfigureAwait(False)
+                     End Function)
+        Catch Ex As Exception
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A piece came in whole, and may finish a file, so the files are planned again at once.
+    ''' </summary>
+    Private Shared Sub PieceComplete(One As Entry, Hashed As PieceHashedEventArgs)
+        If Hashed Is Nothing OrElse Not Hashed.HashPassed Then Return
+        Interlocked.Exchange(One.AskNow, 1)
+        ScheduleAsync(One)
+    End Sub
+
+    ''' <summary>
+    ''' One beat of the engine. Each download is measured; one whose wanted files are whole is
+    ''' finished, and one that has shared enough stops sharing; a paused one that stays quiet is
+    ''' let go of, and one whose folder is gone is dropped; the others plan their files, sample
+    ''' their swarm and nudge their peers, and save their resume data now and then. The speeds
+    ''' are kept, and an engine with nothing to do for IdleSeconds is let go of.
+    ''' </summary>
+    Private Shared Sub Tick(State As Object)
+        ' A beat that finds the last one still going is skipped.
+        If Interlocked.Exchange(Ticking, 1) = 1 Then Return
+        Try
+            Dim Now_ As DateTime = AskClock()
+            Dim Going As List(Of Entry)
+            SyncLock Lock
+                Going = Entries.Values.ToList()
+            End SyncLock
+            Dim Down As Double = 0, Up As Double = 0
+            Dim Busy As Boolean = Fetching > 0
+            For Each One As Entry In Going
+                Try
+                    If Not IO.Directory.Exists(One.Folder) Then
+                        Dropped(One)
+                        Continue For
+                    End If
+                    Measure(One, Now_)
+                    Dim DownNow As Double = One.Manager.Monitor.DownloadRate, UpNow As Double = One.Manager.Monitor.UploadRate
+                    Down += DownNow
+                    Up += UpNow
+                    Speeds(One.Folder).Add(Now_, DownNow, UpNow)
+                    If Not One.Noted AndAlso WantedWhole(One) Then Finish(One)
+                    If One.Noted AndAlso Not One.Reached AndAlso Not One.Stopped AndAlso Not One.Soft AndAlso
+                            TargetReached(Limits.Mode, Limits.SeedRatio, Limits.ShareHours, One.Sent, Wanted(One), One.FinishedAt, Now_) Then
+                        EndSharing(One)
+                    ElseIf One.Soft Then
+                        If SoftQuiet(One, Now_) Then ReleasePausedAsync(One)
+                    ElseIf Not One.Stopped AndAlso Not One.Reached Then
+                        ScheduleAsync(One)
+                        SampleSwarmAsync(One)
+                        NudgeAsync(One)
+                    End If
+                    If (Now_ - One.SavedAt).TotalSeconds >= 60 Then
+                        One.SavedAt = Now_
+                        SaveResumeAsync(One)
+                    End If
+                    If Working(One) Then Busy = True
+                Catch Ex As Exception
+                End Try
+            Next
+            TotalSeries.Add(Now_, Down, Up)
+            If Busy OrElse Going.Count > 0 AndAlso Going.Any(Function(E) Not E.Soft AndAlso Not E.Reached) Then
+                IdleSince = Date.MinValue
+            ElseIf IdleSince = Date.MinValue Then
+                IdleSince = Now_
+            ElseIf (Now_ - IdleSince).TotalSeconds >= IdleSeconds Then
+                IdleSince = Date.MinValue
+                LetGo()
+            End If
+        Catch Ex As Exception
+        Finally
+            Interlocked.Exchange(Ticking, 0)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' How many bytes of the download are wanted.
+    ''' </summary>
+    Private Shared Function Wanted(One As Entry) As Long
+        Dim Skipped As HashSet(Of Integer) = One.Skipped
+        Return One.Files.Where(Function(Track, Index) Not Skipped.Contains(Index)).Sum(Function(Track) Track.Length)
     End Function
 
 #End Region

@@ -142,7 +142,8 @@ Namespace MonoTorrent.BEncoding
         Public Overrides Function GetHashCode() As Integer
             Dim Hash As Integer = 17
             For Each One As Byte In TextBytes
-                Hash = Hash * 31 + One
+                ' Shifts, which never overflow, rather than a product that would.
+                Hash = (Hash << 5) Xor (Hash >> 27) Xor One
             Next
             Return Hash
         End Function

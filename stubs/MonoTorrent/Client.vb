@@ -702,7 +702,7 @@ Namespace MonoTorrent.Client
         End Function
 
         Public Function AddAsync(Wanted As Torrent, SaveDirectory As String, Settings As TorrentSettings) As Task(Of TorrentManager)
-            Return Task.FromResult(Register(New TorrentManager(Me, Wanted.InfoHashes, Wanted, SaveDirectory, Settings, Wanted.AnnounceUrls)))
+            Return Register(New TorrentManager(Me, Wanted.InfoHashes, Wanted, SaveDirectory, Settings, Wanted.AnnounceUrls))
         End Function
 
         ''' <summary>A magnet link's torrent; its metadata is known at once when the engine kept it
@@ -723,7 +723,7 @@ Namespace MonoTorrent.Client
             Dim Trackers As New List(Of IEnumerable(Of String))()
             If Known IsNot Nothing Then Trackers.AddRange(Known.AnnounceUrls)
             If Link.AnnounceUrls.Count > 0 Then Trackers.Add(Link.AnnounceUrls)
-            Return Task.FromResult(Register(New TorrentManager(Me, Link.InfoHashes, Known, SaveDirectory, Settings, Trackers)))
+            Return Register(New TorrentManager(Me, Link.InfoHashes, Known, SaveDirectory, Settings, Trackers))
         End Function
 
         ' The cache holds either a whole torrent or its bare info dictionary.
@@ -738,15 +738,16 @@ Namespace MonoTorrent.Client
             Return Torrent.Load(Read)
         End Function
 
-        Private Function Register(Made As TorrentManager) As TorrentManager
-            If Disposed Then Throw New ObjectDisposedException("ClientEngine")
+        ' The manager, kept; a torrent already kept, or an engine disposed, gives a failed task.
+        Private Function Register(Made As TorrentManager) As Task(Of TorrentManager)
+            If Disposed Then Return Task.FromException(Of TorrentManager)(New ObjectDisposedException("ClientEngine"))
             SyncLock Held
                 If Held.Any(Function(M) M.InfoHashes.V1OrV2 = Made.InfoHashes.V1OrV2) Then
-                    Throw New InvalidOperationException("A manager for this torrent has already been registered.")
+                    Return Task.FromException(Of TorrentManager)(New InvalidOperationException("A manager for this torrent has already been registered."))
                 End If
                 Held.Add(Made)
             End SyncLock
-            Return Made
+            Return Task.FromResult(Made)
         End Function
 
         Public Async Function RemoveAsync(Manager As TorrentManager, Optional Mode As RemoveMode = RemoveMode.CacheDataOnly) As Task(Of Boolean)
