@@ -183,7 +183,7 @@ Public Structure TileProgress
     End Function
 
     Public Overrides Function GetHashCode() As Integer
-        Return (Shown, Running, Fraction).GetHashCode()
+        Return HashCode.Combine(Shown, Running, Fraction)
     End Function
 
 End Structure
