@@ -411,6 +411,16 @@ Partial Public Class Document_Folder
         Return Arrange_
     End Function
 
+    ' The Hidden entry of the View menu: hidden items shown, or not.
+    Private Sub ToggleHidden(sender As Object, e As EventArgs)
+        ShowHidden = Not ShowHidden
+    End Sub
+
+    ' The Extensions entry of the View menu: extensions shown, or not.
+    Private Sub ToggleExtensions(sender As Object, e As EventArgs)
+        ShowExtensions = Not ShowExtensions
+    End Sub
+
     Private Function FlattenItem() As ToolStripMenuItem
         Dim Flat As New ToolStripMenuItem("Flatten")
         AddHandler Flat.Click, Sub() ToggleFlatten()

@@ -560,7 +560,7 @@ Partial Public Class Document_Folder
 
     Private Function BulkMenuItem() As ToolStripMenuItem
         Dim cmd_Bulk As New ToolStripMenuItem("Bulk Rename")
-        AddHandler cmd_Bulk.Click, AddressOf cmd_Bulk_Click
+        AddHandler cmd_Bulk.Click, AddressOf BulkToggle
         BulkStated(cmd_Bulk)
         Return cmd_Bulk
     End Function
