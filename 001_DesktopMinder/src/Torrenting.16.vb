@@ -12,13 +12,13 @@ Imports SharpCompress
 Imports AngleSharp
 Imports ReusableTasks
 
-Partial Public Module Torrenting
+Partial Public NotInheritable Class Torrenting
 
     ''' <summary>
     ''' Adds a manager, clearing leftover managers of the same infohash and retrying if it's already registered.
     ''' Throws if this is already being downloaded to a folder.
     ''' </summary>
-    Private Async Function AddClearingAsync(Running As ClientEngine, Hashes As InfoHashes, Add As Func(Of Task(Of TorrentManager))) As Task(Of TorrentManager)
+    Private Shared Async Function AddClearingAsync(Running As ClientEngine, Hashes As InfoHashes, Add As Func(Of Task(Of TorrentManager))) As Task(Of TorrentManager)
 
         Dim Attempts = 0
 Start:
@@ -33,9 +33,9 @@ Start:
         'If the torrent is one of our own downloads, say where it's going.
         Dim RunningFolder As String = ""
         SyncLock Lock
-            ' Reference equality keeps every manager held by Entries out of the cleanup, even one
-            ' that compares equal to a leftover.
-            Known = New HashSet(Of TorrentManager)(Entries.Values.Select(Function(E) E.Manager), ReferenceEqualityComparer.Instance)
+            ' Managers compare by reference, which keeps every manager held by Entries out of the
+            ' cleanup, even one for the same torrent as a leftover.
+            Known = New HashSet(Of TorrentManager)(Entries.Values.Select(Function(E) E.Manager))
             Dim Found = Entries.Values.FirstOrDefault(Function(E) Object.Equals(E.Manager?.InfoHashes, Hashes))
             If Found IsNot Nothing Then RunningFolder = Found.Folder
         End SyncLock
@@ -60,7 +60,7 @@ Start:
     ''' Starts a manager for the magnet link and returns the torrent's metadata once it has arrived, reading it from disk.
     ''' Returns Nothing if the metadata couldn't be fetched.
     ''' </summary>
-    Private Async Function FetchWithEngine(Magnet As String, Token As CancellationToken) As Task(Of Byte())
+    Private Shared Async Function FetchWithEngine(Magnet As String, Token As CancellationToken) As Task(Of Byte())
         Dim SelfMagnet = MagnetLink.Parse(Magnet)
         Await Door.WaitAsync(Token).ConfigureAwait(False)
         Dim Running As ClientEngine = Nothing
@@ -88,9 +88,19 @@ Start:
     End Function
 
     ''' <summary>
+    ''' The folder a manager fetching only a magnet link's metadata is given: a place of its own in
+    ''' the engine's cache, as nothing is downloaded into it.
+    ''' </summary>
+    Private Shared Function BatchCoordinator(Hashes As InfoHashes) As String
+        Dim Settings As EngineSettings = CurrentEngine?.Settings
+        Dim Cache As String = If(Settings Is Nothing OrElse Settings.CacheDirectory = "", System.IO.Path.GetTempPath(), Settings.CacheDirectory)
+        Return System.IO.Path.Combine(Cache, "Finding", Hashes.V1OrV2.ToHex())
+    End Function
+
+    ''' <summary>
     ''' Stops and removes this manager from Running, ignoring any errors.
     ''' </summary>
-    Private Async Function LetGoOfAsync(Running As ClientEngine, Manager As TorrentManager) As Task
+    Private Shared Async Function LetGoOfAsync(Running As ClientEngine, Manager As TorrentManager) As Task
         Try
             Await Manager.StopAsync(TimeSpan.FromSeconds(2)).ConfigureAwait(False)
             Await Running.RemoveAsync(Manager).ConfigureAwait(False)
@@ -98,4 +108,4 @@ Start:
         End Try
     End Function
 
-End Module
+End Class
