@@ -175,8 +175,8 @@ Public Class BackgroundPicker
     '''   The chosen background as stored: the colour's name when a colour
     '''   is chosen, otherwise the picture.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Value As String
         Get
             ' While a colour is chosen, Value is the colour's name; the picture stays in
@@ -195,8 +195,8 @@ Public Class BackgroundPicker
     '''   Whether the background chosen is a solid colour - so a caller can
     '''   drop the abilities that go with a picture.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IsColor As Boolean
         Get
             Return rb_Color.Checked
@@ -206,8 +206,8 @@ Public Class BackgroundPicker
     ''' <summary>
     '''   The picture as last chosen, also while the choice is a colour.
     ''' </summary>
-    <ComponentModel.Browsable(False)>
-    <ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False)>
+    <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property Picture As String
         Get
             Return PictureValue

@@ -135,13 +135,13 @@ Partial Public NotInheritable Class ClaudeHalf
     Public Event WidthWanted(Wide As Integer)
 
     ''' <summary>The function that finds the window of Claude.</summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> Public Property Find As Func(Of IntPtr)
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> Public Property Find As Func(Of IntPtr)
 
     ''' <summary>The function that starts Claude when there is not one.</summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> Public Property Start As Func(Of Boolean)
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> Public Property Start As Func(Of Boolean)
 
     ''' <summary>How long to seek Claude out once it has been started, in milliseconds.</summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)> Public Property Patience As Integer
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)> Public Property Patience As Integer
 
     ''' <summary>The window of Claude that is held.</summary>
     Private Window As IntPtr
@@ -161,7 +161,7 @@ Partial Public NotInheritable Class ClaudeHalf
     Private FloatedAt As Size
     Private Away_ As Boolean
 
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Away As Boolean
         Get
             Return Away_

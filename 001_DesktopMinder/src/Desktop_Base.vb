@@ -82,13 +82,13 @@ Partial Public Class Desktop_Base : Inherits TabPage
     ''' This allows the other listings to be set up for each process. Only processes that have actually
     ''' been launched by a desktop can be closed from this list.
     ''' </summary>
-    Private ReadOnly LaunchedProcesses As List(Of Process)
+    Private ReadOnly LaunchedProcesses As New List(Of Process)
 
     ''' <summary>
     ''' Every window that actually belongs to a process that we launch should come here so we can track
     ''' their title in other places and also involve them when other windows are being pushed around.
     ''' </summary>
-    Private ReadOnly ProcessWindows As List(Of IntPtr)
+    Private ReadOnly ProcessWindows As New List(Of IntPtr)
 
     ''' <summary>
     ''' Every window that we have in any manner adopted, including by moving it into our frame window,
@@ -98,7 +98,7 @@ Partial Public Class Desktop_Base : Inherits TabPage
     ''' but the window is in ProcessWindows so that it can track its title into the tab page of this
     ''' desktop.
     ''' </summary>
-    Private ReadOnly AdoptedWindows As List(Of IntPtr)
+    Private ReadOnly AdoptedWindows As New List(Of IntPtr)
 
     ''' <summary>
     ''' Tracks the window that was in front when we were requested to bring all the windows to our
@@ -283,6 +283,31 @@ Partial Public Class Desktop_Base : Inherits TabPage
         For Each W In ProcessWindows
             ShowWindow(W, SW_HIDE)
         Next W
+    End Sub
+
+    ''' <summary>
+    ''' Show again the windows that HideAll hid, without taking the focus, above the others; then
+    ''' bring back to the front the window that was in front, when one is known.
+    ''' </summary>
+    Public Overridable Sub ShowAll()
+        PruneDeadWindows()
+        For Each W In ProcessWindows
+            ShowWindow(W, If(IsIconic(W), SW_RESTORE, SW_SHOWNOACTIVATE))
+            SetWindowPos(W, HWND_TOP, 0, 0, 0, 0, SWP_NOMOVE Or SWP_NOSIZE Or SWP_NOACTIVATE)
+        Next W
+        If FocusedWindow <> IntPtr.Zero AndAlso IsWindow(FocusedWindow) Then
+            BringWindowToTop(FocusedWindow)
+            SetForegroundWindow(FocusedWindow)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Forget the windows that have gone away since they were recorded.
+    ''' </summary>
+    Private Sub PruneDeadWindows()
+        ProcessWindows.RemoveAll(Function(W) Not IsWindow(W))
+        AdoptedWindows.RemoveAll(Function(W) Not IsWindow(W))
+        If FocusedWindow <> IntPtr.Zero AndAlso Not IsWindow(FocusedWindow) Then FocusedWindow = IntPtr.Zero
     End Sub
 
     ''' <summary>

@@ -432,8 +432,6 @@ Partial Public Class Desktop_General
     ''' The one we want to open at the start, when we hopefully start.
     ''' </summary>
     Private WantedOpen As String = ""
-    ' Once either is done, we open this document.
-    Private PendingButterfly As Document_Host = Nothing
 
     ''' <summary>
     ''' Fires upon attaining visibility, better furnishing of our launchers.

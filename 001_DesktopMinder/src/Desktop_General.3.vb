@@ -192,7 +192,7 @@ Partial Public Class Desktop_General
         End Try
 	End Sub
 	'The panes that launch folders.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property LauncherPanes As FileViewer()
         Get
             Furnish()
@@ -318,7 +318,7 @@ Partial Public Class Desktop_General
             End Try
         Next
     End Sub
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property OwnerTabs As Desktop_Tabs
         Get
             Return MyDesktops
@@ -326,7 +326,7 @@ Partial Public Class Desktop_General
     End Property
     ''' <summary> The .dmini settings file in this desktop's folder; empty when
     ''' there is no folder. Not created here. </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property SettingsFile As String
         Get
             If _DesktopFolder Is Nothing Then Return ""
@@ -384,14 +384,14 @@ Partial Public Class Desktop_General
     End Function
 
     ''' <summary> This Desktop is Social - its tab is titled <c>Social</c>. </summary>
-	<ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+	<System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IsSocial As Boolean
         Get
             Return Title.Equals("Social", StringComparison.InvariantCultureIgnoreCase)
         End Get
     End Property
     ''' <summary> This Desktop is Home - its tab is titled <c>Home</c>. </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IsHome As Boolean
         Get
             Return Title.Equals("Home", StringComparison.InvariantCultureIgnoreCase)
@@ -434,7 +434,7 @@ Partial Public Class Desktop_General
     End Function
     ''' <summary> The path this Desktop wants shown: the one asked for, else the document
     ''' its primary view shows. </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property OpenDocumentPath As String
         Get
             Try
@@ -486,7 +486,7 @@ Partial Public Class Desktop_General
             Try : BeginInvoke(New Action(Sub() PaintSweep(Wanted))) : Catch : End Try
 		End If
 	End Sub
-	<ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+	<System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property PendingButterfly As Butterflies.Note
         Get
             Return _PendingButterfly
@@ -546,7 +546,7 @@ Partial Public Class Desktop_General
 		Return Chosen
 	End Function
 	''' <summary> The launchers' tints as stored on disc: "Key=RRGGBB;Key=RRGGBB". </summary>
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property PaneColors As String
         Get
 			Furnish()
@@ -571,7 +571,7 @@ Partial Public Class Desktop_General
         End Set
     End Property
 	''' <summary> The launcher panes and the Recycle Bin. </summary>
-	<ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+	<System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property AllPanes As FileViewer()
         Get
 			Return LauncherPanes.Concat({Recycled}).ToArray()

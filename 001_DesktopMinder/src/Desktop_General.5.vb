@@ -361,7 +361,7 @@ Partial Public Class Desktop_General
 #Region " Properties "
 
     ' The width of the launcher panes.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property LauncherWidth As Integer
         Get
             Return Panes.Width
@@ -369,7 +369,7 @@ Partial Public Class Desktop_General
     End Property
 
     ' The screen rectangle of the document area
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property DocumentBand As Rectangle
         Get
             ' Rectangle.Empty stands for no band until the area has a handle.
@@ -380,7 +380,7 @@ Partial Public Class Desktop_General
 
     ' The drive launchers this desktop has open, as their saved
     ' keys, joined by "|".
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property OpenFolders As String
         Get
             Furnish()
@@ -414,7 +414,7 @@ Partial Public Class Desktop_General
     End Property
 
     ' The launchers this desktop has open, as their captions, joined by ",".
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property OpenLaunchers As String
         Get
             Furnish()

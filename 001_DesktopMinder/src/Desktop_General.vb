@@ -38,8 +38,6 @@ Partial Public Class Desktop_General
     Public MyDesktops As Desktop_Tabs
 
     Private Wallpaper As Image
-    Private Covered As Bitmap
-    Private ReadOnly MissedOnce As HashSet(Of String)
     Private KeptLayout As Action
     Private ReadOnly GoneMeanwhile As List(Of String)
     Private ReadOnly ViewList As List(Of Document_Host)

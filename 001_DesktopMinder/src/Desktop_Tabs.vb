@@ -238,7 +238,7 @@ Partial Public Class Desktop_Tabs
         Return New String(" "c, CInt(Math.Ceiling(Wanted / Pitch)))
     End Function
 
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property HasLogo() As Boolean
         Get
             Return LogoTab IsNot Nothing
@@ -780,14 +780,14 @@ Partial Public Class Desktop_Tabs
     Private NameHost As Panel = Nothing
     Private NameBox As TextBox = Nothing
     Private Naming As Desktop_General = Nothing
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property NameBeingEdited() As Desktop_General
         Get
             Return Naming
         End Get
     End Property
     ' The editor where the renaming is taking place.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property NameEditor() As TextBox
         Get
             Return NameBox

@@ -299,6 +299,40 @@ Partial Public Class Document_Host
 		Return True
 	End Function
 
+	' The header's buttons. A press held until the list unfolded does not step as well.
+	Private Async Sub cmd_Back_Click(sender As Object, e As EventArgs) Handles cmd_Back.Click
+		If Unfolded Then Exit Sub
+		Try : Await Back() : Catch : End Try
+	End Sub
+
+	Private Async Sub cmd_Ahead_Click(sender As Object, e As EventArgs) Handles cmd_Ahead.Click
+		If Unfolded Then Exit Sub
+		Try : Await GoAhead() : Catch : End Try
+	End Sub
+
+	' Up: a listed document goes up to its folder (Up steps through pages first), any other to
+	' the previous document.
+	Private Async Sub cmd_BackDocument_Click(sender As Object, e As EventArgs) Handles cmd_BackDocument.Click
+		Try
+			If IsListed Then Await Up() Else Await BackDocument()
+		Catch
+		End Try
+	End Sub
+
+	' The close x puts the document away; an unsaved butterfly is asked about first.
+	Private Async Sub cmd_Close_Click(sender As Object, e As EventArgs) Handles cmd_Close.Click
+		Try
+			If Current IsNot Nothing AndAlso Current.IsButterfly Then Await CloseButterfly() Else Await Dismiss()
+		Catch
+		End Try
+	End Sub
+
+	' A right-click on the strip shows the document's menu for that facet, or its own.
+	Private Sub Strip_FacetMenuAsked(Key As String, Where As Point) Handles Strip.FacetMenuAsked
+		Dim Menu As ContextMenuStrip = Current?.FacetMenu(Key)
+		If Menu IsNot Nothing Then Menu.Show(Strip, Where)
+	End Sub
+
 	Private Sub ForgetTrail()
 		Try
 			' A place is live while its view is in the store or parked. Headings and postures are

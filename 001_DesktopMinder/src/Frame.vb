@@ -298,8 +298,8 @@ Public Class Frame
     ' Hooks the plug-ins' slide-outs onto the side strip.
     Public Sub HostPlugIns()
         For Each Out As SideOut In PlugIns.SlideOuts()
-            ' The double negative reads as Edge = Right. Slide-outs for other edges get no panel.
-            If Not Out.Edge <> SideOut.Edges.Right Then ' Only the right edge is allowed
+            ' The frame's only strip is on the right, so a slide-out asking for another edge
+            ' (Notes the left, Wikipedia the top) is hosted there too rather than dropped.
                 ' Matched by object, so running this again does not host the same slide-out twice.
                 ' Two different slide-outs with the same caption still get two panels.
                 If Not SideOuts.Any(Function(S) ReferenceEquals(S.Value, Out)) Then
@@ -314,7 +314,6 @@ Public Class Frame
                         Dock.Controls.Add(PlugInContent)
                     End If
                 End If
-            End If
         Next
         DressSide()
     End Sub

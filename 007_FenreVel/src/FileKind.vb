@@ -21,4 +21,16 @@ Public Enum FileKind
     Torrent
     Spreadsheet
     TablePage
+    Web
+    Script
+    ' The names the program's documents claim these kinds by.
+    Text = PlainText
+    Picture = Pictures
+    Audio = Music
+    Film = Videos
+    Aspx = ServerPage
+    Download = Torrent
+    Eml = Mail
+    ' A folder is no kind of file: the registry asks the folder judges first for it.
+    None = Folder
 End Enum

@@ -9,7 +9,6 @@ Namespace My
             Me.EnableVisualStyles = True
             Me.SaveMySettingsOnExit = True
             Me.ShutdownStyle = Global.Microsoft.VisualBasic.ApplicationServices.ShutdownMode.AfterMainFormCloses
-            Me.HighDpiMode = Global.System.Windows.Forms.HighDpiMode.DpiUnaware
         End Sub
 
         <Global.System.Diagnostics.DebuggerStepThroughAttribute()>
