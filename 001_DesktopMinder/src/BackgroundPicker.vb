@@ -73,14 +73,14 @@ Public Class BackgroundPicker
                                                          ' that file when it lands.
                                                          If Load.FirstFile(
                                                                  Function(P) IO.File.Exists(P) AndAlso
-                                                                     FileKinds.KindOf(P, False) = FileKind.PictureFile) = "" Then
+                                                                     FileKinds.KindOf(P, False) = FileKind.Picture) = "" Then
                                                              Return Landing.No("The background takes a picture file")
                                                          End If
                                                          Return Landing.Yes(DragDropEffects.Copy, "")
                                                      End Function,
                                                      Sub(Load) UsePicture(Load.FirstFile(
                                                                  Function(P) IO.File.Exists(P) AndAlso
-                                                                     FileKinds.KindOf(P, False) = FileKind.PictureFile))),
+                                                                     FileKinds.KindOf(P, False) = FileKind.Picture))),
                         Nothing, Nothing, Nothing, Nothing)
 
         cmb_Picture.Name = "cmb_Picture"

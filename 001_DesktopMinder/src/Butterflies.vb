@@ -103,7 +103,7 @@ Public NotInheritable Class Butterflies
             ' A failure while writing leaves only the ".part" file. Any note already in place
             ' stays whole until the move replaces it.
             File.WriteAllBytes(PartAt, Locked)
-            File.Move(PartAt, At, True)
+            FenreVel.Net48.MoveFile(PartAt, At, True)
             Return True
         Catch E As Exception
             Logged("could not write the Butterfly: " & E.Message)

@@ -391,8 +391,8 @@ Public Class DesktopDefinition
         Try
             ' GetFullPath evens out separators and relative segments before the case-insensitive
             ' compare. Paths that cannot be parsed never match.
-            Return String.Equals(IO.Path.TrimEndingDirectorySeparator(IO.Path.GetFullPath(One)),
-                                         IO.Path.TrimEndingDirectorySeparator(IO.Path.GetFullPath(Other)),
+            Return String.Equals(IO.Path.GetFullPath(One).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar),
+                                         IO.Path.GetFullPath(Other).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar),
                                          StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
@@ -507,7 +507,7 @@ Public NotInheritable Class DesktopsKnown
             Try
                 Dim Held = Read()
                 ' Folders are stored as full paths without a trailing separator.
-                Dim AtFolder = IO.Path.TrimEndingDirectorySeparator(IO.Path.GetFullPath(Folder))
+                Dim AtFolder = IO.Path.GetFullPath(Folder).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar)
                 Dim Existing = Held.FirstOrDefault(Function(E) Same(E.Folder, AtFolder))
                 If Existing Is Nothing Then
                     Held.Add(New Entry With {.Title = Title.Trim, .Folder = AtFolder})

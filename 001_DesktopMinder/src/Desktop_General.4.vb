@@ -49,7 +49,7 @@ Partial Public Class Desktop_General
     End Sub
     Private Sub WaitToInspect(Pane As FileViewer)
         InspectPane = Pane
-        InspectPressed = Environment.TickCount64
+        InspectPressed = FenreVel.Net48.TickCount64
         ' The timer and its handler are made once and reused, so repeated presses don't stack Tick
         ' handlers.
         If InspectWait Is Nothing Then

@@ -429,7 +429,7 @@ Partial Public Class Desktop_General
 
             Furnish()
             Dim Open As New List(Of Integer)
-            For Each N In Indexes.Split(","c, StringSplitOptions.None)
+            For Each N In Indexes.Split({","c}, StringSplitOptions.None)
                 Dim Name = PaneNames.Current(N.Trim())
                 ' A pane named by index, meaningless once a pane can appear or go away.
                 If Name = "" OrElse Integer.TryParse(Name, Nothing) Then Continue For

@@ -29,7 +29,7 @@ Partial Public Class Desktop_General
     Friend WithEvents DocumentArea As Panel
     Friend WithEvents Recycled As RecycleViewer
 
-    Private ReadOnly NamedTabs As Dictionary(Of String, String)
+    Private ReadOnly NamedTabs As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     Private _DesktopFolder As System.IO.DirectoryInfo
     Dim ItemsTurn As Integer
@@ -39,18 +39,18 @@ Partial Public Class Desktop_General
 
     Private Wallpaper As Image
     Private KeptLayout As Action
-    Private ReadOnly GoneMeanwhile As List(Of String)
-    Private ReadOnly ViewList As List(Of Document_Host)
+    Private ReadOnly GoneMeanwhile As New List(Of String)
+    Private ReadOnly ViewList As New List(Of Document_Host)
     Private LastView As Document_Host
     Private Awake As Boolean
     Private Trickling As Boolean
     Private Warmed As Boolean, AfterWarm As Action
     Private Shared ReadOnly Living As New List(Of Desktop_General)
     Private _PendingButterfly As Butterflies.Note
-    Private ReadOnly FolderPanes As Dictionary(Of String, SlidePanel)
-    Private ReadOnly Looks As Dictionary(Of String, String)
-    Private ReadOnly Forgotten As HashSet(Of String)
-    Private ReadOnly FolderTints As Dictionary(Of String, Color)
+    Private ReadOnly FolderPanes As New Dictionary(Of String, SlidePanel)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly Looks As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly Forgotten As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly FolderTints As New Dictionary(Of String, Color)(StringComparer.OrdinalIgnoreCase)
     Private Shared ReadOnly Dice As New System.Random
     Public Shared ReadOnly LauncherPalette As Color() = {
         Color.FromArgb(255, 214, 214), Color.FromArgb(255, 226, 190),
@@ -68,7 +68,7 @@ Partial Public Class Desktop_General
     Private InspectPane As FileViewer
     Private InspectPressed As Long
     Private Const StaysWords As String = "Items and This PC always stay on the strip."
-    Private ReadOnly Kept, Dropped, Raised As List(Of String)
+    Private ReadOnly Kept As New List(Of String), Dropped As New List(Of String), Raised As New List(Of String)
     Private Shared ReadOnly Asleep As String() = {"MyDownloads", "PIM", "Soundfonts", "WindowsSettings"}
     Private Const Between As String = "|"
     Private Const OlderKeptName As String = "Desktop Minder Background"

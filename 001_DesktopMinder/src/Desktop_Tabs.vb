@@ -1143,7 +1143,7 @@ Partial Public Class Desktop_Tabs
         Try
             ' Both sides are made absolute first; a path that cannot be made absolute matches
             ' nothing.
-            Return String.Equals(IO.Path.TrimEndingDirectorySeparator(IO.Path.GetFullPath(One)), IO.Path.TrimEndingDirectorySeparator(IO.Path.GetFullPath(Other)), StringComparison.OrdinalIgnoreCase)
+            Return String.Equals(IO.Path.GetFullPath(One).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar), IO.Path.GetFullPath(Other).TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar), StringComparison.OrdinalIgnoreCase)
         Catch ex As Exception
             Return False
         End Try

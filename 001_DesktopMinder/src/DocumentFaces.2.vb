@@ -50,7 +50,7 @@ Partial Public NotInheritable Class DocumentFaces
         ' A message without a qualifier is looked up by its basket's qualifier. RealFace still
         ' gets the caller's.
         Dim Betweenq As String = Qualifier
-        If Kind = FenreVel.FileKind.Message AndAlso Betweenq = "" _
+        If Kind = FenreVel.FileKind.Mail AndAlso Betweenq = "" _
                 Then Betweenq = MailQualifier(FullPath)
 
         Dim Taught As Looked = Resolve(Ext, Kind, Betweenq)
@@ -487,14 +487,14 @@ Partial Public NotInheritable Class DocumentFaces
         ' Cleared first, so building again after a Reset starts from nothing.
         ClearFaces()
 
-        LearnKind(FenreVel.FileKind.Message, "", New DmFace(Named("Message"), False))
-        LearnKind(FenreVel.FileKind.Message, "Spam", New DmFace(Named("Slice"), False))
-        LearnKind(FenreVel.FileKind.Message, "Unknown", New DmFace(Named(FolderIcons.BasketIcon(FenreVel.MailBasket.Unknown)), False))
+        LearnKind(FenreVel.FileKind.Mail, "", New DmFace(Named("Message"), False))
+        LearnKind(FenreVel.FileKind.Mail, "Spam", New DmFace(Named("Slice"), False))
+        LearnKind(FenreVel.FileKind.Mail, "Unknown", New DmFace(Named(FolderIcons.BasketIcon(FenreVel.MailBasket.Unknown)), False))
         ' Both spellings are learned; MailQualifier gives "Newsletter".
-        LearnKind(FenreVel.FileKind.Message, "Newsletters", New DmFace(Named("Newsletter"), False))
-        LearnKind(FenreVel.FileKind.Message, "Newsletter", New DmFace(Named("Newsletter"), False))
+        LearnKind(FenreVel.FileKind.Mail, "Newsletters", New DmFace(Named("Newsletter"), False))
+        LearnKind(FenreVel.FileKind.Mail, "Newsletter", New DmFace(Named("Newsletter"), False))
 
-        LearnKind(FenreVel.FileKind.Video, "", New DmFace(Carried(AddressOf Artwork.ForVideo), True))
+        LearnKind(FenreVel.FileKind.Film, "", New DmFace(Carried(AddressOf Artwork.ForVideo), True))
         ' No maker but PerFile: pictures and music always show their own face.
         LearnKind(FenreVel.FileKind.Picture, "", New DmFace(Nothing, True))
         LearnKind(FenreVel.FileKind.Music, "", New DmFace(Nothing, True))
@@ -752,13 +752,8 @@ Partial Public NotInheritable Class DocumentFaces
 
         Try
             Dim Found As New Relevant()
-            ' Hidden and system files are not skipped. Win32 matching is used for "Cover.*" and
-            ' "Folder.*".
-            Dim Options As New IO.EnumerationOptions() With {
-                    .AttributesToSkip = IO.FileAttributes.None,
-                    .IgnoreInaccessible = True,
-                    .RecurseSubdirectories = False,
-                    .MatchType = IO.MatchType.Win32}
+            ' Hidden and system files are not skipped, and Win32 matching is used for "Cover.*" and
+            ' "Folder.*", as net48 lists them.
 
             ' The fixed names are looked for directly, without listing the folder.
             For Each Name As String In {"desktop.ini", "Desktop.dmini", ".Icon.ico", "Download.dm"}
@@ -767,7 +762,7 @@ Partial Public NotInheritable Class DocumentFaces
             Next
 
             For Each Prefix As String In {"Cover", "Folder"}
-                For Each Candidate As IO.FileInfo In Dir.EnumerateFiles(Prefix & ".*", Options)
+                For Each Candidate As IO.FileInfo In Dir.EnumerateFiles(Prefix & ".*")
                     ' Only known picture types named exactly as the prefix count: "Cover.jpg"
                     ' does, "Cover.old.jpg" does not.
                     If PictureTypes.Contains(Candidate.Extension, StringComparer.OrdinalIgnoreCase) AndAlso
@@ -1433,12 +1428,12 @@ Partial Public NotInheritable Class DocumentFaces
             If Rechecking.Contains(Key) Then Return
 
             Dim Last As Long = 0L
-            If Rechecked.TryGetValue(Key, Last) AndAlso System.Environment.TickCount64 - Last < RecheckAfter Then Return
+            If Rechecked.TryGetValue(Key, Last) AndAlso FenreVel.Net48.TickCount64 - Last < RecheckAfter Then Return
 
             ' Cleared wholesale at 8192 to bound its size.
             If Rechecked.Count >= 8192 Then Rechecked.Clear()
             Rechecking.Add(Key)
-            Rechecked(Key) = System.Environment.TickCount64
+            Rechecked(Key) = FenreVel.Net48.TickCount64
         End SyncLock
 
         ' A job queued before a Reset does nothing.
@@ -1796,7 +1791,7 @@ Partial Public NotInheritable Class DocumentFaces
                 End Using
             End Using
 
-            IO.File.Move(Writing, IndexFile, True)
+            FenreVel.Net48.MoveFile(Writing, IndexFile, True)
         Catch
             SyncLock CoverGate
                 CoversDirty = True

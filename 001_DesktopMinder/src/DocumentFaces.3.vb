@@ -436,7 +436,7 @@ Partial Public NotInheritable Class DocumentFaces
                     Own.Save(Buffer, System.Drawing.Imaging.ImageFormat.Png)
 
                     Dim Bytes As Byte() = Buffer.ToArray()
-                    Return New ShellPic(Convert.ToHexString(System.Security.Cryptography.SHA1.HashData(Bytes)), Bytes)
+                    Return New ShellPic(FenreVel.Net48.ToHexString(System.Security.Cryptography.SHA1.Create().ComputeHash(Bytes)), Bytes)
                 End Using
             End Using
         Catch
@@ -549,7 +549,7 @@ Partial Public NotInheritable Class DocumentFaces
                             If Bytes.Length <> Length Then Throw New IO.InvalidDataException("short picture")
 
                             ' The hash is computed again from the bytes, not read.
-                            Pics.Add(New ShellPic(Convert.ToHexString(System.Security.Cryptography.SHA1.HashData(Bytes)), Bytes))
+                            Pics.Add(New ShellPic(FenreVel.Net48.ToHexString(System.Security.Cryptography.SHA1.Create().ComputeHash(Bytes)), Bytes))
                         Next
 
                         Dim EntryCount As Integer = Reader.ReadInt32()
@@ -659,7 +659,7 @@ Partial Public NotInheritable Class DocumentFaces
             End Using
 
             ' Moved over the table, so an interrupted write leaves the old file whole.
-            IO.File.Move(Writing, TableFile, True)
+            FenreVel.Net48.MoveFile(Writing, TableFile, True)
         Catch
             SyncLock ShellGate
                 ShellDirty = True

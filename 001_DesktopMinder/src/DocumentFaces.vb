@@ -635,7 +635,7 @@ Partial Public NotInheritable Class DocumentFaces
 
             Dim Kind As FenreVel.FileKind = FenreVel.FileKinds.KindOf(FullPath, False)
             ' A message without a qualifier needs its basket, which only reading finds.
-            If Kind = FenreVel.FileKind.Message AndAlso String.IsNullOrEmpty(Qualifier) Then Return True
+            If Kind = FenreVel.FileKind.Mail AndAlso String.IsNullOrEmpty(Qualifier) Then Return True
             If Resolve(Ext, Kind, If(Qualifier, "")).PerFile Then Return True
 
             Return Side > 32 AndAlso ShellThumbs(Ext)

@@ -377,7 +377,7 @@ Public Class Document_DesktopSettings
         If Subject Is Nothing Then Exit Sub
 
         ' Start the picker at the desktop's current folder when it exists.
-        Using Picker As New FolderBrowserDialog With {.Description = "Where the desktop's folder is", .UseDescriptionForTitle = True, .ShowNewFolderButton = True}
+        Using Picker As New FolderBrowserDialog With {.Description = "Where the desktop's folder is", .ShowNewFolderButton = True}
             ' A stored path that cannot be used only leaves the picker at its default start.
             Try
                 If Directory.Exists(Subject.DesktopFolderPath) Then Picker.SelectedPath = Subject.DesktopFolderPath

@@ -226,7 +226,7 @@ Public Class Frame
             GetWindowThreadProcessId(Host, Process)
             ' Any window of this process counts as ours, including dialogs and tool windows, not
             ' only the frame.
-            Dim Ours = Host = Handle OrElse Process = CUInt(Environment.ProcessId)
+            Dim Ours = Host = Handle OrElse Process = CUInt(Diagnostics.Process.GetCurrentProcess().Id)
             If Not Ours Then
                 ' Or one of the apps the desktop in front carries.
                 Dim Source = Desktops.Active
@@ -834,8 +834,8 @@ Public Class Frame
         Pointing()
         ' Update paints synchronously, which is expensive, so it happens at most once every 100
         ' ms. Notices 30 ms apart, for example, are drawn only every fourth time.
-        If TransferBar.Visible AndAlso Environment.TickCount64 - LastStripDrawn >= 100 Then
-            LastStripDrawn = Environment.TickCount64
+        If TransferBar.Visible AndAlso FenreVel.Net48.TickCount64 - LastStripDrawn >= 100 Then
+            LastStripDrawn = FenreVel.Net48.TickCount64
             TransferBar.Update()
         End If
     End Sub

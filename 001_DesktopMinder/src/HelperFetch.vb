@@ -269,10 +269,10 @@ Public NotInheritable Class HelperFetch
                 ' A missing local hash list returns no hash, and the caller then refuses the
                 ' download.
                 If Not File.Exists(Pool) Then Return ""
-                Checksums = Await File.ReadAllTextAsync(Pool, Cancel).ConfigureAwait(False)
+                Checksums = Await Task.Run(Function() File.ReadAllText(Pool), Cancel).ConfigureAwait(False)
             Else
                 ' if the input is not local, read the hash list off the site
-                Checksums = Await Web.GetStringAsync(HelperFetch.Source & HashList, Cancel).ConfigureAwait(False)
+                Checksums = Await Web.GetStringAsync(HelperFetch.Source & HashList).ConfigureAwait(False)
             End If
             ' Each line is taken as the hash in its first field and the file name in its last
             ' field. The first line naming Zip wins, and its hash is lowercased.
@@ -320,7 +320,7 @@ Public NotInheritable Class HelperFetch
                 Dim Received As Long = 0L
                 Dim ShownMb As Long = -1L
                 ' We got the ball and we are running with it now
-                Using FromSite As Stream = Await Response.Content.ReadAsStreamAsync(Cancel).ConfigureAwait(False)
+                Using FromSite As Stream = Await Response.Content.ReadAsStreamAsync().ConfigureAwait(False)
                     Using ToFile As New FileStream(Target, FileMode.Create, FileAccess.Write, FileShare.None, 81920, True)
                         Dim Octets(81919) As Byte
                         Do
@@ -356,10 +356,10 @@ Public NotInheritable Class HelperFetch
     Public Shared Async Function Sha256Async(ByVal FullPath As String, ByVal Cancel As Threading.CancellationToken) As Task(Of String)
         'reads from a disk stream and iterates through the raw bytes, never needing a string representation
         Using FS As New FileStream(FullPath, FileMode.Open, FileAccess.Read, FileShare.Read, 81920, True), SHA As SHA256 = SHA256.Create()
-            Dim Octets As Byte() = Await SHA.ComputeHashAsync(FS, Cancel).ConfigureAwait(False)
+            Dim Octets As Byte() = Await Task.Run(Function() SHA.ComputeHash(FS), Cancel).ConfigureAwait(False)
             ' ToHexString gives uppercase, so the digest is lowercased to match the form HashOf
             ' returns.
-            Return Convert.ToHexString(Octets).ToLowerInvariant()
+            Return FenreVel.Net48.ToHexString(Octets).ToLowerInvariant()
         End Using
     End Function
 

@@ -525,7 +525,7 @@ Public NotInheritable Class Helpers
             Dim First As String = (Text.Encoding.UTF8.GetString(If(Outcome.Output, Array.Empty(Of Byte)())) & vbLf & Outcome.Messages).
                 Split(New String() {vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
             If First Is Nothing Then Return ""
-            Dim Words As String() = First.Trim().Split(" "c, StringSplitOptions.None)
+            Dim Words As String() = First.Trim().Split({" "c}, StringSplitOptions.None)
             ' The comparison is case-sensitive and expects "ffmpeg version 7.1 ...", which
             ' gives "Version 7.1". Any other first line gives an empty name.
             If Words.Length >= 3 AndAlso Words(0) = "ffmpeg" AndAlso Words(1) = "version" Then Return "Version " & Words(2)

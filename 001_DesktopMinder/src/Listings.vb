@@ -19,7 +19,7 @@ Public NotInheritable Class Listings
 		Dim Key As String = FolderPath.Trim.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar).ToLowerInvariant
 		Dim Hash As String
 		Using Sha As SHA1 = SHA1.Create()
-			Hash = Convert.ToHexString(Sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key)))
+			Hash = FenreVel.Net48.ToHexString(Sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(Key)))
 		End Using
 		' The SHA-1 hex name is always 40 characters, however long the folder path.
 		Return IO.Path.Combine(Folder(), Hash & ".txt")
@@ -43,7 +43,7 @@ Public NotInheritable Class Listings
 				' leaves the earlier listing whole.
 				Dim Temp As String = Path & ".writing"
 				IO.File.WriteAllLines(Temp, Lines, System.Text.Encoding.UTF8)
-				IO.File.Move(Temp, Path, True)
+				FenreVel.Net48.MoveFile(Temp, Path, True)
 			End SyncLock
 		Catch ex As Exception
 			' Best effort only. A listing forgone is just a drive read.

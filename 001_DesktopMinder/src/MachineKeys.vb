@@ -73,7 +73,7 @@ Friend NotInheritable Class MachineKeys
             If Signature Is Nothing OrElse Signature.Length = 0 Then Return Nothing
             ' Hashing makes the key 32 bytes whatever the signature's length, the same size as the
             ' windows key.
-            Return SHA256.HashData(Signature)
+            Return FenreVel.Net48.Sha256Data(Signature)
         Catch ex As Exception
             Return Nothing
         End Try

@@ -450,7 +450,7 @@ Public NotInheritable Class Planner
     ''' <summary>  The SHA-256 of the text's UTF-8 bytes, in lower-case hexadecimal.  </summary>
     Friend Shared Function Hashed(ByVal Text As String) As String
         ' ToHexString writes upper case, so it is lowered here.
-        Return Convert.ToHexString(Security.Cryptography.SHA256.HashData(System.Text.Encoding.UTF8.GetBytes(Text))).ToLowerInvariant()
+        Return FenreVel.Net48.ToHexString(FenreVel.Net48.Sha256Data(System.Text.Encoding.UTF8.GetBytes(Text))).ToLowerInvariant()
     End Function
 
     Friend Shared Function Max(ByVal A As Instant, ByVal B As Instant) As Instant

@@ -549,7 +549,7 @@ Public NotInheritable Class Preferences
         Try
             ' Names are separated by "|"; empty entries from doubled or trailing separators are
             ' dropped.
-            Return Book.ValueOr(PlugInsSection, "Enabled", "").Split("|"c, StringSplitOptions.RemoveEmptyEntries).ToList
+            Return Book.ValueOr(PlugInsSection, "Enabled", "").Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).ToList
         Catch ex As Exception
             Return New List(Of String)
         End Try
@@ -559,7 +559,7 @@ Public NotInheritable Class Preferences
     ''' <summary>Parse the PlugIns to not load from the appropriate ini setting. These are teh PlugIns that were turned off, by default or by the user.</summary>
     Private Shared Function PlugInsOff() As List(Of String)
         Try
-            Return Book.ValueOr(PlugInsSection, "Disabled", "").Split("|"c, StringSplitOptions.RemoveEmptyEntries).ToList
+            Return Book.ValueOr(PlugInsSection, "Disabled", "").Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).ToList
         Catch ex As Exception
             Return New List(Of String)
         End Try

@@ -256,7 +256,7 @@ Partial Public NotInheritable Class ProgramSound
         If Not Supported Then Return Result
 
         Dim Listed As New Generic.HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
-        Dim Self As Integer = Environment.ProcessId
+        Dim Self As Integer = Process.GetCurrentProcess().Id
 
         Try
             ' The process list is taken once before the sessions are walked. A session whose

@@ -56,7 +56,7 @@ Public NotInheritable Class Reach
     Private NotInheritable Class Question
         Public Host As String
         Public Generation As Integer
-        Public Started As Long = Environment.TickCount64
+        Public Started As Long = FenreVel.Net48.TickCount64
         Public Result As Found = Found.Unreachable
         Public Finished As Boolean = False
         Public Abandoned As Boolean = False
@@ -90,10 +90,10 @@ Public NotInheritable Class Reach
             Dim Lost As Long
             SyncLock Gate
                 If Silent.TryGetValue(Host, Lost) Then
-                    If Environment.TickCount64 - Lost < Forgiving Then Return Found.Unreachable
+                    If FenreVel.Net48.TickCount64 - Lost < Forgiving Then Return Found.Unreachable
                     ' Left alone long enough: it is asked again in the
                     ' background, unless a question is still hung there
-                    Silent(Host) = Environment.TickCount64
+                    Silent(Host) = FenreVel.Net48.TickCount64
                     ' The time was renewed just above, so a written-off computer is retried at
                     ' most once per Forgiving. No retry starts while an older question there is
                     ' still hung, so stuck threads do not pile up.
@@ -118,7 +118,7 @@ Public NotInheritable Class Reach
                 ' Waits only for what is left of the first asker's patience. With Patience 1500
                 ' and a question started 400 ms ago, that is 1100 ms; after 2000 ms it is zero.
                 ' Math.Min keeps CInt from overflowing on a very old question.
-                Dim SnatchIn = Math.Max(0, Patience - CInt(Math.Min(Integer.MaxValue, Environment.TickCount64 - Awaiting.Started)))
+                Dim SnatchIn = Math.Max(0, Patience - CInt(Math.Min(Integer.MaxValue, FenreVel.Net48.TickCount64 - Awaiting.Started)))
                 If Awaiting.Done.Wait(SnatchIn) = False Then Return Found.Unreachable
                 If Awaiting.Result = Found.Unreachable Then Return Found.Unreachable
                 ' The computer answers, so this location is asked about
@@ -150,7 +150,7 @@ Public NotInheritable Class Reach
                 ' off; the question counts as hung until it answers
                 If Asking.Generation = Generation Then
                     Asking.Abandoned = True
-                    Silent(Host) = Environment.TickCount64
+                    Silent(Host) = FenreVel.Net48.TickCount64
                     Hung(Host) = If(Hung.ContainsKey(Host), Hung(Host), 0) + 1
                     If Pending.ContainsKey(Host) AndAlso Object.ReferenceEquals(Pending(Host), Asking) Then Pending.Remove(Host)
                 End If
@@ -189,7 +189,7 @@ Public NotInheritable Class Reach
     Public Shared Function WrittenOff(ByVal Host As String) As Boolean
         SyncLock Gate
             Dim Lost As Long
-            Return Silent.TryGetValue(Host, Lost) AndAlso Environment.TickCount64 - Lost < Forgiving
+            Return Silent.TryGetValue(Host, Lost) AndAlso FenreVel.Net48.TickCount64 - Lost < Forgiving
         End SyncLock
     End Function
 
@@ -241,7 +241,7 @@ Public NotInheritable Class Reach
                             ElseIf Verdict = Found.Unreachable Then
                                 ' An answer in time that was still a network error writes the
                                 ' computer off at once.
-                                Silent(Asking.Host) = Environment.TickCount64
+                                Silent(Asking.Host) = FenreVel.Net48.TickCount64
                             End If
 
                         End If

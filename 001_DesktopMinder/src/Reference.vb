@@ -118,7 +118,7 @@ Public NotInheritable Class Reference
             Dim By as String    = Path.GetDirectoryName( Path.GetFullPath( LinkPath ) )
             Dim Ini as New IniFile( LinkPath )
 
-            Ini.Value( Section, "Target" ) = Path.GetRelativePath( By, Real )
+            Ini.Value( Section, "Target" ) = FenreVel.Net48.GetRelativePath( By, Real )
             Ini.Value( Section, "Full" )   = Real
 
             Dim Here as String = InsideOneDrive( Real )
@@ -365,18 +365,13 @@ Public NotInheritable Class Reference
 
     Private Shared Function LookedFor( Name as String, Size as Long, Cancel as CancellationToken ) As String
         Dim Watch as Stopwatch = Stopwatch.StartNew( )
-        Dim Options as New EnumerationOptions With {
-            .RecurseSubdirectories = True,
-            .IgnoreInaccessible    = True,
-            .MatchType             = MatchType.Simple,
-            .AttributesToSkip      = FileAttributes.System }
 
         For Each Root As String in OneDriveRoots( )
             Try
                 If Not Directory.Exists( Root ) Then
                     Continue For
                 End If
-                For Each Found As String in Directory.EnumerateFiles( Root, Name, Options )
+                For Each Found As String in Directory.EnumerateFiles( Root, Name, SearchOption.AllDirectories )
                     ' Budget and cancellation are checked only as each name match arrives. On
                     ' either, the whole search gives "" without trying further roots.
                     If Cancel.IsCancellationRequested OrElse Watch.Elapsed > SearchBudget Then

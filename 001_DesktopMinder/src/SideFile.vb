@@ -35,7 +35,7 @@ Friend NotInheritable Class SideFile
         End Try
         Try
             'No original to replace, or the replace failed — move the updated file into place.
-            File.Move(Side, FullPath, overwrite:=True)
+            FenreVel.Net48.MoveFile(Side, FullPath, True)
             Return ""
         Catch Oops As Exception
             'A remaining original is left alone and the updated file removed; with no original, the updated file is kept.

@@ -72,7 +72,7 @@ Public NotInheritable Class Sidebar_Settings
         ' because both sections end up empty.
         Dim [Each] = If(List, "").Split({"||"}, StringSplitOptions.None)
         For It = 0 To [Each].Length - 1
-            [Each](It) = String.Join("|", [Each](It).Split("|"c, StringSplitOptions.RemoveEmptyEntries).Where(Function(C) Not String.Equals(C, "Viewer", StringComparison.OrdinalIgnoreCase)))
+            [Each](It) = String.Join("|", [Each](It).Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).Where(Function(C) Not String.Equals(C, "Viewer", StringComparison.OrdinalIgnoreCase)))
         Next
         Return If([Each].All(Function(Part) Part = ""), "", String.Join("||", [Each]))
     End Function
@@ -110,7 +110,7 @@ Public NotInheritable Class Sidebar_Settings
             Dim OnStrip = Strip.Panels.Where(Function(P) Not P.OnStrip).Select(Function(P) P.Caption).ToList()
             ' Stored hidden captions that match no panel on this strip are kept, so panels this
             ' strip lacks stay hidden.
-            Dim HaveOn = Away.Split("|"c, StringSplitOptions.RemoveEmptyEntries).Where(Function(C) Not Above.Contains(C, StringComparer.OrdinalIgnoreCase))
+            Dim HaveOn = Away.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).Where(Function(C) Not Above.Contains(C, StringComparer.OrdinalIgnoreCase))
             ' Merged case-insensitively, so a caption already listed is not added twice.
             Dim LeftOut = String.Join("|", HaveOn.Concat(OnStrip).Distinct(StringComparer.OrdinalIgnoreCase))
             ' Unchanged state returns here, before any registry write.
@@ -134,7 +134,7 @@ Public NotInheritable Class Sidebar_Settings
         Try
             ' A Wide of 0 means no width was ever stored, so the strip keeps its own.
             If Wide > 0 Then Strip.PanelExtent = Wide
-            Dim Gone = Away.Split("|"c, StringSplitOptions.RemoveEmptyEntries)
+            Dim Gone = Away.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
             'Set which panels are on the strip and their order before any is opened.
             For Each P In Strip.Panels
                 P.OnStrip = Not Gone.Contains(P.Caption, StringComparer.OrdinalIgnoreCase)
@@ -143,11 +143,11 @@ Public NotInheritable Class Sidebar_Settings
                 ' A stored order with no "||" yields one section; the end section then becomes
                 ' empty.
                 Dim Lines = Ordered.Split("||", StringSplitOptions.None)
-                Strip.Arrange(Lines(0).Split("|"c, StringSplitOptions.RemoveEmptyEntries), If(Lines.Length > 1, Lines(1).Split("|"c, StringSplitOptions.RemoveEmptyEntries), Array.Empty(Of String)))
+                Strip.Arrange(Lines(0).Split({"|"c}, StringSplitOptions.RemoveEmptyEntries), If(Lines.Length > 1, Lines(1).Split({"|"c}, StringSplitOptions.RemoveEmptyEntries), Array.Empty(Of String)))
             End If
             'Each remembered open is matched to its panel by caption, so it is found wherever the Arrange above put it.
             Dim Open As New List(Of Integer)
-            For Each Name In Opened.Split("|"c, StringSplitOptions.RemoveEmptyEntries)
+            For Each Name In Opened.Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
                 For Found = 0 To Strip.Panels.Count - 1
                     ' Only the first panel whose caption matches, ignoring case, is opened for
                     ' each remembered name.

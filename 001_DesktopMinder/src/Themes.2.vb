@@ -78,7 +78,7 @@ Friend NotInheritable Class Themes
         Says.Append(" lightness=").Append(Scheme.Lightness.ToString("0.####", Dot))
         'A stand-in list keeps its pins, so writing and reading it back give the same words
         If Scheme.Kind = SchemeKind.StandIn Then
-            For Each Spot In System.Enum.GetValues(Of SchemeSlot)()
+            For Each Spot As SchemeSlot In System.Enum.GetValues(GetType(SchemeSlot))
                 Dim Pinned = Scheme.BaseOf(Spot)
                 ' Slot names are written in lower case because SchemeIn looks them up that
                 ' way.
@@ -112,7 +112,7 @@ Friend NotInheritable Class Themes
             If Not Tagged.ContainsKey("lightness") OrElse Not Double.TryParse(Tagged("lightness"), Globalization.NumberStyles.Float, Dot, Lightness) Then Return Nothing
             Dim Made As New ColorScheme(Kind, Hue, Angle) With {.Saturation = Saturation, .Lightness = Lightness}
             If Kind = SchemeKind.StandIn Then
-                For Each Spot In System.Enum.GetValues(Of SchemeSlot)()
+                For Each Spot As SchemeSlot In System.Enum.GetValues(GetType(SchemeSlot))
                     Dim Pinned As String = Nothing, Pure As Color
                     ' Pins with an unknown slot or an unreadable color are skipped without
                     ' rejecting the scheme.
@@ -341,7 +341,7 @@ Friend NotInheritable Class Themes
         ' The first 4 bytes of the SHA-1 hash give 8 hex digits, the width the marker
         ' requires. The css is normalized first, so CRLF or LF endings and outer whitespace do
         ' not change it.
-        Return Convert.ToHexString(Security.Cryptography.SHA1.HashData(Encoding.UTF8.GetBytes(Normal(Css))), 0, 4).ToLowerInvariant()
+        Return FenreVel.Net48.ToHexString(Security.Cryptography.SHA1.Create().ComputeHash(Encoding.UTF8.GetBytes(Normal(Css)))).Substring(0, 8).ToLowerInvariant()
     End Function
     Private Shared Function Normal(Css As String) As String
         Return If(Css, "").Replace(vbCrLf, vbLf).Trim()

@@ -273,8 +273,8 @@ Public NotInheritable Class Updating
             If Not IO.File.Exists(Path) Then Return "The Updater is not beside Desktop Minder."
             Info = New ProcessStartInfo(Path) With
                 {.UseShellExecute = False, .CreateNoWindow = True, .WorkingDirectory = AppContext.BaseDirectory}
-            Info.ArgumentList.Add("/apply")
-            If Restart Then Info.ArgumentList.Add("/restart")
+            Info.Arguments = "/apply"
+            If Restart Then Info.Arguments &= " /restart"
             Process.Start(Info)
             Problem = ""
         Catch Oops As Exception

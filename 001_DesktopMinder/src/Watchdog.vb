@@ -32,14 +32,14 @@ Public NotInheritable Class Watchdog
 
     ' Seeding the stamp before the guard starts keeps its first gap small; left at 0, the gap
     ' would be the whole uptime and raise a false stall at once.
-    Beat = Environment.TickCount64
+    Beat = FenreVel.Net48.TickCount64
     FenreVel.Ledger.Since()
 
     ' A Windows Forms timer ticks only while the message loop of the thread that made it is
     ' pumping, which makes its stamp the heartbeat. It must therefore be created on the drawing
     ' thread.
     Pulse = New System.Windows.Forms.Timer With {.Interval = 250}
-    AddHandler Pulse.Tick, Sub() Beat = Environment.TickCount64
+    AddHandler Pulse.Tick, Sub() Beat = FenreVel.Net48.TickCount64
     Pulse.Start()
 
     Guard = New System.Threading.Thread(AddressOf Watch)
@@ -58,7 +58,7 @@ Public NotInheritable Class Watchdog
 
     Do
       Threading.Thread.Sleep(250)
-      Dim gap As Int64 = Environment.TickCount64 - System.Threading.Interlocked.Read(Beat)
+      Dim gap As Int64 = FenreVel.Net48.TickCount64 - System.Threading.Interlocked.Read(Beat)
 
       ' The stamp moves every 250 ms, so a healthy gap stays near 500 ms at most. Silence is noted
       ' after 2 s, stacks are taken after 4 s, and recovery is declared once the gap falls under
@@ -67,7 +67,7 @@ Public NotInheritable Class Watchdog
         ' First notice: remember when the silence began.
         silent = True
         ' This is the moment of the last stamp, not the moment of noticing.
-        since = Environment.TickCount64 - gap
+        since = FenreVel.Net48.TickCount64 - gap
         Sampled = False
 
       ElseIf silent AndAlso Not Sampled AndAlso gap > 4000 Then
@@ -79,7 +79,7 @@ Public NotInheritable Class Watchdog
 
       ElseIf silent AndAlso gap < 500 Then
         silent = False
-        Dim froze As Int64 = Environment.TickCount64 - since
+        Dim froze As Int64 = FenreVel.Net48.TickCount64 - since
         Write("drawing thread silent " & (froze / 1000).ToString("0.0") & " s: " & FenreVel.Ledger.Since())
 
       End If
@@ -99,7 +99,7 @@ Public NotInheritable Class Watchdog
 
       If Not IO.File.Exists(tool) Then Return "  (dotnet-stack is not installed)"
 
-      Dim info As New System.Diagnostics.ProcessStartInfo(tool, "report -p " & CStr(Environment.ProcessId)) With {
+      Dim info As New System.Diagnostics.ProcessStartInfo(tool, "report -p " & CStr(Process.GetCurrentProcess().Id)) With {
         .UseShellExecute = False,
         .RedirectStandardOutput = True,
         .RedirectStandardError = True,

@@ -98,7 +98,7 @@ Partial Public NotInheritable Class WindowWatch
         Dim Pid As UInteger = 0
         GetWindowThreadProcessId(hWnd, Pid)
         ' A Pid of 0 means the handle no longer names a live window.
-        Return Pid <> 0 AndAlso CInt(Pid) = Environment.ProcessId
+        Return Pid <> 0 AndAlso CInt(Pid) = Process.GetCurrentProcess().Id
     End Function
 
     ''' <summary>
@@ -110,7 +110,7 @@ Partial Public NotInheritable Class WindowWatch
             GetWindowThreadProcessId(hWnd, Pid)
             ' This process is reported as no owner at all, so callers never act on their own
             ' windows. The caller owns the returned Process and should dispose it.
-            If Pid = 0 OrElse CInt(Pid) = Environment.ProcessId Then Return Nothing
+            If Pid = 0 OrElse CInt(Pid) = Process.GetCurrentProcess().Id Then Return Nothing
             Return Process.GetProcessById(CInt(Pid))
         Catch ex As Exception
             Return Nothing
@@ -310,7 +310,7 @@ Partial Public NotInheritable Class WindowWatch
                 If Raised <> IntPtr.Zero AndAlso Counts(Raised) Then
                     Dim Pid As UInteger = 0
                     GetWindowThreadProcessId(Raised, Pid)
-                    If Pid <> 0 AndAlso CInt(Pid) <> Environment.ProcessId Then Return Raised
+                    If Pid <> 0 AndAlso CInt(Pid) <> Process.GetCurrentProcess().Id Then Return Raised
                 End If
             Catch ex As Exception
             End Try
