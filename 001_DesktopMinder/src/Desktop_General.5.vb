@@ -361,7 +361,7 @@ Partial Public Class Desktop_General
 #Region " Properties "
 
     ' The width of the launcher panes.
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property LauncherWidth As Integer
         Get
             Return Panes.Width
@@ -369,7 +369,7 @@ Partial Public Class Desktop_General
     End Property
 
     ' The screen rectangle of the document area
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property DocumentBand As Rectangle
         Get
             ' Rectangle.Empty stands for no band until the area has a handle.
@@ -380,7 +380,7 @@ Partial Public Class Desktop_General
 
     ' The drive launchers this desktop has open, as their saved
     ' keys, joined by "|".
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property OpenFolders As String
         Get
             Furnish()
@@ -414,7 +414,7 @@ Partial Public Class Desktop_General
     End Property
 
     ' The launchers this desktop has open, as their captions, joined by ",".
-    <ComponentModel.Browsable(False), ComponentModel.DesignerSerializationVisibility(ComponentModel.DesignerSerializationVisibility.Hidden)>
+    <System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property OpenLaunchers As String
         Get
             Furnish()
@@ -429,7 +429,7 @@ Partial Public Class Desktop_General
 
             Furnish()
             Dim Open As New List(Of Integer)
-            For Each N In Indexes.Split(","c, StringSplitOptions.None)
+            For Each N In Indexes.Split({","c}, StringSplitOptions.None)
                 Dim Name = PaneNames.Current(N.Trim())
                 ' A pane named by index, meaningless once a pane can appear or go away.
                 If Name = "" OrElse Integer.TryParse(Name, Nothing) Then Continue For

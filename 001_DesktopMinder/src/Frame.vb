@@ -226,7 +226,7 @@ Public Class Frame
             GetWindowThreadProcessId(Host, Process)
             ' Any window of this process counts as ours, including dialogs and tool windows, not
             ' only the frame.
-            Dim Ours = Host = Handle OrElse Process = CUInt(Environment.ProcessId)
+            Dim Ours = Host = Handle OrElse Process = CUInt(Diagnostics.Process.GetCurrentProcess().Id)
             If Not Ours Then
                 ' Or one of the apps the desktop in front carries.
                 Dim Source = Desktops.Active
@@ -298,8 +298,8 @@ Public Class Frame
     ' Hooks the plug-ins' slide-outs onto the side strip.
     Public Sub HostPlugIns()
         For Each Out As SideOut In PlugIns.SlideOuts()
-            ' The double negative reads as Edge = Right. Slide-outs for other edges get no panel.
-            If Not Out.Edge <> SideOut.Edges.Right Then ' Only the right edge is allowed
+            ' The frame's only strip is on the right, so a slide-out asking for another edge
+            ' (Notes the left, Wikipedia the top) is hosted there too rather than dropped.
                 ' Matched by object, so running this again does not host the same slide-out twice.
                 ' Two different slide-outs with the same caption still get two panels.
                 If Not SideOuts.Any(Function(S) ReferenceEquals(S.Value, Out)) Then
@@ -314,7 +314,6 @@ Public Class Frame
                         Dock.Controls.Add(PlugInContent)
                     End If
                 End If
-            End If
         Next
         DressSide()
     End Sub
@@ -835,8 +834,8 @@ Public Class Frame
         Pointing()
         ' Update paints synchronously, which is expensive, so it happens at most once every 100
         ' ms. Notices 30 ms apart, for example, are drawn only every fourth time.
-        If TransferBar.Visible AndAlso Environment.TickCount64 - LastStripDrawn >= 100 Then
-            LastStripDrawn = Environment.TickCount64
+        If TransferBar.Visible AndAlso FenreVel.Net48.TickCount64 - LastStripDrawn >= 100 Then
+            LastStripDrawn = FenreVel.Net48.TickCount64
             TransferBar.Update()
         End If
     End Sub
