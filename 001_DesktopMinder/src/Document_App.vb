@@ -502,6 +502,87 @@ Partial Public Class Document_App
         End Try
     End Function
 
+    ' --- KEEPING UP WITH THE WINDOW ----------------------------------
+
+    ''' <summary>
+    ''' Keeps the held window over the Face, hides a window docked over it while the Face is out
+    ''' of sight, and follows the program to its next window, letting go once it is gone.
+    ''' </summary>
+    Private Sub Following_Tick(sender As Object, e As EventArgs) Handles Following.Tick
+        If Handle_ = IntPtr.Zero Then
+            Following.Stop()
+            Return
+        End If
+        Try
+            If Not IsWindow(Handle_) Then
+                ' A program may swap windows, as from a splash to its main window.
+                Dim Next_ As IntPtr = If(ProcessGone(), IntPtr.Zero, NextWindow())
+                Dim Lost As IntPtr = Handle_
+                If Next_ <> IntPtr.Zero Then
+                    ViewDock.Undock(Lost)
+                    Handle_ = IntPtr.Zero
+                    LostAt = Nothing
+                    Take(Next_)
+                    Return
+                End If
+                ' Two seconds' grace before a living program's window counts as gone.
+                If LostAt = Nothing Then LostAt = Date.Now
+                If Not ProcessGone() AndAlso Date.Now - LostAt < TimeSpan.FromSeconds(2) Then Return
+                ViewDock.Undock(Lost)
+                Handle_ = IntPtr.Zero
+                If Not Told AndAlso Says IsNot Nothing Then Says.Text = Title_ & " has closed."
+                Told = True
+                Gone()
+                Return
+            End If
+            LostAt = Nothing
+            ' A window docked over the Face (not inside it) is hidden while the Face is not shown.
+            Dim Top As Form = TryCast(Face.TopLevelControl, Form)
+            Dim InFront As Boolean = Shown() AndAlso Top IsNot Nothing AndAlso Top.WindowState <> FormWindowState.Minimized
+            If Not ViewDock.IsParented(Handle_) AndAlso InFront <> FrameWasInFront Then
+                ShowWindow(Handle_, If(InFront, SW_SHOWNOACTIVATE, SW_HIDE))
+            End If
+            FrameWasInFront = InFront
+            If InFront Then Settle()
+        Catch Ex As Exception
+            ' A window that cannot be reached this tick may be on the next.
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The bar's tick asks the Set Up Email program shown here to save the account, through the
+    ''' event it waits on: the stem and its window's handle.
+    ''' </summary>
+    Private Sub Making_Click(sender As Object, e As EventArgs) Handles Making.Click
+        If Handle_ = IntPtr.Zero Then Return
+        Try
+            Using Asked = Threading.EventWaitHandle.OpenExisting(SaveEventStem & Handle_.ToInt64.ToString)
+                Asked.Set()
+            End Using
+        Catch Ex As Exception
+            If Says IsNot Nothing Then Says.Text = Title_ & " could not be asked to save."
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Closes the program shown here: its window is let go and asked to close, and the view is
+    ''' told it vanished. A program still on its way is closed when its window arrives.
+    ''' </summary>
+    Public Sub CloseProgram()
+        Closing = True
+        Dim Held As IntPtr = Handle_
+        If Held <> IntPtr.Zero Then
+            Handle_ = IntPtr.Zero
+            Try
+                ViewDock.Undock(Held)
+                If IsIconic(Held) Then ShowWindow(Held, SW_RESTORE)
+                PostMessage(Held, WM_CLOSE, IntPtr.Zero, IntPtr.Zero)
+            Catch Ex As Exception
+            End Try
+        End If
+        Gone()
+    End Sub
+
     ' --- WIN32 P/INVOKE ---------------------------------------------
 
     <DllImport("user32.dll")>

@@ -17,53 +17,53 @@ Public NotInheritable Class KeyMap
 
     ''' <summary>The shortcuts shared by every editor.</summary>
     Private Shared ReadOnly Common() As Row = {
-        R(KeyVerb.PlayPause, Keys.Control Or Keys.Z), R(KeyVerb.StopPlay, Keys.Control Or Keys.Y, Keys.Control Or Keys.Shift Or Keys.Z),
-        R(KeyVerb.Cut, Keys.Delete, Keys.Shift Or Keys.Delete), R(KeyVerb.Play_At_Cursor, Keys.Space), R(KeyVerb.Reverse, Keys.Control Or Keys.A), R(KeyVerb.Close, Keys.Escape),
-        R(KeyVerb.SelectionPlay_Cycle, Keys.Control Or Keys.C), R(KeyVerb.Replay_Selection, Keys.Control Or Keys.X), R(KeyVerb.Replay_Before, Keys.Control Or Keys.V),
-        R(KeyVerb.Zoom_In, Keys.Oemplus, Keys.Add, Keys.Shift Or Keys.Oemplus, Keys.Control Or Keys.Oemplus, Keys.Control Or Keys.Shift Or Keys.Oemplus),
-        R(KeyVerb.Zoom_Out, Keys.OemMinus, Keys.Subtract, Keys.Control Or Keys.OemMinus),
-        R(KeyVerb.Save_Project, Keys.Control Or Keys.D0),
-        R(KeyVerb.Scroll_Left, Keys.Left), R(KeyVerb.Scroll_Right, Keys.Right), R(KeyVerb.Scroll_Left_By_Big, Keys.Home), R(KeyVerb.Scroll_Right_By_Big, Keys.[End])
+        R(KeyVerb.Undo, Keys.Control Or Keys.Z), R(KeyVerb.Redo, Keys.Control Or Keys.Y, Keys.Control Or Keys.Shift Or Keys.Z),
+        R(KeyVerb.Delete, Keys.Delete, Keys.Shift Or Keys.Delete), R(KeyVerb.Play, Keys.Space), R(KeyVerb.SelectAll, Keys.Control Or Keys.A), R(KeyVerb.Deselect, Keys.Escape),
+        R(KeyVerb.Copy, Keys.Control Or Keys.C), R(KeyVerb.Cut, Keys.Control Or Keys.X), R(KeyVerb.Paste, Keys.Control Or Keys.V),
+        R(KeyVerb.ZoomIn, Keys.Oemplus, Keys.Add, Keys.Shift Or Keys.Oemplus, Keys.Control Or Keys.Oemplus, Keys.Control Or Keys.Shift Or Keys.Oemplus),
+        R(KeyVerb.ZoomOut, Keys.OemMinus, Keys.Subtract, Keys.Control Or Keys.OemMinus),
+        R(KeyVerb.ZoomFit, Keys.Control Or Keys.D0),
+        R(KeyVerb.StepBack, Keys.Left), R(KeyVerb.StepForward, Keys.Right), R(KeyVerb.Home, Keys.Home), R(KeyVerb.[End], Keys.[End])
     }
 
     Private Shared ReadOnly AudioRows() As Row = {
-        R(KeyVerb.Repeat, Keys.R), R(KeyVerb.Change_Effect, Keys.M),
-        R(KeyVerb.Normalize, Keys.Control Or Keys.L),
-        R(KeyVerb.Datamosh, Keys.Control Or Keys.Left), R(KeyVerb.Fade_Profile, Keys.Control Or Keys.Right),
-        R(KeyVerb.Extend_Left, Keys.Shift Or Keys.Left), R(KeyVerb.Extend_Right, Keys.Shift Or Keys.Right),
-        R(KeyVerb.Select_To_Start, Keys.Shift Or Keys.Home), R(KeyVerb.Select_To_End, Keys.Shift Or Keys.[End]),
-        R(KeyVerb.Scrub_Left, Keys.Up), R(KeyVerb.Scrub_Right, Keys.Down)
+        R(KeyVerb.Record, Keys.R), R(KeyVerb.Monitor, Keys.M),
+        R(KeyVerb.Silence, Keys.Control Or Keys.L),
+        R(KeyVerb.SecondBack, Keys.Control Or Keys.Left), R(KeyVerb.SecondForward, Keys.Control Or Keys.Right),
+        R(KeyVerb.ExtendBack, Keys.Shift Or Keys.Left), R(KeyVerb.ExtendForward, Keys.Shift Or Keys.Right),
+        R(KeyVerb.ExtendHome, Keys.Shift Or Keys.Home), R(KeyVerb.ExtendEnd, Keys.Shift Or Keys.[End]),
+        R(KeyVerb.LayerUp, Keys.Up), R(KeyVerb.LayerDown, Keys.Down)
     }
     ''' <summary>
-    ''' Video binds Datamosh and Fade_Profile to Shift+arrows, while audio binds them to
+    ''' Video binds SecondBack and SecondForward to Shift+arrows, while audio binds them to
     ''' Ctrl+arrows.
     ''' </summary>
-    Private Shared ReadOnly VideoRows() As Row = {R(KeyVerb.Datamosh, Keys.Shift Or Keys.Left), R(KeyVerb.Fade_Profile, Keys.Shift Or Keys.Right)}
+    Private Shared ReadOnly VideoRows() As Row = {R(KeyVerb.SecondBack, Keys.Shift Or Keys.Left), R(KeyVerb.SecondForward, Keys.Shift Or Keys.Right)}
     ''' <summary>
-    ''' Plain Left and Right here shadow the common Scroll_Left and Scroll_Right, so arrow keys move
+    ''' Plain Left and Right here shadow the common StepBack and StepForward, so arrow keys move
     ''' notes in MIDI. Home and End still scroll.
     ''' </summary>
     Private Shared ReadOnly MidiRows() As Row = {
-        R(KeyVerb.Note_Start_Left, Keys.Left), R(KeyVerb.Note_Start_Right, Keys.Right), R(KeyVerb.Note_Pitch_Up, Keys.Up), R(KeyVerb.Note_Pitch_Down, Keys.Down),
-        R(KeyVerb.Note_Length_Down, Keys.Shift Or Keys.Up), R(KeyVerb.Note_Length_Up, Keys.Shift Or Keys.Down)
+        R(KeyVerb.NudgeLeft, Keys.Left), R(KeyVerb.NudgeRight, Keys.Right), R(KeyVerb.NudgeUp, Keys.Up), R(KeyVerb.NudgeDown, Keys.Down),
+        R(KeyVerb.OctaveUp, Keys.Shift Or Keys.Up), R(KeyVerb.OctaveDown, Keys.Shift Or Keys.Down)
     }
     ''' <summary>
-    ''' Close is listed again here so that Ctrl+D also closes an image. Because this row wins,
+    ''' Deselect is listed again here so that Ctrl+D also deselects in an image. Because this row wins,
     ''' KeysOf returns both chords for an image and the label reads "Esc".
     ''' </summary>
     Private Shared ReadOnly ImageRows() As Row = {
-        R(KeyVerb.Pan_Left, Keys.Left), R(KeyVerb.Pan_Right, Keys.Right), R(KeyVerb.Pan_Up, Keys.Up), R(KeyVerb.Pan_Down, Keys.Down),
-        R(KeyVerb.Close, Keys.Escape, Keys.Control Or Keys.D),
-        R(KeyVerb.Copy_Color_Info, Keys.Control Or Keys.D1),
-        R(KeyVerb.Open_Color_PanelsL, Keys.Oem4),
-        R(KeyVerb.Open_Color_PanelsR, Keys.Oem6)
+        R(KeyVerb.PanLeft, Keys.Left), R(KeyVerb.PanRight, Keys.Right), R(KeyVerb.PanUp, Keys.Up), R(KeyVerb.PanDown, Keys.Down),
+        R(KeyVerb.Deselect, Keys.Escape, Keys.Control Or Keys.D),
+        R(KeyVerb.ZoomActual, Keys.Control Or Keys.D1),
+        R(KeyVerb.BrushSmaller, Keys.Oem4),
+        R(KeyVerb.BrushLarger, Keys.Oem6)
     }
     Private Shared ReadOnly FolderRows() As Row = {
         R(KeyVerb.Refresh, Keys.F5),
-        R(KeyVerb.Zoom_Thumbnails, Keys.F2), R(KeyVerb.Load_Selection, Keys.Enter), R(KeyVerb.Name_Selection, Keys.Back, Keys.Alt Or Keys.Up),
-        R(KeyVerb.Move_Left, Keys.Left), R(KeyVerb.Move_Right, Keys.Right), R(KeyVerb.Move_Up, Keys.Up), R(KeyVerb.Move_Down, Keys.Down),
-        R(KeyVerb.Extend_Left, Keys.Shift Or Keys.Left), R(KeyVerb.Extend_Right, Keys.Shift Or Keys.Right),
-        R(KeyVerb.Extend_Up, Keys.Shift Or Keys.Up), R(KeyVerb.Extend_Down, Keys.Shift Or Keys.Down)
+        R(KeyVerb.Rename, Keys.F2), R(KeyVerb.Open, Keys.Enter), R(KeyVerb.GoUp, Keys.Back, Keys.Alt Or Keys.Up),
+        R(KeyVerb.MoveLeft, Keys.Left), R(KeyVerb.MoveRight, Keys.Right), R(KeyVerb.MoveUp, Keys.Up), R(KeyVerb.MoveDown, Keys.Down),
+        R(KeyVerb.ExtendBack, Keys.Shift Or Keys.Left), R(KeyVerb.ExtendForward, Keys.Shift Or Keys.Right),
+        R(KeyVerb.ExtendUp, Keys.Shift Or Keys.Up), R(KeyVerb.ExtendDown, Keys.Shift Or Keys.Down)
     }
 
     ''' <summary>
@@ -97,8 +97,8 @@ Public NotInheritable Class KeyMap
     Public Shared Function VerbOf(Kind As EditorKind, Key As Keys) As KeyVerb
         ' None fires nothing, not even the common rows.
         If Kind = EditorKind.None Then Return KeyVerb.None
-        ' The kind's rows come first. For example, Left in MIDI gives Note_Start_Left, not
-        ' Scroll_Left.
+        ' The kind's rows come first. For example, Left in MIDI gives NudgeLeft, not
+        ' StepBack.
         For Each Rows In {RowsOf(Kind), Common}
             For Each One In Rows
                 ' Matching is exact, modifiers included, and the first row holding the chord wins.
@@ -179,7 +179,7 @@ Public NotInheritable Class KeyMap
     ''' image; pans every other editor.
     ''' </summary>
     Public Shared Function PlainWheel(Kind As EditorKind) As WheelUse
-        Return If(Kind = EditorKind.Image, WheelUse.Zoom, WheelUse.Pan)
+        Return If(Kind = EditorKind.Image, WheelUse.Zoom, WheelUse.PanTime)
     End Function
 
     ''' <summary>

@@ -52,7 +52,7 @@ Public NotInheritable Class Preferences
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
 
                 ' Changed is raised only when Save reports success.
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
 
             Catch ex As Exception
 
@@ -66,7 +66,7 @@ Public NotInheritable Class Preferences
         Get
             Try
                 ' A missing or unrecognised label reads as Usual.
-                Dim parsed As SequenceStyle = SequenceStyle.FromLabel(Book.ValueOr(FoldersSection, NameOf(NumberingStyle)))
+                Dim parsed As SequenceStyle = SequenceStyle.FromLabel(Book.ValueOr(FoldersSection, NameOf(NumberingStyle), ""))
                 Return If(parsed, SequenceStyle.Usual).Label
             Catch ex As Exception
                 Return SequenceStyle.Usual.Label
@@ -93,7 +93,7 @@ Public NotInheritable Class Preferences
 
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
 
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
 
             End Try
@@ -130,7 +130,7 @@ Public NotInheritable Class Preferences
                 End If
 
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-                PreferencesFile.Save()
+                PreferencesFile.Save(True)
             Catch ex As Exception
 
             End Try
@@ -168,7 +168,7 @@ Public NotInheritable Class Preferences
                     PreferencesFile.Value(PicturesSection, NameOf(ConvertAsked)) = value
                 End If
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
             End Try
         End Set
@@ -197,7 +197,7 @@ Public NotInheritable Class Preferences
                     PreferencesFile.Value(PicturesSection, NameOf(CropAsked)) = value
                 End If
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
             End Try
         End Set
@@ -237,7 +237,7 @@ Public NotInheritable Class Preferences
 
             Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
 
-            If PreferencesFile.Save Then RaiseEvent Changed()
+            If PreferencesFile.Save(True) Then RaiseEvent Changed()
         Catch ex As Exception
 
         End Try
@@ -309,7 +309,7 @@ Public NotInheritable Class Preferences
 
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
 
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
             End Try
         End Set
@@ -376,7 +376,7 @@ Public NotInheritable Class Preferences
 
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
 
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
 
             End Try
@@ -411,7 +411,7 @@ Public NotInheritable Class Preferences
                     PreferencesFile.Value(ArchivesSection, NameOf(ReplaceOriginals)) = value.ToString
                 End If
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
             End Try
         End Set
@@ -472,7 +472,7 @@ Public NotInheritable Class Preferences
                     PreferencesFile.Value(UpdatesSection, NameOf(UpdateMode)) = value.ToString
                 End If
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
             End Try
         End Set
@@ -519,7 +519,7 @@ Public NotInheritable Class Preferences
                     PreferencesFile.Value(HelpersSection, HereKey(Key)) = value
                 End If
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-                If PreferencesFile.Save Then RaiseEvent Changed()
+                If PreferencesFile.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
             End Try
         End Set
@@ -602,7 +602,7 @@ Public NotInheritable Class Preferences
                 PreferencesFile.Value(PlugInsSection, WhatKey) = String.Join("|", List)
             End If
             Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-            If PreferencesFile.Save Then RaiseEvent Changed()
+            If PreferencesFile.Save(True) Then RaiseEvent Changed()
         Catch ex As Exception
 
         End Try
@@ -644,7 +644,7 @@ Public NotInheritable Class Preferences
                 PreferencesFile.Value(SettingsSheetSection, Key) = Open.ToString
             End If
             Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-            PreferencesFile.Save()
+            PreferencesFile.Save(True)
         Catch ex As Exception
 
         End Try
@@ -681,7 +681,7 @@ Public NotInheritable Class Preferences
                     PreferencesFile.Value(ThemeSection, NameOf(ThemeName)) = value
                 End If
                 Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
-                PreferencesFile.Save()
+                PreferencesFile.Save(True)
             Catch ex As Exception
             End Try
         End Set
@@ -715,7 +715,7 @@ Public NotInheritable Class Preferences
             End If
             Directory.CreateDirectory(Path.GetDirectoryName(FilePath))
             ' Reports whether Save succeeded; any exception gives False.
-            Return PreferencesFile.Save()
+            Return PreferencesFile.Save(True)
         Catch ex As Exception
             Return False
         End Try

@@ -232,8 +232,8 @@ Friend NotInheritable Class SchemeChooser
     '''colors.</summary>
     Private Shared Function UsesAngle(ByVal Kind As SchemeKind) As Boolean
         ' Any other kind leaves the angle bar disabled and its number blank.
-        Return Kind = SchemeKind.SplitComplementary _
-            OrElse Kind = SchemeKind.Analogous _
+        Return Kind = SchemeKind.Triadic _
+            OrElse Kind = SchemeKind.Adjacent _
             OrElse Kind = SchemeKind.Tetradic
     End Function
 
@@ -391,7 +391,7 @@ Friend NotInheritable Class SchemeChooser
         ' Any other kind becomes Custom. The angle and the rest are carried over unchanged.
         If NewScheme.Kind <> SchemeKind.Custom Then NewScheme.Kind = SchemeKind.Custom
         ' The color is fitted for a scheme before it is used.
-        NewScheme.SetBase(SchemeSlot.Main, ImageColors.ForScheme(Me._dominant(Index)))
+        NewScheme.SetBase(SchemeSlot.Primary, ImageColors.ForScheme(Me._dominant(Index)))
         RaiseEvent Wanted(NewScheme, True, Nothing)
     End Sub
 

@@ -76,8 +76,8 @@ Friend NotInheritable Class Themes
         Says.Append(" angle=").Append(Scheme.Angle.ToString("0.####", Dot))
         Says.Append(" saturation=").Append(Scheme.Saturation.ToString("0.####", Dot))
         Says.Append(" lightness=").Append(Scheme.Lightness.ToString("0.####", Dot))
-        'A stand-in list keeps its pins, so writing and reading it back give the same words
-        If Scheme.Kind = SchemeKind.StandIn Then
+        'A custom scheme keeps its pins, so writing and reading it back give the same words
+        If Scheme.Kind = SchemeKind.Custom Then
             For Each Spot As SchemeSlot In System.Enum.GetValues(GetType(SchemeSlot))
                 Dim Pinned = Scheme.BaseOf(Spot)
                 ' Slot names are written in lower case because SchemeIn looks them up that
@@ -111,7 +111,7 @@ Friend NotInheritable Class Themes
             If Not Tagged.ContainsKey("saturation") OrElse Not Double.TryParse(Tagged("saturation"), Globalization.NumberStyles.Float, Dot, Saturation) Then Return Nothing
             If Not Tagged.ContainsKey("lightness") OrElse Not Double.TryParse(Tagged("lightness"), Globalization.NumberStyles.Float, Dot, Lightness) Then Return Nothing
             Dim Made As New ColorScheme(Kind, Hue, Angle) With {.Saturation = Saturation, .Lightness = Lightness}
-            If Kind = SchemeKind.StandIn Then
+            If Kind = SchemeKind.Custom Then
                 For Each Spot As SchemeSlot In System.Enum.GetValues(GetType(SchemeSlot))
                     Dim Pinned As String = Nothing, Pure As Color
                     ' Pins with an unknown slot or an unreadable color are skipped without
@@ -241,17 +241,17 @@ Friend NotInheritable Class Themes
         ' Pale is the page color, and every readability adjustment below is measured against
         ' it.
         If Scheme Is Nothing Then Throw New ArgumentNullException(NameOf(Scheme))
-        Dim Pale = Scheme.Tone(SchemeSlot.Base, 0.95, 0.3)
+        Dim Pale = Scheme.Tone(SchemeSlot.Primary, 0.95, 0.3)
         Dim Letters = SpringPalette()
         'Headings, links and muted text are pushed as far as they need to be to read against the page
         Dim P As New Palette With {
-            .Page = HexOf(Pale), .Text = HexOf(Scheme.Tone(SchemeSlot.Base, 0.14, 0.25)),
-            .Heading = HexOf(Scheme.Readable(SchemeSlot.Base, Pale, 4.5)),
-            .Accent = HexOf(Scheme.Shade(SchemeSlot.Shade, 2)),
-            .Muted = HexOf(SuperColors.MakeReadable(Scheme.Tone(SchemeSlot.Base, 0.38, 0.15), Pale, 4.5, 48)),
-            .Tint = HexOf(Scheme.Tone(SchemeSlot.Line, 0.93, -1)),
-            .CodeBack = HexOf(Scheme.Tone(SchemeSlot.Base, 0.9, 0.25)), .Link = HexOf(Scheme.Readable(SchemeSlot.Shade, Pale, 4.5)),
-            .Rule = HexOf(Scheme.Tone(SchemeSlot.Base, 0.8, 0.25)),
+            .Page = HexOf(Pale), .Text = HexOf(Scheme.Tone(SchemeSlot.Primary, 0.14, 0.25)),
+            .Heading = HexOf(Scheme.Readable(SchemeSlot.Primary, Pale, 4.5)),
+            .Accent = HexOf(Scheme.Shade(SchemeSlot.Complement, 2)),
+            .Muted = HexOf(SuperColors.MakeReadable(Scheme.Tone(SchemeSlot.Primary, 0.38, 0.15), Pale, 4.5, 48)),
+            .Tint = HexOf(Scheme.Tone(SchemeSlot.Secondary, 0.93, -1)),
+            .CodeBack = HexOf(Scheme.Tone(SchemeSlot.Primary, 0.9, 0.25)), .Link = HexOf(Scheme.Readable(SchemeSlot.Complement, Pale, 4.5)),
+            .Rule = HexOf(Scheme.Tone(SchemeSlot.Primary, 0.8, 0.25)),
             .Mark = Letters.Mark, .Marks = Letters.Marks, .Body = Letters.Body, .Headings = Letters.Headings}
         ' The scheme comment goes first so SchemeIn can recover the scheme from the saved css.
         Return New Theme(Name, SchemeComment(Scheme) & vbLf & Build(P), False)

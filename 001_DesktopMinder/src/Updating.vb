@@ -134,20 +134,20 @@ Public NotInheritable Class Updating
             Dim HavePosted As UpdateAnswer = Await SetupUpdates.CheckAsync(AppKey, Offered, [Then])
             Updating.Waiting(Cover, False)
             Select Case HavePosted.State
-                Case UpdateState.Forged
+                Case UpdateState.Unsigned
                     If Not Quiet Then MailChecks.Tell("The website's update file for Desktop Minder is not signed by its author, so nothing was offered.")
                     Return Outcome.Rejected
-                Case UpdateState.UpToDate
+                Case UpdateState.Current
                     If Not Quiet Then MailChecks.Tell("Desktop Minder is up to date. This is version " & Offered &
                                            "; the newest on the website is " & HavePosted.Offered.Version & ".")
                     Return Outcome.UpToDate
-                Case UpdateState.NothingPosted
+                Case UpdateState.NotPosted
                     If Not Quiet Then MailChecks.Tell("The website has no newer version of Desktop Minder posted.")
                     Return Outcome.NotPosted
                 Case UpdateState.Unreachable
                     If Not Quiet Then MailChecks.Tell("Could not reach the website to look for a new version. Check the internet connection and try again.")
                     Return Outcome.Unreachable
-                Case UpdateState.BadManifest
+                Case UpdateState.Unreadable
                     If Not Quiet Then MailChecks.Tell("The website's update file for Desktop Minder could not be understood, so nothing was offered.")
                     Return Outcome.Unreadable
                 Case Else

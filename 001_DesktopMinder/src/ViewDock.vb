@@ -221,6 +221,35 @@ Public NotInheritable Class ViewDock
         Return Held.ContainsKey(hWnd)
     End Function
 
+    ''' <summary>
+    ''' Holds a program window over an area of the screen without parenting it: the frame is
+    ''' stripped, the window is owned by Owner so it stays above it, and it is placed over Area (screen
+    ''' coordinates). Follow keeps it there, and Undock gives back its style and owner.
+    ''' </summary>
+    Public Shared Function Dock(hWnd As IntPtr, Owner As IntPtr, Area As Rectangle) As Boolean
+        If hWnd = IntPtr.Zero Then Return False
+        Try
+            If Not IsWindow(hWnd) Then Return False
+            Dim H As Docked = Nothing
+            ' A window already held keeps the style and owner it had before it was first docked.
+            If Held.TryGetValue(hWnd, H) Then Return True
+            H = New Docked With {.Handle = hWnd, .Style = GetWindowLongPtr(hWnd, GWL_STYLE),
+                                   .Owner = GetWindowLongPtr(hWnd, GWLP_HWNDPARENT), .Parented = False}
+            If IsIconic(hWnd) Then ShowWindow(hWnd, SW_RESTORE)
+            Dim S As Long = H.Style.ToInt64() And Not (WS_CAPTION Or WS_THICKFRAME Or WS_MINIMIZEBOX Or WS_MAXIMIZEBOX Or WS_SYSMENU)
+            SetWindowLongPtr(hWnd, GWL_STYLE, New IntPtr(S))
+            SetWindowLongPtr(hWnd, GWLP_HWNDPARENT, Owner)
+            Held(hWnd) = H
+            SetWindowPos(hWnd, HWND_TOP, Area.X, Area.Y, Area.Width, Area.Height, SWP_NOACTIVATE Or SWP_NOOWNERZORDER Or SWP_FRAMECHANGED)
+            ShowWindow(hWnd, SW_SHOW)
+            H.Placed = Area
+            Return True
+        Catch ex As Exception
+            Debug.WriteLine(ex)
+            Return False
+        End Try
+    End Function
+
     Public Shared Sub Follow(hWnd As IntPtr, Over As Rectangle, Optional Force As Boolean = False)
         Dim H As Docked = Nothing
         If Held.TryGetValue(hWnd, H) Then
