@@ -42,6 +42,54 @@ Partial Friend NotInheritable Class CalculatorPane
     Private Gave As Boolean
     Private FrameWasInFront As Boolean
 
+    '''<summary>Makes the pane; Widen is asked for a wider view when Calculator does not fit.</summary>
+    Public Sub New(Widen As Action(Of Integer))
+        Me.Widen = Widen
+        Says = New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter,
+                               .ForeColor = SystemColors.GrayText, .Text = "Starting Calculator..."}
+        Controls.Add(Says)
+        Following = New Timer With {.Interval = 250}
+        Following.Start()
+    End Sub
+
+    '''<summary>
+    ''' Starts Calculator once the view shows, keeps its window over the pane, and hides it while
+    ''' the view is out of sight.
+    '''</summary>
+    Private Sub Following_Tick(sender As Object, e As EventArgs) Handles Following.Tick
+        Try
+            Dim Showing As Boolean = OnShow()
+            If Window <> IntPtr.Zero AndAlso Not IsWindow(Window) Then
+                ' Calculator was closed: it is forgotten and not started again on its own.
+                ViewDock.Undock(Window)
+                Window = IntPtr.Zero
+                Gave = True
+                Says.Text = "Calculator was closed."
+            End If
+            If Window = IntPtr.Zero Then
+                If Showing AndAlso Not Launching AndAlso Not Gave Then Launch()
+                Return
+            End If
+            If Showing <> FrameWasInFront Then ShowWindow(Window, If(Showing, SW_SHOWNOACTIVATE, SW_HIDE))
+            FrameWasInFront = Showing
+            If Showing Then Place()
+        Catch
+            ' A window that cannot be reached this tick may be on the next.
+        End Try
+    End Sub
+
+    '''<summary>Gives Calculator's window back to the desktop, still running.</summary>
+    Public Sub Release()
+        Following.Stop()
+        If Window = IntPtr.Zero Then Return
+        Try
+            ViewDock.Undock(Window)
+            If Not IsWindowVisible(Window) Then ShowWindow(Window, SW_SHOWNOACTIVATE)
+        Catch
+        End Try
+        Window = IntPtr.Zero
+    End Sub
+
     '''<summary>True when the view can embed the window now.</summary>
     Private Function OnShow() As Boolean
         Try

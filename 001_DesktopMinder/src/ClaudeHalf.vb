@@ -179,6 +179,125 @@ Partial Public NotInheritable Class ClaudeHalf
         End Set
     End Property
 
+    Public Sub New()
+        Find = AddressOf FindClaude
+        Start = AddressOf StartClaude
+        Patience = 15000
+        Tip = New ToolTip()
+        Head = New Panel With {.Dock = DockStyle.Top, .Height = 30}
+        Title = New Label With {.Text = "Claude", .Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleLeft,
+                                .Font = New Font("Segoe UI", 10, FontStyle.Bold)}
+        Hop = New Button With {.Dock = DockStyle.Right, .Width = 34, .FlatStyle = FlatStyle.Flat, .Font = New Font("Segoe MDL2 Assets", 10)}
+        Hop.FlatAppearance.BorderSize = 0
+        Head.Controls.Add(Title)
+        Head.Controls.Add(Hop)
+        Stage = New Panel With {.Dock = DockStyle.Fill}
+        Says = New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = SystemColors.GrayText}
+        Again = New Button With {.Text = "Try Again", .Dock = DockStyle.Bottom, .Height = 34, .Visible = False}
+        Stage.Controls.Add(Says)
+        Stage.Controls.Add(Again)
+        Controls.Add(Stage)
+        Controls.Add(Head)
+        AddHandler Hop.Click, Sub() RaiseEvent HopAsked()
+        AddHandler Again.Click, Sub()
+                                    ' Again starts Claude even after it was closed.
+                                    NoStart = False
+                                    Tried = False
+                                    Say("")
+                                    If Not Launching Then Seek()
+                                End Sub
+        Away = False
+        Following = New Timer With {.Interval = 250}
+        Following.Start()
+    End Sub
+
+    ''' <summary>
+    ''' Seeks Claude once the pane shows, keeps it on the stage and just above the form while the
+    ''' form is in front, and hides it while the pane is out of sight.
+    ''' </summary>
+    Private Sub Following_Tick(sender As Object, e As EventArgs) Handles Following.Tick
+        If Released OrElse IsDisposed Then Return
+        Try
+            Dim Showing As Boolean = OnShow()
+            ' The stage has settled once it shows at the same size on two ticks running.
+            Settled = Showing AndAlso Stage.Size = LastSize
+            LastSize = Stage.Size
+            If Window <> IntPtr.Zero AndAlso Not IsWindow(Window) Then
+                ' Claude was closed: it is let go, and the next seek does not start another.
+                ViewDock.Undock(Window)
+                Window = IntPtr.Zero
+                ClearRecord()
+                Forget()
+                NoStart = True
+                Tried = False
+            End If
+            If Window = IntPtr.Zero Then
+                If Showing AndAlso Not Launching AndAlso Not Tried Then Seek()
+                Return
+            End If
+            If IsHungAppWindow(Window) Then Return
+            If ViewDock.IsDocked(Window) Then
+                Dim Seen As Boolean = IsWindowVisible(Window)
+                If Showing AndAlso Not Seen Then ShowWindow(Window, SW_SHOWNOACTIVATE)
+                If Not Showing AndAlso Seen Then ShowWindow(Window, SW_HIDE)
+            End If
+            If Not Showing Then Return
+            If Place() AndAlso ViewDock.IsDocked(Window) Then
+                ' While the form is in front, Claude rides just above it.
+                Dim Form = FindForm()
+                If Form IsNot Nothing AndAlso Foreground.Invoke() = Form.Handle Then
+                    SetWindowPos(Window, JustAbove(Form.Handle), 0, 0, 0, 0, SWP_NOMOVE Or SWP_NOSIZE Or SWP_NOACTIVATE Or SWP_ASYNCWINDOWPOS)
+                End If
+            End If
+        Catch Ex As Exception
+            ' A window that cannot be reached this tick may be on the next.
+        End Try
+    End Sub
+
+    ''' <summary>Gives Claude back as it was found, still running, and stops following it.</summary>
+    Public Sub Release()
+        If Released Then Return
+        Released = True
+        Following?.Stop()
+        If Window = IntPtr.Zero Then Return
+        Try
+            If IsWindow(Window) Then PutBack() Else ClearRecord()
+        Catch Ex As Exception
+        End Try
+        Forget()
+        Window = IntPtr.Zero
+    End Sub
+
+    ''' <summary>The least size Claude's window will take, empty when it does not answer.</summary>
+    Private Shared Function LeastSize(hWnd As IntPtr) As Size
+        Dim Room As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(MINMAXINFO)))
+        Try
+            Marshal.StructureToPtr(New MINMAXINFO, Room, False)
+            Dim Result As IntPtr
+            ' A hung or slow Claude gives up after PatienceMs, and the size is unknown.
+            If SendMessageTimeout(hWnd, WM_GETMINMAXINFO, IntPtr.Zero, Room, SMTO_ABORTIFHUNG, PatienceMs, Result) = IntPtr.Zero Then Return Size.Empty
+            Dim Info = CType(Marshal.PtrToStructure(Room, GetType(MINMAXINFO)), MINMAXINFO)
+            Return New Size(Math.Max(0, Info.MinTrack.X), Math.Max(0, Info.MinTrack.Y))
+        Catch Ex As Exception
+            Return Size.Empty
+        Finally
+            Marshal.FreeHGlobal(Room)
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Lets Claude out of the stage to float where it was, telling why; it stays out until the
+    ''' stage changes size. Always False, for Claude is not placed.
+    ''' </summary>
+    Private Function LetOut(Why As String) As Boolean
+        If ViewDock.IsDocked(Window) Then PutBack()
+        Forget()
+        Floating = True
+        FloatedAt = Stage.Size
+        Say(Why)
+        Return False
+    End Function
+
     ''' <summary>The width last asked of the form for Claude.</summary>
     Public ReadOnly Property Wants As Integer
         Get
