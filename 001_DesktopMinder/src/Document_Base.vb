@@ -501,6 +501,14 @@ Public MustInherit Class Document_Base
         End Get
     End Property
 
+
+    ' Whether this in-memory document stands for the item: its own item, or one named by its
+    ' identity. A document backed by a file matches nothing here.
+    Public Function Matching(Wanted As FileItem) As Boolean
+        If Wanted Is Nothing OrElse _Identity = "" Then Return False
+        Return ReferenceEquals(Wanted, _Item) OrElse String.Equals(Wanted.FullName, _Identity, StringComparison.OrdinalIgnoreCase)
+    End Function
+
     Friend Function ButterflyItem() As FileItem
         If _Identity = "" Then Return Nothing
         ' The item is made once and kept. Later calls return the same FileItem, and a

@@ -522,6 +522,106 @@ Partial Public Class Document_Host
 
 #End Region
 
+#Region "What the view tells"
+
+	' The view shows an item to work on: the host's holder hears it.
+	Private Sub OnViewActivated(ByVal Item As FileItem)
+		RaiseEvent ItemActivated(Item)
+	End Sub
+
+	' The view moved within itself (a folder into a subfolder, a page to another): the header,
+	' the tip, the watch and the last file follow it.
+	Private Sub OnViewNavigated(ByVal FullPath As String)
+		If Current Is Nothing Then Exit Sub
+		If Not Current.IsButterfly AndAlso Not Current.KeptApart AndAlso Not String.IsNullOrEmpty(FullPath) Then LastFile = FullPath
+		Tipped(If(FullPath, ""))
+		Watching(If(FullPath, ""))
+		Retitled()
+		Refit()
+		RaiseSubjectChanged()
+	End Sub
+
+	Private Sub OnViewLauncherWanted(ByVal FullPath As String)
+		RaiseEvent LauncherWanted(FullPath)
+	End Sub
+
+	Private Async Sub OnViewDeleteWanted()
+		Try : Await Trash() : Catch : End Try
+	End Sub
+
+	Private Async Sub OnViewDismissWanted()
+		Try : Await Dismiss() : Catch : End Try
+	End Sub
+
+	' The showing view went away by itself: it is dropped as a vanished file's view is.
+	Private Sub OnViewVanished()
+		If Current Is Nothing Then Exit Sub
+		Generation += 1
+		Discard(False)
+	End Sub
+
+	' The view's facets changed: the strip is built again and the mode marked.
+	Private Sub OnViewFacetsChanged()
+		Try
+			If Current Is Nothing OrElse Current.IsDisposed Then Exit Sub
+			BuildModeTabs(Current)
+			Strip.Mark(CurrentMode)
+		Catch
+		End Try
+	End Sub
+
+	' A parked view kept apart let go of itself: it leaves the parked views and both trails.
+	Private Sub OnParkedVanished()
+		For Each View As Document_Base In Parked.Where(Function(Held As Document_Base) Held.IsDisposed).ToList
+			Parked.Remove(View)
+			RemoveHandler View.Vanished, AddressOf OnParkedVanished
+			Dim Place As String = View.Whereabouts
+			If Not String.IsNullOrEmpty(Place) Then
+				Trail.RemoveAll(Function(P As String) String.Equals(P, Place, StringComparison.OrdinalIgnoreCase))
+				Onward.RemoveAll(Function(P As String) String.Equals(P, Place, StringComparison.OrdinalIgnoreCase))
+			End If
+		Next
+		Refit()
+	End Sub
+
+	' The view takes the mode, if it allows it; the strip marks the mode in force.
+	Private Sub SetMode(ByVal Mode As DocumentMode)
+		If Current Is Nothing Then Exit Sub
+		Try
+			If Current.AllowMode(Mode) Then
+				CurrentMode = Mode
+				Current.ApplyMode(Mode)
+			End If
+			Strip.Mark(CurrentMode)
+		Catch
+		End Try
+		RaiseSubjectChanged()
+	End Sub
+
+	' A way station chosen from the unfolded list of the back or ahead arrow.
+	Private Async Sub Travel(ByVal Place As Waypoint)
+		Try
+			If Place.Go IsNot Nothing Then Await Place.Go.Invoke()
+		Catch
+		End Try
+	End Sub
+
+	' Unfolds the list of places behind (or ahead of) the arrow, nearest first.
+	Private Sub Unfold(ByVal Arrow As Button)
+		If Arrow Is Nothing OrElse Not Arrow.Enabled Then Exit Sub
+		Dim Spots As List(Of Waypoint) = Documented(Arrow Is cmd_Back)
+		If Spots.Count = 0 Then Exit Sub
+		Dim Menu As New ContextMenuStrip
+		Dim Faces As New List(Of KeyValuePair(Of ToolStripMenuItem, String))
+		For Each Spot As Waypoint In Spots
+			Menu.Items.Add(Entry(Spot, Faces))
+		Next
+		Menu.Show(Arrow, New Point(0, Arrow.Height))
+		Dress(Menu, Faces)
+	End Sub
+
+#End Region
+
 #Region "Finish"
 
 	Protected Sub RaiseSubjectChanged()

@@ -398,7 +398,7 @@ Partial Public Class Document_Host
     ''' trail are disposed, changed ones are put back on the trail; kept-apart
     ''' views get a place on the trail too.</summary>
     Private Sub PruneStore()
-        For Each Kept In Store.Values.ToList
+        For Each Kept As Document_Base In Store.Values.ToList
             Try
                 ' Belonging to the current view
                 If ReferenceEquals(Kept, Current) Then Continue For

@@ -155,7 +155,29 @@ AllDone:
 
     End Sub
 
+    ' A parked view that is kept apart and alive, the kind Unstranded can bring back.
+    Private Shared Function ReadyForDocument(View As Document_Base) As Boolean
+        Return View IsNot Nothing AndAlso Not View.IsDisposed AndAlso View.KeptApart
+    End Function
+
+    ' A place on a trail where such a view stands.
+    Private Function FindInHistory(Where As String) As Boolean
+        Return Parked.Any(Function(View) ReadyForDocument(View) AndAlso String.Equals(View.Whereabouts, Where, StringComparison.OrdinalIgnoreCase))
+    End Function
+
+    Private Function FindInOnward(Where As String) As Boolean
+        Return FindInHistory(Where)
+    End Function
+
+    ' Such a view that no place on either trail leads back to.
+    Private Function LackingFile(View As Document_Base) As Boolean
+        If Not ReadyForDocument(View) Then Return False
+        Dim Place As String = View.Whereabouts
+        Return String.IsNullOrEmpty(Place) OrElse Not (Trail.Contains(Place, StringComparer.OrdinalIgnoreCase) OrElse Onward.Contains(Place, StringComparer.OrdinalIgnoreCase))
+    End Function
+
 #Region "Regain"
+
 
     Private Async Sub Regained()
 
@@ -230,9 +252,9 @@ AllDone:
             If Current.IsChanged Then
                 Select Case Me.Asked(Current)
                     Case ButterflyAnswer.Cancel : Return False
-                    ' No falls through to discarding the butterfly without saving.
-                    Case ButterflyAnswer.No
-                    Case ButterflyAnswer.Yes
+                    ' Discard falls through to discarding the butterfly without saving.
+                    Case ButterflyAnswer.Discard
+                    Case ButterflyAnswer.Save
                         If Not Me.SaveButterflyAs(Current) Then Return False
                         Return Me.CloseDocument(False)
                 End Select

@@ -57,7 +57,13 @@ Partial Public Class Document_Host
 
 #Region "Trash"
 
+    ''' <summary>Whether a file or a folder stands at the path.</summary>
+    Private Shared Function FileExists(Where As String) As Boolean
+        Return IO.File.Exists(Where) OrElse IO.Directory.Exists(Where)
+    End Function
+
     Public Async Function Trash() As Task(Of Boolean)
+
         Try
             If Current Is Nothing OrElse Current.Item Is Nothing OrElse Current.Item.IsShellItem Then Return False
             Dim File = Current.Item.FullName

@@ -206,7 +206,7 @@ Partial Public Class Document_Host
             ' among the current document's shown paths. Otherwise it is cleared, and NextItem and
             ' IsListed report nothing.
             If Item IsNot Nothing AndAlso Item.IsShellItem = False AndAlso
-                Shown.Any(Function(Where As String) Where.Equals(Item.Where,
+                Shown.Any(Function(Where As String) Where.Equals(Item.FullName,
                 StringComparison.OrdinalIgnoreCase)) Then
                 ' ToList keeps a separate snapshot of the shown paths.
                 Siblings = Shown.ToList
@@ -341,12 +341,13 @@ Partial Public Class Document_Host
         For I As Integer = Trail_.Count - 1 To 0 Step -1
             Dim Where As String = Trail_(I)
             Dim Go As Func(Of Task(Of Boolean))
+            Dim At As Integer = I
             If Backward Then
                 ' Where is declared inside the loop, so each lambda captures its own path rather
                 ' than the last one.
-                Go = Function() BackTo(Where)
+                Go = Function() BackTo(At, Where)
             Else
-                Go = Function() ForwardTo(Where)
+                Go = Function() AheadTo(At, Where)
             End If
             Spots.Add(New Waypoint(Called(Where), Where, Where, Go))
         Next
