@@ -339,6 +339,26 @@ Partial Public Class Desktop_General
         Panes.StripMenuWanted = AddressOf FillStandardMenu
         AddHandler Disposed, AddressOf ContextsApart
     End Sub
+    ' What a closed desktop lets go of: the programs shown on it, the colour news, its place among
+    ' the living desktops, the watch for missing folders, and its strip menu.
+    Private Sub DesktopClosed(sender As Object, e As EventArgs)
+        Document_App.LetGoOn(Me)
+    End Sub
+    Private Sub DesktopLeft(sender As Object, e As EventArgs)
+        RemoveHandler DesktopColors.Changed, AddressOf ColorsChanged
+    End Sub
+    Private Sub DesktopApart(sender As Object, e As EventArgs)
+        SyncLock Living
+            Living.Remove(Me)
+        End SyncLock
+    End Sub
+    Private Sub MissingApart(sender As Object, e As EventArgs)
+        Missing.Stop()
+        Missing.Dispose()
+    End Sub
+    Private Sub ContextsApart(sender As Object, e As EventArgs)
+        Panes.StripMenu?.Dispose()
+    End Sub
     Private _Furnished As Boolean = False
     ''' <summary>
     ''' Whether we've built our launchers.
@@ -479,7 +499,7 @@ Partial Public Class Desktop_General
         ' example, with 4 palette colors and 6 uncolored tabs, the first 4 differ and the last 2
         ' differ from each other. Tabs that already have a color keep it.
         Dim Coloring As New List(Of Color)(LauncherPalette)
-        For Each Tab In Strip.Panels
+        For Each Tab As FenreVel.SlidePanel In Strip.Panels
             If Tab.TabColor.IsEmpty Then
                 If Coloring.Count = 0 Then Coloring.AddRange(LauncherPalette)
                 Dim Pick As Integer = Dice.Next(Coloring.Count)
@@ -496,7 +516,7 @@ Partial Public Class Desktop_General
         ' No parameters.
         Try
             ' Might as well.
-            If IsHandleCreated AndAlso Not IsDisposed Then BeginInvoke(AddressOf DressStrips)
+            If IsHandleCreated AndAlso Not IsDisposed Then BeginInvoke(New MethodInvoker(AddressOf DressStrips))
         Catch ex As Exception
             ' It can wait.
         End Try
@@ -549,10 +569,10 @@ Partial Public Class Desktop_General
         ' So creates and readies.
         Dim New_Host As New Document_Host With {.Dock = DockStyle.Fill}
         ' Ready up.
-        New_Host.Opener = Function(Item) DocumentArea.Open(Item)
-        AddHandler New_Host.ItemActivated, AddressOf Document_Host_ItemActivated
+        New_Host.Opener = Function(Item) OpenIn(Item, New_Host)
+        AddHandler New_Host.ItemActivated, Sub(Item) Activated(Item, New_Host)
         AddHandler New_Host.LauncherWanted, Sub(FullPath) ShowFolderPane(FullPath, False)
-        AddHandler New_Host.SubjectChanged, AddressOf ViewTarget_Changed
+        AddHandler New_Host.SubjectChanged, Sub() Subject_Changed(New_Host)
         ViewList.Add(New_Host)
         ' Adds.
         DocumentArea.Controls.Add(New_Host)

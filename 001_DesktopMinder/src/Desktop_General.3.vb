@@ -483,7 +483,7 @@ Partial Public Class Desktop_General
             WantedDocument = ""
             WantedOpen = OpenLaunchers
             ' The sweep runs after the showing completes; without a handle it is skipped.
-            Try : BeginInvoke(New Action(Sub() PaintSweep(Wanted))) : Catch : End Try
+            Try : BeginInvoke(New Action(Sub() Waking(Wanted))) : Catch : End Try
 		End If
 	End Sub
 	<System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
@@ -526,10 +526,10 @@ Partial Public Class Desktop_General
 		If Looks.TryGetValue(Key, Look) Then PaneLooks.Apply(Viewer, Look)
 	End Sub
 	Private Sub Watching(Viewer As FileViewer, Key As String)
-		AddHandler Viewer.ViewChanged, Sub(How As FileViewer)
+		AddHandler Viewer.ViewChanged, Sub(How As Object, Args As EventArgs)
 										   ' Any view change takes the pane's folder off the
 										   ' forgotten list.
-										   Forgotten.Remove(How.FolderPath)
+										   Forgotten.Remove(CType(How, FileViewer).FolderPath)
 									   End Sub
 	End Sub
 	''' <summary> The tint of a launcher: the one it earned, else a random palette colour

@@ -8,6 +8,53 @@ Partial Public Class Desktop_General
 
 #Region "Panes"
 
+    'The folder key a standard pane shows on the strip now, or "" for one off the strip or showing no folder
+    Private Function FolderKeyFor(Pane As FileViewer) As String
+        If Pane Is Nothing OrElse String.IsNullOrEmpty(Pane.FolderPath) OrElse Not Keeps(Pane) Then Return ""
+        Return Settled(Pane.FolderPath)
+    End Function
+
+    'The folder a launcher key stands for: a library tab's key ("Albums@C:\Music") names its root after the "@"
+    Private Shared Function LauncherPath(Key As String) As String
+        Dim At As Integer = If(Key, "").IndexOf("@"c)
+        Return If(At >= 0, Key.Substring(At + 1), If(Key, ""))
+    End Function
+
+    'Whether a pinned entry and a path are the same folder, however either is spelled
+    Private Shared Function Correlates(Pinned As String, FullPath As String) As Boolean
+        If String.IsNullOrWhiteSpace(Pinned) OrElse String.IsNullOrWhiteSpace(FullPath) Then Return False
+        Return String.Equals(Settled(Pinned), Settled(FullPath), StringComparison.OrdinalIgnoreCase)
+    End Function
+
+    'Closes a folder pane; Unpin also takes it off the pinned launchers
+    Private Sub CloseLauncherPane(Key As String, Optional Unpin As Boolean = True)
+        If Unpin Then DismissFolderPane(Key) Else CloseFolderPane(Key)
+    End Sub
+
+    'The key a closable pane is known by: the folder-pane key of a library tab, else the pane's name
+    Private Function ShownKey(Pane As FileViewer) As String
+        Dim Tab As SlidePanel = PanelFor(Pane)
+        Dim Key As String = FolderPanes.Where(Function(P) P.Value Is Tab).Select(Function(P) P.Key).FirstOrDefault
+        Return If(Key, If(Pane Is Nothing, "", Pane.Name))
+    End Function
+
+    'Closes a library tab by its key, or takes a standard pane off the strip by its name
+    Private Sub CloseStandard(Key As String)
+        If String.IsNullOrEmpty(Key) Then Exit Sub
+        If FolderPanes.ContainsKey(Key) Then
+            CloseFolderPane(Key)
+            Exit Sub
+        End If
+        Dim Pane As FileViewer = AllPanes.FirstOrDefault(Function(P) P IsNot Nothing AndAlso P.Name = Key)
+        If Pane IsNot Nothing AndAlso Not Stays(Pane) Then Keep(Pane, False)
+    End Sub
+
+    'Puts a standard pane on the strip or takes it off; Items and This PC always stay
+    Private Sub ToggleStandard(Pane As FileViewer)
+        If Pane Is Nothing OrElse (Stays(Pane) AndAlso Keeps(Pane)) Then Exit Sub
+        Keep(Pane, Not Keeps(Pane))
+    End Sub
+
 #End Region
 
 #Region "Clicking & Inspecting"
@@ -57,6 +104,21 @@ Partial Public Class Desktop_General
             AddHandler InspectWait.Tick, AddressOf CheckInspect
         End If
         InspectWait.Start()
+    End Sub
+
+    'Judges a press on a pane: let go, it was a click and the pane's selection is shown; held on
+    'past a second, it is a drag and nothing is shown
+    Private Sub CheckInspect(sender As Object, e As EventArgs)
+        If Control.MouseButtons.HasFlag(MouseButtons.Left) Then
+            If FenreVel.Net48.TickCount64 - InspectPressed < 1000 Then Exit Sub
+            InspectWait.Stop()
+            InspectPane = Nothing
+            Exit Sub
+        End If
+        InspectWait.Stop()
+        Dim Pane As FileViewer = InspectPane
+        InspectPane = Nothing
+        If Pane IsNot Nothing AndAlso Not Pane.IsDisposed Then Inspect(Pane.SelectedItems)
     End Sub
 
     'Shows the subject for whatever the browser or editor is doing
@@ -293,7 +355,7 @@ Partial Public Class Desktop_General
         PaneMenu.Attach(NewTab, NewPane, Sub() CloseLauncherPane(Key, False), AddressOf CloseAllLaunchers)
         AttachFolderMenu(NewTab, Key)
         AddHandler NewPane.SelectionChanged, AddressOf Pane_Clicked
-        AddHandler NewPane.Vanished, Sub(Item As FileItem) CloseLauncherPane(Key, False)
+        AddHandler NewPane.Vanished, Sub() CloseLauncherPane(Key, False)
         'Save in lists
         FolderPanes(Key) = NewTab
         'Set file list

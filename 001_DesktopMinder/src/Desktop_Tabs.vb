@@ -553,7 +553,39 @@ Partial Public Class Desktop_Tabs
         HookProc = AddressOf WinEventCallback
         ' One hook for every event number from foreground changes up to object creation, for all
         ' processes and threads, skipping this process's own windows.
-        HookHandle = SetWinEventHook(EVENT_SYSTEM_FOREGROUND, EVENT_OBJECT_CREATE, IntPtr.Zero, HookProc, 0, 0, WINEVENT_SKIPOWNPROCESS)
+        Try
+            HookHandle = SetWinEventHook(EVENT_SYSTEM_FOREGROUND, EVENT_OBJECT_CREATE, IntPtr.Zero, HookProc, 0, 0, WINEVENT_SKIPOWNPROCESS)
+        Catch ex As Exception
+            ' No hook where there is no user32: the desktop shows on, hearing of no other windows.
+            HookHandle = IntPtr.Zero
+        End Try
+    End Sub
+    ' Takes the hook away; the desktop shown no longer hears of other windows.
+    Public Shared Sub StopMonitoring()
+        If HookHandle <> IntPtr.Zero Then
+            Try
+                UnhookWinEvent(HookHandle)
+            Catch ex As Exception
+            End Try
+        End If
+        HookHandle = IntPtr.Zero
+        HookProc = Nothing
+        ActiveDesktop = Nothing
+    End Sub
+    ' A window of another process came to the front or was made. A top-level window of a process
+    ' started from the desktop being shown is taken by that desktop.
+    Private Shared Sub WinEventCallback(ByVal hWinEventHook As IntPtr, ByVal eventType As UInteger, ByVal hwnd As IntPtr, ByVal idObject As Integer, ByVal idChild As Integer, ByVal dwEventThread As UInteger, ByVal dwmsEventTime As UInteger)
+        Try
+            If ActiveDesktop Is Nothing OrElse hwnd = IntPtr.Zero Then Exit Sub
+            If idObject <> OBJID_WINDOW OrElse idChild <> CHILDID_SELF Then Exit Sub
+            If eventType <> EVENT_SYSTEM_FOREGROUND AndAlso eventType <> EVENT_OBJECT_CREATE Then Exit Sub
+            ' An owned window (a dialog) goes along with its owner.
+            If GetWindow(hwnd, GW_OWNER) <> IntPtr.Zero Then Exit Sub
+            Dim Pid As UInteger
+            GetWindowThreadProcessId(hwnd, Pid)
+            If ActiveDesktop.OwnsProcess(CInt(Pid)) Then ActiveDesktop.AttachWindow(hwnd)
+        Catch ex As Exception
+        End Try
     End Sub
     Friend Shared FrameHandle As IntPtr = IntPtr.Zero
 

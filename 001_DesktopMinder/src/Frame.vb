@@ -409,7 +409,7 @@ Public Class Frame
         ' Clears the old items so each opening rebuilds the menu instead of appending to it.
         ItemMenu.Emptied(Menu.Items)
         Menu.Items.Add(New ToolStripLabel("Side Tabs") With {.Font = New Font("Segoe UI", 8.25!, FontStyle.Bold)})
-        For Each Tab In SideTabs()
+        For Each Tab As KeyValuePair(Of String, Boolean) In SideTabs()
             Dim Caption = Tab.Key, Item As New ToolStripMenuItem(Caption) With {.Checked = Tab.Value}
             ' Item.Checked reflects the state when the menu was built, so a click flips that tab's
             ' visibility.
