@@ -24,4 +24,20 @@ Partial Public NotInheritable Class KnownFolders
         Return PathOf(DownloadsId)
     End Function
 
+    ''' <summary>
+    ''' Where the shell keeps the folder, following it where the user moved it; without a shell
+    ''' to ask, the Downloads folder in the user's own folder.
+    ''' </summary>
+    Private Shared Function PathOf(Which As Guid) As String
+        Dim Found As IntPtr = IntPtr.Zero
+        Try
+            If SHGetKnownFolderPath(Which, 0, IntPtr.Zero, Found) = 0 AndAlso Found <> IntPtr.Zero Then Return Marshal.PtrToStringUni(Found)
+        Catch ex As Exception
+        Finally
+            ' The shell's string is the caller's to free.
+            If Found <> IntPtr.Zero Then Marshal.FreeCoTaskMem(Found)
+        End Try
+        Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "Downloads")
+    End Function
+
 End Class

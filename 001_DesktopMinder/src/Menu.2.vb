@@ -183,7 +183,7 @@ Public Class Menu_Item
     ' Refresh runs after the empty-menu check, so it cannot bring back a menu that was dropped. It
     ' also runs for headings and notes.
     If Refresh Is Nothing = False Then
-      Try : Refresh(Selection, One)
+      Try : Refresh.Invoke(Selection, One)
       Catch Ex As Exception : Menu_Basic.Say("How '" & Caption & "' looks for this selection could not be worked out: " & Ex.Message) : End Try
     End If
     Return One

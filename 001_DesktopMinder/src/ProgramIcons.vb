@@ -76,6 +76,28 @@ Public NotInheritable Partial Class ProgramIcons
     End Try
   End Function
 
+  ''' <summary>
+  ''' The picture one icon resource holds, made at the side asked for; Nothing when Windows
+  ''' cannot make it.
+  ''' </summary>
+  Private Shared Function Made(ByVal Bits As Byte(), ByVal Side As Integer) As Image
+    Dim Pinned As GCHandle = GCHandle.Alloc(Bits, GCHandleType.Pinned)
+    Try
+      ' &H30000 is the icon format version every icon resource since Windows 3 is in.
+      Dim Handle As IntPtr = CreateIconFromResourceEx(Pinned.AddrOfPinnedObject(), CUInt(Bits.Length), True, &H30000UI, Side, Side, 0)
+      If Handle = IntPtr.Zero Then Return Nothing
+      Try
+        Using One As Icon = Icon.FromHandle(Handle)
+          Return One.ToBitmap()
+        End Using
+      Finally
+        DestroyIcon(Handle)
+      End Try
+    Finally
+      Pinned.Free()
+    End Try
+  End Function
+
   ''' <summary>Reading the resources out of the program's own file. The file may still
   ''' be in use; it is opened for reading only.</summary>
   Private NotInheritable Class Resources

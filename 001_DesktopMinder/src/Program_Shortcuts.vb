@@ -227,6 +227,22 @@ Partial Public NotInheritable Class ProgramSound
         Return Everything.Values.Any(Function(Item As Entry) Item.Name = Wanted)
     End Function
 
+    ''' <summary>
+    ''' The id of the process of that name whose parent is not of that name too, so a program
+    ''' that runs as many processes is known by the one at the top; 0 when none runs.
+    ''' </summary>
+    Private Shared Function TopProcess(Wanted As String) As Integer
+        If Wanted = "" Then Return 0
+        Dim Processes As Generic.Dictionary(Of Integer, Entry) = Everything()
+        For Each Pair As Generic.KeyValuePair(Of Integer, Entry) In Processes
+            If Pair.Value.Name <> Wanted Then Continue For
+            Dim Parent As Entry = Nothing
+            If Processes.TryGetValue(Pair.Value.ParentId, Parent) AndAlso Parent.Name = Wanted Then Continue For
+            Return Pair.Key
+        Next
+        Return 0
+    End Function
+
     Public Shared Function Describe(ExeName As String) As String
         Dim Wanted As String = Named(ExeName)
 

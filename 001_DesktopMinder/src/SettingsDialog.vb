@@ -111,6 +111,37 @@ Partial Friend NotInheritable Class SettingsDialog : Inherits Form
         MyBase.Dispose(disposing)
     End Sub
 
+    ''' <summary>A dialog asking for each of the operation's settings by its kind; Tried hears of
+    ''' each settled change while Preview is ticked.</summary>
+    Private Sub New(Op As Operation, Tried As Action(Of Operation))
+        Me.Op = Op
+        Me.Tried = Tried
+        Text = Op.Caption.Replace("&", "")
+        FormBorderStyle = FormBorderStyle.FixedDialog
+        MaximizeBox = False : MinimizeBox = False : ShowInTaskbar = False
+        StartPosition = FormStartPosition.Manual
+        AutoSize = True : AutoSizeMode = AutoSizeMode.GrowAndShrink
+        Font = New Font("Segoe UI", 9)
+        Settle.Interval = 350
+        Dim Grid As New TableLayoutPanel With {.AutoSize = True, .ColumnCount = 2, .Padding = New Padding(12)}
+        For Each One As Setting In Op.Settings
+            ' Kept so a cancel can put every setting back as it was.
+            Before.Add(One.Value)
+            Grid.Controls.Add(New Label With {.Text = One.Name, .AutoSize = True, .Anchor = AnchorStyles.Left, .Margin = New Padding(0, 6, 12, 6)})
+            Grid.Controls.Add(Asking(One))
+        Next
+        Showing = New CheckBox With {.Text = "Preview", .Checked = True, .AutoSize = True, .Margin = New Padding(0, 8, 24, 0)}
+        AddHandler Showing.CheckedChanged, Sub() Changed()
+        Go = New Button With {.Text = "OK", .DialogResult = DialogResult.OK}
+        Leave = New Button With {.Text = "Cancel", .DialogResult = DialogResult.Cancel}
+        Dim Row As New FlowLayoutPanel With {.AutoSize = True, .WrapContents = False, .Anchor = AnchorStyles.Right, .Margin = New Padding(0, 12, 0, 0)}
+        Row.Controls.Add(Showing) : Row.Controls.Add(Go) : Row.Controls.Add(Leave)
+        Grid.Controls.Add(Row)
+        Grid.SetColumnSpan(Row, 2)
+        Controls.Add(Grid)
+        AcceptButton = Go : CancelButton = Leave
+    End Sub
+
     ''' <summary>Ask an operation for its options beside the given area; True when accepted. Cancelled,
     ''' each setting is put back as it was. Operations.AnswerFor, when set, answers instead.</summary>
     Public Shared Function Ask(Owner As IWin32Window, Op As Operation, Beside As Rectangle, Tried As Action(Of Operation)) As Boolean

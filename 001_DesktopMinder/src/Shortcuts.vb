@@ -219,7 +219,7 @@ Public NotInheritable Class Shortcuts
         If Reach.FolderExists(TheTarget) Then Return False
         Try
             'NB A target that is missing while its folder stands is judged by what the shortcut was made for.
-            If Reach.Look(TheTarget) = Reach.Found.Noting Then
+            If Reach.Look(TheTarget) = Reach.Found.Nothing_ Then
                 ' GetDirectoryName gives Nothing for a root such as C:\, which the next line
                 ' treats as having no parent.
                 Dim TheParent As String = IO.Path.GetDirectoryName(TheTarget)

@@ -142,7 +142,7 @@ Public NotInheritable Class Sidebar_Settings
             If Ordered <> "" Then
                 ' A stored order with no "||" yields one section; the end section then becomes
                 ' empty.
-                Dim Lines = Ordered.Split("||", StringSplitOptions.None)
+                Dim Lines = Ordered.Split({"||"}, StringSplitOptions.None)
                 Strip.Arrange(Lines(0).Split({"|"c}, StringSplitOptions.RemoveEmptyEntries), If(Lines.Length > 1, Lines(1).Split({"|"c}, StringSplitOptions.RemoveEmptyEntries), Array.Empty(Of String)))
             End If
             'Each remembered open is matched to its panel by caption, so it is found wherever the Arrange above put it.

@@ -102,6 +102,38 @@ Partial Public NotInheritable Class StockIcons
         End Try
     End Function
 
+    ''' <summary>The picture from the shell's own image list at the size nearest above the side
+    ''' asked for, or nothing when the shell has no list to give</summary>
+    Private Shared Function FromList(Which As Integer, Side As Integer) As Image
+        Try
+            Dim Info As New SHSTOCKICONINFO()
+            Info.cbSize = CUInt(Marshal.SizeOf(GetType(SHSTOCKICONINFO)))
+            If SHGetStockIconInfo(Which, SHGSI_SYSICONINDEX, Info) <> 0 Then Return Nothing
+            Dim Size As Integer = If(Side <= 16, SHIL_SMALL, If(Side <= 32, SHIL_LARGE, If(Side <= 48, SHIL_EXTRALARGE, SHIL_JUMBO)))
+            Dim List As IntPtr = IntPtr.Zero
+            Dim Id As Guid = ImageListId
+            If SHGetImageList(Size, Id, List) <> 0 OrElse List = IntPtr.Zero Then Return Nothing
+            Try
+                ' GetIcon is the eighth method of IImageList, after the three of IUnknown.
+                Dim Methods As IntPtr = Marshal.ReadIntPtr(List)
+                Dim GetIcon = CType(Marshal.GetDelegateForFunctionPointer(Marshal.ReadIntPtr(Methods, 10 * IntPtr.Size), GetType(ImageListIcon)), ImageListIcon)
+                Dim Handle As IntPtr = IntPtr.Zero
+                If GetIcon(List, Info.iSysImageIndex, ILD_TRANSPARENT, Handle) <> 0 OrElse Handle = IntPtr.Zero Then Return Nothing
+                Try
+                    Using One As Icon = Icon.FromHandle(Handle)
+                        Return One.ToBitmap()
+                    End Using
+                Finally
+                    DestroyIcon(Handle)
+                End Try
+            Finally
+                Marshal.Release(List)
+            End Try
+        Catch
+            Return Nothing
+        End Try
+    End Function
+
     Private Shared Function Plain(Which As Integer, Side As Integer) As Image
         Try
             Dim Info As New SHSTOCKICONINFO()

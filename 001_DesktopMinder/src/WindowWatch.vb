@@ -93,6 +93,21 @@ Partial Public NotInheritable Class WindowWatch
         Return Everything
     End Function
 
+    ''' <summary>
+    ''' Whether a window is worth reaching for: shown, top level with no owner, not this program's
+    ''' own, and titled
+    ''' </summary>
+    Private Shared Function Counts(hWnd As IntPtr) As Boolean
+        Try
+            If hWnd = IntPtr.Zero OrElse Not IsWindowVisible(hWnd) Then Return False
+            If GetWindow(hWnd, GW_OWNER) <> IntPtr.Zero OrElse IsOurs(hWnd) Then Return False
+            ' An untitled window is a tool or a helper, never the program itself.
+            Return GetWindowTextLength(hWnd) > 0
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
+
     ''' <summary>Whether a window belongs to this very process</summary>
     Private Shared Function IsOurs(hWnd As IntPtr) As Boolean
         Dim Pid As UInteger = 0
