@@ -125,6 +125,60 @@ Partial Public NotInheritable Class DocumentFaces
     Private Shared ReadOnly SelfFloor As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
             ".exe", ".ico", ".cur", ".ani", ".lnk", ".scr", ".dmref", ".appref-ms"}
 
+    ' What the shell is asked about for a key: ":folder" is any folder, ":file" any file without
+    ' an extension, and an extension a file of that kind, none of which need be there.
+    Private Shared Sub ShellAsked(Key As String, ByRef Named As String, ByRef Attributes As UInteger)
+        Select Case Key
+            Case ":folder" : Named = "folder" : Attributes = FILE_ATTRIBUTE_DIRECTORY
+            Case ":file" : Named = "file" : Attributes = FILE_ATTRIBUTE_NORMAL
+            Case Else : Named = "file" & Key : Attributes = FILE_ATTRIBUTE_NORMAL
+        End Select
+    End Sub
+
+    ' The shell's small or large icon of a key, or Nothing when the shell gives none.
+    Private Shared Function ShellPictureOf(Key As String, Large As Boolean) As System.Drawing.Image
+        Dim Named As String = "", Attributes As UInteger
+        ShellAsked(Key, Named, Attributes)
+        Dim Info As New SHFILEINFO()
+        If SHGetFileInfo(Named, Attributes, Info, CUInt(Marshal.SizeOf(GetType(SHFILEINFO))),
+                         SHGFI_ICON Or SHGFI_USEFILEATTRIBUTES Or If(Large, SHGFI_LARGEICON, SHGFI_SMALLICON)) = IntPtr.Zero _
+           OrElse Info.hIcon = IntPtr.Zero Then Return Nothing
+        Try
+            Using One As System.Drawing.Icon = System.Drawing.Icon.FromHandle(Info.hIcon)
+                Return One.ToBitmap()
+            End Using
+        Finally
+            DestroyIcon(Info.hIcon)
+        End Try
+    End Function
+
+    ' The shell's jumbo icon of a key, from its system image list, or Nothing.
+    Private Shared Function ShellBigPictureOf(Key As String) As System.Drawing.Image
+        Dim Named As String = "", Attributes As UInteger
+        ShellAsked(Key, Named, Attributes)
+        Dim Info As New SHFILEINFO()
+        If SHGetFileInfo(Named, Attributes, Info, CUInt(Marshal.SizeOf(GetType(SHFILEINFO))),
+                         SHGFI_SYSICONINDEX Or SHGFI_USEFILEATTRIBUTES) = IntPtr.Zero Then Return Nothing
+        Dim List As IntPtr = IntPtr.Zero
+        Dim Id As Guid = ImageListId
+        If SHGetImageList(SHIL_JUMBO, Id, List) <> 0 OrElse List = IntPtr.Zero Then Return Nothing
+        Try
+            ' GetIcon is the eighth method of IImageList, after the three of IUnknown.
+            Dim GetIcon = CType(Marshal.GetDelegateForFunctionPointer(Marshal.ReadIntPtr(Marshal.ReadIntPtr(List), 10 * IntPtr.Size), GetType(ImageListIcon)), ImageListIcon)
+            Dim Handle As IntPtr = IntPtr.Zero
+            If GetIcon(List, Info.iIcon, ILD_TRANSPARENT, Handle) <> 0 OrElse Handle = IntPtr.Zero Then Return Nothing
+            Try
+                Using One As System.Drawing.Icon = System.Drawing.Icon.FromHandle(Handle)
+                    Return One.ToBitmap()
+                End Using
+            Finally
+                DestroyIcon(Handle)
+            End Try
+        Finally
+            Marshal.Release(List)
+        End Try
+    End Function
+
     ' The shell's icon of an extension, small or large.
     Public Shared ShellFetcher As Func(Of String, Boolean, System.Drawing.Image) = AddressOf ShellPictureOf
 
@@ -1171,6 +1225,36 @@ Partial Public NotInheritable Class DocumentFaces
             End If
 
             MyBase.WndProc(m)
+        End Sub
+
+        ' Asks the shell to tell this window when file associations change, for the whole
+        ' desktop down. Where there is no shell, nothing is registered.
+        Private Sub Register()
+            Dim Top As IntPtr = IntPtr.Zero
+            Try
+                If SHGetSpecialFolderLocation(IntPtr.Zero, 0, Top) <> 0 OrElse Top = IntPtr.Zero Then Return
+                Dim Watching As New SHChangeNotifyEntry With {.Item = Top, .Recursively = True}
+                Registration = SHChangeNotifyRegister(Handle, SHCNRF_ShellLevel Or SHCNRF_NewDelivery, SHCNE_ASSOCCHANGED, CUInt(WM_SHELLNOTIFY), 1, Watching)
+            Catch
+                Registration = 0UI
+            Finally
+                If Top <> IntPtr.Zero Then
+                    Try : CoTaskMemFree(Top) : Catch : End Try
+                End If
+            End Try
+        End Sub
+
+        ' A notice from the shell: when associations changed, the faces are reconciled soon.
+        Private Sub Heard(ByRef m As System.Windows.Forms.Message)
+            Try
+                Dim Items As IntPtr = IntPtr.Zero, Happened As Integer = 0
+                Dim Locked As IntPtr = SHChangeNotification_Lock(m.WParam, CUInt(m.LParam.ToInt64()), Items, Happened)
+                If Locked = IntPtr.Zero Then Return
+                SHChangeNotification_Unlock(Locked)
+                If (Happened And SHCNE_ASSOCCHANGED) <> 0 Then AssociationsChanged()
+            Catch
+                ' Keep faith with the outside world.
+            End Try
         End Sub
 
         Public Overrides Sub DestroyHandle()
