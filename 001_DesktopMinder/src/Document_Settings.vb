@@ -211,7 +211,7 @@ Partial Public Class Document_Settings
         Dim Said = ""
         ' An empty return means no engine was made, and Said then holds the reason to tell.
         If SearchEngines.Create(Made.Name, Made.Template, Said) = "" Then
-            SearchTells(Window, Said)
+            SearchTells.Invoke(Window, Said)
             Exit Sub
         End If
         ' The new engine is chosen before the list is filled again, so FillEngines selects it.
@@ -230,7 +230,7 @@ Partial Public Class Document_Settings
                           "There is no Recycle Bin on that drive, so " & Chosen.Name & " would be gone for good. Delete it?")
         If Not SearchAsks(Window, Question) Then Exit Sub
         Dim Said = ""
-        If Not SearchEngines.Delete(Chosen, Said) Then SearchTells(Window, Said)
+        If Not SearchEngines.Delete(Chosen, Said) Then SearchTells.Invoke(Window, Said)
         ' The list is filled again whether or not the delete went through, so it shows what the
         ' folder holds.
         FillEngines()
@@ -242,7 +242,7 @@ Partial Public Class Document_Settings
         Dim Folder = SearchEngines.Ready
         ' Ready gives the empty string when the folder could not be made.
         If Folder = "" Then
-            SearchTells(Sheet.FindForm, "The Search Engines folder could not be made.")
+            SearchTells.Invoke(Sheet.FindForm, "The Search Engines folder could not be made.")
             Exit Sub
         End If
         ' An owner's opener takes the folder in place of the inline opening below.
@@ -591,7 +591,7 @@ Partial Public Class Document_Settings
         ' Helper rows are 146 apart, starting 82 down. A row's note ends 136 into it, leaving 10
         ' before the next, so the second helper's row starts at 228.
         Dim Y = 82
-        For Each Item In Helpers.Known
+        For Each Item As Helpers.Helper In Helpers.Known
             Dim Title As New Label() With {.Text = Item.Name, .AutoSize = True,
                                            .Font = New Font("Segoe UI", 9.0!, FontStyle.Bold), .Location = New Point(0, Y)}
             Dim Unlocks As New Label() With {.Text = Item.Unlocks, .AutoSize = False, .Size = New Size(344, 34),
@@ -1342,7 +1342,7 @@ Partial Public Class Document_Settings
 
     ' Looks at every helper in turn, and writes what each can do in its row.
     Private Async Sub LookAtHelpers()
-        For Each Item In Helpers.Known
+        For Each Item As Helpers.Helper In Helpers.Known
             Dim Key = Item.Key
             Try
                 ' ConfigureAwait(True) resumes on the window's thread, which ShowHelper needs in

@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Threading.Tasks
+Imports Windows = WindowsRuntime.Windows
 
 ''' <summary>the keys that make this installation's secrets unreadable without it: a windows key kept by
 ''' dpapi for the current user, or a windows hello key</summary>
@@ -36,7 +37,7 @@ Friend NotInheritable Class MachineKeys
                 Return If(Raw.Length = 32, Raw, Nothing)
             End If
             If Not Create Then Return Nothing
-            Dim Key() As Byte = RandomNumberGenerator.GetBytes(32)
+            Dim Key() As Byte = FenreVel.Net48.RandomBytes(32)
             Directory.CreateDirectory(Path.GetDirectoryName(Location))
             File.WriteAllBytes(Location, ProtectedData.Protect(Key, Entropy, DataProtectionScope.CurrentUser))
             Return Key
