@@ -595,7 +595,6 @@ Partial Public Class Document_Host
 			Strip.Mark(CurrentMode)
 		Catch
 		End Try
-		RaiseSubjectChanged()
 	End Sub
 
 	' A way station chosen from the unfolded list of the back or ahead arrow.
