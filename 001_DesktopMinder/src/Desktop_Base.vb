@@ -130,6 +130,7 @@ Partial Public Class Desktop_Base : Inherits TabPage
     <DllImport("user32.dll")> Private Shared Function IsIconic(hWnd As IntPtr) As Boolean : End Function
     <DllImport("user32.dll", SetLastError:=True)> Private Shared Function BringWindowToTop(hWnd As IntPtr) As Boolean : End Function
     <DllImport("user32.dll", SetLastError:=True)> Private Shared Function SetForegroundWindow(hWnd As IntPtr) As Boolean : End Function
+    <DllImport("user32.dll")> Private Shared Function GetForegroundWindow() As IntPtr : End Function
     ''' <summary>
     ''' The image is drawn directly only when it is unscaled and covers the whole client area.
     ''' Otherwise the base class paints it, and fills whatever the image leaves uncovered.
@@ -280,6 +281,11 @@ Partial Public Class Desktop_Base : Inherits TabPage
         PruneDeadWindows()
         ' Dead handles are pruned first so hiding only touches live windows. Only ProcessWindows
         ' is walked, which includes every top-level window that was adopted.
+        ' The window in front is noted when it is one of ours, so ShowAll can bring it back.
+        If ProcessWindows.Count > 0 Then
+            Dim Front As IntPtr = GetForegroundWindow()
+            If ProcessWindows.Contains(Front) Then FocusedWindow = Front
+        End If
         For Each W In ProcessWindows
             ShowWindow(W, SW_HIDE)
         Next W
