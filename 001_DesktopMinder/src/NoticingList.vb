@@ -30,6 +30,15 @@ Friend Class NoticingList
     ' The home card of the shadowed file's mark, keyed by the raw name.
     Public ReadOnly Cloud As New Dictionary(Of String, CloudMarks.Mark)(StringComparer.OrdinalIgnoreCase)
 
+    ''' <summary>Starts renaming the chosen item in place, as F2 does: the focused one when it is
+    ''' chosen, else the first chosen.</summary>
+    Public Sub EditSelected()
+        If Not LabelEdit OrElse SelectedItems.Count = 0 Then Exit Sub
+        Dim Row As ListViewItem = If(FocusedItem IsNot Nothing AndAlso FocusedItem.Selected, FocusedItem, SelectedItems(0))
+        Row.EnsureVisible()
+        Row.BeginEdit()
+    End Sub
+
     Private Sub PaintCloud()
         Try
             Dim Count As Integer = Items.Count
