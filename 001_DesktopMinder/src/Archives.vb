@@ -668,7 +668,7 @@ Public NotInheritable Class Archives
             ' grows while it is being compressed fails the check further on.
             Dim Files As String() = Directory.GetFiles(Way, "*", SearchOption.AllDirectories)
             For Each One As String In Files
-                Known($"{Top}/{Path.GetRelativePath(Way, One).Replace(Path.DirectorySeparatorChar, "/"c)}") = New FileInfo(One).Length
+                Known($"{Top}/{FenreVel.Net48.GetRelativePath(Way, One).Replace(Path.DirectorySeparatorChar, "/"c)}") = New FileInfo(One).Length
             Next
             Counting.Total = Known.Values.Sum
             Using Base As New FileStream(Zip, FileMode.CreateNew, FileAccess.Write),
@@ -677,13 +677,13 @@ Public NotInheritable Class Archives
                 ' paths.
                 For Each Folder As String In Directory.GetDirectories(Way, "*", SearchOption.AllDirectories) 'empty folders get an entry of their own
                     If Not Directory.EnumerateFileSystemEntries(Folder).Any Then
-                        Compressed.CreateEntry($"{Top}/{Path.GetRelativePath(Way, Folder).Replace(Path.DirectorySeparatorChar, "/"c)}/")
+                        Compressed.CreateEntry($"{Top}/{FenreVel.Net48.GetRelativePath(Way, Folder).Replace(Path.DirectorySeparatorChar, "/"c)}/")
                     End If
                 Next
                 For Each One As String In Files
                     ' Every entry starts with the folder's own name, so unpacking gives back one
                     ' folder, which OneRoot then lifts out.
-                    Dim Entry As ZipArchiveEntry = Compressed.CreateEntry($"{Top}/{Path.GetRelativePath(Way, One).Replace(Path.DirectorySeparatorChar, "/"c)}", CompressionLevel.Optimal)
+                    Dim Entry As ZipArchiveEntry = Compressed.CreateEntry($"{Top}/{FenreVel.Net48.GetRelativePath(Way, One).Replace(Path.DirectorySeparatorChar, "/"c)}", CompressionLevel.Optimal)
                     Try
                         Entry.LastWriteTime = File.GetLastWriteTime(One)
                     Catch ex As Exception

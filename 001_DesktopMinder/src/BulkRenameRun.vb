@@ -214,9 +214,10 @@ Public NotInheritable Class BulkRenameRun
             End If
             ' Arranged also holds the new project names added below, so a target that equals
             ' another entry's new project path clashes here too.
-            If Not Arranged.TryAdd(Target, One) Then
+            If Arranged.ContainsKey(Target) Then
                 Return Quote(Path.GetFileName(Arranged(Target).Source)) & " and " & Quote(WasCalled) & " would both end up as " & Quote(Path.GetFileName(Target)) & "."
             End If
+            Arranged.Add(Target, One)
             ' The ignore-case test lets a case-only rename such as a.txt to A.txt through,
             ' since the disk finds the target but it is the item itself.
             If Exists(Target) AndAlso Not Moving.Contains(Target) _

@@ -109,7 +109,7 @@ Public NotInheritable Class CloudFetch
         ' first tick at least 2 s after the wait began. Before that, Words stays "" and the
         ' text is cleared.
         If FrameStack.IsCloudOnly(Wanted) Then Words = Downloading(Wanted) _
-        Else If Stopwatch.GetElapsedTime(Since).TotalSeconds >= Patience Then Words = "Opening " & Called(Wanted) & "..."
+        Else If FenreVel.Net48.GetElapsedTime(Since).TotalSeconds >= Patience Then Words = "Opening " & Called(Wanted) & "..."
         Say(Words)
     End Sub
 

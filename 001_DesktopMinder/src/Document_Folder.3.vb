@@ -78,7 +78,7 @@ Partial Public Class Document_Folder
 				Postures.Remove(Returning)
 				' Stand(0) is the top path, Stand(1) the focused path, and the rest are selected
 				' paths, matching what Standing writes.
-				Stand = Posed.Split(ControlChars.Lf, StringSplitOptions.None)
+				Stand = Posed.Split({ControlChars.Lf}, StringSplitOptions.None)
 				If Stand.Length > 2 Then
 					For Each S In Stand.Skip(2)
 						If S = Nothing = False Then Before.Add(S) ' the items which were selected

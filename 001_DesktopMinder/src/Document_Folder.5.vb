@@ -404,7 +404,7 @@ Partial Public Class Document_Folder
         Arrange_.DropDownItems.Add(BulkMenuItem())
 
         Arrange_.DropDownItems.Add(New ToolStripSeparator)
-        Dim Re As New ToolStripMenuItem("Refresh") With {.ShortcutKeyDisplayString = KeyMap.TextOf(EditorKind.Folder, KeyVerb.Test)}
+        Dim Re As New ToolStripMenuItem("Refresh") With {.ShortcutKeyDisplayString = KeyMap.TextOf(EditorKind.Folder, KeyVerb.Refresh)}
         AddHandler Re.Click, Sub() RefreshFolder()
         Arrange_.DropDownItems.Add(Re)
         AddHandler Arrange_.DropDownOpening, Sub(Menu, _Event) FillLayouts(TryCast(Menu, ToolStripMenuItem))

@@ -276,7 +276,7 @@ Partial Public Class Document_Folder
     End Sub
 
     Private Function IsAlbumListing() As Boolean
-        Return ListedPaths.Where(Function(P) Not Directory.Exists(P) AndAlso FileKinds.KindOf(P, False) = FileKind.Album).Count >= 2
+        Return ListedPaths.Where(Function(P) Not Directory.Exists(P) AndAlso FileKinds.KindOf(P, False) = FileKind.Music).Count >= 2
     End Function
 
     Private Sub LeaveSortForDragging()

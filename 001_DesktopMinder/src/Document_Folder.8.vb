@@ -211,7 +211,7 @@ Partial Public Class Document_Folder
                 Return Deleted(Keys.Delete)
             Case KeyVerb.SelectAll
                 Return SelectedAll(Keys.Control Or Keys.A)
-            Case KeyVerb.SelectNone
+            Case KeyVerb.Deselect
                 If List.SelectedItems.Count = 0 Then Return False
                 List.SelectedItems.Clear()
                 Return True
@@ -246,7 +246,7 @@ Partial Public Class Document_Folder
                     If Directory.Exists(One) Then Exit For
                 Next
                 Return True
-            Case KeyVerb.Up
+            Case KeyVerb.GoUp
                 ' Up goes through the button, so it only acts when the button is enabled.
                 If cmd_Up Is Nothing OrElse Not cmd_Up.Enabled Then Return False
                 cmd_Up_Click(Nothing, Nothing)

@@ -44,7 +44,7 @@ Public NotInheritable Class Duplicates
     End Try
   End Function
   Private Shared Function Linked(Info As FileSystemInfo) As Boolean
-    Return Info.Attributes.HasFlag(FileAttributes.ReparsePoint) AndAlso Info.LinkTarget IsNot Nothing
+    Return Info.Attributes.HasFlag(FileAttributes.ReparsePoint)
   End Function
   Private Shared Function Plain(Folder As DirectoryInfo) As Boolean
     Return Folder.Exists AndAlso Not Linked(Folder)

@@ -153,7 +153,7 @@ Partial Public Class FileItem
     End Property
     Public ReadOnly Property Kind As FenreVel.FileKind
         Get
-            If IsShellItem OrElse IsBroken Then Return FenreVel.FileKind.NotDefined
+            If IsShellItem OrElse IsBroken Then Return FenreVel.FileKind.Unknown
             ' AndAlso binds tighter than OrElse: this is IsFolder OrElse (a shortcut to a folder).
             Return FenreVel.FileKinds.KindOf(FullName, IsFolder OrElse IsShortcut AndAlso TypeOf _Target Is DirectoryInfo)
         End Get
@@ -335,7 +335,7 @@ Partial Public Class FileItem
             ' Exit Try skips the document steps and goes to ShellPicture.
             If String.IsNullOrEmpty(Path) OrElse Shortcuts.IsShortcut(Path) Then Exit Try
             Dim Kind As FileKind = FenreVel.FileKinds.KindOf(Path, Directory.Exists(Path))
-            If Kind = FenreVel.FileKind.Directory AndAlso Not InFaces AndAlso Document_Type_Registry.ClaimedBy(Path) Is Nothing Then
+            If Kind = FenreVel.FileKind.Folder AndAlso Not InFaces AndAlso Document_Type_Registry.ClaimedBy(Path) Is Nothing Then
                 ' Thread-static guard so that, while a folder face is being built on this thread,
                 ' a nested request for a folder face skips this step. Finally clears it even if
                 ' GetIcon throws, or the thread would never try faces again.

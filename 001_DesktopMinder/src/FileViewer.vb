@@ -1048,7 +1048,7 @@ Public Class FileViewer
         ' This applies only to video files when the folder is not set to All. Only keeps finished
         ' videos; any other setting keeps only unfinished ones. Folders and other files are never
         ' filtered here.
-        If Shows <> Document_Folder.WatchedShows.All AndAlso TypeOf Attrib Is IO.FileInfo AndAlso FileKinds.KindOf(Attrib.FullName, False) = FileKind.Video Then
+        If Shows <> Document_Folder.WatchedShows.All AndAlso TypeOf Attrib Is IO.FileInfo AndAlso FileKinds.KindOf(Attrib.FullName, False) = FileKind.Videos Then
           If Film Is Nothing Then Film = New Folder_Settings(Folder)
           If FilmMemory.IsFinished(Attrib.FullName, Film) <> (Shows = Document_Folder.WatchedShows.Only) Then Continue For
         End If
@@ -1246,20 +1246,20 @@ Public Class FileViewer
         DeleteSelected()
         Return True
       Case KeyVerb.SelectAll : Return ChoosingAll()
-      Case KeyVerb.ClearSelection : Return LettingGoOfAll()
-      Case KeyVerb.CutItem
+      Case KeyVerb.Deselect : Return LettingGoOfAll()
+      Case KeyVerb.Copy
         Dim T = ChosenPaths()
         If T.Count = 0 Then Return False
 
         ItemMenu.Hold(T, False)
         Return True
-      Case KeyVerb.MoveItem
+      Case KeyVerb.Cut
         Dim T = ChosenPaths()
         If T.Count = 0 OrElse Not CanMoveItems Then Return False
 
         ItemMenu.Hold(T, True)
         Return True
-      Case KeyVerb.PasteItem
+      Case KeyVerb.Paste
         Dim Target = If(FolderPath, "")
         If Target = "" OrElse Not CanChangeItems OrElse Not IO.Directory.Exists(Target) OrElse Not ItemMenu.Waiting OrElse
            Not ShellFiles.CanModify(Target) OrElse ClosedFolders.Closed(Target) Then Return False
@@ -1285,8 +1285,8 @@ Public Class FileViewer
         Next
         Return True
 
-      Case KeyVerb.UpDirectory, KeyVerb.DownDirectory
-        Dim Down = (Verb = KeyVerb.DownDirectory)
+      Case KeyVerb.GoUp, KeyVerb.GoDown
+        Dim Down = (Verb = KeyVerb.GoDown)
         If Branching Then
           Dim F = Controls.OfType(Of FileItemControl).Where(Function(C) C.Selected AndAlso C.Item IsNot Nothing).ToList
           If F.Count = 1 AndAlso F(0).Item.IsFolder Then
@@ -1303,15 +1303,15 @@ Public Class FileViewer
 
         ' Outside the Tree, up and down a directory become a step left or right.
         Return Arrowed(If(Down, 1, -1), 0, False)
-      Case KeyVerb.Upward : Return Arrowed(0, -1, False)
-      Case KeyVerb.Downward : Return Arrowed(0, 1, False)
-      Case KeyVerb.Leftward, KeyVerb.Rightward
+      Case KeyVerb.MoveUp : Return Arrowed(0, -1, False)
+      Case KeyVerb.MoveDown : Return Arrowed(0, 1, False)
+      Case KeyVerb.MoveLeft, KeyVerb.MoveRight
         ' In the Tree, left and right are not handled here.
-        Return Not Branching AndAlso Arrowed(If(Verb = KeyVerb.Leftward, -1, 1), 0, True)
-      Case KeyVerb.ShiftUpward : Return Arrowed(0, -1, True)
-      Case KeyVerb.ShiftDownward : Return Arrowed(0, 1, True)
-      Case KeyVerb.GoToEnd : Return MovingToEnd(False, False)
-      Case KeyVerb.GoToBegin : Return MovingToEnd(True, False)
+        Return Not Branching AndAlso Arrowed(If(Verb = KeyVerb.MoveLeft, -1, 1), 0, True)
+      Case KeyVerb.ExtendUp : Return Arrowed(0, -1, True)
+      Case KeyVerb.ExtendDown : Return Arrowed(0, 1, True)
+      Case KeyVerb.[End] : Return MovingToEnd(False, False)
+      Case KeyVerb.Home : Return MovingToEnd(True, False)
     End Select
 
     Return False

@@ -186,7 +186,7 @@ Public NotInheritable Class FlatMoves
     ''' </summary>
     Private Shared Function Whole(Folder As String) As String
         ' "C:\A\..\B\" gives "C:\B".
-        Return Path.TrimEndingDirectorySeparator(Path.GetFullPath(Folder))
+        Return FenreVel.Net48.TrimEndingDirectorySeparator(Path.GetFullPath(Folder))
     End Function
 
     Public Shared Function Heading(Plan As FlatMoves.MovePlan) As String
@@ -545,7 +545,7 @@ Public NotInheritable Class FlatMoves
                 If AsDirectory Is Nothing Then
                     If IsHousekeeping(Item.Name) Then Continue For
                     Return False
-                ElseIf AsDirectory.LinkTarget IsNot Nothing OrElse Not OnlyHousekeeping(AsDirectory.FullName) Then
+                ElseIf AsDirectory.Attributes.HasFlag(FileAttributes.ReparsePoint) OrElse Not OnlyHousekeeping(AsDirectory.FullName) Then
                     Return False
                 End If
             Next
@@ -609,7 +609,7 @@ Public NotInheritable Class FlatMoves
 
     Private Shared Function Relative(Root As String, Place As String) As String
         Try
-            Return Path.GetRelativePath(Root, Place)
+            Return FenreVel.Net48.GetRelativePath(Root, Place)
         Catch ex As Exception
             Return Place
         End Try

@@ -70,7 +70,7 @@ Public NotInheritable Class FlatTree
             If Folder Is Nothing Then Return FolderRole.Item
 
             ''Links always are Items and never Fixed.
-            If Folder.LinkTarget Is Nothing = False Then Return FolderRole.Item
+            If Folder.Attributes.HasFlag(IO.FileAttributes.ReparsePoint) Then Return FolderRole.Item
 
             If (Folder.Attributes And (IO.FileAttributes.Hidden Or IO.FileAttributes.System)) <> 0 Then
                 ''Hidden and system folders are not flattened.
@@ -124,7 +124,7 @@ Public NotInheritable Class FlatTree
     ''' The Folder without its trailing separator, a string to compare by.
     ''' </summary>
     Private Shared Function Whole(ByVal Folder As String) As String
-        Return System.IO.Path.TrimEndingDirectorySeparator(System.IO.Path.GetFullPath(Folder))
+        Return FenreVel.Net48.TrimEndingDirectorySeparator(System.IO.Path.GetFullPath(Folder))
     End Function
 
     ''' <summary>
@@ -240,7 +240,7 @@ Public NotInheritable Class FlatTree
             Folder = IO.Path.GetDirectoryName(FullPath)
             If String.IsNullOrEmpty(Folder) Then Return ""
             Dim Place As String
-            Place = IO.Path.GetRelativePath(Root, Folder)
+            Place = IO.FenreVel.Net48.GetRelativePath(Root, Folder)
             ' GetRelativePath gives "." when the file lies directly in Root. For example, Root
             ' "C:\A" and "C:\A\B\f.txt" give "B", while "C:\A\f.txt" gives "".
             Return If(Place = ".", "", Place)

@@ -236,12 +236,12 @@ Public NotInheritable Class FolderColumns
 
     ''' <summary>The columns a kind of file offers without a viewer to open it: an application's version details.</summary>
     Private Shared ReadOnly Unopened As New Dictionary(Of FileKind, FolderColumn()) From {
-        {FileKind.Executable, {
-            FolderColumn.Shell("FileDescription", "Description", "File description", 12, HorizontalAlignment.Left, 200, False, FileKind.Executable),
-            FolderColumn.Shell("ProductName", "Product", "Product name", 14, HorizontalAlignment.Left, 160, False, FileKind.Executable),
-            FolderColumn.Shell("Company", "Company", "Company", 20, HorizontalAlignment.Left, 150, False, FileKind.Executable),
-            FolderColumn.Shell("FileVersion", "File version", "File version", 240, HorizontalAlignment.Left, 100, False, FileKind.Executable),
-            FolderColumn.Shell("ProductVersion", "Product version", "Product version", 242, HorizontalAlignment.Left, 100, False, FileKind.Executable)}}}
+        {FileKind.Application, {
+            FolderColumn.Shell("FileDescription", "Description", "File description", 12, HorizontalAlignment.Left, 200, False, FileKind.Application),
+            FolderColumn.Shell("ProductName", "Product", "Product name", 14, HorizontalAlignment.Left, 160, False, FileKind.Application),
+            FolderColumn.Shell("Company", "Company", "Company", 20, HorizontalAlignment.Left, 150, False, FileKind.Application),
+            FolderColumn.Shell("FileVersion", "File version", "File version", 240, HorizontalAlignment.Left, 100, False, FileKind.Application),
+            FolderColumn.Shell("ProductVersion", "Product version", "Product version", 242, HorizontalAlignment.Left, 100, False, FileKind.Application)}}}
 
     ''' <summary>The universal columns and those each present kind declares, each key once (a shown column taking the place of a hidden one), ordered by rank.</summary>
     Public Shared Function RelevantFor(ByVal Present As IEnumerable(Of FileKind)) As List(Of FolderColumn)
@@ -355,11 +355,11 @@ Public NotInheritable Class FolderColumns
     ''' <summary>The text the type column shows for a kind of file.</summary>
     Public Shared Function TypeText(ByVal Kind As FileKind) As String
         Select Case Kind
-            Case FileKind.Video
+            Case FileKind.Videos
                 Return "Video"
             Case FileKind.Picture
                 Return "Picture"
-            Case FileKind.WebPage
+            Case FileKind.Web
                 Return "Web Page"
             Case FileKind.Table
                 Return "Table"
@@ -371,15 +371,15 @@ Public NotInheritable Class FolderColumns
     ''' <summary>The plural name of a kind of file.</summary>
     Public Shared Function KindName(ByVal Kind As FileKind) As String
         Select Case Kind
-            Case FileKind.Executable
+            Case FileKind.Application
                 Return "Applications"
-            Case FileKind.TextFile
+            Case FileKind.PlainText
                 Return "Text"
             Case FileKind.RichText
                 Return "Rich Text"
-            Case FileKind.Html, FileKind.WebPage
+            Case FileKind.Markup, FileKind.Web
                 Return "Web Pages"
-            Case FileKind.Database, FileKind.Table
+            Case FileKind.TablePage, FileKind.Table
                 Return "Tables"
             Case FileKind.Spreadsheet
                 Return "Spreadsheets"

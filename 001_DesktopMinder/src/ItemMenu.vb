@@ -108,8 +108,8 @@ Public NotInheritable Class ItemMenu
                 .MenuBar = MenuBar, .View = View}
         Try
             Dim Kinds As List(Of Document_Base) = Describers(Paths)
-            ' An empty list falls back to the menu of FileKind.Other, so a menu still appears.
-            Dim Base As Document_Base = If(Kinds.Count > 0, Kinds(0), Document_Type_Registry.DescriberFor(FileKind.Other))
+            ' An empty list falls back to the menu of FileKind.Unknown, so a menu still appears.
+            Dim Base As Document_Base = If(Kinds.Count > 0, Kinds(0), Document_Type_Registry.DescriberFor(FileKind.Unknown))
             Dim Menu As Menu_Basic = Base.Menu_For(Context())
             ' Items of several kinds keep only what their menus share.
             If Kinds.Count > 1 Then Menu.Keep_Common(Kinds.Skip(1).Select(Function(Other) Other.Menu_For(Context())))
@@ -297,7 +297,7 @@ Public NotInheritable Class ItemMenu
                 Exit Sub
             End If
 
-            If FileKinds.KindOf(One, False) = FileKind.Image Then
+            If FileKinds.KindOf(One, False) = FileKind.Picture Then
                 ' The size is checked before reading. MostPicture is 41943040 bytes (40 × 1024 ×
                 ' 1024).
                 If New FileInfo(One).Length > MostPictureBytes Then Exit Sub

@@ -62,7 +62,7 @@ Public NotInheritable Class PaneLooks
         If Boolean.TryParse(Parts(5).Trim, Extensions) Then Pane.ShowExtensions = Extensions
         If Parts.Length < 7 Then Return
         ' Any text after the seventh field is ignored, and empty segments are dropped.
-        Pane.OpenFolders = Parts(6).Split("|"c, StringSplitOptions.RemoveEmptyEntries).Select(Function(P) Uri.UnescapeDataString(P)).ToList
+        Pane.OpenFolders = Parts(6).Split({"|"c}, StringSplitOptions.RemoveEmptyEntries).Select(Function(P) Uri.UnescapeDataString(P)).ToList
     End Sub
 
     ''' <summary>The Settings key under which a Launcher's Pane Look is stored: a fixed prefix

@@ -41,7 +41,7 @@ Public NotInheritable Class PaneMenu
             If String.Equals(New Folder_Settings(FolderPath).Kind, "Videos", StringComparison.OrdinalIgnoreCase) Then Return True
             ' Only files directly in the folder are listed, and Any stops at the first video
             ' found.
-            Return IO.Directory.EnumerateFiles(FolderPath).Any(Function(Name) FileKinds.KindOf(Name, False) = FileKind.Video)
+            Return IO.Directory.EnumerateFiles(FolderPath).Any(Function(Name) FileKinds.KindOf(Name, False) = FileKind.Videos)
 
         Catch MayIgnore As Exception
             Return False

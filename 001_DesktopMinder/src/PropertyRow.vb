@@ -165,7 +165,7 @@ Public Class PropertyRow
                             ' IsFinite refuses "Infinity" and "NaN", which Float parsing would
                             ' otherwise accept.
                             Parses = Double.TryParse(Word, Globalization.NumberStyles.Float, Globalization.CultureInfo.CurrentCulture, Value) AndAlso
-                                     Double.IsFinite(Value)
+                                     Not Double.IsNaN(Value) AndAlso Not Double.IsInfinity(Value)
                         End If
 
                         If Not Parses Then

@@ -798,12 +798,12 @@ Public Class TorrentList
 
             If CheckBoxes Then
                 Dim Size As Size =
-                    CheckBoxRenderer.GetGlyphSize(e.Graphics, Windows.VisualStyles.CheckBoxState.UncheckedNormal)
+                    CheckBoxRenderer.GetGlyphSize(e.Graphics, VisualStyles.CheckBoxState.UncheckedNormal)
                 CheckBoxRenderer.DrawCheckBox(e.Graphics,
                                         New Point(Box.X + 3, Box.Y + (Box.Height - Size.Height) \ 2),
                                         If(e.Item.Checked,
-                                            Windows.VisualStyles.CheckBoxState.CheckedNormal,
-                                            Windows.VisualStyles.CheckBoxState.UncheckedNormal))
+                                            VisualStyles.CheckBoxState.CheckedNormal,
+                                            VisualStyles.CheckBoxState.UncheckedNormal))
                 ' 3 pixels before the box and 3 after it.
                 AfterCheck = Size.Width + 6
             End If

@@ -54,4 +54,5 @@ Public Enum KeyVerb
     MoveDown
     ExtendUp
     ExtendDown
+    GoDown
 End Enum

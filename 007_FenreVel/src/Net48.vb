@@ -42,6 +42,12 @@ Public Module Net48
         File.Move(Source, Target)
     End Sub
 
+    ''' <summary>Path.TrimEndingDirectorySeparator: the path without its trailing separator, a root kept whole.</summary>
+    Public Function TrimEndingDirectorySeparator(Folder As String) As String
+        If String.IsNullOrEmpty(Folder) OrElse Folder.Length <= If(Path.GetPathRoot(Folder), "").Length Then Return Folder
+        Return Folder.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
+    End Function
+
     ''' <summary>RandomNumberGenerator.GetBytes(Count).</summary>
     Public Function RandomBytes(Count As Integer) As Byte()
         Dim Bytes(Count - 1) As Byte
