@@ -130,7 +130,7 @@ Partial Public Class Document_Folder
         AddHandler Emptiness.LinkClicked, AddressOf Emptiness_LinkClicked
         Body.Controls.Add(Emptiness)
 
-        Site = DropSite.Attach(List, DropOwner(New Thing_Listed(AddressOf ListedFolderPath)), AddressOf ThingUnder, AddressOf Light, AddressOf RefreshView, AddressOf Rearranged)
+        Site = DropSite.Attach(List, DropOwner(New Thing_Listed(AddressOf PasteInto)), AddressOf ThingUnder, AddressOf Light, AddressOf RefreshView, AddressOf Rearranged)
     End Sub
 
     Protected Overrides Function BuiltDisplay() As Windows.Forms.Control
@@ -142,7 +142,7 @@ Partial Public Class Document_Folder
 
         BulkPanel = New BulkRenamePanel
         BulkOut = BulkRenamePanel.Pullout(BulkPanel)
-        BulkPanel.Attach(AddressOf Renamed, AddressOf Renumbered_, AddressOf RefreshView)
+        BulkPanel.Attach(AddressOf PathsChosen, AddressOf Renumbered_, AddressOf RefreshView)
         AddHandler BulkPanel.RulesEdited, AddressOf BulkRulesEdited
         AddHandler BulkOut.SelectionChanged, AddressOf BulkToggled
         AddHandler SelectionChanged, AddressOf BulkSelectionChanged
@@ -369,7 +369,7 @@ Partial Public Class Document_Folder
 
             ' Remote folders, watched modes and flat views are read by Reread(True) after the list
             ' is emptied. Other folders are gathered and shown in this call.
-            If Volumes.IsRemote(FolderPath) OrElse _Watched <> WatchedShows.NoShow OrElse _FlatOn Then
+            If Volumes.IsRemote(FolderPath) OrElse _Watched <> WatchedShows.All OrElse _FlatOn Then
                 List.BeginUpdate()
                 List.Items.Clear()
                 List.EndUpdate()
@@ -497,7 +497,7 @@ Partial Public Class Document_Folder
         Try
             Haul = FlatTree.Gather(Folder, ShowHidden, 20000,
                         Function() CausedBy(Read, LeftBehind, ctx),
-                        Sub(Done, Place) Gathering(Done, Place, Read, LeftBehind, Named, ctx))
+                        Sub(Done, Place) Gathers(Done, Place, Read, LeftBehind, Named, ctx))
         Finally
             ' The lambdas capture LeftBehind itself, not a copy. Setting it after Gather returns
             ' or throws marks any later callback from this read as stale.
@@ -660,6 +660,48 @@ Partial Public Class Document_Folder
             RaiseFacetsChanged()
         Catch Ex As Exception
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Whether a flat read has been given up: the read itself returned, or a newer listing began.
+    ''' </summary>
+    Private Function CausedBy(Read As Integer, LeftBehind As Boolean, Ctx As Threading.SynchronizationContext) As Boolean
+        Return LeftBehind OrElse Read <> Relisting
+    End Function
+
+    ''' <summary>
+    ''' Says on the status line how far a flat read has got, on the window's thread, while the read
+    ''' is still wanted. Calmed or FlatQuieted clear it again.
+    ''' </summary>
+    Private Sub Gathers(Done As Integer, Place As String, Read As Integer, LeftBehind As Boolean, Named As String, Ctx As Threading.SynchronizationContext)
+        If Ctx Is Nothing OrElse CausedBy(Read, LeftBehind, Ctx) Then Return
+        Dim Words As String = "Reading " & Named & ": " & Done.ToString("N0") & " items" & If(String.IsNullOrEmpty(Place), "", ", in " & Place)
+        Ctx.Post(Sub(State)
+                     If Read <> Relisting Then Return
+                     _FlatSpoke = True
+                     MailChecks.Working(Words)
+                 End Sub, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' What a flat view's ears care for: a change that a folder kept whole (not flattened) keeps
+    ''' to itself is not the listing's.
+    ''' </summary>
+    Private Shared Function FlatMatter(Root As String) As Func(Of String, Boolean)
+        Return Function(Changed) Not FlatTree.Ignorable(Root, Changed)
+    End Function
+
+    ''' <summary>
+    ''' The face of something changed: its row here, if it has one, reads its face again.
+    ''' </summary>
+    Private Sub FaceOfPathChanged(FullPath As String)
+        Ashore(Sub()
+                   If List Is Nothing OrElse List.IsDisposed OrElse String.IsNullOrEmpty(FullPath) OrElse Not Lines.ContainsKey(FullPath) Then Return
+                   Asked.Remove(FullPath)
+                   Ahead.Remove(FullPath)
+                   Sweep.Stop()
+                   Sweep.Start()
+               End Sub)
     End Sub
 
 End Class

@@ -9,7 +9,7 @@ Partial Public Class Document_Folder
 		' The folder's contents: everything below it when flattened, else its subfolders and files.
 		Dim Everything As New Gathering
 		' Worker entries are dropped in both the flattened and the plain listing.
-		Dim Kept As Func(Of FileSystemInfo, Boolean) = Function(Entry) Not IsWorker(Entry.Name)
+		Dim Kept As Func(Of FileSystemInfo, Boolean) = Function(Entry) Not ProjectFolders.IsMakingName(Entry.Name)
 
 		Dim Listed = Flattened(Folder, _ShowHidden)
 		If Listed IsNot Nothing Then ' flattened: this folder, its subfolders and theirs
@@ -18,11 +18,11 @@ Partial Public Class Document_Folder
 
 		Else ' the subfolders, then the files in this folder
 			Everything.AddRange(Folder.EnumerateDirectories.Where(Kept))
-			If _Watched <> WatchedShows.Off Then ' only the files that are up next to watch
+			If _Watched <> WatchedShows.All Then ' only the files that are up next to watch
 				' The folder's settings are read once for all files, not once per file.
 				Dim Settings As New Folder_Settings(Folder.FullName)
 				Dim Shows = _Watched = WatchedShows.Only
-				Everything.AddRange(Folder.EnumerateFiles.Where(Kept).Where(Function(File) Settings.UpNext(File.Name, Shows)))
+				Everything.AddRange(Folder.EnumerateFiles.Where(Kept).Where(Function(File) FilmMemory.IsFinished(File.FullName, Settings) = Shows))
 			Else
 				Everything.AddRange(Folder.EnumerateFiles.Where(Kept))
 			End If
@@ -37,6 +37,7 @@ Partial Public Class Document_Folder
 	Private Sub LeaveOutShadowed(Everything As Gathering)
 		' Leave out the shadowed project folders, unless hidden items are shown.
 		If _ShowHidden Then Return ' they are in
+		Everything.Hidden += Everything.RemoveAll(Function(E) Not Worth(E)) ' hidden, unlisted and bookkeeping entries
 		' RemoveAll returns how many it removed, which is added to Hidden.
 		Dim Left = Everything.RemoveAll(Function(E) TypeOf (E) Is DirectoryInfo AndAlso FileNames.IsShadowedProject(E.FullName))
 		Everything.Hidden += Left ' counted as hidden items
@@ -402,7 +403,7 @@ Partial Public Class Document_Folder
 		Try
 			Dim Done As Action = Sub()
 									 _FlatSpoke = False
-									 MailChecks.Working()
+									 MailChecks.Working("")
 								 End Sub
 			Dim Poster = FlatContext
 			If Poster IsNot Nothing Then
@@ -551,5 +552,288 @@ Partial Public Class Document_Folder
 			Return _FlatOn
 		End Get
 	End Property
+
+	''' <summary>
+	''' The qualifier this folder's faces are looked up by: a mail basket's own (its spam,
+	''' newsletter or unknown messages), "" anywhere else.
+	''' </summary>
+	Private Function FaceQualifier() As String
+		If CurrentFolder Is Nothing OrElse _MailRoot = "" Then Return ""
+		Dim Basket = Mailboxes.BasketOf(CurrentFolder.FullName)
+		If Not Basket.HasValue Then Return ""
+		Select Case Basket.Value
+			Case MailBasket.Spam : Return "Spam"
+			Case MailBasket.Newsletters : Return "Newsletter"
+			Case MailBasket.Unknown : Return "Unknown"
+		End Select
+		Return ""
+
+	End Function
+
+	''' <summary>
+	''' How two entries order in the listing: by the column sorted on, turned for a descending
+	''' sort, the name breaking ties; with no sort, in the order arranged by hand.
+	''' </summary>
+	Private Function Compare(Left As FileSystemInfo, Right As FileSystemInfo) As Integer
+		If SortKey = NoSort Then
+			Dim Placed = Rank(Left.Name).CompareTo(Rank(Right.Name))
+			Return If(Placed <> 0, Placed, ByName(Left, Right))
+		End If
+		Dim Order = CompareOn(Left, Right)
+		If Order = 0 AndAlso SortKey <> FolderColumns.NameKey Then Order = ByName(Left, Right)
+		Return If(SortAscending, Order, -Order)
+
+	End Function
+
+	''' <summary>
+	''' Messages marked read or unread anywhere: their rows here turn plain or bold.
+	''' </summary>
+	Private Sub MailMarked(Paths As IList(Of String), Read As Boolean)
+		Ashore(Sub()
+				   If _Unread Is Nothing OrElse List Is Nothing OrElse List.IsDisposed OrElse Paths Is Nothing Then Return
+				   For Each One In Paths
+					   If Read Then _Unread.Remove(One) Else _Unread.Add(One)
+					   Dim Row As ListViewItem = Nothing
+					   If Lines.TryGetValue(One, Row) Then Row.Font = If(Read, List.Font, BoldFont())
+				   Next
+			   End Sub)
+
+	End Sub
+
+	Private Function BoldFont() As Font
+		If _Bold Is Nothing Then _Bold = New Font(List.Font, FontStyle.Bold)
+		Return _Bold
+
+	End Function
+
+	''' <summary>
+	''' Starts reading the faces of the first rows before the rows are made, so the top of the
+	''' list shows its own faces at once.
+	''' </summary>
+	Private Sub AskAhead(Everything As List(Of FileSystemInfo))
+		For Each Entry In Everything.Take(AheadRows)
+			If Not DocumentFaces.NeedsReading(Entry, SmallSide(), _Qualifier) AndAlso Not DocumentFaces.NeedsReading(Entry, BigSide(), _Qualifier) Then Continue For
+			Ahead(Entry.FullName) = New Foresight With {.Small = DocumentFaces.GetIconAsync(Entry, SmallSide(), _Qualifier), .Large = DocumentFaces.GetIconAsync(Entry, BigSide(), _Qualifier)}
+		Next
+
+	End Sub
+
+	''' <summary>
+	''' The row for one entry: its shown name, the quick face of its kind and the cells at hand
+	''' without opening it; the cells that must be read come later (Fill), the faces that must
+	''' be read when the row is in view (Sweep).
+	''' </summary>
+	Private Function RowFor(Entry As FileSystemInfo) As ListViewItem
+		Dim IsFolder = TypeOf Entry Is DirectoryInfo
+		Dim Row As New ListViewItem(FileNames.Shown(Entry.Name, FileNames.ShownAsFolder(Entry.FullName, IsFolder), _ShowExtensions)) With {.Tag = Entry.FullName}
+		For Each Column In Showing
+			Row.SubItems.Add(CellFor(Column.Key, Entry))
+		Next
+		Row.ImageIndex = Slot(DocumentFaces.Quick(Entry, SmallSide(), _Qualifier), DocumentFaces.Quick(Entry, BigSide(), _Qualifier))
+		If _Unread IsNot Nothing AndAlso _Unread.Contains(Entry.FullName) Then Row.Font = BoldFont()
+		Subjects(Entry.FullName) = Entry
+		Lines(Entry.FullName) = Row
+		Return Row
+
+	End Function
+
+	''' <summary>
+	''' The text of a column every entry has; "" for a column read from the file or the shell.
+	''' </summary>
+	Private Function CellFor(Key As String, Entry As FileSystemInfo) As String
+		Try
+			Select Case Key
+				Case "Type" : Return If(TypeOf Entry Is DirectoryInfo AndAlso Document_Type_Registry.KindTextOf(Entry.FullName) = "", "Folder", KindForSort(Entry))
+				Case "Size" : Return FormatSize(LengthOf(Entry))
+				Case "Modified" : Return Entry.LastWriteTime.ToString("g")
+				Case "Created" : Return Entry.CreationTime.ToString("g")
+				Case "Attributes" : Return Lettered(Entry)
+				Case FolderColumns.FolderKey : Return FolderOf(Entry)
+			End Select
+		Catch Ex As Exception
+		End Try
+		Return ""
+
+	End Function
+
+	''' <summary>
+	''' The one index in Icons and Big of a face, added the first time the face is seen.
+	''' </summary>
+	Private Function Slot(Small As Image, Large As Image) As Integer
+		If Small Is Nothing Then Return -1
+		Dim Index As Integer
+		If Faced.TryGetValue(Small, Index) Then Return Index
+		Index = Remember("face:" & FacedCount, Fitted(Small, SmallSide()), Enlarged(Fitted(If(Large, Small), BigSide())))
+		FacedCount += 1
+		If Index >= 0 Then Faced(Small) = Index
+		Return Index
+
+	End Function
+
+	''' <summary>
+	''' Reads, off the window's thread, the cells that open their files or ask the shell, and
+	''' hands them to Setter as they come. A newer listing stops the reading.
+	''' </summary>
+	Private Sub Fill(Rows As List(Of ListViewItem))
+		If Showing.Count = 0 Then Return
+		Dim Mine = Fetching
+		Dim Work As New List(Of Cell)
+		Dim Columns As New List(Of FolderColumn)
+		For Each Row In Rows
+			Dim Where = TryCast(Row.Tag, String)
+			Dim Entry As FileSystemInfo = Nothing
+			If Where Is Nothing OrElse Not Subjects.TryGetValue(Where, Entry) Then Continue For
+			Dim Read As FolderColumn() = Nothing
+			If Not Readers.TryGetValue(FileKinds.KindOf(Where, TypeOf Entry Is DirectoryInfo), Read) Then Continue For
+			For I = 0 To Read.Length - 1
+				If Read(I) Is Nothing OrElse Not (Read(I).Deferred OrElse Read(I).FromShell) Then Continue For
+				Work.Add(New Cell With {.Line = Row, .Index = I + 1, .Text = Where})
+				Columns.Add(Read(I))
+			Next
+		Next
+		If Work.Count = 0 Then Return
+		Dim Shell = Details
+		Dim Reader As New Threading.Thread(
+			Sub()
+				For I = 0 To Work.Count - 1
+					If Mine <> Fetching Then Exit For
+					Dim Said As String = ""
+					Try
+						If Columns(I).Reader IsNot Nothing Then
+							Said = Columns(I).Shown(Columns(I).Reader.Invoke(Work(I).Text))
+						ElseIf Shell IsNot Nothing Then
+							Said = Columns(I).Shown(Shell.Value(System.IO.Path.GetFileName(Work(I).Text), Columns(I).ShellName))
+						End If
+					Catch Ex As Exception
+					End Try
+					If Not String.IsNullOrEmpty(Said) Then Cells.Enqueue(New Cell With {.Line = Work(I).Line, .Index = Work(I).Index, .Text = Said})
+					If I Mod Handful = Handful - 1 Then Ashore(Sub() Setter.Start())
+				Next
+				Ashore(Sub() Setter.Start())
+			End Sub) With {.IsBackground = True, .Name = "Folder cells"}
+		' The shell answers on a single-threaded apartment.
+		Reader.SetApartmentState(Threading.ApartmentState.STA)
+		Reader.Start()
+
+	End Sub
+
+	Private Sub Setter_Tick(sender As Object, e As EventArgs) Handles Setter.Tick
+		' The cells read so far go in, a few at a time, while the list takes them.
+		Dim One As Cell
+		Dim Done = 0
+		If List Is Nothing OrElse List.IsDisposed Then Setter.Stop() : Return
+		List.BeginUpdate()
+		Try
+			While Done < Handful * 8 AndAlso Cells.TryDequeue(One)
+				Done += 1
+				If One.Line Is Nothing OrElse One.Line.ListView IsNot List OrElse One.Index >= One.Line.SubItems.Count Then Continue While
+				One.Line.SubItems(One.Index).Text = One.Text
+			End While
+		Finally
+			List.EndUpdate()
+		End Try
+		If Cells.IsEmpty Then Setter.Stop()
+
+	End Sub
+
+	Private Sub Sweep_Tick(sender As Object, e As EventArgs) Handles Sweep.Tick
+		' The rows in view, and a few beyond, get their own faces read.
+		Sweep.Stop()
+		If List Is Nothing OrElse List.IsDisposed OrElse List.Items.Count = 0 Then Return
+		Dim Seen = List.ClientRectangle
+		Dim Mine = Fetching
+		Dim Beyond = -1
+		For Each Row As ListViewItem In List.Items
+			If Beyond >= 0 Then
+				Beyond += 1
+				If Beyond > AheadRows Then Exit For
+			ElseIf Not Row.Bounds.IntersectsWith(Seen) Then
+				Continue For
+			ElseIf Row.Bounds.Bottom >= Seen.Bottom Then
+				Beyond = 0
+			End If
+			Dim Where = TryCast(Row.Tag, String)
+			Dim Entry As FileSystemInfo = Nothing
+			If Where Is Nothing OrElse Asked.Contains(Where) OrElse Not Subjects.TryGetValue(Where, Entry) Then Continue For
+			Asked.Add(Where)
+			Dim Sight As Foresight = Nothing
+			If Not Ahead.TryGetValue(Where, Sight) Then
+				If Not DocumentFaces.NeedsReading(Entry, SmallSide(), _Qualifier) AndAlso Not DocumentFaces.NeedsReading(Entry, BigSide(), _Qualifier) Then Continue For
+				Sight = New Foresight With {.Small = DocumentFaces.GetIconAsync(Entry, SmallSide(), _Qualifier), .Large = DocumentFaces.GetIconAsync(Entry, BigSide(), _Qualifier)}
+			End If
+			Sight.Used = True
+			Dim Line = Row
+			Dim Came As Action = Sub()
+									 If Mine <> Fetching OrElse Sight.Small.Result Is Nothing Then Return
+									 Arrivals.Add(New Arrival With {.Line = Line, .FullPath = Where, .Small = Sight.Small.Result, .Large = Sight.Large.Result})
+									 Dresser.Start()
+								 End Sub
+			If Sight.IsDone Then
+				Came()
+			Else
+				Threading.Tasks.Task.WhenAll(Sight.Small, Sight.Large).ContinueWith(Sub(T) Ashore(Came))
+			End If
+		Next
+
+	End Sub
+
+	Private Sub Dresser_Tick(sender As Object, e As EventArgs) Handles Dresser.Tick
+		' The faces read so far go on their rows, a handful at a time.
+		Dim Taken = Arrivals.Take(Handful).ToList
+		Arrivals.RemoveRange(0, Taken.Count)
+		For Each One In Taken
+			If One.Line.ListView IsNot List Then Continue For
+			Dim Index = Slot(One.Small, One.Large)
+			If Index >= 0 Then One.Line.ImageIndex = Index
+		Next
+		If Arrivals.Count = 0 Then Dresser.Stop()
+
+	End Sub
+
+	Private Sub List_Scrolled() Handles List.Scrolled
+		' Rows scrolled into view want their faces.
+		Sweep.Stop()
+		Sweep.Start()
+
+	End Sub
+
+	Private Sub List_Resize(sender As Object, e As EventArgs) Handles List.Resize
+		' A bigger list shows more rows, which want their faces.
+		Sweep.Stop()
+		Sweep.Start()
+
+	End Sub
+
+	''' <summary>
+	''' Lists a folder on this background thread as listing number Counted, then shows it on the
+	''' window's thread, unless a newer listing began meanwhile.
+	''' </summary>
+	Private Sub StartListing(Counted As Integer, Mine As DirectoryInfo, Deliberate As Boolean)
+		ReadingFor = Counted ' this thread's listing, for the flat read's callbacks
+		Dim Found As List(Of FileSystemInfo) = Nothing
+		Dim Failed As Exception = Nothing
+		Try
+			Found = Gathered(Mine)
+		Catch Ex As Exception
+			Failed = Ex
+		End Try
+		Dim Show As Action = Sub()
+								 If Deliberate Then Waiting_(False)
+								 If Counted <> Relisting OrElse List Is Nothing OrElse List.IsDisposed Then Return
+								 If Failed IsNot Nothing Then
+									 MailChecks.Tell("Could not read " & Mine.Name & ": " & Failed.Message)
+									 Return
+								 End If
+								 If Not SettledInPlace(Found) Then Shown_(Found)
+							 End Sub
+		Dim Poster = FlatContext
+		If Poster IsNot Nothing Then
+			Poster.Post(Sub(State) Show(), Nothing)
+		Else
+			Ashore(Show)
+		End If
+		Calmed(Counted)
+
+	End Sub
 
 End Class

@@ -209,7 +209,7 @@ Partial Public Class Document_Folder
     End Sub
 
     Private Sub FacesChanged()
-        Posted(Sub()
+        Ashore(Sub()
                    Try
                        If IsDisposed OrElse CurrentFolder Is Nothing Then Exit Sub
                        RefreshView()

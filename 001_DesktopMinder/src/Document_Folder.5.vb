@@ -192,7 +192,7 @@ Partial Public Class Document_Folder
         ' The empty placeholder makes the entry open as a submenu; FillFiling supplies the real
         ' entries each time it opens.
         File.DropDownItems.Add(New ToolStripMenuItem(""))
-        AddHandler File.DropDownOpening, Sub(_Menu, _Event) FillFiling()
+        AddHandler File.DropDownOpening, Sub(_Menu, _Event) FillFiling(File)
         Return File
     End Function
 
@@ -323,7 +323,7 @@ Partial Public Class Document_Folder
         Item.Focused = True
         Item.EnsureVisible()
         ' Deferred so rename starts after selection and scrolling have settled.
-        If AwaitedNaming Then Later(Sub() List.EditSelected())
+        If AwaitedNaming Then Later(Sub() EditName(CStr(Item.Tag)))
     End Sub
 
     ''' <summary>
@@ -405,7 +405,7 @@ Partial Public Class Document_Folder
 
         Arrange_.DropDownItems.Add(New ToolStripSeparator)
         Dim Re As New ToolStripMenuItem("Refresh") With {.ShortcutKeyDisplayString = KeyMap.TextOf(EditorKind.Folder, KeyVerb.Refresh)}
-        AddHandler Re.Click, Sub() RefreshFolder()
+        AddHandler Re.Click, Sub() RefreshView()
         Arrange_.DropDownItems.Add(Re)
         AddHandler Arrange_.DropDownOpening, Sub(Menu, _Event) FillLayouts(TryCast(Menu, ToolStripMenuItem))
         Return Arrange_
@@ -423,7 +423,7 @@ Partial Public Class Document_Folder
 
     Private Function FlattenItem() As ToolStripMenuItem
         Dim Flat As New ToolStripMenuItem("Flatten")
-        AddHandler Flat.Click, Sub() ToggleFlatten()
+        AddHandler Flat.Click, Sub() Flatten = Not Flatten
         FlattenStated(Flat)
         Return Flat
     End Function
@@ -444,7 +444,7 @@ Partial Public Class Document_Folder
 
     Private Sub Add(Menu As ToolStripMenuItem, Caption As String, Wanted As View, Optional Side As Integer = MediumSide)
         Dim Added As New ToolStripMenuItem(Caption) With {.Tag = Stated(Wanted, Side)}
-        AddHandler Added.Click, Sub(What_, e) FolderViewWanted(Wanted, Side)
+        AddHandler Added.Click, Sub(What_, e) Choose(Wanted, Side)
         Menu.DropDownItems.Add(Added)
     End Sub
 
@@ -602,8 +602,165 @@ Partial Public Class Document_Folder
         Dim Added As New ToolStripMenuItem(Caption) With {
             .Checked = (Showing_() = Stated(Wanted, Side))
         }
-        AddHandler Added.Click, Sub(What_, e) FolderViewWanted(Wanted, Side)
+        AddHandler Added.Click, Sub(What_, e) Choose(Wanted, Side)
         Menu.Items.Add(Added)
+    End Sub
+
+    ''' <summary>
+    ''' The Document menu as it opens: what can be made here (a folder, each kind of new file, the
+    ''' shortcuts, and what this kind of folder adds), then Paste and what the place itself offers.
+    ''' </summary>
+    Private Sub FillFiling(Menu As ToolStripMenuItem)
+        Menu.DropDownItems.Clear()
+        For Each Item As ToolStripItem In SpaceItems()
+            Menu.DropDownItems.Add(Item)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The menu of the list's empty space: the Document menu's entries, then the views and Refresh.
+    ''' </summary>
+    Private Function SpaceMenu() As ContextMenuStrip
+        Dim Menu As New ContextMenuStrip()
+        Menu.Items.AddRange(SpaceItems().ToArray())
+        Menu.Items.Add(New ToolStripSeparator)
+        AddLayout(Menu, "List", View.List)
+        AddLayout(Menu, "List Details", View.Details)
+        AddLayout(Menu, "Extra Large Icons", View.LargeIcon, ExtraLargeSide)
+        AddLayout(Menu, "Large Icons", View.LargeIcon, LargeSide)
+        AddLayout(Menu, "Medium Icons", View.LargeIcon)
+        Menu.Items.Add(New ToolStripSeparator)
+        Dim Re As New ToolStripMenuItem("Refresh") With {.ShortcutKeyDisplayString = KeyMap.TextOf(EditorKind.Folder, KeyVerb.Refresh)}
+        AddHandler Re.Click, Sub(s, e) RefreshView()
+        Menu.Items.Add(Re)
+        Return Menu
+    End Function
+
+    Private Function SpaceItems() As List(Of ToolStripItem)
+        Dim Items As New List(Of ToolStripItem)
+        Dim Where As String = Here()
+        Dim Changeable As Boolean = Where <> "" AndAlso Not ClosedFolders.Closed(Where) AndAlso ShellFiles.CanModify(Where)
+
+        Dim Making As New ToolStripMenuItem("New") With {.Enabled = Changeable}
+        Dim Folder As New ToolStripMenuItem("Folder")
+        AddHandler Folder.Click, Sub(s, e) AddFolder()
+        Making.DropDownItems.Add(Folder)
+        Dim Shortcut As New ToolStripMenuItem("Shortcut")
+        Dim Web As New ToolStripMenuItem("Website...")
+        AddHandler Web.Click, Sub(s, e) AddWebShortcut()
+        Dim App As New ToolStripMenuItem("App...")
+        AddHandler App.Click, Sub(s, e) AddProgramShortcut()
+        Dim Social As New ToolStripMenuItem("Social Sites")
+        AddHandler Social.Click, Sub(s, e) AddSocialSites()
+        Shortcut.DropDownItems.AddRange(New ToolStripItem() {Web, App, Social})
+        Making.DropDownItems.Add(Shortcut)
+        Dim Kinds As List(Of NewFile) = Document_Type_Registry.Blanks()
+        If Kinds.Count > 0 Then Making.DropDownItems.Add(New ToolStripSeparator)
+        For Each Kind As NewFile In Kinds.OrderBy(Function(K) K.Rank).ThenBy(Function(K) K.Caption)
+            Dim Blank As NewFile = Kind
+            Dim Entry As New ToolStripMenuItem(Blank.Caption)
+            AddHandler Entry.Click, Sub(s, e) AddNew(Blank)
+            Making.DropDownItems.Add(Entry)
+        Next
+        Dim Own As List(Of ToolStripItem) = If(Where = "", Nothing, NewItems(Where))
+        If Own IsNot Nothing AndAlso Own.Count > 0 Then
+            Making.DropDownItems.Add(New ToolStripSeparator)
+            Making.DropDownItems.AddRange(Own.ToArray())
+        End If
+        Items.Add(Making)
+
+        Dim Pasting As New ToolStripMenuItem("Paste") With {.Enabled = Changeable AndAlso ItemMenu.Waiting()}
+        AddHandler Pasting.Click, Sub(s, e) ItemMenu.Paste(Where, List, AddressOf RefreshView)
+        Items.Add(Pasting)
+
+        Dim Placed As List(Of ToolStripItem) = If(Where = "", Nothing, PlaceItems(Where))
+        If Placed IsNot Nothing AndAlso Placed.Count > 0 Then
+            Items.Add(New ToolStripSeparator)
+            Items.AddRange(Placed)
+        End If
+        Return Items
+    End Function
+
+    ''' <summary>
+    ''' The Sort menu as it opens: Name and each column shown, None (the order arranged by hand)
+    ''' where the files are plain, then the direction; the present choices ticked.
+    ''' </summary>
+    Private Sub FillSort(Menu As ToolStripMenuItem)
+        Menu.DropDownItems.Clear()
+        Dim Keys As New List(Of KeyValuePair(Of String, String)) From {New KeyValuePair(Of String, String)(FolderColumns.NameKey, "Name")}
+        For Each Column As FolderColumn In Showing
+            Keys.Add(New KeyValuePair(Of String, String)(Column.Key, Column.Caption))
+        Next
+        If PlainFiles() Then Keys.Add(New KeyValuePair(Of String, String)(NoSort, "None"))
+        For Each Pair As KeyValuePair(Of String, String) In Keys
+            Dim Key As String = Pair.Key
+            Dim Item As New ToolStripMenuItem(Pair.Value) With {.Checked = String.Equals(Key, SortKey, StringComparison.OrdinalIgnoreCase)}
+            AddHandler Item.Click, Sub(s, e) SortOn(Key, If(String.Equals(Key, SortKey, StringComparison.OrdinalIgnoreCase), SortAscending, Natural(Key)))
+            Menu.DropDownItems.Add(Item)
+        Next
+        Menu.DropDownItems.Add(New ToolStripSeparator)
+        Dim Up As New ToolStripMenuItem("Ascending") With {.Checked = SortAscending, .Enabled = SortKey <> NoSort}
+        AddHandler Up.Click, Sub(s, e) SortOn(SortKey, True)
+        Dim Down As New ToolStripMenuItem("Descending") With {.Checked = Not SortAscending, .Enabled = SortKey <> NoSort}
+        AddHandler Down.Click, Sub(s, e) SortOn(SortKey, False)
+        Menu.DropDownItems.Add(Up)
+        Menu.DropDownItems.Add(Down)
+    End Sub
+
+    ''' <summary>
+    ''' The View menu as it opens: the layout in use ticked, and Hidden, Extensions, Flatten and
+    ''' Bulk Rename showing how they stand.
+    ''' </summary>
+    Private Sub FillLayouts(Menu As ToolStripMenuItem)
+        If Menu Is Nothing Then Return
+        Dim Now As String = Showing_()
+        For Each Item As ToolStripItem In Menu.DropDownItems
+            Dim Entry As ToolStripMenuItem = TryCast(Item, ToolStripMenuItem)
+            If Entry Is Nothing Then Continue For
+            If TypeOf Entry.Tag Is String Then
+                Entry.Checked = (CStr(Entry.Tag) = Now)
+            ElseIf Entry.Text = "Hidden" Then
+                Entry.Checked = ShowHidden
+            ElseIf Entry.Text = "Extensions" Then
+                Entry.Checked = ShowExtensions
+            ElseIf Entry.Text = "Flatten" Then
+                FlattenStated(Entry)
+            ElseIf Entry.Text = "Bulk Rename" Then
+                BulkStated(Entry)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A column's entry in the columns menu: shows the column when hidden, hides it when shown,
+    ''' and keeps the choice as the folder's.
+    ''' </summary>
+    Private Sub ToggleColumn(Key As String)
+        Dim Shown As Boolean = Showing.Any(Function(C As FolderColumn) C.Key = Key)
+        If Settings IsNot Nothing Then
+            If Key = FolderColumns.FolderKey Then
+                Settings.SetFolderHidden(Shown)
+            Else
+                Dim Keys As List(Of String) = Showing.Where(Function(C As FolderColumn) C.Key <> FolderColumns.FolderKey).Select(Function(C As FolderColumn) C.Key).ToList()
+                If Shown Then Keys.Remove(Key) Else Keys.Add(Key)
+                Settings.SetColumns(Keys)
+            End If
+            Recorded(Settings.Save)
+        End If
+        RefreshView()
+    End Sub
+
+    ''' <summary>
+    ''' Shows a menu over the list: at a point on the screen (OnScreen) or in the list's own
+    ''' coordinates.
+    ''' </summary>
+    Private Sub Pop(Menu As ContextMenuStrip, Where As Point, OnScreen As Boolean)
+        If Menu Is Nothing OrElse List Is Nothing OrElse List.IsDisposed Then Return
+        If OnScreen Then
+            Menu.Show(Where)
+        Else
+            Menu.Show(List, Where)
+        End If
     End Sub
 
 End Class

@@ -829,4 +829,56 @@ Partial Public Class Document_Folder
 
 #End Region
 
+    ''' <summary>
+    '''   The letters of an entry's attributes, as the Attributes column shows them - "RH" for a
+    '''   read-only hidden file.
+    ''' </summary>
+    Private Shared Function Lettered(Entry As FileSystemInfo) As String
+        Dim Bits As Integer
+        Try
+            Bits = CInt(Entry.Attributes)
+        Catch ex As Exception
+            Return ""
+        End Try
+        Dim Said As New System.Text.StringBuilder
+        For Each One In Letters
+            If (Bits And One.Bit) <> 0 Then Said.Append(One.Letter)
+        Next
+        Return Said.ToString
+    End Function
+
+    ''' <summary>
+    '''   How two names order the way a person reads them: case aside, and a run of digits by its
+    '''   number, so "Track 9" comes before "Track 10".
+    ''' </summary>
+    Private Shared Function ByName(Left As FileSystemInfo, Right As FileSystemInfo) As Integer
+        Dim A As String = Left.Name, B As String = Right.Name
+        Dim I As Integer = 0, J As Integer = 0
+        While I < A.Length AndAlso J < B.Length
+            If Char.IsDigit(A(I)) AndAlso Char.IsDigit(B(J)) Then
+                Dim StartA = I, StartB = J
+                While I < A.Length AndAlso Char.IsDigit(A(I)) : I += 1 : End While
+                While J < B.Length AndAlso Char.IsDigit(B(J)) : J += 1 : End While
+                Dim DigitsA = A.Substring(StartA, I - StartA).TrimStart("0"c), DigitsB = B.Substring(StartB, J - StartB).TrimStart("0"c)
+                If DigitsA.Length <> DigitsB.Length Then Return DigitsA.Length.CompareTo(DigitsB.Length)
+                Dim Numbers = String.CompareOrdinal(DigitsA, DigitsB)
+                If Numbers <> 0 Then Return Numbers
+            Else
+                Dim Letters_ = String.Compare(A(I).ToString, B(J).ToString, StringComparison.CurrentCultureIgnoreCase)
+                If Letters_ <> 0 Then Return Letters_
+                I += 1 : J += 1
+            End If
+        End While
+        If (A.Length - I) <> (B.Length - J) Then Return (A.Length - I).CompareTo(B.Length - J)
+        Return String.Compare(A, B, StringComparison.CurrentCultureIgnoreCase)
+    End Function
+
+    ''' <summary>
+    '''   The folder an entry of a flat listing sits in, within the folder listed; "" at its top.
+    ''' </summary>
+    Private Function FolderOf(Entry As FileSystemInfo) As String
+        If CurrentFolder Is Nothing Then Return ""
+        Return FlatTree.Within(CurrentFolder.FullName, Entry.FullName)
+    End Function
+
 End Class

@@ -108,7 +108,7 @@ Partial Public Class Document_Folder
                                         EndCell(False)
                                     End If
                                 End Sub
-        AddHandler Box.LostFocus, AddressOf cgf
+        AddHandler Box.LostFocus, Sub() EndCell(True)
         List.Controls.Add(Box)
         Box.BringToFront()
         Box.Focus()

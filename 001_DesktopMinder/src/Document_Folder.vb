@@ -33,7 +33,7 @@ Partial Public Class Document_Folder
     Private ReadOnly Icons As New ImageList
     Private CurrentFolder As IO.DirectoryInfo
 
-    Private SortKey As String = NameOf(ShellDetail.Name)
+    Private SortKey As String = FolderColumns.NameKey
     Private SortAscending As Boolean = True
     Public Const NoSort As String = "None"
     Private Arranged As New List(Of String)
@@ -45,8 +45,8 @@ Partial Public Class Document_Folder
     Private Shared ReadOnly Boldface As New Font("Segoe UI", 8.25F, FontStyle.Bold)
     Private Shared ReadOnly Letters() As (Bit As Integer, Letter As Char) = {(1, "R"c), (2, "H"c), (4, "S"c), (16, "D"c), (32, "A"c),
         (2048, "C"c), (16384, "E"c), (1024, "L"c), (4096, "O"c), (4194304, "M"c), (524288, "P"c), (1048576, "U"c)}
-    Private ReadOnly Possible As New List(Of FolderColumn)
-    Private ReadOnly Readers As New Dictionary(Of FileKind, FolderColumn())
+    Private Possible As New List(Of FolderColumn)
+    Private Readers As New Dictionary(Of FileKind, FolderColumn())
 
     Private _ShowHidden As Boolean = False
     Private _ShowExtensions As Boolean = True

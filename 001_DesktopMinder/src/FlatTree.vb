@@ -240,7 +240,7 @@ Public NotInheritable Class FlatTree
             Folder = IO.Path.GetDirectoryName(FullPath)
             If String.IsNullOrEmpty(Folder) Then Return ""
             Dim Place As String
-            Place = IO.FenreVel.Net48.GetRelativePath(Root, Folder)
+            Place = FenreVel.Net48.GetRelativePath(Root, Folder)
             ' GetRelativePath gives "." when the file lies directly in Root. For example, Root
             ' "C:\A" and "C:\A\B\f.txt" give "B", while "C:\A\f.txt" gives "".
             Return If(Place = ".", "", Place)

@@ -37,7 +37,7 @@ Public NotInheritable Class PaneMenu
             ' An empty or missing path gives False before any settings are read. Any exception,
             ' such as a denied listing, also gives False.
             If String.IsNullOrEmpty(FolderPath) OrElse Not IO.Directory.Exists(FolderPath) Then Return False
-            If Document_Folder.WatchedOf(FolderPath) <> Document_Folder.WatchedShows.None Then Return True
+            If Document_Folder.WatchedOf(FolderPath) <> Document_Folder.WatchedShows.All Then Return True
             If String.Equals(New Folder_Settings(FolderPath).Kind, "Videos", StringComparison.OrdinalIgnoreCase) Then Return True
             ' Only files directly in the folder are listed, and Any stops at the first video
             ' found.
