@@ -1,4 +1,3 @@
-Imports System.Formats.Tar
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Text.RegularExpressions
@@ -13,8 +12,8 @@ Public NotInheritable Class Archives
     Public Enum Shape
         None
         Zip     'Handled by .NET
-        Tar     'Handled by .NET
-        TarGz   'Handled by .NET
+        Tar     'Read with SharpCompress
+        TarGz   'Unzipped by .NET, then read with SharpCompress
         Gz      'Handled by .NET
         Other   '.7z, .rar, read with SharpCompress
     End Enum
@@ -375,30 +374,23 @@ Public NotInheritable Class Archives
     ''' Uncompresses a .tar, entry by entry as it is read.
     ''' </summary>
     Private Shared Sub FromTar(Source As Stream, Into As String, Expected As List(Of KeyValuePair(Of String, Long)), Counting As Meter)
-        ' GetNextEntry(False) does not copy the data, so each DataStream reads straight from
-        ' Source. Pump reads it to the end before the next entry is asked for.
-        Using Tar As New TarReader(Source, False)
-            Dim One As TarEntry = Tar.GetNextEntry(False)
-            Do While One IsNot Nothing
-                Dim Already As String = Placed(Into, One.Name)
-                Select Case One.EntryType
-                    Case TarEntryType.Directory
-                        Directory.CreateDirectory(Already)
-                    ' Other entry types, such as links, are passed over. They are not created and
-                    ' not listed for Verify.
-                    Case TarEntryType.V7RegularFile, TarEntryType.RegularFile, TarEntryType.ContiguousFile
+        ' The reader reads each entry's data straight from Source. Pump reads it to the end
+        ' before the next entry is asked for.
+        Using Tar As SharpCompress.Readers.IReader = SharpCompress.Readers.Tar.TarReader.OpenReader(Source)
+            Do While Tar.MoveToNextEntry()
+                Dim One As SharpCompress.Common.IEntry = Tar.Entry
+                Dim Already As String = Placed(Into, One.Key)
+                If One.IsDirectory Then
+                    Directory.CreateDirectory(Already)
+                ' Other entry types, such as links, are passed over. They are not created and
+                ' not listed for Verify.
+                ElseIf String.IsNullOrEmpty(One.LinkTarget) Then
                         Directory.CreateDirectory(Path.GetDirectoryName(Already))
-                        If One.DataStream IsNot Nothing Then
-                            Using Unpacked As New FileStream(Already, FileMode.CreateNew, FileAccess.Write)
-                                Pump(One.DataStream, Unpacked, Counting)
-                            End Using
-                        Else
-                            ' An entry with no data stream becomes an empty file.
-                            File.WriteAllBytes(Already, Array.Empty(Of Byte)) ' is empty
-                        End If
-                        Expected.Add(New KeyValuePair(Of String, Long)(Already, One.Length))
-                End Select
-                One = Tar.GetNextEntry(False)
+                        Using Data As Stream = Tar.OpenEntryStream(), Unpacked As New FileStream(Already, FileMode.CreateNew, FileAccess.Write)
+                            Pump(Data, Unpacked, Counting)
+                        End Using
+                        Expected.Add(New KeyValuePair(Of String, Long)(Already, One.Size))
+                End If
             Loop
         End Using
     End Sub

@@ -365,4 +365,18 @@ Partial Public NotInheritable Class Dressing
     Catch Ex As Exception
     End Try
   End Sub
+  ''' <summary>
+  ''' Tells the shell, and the program's own faces, that the item at FullPath wears another icon
+  ''' now. The shell's notice is a courtesy: where shell32 is not there it goes unsaid.
+  ''' </summary>
+  Private Shared Sub Told(FullPath As String, IsFolder As Boolean)
+    Dim Named As IntPtr = Marshal.StringToHGlobalUni(FullPath)
+    Try
+      SHChangeNotify(If(IsFolder, UpdateDir, UpdateItem), ByPath Or DoNotWait, Named, IntPtr.Zero)
+    Catch Ex As Exception
+    Finally
+      Marshal.FreeHGlobal(Named)
+    End Try
+    DocumentFaces.Refreshed(FullPath)
+  End Sub
 End Class

@@ -603,4 +603,78 @@ Stand:      Return KindPicture(Ext, False, Side)
             SuperMessages.MsgBox("Could not open " & Title & ".", Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End Try
     End Sub
+    ''' <summary>
+    ''' The icon the shell gives a path, small (16) or large (32). Where the shell is not there, the
+    ''' picture of the path's kind stands in.
+    ''' </summary>
+    Public Shared Function LoadShellIcon(Path As String, Small As Boolean) As Image
+        Try
+            Dim Info As New SHFILEINFO
+            If SHGetFileInfo(Path, 0UI, Info, CUInt(Marshal.SizeOf(Of SHFILEINFO)(Info)), SHGFI_ICON Or If(Small, SHGFI_SMALLICON, SHGFI_LARGEICON)) <> IntPtr.Zero AndAlso Info.hIcon <> IntPtr.Zero Then
+                Try
+                    Using Got As Icon = Icon.FromHandle(Info.hIcon)
+                        Return New Bitmap(Got.ToBitmap())
+                    End Using
+                Finally
+                    DestroyIcon(Info.hIcon)
+                End Try
+            End If
+        Catch ex As Exception
+        End Try
+        Dim IsFolder As Boolean = Directory.Exists(Path)
+        Return LoadKindIcon(If(IsFolder, "", IO.Path.GetExtension(If(Path, ""))), IsFolder, Small)
+    End Function
+    ''' <summary>
+    ''' The shell's icon for a kind of file, or for a folder, without any file to hand. Where the
+    ''' shell is not there, a plain page (or folder) drawn here stands in.
+    ''' </summary>
+    Private Shared Function FetchKindIcon(Extension As String, ForFolder As Boolean, Small As Boolean) As Image
+        Try
+            Dim Info As New SHFILEINFO
+            Dim Flags As UInteger = SHGFI_ICON Or SHGFI_USEFILEATTRIBUTES Or If(Small, SHGFI_SMALLICON, SHGFI_LARGEICON)
+            If SHGetFileInfo(If(ForFolder, "folder", "file" & Extension), If(ForFolder, FILE_ATTRIBUTE_DIRECTORY, FILE_ATTRIBUTE_NORMAL), Info, CUInt(Marshal.SizeOf(Of SHFILEINFO)(Info)), Flags) <> IntPtr.Zero AndAlso Info.hIcon <> IntPtr.Zero Then
+                Try
+                    Using Got As Icon = Icon.FromHandle(Info.hIcon)
+                        Return New Bitmap(Got.ToBitmap())
+                    End Using
+                Finally
+                    DestroyIcon(Info.hIcon)
+                End Try
+            End If
+        Catch ex As Exception
+        End Try
+        Dim Side As Integer = If(Small, 16, 32)
+        Dim Drawn As New Bitmap(Side, Side)
+        Using G As Graphics = Graphics.FromImage(Drawn)
+            G.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
+            If ForFolder Then
+                G.FillRectangle(Brushes.Goldenrod, Side \ 8, Side \ 4, Side * 3 \ 4, Side \ 8)
+                G.FillRectangle(Brushes.Gold, Side \ 16, Side \ 3, Side * 7 \ 8, Side \ 2)
+            Else
+                G.FillRectangle(Brushes.White, Side \ 5, Side \ 10, Side * 3 \ 5, Side * 4 \ 5)
+                G.DrawRectangle(Pens.Gray, Side \ 5, Side \ 10, Side * 3 \ 5, Side * 4 \ 5)
+            End If
+        End Using
+        Return Drawn
+    End Function
+    ''' <summary>
+    ''' Runs the item outside Desktop Minder, the way the system opens it: a shell place in File
+    ''' Explorer, anything else with its own program, a script only once asked. The process is
+    ''' kept, so Terminate can close it.
+    ''' </summary>
+    Public Sub Run(Desktop As Desktop_Base)
+        If IsShellItem Then OpenInExplorer() : Return
+        If IsBroken Then
+            SuperMessages.MsgBox(Title & " is not there any more.", Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+            Return
+        End If
+        If RunsAScript() AndAlso SuperMessages.MsgBox("Run the script " & Title & "?", Title, MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Return
+        Try
+            Dim Info As New ProcessStartInfo(FullName) With {.UseShellExecute = True}
+            If IsFile Then Info.WorkingDirectory = Path.GetDirectoryName(FullName)
+            MyProcess = Starting(Info)
+        Catch ex As Exception
+            SuperMessages.MsgBox("Could not open " & Title & ":" & vbCrLf & vbCrLf & ex.Message, Title, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
+        End Try
+    End Sub
 End Class

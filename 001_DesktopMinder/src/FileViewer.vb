@@ -1912,7 +1912,7 @@ Public Class FileViewer
 
     Dim Added As Integer = 0
     Dim Last As String = ""
-    For Each Site In WebShortcuts.Social
+    For Each Site As WebShortcuts.Site In WebShortcuts.Social
       ' A site already here, by name, is skipped. The pane rebuilds only when at least one
       ' shortcut was made.
       If WebShortcuts.Has(Path, Site.Name) Then Continue For

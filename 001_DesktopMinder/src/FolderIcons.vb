@@ -360,4 +360,56 @@ Partial Public NotInheritable Class FolderIcons
         Public Bits As Short
     End Structure
 
+    ''' <summary>
+    ''' The picture an icon location names - "file,index" or a bare file - at about Side pixels:
+    ''' see Drawn. Nothing when there is none to be had.
+    ''' </summary>
+    Public Shared Function Pictured(Spec As String, Side As Integer) As Image
+        If String.IsNullOrWhiteSpace(Spec) Then Return Nothing
+        Dim Named As String = Spec.Trim()
+        Dim Index As Integer = 0
+        Dim Comma As Integer = Named.LastIndexOf(","c)
+        If Comma > 0 AndAlso Integer.TryParse(Named.Substring(Comma + 1).Trim(), Index) Then Named = Named.Substring(0, Comma)
+        Return Drawn(Environment.ExpandEnvironmentVariables(Named.Trim().Trim(""""c)), Index, Side)
+    End Function
+
+    ''' <summary>
+    ''' The icon a file holds at about Side pixels: an icon file's own picture nearest the side, a
+    ''' picture file shrunk to it, else the Which-th icon of a program or library (a negative Which
+    ''' names the icon's resource), drawn by the shell. Nothing when the file is missing or gives
+    ''' no icon (as where the shell is not there).
+    ''' </summary>
+    Private Shared Function Drawn(Named As String, Which As Integer, Side As Integer) As Image
+        Try
+            If String.IsNullOrEmpty(Named) OrElse Not File.Exists(Named) Then Return Nothing
+            Select Case Path.GetExtension(Named).ToLowerInvariant()
+                Case ".ico"
+                    Return Chosen(Named, Side)
+                Case ".png", ".bmp", ".gif", ".jpg", ".jpeg"
+                    Using Read As Image = Image.FromFile(Named)
+                        Return Fitted(New Bitmap(Read), Side)
+                    End Using
+            End Select
+            Dim FromCode As Image = ProgramIcons.Pictured(Named, Which, Side)
+            If FromCode IsNot Nothing Then Return FromCode
+            Dim Big As IntPtr = IntPtr.Zero, Little As IntPtr = IntPtr.Zero
+            ' The large size asked for in the low word, the small in the high word.
+            If SHDefExtractIcon(Named, Which, 0UI, Big, Little, CUInt(Side) Or (16UI << 16)) <> 0 OrElse Big = IntPtr.Zero Then
+                ExtractIconEx(Named, Which, Big, Little, 1UI)
+            End If
+            Dim Wanted As IntPtr = If(Side <= 16 AndAlso Little <> IntPtr.Zero, Little, Big)
+            Try
+                If Wanted = IntPtr.Zero Then Return Nothing
+                Using Got As Icon = Icon.FromHandle(Wanted)
+                    Return Fitted(New Bitmap(Got.ToBitmap()), Side)
+                End Using
+            Finally
+                If Big <> IntPtr.Zero Then DestroyIcon(Big)
+                If Little <> IntPtr.Zero Then DestroyIcon(Little)
+            End Try
+        Catch
+            Return Nothing
+        End Try
+    End Function
+
 End Class

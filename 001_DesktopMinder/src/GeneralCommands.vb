@@ -102,9 +102,9 @@ Friend NotInheritable Class GeneralCommands
 		Drop.Refresh = Sub(S, Made) Made.Enabled = ItemMenu.Waiting() AndAlso ShellFiles.CanModify(Host(S).PasteInto)
 		Commands.Clipboard_Commands.Add_With("Copy as Path", Sub(S) ItemMenu.CopyAsPath(S.Paths), Nothing)
 		'File - these work on the file as it is.
-		Dim OneDriveSettings = New Menu_Item("OneDrive", Nothing)
+		Dim OneDriveSettings = New Menu_Item("OneDrive")
 		OneDriveSettings.Offered = Function(S) Pinning.Offered(S.Paths)
-		Dim KeepHere = New Menu_Item("Keep It Here", Nothing)
+		Dim KeepHere = New Menu_Item("Keep It Here")
 		' If every path is already kept, choosing this lets OneDrive decide again. A mixed
 		' selection is made kept throughout.
 		KeepHere.Does_With = Sub(S) ItemMenu.OneDriveWork = ItemMenu.Telling(Host(S), S.Paths.ToList, If(AllKept(S), Pinning.Wishes.Downloading, Pinning.Wishes.Keeping))
@@ -113,7 +113,7 @@ Friend NotInheritable Class GeneralCommands
 			Made.Tip = "Always keep a copy on this PC, even when it needs the room. Choose it again to let OneDrive decide."
 		End Sub
 		OneDriveSettings.Submenus.Add(KeepHere)
-		Dim Free = New Menu_Item("Free Up Space", Nothing)
+		Dim Free = New Menu_Item("Free Up Space")
 		Free.Does_With = Sub(S) ItemMenu.OneDriveWork = ItemMenu.Telling(Host(S), S.Paths.ToList, Pinning.Wishes.Freeing)
 		Free.Refresh = Sub(S, Made)
 			' Enabled unless every path is already freed. An empty selection is therefore
@@ -149,7 +149,7 @@ Friend NotInheritable Class GeneralCommands
 		' Properties is always shown but is disabled when nothing is picked.
 		ShowProperties.Refresh = Sub(S, Made) Made.Enabled = S.Paths.Count > 0
 		'Escape Command - show the item in File Explorer.
-		Commands.Escape_Command = New Menu_Item("Show in File Explorer", Nothing) With {
+		Commands.Escape_Command = New Menu_Item("Show in File Explorer") With {
 			.Does_With = Sub(S) ItemMenu.ShowInExplorer(S.First),
 			.Refresh = Sub(S, Made) Made.Enabled = S.Single_
 		}

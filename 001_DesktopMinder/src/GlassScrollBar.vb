@@ -122,6 +122,43 @@ Public Class GlassScrollBar
         Return If(_Orientation = Orientation.Vertical, At.Y, At.X)
     End Function
 
+    Private _Translucent As Boolean = False
+    Private _Tint As Integer = 20
+
+    ''' <summary>Whether the bar shows the desktop's wallpaper behind it, as a translucent pane does.</summary>
+    <DefaultValue(False)>
+    Public Property Translucent As Boolean
+        Get
+            Return _Translucent
+        End Get
+        Set(value As Boolean)
+            If _Translucent = value Then Return
+            _Translucent = value
+            Invalidate()
+        End Set
+    End Property
+
+    ''' <summary>How much of the back colour lies over the wallpaper when Translucent, 0 (none) to 100 (all).</summary>
+    <DefaultValue(20)>
+    Public Property Tint As Integer
+        Get
+            Return _Tint
+        End Get
+        Set(value As Integer)
+            If _Tint = value Then Return
+            _Tint = value
+            Invalidate()
+        End Set
+    End Property
+
+    Protected Overrides Sub OnPaintBackground(e As PaintEventArgs)
+        If _Translucent Then
+            FenreVel.WallpaperBackground.Paint(Me, e, _Tint)
+        Else
+            MyBase.OnPaintBackground(e)
+        End If
+    End Sub
+
     Protected Overrides Sub OnPaint(e As PaintEventArgs)
         MyBase.OnPaint(e)
         If Not Enabled OrElse Highest = _Minimum Then Return

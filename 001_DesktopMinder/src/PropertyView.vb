@@ -306,7 +306,7 @@ Public Class PropertyView : Inherits UserControl
                                        End If
                                        ' Called whether or not the click was stored, after the
                                        ' row holds the new value.
-                                       Row.OnTick(NewState)
+                                       Row.OnTick?.Invoke(NewState)
                                    End If
                                End Sub
 
@@ -647,7 +647,7 @@ Public Class PropertyView : Inherits UserControl
             Said.Visible = True
             Row.Pending = True
             Wear(Row, Said)
-            If Row.Press IsNot Nothing Then Row.Press()
+            If Row.Press IsNot Nothing Then Row.Press.Invoke()
         End Sub
 
         ''' <summary>

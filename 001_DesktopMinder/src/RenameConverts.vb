@@ -139,4 +139,63 @@ Public NotInheritable Class RenameConverts
         Return Outcome.Done
     End Function
 
+    ' <summary>
+    ' Renaming FullPath to NewName, an extension of another format of the same kind of file (a
+    ' picture, a recording, a film), converts the file into that format beside it and recycles
+    ' the original (see Finished). Any other rename is NotApplicable and goes on as a plain rename.
+    ' </summary>
+
+    Public Shared Function Try_( FullPath as String, NewName as String, ByRef Landing as String ) As Outcome
+        Dim Before as String = Path.GetExtension( FullPath )
+        Dim After  as String = Path.GetExtension( NewName )
+        If After = "" OrElse String.Equals( Before, After, StringComparison.OrdinalIgnoreCase ) Then Return Outcome.NotApplicable
+        Dim Kind as FileKind = FileKinds.KindOf( FullPath, False )
+        If Kind <> FileKinds.KindOf( NewName, False ) Then Return Outcome.NotApplicable
+        Dim Target as String = Free( Path.Combine( Path.GetDirectoryName( FullPath ), NewName ) )
+        Dim Complaint as String = Describe( Kind ) & " could not be made into " & Path.GetFileName( Target ) & "."
+
+        Select Case Kind
+            Case FileKind.Picture
+                If PictureConvert.ByExtension( After ) Is Nothing Then Return Outcome.NotApplicable
+                Return Finished( FullPath, Target, Waiting( Function() As Boolean
+                                                                Return PictureConvert.Convert( FullPath, Target )
+                                                            End Function ), Complaint, Landing )
+            Case FileKind.Audio
+                Dim Into as AudioConvert.Kind = AudioConvert.KindOf( Target )
+                If Into Is Nothing Then Return Outcome.NotApplicable
+                If Not AudioConvert.Ready Then
+                    Say( Describe( Kind ) & " is converted by renaming only where " & AudioConvert.Missing & " is found." )
+                    Return Outcome.Refused
+                End If
+                Dim Made as Boolean = Waiting( Function() As Boolean
+                                                   Return AudioConvert.Convert( FullPath, Target, Into, Nothing )
+                                               End Function )
+                Return Finished( FullPath, Target, Made, Complaint & If( AudioConvert.LastComplaint = "", "", vbCrLf & vbCrLf & AudioConvert.LastComplaint ), Landing )
+            Case FileKind.Film
+                If Not VideoConvert.Ready Then
+                    Say( Describe( Kind ) & " is converted by renaming only where " & VideoConvert.Missing & " is found." )
+                    Return Outcome.Refused
+                End If
+                Return Finished( FullPath, Target, Waiting( Function() As Boolean
+                                                                Return Filmed( FullPath, Target )
+                                                            End Function ), Complaint, Landing )
+        End Select
+        Return Outcome.NotApplicable
+    End Function
+
+    ' <summary>
+    ' Writes the film at FullPath into Target, in the format Target's extension names, with the
+    ' converter; True when it ended well.
+    ' </summary>
+
+    Private Shared Function Filmed( FullPath as String, Target as String ) As Boolean
+        Dim Info as New ProcessStartInfo( VideoConvert.Tool ) With {
+            .Arguments = "-y -v error -i " & Net48.Quoted( FullPath ) & " " & Net48.Quoted( Target ),
+            .UseShellExecute = False, .CreateNoWindow = True }
+        Using Running as Process = Process.Start( Info )
+            Running.WaitForExit( )
+            Return Running.ExitCode = 0
+        End Using
+    End Function
+
 End Class

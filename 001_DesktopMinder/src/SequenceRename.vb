@@ -287,7 +287,7 @@ Public NotInheritable Class SequenceRename
                     Plan.Style.Wording(Plan.First, Plan.Width) &
                     If(Plan.Last <> Plan.First, " to " & Plan.Style.Wording(Plan.Last, Plan.Width), "") &
                     ", in the order shown." &
-                    If(Plan.Changes.Any(Function(One) One.Extra), " " & Plan.Changes.Count(Function(One) One.Extra) & " other names were padded to match.", "")
+                    If(Plan.Changes.Any(Function(One) One.Extra), " " & Plan.Changes.Where(Function(One) One.Extra).Count() & " other names were padded to match.", "")
          MailChecks.Tell(LastSaid)
       Else
          LastSaid = ErrorText

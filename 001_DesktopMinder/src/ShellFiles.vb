@@ -198,7 +198,7 @@ Public NotInheritable Class ShellFiles
                                                         Await HoldsFor(Owner, Items))
         Dim Verb As String = If(Deleting, "Deleting", If(Operation = Operations.MoveItems, "Moving", "Copying"))
         Dim Into As String = If(Deleting, "", Path.GetFileName(If(Target, "").TrimEnd(Path.DirectorySeparatorChar)))
-        Dim Made As New Transfers.Job(Verb, Items.Length, Into, Deleting)
+        Dim Made As New Transfers.Job(Verb, Items.Length, Into, Deleting, Items)
         Dim Ended As Transfers.Outcome = Await Transfers.Run(Made,
             Sub(Job, Outcome)
                 If Deleting Then

@@ -202,7 +202,7 @@ Partial Public NotInheritable Class Torrenting
             Dim Unpinned As Boolean = False
             ' Removing the folder marker comes last. Any failure before this leaves the folder
             ' still marked as a download, as the messages say.
-            Dim Gone As String = Await Task.Run(Function() Pin.TryDelete(Folder, Unpinned))
+            Dim Gone As String = Await Task.Run(Function() TryDelete(IO.Path.Combine(Folder, TorrentFolder.NoteName), Unpinned))
             If Gone <> "" Then
                 ThisAccept.Why = Gone
                 Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)

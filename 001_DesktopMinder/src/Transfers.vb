@@ -25,6 +25,8 @@ Public NotInheritable Class Transfers
         Public ReadOnly Property Count As Integer
         Public ReadOnly Property Into As String
         Friend ReadOnly Property Deletes As Boolean
+        ''' <summary>The items the transfer takes.</summary>
+        Public ReadOnly Property Sources As IReadOnlyList(Of String)
         Friend ReadOnly Asker As SynchronizationContext
 
         Private _Done As Integer
@@ -33,7 +35,8 @@ Public NotInheritable Class Transfers
         Private _Running As Boolean
         Private _Canceled As Boolean
 
-        Friend Sub New(Verb As String, Count As Integer, Into As String, Deletes As Boolean)
+        Friend Sub New(Verb As String, Count As Integer, Into As String, Deletes As Boolean, Optional Sources As IEnumerable(Of String) = Nothing)
+            Me.Sources = If(Sources, Enumerable.Empty(Of String)()).ToList()
             Me.Verb = Verb
             Me.Count = Count
             Me.Into = If(Into, "")
