@@ -329,6 +329,17 @@ Public Class DriveViewer
 			Next
 		Catch ex As Exception
 		End Try
+		' Without the shell (off Windows), the PC's own drives stand in for This PC.
+		If Found.Count = 0 Then
+			For Each Drive As IO.DriveInfo In IO.DriveInfo.GetDrives()
+				Try
+					If Drive.IsReady AndAlso Drive.TotalSize > 0 AndAlso (Drive.DriveType = IO.DriveType.Fixed OrElse Drive.DriveType = IO.DriveType.Removable OrElse Drive.DriveType = IO.DriveType.Network OrElse Drive.DriveType = IO.DriveType.CDRom) Then
+						Found.Add(New Attached With {.Name = Volumes.TitleOf(Drive.Name), .Location = Drive.Name, .OnDisk = True, .Kind = Drive.DriveType.ToString() & " drive"})
+					End If
+				Catch ex As Exception
+				End Try
+			Next
+		End If
 		Return Found
 
 	End Function

@@ -241,6 +241,21 @@ Public NotInheritable Class ItemMenu
         End Try
     End Sub
 
+    ''' <summary>Opens an item out in the world, outside Desktop Minder: a file with its own
+    ''' program, a folder in File Explorer.</summary>
+    ''' <param name="IsFile">Whether the item is a file.</param>
+    ''' <param name="FullPath">The item.</param>
+    Public Shared Sub OpenWorld(IsFile As Boolean, FullPath As String)
+        If IsFile Then
+            Run(FullPath)
+            Return
+        End If
+        Try
+            Process.Start(New ProcessStartInfo("explorer.exe", """" & FullPath & """") With {.UseShellExecute = True})
+        Catch Ex As Exception
+        End Try
+    End Sub
+
     ''' <summary>The text of a set of plain text files: one file as it is, several one after another.
     ''' Nothing when a file is gone, is not plain text, or the lot grows too large.</summary>
     ''' <param name="Paths">The files whose text is meant.</param>
