@@ -108,7 +108,7 @@ Partial Public Class Document_Folder
                                         EndCell(False)
                                     End If
                                 End Sub
-        AddHandler Box.LostFocus, AddressOf cgf
+        AddHandler Box.LostFocus, Sub() EndCell(True)
         List.Controls.Add(Box)
         Box.BringToFront()
         Box.Focus()
@@ -276,7 +276,7 @@ Partial Public Class Document_Folder
     End Sub
 
     Private Function IsAlbumListing() As Boolean
-        Return ListedPaths.Where(Function(P) Not Directory.Exists(P) AndAlso FileKinds.KindOf(P, False) = FileKind.Album).Count >= 2
+        Return ListedPaths.Where(Function(P) Not Directory.Exists(P) AndAlso FileKinds.KindOf(P, False) = FileKind.Music).Count >= 2
     End Function
 
     Private Sub LeaveSortForDragging()

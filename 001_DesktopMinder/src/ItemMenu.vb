@@ -108,8 +108,8 @@ Public NotInheritable Class ItemMenu
                 .MenuBar = MenuBar, .View = View}
         Try
             Dim Kinds As List(Of Document_Base) = Describers(Paths)
-            ' An empty list falls back to the menu of FileKind.Other, so a menu still appears.
-            Dim Base As Document_Base = If(Kinds.Count > 0, Kinds(0), Document_Type_Registry.DescriberFor(FileKind.Other))
+            ' An empty list falls back to the menu of FileKind.Unknown, so a menu still appears.
+            Dim Base As Document_Base = If(Kinds.Count > 0, Kinds(0), Document_Type_Registry.DescriberFor(FileKind.Unknown))
             Dim Menu As Menu_Basic = Base.Menu_For(Context())
             ' Items of several kinds keep only what their menus share.
             If Kinds.Count > 1 Then Menu.Keep_Common(Kinds.Skip(1).Select(Function(Other) Other.Menu_For(Context())))
@@ -241,6 +241,21 @@ Public NotInheritable Class ItemMenu
         End Try
     End Sub
 
+    ''' <summary>Opens an item out in the world, outside Desktop Minder: a file with its own
+    ''' program, a folder in File Explorer.</summary>
+    ''' <param name="IsFile">Whether the item is a file.</param>
+    ''' <param name="FullPath">The item.</param>
+    Public Shared Sub OpenWorld(IsFile As Boolean, FullPath As String)
+        If IsFile Then
+            Run(FullPath)
+            Return
+        End If
+        Try
+            Process.Start(New ProcessStartInfo("explorer.exe", """" & FullPath & """") With {.UseShellExecute = True})
+        Catch Ex As Exception
+        End Try
+    End Sub
+
     ''' <summary>The text of a set of plain text files: one file as it is, several one after another.
     ''' Nothing when a file is gone, is not plain text, or the lot grows too large.</summary>
     ''' <param name="Paths">The files whose text is meant.</param>
@@ -297,7 +312,7 @@ Public NotInheritable Class ItemMenu
                 Exit Sub
             End If
 
-            If FileKinds.KindOf(One, False) = FileKind.Image Then
+            If FileKinds.KindOf(One, False) = FileKind.Picture Then
                 ' The size is checked before reading. MostPicture is 41943040 bytes (40 × 1024 ×
                 ' 1024).
                 If New FileInfo(One).Length > MostPictureBytes Then Exit Sub
