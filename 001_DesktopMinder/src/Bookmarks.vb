@@ -274,7 +274,7 @@ Public NotInheritable Class Bookmarks
                 Dim Folder = DesktopFolder
                 ' Empty pieces are dropped, so a bookmark with no folder goes straight into
                 ' the desktop folder.
-                For Each Part In Mark.Folder.Split("\"c, StringSplitOptions.RemoveEmptyEntries)
+                For Each Part In Mark.Folder.Split({"\"c}, StringSplitOptions.RemoveEmptyEntries)
                     Folder = Path.Combine(Folder, Part)
                 Next
                 Directory.CreateDirectory(Folder)

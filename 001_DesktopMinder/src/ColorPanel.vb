@@ -297,7 +297,7 @@ Friend NotInheritable Class ColorPanel
         Menu.Items.Add(ItemMenu.Verb("Pin a Color...", Sub() PinWithBox(RoleName), True, "Give this role a color of its own, which stays when the scheme changes."))
         If Target.IsPinned Then
             Dim Back As New ToolStripMenuItem("Follow a Shade") With {.ToolTipText = "Make this role follow a shade of the scheme again."}
-            For Each Slot As SchemeSlot In [Enum].GetValues(Of SchemeSlot)()
+            For Each Slot As SchemeSlot In [Enum].GetValues(GetType(SchemeSlot))
                 Dim Column As New ToolStripMenuItem(Slot.ToString)
                 For Shade As Integer = 0 To 4
                     ' Copies are made on each pass so each menu item's handler keeps its own slot
@@ -643,7 +643,7 @@ Friend NotInheritable Class ColorPanel
             For Each Path As String In Dropped
                 ' The first dropped file that is an image and exists is used; the rest are
                 ' ignored.
-                If FileKinds.KindOf(Path, False) = FileKind.Image AndAlso IO.File.Exists(Path) Then Return Path
+                If FileKinds.KindOf(Path, False) = FileKind.Picture AndAlso IO.File.Exists(Path) Then Return Path
             Next
         Catch
         End Try

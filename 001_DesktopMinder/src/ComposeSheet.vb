@@ -125,7 +125,7 @@ Public Class ComposeSheet
                 Dim One = Preferred
                 If One Is Nothing Then
                     ' no email was given at all.
-                    Named.Add(If(Contact.DisplayName <> "", Contact.DisplayName, IO.Path.GetFileNameWithoutExtension(Path)))
+                    Named.Add(If(Contact.DisplayName <> "", Contact.DisplayName, System.IO.Path.GetFileNameWithoutExtension(Path)))
                 ElseIf Line.Text.IndexOf(One.Value, StringComparison.OrdinalIgnoreCase) < 0 Then
                     ' it is not yet in the field.
                     Typed.Add(If(Contact.DisplayName <> "", New MailboxAddress(Contact.DisplayName, One.Value).ToString, One.Value))
@@ -219,8 +219,8 @@ Public Class ComposeSheet
         For Each Butterfly In Load.Butterflies().Where(Function(B) B.AttachesAsFile)
             ' The folder is created inside the Try, so a failure skips only this item.
             Try
-                Dim Staging As String = IO.Path.Combine(IO.Path.GetTempPath, "Desktop Minder", "Attachments")
-                IO.Directory.CreateDirectory(Staging)
+                Dim Staging As String = System.IO.Path.Combine(System.IO.Path.GetTempPath, "Desktop Minder", "Attachments")
+                System.IO.Directory.CreateDirectory(Staging)
                 Dim Written As String = Butterfly.Written(Staging)
                 If Written <> "" Then Gathered.Add(Written)
             Catch ex As Exception
@@ -269,7 +269,7 @@ Public Class ComposeSheet
         Catch ex As Exception
             ' the icon not given: the name alone is shown.
         End Try
-        lst_Files.Items.Add(New ListViewItem(IO.Path.GetFileName(FullPath), Index) With {.Tag = FullPath, .ToolTipText = FullPath})
+        lst_Files.Items.Add(New ListViewItem(System.IO.Path.GetFileName(FullPath), Index) With {.Tag = FullPath, .ToolTipText = FullPath})
     End Sub
 
     ''' <summary>Puts a message in the sheet: its addresses, subject, text
@@ -373,7 +373,7 @@ Public Class ComposeSheet
         For Each File In Files
             ' Paths() is read again on each turn, so a path given twice in Files is listed once.
             ' File.Exists is false for a folder, so folders are skipped.
-            If IO.File.Exists(File) AndAlso Not Paths().Contains(File, StringComparer.OrdinalIgnoreCase) Then Listed(File)
+            If System.IO.File.Exists(File) AndAlso Not Paths().Contains(File, StringComparer.OrdinalIgnoreCase) Then Listed(File)
         Next
         ShowSize()
         ' Edited is raised even when no file was added.
@@ -391,7 +391,7 @@ Public Class ComposeSheet
         Dim Total As Long = 0
         For Each File In Paths()
             ' A file that cannot be read adds nothing to the total.
-            Try : Total += New IO.FileInfo(File).Length : Catch ex As Exception : End Try
+            Try : Total += New System.IO.FileInfo(File).Length : Catch ex As Exception : End Try
         Next
         ' Three files totalling 5,242,880 bytes show "3 files, 5.0 MB of 20". The 20 is only
         ' displayed; no limit is applied here.
@@ -419,10 +419,10 @@ Public Class ComposeSheet
     <System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public Property Formatted As Boolean
         Get
-            Return box_Body.Support = FenreVel.TextSupport.Independent
+            Return box_Body.Support = FenreVel.TextSupport.Formatted
         End Get
         Set(Show As Boolean)
-            box_Body.Support = If(Show, FenreVel.TextSupport.Independent, FenreVel.TextSupport.None)
+            box_Body.Support = If(Show, FenreVel.TextSupport.Formatted, FenreVel.TextSupport.Plain)
             box_Body.ToolbarVisible = Show
             ' The previous Loading value is restored rather than False, so a call from inside
             ' Present keeps edits suppressed until Present ends. Loading is held True while the

@@ -210,7 +210,7 @@ Partial Class ContactSheet
         ' 
         txt_Birthday.Location = New Point(96, 380)
         txt_Birthday.Name = "txt_Birthday"
-        txt_Birthday.PlaceholderText = "1970-02-15, or --02-15 without the year"
+        FenreVel.Net48.PlaceholderText(txt_Birthday) = "1970-02-15, or --02-15 without the year"
         txt_Birthday.Size = New Size(260, 23)
         txt_Birthday.TabIndex = 8
         ' 
@@ -256,7 +256,7 @@ Partial Class ContactSheet
         ' 
         txt_NewCategory.Location = New Point(10, 196)
         txt_NewCategory.Name = "txt_NewCategory"
-        txt_NewCategory.PlaceholderText = "New category"
+        FenreVel.Net48.PlaceholderText(txt_NewCategory) = "New category"
         txt_NewCategory.Size = New Size(250, 23)
         txt_NewCategory.TabIndex = 1
         ' 

@@ -300,14 +300,14 @@ Public Partial Class ContactSheet
             Box.Text = Values(0)
             ' The placeholder is reset since an earlier fill may have left Various in it; the
             ' birthday box gets its hint back.
-            If HasPrompt IsNot Nothing Then HasPrompt.PlaceholderText = If(Box Is txt_Birthday, "1970-02-15, or --02-15 without the year", "")
+            If HasPrompt IsNot Nothing Then FenreVel.Net48.PlaceholderText(HasPrompt) = If(Box Is txt_Birthday, "1970-02-15, or --02-15 without the year", "")
         Else
             ' A text box shows varying values as its placeholder over empty text, so Started holds
             ' "". Left empty, the box counts as untouched; any text typed goes onto every card. A
             ' combo box has no placeholder and shows Various as its text.
             If HasPrompt IsNot Nothing Then
                 Box.Text = ""
-                HasPrompt.PlaceholderText = Various
+                FenreVel.Net48.PlaceholderText(HasPrompt) = Various
             Else
                 Box.Text = Various
             End If
@@ -391,7 +391,7 @@ Public Partial Class ContactSheet
         If Holder IsNot Nothing Then
             ' Typed text makes the box no longer various, though the placeholder still reads
             ' Various.
-            Return Holder.Text = "" AndAlso Holder.PlaceholderText = Various
+            Return Holder.Text = "" AndAlso FenreVel.Net48.PlaceholderText(Holder) = Various
         End If
         Return Box.Text = Various
     End Function
@@ -524,7 +524,7 @@ Public Partial Class ContactSheet
             Dim Comma As Integer = Rest.IndexOf(","c)
             If Comma >= 0 Then
                 Kept.Locality = Rest.Substring(0, Comma).Trim()
-                Dim Words As List(Of String) = Rest.Substring(Comma + 1).Split(" "c, StringSplitOptions.RemoveEmptyEntries).ToList()
+                Dim Words As List(Of String) = Rest.Substring(Comma + 1).Split({" "c}, StringSplitOptions.RemoveEmptyEntries).ToList()
                 Dim Code As String = Words.LastOrDefault(Function(W) W.Any(AddressOf Char.IsDigit))
                 If Code IsNot Nothing Then
                     Kept.PostalCode = Code

@@ -218,7 +218,7 @@ Public NotInheritable Class ContactVerbs
    Public Shared Function NewContact(ByVal BookPath As String, ByVal Category As String,
                                      Optional ByVal Open As Action(Of String) = Nothing) As String
       Try
-         Dim Book As ContactList = If(ContactList.IsBookFolder(BookPath), ContactBooks.For_(BookPath), Nothing)
+         Dim Book As ContactList = If(ContactList.IsBookFolder(BookPath), ContactBooks.For(BookPath), Nothing)
          If Book Is Nothing Then
             MailChecks.Tell("The contacts could not be opened.")
             Return ""
@@ -245,7 +245,7 @@ Public NotInheritable Class ContactVerbs
    Private Shared Function Current(ByVal BookPath As String) As ContactList
       Try
          If Not ContactList.IsBookFolder(BookPath) Then Return Nothing
-         Dim Book As ContactList = ContactBooks.For_(BookPath)
+         Dim Book As ContactList = ContactBooks.For(BookPath)
          If Book Is Nothing Then MailChecks.Tell("The contacts could not be read.") : Return Nothing
          ' A rescan that found nothing, with no unsaved card, returns the book without saving.
          If Book.Rescan() <= 0 AndAlso Not Book.Contacts.Any(Function(C) C.Unsaved) Then Return Book

@@ -47,7 +47,7 @@ Partial Public NotInheritable Class CustomizeCss
 
             ' Latin1 turns each character back into its single byte, and the mark read earlier, if
             ' any, goes back in front.
-            Dim Body = Encoding.Latin1.GetBytes(Text)
+            Dim Body = FenreVel.Net48.Latin1.GetBytes(Text)
             Dim Whole(0 To Sheet.Mark.Length + Body.Length - 1) As Byte
             Sheet.Mark.CopyTo(Whole, 0)
             Body.CopyTo(Whole, Sheet.Mark.Length)
@@ -73,7 +73,7 @@ Partial Public NotInheritable Class CustomizeCss
                               (All(0) = 254 AndAlso All(1) = 255))) _
                             OrElse Array.IndexOf(All, CByte(0)) >= 0
             Sheet.Mark = All.Take(Skip).ToArray()
-            Sheet.Text = Encoding.Latin1.GetString(All, Skip, All.Length - Skip)
+            Sheet.Text = FenreVel.Net48.Latin1.GetString(All, Skip, All.Length - Skip)
         End If
         If Sheet.Text.Trim() <> "" Then
             Sheet.Newline = If(Sheet.Text.Contains(vbCrLf) OrElse Not Sheet.Text.Contains(vbLf),
@@ -118,11 +118,11 @@ Partial Public NotInheritable Class CustomizeCss
     End Function
 
     Private Shared Function Raw(Words As String) As String
-        Return Encoding.Latin1.GetString(Encoding.UTF8.GetBytes(Words))
+        Return FenreVel.Net48.Latin1.GetString(Encoding.UTF8.GetBytes(Words))
     End Function
 
     Private Shared Function Plain(Bytes As String) As String
-        Return Encoding.UTF8.GetString(Encoding.Latin1.GetBytes(Bytes))
+        Return Encoding.UTF8.GetString(FenreVel.Net48.Latin1.GetBytes(Bytes))
     End Function
 
     Private Shared Function Images(Rules As List(Of Rule), Which As Look) As List(Of Declaration)

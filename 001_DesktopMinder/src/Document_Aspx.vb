@@ -64,14 +64,14 @@ Partial Public Class Document_Aspx
     Private AssetsTab As SlidePanel = Nothing
     Private Assets As FileViewer = Nothing
     ' Whether the assets pullout is open, remembered by view.
-    Private Shared ReadOnly AssetsMemory As New PanelMemory()
+    Private Shared ReadOnly AssetsMemory As New PanelMemory("AspxAssetsOpen")
 
     ' The Customize.css panel of the site and the file it shows.
     Private ColorsOfSite As ColorPanel = Nothing
     Private ColorsFor As String = ""
 
     ' The kinds of file a page can show.
-    Private Shared ReadOnly Placed As FileKind() = {FileKind.Picture, FileKind.Film, FileKind.Recording}
+    Private Shared ReadOnly Placed As FileKind() = {FileKind.Picture, FileKind.Film, FileKind.Audio}
 
     ' The folder watch over the files beside the page.
     Private Known As Dictionary(Of String, String) = Nothing
@@ -932,7 +932,7 @@ Partial Public Class Document_Aspx
         Select Case FileKinds.KindOf(Said, False)
             Case FileKind.Film
                 Return "<video src=""" & Attr & """ controls></video>"
-            Case FileKind.Recording
+            Case FileKind.Audio
                 Return "<audio src=""" & Attr & """ controls></audio>"
         End Select
         Return "<img src=""" & Attr & """ alt=""" & Words & """ />"
@@ -1591,7 +1591,7 @@ Partial Public Class Document_Aspx
         If Target = "" Then Return "There is no such picture."
         ' The name is kept relative to the page's folder with slashes. For example,
         ' C:\S\a\img\bg.png from C:\S\a is "img/bg.png".
-        Return Looked(Which, IO.Path.GetRelativePath(PageFolder,
+        Return Looked(Which, FenreVel.Net48.GetRelativePath(PageFolder,
             Target).Replace(IO.Path.DirectorySeparatorChar, "/"c))
     End Function
 
@@ -1673,6 +1673,54 @@ Partial Public Class Document_Aspx
             "Drop a picture here to use it for this page and every page below it")
     End Sub
 
+
+    ''' <summary>
+    ''' The rows of the open page's properties, each taking a change back into the page; a value
+    ''' the page works out in code is only shown.
+    ''' </summary>
+    Private Sub PageGroup(Sheet As PropertySheet)
+        Dim Group As PropertyGroup = Sheet.GroupNamed("Page")
+        Group.StartsOpen = True
+        If Page Is Nothing Then Return
+        ' A typed title also renames the page after it.
+        If Page.IsPlain("Title", AspxPage.LiteralKind.Words) AndAlso Page.CanChange("Title") Then
+            Group.AddText("Title", Page.GetString("Title"), AddressOf TitleTyped, True).Normalized = Function(Words As String) Page.GetString("Title")
+        Else
+            Group.Add("Title", Page.Literal("Title"))
+        End If
+        WordsRow(Group, "Description", "Description")
+        WordsRow(Group, "Keywords", "Keywords")
+        WordsRow(Group, "Author", "Author")
+        ThumbnailPathRow = Group.AddText(Caption("ThumbnailPath"), Page.GetString("ThumbnailPath"), AddressOf ThumbnailTyped, True)
+        ThumbnailRow = Group.AddPicture("", ThumbnailFile(), AddressOf DropThumbnail,
+            "Drop a picture here to make it the page's thumbnail")
+        If Framed Then
+            LookRows(Group, CustomizeCss.Look.Banner)
+            LookRows(Group, CustomizeCss.Look.Background)
+        End If
+        MilestoneRow(Group)
+        DateRow(Group, "Occurred")
+        DateRow(Group, "Posted")
+        DateRow(Group, "Updated")
+        FlagRow(Group, "Published", "Published")
+        FlagRow(Group, "Home", "Home")
+        FlagRow(Group, "Section header", "SectionHeader")
+        FlagRow(Group, "Pinned", "Pinned")
+        FlagRow(Group, "Can print", "CanPrint")
+        FlagRow(Group, "On the time ribbon", "IncludeOnTimeRibbon")
+        FlagRow(Group, "By decades", "ByDecades")
+        WordsRow(Group, "Redirect to", "RedirectTo")
+        WordsRow(Group, "Region", "Region")
+        WordsRow(Group, "Place name", "Placename")
+        PositionRow(Group)
+        WordsRow(Group, "Reader voice", "ReaderVoice")
+        GatewayRow(Group)
+        PageOrderRow(Group)
+        SortRow(Group, "Child pages by", "ChildSortOrder",
+            {ChildSorts.ByFolder, ChildSorts.ByTitle, ChildSorts.ByDate, ChildSorts.ByPageOrder})
+        SortRow(Group, "Then by", "ChildSortOrderDefault", {ChildSorts.ByFolder, ChildSorts.ByTitle, ChildSorts.ByDate})
+        FlagRow(Group, "Child pages reversed", "ReverseChildPages")
+    End Sub
 
     ''' <summary>
     ''' The open page's own properties.
@@ -1906,9 +1954,8 @@ Partial Public Class Document_Aspx
         If Not Page.CanChange(Name) Then
             Group.Add(Caption, Page.Literal(Name)) : Return
         End If
-        ' A missing ChildSortOrder falls back to Inherited, a missing FolderSortOrder to Selected.
-        Dim Falls As ChildSorts = If(Name = "ChildSortOrder",
-                                        ChildSorts.Inherited, ChildSorts.Selected)
+        ' A missing value falls back to the sort the page reads as without it.
+        Dim Falls As ChildSorts = PageOrdering.Parse(AspxPage.DefaultOf(Name), ChildSorts.ByFolder)
         Dim Word As String = Page.GetChildSort(Name, Falls).ToString()
         Group.AddChoice(Caption, Word, Choices.Select(Function(One) One.ToString()).ToList(),
             Function(Words As String) Changed(Function() Page.SetChildSort(Name,

@@ -486,7 +486,7 @@ Public Class Document_Compose : Inherits Document_Base
                     Return False
                 End If
 
-                Mine.Staged(Head, SendStage.Outbox, "")
+                Mine.Staged(Head, SendStage.Queued, "")
 
                 ' The print now belongs to a message waiting to be sent, not to a draft. It is
                 ' cleared so nothing treats it as this message's draft again.

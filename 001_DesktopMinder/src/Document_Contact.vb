@@ -199,7 +199,7 @@ Public Class Document_Contact
 			Uids = New List(Of String) From {Found.Uid}
 		End If
 
-		Book = ContactBooks.For_(BookPath)
+		Book = ContactBooks.For(BookPath)
 		If Book Is Nothing Then Return Task.FromResult(False)
 
 		Dim Shown As List(Of Contact) = (From U As String In Uids Select Book.Find(U)).Where(Function(C) C IsNot Nothing).ToList()
@@ -367,7 +367,7 @@ Public Class Document_Contact
 				' A .contact with no Uids is a new contact, whatever category it carries.
 				If Uids.Count = 0 Then Return "New Contact"
 
-				Dim Holder As ContactList = ContactBooks.For_(BookPath)
+				Dim Holder As ContactList = ContactBooks.For(BookPath)
 				Dim Names As List(Of String) = (From U As String In Uids Select Found = Holder?.Find(U) Where Found IsNot Nothing Select Found.DisplayName).ToList()
 				' When no named card is in the book, the title falls back on the file name.
 				If Names.Count = 0 Then Return IO.Path.GetFileNameWithoutExtension(Subject.FullName) & " (Contact)"
@@ -376,7 +376,7 @@ Public Class Document_Contact
 				Return Names(0) & " and " & (Names.Count - 1) & " more (Contacts)"
 			Else
 				Dim BookPath As String = ContactList.BookHolding(Subject.FullName)
-				Dim B As ContactList = If(BookPath = "", Nothing, ContactBooks.For_(BookPath))
+				Dim B As ContactList = If(BookPath = "", Nothing, ContactBooks.For(BookPath))
 				' A vCard's title comes from the card matched by file path in its book, not from
 				' reading the file.
 				Dim Card As Contact = If(B Is Nothing, Nothing, B.Contacts.FirstOrDefault(Function(C) SameFile(C.FilePath, Subject.FullName)))
@@ -479,7 +479,7 @@ Public Class Document_Contact
 		Dim BookPath As String = ContactList.BookHolding(FullPath)
 		If BookPath = "" Then Return Nothing
 
-		Dim OwnerBook As ContactList = ContactBooks.For_(BookPath)
+		Dim OwnerBook As ContactList = ContactBooks.For(BookPath)
 		If OwnerBook Is Nothing Then Return Nothing
 
 		' Not found: rescan the book and look again.

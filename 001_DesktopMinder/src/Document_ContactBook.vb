@@ -499,8 +499,8 @@ Public Class Document_ContactBook
 
     Protected Overrides Sub BarFurnished(Bar As Panel)
         Finder = New TextBox With {.Name = "Search", .Dock = DockStyle.Fill, .Font = New Font("Segoe UI", 9!),
-                                                                                 .PlaceholderText = "Search",
                                                                                  .AccessibleName = "Search the contacts"}
+        FenreVel.Net48.PlaceholderText(Finder) = "Search"
         Holder = New Panel With {.Name = "Searching", .Dock = DockStyle.Right, .Width = 232, .Padding = New Padding(6, 2, 6, 0)}
         Holder.Controls.Add(Finder)
         Bar.Controls.Add(Holder)
@@ -586,7 +586,7 @@ Public Class Document_ContactBook
         If Held Is Nothing Then
             Using New Busy(False)
                 MailChecks.Working("Reading the contacts to search them...")
-                Held = ContactBooks.For_(Book)
+                Held = ContactBooks.For(Book)
             End Using
         Else
             ' A book already loaded is brought up to date first, subject to the rescan gap. Only a

@@ -202,7 +202,7 @@ Public Class Document_Contacts
             .TextAlign = ContentAlignment.MiddleLeft
             .Padding = New Padding(8, 0, 4, 0)
             .Font = New Font("Segoe UI", 8.5F, FontStyle.Bold)
-            .ForeColor = Drawing.Color.DimGray
+            .ForeColor = System.Drawing.Color.DimGray
             .Text = "Contacts"
         End With
 
@@ -222,7 +222,7 @@ Public Class Document_Contacts
             .Dock = DockStyle.Right
             .Width = 220
             .Font = MainFont
-            .PlaceholderText = "Search"
+            FenreVel.Net48.PlaceholderText(Search) = "Search"
         End With
 
         ' Controls docked to one side are laid out from the last added, so Heading, added
@@ -230,7 +230,7 @@ Public Class Document_Contacts
         With Bar
             .Dock = DockStyle.Top
             .Height = 28
-            .BackColor = Drawing.Color.White
+            .BackColor = System.Drawing.Color.White
             .Padding = New Padding(0, 2, 6, 2)
             .Controls.Add(Search)
             .Controls.Add(Me.cmd_Delete)
@@ -242,7 +242,7 @@ Public Class Document_Contacts
         With Grid
             .Dock = DockStyle.Fill
             .BorderStyle = BorderStyle.None
-            .BackgroundColor = Drawing.Color.White
+            .BackgroundColor = System.Drawing.Color.White
             .Font = MainFont
             .AllowUserToAddRows = False
             .AllowUserToDeleteRows = False
@@ -253,7 +253,7 @@ Public Class Document_Contacts
             .EditMode = DataGridViewEditMode.EditOnKeystrokeOrF2
             .AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.None
             .CellBorderStyle = DataGridViewCellBorderStyle.SingleHorizontal
-            .GridColor = Drawing.Color.Gainsboro
+            .GridColor = System.Drawing.Color.Gainsboro
             .StandardTab = True
         End With
         Grid.RowTemplate.Height = 36
@@ -316,7 +316,7 @@ Public Class Document_Contacts
         With Notice
             .Dock = DockStyle.Top
             .Height = 70
-            .BackColor = Drawing.Color.LightYellow
+            .BackColor = System.Drawing.Color.LightYellow
             .Visible = False
             .Controls.Add(lbl_Notice)
             .Controls.Add(Offertoolkit)
@@ -326,7 +326,7 @@ Public Class Document_Contacts
             .Dock = DockStyle.Bottom
             .Height = 22
             .Font = New Font("Segoe UI", 8.5F)
-            .ForeColor = Drawing.Color.DimGray
+            .ForeColor = System.Drawing.Color.DimGray
             .Padding = New Padding(8, 0, 0, 0)
             .TextAlign = ContentAlignment.MiddleLeft
             .Visible = False
@@ -336,7 +336,7 @@ Public Class Document_Contacts
         ' between the notice and the status line.
         With Body
             .Dock = DockStyle.Fill
-            .BackColor = Drawing.Color.White
+            .BackColor = System.Drawing.Color.White
             .Controls.Add(Grid)
             .Controls.Add(Notice)
             .Controls.Add(Status)
@@ -350,7 +350,7 @@ Public Class Document_Contacts
             .Dock = DockStyle.Left
             .Width = 30
             .Text = Glyph
-            .Font = New Drawing.Font(SettingsShortcuts.GlyphFace(), 10, Drawing.FontStyle.Regular, Drawing.GraphicsUnit.Point)
+            .Font = New Drawing.Font(SettingsShortcuts.GlyphFace(), 10, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point)
             .TextAlign = ContentAlignment.MiddleCenter
             .FlatStyle = FlatStyle.Flat
             .FlatAppearance.BorderSize = 0
@@ -391,7 +391,7 @@ Public Class Document_Contacts
         ' handler is removed before it is added again, so loading twice never hooks it twice.
         Unhooked()
 
-        Book = ContactBooks.For_(NewItem.FullName)
+        Book = ContactBooks.For(NewItem.FullName)
         If Book Is Nothing Then Return Task.FromResult(False)
 
         If Book.IsBook Then
@@ -701,7 +701,7 @@ Public Class Document_Contacts
 
                 Using Frame As New IO.MemoryStream(Bytes)
 
-                    Using Big As Drawing.Image = Drawing.Image.FromStream(Frame)
+                    Using Big As System.Drawing.Image = System.Drawing.Image.FromStream(Frame)
                         ' 32 by 32 fits the 36-pixel rows and the 40-pixel picture column.
                         Shrunk = New Drawing.Bitmap(Big, New Drawing.Size(32, 32))
                     End Using

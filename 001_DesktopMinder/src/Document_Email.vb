@@ -492,7 +492,7 @@ Public Class Document_Email
             ' Spam is offered only in Inbox, Junk and Newsletters. In a folder that is not a known
             ' basket, the spam and answering buttons all hide.
             Spammy.Visible = Basket.HasValue AndAlso (Basket.Value = MailBasket.Inbox OrElse
-                Basket.Value = MailBasket.Junk OrElse Basket.Value = MailBasket.Newsletters)
+                Basket.Value = MailBasket.Spam OrElse Basket.Value = MailBasket.Newsletters)
             ' A draft or a sent letter is one of your own, with nobody to answer.
             Dim Answering As Boolean = Basket.HasValue AndAlso
                 Basket.Value <> MailBasket.Drafts AndAlso Basket.Value <> MailBasket.Sent
@@ -562,7 +562,7 @@ Public Class Document_Email
         Try
             ' Writes the Zone.Identifier alternate data stream; ZoneId=3 is the Internet zone. On
             ' a file system without alternate streams the write fails and the file stays unmarked.
-            IO.File.WriteAllText(FullPath & ":Zone.Identifier", "[ZoneTransfer]" & vbCrLf & "ZoneId=3" & vbCrLf)
+            System.IO.File.WriteAllText(FullPath & ":Zone.Identifier", "[ZoneTransfer]" & vbCrLf & "ZoneId=3" & vbCrLf)
         Catch ex As Exception
             ' None to be put - let lie.
         End Try
@@ -606,12 +606,12 @@ Public Class Document_Email
             ' Files other than .eml get "", and Thumbnail falls back to the base.
             If String.IsNullOrWhiteSpace(FullPath) OrElse
                     Not FullPath.EndsWith(".eml", StringComparison.OrdinalIgnoreCase) Then Return ""
-            Dim Bag As MailBasket? = Mailboxes.BasketOf(IO.Path.GetDirectoryName(FullPath))
+            Dim Bag As MailBasket? = Mailboxes.BasketOf(System.IO.Path.GetDirectoryName(FullPath))
             ' The folder decides first, so deleted, junked and newsletter mail never has its facts
             ' read.
             If Bag.HasValue Then
                 If Bag.Value = MailBasket.Deleted Then Return "Slice"
-                If Bag.Value = MailBasket.Junk Then Return FolderIcons.BasketIcon(MailBasket.Junk)
+                If Bag.Value = MailBasket.Spam Then Return FolderIcons.BasketIcon(MailBasket.Spam)
                 If Bag.Value = MailBasket.Newsletters Then Return "Newsletter"
             End If
             Dim Facts As MailFacts = MailFacts.Of_(FullPath)
@@ -632,9 +632,9 @@ Public Class Document_Email
             If GovernmentRule.IsGovernment(DomainFold.HostOf(Facts.FromAddress)) Then Return True
             ' Contacts are looked for from the folder above the message's mail folder, as with
             ' replying.
-            Dim Household As String = MailJudgment.ContactsNear(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(FullPath)))
+            Dim Household As String = MailJudgment.ContactsNear(System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(FullPath)))
             If Household = "" Then Return False
-            Dim Contacts As ContactList = ContactBooks.For_(Household)
+            Dim Contacts As ContactList = ContactBooks.For(Household)
             Return Contacts IsNot Nothing AndAlso Contacts.WithEmail(Facts.FromAddress) IsNot Nothing
         Catch ex As Exception
             Return False
@@ -644,7 +644,7 @@ Public Class Document_Email
     ''' <summary>An email's name is its subject, and its very file name only should there be none.</summary>
     Public Overrides Function TitleOf(Subject As FileItem) As String
         Try
-            If Subject Is Nothing OrElse Not IO.File.Exists(Subject.FullName) Then Return MyBase.TitleOf(Subject)
+            If Subject Is Nothing OrElse Not System.IO.File.Exists(Subject.FullName) Then Return MyBase.TitleOf(Subject)
             Dim Named As String = MailFacts.SubjectOf(Subject.FullName)
             Return If(Named <> "", Named, MyBase.TitleOf(Subject))
         Catch ex As Exception
@@ -734,14 +734,14 @@ Public Class Document_Email
     ''' <summary>Reads the message from its file and shows it, marking it read once shown.</summary>
     Protected Overrides Async Function Present(NewItem As FileItem) As Task(Of Boolean)
         Try
-            If NewItem Is Nothing OrElse Not IO.File.Exists(NewItem.FullName) Then Return False
+            If NewItem Is Nothing OrElse Not System.IO.File.Exists(NewItem.FullName) Then Return False
             ' FileShare.Read lets others keep reading the file while it is parsed.
-            Using Drawer As New IO.FileStream(NewItem.FullName, IO.FileMode.Open,
-                                       IO.FileAccess.Read, IO.FileShare.Read)
+            Using Drawer As New System.IO.FileStream(NewItem.FullName, System.IO.FileMode.Open,
+                                       System.IO.FileAccess.Read, System.IO.FileShare.Read)
                 Me.Note = Global.MimeKit.MimeMessage.Load(Drawer)
             End Using
             ' The message as written, kept apart to show its source.
-            Me.Raw = IO.File.ReadAllText(NewItem.FullName, System.Text.Encoding.UTF8)
+            Me.Raw = System.IO.File.ReadAllText(NewItem.FullName, System.Text.Encoding.UTF8)
         Catch ex As Exception
             ' Any failure to open or parse is reported and nothing is shown.
             Complain("This message could not be read." & vbCrLf & vbCrLf & ex.Message)
@@ -786,7 +786,7 @@ Public Class Document_Email
         Try
             If Me.Item Is Nothing OrElse Me.Item.IsShellItem Then Return
             Dim Mails As String = Me.Item.FullName
-            Dim Home As String = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(Mails))
+            Dim Home As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(Mails))
             ' The selection is read before the report, as it goes along with it.
             Dim Choice As SpamSelection = Await SelectedOnMessage()
             ' The message is dismissed only when the report went through.

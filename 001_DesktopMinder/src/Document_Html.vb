@@ -270,7 +270,7 @@ Public Class Document_Html
     Protected Overrides Function BuiltDisplay() As Control
         Dim Shown As Control = MyBase.BuiltDisplay()
         Box = New FenreVel.HtmlBox With {.Dock = DockStyle.Fill, .Visible = False,
-                                         .LookScope = FenreVel.HtmlScope.FileFolder}
+                                         .LookScope = FenreVel.HtmlScope.Style}
         AddHandler Box.Changed, Sub() MarkDirty()
         AddHandler Box.LinkActivated, AddressOf OnLinkActivated
         AddHandler Box.PictureRefused, AddressOf OnPictureRefused
@@ -356,7 +356,7 @@ Public Class Document_Html
         ' The slideout is toggled only when its open state differs from the state remembered for
         ' this view. Restoring stops StylesToggled from writing that restore back as a user
         ' choice.
-        If StylesMemory.Opened(ViewOf(Face)) <> Slideout.OpenIndices.Contains(StylesIndex) _
+        If StylesMemory.Opened(Desktop_General.ViewOf(Face)) <> Slideout.OpenIndices.Contains(StylesIndex) _
         Then
             Restoring = True
             Try
@@ -372,7 +372,7 @@ Public Class Document_Html
         ' remembered.
         If Restoring OrElse Face Is Nothing _
         OrElse (Slideout.Panels.Count > 0 AndAlso Not Slideout.Panels(0).OnStrip) Then Return
-        StylesMemory.Remember(ViewOf(Face), Slideout.OpenIndices.Contains(StylesIndex))
+        StylesMemory.Remember(Desktop_General.ViewOf(Face), Slideout.OpenIndices.Contains(StylesIndex))
     End Sub
 
     Private Sub Away()

@@ -97,8 +97,9 @@ Imports FenreVel
         Rows.Columns.Add("User name", 200)
         Rows.Columns.Add("Address", 280)
         Rows.Columns.Add("Changed", 110)
-        Finder = New TextBox With {.Dock = DockStyle.Top, .PlaceholderText = "Search",
+        Finder = New TextBox With {.Dock = DockStyle.Top,
                     .Font = New Font("Segoe UI", 10)}
+        FenreVel.Net48.PlaceholderText(Finder) = "Search"
         Foot = New Label With {.Dock = DockStyle.Bottom, .Height = 24,
                     .TextAlign = ContentAlignment.MiddleLeft,
                     .Padding = New Padding(6, 0, 0, 0),
@@ -153,7 +154,7 @@ Imports FenreVel
                                 Try
                                     Does()
                                 Catch ex As Exception
-                                    Teller(Surface, "That did not work: " & ex.Message)
+                                    Teller.Invoke(Surface, "That did not work: " & ex.Message)
                                 End Try
                             End Sub
         ' Verbs is built twice, once for the bar and once for the context menu, so each caption
@@ -485,7 +486,7 @@ Imports FenreVel
         If Book.Save(Whynot) Then
             Return True
         End If
-        Teller(Owner, Whynot & vbCrLf & vbCrLf & "Your change is kept for now; it will be written when the file can be.")
+        Teller.Invoke(Owner, Whynot & vbCrLf & vbCrLf & "Your change is kept for now; it will be written when the file can be.")
         Return False
     End Function
 
@@ -563,7 +564,7 @@ Imports FenreVel
         If Theirs Is Nothing OrElse Theirs.UserName = "" Then
             Return False
         End If
-        Copier(Theirs.UserName)
+        Copier.Invoke(Theirs.UserName)
         Return True
     End Function
 
@@ -572,7 +573,7 @@ Imports FenreVel
         If Theirs Is Nothing OrElse Theirs.Password = "" Then
             Return False
         End If
-        Copier(Theirs.Password)
+        Copier.Invoke(Theirs.Password)
         ' Remembered so the wipe clears only this text and never something copied since.
         Copied = Theirs.Password
         ' Stopping first restarts the count, so a second copy gets its own full wait.
@@ -651,13 +652,13 @@ Imports FenreVel
         Try
             Reading = File.ReadAllText(FullPath)
         Catch Ex As Exception
-            Teller(Surface, "That file could not be read: " & Ex.Message)
+            Teller.Invoke(Surface, "That file could not be read: " & Ex.Message)
             Return False
         End Try
         Dim Brought = Book.ImportCsv(Reading)
         ' A reason from ImportCsv ends the import with nothing written and the listing as it was.
         If Brought.Why <> "" Then
-            Teller(Surface, Brought.Why)
+            Teller.Invoke(Surface, Brought.Why)
             Return False
         End If
         ' The book is written only when something was added.
@@ -666,7 +667,7 @@ Imports FenreVel
         End If
         FillRows()
         ' For example: "Brought in 3 passwords; 2 were here already."
-        Teller(Surface, "Brought in " & Brought.Added & If(Brought.Added = 1, " password", " passwords") &
+        Teller.Invoke(Surface, "Brought in " & Brought.Added & If(Brought.Added = 1, " password", " passwords") &
              If(Brought.Already > 0, "; " & Brought.Already & " were here already", "") &
              If(Brought.Unusable > 0, "; " & Brought.Unusable & " had no password and were left out", "") & ".")
         ' The file holds the passwords in plain text; deleting it is offered, not
@@ -712,10 +713,10 @@ Imports FenreVel
             If Book.ChangePassphrase(Theirs, Whynot) Then
                 Exit Do
             End If
-            Teller(Surface, Whynot)
+            Teller.Invoke(Surface, Whynot)
         Loop
         SaveNow()
-        Teller(Surface, "Your passphrase is changed.")
+        Teller.Invoke(Surface, "Your passphrase is changed.")
         Return True
     End Function
 
@@ -870,7 +871,7 @@ Imports FenreVel
             If Book.Start(Theirs, Whynot) Then
                 Exit Do
             End If
-            Teller(Surface, Whynot)
+            Teller.Invoke(Surface, Whynot)
         Loop
         ' GiveKeyAsync writes only when it adds a key; SaveNow writes the book either way.
         Await GiveKeyAsync(Book, Surface)

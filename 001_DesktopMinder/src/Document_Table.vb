@@ -783,7 +783,7 @@ Public Class Document_Table
         'the conversions, one for each kind the table can become
         Dim Into As Menu_Item = Declared.Document_Commands.Submenu("Convert to")
 
-        For Each Target As Becoming In [Enum].GetValues(Of Becoming)()
+        For Each Target As Becoming In [Enum].GetValues(GetType(Becoming))
             Dim Choice As Becoming = Target
 
             ' A conversion is offered only for a single selected file, and only where CanMake
@@ -1772,7 +1772,7 @@ Public Class Document_Table
                 Undo()
             Case KeyVerb.Redo
                 Redo()
-            Case KeyVerb.Empty
+            Case KeyVerb.Delete
                 EmptyCells()
             Case KeyVerb.Copy
                 CopyCells()
@@ -1780,7 +1780,7 @@ Public Class Document_Table
                 CutCells()
             Case KeyVerb.Paste
                 PasteCells()
-            Case KeyVerb.PickAll
+            Case KeyVerb.SelectAll
                 Grid.SelectAll()
             Case Else
                 Return False

@@ -9,7 +9,7 @@ Public Class Document_Text_Rich
     Protected Overrides Function ReadPage(NewItem As FileItem) As String
         ' Latin1 maps each byte to one character, and saving uses Latin1 as well, so the file's
         ' bytes pass through as characters both ways.
-        Dim Text As String = System.IO.File.ReadAllText(NewItem.FullName, System.Text.Encoding.Latin1)
+        Dim Text As String = System.IO.File.ReadAllText(NewItem.FullName, FenreVel.Net48.Latin1)
         ' A file of only whitespace opens as the blank page and is not converted.
         If Text.Trim = "" Then Return ""
 
@@ -19,7 +19,7 @@ Public Class Document_Text_Rich
     '''<summary>Set the page down as the file's own format.</summary>
     Protected Overrides Function SavedBytes(Text As String) As Byte()
         ' A null page is saved as the conversion of empty text.
-        Return System.Text.Encoding.Latin1.GetBytes(TextConversion.RtfFromEditorPage(If(Text, "")))
+        Return FenreVel.Net48.Latin1.GetBytes(TextConversion.RtfFromEditorPage(If(Text, "")))
     End Function
 
     '''<summary>A styled text file is opened in the box, where the words are edited on the page.</summary>

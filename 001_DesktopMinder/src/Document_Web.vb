@@ -455,7 +455,7 @@ Public Class Document_Web
             At_ = TypedAt : User = TypedUser : Password = TypedPassword
             TypedAt = "" : TypedUser = "" : TypedPassword = ""
             [When] = WebLogins.Weigh(At_, User, Password)
-            If [When] = WebLogins.Offer.Leave Then Exit Sub
+            If [When] = WebLogins.Offer.None Then Exit Sub
             ' The tab may be closed by the time the question runs, hence the IsDisposed check.
             Later(Async Sub()
                       Try
@@ -666,7 +666,7 @@ Public Class Document_Web
     End Function
     Private Shared Function Drawn(Named_ As String, Which As Integer, Side As Integer) As Image
         Try
-            If FileKinds.KindOf(Named_, False) = FileKind.Images Then Return Favicons.Decoded(File.ReadAllBytes(Named_))
+            If FileKinds.KindOf(Named_, False) = FileKind.Picture Then Return Favicons.Decoded(File.ReadAllBytes(Named_))
             Return FolderIcons.Pictured($"{Named_},{Which}", Side)
         Catch
             Return Nothing
@@ -681,7 +681,7 @@ Public Class Document_Web
         SyncLock Unreadable
             Dim Kept_ As Long
             If Unreadable.TryGetValue(Source, Kept_) = False Then Return False
-            If Environment.TickCount64 - Kept_ < RefusalLasts Then Return True
+            If FenreVel.Net48.TickCount64 - Kept_ < RefusalLasts Then Return True
             Unreadable.Remove(Source)
             Return False
         End SyncLock
@@ -690,7 +690,7 @@ Public Class Document_Web
         SyncLock Unreadable
             ' The refusals are bounded like Faces, and clearing only means files are tried again.
             If Unreadable.Count >= 1024 Then Unreadable.Clear()
-            Unreadable(Source) = Environment.TickCount64
+            Unreadable(Source) = FenreVel.Net48.TickCount64
         End SyncLock
     End Sub
     Public Overrides Function TitleOf(Subject As FileItem) As String

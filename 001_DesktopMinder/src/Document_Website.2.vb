@@ -23,7 +23,7 @@ Partial Public Class Document_Website
         ' lists every entry under it, files included. Every other page lists only the pages shown
         ' beneath it.
         If Info.Kind = NodeKind.Folder OrElse Info.Kind = NodeKind.Page AndAlso String.Equals(IO.Path.GetFileName(Info.Path), "Design", StringComparison.OrdinalIgnoreCase) Then
-            For Each Item In Model_.EntriesUnder(Info.Path)
+            For Each Item As String In Model_.EntriesUnder(Info.Path)
                 If IO.Directory.Exists(Item) Then
                     _List.Add(If(Model_.IsPage(Item), PageNode(Model_, Item), FolderNode(Model_, Item)))
                 Else
@@ -93,7 +93,7 @@ Partial Public Class Document_Website
         ' Only nodes in rows now on the chart are searched, so a page in a closed branch gives
         ' Nothing.
         For Row = 0 To Chart.RowCount - 1
-            For Each Item In Chart.RowNodes(Row)
+            For Each Item As ChartNode In Chart.RowNodes(Row)
                 If SamePath(InfoOf(Item)?.Path, FullPath) Then Return Item
             Next
         Next
@@ -105,7 +105,7 @@ Partial Public Class Document_Website
 
         Dim Parts As New List(Of String)
         ' The folders along the chart's open chain, made relative to the site.
-        For Each Item In Chart.OpenChain
+        For Each Item As ChartNode In Chart.OpenChain
             Dim Info As NodeInfo = InfoOf(Item)
             If Info Is Nothing Then Continue For
 
@@ -473,7 +473,7 @@ Partial Public Class Document_Website
                 ' The tree is held in a local, so the later open acts on this tree even after Tree
                 ' is dropped or replaced.
                 Dim Folders As SiteFolders = Tree
-                Later(Sub() Folders.Open(_Path))
+                Later(Sub() Folders.Expand(_Path, True))
             Else
                 Activate(_Path)
             End If
@@ -601,7 +601,7 @@ Partial Public Class Document_Website
         ' page itself: "C:\Site\About\" gives "C:\Site". At a drive root GetDirectoryName gives
         ' Nothing, which becomes "".
         If Back = "" Then Back = If(IO.Path.GetDirectoryName(Page.TrimEnd(IO.Path.DirectorySeparatorChar)), "")
-        ItemMenu.Delete({Page}, Chart, Sub() ShowSelection(Back), Nothing, What, Nothing)
+        ItemMenu.Delete({Page}, Chart, Sub() Deleted(SiteModel, Page, Back), Nothing, What, Nothing)
     End Sub
 
     Public ReadOnly Property StartsAt As String

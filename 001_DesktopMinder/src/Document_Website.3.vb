@@ -48,10 +48,10 @@ End Sub
 
 Public Function ReorderAt(Dragged As ChartNode, Where As Point) As Tuple(Of ChartNode, Boolean)
 	Try
-		If Dragged Is Nothing OrElse Model Is Nothing OrElse Chart Is Nothing OrElse Shown <> SiteView.Chart Then Return Nothing
+		If Dragged Is Nothing OrElse Model Is Nothing OrElse Chart Is Nothing OrElse Shown <> SiteView.Organization Then Return Nothing
 		' Dropping changes the listed order. Under any other sort the chart would not show that
 		' order, so dragging to reorder is refused.
-		If Model.Shows <> WebSite_Basic.SiteSorts.Listed Then Return Nothing
+		If Model.Shows <> WebSite_Basic.SiteSorts.Site Then Return Nothing
 		Dim Target As ChartNode = Chart.NodeAt(Where)
 		If Target Is Nothing OrElse Target Is Dragged Then Return Nothing
 		Dim Carried As NodeInfo = InfoOf(Dragged)
@@ -90,10 +90,8 @@ Private Sub Chart_DragDrop(sender As Object, e As DragEventArgs)
 	Chart.MarkDrop(Nothing, False)
 	If Spot Is Nothing Then Return
 	Later(Sub()
-		      Dim Info As NodeInfo = InfoOf(Carried)
-		      ' The third argument is True when the drop landed on the target's left half.
-		      ' Spot.Item2 is True for the right half, so it is inverted here.
-		      If Model.ReorderPage(Info.Path, Spot.Item1.Label, Not Spot.Item2) Then Reread()
+		      ' Spot.Item2 is True when the drop landed on the target's right half, after it.
+		      PlacePage(Carried, Spot.Item1, Spot.Item2)
 	      End Sub)
 End Sub
 
@@ -182,7 +180,7 @@ Public Function MenuFor(Node As ChartNode) As ContextMenuStrip
 			If Started <> "" AndAlso Chart.Roots.Count > 0 AndAlso Node Is Chart.Roots(0) Then
 				Shown.Items.Add(ItemMenu.Verb("Start at Top", Sub() StartAtTop(), True, "Show the whole site again, from the top."))
 			ElseIf Info.Kind <> NodeKind.File AndAlso (Info.Kind <> NodeKind.Root OrElse Chart.Roots.Count >= 2) Then
-				Shown.Items.Add(ItemMenu.Verb("Start Here", Sub() StartHere(Node), True, "Make this the top of the chart, with nothing above it shown."))
+				Shown.Items.Add(ItemMenu.Verb("Start Here", Sub() StartAt(Node), True, "Make this the top of the chart, with nothing above it shown."))
 			End If
 			If Shown.Items.Count > 0 Then Shown.Items.Add(New ToolStripSeparator)
 		End If
@@ -198,30 +196,30 @@ Public Function MenuFor(Node As ChartNode) As ContextMenuStrip
 					Shown.Items.Add(InternetVerbs.PageVerb(Path, Chart, AddressOf Activate))
 				End If
 			Case NodeKind.File
-				Shown.Items.Add(ItemMenu.Verb("Open", Sub() ItemMenu.OpenWorld(File.Exists(Path), Path), True, ""))
+				Shown.Items.Add(ItemMenu.Verb("Open", Sub() Activate(Path), True, ""))
 			Case NodeKind.Folder
 				Shown.Items.Add(ItemMenu.Verb("Open Folder", Sub() Activate(Path), True, "List this folder's files in the View."))
 		End Select
 		' Add a separator only when the last item is not already one, so separators never double.
 		If Shown.Items.Count > 0 AndAlso Not TypeOf Shown.Items(Shown.Items.Count - 1) Is ToolStripSeparator Then Shown.Items.Add(New ToolStripSeparator)
-		Shown.Items.Add(ItemMenu.Verb("Copy", Sub() ItemMenu.Copy_To_Clipboard(New String() {Path}), True, "Copy this to the clipboard, to be pasted into a folder."))
-		Shown.Items.Add(ItemMenu.Verb("Copy as Path", Sub() Clipboard.SetText(ItemMenu.Quoted(Path)), True, "Copy where this is, in quotes, to the clipboard as text."))
+		Shown.Items.Add(ItemMenu.Verb("Copy", Sub() ItemMenu.Hold(New String() {Path}, False), True, "Copy this to the clipboard, to be pasted into a folder."))
+		Shown.Items.Add(ItemMenu.Verb("Copy as Path", Sub() ItemMenu.CopyAsPath(New String() {Path}), True, "Copy where this is, in quotes, to the clipboard as text."))
 		Shown.Items.Add(New ToolStripSeparator)
 		If TakesPages(Model, Path) AndAlso Info.Kind <> NodeKind.Folder Then
-			Shown.Items.Add(ItemMenu.Verb(NewPageWords, Sub() AddChildPage(Path), True, "Make a new, empty page beneath this one."))
+			Shown.Items.Add(ItemMenu.Verb(NewPageWords, Sub() NewChildPage(Path), True, "Make a new, empty page beneath this one."))
 		End If
 		If Info.Kind = NodeKind.Page OrElse Opens Then
 			If Model IsNot Nothing Then
 				Shown.Items.Add(ItemMenu.Verb(TitleWords, Sub() ChangeTitle(Path), True, TitleTip))
 				If Model.ParentPageOf(Path) <> "" Then
-					Shown.Items.Add(ItemMenu.Verb(EarlierWords, Sub() MovePage(Node, -1), True, MoveTip))
-					Shown.Items.Add(ItemMenu.Verb(LaterWords, Sub() MovePage(Node, +1), True, MoveTip))
+					Shown.Items.Add(ItemMenu.Verb(EarlierWords, Sub() MovePage(Node, False), True, MoveTip))
+					Shown.Items.Add(ItemMenu.Verb(LaterWords, Sub() MovePage(Node, True), True, MoveTip))
 				End If
 			End If
 		End If
 		If Info.Kind <> NodeKind.Root AndAlso Model IsNot Nothing Then
 			Dim Includes As Boolean = Model.IsIncluded(Path)
-			Shown.Items.Add(ItemMenu.Verb(If(Includes, "Exclude from Project", "Include in Project"), Sub() ToggleIncluded(Node), True, If(Includes, "Take this out of the web project; the file stays where it is.", "Put this into the web project, so the site builds and publishes it.")))
+			Shown.Items.Add(ItemMenu.Verb(If(Includes, "Exclude from Project", "Include in Project"), Sub() Including(Node, Not Includes), True, If(Includes, "Take this out of the web project; the file stays where it is.", "Put this into the web project, so the site builds and publishes it.")))
 		End If
 		If Info.Kind = NodeKind.Page AndAlso Model IsNot Nothing AndAlso ItemMenu.CanDelete({Path}) Then
 			Shown.Items.Add(ItemMenu.Verb(DeleteWords, Sub() DeletePage(Path), True, DeleteTip))
@@ -360,54 +358,21 @@ Private Shared Sub DescribeHost(ByVal Sheet As PropertySheet, ByVal Site As Stri
 	g.StartsOpen = True
 	Dim Account As HostAccount = HostAccount.Of_(Site)
 	' The validation result is posted back here. With no context, the row is set on whatever
-	' thread the continuation runs on.
-	Dim Here As SynchronizationContext = SynchronizationContext.Current
+	' thread the result comes on.
+	Dim Edits As New afx With {.jkn = Site, .jkq = SynchronizationContext.Current}
 	' Each edit reloads the account from disk, applies that one change and saves it. An edit never
 	' writes back stale values from the Account read when the sheet was built. Save's result is
 	' returned to the row.
-	Dim Inputs As Func(Of Action(Of HostAccount), String) = Function(Apply As Action(Of HostAccount)) As String
-		                                                         Dim Describe As HostAccount = HostAccount.Of_(Site)
-		                                                         If Apply IsNot Nothing Then Apply(Describe)
-		                                                         Return Describe.Save(Site)
-	                                                         End Function
-	g.AddText("Server", Account.Server, Function(Said As String) As String
-		                                    Return Inputs(Sub(Describe As HostAccount) Describe.Server = Said)
-	                                    End Function, True).Hint = "https://host.example.net:8172/msdeploy.axd?site=name"
-	g.AddText("Site name", Account.SiteName, Function(Said As String) As String
-		                                         Return Inputs(Sub(Describe As HostAccount) Describe.SiteName = Said)
-	                                         End Function, True)
-	g.AddText("User name", Account.UserName, Function(Said As String) As String
-		                                         Return Inputs(Sub(Describe As HostAccount) Describe.UserName = Said)
-	                                         End Function, True)
-	g.AddText("Password", Account.Password, Function(Said As String) As String
-		                                        Return Inputs(Sub(Describe As HostAccount) Describe.Password = Said)
-	                                        End Function, True).Secret = True
-	g.AddTick("Save password", Account.SavePassword, Sub(Said As Boolean) Inputs(Sub(Describe As HostAccount) Describe.SavePassword = Said))
-	g.AddText("Destination URL", Account.DestinationUrl, Function(Said As String) As String
-		                                                     Return Inputs(Sub(Describe As HostAccount) Describe.DestinationUrl = Said)
-	                                                     End Function, True)
-	g.AddTick("Open it when an upload is done", Account.OpenAfter, Sub(Said As Boolean) Inputs(Sub(Describe As HostAccount) Describe.OpenAfter = Said))
-	' Declared before it is assigned so that the press handler can refer to its own row.
-	Dim Check As PropertyRow = Nothing
-	Check = g.AddPress("Connection", "Validate", Sub()
-		                                             ' Read the shared hook once, so a change to
-		                                             ' Validating during the call cannot swap the test
-		                                             ' midway.
-		                                             Dim Test As Func(Of HostAccount, Task(Of String)) = Validating
-		                                             If Test Is Nothing OrElse Check Is Nothing Then Return
-		                                             ' This validates the account as last saved, not text
-		                                             ' still being typed in a row.
-		                                             Test(HostAccount.Of_(Site)).ContinueWith(Sub(Done As Task(Of String))
-			                                                                                      ' A faulted test shows its innermost exception's
-			                                                                                      ' message instead of a result.
-			                                                                                      Dim Said As String = If(Done.IsFaulted, Done.Exception.GetBaseException().Message, Done.Result)
-			                                                                                      If Here Is Nothing Then
-				                                                                                      Check.Holding = Said
-			                                                                                      Else
-				                                                                                      Here.Post(Sub(State As Object) Check.Holding = Said, Nothing)
-			                                                                                      End If
-		                                                                                      End Sub)
-	                                             End Sub)
+	Edits.jko = AddressOf Edits.WriteThrough
+	g.AddText("Server", Account.Server, AddressOf Edits.ReplaceServer, True).Hint = "https://host.example.net:8172/msdeploy.axd?site=name"
+	g.AddText("Site name", Account.SiteName, AddressOf Edits.ReplaceSiteName, True)
+	g.AddText("User name", Account.UserName, AddressOf Edits.ReplaceUserName, True)
+	g.AddText("Password", Account.Password, AddressOf Edits.ReplacePassword, True).Secret = True
+	g.AddTick("Save password", Account.SavePassword, AddressOf Edits.ReplaceSavePassword)
+	g.AddText("Destination URL", Account.DestinationUrl, AddressOf Edits.ReplaceDestinationUrl, True)
+	g.AddTick("Open it when an upload is done", Account.OpenAfter, AddressOf Edits.ReplaceOpenAfter)
+	' This validates the account as last saved, not text still being typed in a row.
+	Edits.jkp = g.AddPress("Connection", "Validate", AddressOf Edits.Validate)
 End Sub
 
 Private NotInheritable Class NodeInfo
@@ -435,7 +400,7 @@ Public Async Function SortBy(Which As WebSite_Basic.SiteSorts) As Task
 	Try
 		Dim Settings As New Folder_Settings(Model.Root)
 		' The listed order is stored as an empty string.
-		Settings.SetSiteSort(If(Which = WebSite_Basic.SiteSorts.Listed, "", Which.ToString()))
+		Settings.SetSiteSort(If(Which = WebSite_Basic.SiteSorts.Site, "", Which.ToString()))
 		Settings.Save()
 	Catch ex As Exception
 

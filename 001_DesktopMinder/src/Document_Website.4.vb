@@ -16,12 +16,12 @@ Partial Public Class Document_Website
             If Folder <> "" AndAlso Not SamePath(InfoOf(Chart.Selected)?.Path, Folder) Then
                 Page = Await Task.Run(
                     Function()
-                        Return Model_.MainPage(Folder)
+                        Return NearestBox(Model_, Folder)
                     End Function)
             End If
             ' The document may have closed or the view changed during the await, so everything is
             ' checked again before the chart is touched.
-            If IsDisposed OrElse Chart Is Nothing OrElse Chart.IsDisposed OrElse Shown <> SiteView.Page Then Return
+            If IsDisposed OrElse Chart Is Nothing OrElse Chart.IsDisposed OrElse Shown <> SiteView.Organization Then Return
             If Page <> "" AndAlso Not SamePath(InfoOf(Chart.Selected)?.Path, Page) Then
                 Await Reveal(New SitePage(Page, Model_.LineOf(Page)))
             ElseIf Stale <> 0 Then
@@ -59,7 +59,7 @@ Partial Public Class Document_Website
             Try
                 ErrorText = Await Task.Run(
                     Function()
-                        Return Model_.NewChildPage(Parent, PageTitle, Page)
+                        Return Model_.NewPage(Parent, PageTitle, Page)
                     End Function)
             Catch Problem As Exception
                 ErrorText = Problem.Message
@@ -94,7 +94,7 @@ Partial Public Class Document_Website
             Dim Said$ = ErrorText
             Later(
                 Sub()
-                    Garnono.Say(Said)
+                    Complain(Said, Model_.Name)
                 End Sub)
         End If
         Return Page
@@ -119,7 +119,7 @@ Partial Public Class Document_Website
         Try
             ErrorText = Await Task.Run(
                 Function()
-                    Return Model_.RenamePage(Page, PageTitle)
+                    Return Model_.Retitle(Page, PageTitle)
                 End Function)
         Catch Problem As Exception
             ErrorText = Problem.Message
@@ -135,7 +135,7 @@ Partial Public Class Document_Website
             Dim Said$ = ErrorText
             Later(
                 Sub()
-                    Garnono.Say(Said)
+                    Complain(Said, Model_.Name)
                 End Sub)
         End If
         Return ErrorText
@@ -153,7 +153,7 @@ Partial Public Class Document_Website
                 Try
                     ErrorText = Await Task.Run(
                         Function()
-                            Return Model_.DeletePage(Page)
+                            Return IncludeFolder(Page, False, Model_, True)
                         End Function)
                 Catch Problem As Exception
                     ErrorText = Problem.Message
@@ -175,7 +175,7 @@ Partial Public Class Document_Website
                 Dim Said$ = "The page was deleted, but the project still lists it: " & ErrorText
                 Later(
                     Sub()
-                        Garnono.Say(Said)
+                        Complain(Said, Model_.Name)
                     End Sub)
             End If
         Catch

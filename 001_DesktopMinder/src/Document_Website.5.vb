@@ -8,8 +8,8 @@ Partial Public Class Document_Website
 
 
     ''' <summary>
-    ''' Moves a Page one step toward the end or the start of its folder. The name is found and the
-    ''' file moved on a threadpool thread. Returns the path it landed on, an empty string if nothing
+    ''' Moves a Page one step toward the end or the start of its folder. The pages are numbered
+    ''' anew on a threadpool thread. Returns the path it landed on, an empty string if nothing
     ''' moved, or the text of the error that stopped it.
     ''' </summary>
     Public Async Function MovePage(Node As ChartNode, TowardEnd As Boolean) As Task(Of String)
@@ -17,21 +17,19 @@ Partial Public Class Document_Website
         Dim Info As NodeInfo = InfoOf(Node)
         ' The threadpool work uses this copy, so it stays on one model even if Model changes
         ' during the await.
-        Dim TheModel As FolderModel = Model
+        Dim TheModel As WebSite_Basic = Model
         If Info Is Nothing OrElse Info.Kind <> NodeKind.Page OrElse TheModel Is Nothing OrElse Chart Is Nothing OrElse Chart.IsDisposed Then Return ""
 
         Dim OldPath As String = Info.Path
 
-        '   Finds the name this Move would land on.
-        Dim FoundName As String = Nothing
-
-        '   The file is moved on a threadpool thread, to sit off from the User.
+        '   The pages are numbered anew on a threadpool thread, to sit off from the User. No
+        '   folder is renamed, so a page that moved lands on its own path.
         Dim FoundPath As String
         Try
             FoundPath = Await Task.Run(Function()
-                                           FoundName = TheModel.Findify(OldPath, TowardEnd)
-                                           If FoundName = "" Then Return ""
-                                           Return TheModel.Moving(OldPath, IO.Path.Combine(IO.Path.GetDirectoryName(OldPath), FoundName))
+                                           Dim Touched As List(Of String) = Nothing
+                                           Dim Problem As String = TheModel.MovePage(OldPath, TowardEnd, Touched)
+                                           Return If(Problem <> "", Problem, If(Touched.Count > 0, OldPath, ""))
                                        End Function)
         Catch ex As Exception
             ' The error's text takes the place of the path, so the caller gets one string either
@@ -45,7 +43,7 @@ Partial Public Class Document_Website
         '   If nothing has moved, the content is shown again from where it was.
         If FoundPath = "" Then
             Interlocked.Exchange(Stale, 1)
-            If Shown = SiteView.Page Then Await Reveal(New SitePage(OldPath, TheModel.LineOf(OldPath)))
+            If Shown = SiteView.Organization Then Await Reveal(New SitePage(OldPath, TheModel.LineOf(OldPath)))
         Else
             '   The document follows its own Page.
             Dim Landed As String = FoundPath
@@ -160,33 +158,27 @@ Partial Public Class Document_Website
 
 
     ''' <summary>
-    ''' Finds the Path a Place of a Page beside another would settle it on, and moves it there on
-    ''' a threadpool thread. Returns the path it landed on, an empty string if nothing moved, or
-    ''' the text of the error that stopped it.
+    ''' Places a Page beside another by numbering the pages anew on a threadpool thread. Returns
+    ''' the path it landed on, an empty string if nothing moved, or the text of the error that
+    ''' stopped it.
     ''' </summary>
     Public Async Function PlacePage(Node As ChartNode, Beside As ChartNode, After As Boolean) As Task(Of String)
 
         Dim Info As NodeInfo = InfoOf(Node)
         Dim Anchor As NodeInfo = InfoOf(Beside)
-        Dim TheModel As FolderModel = Model
+        Dim TheModel As WebSite_Basic = Model
         If Info Is Nothing OrElse Anchor Is Nothing OrElse Info.Kind <> NodeKind.Page OrElse Anchor.Kind <> NodeKind.Page OrElse TheModel Is Nothing OrElse Chart Is Nothing OrElse Chart.IsDisposed Then Return ""
 
         Dim OldPath As String = Info.Path
         Dim BesideOf As String = Anchor.Path
 
-        '   Works out the name of where it would land.
-        Dim FoundName As String = Nothing
-
-        '   Against the disk the move is put on a threadpool thread.
+        '   Against the disk the numbering is put on a threadpool thread; the page keeps its path.
         Dim FoundPath As String
         Try
             FoundPath = Await Task.Run(Function()
-                                           FoundName = TheModel.Placing(OldPath, BesideOf, After)
-                                           If FoundName = "" Then Return ""
-                                           ' The target folder comes from BesideOf, not OldPath,
-                                           ' so a page placed beside one in another folder moves
-                                           ' into that folder.
-                                           Return TheModel.Moving(OldPath, IO.Path.Combine(IO.Path.GetDirectoryName(BesideOf), FoundName))
+                                           Dim Touched As List(Of String) = Nothing
+                                           Dim Problem As String = TheModel.PlacePage(OldPath, BesideOf, After, Touched)
+                                           Return If(Problem <> "", Problem, If(Touched.Count > 0, OldPath, ""))
                                        End Function)
         Catch ex As Exception
             FoundPath = ex.Message
@@ -196,7 +188,7 @@ Partial Public Class Document_Website
 
         If FoundPath = "" Then
             Interlocked.Exchange(Stale, 1)
-            If Shown = SiteView.Page Then Await Reveal(New SitePage(OldPath, TheModel.LineOf(OldPath)))
+            If Shown = SiteView.Organization Then Await Reveal(New SitePage(OldPath, TheModel.LineOf(OldPath)))
         Else
             Dim Landed As String = FoundPath
             Later(Sub()
@@ -245,4 +237,21 @@ Partial Public Class Document_Website
 
     End Function
 
+    ''' <summary>
+    ''' Shows a page where a move or a place left it: the site read again and the page revealed at
+    ''' its path. Landed holds the words of the error instead when one stopped the move.
+    ''' </summary>
+    Private Async Sub NowPlaced(OldPath As String, Landed As String)
+        Try
+            Dim Model_ As WebSite_Basic = Model
+            If IsDisposed OrElse Model_ Is Nothing Then Return
+            If Not IO.Directory.Exists(Landed) Then
+                Complain(Landed, Model_.Name)
+                Return
+            End If
+            Interlocked.Exchange(Stale, 1)
+            Await Reveal(New SitePage(Landed, Model_.LineOf(Landed)))
+        Catch
+        End Try
+    End Sub
 End Class

@@ -46,9 +46,9 @@ Partial Public Class Document_Website
 
     Public Async Function Including(ByVal Node As ChartNode, ByVal Wanted As Boolean) As Task(Of String)
         Dim Info As NodeInfo = InfoOf(Node)
-        Dim Web As ProjectModel = Model
+        Dim Web As WebSite_Basic = Model
         If Info Is Nothing OrElse Web Is Nothing Then Return "There is no project to change."
-        If Info.Kind = NodeKind.Site Then Return System.IO.Path.GetFileName(Info.Path) & " is part of the site itself."
+        If Info.Kind = NodeKind.Root Then Return System.IO.Path.GetFileName(Info.Path) & " is part of the site itself."
         Dim Start As Integer = Opening
         Dim Folder As String = Info.Path
         'Including or excluding a whole folder touches every project inside it,
@@ -98,13 +98,13 @@ Partial Public Class Document_Website
 
         Loading = True
         Try
-            Dim Read As ProjectModel = Nothing
+            Dim Read As WebSite_Basic = Nothing
             Dim Cached As String = ""
             Dim View As String = ""
             Dim Chain As String = ""
 
             Try
-                Await Threading.Tasks.Task.Run(Sub() Read = ProjectReader.ReadProject(Base))
+                Await Threading.Tasks.Task.Run(Sub() Read = WebSite_Basic.Open(Base))
             Catch ex As Exception
                 Read = Nothing
             End Try
@@ -116,6 +116,11 @@ Partial Public Class Document_Website
             End If
             Model = Read
             Say("")
+            ' What the site's settings keep: the chart's line, the layer, the tree's open folders
+            ' and the sort.
+            Dim Kept As New Folder_Settings(Read.Root)
+            Cached = Kept.Chart() : View = Kept.SiteView() : Chain = Kept.SiteTree()
+            Read.Shows = WebSite_Basic.SortNamed(Kept.SiteSort())
 
             ' Show the cached start of the drawing at once, if there is any, so
             ' the wait for the rest reads as loading rather than as broken.
@@ -129,7 +134,7 @@ Partial Public Class Document_Website
             If Start <> Opening OrElse IsDisposed OrElse Chart Is Nothing Then Return True
             TreeLine = If(Chain, "")
             If Tree IsNot Nothing AndAlso Not SamePath(Tree.FolderPath, Base) Then DropTree()
-            Switched(If(String.Equals(View, "Folder", StringComparison.OrdinalIgnoreCase), SiteView.Folder, SiteView.Chart), False)
+            Switched(If(String.Equals(View, "Folder", StringComparison.OrdinalIgnoreCase), SiteView.Folder, SiteView.Organization), False)
             Return True
         Finally
             ' Cleared on every return, including the early ones, because Reread does nothing while
@@ -164,7 +169,7 @@ Partial Public Class Document_Website
                     Try
                         Rebult = Await Threading.Tasks.Task.Run(
                             Function()
-                                Return ReadSite(SiteBase, Line)
+                                Return Rebuild(SiteBase, Line)
                             End Function)
                     Catch ex As Exception
                         Rebult = Nothing
@@ -242,5 +247,15 @@ Partial Public Class Document_Website
         End Try
     End Function
 
-
+    ''' <summary>
+    ''' Puts a folder or a file into the web project (Wanted) or takes it out, and writes the
+    ''' project when Saving. Gives "" when that went, else the problem.
+    ''' </summary>
+    Private Shared Function IncludeFolder(Folder As String, Wanted As Boolean, Web As WebSite_Basic, Saving As Boolean) As String
+        Dim Problem As String = If(Wanted, Web.Include(Folder), Web.Exclude(Folder))
+        ' What was changed before a problem is written all the same.
+        If Not Saving Then Return Problem
+        Dim Written As String = Web.Save()
+        Return If(Problem <> "", Problem, Written)
+    End Function
 End Class

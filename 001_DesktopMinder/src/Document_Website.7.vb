@@ -12,7 +12,7 @@ Partial Public Class Document_Website
         Dim now = Opening, site = Model, info = InfoOf(Node)
         Dim children As List(Of ChartNode)
         Try
-            children = Await Task.Run(Function() site.Browser.Listing(info.Work))
+            children = Await Task.Run(Function() ChildrenOf(site, info))
         Catch
             ' A failed listing leaves the node with no children instead of raising an error.
             children = New List(Of ChartNode)
@@ -50,7 +50,7 @@ Partial Public Class Document_Website
                 '
                 ' Load the image
                 '
-                Dim picture = Await Task.Run(Function() info.Model.Browser.Link(name))
+                Dim picture = Await Task.Run(Function() PageThumbnails.Drawn(name, PictureSide))
                 '
                 ' Show it
                 '
@@ -68,14 +68,14 @@ Partial Public Class Document_Website
     Private Async Function Stood(Mine As Integer, Line As String, Chosen As String) As Task
         Try
             If Chart Is Nothing OrElse Model Is Nothing Then Return
-            Dim words = If(Line, "").Split("|"c, StringSplitOptions.RemoveEmptyEntries)
+            Dim words = If(Line, "").Split({"|"c}, StringSplitOptions.RemoveEmptyEntries)
             Dim bring = StartIn(Model, words)
             '
             ' Load the roots
             '
             If Chart.Roots.Count = 0 OrElse Not SamePath(bring, Started) Then
                 Dim site = Model
-                Dim roots = Await Task.Run(Function() site.Browser.Roots)
+                Dim roots = Await Task.Run(Function() Tops(site, bring))
                 If Mine = Opening AndAlso Not IsDisposed AndAlso Chart IsNot Nothing _
                 AndAlso Not Chart.IsDisposed Then
                     Started = Took(roots, bring)
@@ -96,7 +96,7 @@ Partial Public Class Document_Website
             Dim last = went
             For cell = 1 To words.Length - 1
                 Dim name = Model.FullPathOf(words(cell))
-                Dim child As ChartNode = If(last.Children Is Nothing, Nothing, last.Children.FirstOrDefault(Function(pick) SamePath(pick.Tag.ToString, name)))
+                Dim child As ChartNode = If(last.Children Is Nothing, Nothing, last.Children.FirstOrDefault(Function(pick) SamePath(InfoOf(pick)?.Path, name)))
                 ' The walk stops at the first path part that is not found. The deepest node opened
                 ' is then selected.
                 If child Is Nothing Then Exit For

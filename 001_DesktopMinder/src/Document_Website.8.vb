@@ -11,6 +11,9 @@ Partial Public Class Document_Website
         ''' <summary>Writes a change to the account and returns why saving failed</summary>
         Public jko As Func(Of Action(Of HostAccount), String)
 
+        ''' <summary>The row the validation result is shown in</summary>
+        Public jkp As PropertyRow
+
         ''' <summary>Posts work back to the window's own thread</summary>
         Public jkq As SynchronizationContext
 

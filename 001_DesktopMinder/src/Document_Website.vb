@@ -400,7 +400,7 @@ Partial Public Class Document_Website
     ''' the folder. For "Design\Shared\Menu" only "Design\Shared" is checked.
     ''' </summary>
     Private Shared Function LiesInDesign(Model_ As WebSite_Basic, Relative As String) As Boolean
-        Dim Parts As String() = Relative.Split("\"c, StringSplitOptions.None)
+        Dim Parts As String() = Relative.Split({"\"c}, StringSplitOptions.None)
         If Parts.Length < 2 OrElse Not String.Equals(Parts(0), "Design", StringComparison.OrdinalIgnoreCase) Then Return False
         Dim SoFar As String = Parts(0)
         For i As Integer = 1 To Parts.Length - 2
@@ -569,5 +569,22 @@ Partial Public Class Document_Website
 
     Private Sub Chart_ChildrenWanted(Node As ChartNode)
         Filled(Node)
+    End Sub
+
+    ' The surface got a parent: the folder tree can be filled now.
+    Private Sub SurfaceParented(sender As Object, e As EventArgs)
+        ListTree()
+    End Sub
+
+    ' The surface was shown or hidden.
+    Private Sub SurfaceToggled(sender As Object, e As EventArgs)
+        Dim Seen As Boolean = Ground IsNot Nothing AndAlso Ground.Visible
+        Showing(Seen)
+        If Seen Then ListTree()
+    End Sub
+
+    ' A drag left the chart: no drop place is marked any more.
+    Private Sub DropLeft(sender As Object, e As EventArgs)
+        If Chart IsNot Nothing AndAlso Not Chart.IsDisposed Then Chart.MarkDrop(Nothing, False)
     End Sub
 End Class

@@ -221,7 +221,7 @@ Public Class Document_Word
         Box = New HtmlBox With {
             .Dock = DockStyle.Fill,
             .ReadOnly = True,
-            .LookScope = HtmlScope.This,
+            .LookScope = HtmlScope.Paragraph,
             .Tables = False
         }
 
@@ -464,7 +464,7 @@ Public Class Document_Word
             ' of the exception leaving the task.
             Made.Problem = ex.Message
 
-            Made.Failure = LegacyFailure.Problem
+            Made.Failure = LegacyFailure.Other
 
         End Try
 
@@ -539,7 +539,7 @@ Public Class Document_Word
             Waiting.Visible = False
 
             Select Case Made.Failure
-                Case LegacyFailure.NoWord
+                Case LegacyFailure.WordMissing
                     ' Only these two failures pass the file to its default program. Any other
                     ' failure just shows the problem.
                     HandedOver.Invoke(NewItem.FullName, "Microsoft Word is not installed on this computer, and it is needed to open a Word 97-2003 document (.doc).")

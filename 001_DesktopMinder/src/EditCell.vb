@@ -195,7 +195,7 @@ Friend NotInheritable Class EditCell : Inherits Panel
          Editor = DayPicker()
       Else
          Tree = New TextBox With {.Dock = DockStyle.Fill, .Font = Plain, .Text = Row.Value, .BorderStyle = BorderStyle.FixedSingle}
-         If Row.IsDefault Then Tree.PlaceholderText = Row.Default
+         If Row.IsDefault Then FenreVel.Net48.PlaceholderText(Tree) = Row.Default
          If Row.Secret Then Tree.UseSystemPasswordChar = True
          Editor = Tree
       End If

@@ -62,10 +62,10 @@ Public NotInheritable Class FindKeys
 	Public Shared Function Attach(ByVal Editor As TextBoxBase, Optional ClipboardSeeds As Boolean = True) As FindKeys
 		If Editor Is Nothing OrElse Editor.IsDisposed Then Return Nothing
 		Dim Existing As FindKeys = Nothing
-		' A disposed attachment is not handed back. A fresh one replaces it through AddOrUpdate.
+		' A disposed attachment is not handed back. A fresh one replaces it.
 		If Wired.TryGetValue(Editor, Existing) AndAlso Not Existing.Disposed Then Return Existing
 		Existing = New FindKeys(Editor, ClipboardSeeds)
-		Wired.AddOrUpdate(Editor, Existing)
+		Wired.Remove(Editor) : Wired.Add(Editor, Existing)
 		Return Existing
 	End Function
     ''' <summary>

@@ -189,7 +189,7 @@ Public NotInheritable Class HostAccount
         IO.File.WriteAllBytes(Box, (If(Marked_, Marked.GetPreamble, Array.Empty(Of Byte)())).Concat(New UTF8Encoding(False).GetBytes(Plain)).ToArray)
         ' If WriteAllBytes throws, this line is never reached and the old file stays whole.
         ' The overwrite flag lets the move replace an existing file.
-        IO.File.Move(Box, Where, True)
+        FenreVel.Net48.MoveFile(Box, Where, True)
     End Sub
 
     ' The value between <Tag> and </Tag> inside a profile, or "" when the tag isn't there.

@@ -105,7 +105,7 @@ Public NotInheritable Class HostTools
             For Each Part As String In {"-products", "*", "-prerelease",
                 "-requires", "Microsoft.Component.MSBuild",
                 "-find", "MSBuild\**\Bin\MSBuild.exe"}
-                Asking.ArgumentList.Add(Part)
+                FenreVel.Net48.ArgumentList(Asking).Add(Part)
             Next
             Using Finder As Process = Process.Start(Asking)
                 Dim Answer As Task(Of String) = Finder.StandardOutput.ReadToEndAsync()

@@ -360,7 +360,7 @@ Public NotInheritable Class HostUpload
     Public Shared Function Arguments(Account As HostAccount, Site As String, Source As String, Kind As Reach, Preview As Boolean) As List(Of String)
 
         Dim Here As String = Account.SiteName.Trim().Trim("/"c)
-        Dim FromSite As String = Path.GetRelativePath(Site, Source)
+        Dim FromSite As String = FenreVel.Net48.GetRelativePath(Site, Source)
         ' GetRelativePath returns "." when Source is the site. For example, site name "/shop/"
         ' with Source Site\Cart\Pay gives "shop/Cart/Pay".
         If FromSite <> "." AndAlso FromSite <> "" Then Here &= "/" & FromSite.Replace("\"c, "/"c)
@@ -549,7 +549,7 @@ Public NotInheritable Class HostUpload
     ' ---- THE LIST OF FILES ----
     Public Shared Function RemoteName(Account As HostAccount, Site As String, FullName As String) As String
         ' For example, site name "shop" with file Site\img\a.png gives "shop/img/a.png".
-        Return Account.SiteName.Trim().Trim("/"c) & "/" & IO.Path.GetRelativePath(Site, FullName).Replace("\"c, "/"c)
+        Return Account.SiteName.Trim().Trim("/"c) & "/" & FenreVel.Net48.GetRelativePath(Site, FullName).Replace("\"c, "/"c)
     End Function
 
     ''' <summary>
@@ -648,7 +648,7 @@ Public NotInheritable Class HostUpload
         If Root Is Nothing Then Throw New InvalidDataException("The host's list of the site has no folder in it.")
 
         Dim Here As String = (If(String.IsNullOrWhiteSpace(Under), Site, Under)).TrimEnd("\"c)
-        Dim Relative As String = Path.GetRelativePath(Site.TrimEnd("\"c), Here)
+        Dim Relative As String = FenreVel.Net48.GetRelativePath(Site.TrimEnd("\"c), Here)
         If Relative = "." Then Relative = ""
         ' A folder outside the site is refused rather than listed against the wrong place.
         If Relative.StartsWith("..", StringComparison.Ordinal) OrElse Path.IsPathRooted(Relative) Then
@@ -763,7 +763,7 @@ Public NotInheritable Class HostUpload
             Info.Arguments = String.Join(" ", Args)
         Else
             For Each One As String In Args
-                Info.ArgumentList.Add(One)
+                FenreVel.Net48.ArgumentList(Info).Add(One)
             Next
         End If
 
@@ -791,15 +791,15 @@ Public NotInheritable Class HostUpload
 
             Using Cancel.Register(Sub()
                                       Try
-                                          ' Kill(True) ends the whole process tree, not just the
-                                          ' tool itself.
-                                          If Not Running.HasExited Then Running.Kill(True)
+                                          ' Kill ends the tool itself; net48 has no kill of the
+                                          ' whole process tree.
+                                          If Not Running.HasExited Then Running.Kill()
                                       Catch ex As Exception
                                       End Try
                                   End Sub)
                 ' The token is not passed here. Cancelling works by killing the process tree, and
                 ' this wait then returns because the process has ended.
-                Await Running.WaitForExitAsync(CancellationToken.None).ConfigureAwait(False)
+                Await Task.Run(Sub() Running.WaitForExit()).ConfigureAwait(False)
                 ' Calling WaitForExit with no timeout also waits until both redirected streams
                 ' have reached their end. Only then have all output events run, so Lines is
                 ' complete before it is copied.
@@ -971,7 +971,7 @@ Public NotInheritable Class HostUpload
                 Return Result
             End If
 
-            Dim Ran As Tuple(Of Integer, List(Of String)) = Await RunAsync(Tool, HostListArguments(Account, If(Whole, "", Path.GetRelativePath(Site, Source))),
+            Dim Ran As Tuple(Of Integer, List(Of String)) = Await RunAsync(Tool, HostListArguments(Account, If(Whole, "", FenreVel.Net48.GetRelativePath(Site, Source))),
                                                                            Nothing, Cancel, True).ConfigureAwait(False)
             If Ran.Item1 <> 0 Then
                 ' When a sub-folder is missing on the host, nothing of it can be left over, so the
@@ -1125,7 +1125,7 @@ Public NotInheritable Class HostUpload
                 If Said = "" Then
                     ' When WhyFrom finds nothing, the last line mentioning "error" is used. It may
                     ' be Nothing, which the next line allows for.
-                    Said = Ran.Item2.LastOrDefault(Function(L) L.Contains("error", StringComparison.OrdinalIgnoreCase))
+                    Said = Ran.Item2.LastOrDefault(Function(L) L.IndexOf("error", StringComparison.OrdinalIgnoreCase) >= 0)
                 End If
                 Result.Why = If(String.IsNullOrWhiteSpace(Said), "The build stopped with code " & Ran.Item1 & ".", Said.Trim())
                 Return Result

@@ -14,7 +14,7 @@ Public NotInheritable Class HtmlColors
   End Sub
   Shared Sub New()
     Dim knownColors As New List(Of KeyValuePair(Of String, Color))
-    For Each known As KnownColor In [Enum].GetValues(Of KnownColor)()
+    For Each known As KnownColor In [Enum].GetValues(GetType(KnownColor))
       Dim search As Color = Color.FromKnownColor(known)
       ' System colours follow the Windows theme, and Transparent would become White once its alpha
       ' is forced to 255.
@@ -49,7 +49,7 @@ Public NotInheritable Class HtmlColors
     If ByName.TryGetValue(Tidied, Direct) Then Return Direct
     ' Tried only after the name as given fails, so "dark slate grey" finds DarkSlateGray.
     If Tidied.IndexOf("grey", StringComparison.OrdinalIgnoreCase) >= 0 AndAlso
-       ByName.TryGetValue(Tidied.Replace("grey", "gray", StringComparison.OrdinalIgnoreCase), Direct) Then Return Direct
+       ByName.TryGetValue(Text.RegularExpressions.Regex.Replace(Tidied, "grey", "gray", Text.RegularExpressions.RegexOptions.IgnoreCase), Direct) Then Return Direct
     Return Color.Empty
   End Function
   ''' <summary>That colour to that name; empty if it is not one of the named ones.</summary>

@@ -15,7 +15,7 @@ Public NotInheritable Class HtmlEntities
     Dim Got As New Dictionary(Of Integer, String)
     ' The trailing space leaves an empty entry, dropped here. Every entry needs a colon, or
     ' Substring throws and the type cannot load.
-    For Each Entry As String In Table.Split(" "c, StringSplitOptions.RemoveEmptyEntries)
+    For Each Entry As String In Table.Split({" "c}, StringSplitOptions.RemoveEmptyEntries)
       Dim Colon As Integer = Entry.IndexOf(":"c)
       ' Keyed by code, e.g. "euro:8364" stores 8364 to "euro"; a repeated code keeps the last
       ' name.

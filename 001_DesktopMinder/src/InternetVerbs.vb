@@ -172,7 +172,7 @@ Public NotInheritable Class InternetVerbs
         If Address = "" Then
             ' The separator is trimmed so a folder path keeps its name: "C:\Sites\Blog\" gives
             ' "Blog", where GetFileName alone would give "".
-            Dim Electing = System.IO.Path.GetFileName(System.IO.Path.TrimEndingDirectorySeparator(Site))
+            Dim Electing = System.IO.Path.GetFileName(Site.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar))
             Dim Electen = Asking(Electing)
             ' A cancelled or blank answer ends quietly, with nothing stored and no message.
             If String.IsNullOrWhiteSpace(Electen) Then Return ""

@@ -45,7 +45,7 @@ Partial Class LinkDialog
         ' 
         txt_Find.Location = New Point(12, 34)
         txt_Find.Name = "txt_Find"
-        txt_Find.PlaceholderText = "Name, email, phone..."
+        FenreVel.Net48.PlaceholderText(txt_Find) = "Name, email, phone..."
         txt_Find.Size = New Size(396, 23)
         txt_Find.TabIndex = 0
         ' 

@@ -121,7 +121,7 @@ Public NotInheritable Class MailChecks
       If Existing.Book IsNot Nothing OrElse Not BookReadable(Key) Then Return Existing
     End If
     Context = If(Threading.SynchronizationContext.Current, Context)
-    Dim Made As New MailJudgment(Known, ContactBooks.For_(MailJudgment.ContactsNear(Key)), "")
+    Dim Made As New MailJudgment(Known, ContactBooks.For(MailJudgment.ContactsNear(Key)), "")
     SyncLock Gate
       Judgments(Key) = Made
     End SyncLock
@@ -134,7 +134,7 @@ Public NotInheritable Class MailChecks
   Private Shared Function BookReadable(Key As String) As Boolean
     Try
       Dim Near = MailJudgment.ContactsNear(Key)
-      Return Near <> "" AndAlso ContactBooks.For_(Near) IsNot Nothing
+      Return Near <> "" AndAlso ContactBooks.For(Near) IsNot Nothing
     Catch ex As Exception
       Return False
     End Try
@@ -300,7 +300,7 @@ Public NotInheritable Class MailChecks
       Context = If(Threading.SynchronizationContext.Current, Context)
       Dim Judged As MailJudgment = Judgment(Key, Account)
       Dim Mode As SweepMode = SweepFor(Account, Name, Owner, Automatic)
-      Noted(Name & ": " & If(Automatic, "automatic", "asked-for") & " check begun at " & Host & If(Mode = SweepMode.Moving, ", moving from host", ", leaving the host's copies"))
+      Noted(Name & ": " & If(Automatic, "automatic", "asked-for") & " check begun at " & Host & If(Mode = SweepMode.Live, ", moving from host", ", leaving the host's copies"))
       Say(Name & ": looking for new mail...")
       Task.Run(Sub() Work(Key, Name, Host, Reach, Judged, Mode, AfterChange))
       Begun = True
@@ -327,7 +327,7 @@ Public NotInheritable Class MailChecks
       ' Google's hosts are never swept, even with sweeping on.
       If Pop3Transport.Googles(Known.Host) Then Return SweepMode.Off
       If Known.LeaveOnServer Then Return SweepMode.Off
-      Return SweepMode.Moving
+      Return SweepMode.Live
     Catch ex As Exception
       Return SweepMode.Off
     End Try
@@ -392,7 +392,7 @@ Public NotInheritable Class MailChecks
           Found = "the mailbox could not be opened" & If(Mailbox.WhyNot <> "", " (" & Mailbox.WhyNot & ")", "") & "."
         Else
           ' The index names messages by their path relative to the mailbox's root
-          Dim Wanted As New HashSet(Of String)(Files.Select(Function(F) IO.Path.GetRelativePath(Folder.Root, F)), StringComparer.OrdinalIgnoreCase)
+          Dim Wanted As New HashSet(Of String)(Files.Select(Function(F) FenreVel.Net48.GetRelativePath(Folder.Root, F)), StringComparer.OrdinalIgnoreCase)
           ' Chosen files with no index entry drop out without a word.
           Dim Chosen As New List(Of String)(From R In Folder.Index.Everything() Where Wanted.Contains(R.Path) Select R.Print)
           Report = MailSweep.Manual(Folder, Reach, Chosen, Sub(What As String)
@@ -528,7 +528,7 @@ Public NotInheritable Class MailChecks
         ' The size is checked before appending, so the log can pass 1048576 bytes by one line.
         ' Only one old log is kept, because Move overwrites.
         If Info.Exists AndAlso Info.Length > LogLimit Then
-          IO.File.Move(LogFile, IO.Path.Combine(Folder, "Checking.old.log"), True)
+          FenreVel.Net48.MoveFile(LogFile, IO.Path.Combine(Folder, "Checking.old.log"), True)
         End If
         IO.File.AppendAllText(LogFile, DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & What & vbCrLf)
       End SyncLock
@@ -573,7 +573,7 @@ Public NotInheritable Class MailChecks
 
   Private Shared Sub Stamped()
     ' Volatile, because Tidying reads this from other threads.
-    Threading.Volatile.Write(LastRecycled, Environment.TickCount64)
+    Threading.Volatile.Write(LastRecycled, FenreVel.Net48.TickCount64)
   End Sub
 
   Friend Shared ReadOnly Property Tidying() As Boolean
@@ -581,7 +581,7 @@ Public NotInheritable Class MailChecks
       Dim Then_ = Threading.Volatile.Read(LastRecycled)
       ' Zero means nothing was recycled yet. Stamped at tick 10000, this is true through tick
       ' 11499.
-      Return Then_ <> 0 AndAlso Environment.TickCount64 - Then_ < 1500
+      Return Then_ <> 0 AndAlso FenreVel.Net48.TickCount64 - Then_ < 1500
     End Get
   End Property
 

@@ -49,7 +49,7 @@ Public NotInheritable Class MailContacts
         Try
             Dim Absolute As String = MailJudgment.ContactsNear(Root)
             ' An empty path means no book near the mailbox.
-            Return If(Absolute = "", Nothing, ContactBooks.For_(Absolute))
+            Return If(Absolute = "", Nothing, ContactBooks.For(Absolute))
         Catch
             Return Nothing
         End Try
@@ -213,7 +213,7 @@ Public NotInheritable Class MailContacts
                 Dim X = MailVerbs.BasketOf(File_)
                 ' Every message must be in Inbox, Trash or Spam; one message elsewhere, or with no
                 ' basket, leaves the item off.
-                If Not X.HasValue OrElse (X.Value <> MailBasket.Inbox AndAlso X.Value <> MailBasket.Trash AndAlso X.Value <> MailBasket.Spam) Then Return Nothing
+                If Not X.HasValue OrElse (X.Value <> MailBasket.Inbox AndAlso X.Value <> MailBasket.Deleted AndAlso X.Value <> MailBasket.Spam) Then Return Nothing
             Next
             Dim Book As ContactList = BookOf(Root)
             If Book Is Nothing Then Return Nothing

@@ -240,11 +240,11 @@ Public NotInheritable Class MailVerbs
 
         MailContacts.Add_To(Commands)
 
-        Dim Mark As New Menu_Item("Mark", Nothing) With {
+        Dim Mark As New Menu_Item("Mark") With {
             .Offered = Function(S) Safe(Function() Not OnBar(S) AndAlso MailboxFor(S) <> ""),
             .Refresh = Sub(S, Made) Made.Tip = "Say what " & Many(S) & " " & If(S.Single_, "is", "are") & "."
         }
-        Mark.Submenus.Add(New Menu_Item("Read", Nothing) With {
+        Mark.Submenus.Add(New Menu_Item("Read") With {
             .Offered = Function(S) Safe(Function() S.Paths.All(AddressOf MailReading.CanBeRead)),
             .Does_With = Sub(S) MailReading.Mark(S.Paths.ToList(), Not Read_(S)),
             .Refresh = Sub(S, Made)
@@ -254,7 +254,7 @@ Public NotInheritable Class MailVerbs
                                               "Show " & Many(S) & " as read, not in bold.")
                        End Sub
         })
-        Mark.Submenus.Add(New Menu_Item("Spam...", Nothing) With {
+        Mark.Submenus.Add(New Menu_Item("Spam...") With {
             .Offered = Function(S) Safe(Function() S.Single_ AndAlso Received_(BasketOf(S.First))),
             .Does_With = Sub(S) Accusing(S.First, MailboxFor(S), S.Owner, S.After_Change, Nothing),
             .Refresh = Sub(S, Made)
@@ -265,9 +265,9 @@ Public NotInheritable Class MailVerbs
                            Made.Tip = "Ask how to recognize mail like this, and move it to Spam."
                        End Sub
         })
-        Mark.Submenus.Add(New Menu_Item("Not Spam", Nothing) With {
+        Mark.Submenus.Add(New Menu_Item("Not Spam") With {
             .Offered = Function(S) Safe(Function() S.Single_ AndAlso BasketOf(S.First).HasValue AndAlso
-                                                   BasketOf(S.First).Value = MailBasket.Junk),
+                                                   BasketOf(S.First).Value = MailBasket.Spam),
             .Does_With = Sub(S) Excusing(S.First, MailboxFor(S), S.After_Change),
             .Refresh = Sub(S, Made)
                            Made.Enabled = Not MailChecks.IsRunning(MailboxFor(S))
@@ -277,19 +277,19 @@ Public NotInheritable Class MailVerbs
         Commands.Document_Commands.Add(Mark)
 
         'Answering needs one message under the cursor.
-        Dim Respond As New Menu_Item("Respond", Nothing) With {
+        Dim Respond As New Menu_Item("Respond") With {
             .Offered = Function(S) Safe(Function() Not OnBar(S) AndAlso S.Single_ AndAlso MailboxFor(S) <> "" AndAlso
                                                    Answerable(BasketOf(S.First)))
         }
-        Respond.Submenus.Add(New Menu_Item("Reply to Sender", Nothing) With {
+        Respond.Submenus.Add(New Menu_Item("Reply to Sender") With {
             .Does_With = Sub(S) MailComposing.Reply(MailboxFor(S), S.First, False, S.Owner),
             .Tip = "Write an answer to the sender."
         })
-        Respond.Submenus.Add(New Menu_Item("Reply to All", Nothing) With {
+        Respond.Submenus.Add(New Menu_Item("Reply to All") With {
             .Does_With = Sub(S) MailComposing.Reply(MailboxFor(S), S.First, True, S.Owner),
             .Tip = "Write an answer to everybody this message went to."
         })
-        Respond.Submenus.Add(New Menu_Item("Forward", Nothing) With {
+        Respond.Submenus.Add(New Menu_Item("Forward") With {
             .Does_With = Sub(S) MailComposing.Forward(MailboxFor(S), S.First, S.Owner),
             .Tip = "Pass this message on to somebody else."
         })
@@ -302,7 +302,7 @@ Public NotInheritable Class MailVerbs
                                         Not S.Paths.All(AddressOf MailComposing.IsBeingWritten)))
         Again.Refresh = Sub(S, Made) Made.Tip = "Try to send " & Many(S) & " again."
 
-        Dim Move_To As New Menu_Item("Move To", Nothing) With {
+        Dim Move_To As New Menu_Item("Move To") With {
             .Offered = Function(S) Safe(Function() MailboxFor(S) <> ""),
             .Make_Submenus = AddressOf Baskets,
             .Refresh = Sub(S, Made)
@@ -316,7 +316,7 @@ Public NotInheritable Class MailVerbs
         }
         Commands.File_Commands.Insert_Before("Rename", Move_To)
 
-        Dim From_Host As New Menu_Item("Delete from Host...", Nothing) With {
+        Dim From_Host As New Menu_Item("Delete from Host...") With {
             .Offered = Function(S) Safe(Function() Not OnBar(S) AndAlso CopiesMail(MailboxFor(S))),
             .Does_With = Sub(S) MailChecks.RemoveFromHost(MailboxFor(S), S.Paths.ToList(), S.Owner, S.After_Change),
             .Refresh = Sub(S, Made)
@@ -457,7 +457,7 @@ Public NotInheritable Class MailVerbs
     Private Shared Function Received_(ByVal Which As MailBasket?) As Boolean
 
         Return Which.HasValue AndAlso (Which.Value = MailBasket.Inbox OrElse
-                                       Which.Value = MailBasket.UnknownSenders OrElse
+                                       Which.Value = MailBasket.Unknown OrElse
                                        Which.Value = MailBasket.Newsletters)
 
     End Function
@@ -552,7 +552,7 @@ Public NotInheritable Class MailVerbs
 
         Dim Total As Integer = 0
         Try
-            For Each Where As MailBasket In {MailBasket.UnknownSenders, MailBasket.Newsletters}
+            For Each Where As MailBasket In {MailBasket.Unknown, MailBasket.Newsletters}
                 ' ToList takes the rows before any Move, so the moves do not change the list being
                 ' walked.
                 For Each Row As MailRow In Box.Index.Rows(Where, "").ToList()
@@ -574,8 +574,8 @@ Public NotInheritable Class MailVerbs
     End Function
 
     Private Shared ReadOnly Arriving As MailBasket() = New MailBasket() _
-        {MailBasket.Inbox, MailBasket.UnknownSenders,
-         MailBasket.Newsletters, MailBasket.Junk}
+        {MailBasket.Inbox, MailBasket.Unknown,
+         MailBasket.Newsletters, MailBasket.Spam}
 
     Friend Shared Function MovingTo(ByVal Chosen As IList(Of String), ByVal Root As String,
                                     ByVal Target As MailBasket, ByVal AfterChange As Action) As Boolean
@@ -629,7 +629,7 @@ Public NotInheritable Class MailVerbs
                     ' Chosen must hold full paths under Box.Root, because the index is keyed by
                     ' relative path. A file the index does not know, or one with an empty Print,
                     ' is skipped and counts as not moved.
-                    If Not Current.TryGetValue(Path.GetRelativePath(Box.Root, File_), Was) OrElse Was = "" Then Continue For
+                    If Not Current.TryGetValue(FenreVel.Net48.GetRelativePath(Box.Root, File_), Was) OrElse Was = "" Then Continue For
 
                     If Box.Move(Was, Target) Then
 
@@ -746,7 +746,7 @@ Public NotInheritable Class MailVerbs
                 ' the Inbox, Unknown Senders and Newsletters, so once this message is in Spam it
                 ' is never counted among the "other messages" the report gives.
                 If Print <> "" Then
-                    Moved = Box.Move(Print, MailBasket.Junk)
+                    Moved = Box.Move(Print, MailBasket.Spam)
                     ' Clearing flag 128 after the move means a later sweep is not stopped by that
                     ' flag if the message is filed back into a basket the sweeps walk. Swept and
                     ' SweptText skip any row that has this flag.
@@ -757,7 +757,7 @@ Public NotInheritable Class MailVerbs
 
                 'And everything quoting a chosen phrase, whoever sent it.
                 For Each Choice In Choices
-                    If Choice.Kind = SpamMark.Quoted Then Swept_ += SweptText(Box, Judged, Choice.What)
+                    If Choice.Kind = SpamMark.Body Then Swept_ += SweptText(Box, Judged, Choice.What)
                 Next
             End Using
 
@@ -810,7 +810,7 @@ Public NotInheritable Class MailVerbs
 
         Dim Moved As Integer = 0
         Try
-            For Each Where As MailBasket In {MailBasket.Inbox, MailBasket.UnknownSenders, MailBasket.Newsletters}
+            For Each Where As MailBasket In {MailBasket.Inbox, MailBasket.Unknown, MailBasket.Newsletters}
 
                 For Each Row As MailRow In Box.Index.Rows(Where, "")
                     ' Matched gets "" for the list id here, while Excusing passes the message's
@@ -827,7 +827,7 @@ Public NotInheritable Class MailVerbs
                                                "")
                     If Judged.Vouched(Row.FromAddress, Verdict) <> "" Then Continue For
 
-                    If Box.Move(Row.Print, MailBasket.Junk) Then
+                    If Box.Move(Row.Print, MailBasket.Spam) Then
                         Moved += 1
                     End If
                 Next
@@ -849,7 +849,7 @@ Public NotInheritable Class MailVerbs
 
         Dim Moved As Integer = 0
         Try
-            For Each Where As MailBasket In {MailBasket.Inbox, MailBasket.UnknownSenders, MailBasket.Newsletters}
+            For Each Where As MailBasket In {MailBasket.Inbox, MailBasket.Unknown, MailBasket.Newsletters}
 
                 For Each Row As MailRow In Box.Index.Rows(Where, "").ToList()
                     If (Row.Flags And 128) <> 0 Then Continue For
@@ -862,7 +862,7 @@ Public NotInheritable Class MailVerbs
                                                If(Judged.Account Is Nothing, "", Judged.Account.Host))
                     If Judged.Vouched(Row.FromAddress, Verdict) <> "" Then Continue For
 
-                    If Box.Move(Row.Print, MailBasket.Junk) Then Moved += 1
+                    If Box.Move(Row.Print, MailBasket.Spam) Then Moved += 1
                 Next
             Next
         Catch Ex As Exception
@@ -876,11 +876,11 @@ Public NotInheritable Class MailVerbs
         Select Case Chosen.Kind
             Case SpamMark.Domain
                 Return "Mail from anyone at " & Chosen.What & " now goes to Spam."
-            Case SpamMark.Word
+            Case SpamMark.Subject
                 Return "Mail with """ & Chosen.What & """ in the subject or the sender's name now goes to Spam."
-            Case SpamMark.Quoted
+            Case SpamMark.Body
                 Return "Mail with """ & Chosen.What & """ in its text or links now goes to Spam."
-            Case SpamMark.Ml
+            Case SpamMark.List
                 Return "Anything through the mailing list " & Chosen.What & " now goes to Spam. " _
                      & "Sort Mail moves what is already here."
             ' Any kind not listed is worded as a sender mark.
@@ -974,7 +974,7 @@ Public NotInheritable Class MailVerbs
     ''' </summary>
     Friend Shared Function PrintOf(ByVal Box As Mailbox, ByVal File_ As String) As String
 
-        Dim Relative As String = Path.GetRelativePath(Box.Root, File_)
+        Dim Relative As String = FenreVel.Net48.GetRelativePath(Box.Root, File_)
 
         Dim Rows As List(Of MailRow) = Box.Index.Everything()
 
@@ -1061,8 +1061,8 @@ Public NotInheritable Class MailVerbs
             Case MailBasket.Sent : Return "Sent"
             Case MailBasket.Drafts : Return "Drafts"
             Case MailBasket.Outbox : Return "Outbox"
-            Case MailBasket.UnknownSenders : Return "Unknown Senders"
-            Case MailBasket.Junk : Return "Spam"
+            Case MailBasket.Unknown : Return "Unknown Senders"
+            Case MailBasket.Spam : Return "Spam"
             Case MailBasket.Newsletters : Return "Newsletters"
             ' Any value not listed is named "Deleted".
             Case Else : Return "Deleted"

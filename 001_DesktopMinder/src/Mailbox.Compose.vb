@@ -58,8 +58,8 @@ Public NotInheritable Class MailComposing
                     ' State None marks a letter still being written and Sent one that already
                     ' went, so only rows in between are set back to Pending.
                     If Row IsNot Nothing AndAlso Row.Basket = MailBasket.Outbox AndAlso
-                       Row.SendState <> SendStage.Sent AndAlso Row.SendState <> SendStage.None Then
-                        Mailbox.Staged(Print, SendStage.Pending, "")
+                       Row.SendState <> SendStage.Sent AndAlso Row.SendState <> SendStage.Draft Then
+                        Mailbox.Staged(Print, SendStage.Queued, "")
                     End If
                 Next
             End Using
@@ -110,7 +110,7 @@ Public NotInheritable Class MailComposing
                 Dim Row As MailRow = Mailbox.Index.Row(Print)
                 ' An Outbox letter stays writable only while SendState is None; once staged for a
                 ' transaction it opens as a message, not a draft.
-                Return Row IsNot Nothing AndAlso Row.SendState = SendStage.None ' not yet claimed by a transaction
+                Return Row IsNot Nothing AndAlso Row.SendState = SendStage.Draft ' not yet claimed by a transaction
             End Using
         Catch ex As Exception
             Return False

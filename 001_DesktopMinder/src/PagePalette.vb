@@ -37,7 +37,7 @@ Friend NotInheritable Class PagePalette
                 Dim Asked As SiteColors = SiteColors.Open(ColorsFile)
                 ' Site colors are used only when every shade of every slot resolves. A colors file
                 ' with no Scheme then falls back to a Triad at 210.
-                If Asked IsNot Nothing AndAlso HasPalette(Asked) Then Return New PagePalette(If(Asked.Scheme, New ColorScheme(SchemeKind.Triad, 210)), Asked, AsVariables)
+                If Asked IsNot Nothing AndAlso HasPalette(Asked) Then Return New PagePalette(If(Asked.Scheme, New ColorScheme(SchemeKind.Triadic, 210)), Asked, AsVariables)
             End If
             Dim FromSheet As ColorScheme = Themes.SchemeIn(Themes.ReadSheet(Sheet).Css)
             If FromSheet IsNot Nothing Then Return New PagePalette(FromSheet, Nothing, False)
@@ -48,7 +48,7 @@ Friend NotInheritable Class PagePalette
 
     ''' <summary>Whether the site's colors resolve every shade of every slot.</summary>
     Private Shared Function HasPalette(Opened As SiteColors) As Boolean
-        For Each Piece As SchemeSlot In [Enum].GetValues(Of SchemeSlot)()
+        For Each Piece As SchemeSlot In [Enum].GetValues(GetType(SchemeSlot))
             ' Each slot is checked at five shades, 0 to 4; one missing or unresolved shade rejects
             ' the whole file.
             For Step_ As Integer = 0 To 4

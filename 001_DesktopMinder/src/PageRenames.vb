@@ -35,7 +35,7 @@ Public NotInheritable Class PageRenames
         Dim changed As Boolean = False
         ' Latin1 maps each byte to one character and back, so every byte outside a turned address,
         ' UTF-8 sequences included, is written back unchanged.
-        Dim result As String = NamingAttribute.Replace(Encoding.Latin1.GetString(Bytes), Function(M)
+        Dim result As String = NamingAttribute.Replace(FenreVel.Net48.Latin1.GetString(Bytes), Function(M)
                                                                                              Dim kept As String = M.Groups("v").Value
                                                                                              Dim turned As String = If(M.Groups("name").Value.Equals("srcset", StringComparison.OrdinalIgnoreCase), InSet(kept, OldName, NewName), InOne(kept, OldName, NewName))
                                                                                              If turned Is Nothing OrElse turned = kept Then Return M.Value
@@ -52,7 +52,7 @@ Public NotInheritable Class PageRenames
                                                       Return M.Groups("pre").Value & """" & kept & """"
                                                   End Function)
         ' When nothing changed, the very same array is returned; Rewrite relies on that identity.
-        Return If(changed, Encoding.Latin1.GetBytes(result), Bytes)
+        Return If(changed, FenreVel.Net48.Latin1.GetBytes(result), Bytes)
     End Function
 
     ''' <summary>A srcset with each of its addresses that names the file turned; Nothing when none does.</summary>
@@ -77,7 +77,7 @@ Public NotInheritable Class PageRenames
         Try
             ' Each char here holds one UTF-8 byte, so decoding turns a non-ASCII name back into
             ' text before it is compared.
-            Text = Encoding.UTF8.GetString(Encoding.Latin1.GetBytes(Value))
+            Text = Encoding.UTF8.GetString(FenreVel.Net48.Latin1.GetBytes(Value))
         Catch Ex As Exception
             Return Nothing
         End Try
@@ -110,7 +110,7 @@ Public NotInheritable Class PageRenames
         If Not String.Equals(File, OldName, StringComparison.OrdinalIgnoreCase) Then Return Nothing
         ' The result is turned back into one char per UTF-8 byte to match the Latin1 string it is
         ' spliced into.
-        Return Encoding.Latin1.GetString(Encoding.UTF8.GetBytes(Dot & Spelt(NewName, Escaped) & Suffix))
+        Return FenreVel.Net48.Latin1.GetString(Encoding.UTF8.GetBytes(Dot & Spelt(NewName, Escaped) & Suffix))
     End Function
 
     ''' <summary>The new name written the way the old one was found: escaped, or with the characters an address reads specially escaped.</summary>
@@ -137,7 +137,7 @@ Public NotInheritable Class PageRenames
             ' The bytes are written to PageFile.part first and then moved over the page, so a
             ' failed write never leaves the page half-written.
             IO.File.WriteAllBytes(Tmp, Bytes)
-            IO.File.Move(Tmp, PageFile, True)
+            FenreVel.Net48.MoveFile(Tmp, PageFile, True)
             Return True
         Catch Ex As Exception
             Why = "The page " & PageFile & " could not be changed to name " & NewName & " for " & OldName & ": " & Ex.Message

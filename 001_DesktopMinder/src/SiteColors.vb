@@ -414,7 +414,7 @@ Public NotInheritable Class SiteColors
             If AngleRole IsNot Nothing AndAlso Double.TryParse(AngleRole.Raw.Trim, NumberStyles.Float, CultureInfo.InvariantCulture, Value) Then Result.Angle = Value
             If ReadFraction(Role("scheme_Saturation"), Value) Then Result.Saturation = Value
             If ReadFraction(Role("scheme_Lightness"), Value) Then Result.Lightness = Value
-            If Kind_ = SchemeKind.Manual Then ReadBases(Result)
+            If Kind_ = SchemeKind.Custom Then ReadBases(Result)
             Return Result
 
         End Get
@@ -425,7 +425,7 @@ Public NotInheritable Class SiteColors
         Dim Primary = Role(ColorScheme.ShadeName(SchemeSlot.Primary, 0))
         ' The primary base is set first because every other slot is compared against it.
         If Primary IsNot Nothing AndAlso TryParseColor(Primary.Raw, BaseColor) Then Result.SetBase(SchemeSlot.Primary, BaseColor)
-        For Each Slot As SchemeSlot In [Enum].GetValues(Of SchemeSlot)()
+        For Each Slot As SchemeSlot In [Enum].GetValues(GetType(SchemeSlot))
             If Slot = SchemeSlot.Primary Then Continue For
             Dim Shade As Color = Color.Empty
             Dim Variable = Role(ColorScheme.ShadeName(Slot, 0))
@@ -513,7 +513,7 @@ Public NotInheritable Class SiteColors
             New KeyValuePair(Of String, String)("--scheme_Lightness", Number(NewScheme.Lightness * 100) & "%")}
         Dim Palette As New List(Of KeyValuePair(Of String, String))
         Dim [Overrides] As New HashSet(Of String)(StringComparer.Ordinal)
-        For Each Slot As SchemeSlot In [Enum].GetValues(Of SchemeSlot)()
+        For Each Slot As SchemeSlot In [Enum].GetValues(GetType(SchemeSlot))
             For Shade = 0 To 4
                 Dim Name = "--" & ColorScheme.ShadeName(Slot, Shade)
                 Dim Raw = NewScheme.Shade(Slot, Shade)
@@ -561,7 +561,7 @@ Public NotInheritable Class SiteColors
 
         Dim Wheel As New List(Of String)
         Dim Palette As New List(Of KeyValuePair(Of String, String))
-        For Each Slot As SchemeSlot In [Enum].GetValues(Of SchemeSlot)()
+        For Each Slot As SchemeSlot In [Enum].GetValues(GetType(SchemeSlot))
             For Shade = 0 To 4
                 Dim Name = "--" & ColorScheme.ShadeName(Slot, Shade)
                 Wheel.Add(Name)

@@ -174,7 +174,7 @@ Public NotInheritable Class SiteStyles
         ' if the folder lies outside the site, and empty if it is the root.
         Dim Folder As List(Of String) = Nothing
         Try
-            Dim Rest = Path.GetRelativePath(Path.GetFullPath(Site),
+            Dim Rest = FenreVel.Net48.GetRelativePath(Path.GetFullPath(Site),
                                             Path.GetDirectoryName(Path.GetFullPath(SheetPath)))
             ' "." means the sheet sits at the site root.
             If Rest = "." Then

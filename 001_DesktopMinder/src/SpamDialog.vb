@@ -115,15 +115,15 @@ Public Class SpamDialog
             Dim Picks As New List(Of SpamChoice)
 
             If ByAddress.Checked Then Picks.Add(New SpamChoice With {
-                .Kind = SpamMark.Sender, .What = Sender_})
+                .Kind = SpamMark.Address, .What = Sender_})
             If ByDomain.Checked Then Picks.Add(New SpamChoice With {
-                .Kind = SpamMark.Place, .What = Place})
+                .Kind = SpamMark.Domain, .What = Place})
             If ByList.Checked Then Picks.Add(New SpamChoice With {
-                .Kind = SpamMark.Periodical, .What = Through})
+                .Kind = SpamMark.List, .What = Through})
             If BySubject.Checked Then Picks.Add(New SpamChoice With {
-                .Kind = SpamMark.Phrase, .What = Phrase.Text.Trim})
+                .Kind = SpamMark.Subject, .What = Phrase.Text.Trim})
             If ByBody.Checked Then Picks.Add(New SpamChoice With {
-                .Kind = SpamMark.BodyPhrase, .What = BodyPhrase.Text.Trim})
+                .Kind = SpamMark.Body, .What = BodyPhrase.Text.Trim})
 
             Return Picks
         End Get

@@ -108,7 +108,7 @@ Public NotInheritable Class TextConversion
  
  Private Shared Function ReadFile(FullPath As String, Form As TextForm) As String
   Select Case Form
-   Case TextForm.Rich : Return System.IO.File.ReadAllText(FullPath, System.Text.Encoding.Latin1)
+   Case TextForm.Rich : Return System.IO.File.ReadAllText(FullPath, FenreVel.Net48.Latin1)
    Case TextForm.Aspx : Return AspxPage.Decode(System.IO.File.ReadAllBytes(FullPath), Nothing, Nothing)
    Case Else : Return System.IO.File.ReadAllText(FullPath)
   End Select

@@ -146,10 +146,10 @@ Public NotInheritable Class VisualStudio
             Started.Refresh()
             If Started.HasExited Then Exit Function
 
-            Dim Window = DesktopMinder_GeneralTop.MainWindowOf(Started)
+            Dim Window = Started.MainWindowHandle
             If Window <> IntPtr.Zero Then
                 Try
-                    DesktopMinder_GeneralTop.BringForward(Window)
+                    WindowWatch.Raise(Window)
                 Catch Ex As Exception
                     ' The window was closed before the raise reached it
                 End Try

@@ -103,7 +103,7 @@ Public NotInheritable Class WebLogins
             Dim Page As Uri = Nothing
             ' Only an absolute https address gives a site; any other scheme or a bare host gives
             ' Blank.
-            If Not Uri.TryCreate([If](Address, ""), UriKind.Absolute, Page) Then Return ""
+            If Not Uri.TryCreate(If(Address, ""), UriKind.Absolute, Page) Then Return ""
             If Not String.Equals(Page.Scheme, Uri.UriSchemeHttps, StringComparison.OrdinalIgnoreCase) Then Return ""
             Return PasswordEntry.HostOf(Address)
         Catch : Return ""
@@ -165,7 +165,7 @@ Public NotInheritable Class WebLogins
     '''          login together, so a contradiction offering a login elsewhere may not hide one. </summary>
     Private Shared Function PassKey(ByVal Address As String, ByVal User As String) As String
         ' The HashSet compares ignoring case, so "site|Ann" and "site|ANN" are one key.
-        Return SiteOf(Address) & "|" & [If](User, "").Trim()
+        Return SiteOf(Address) & "|" & If(User, "").Trim()
     End Function
 
     Public Enum Offer
@@ -181,7 +181,7 @@ Public NotInheritable Class WebLogins
     Public Shared Function Weigh(ByVal Address As String, ByVal User As String, ByVal Password As String) As Offer
         Try
             If String.IsNullOrEmpty(Password) OrElse Not Serves(Address) Then Return Offer.None
-            Dim Login As String = [If](User, "").Trim()
+            Dim Login As String = If(User, "").Trim()
             ' Checked with the login as shown, before any blank login is replaced by the single
             ' saved user.
             If Passed.Contains(PassKey(Address, Login)) Then Return Offer.None
@@ -245,7 +245,7 @@ Public NotInheritable Class WebLogins
         If Host = "" OrElse One Is Nothing Then Return ""
         ' Each value is serialized as a quoted, escaped JSON string, which is a valid JavaScript
         ' literal. The expression gives 0 when the page script is absent.
-        Return "window.__dmLogin?window.__dmLogin.fill(" & JsonSerializer.Serialize(Host) & "," & JsonSerializer.Serialize([If](One.UserName, "")) & "," & JsonSerializer.Serialize([If](One.Password, "")) & "):0"
+        Return "window.__dmLogin?window.__dmLogin.fill(" & JsonSerializer.Serialize(Host) & "," & JsonSerializer.Serialize(If(One.UserName, "")) & "," & JsonSerializer.Serialize(If(One.Password, "")) & "):0"
     End Function
 
     ''' <summary> Opens the book, asking once at a time; an opening that fails is remembered,
@@ -306,7 +306,7 @@ Public NotInheritable Class WebLogins
     ''' <summary> The password of the named login of the page given; aren't the saved
     '''          logins wanting the Password, Blank is given. </summary>
     Public Shared Async Function PasswordForAsync(ByVal Address As String, ByVal User As String, ByVal Owner As Control) As Task(Of String)
-        Dim Asked As String = [If](User, "").Trim
+        Dim Asked As String = If(User, "").Trim
         Dim Saved As List(Of PasswordEntry) = Await ForPageAsync(Address, Owner)
         ' Matches ignoring case. A blank user matches only an entry whose user name is blank.
         Dim Known As PasswordEntry = Saved.FirstOrDefault(Function(E) String.Equals(E.UserName, Asked, StringComparison.OrdinalIgnoreCase))
@@ -323,7 +323,7 @@ Public NotInheritable Class WebLogins
             If Not Await OpenAsync(Owner) Then Return False
 
             Dim Panel As PasswordBook = Book()
-            Dim Login As String = [If](User, "").Trim()
+            Dim Login As String = If(User, "").Trim()
             Dim Saved As List(Of PasswordEntry) = Panel.ForAddress(Address)
             ' With several saved users a blank login matches only an entry with a blank user name,
             ' and otherwise a new blank-named entry is added.

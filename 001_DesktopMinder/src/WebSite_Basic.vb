@@ -594,7 +594,7 @@ Public MustInherit Class WebSite_Basic
             If Address = "" OrElse String.IsNullOrWhiteSpace(Site) OrElse String.IsNullOrWhiteSpace(Folder) Then Return ""
 
             ' Trimmed on both, so a trailing separator on either gives the same relative path
-            Dim Relative As String = Path.GetRelativePath(Trimmed(Site), Trimmed(Folder))
+            Dim Relative As String = FenreVel.Net48.GetRelativePath(Trimmed(Site), Trimmed(Folder))
             '   the root of the website has the address as it is
             If Relative = "." Then Return Address & "/"
 
@@ -691,10 +691,10 @@ Public MustInherit Class WebSite_Basic
             Dim Says As PageSays = Nothing
             Dim ParentPage As String = Path.Combine(Trimmed(Parent), PageName)
             If File.Exists(ParentPage) Then Says = SaidBy(ParentPage)
-            Dim ChildSort As ChildSorts = If(Says Is Nothing, ChildSorts.Site, Says.ChildSort)
+            Dim ChildSort As ChildSorts = If(Says Is Nothing, ChildSorts.ByFolder, Says.ChildSort)
             Dim Reversed As Boolean = Says IsNot Nothing AndAlso Says.Reverse
             ' with the Site sort the pages keep name order, reversed if the parent says so
-            If ChildSort = ChildSorts.Site Then
+            If ChildSort = ChildSorts.ByFolder Then
                 If Reversed Then Found.Reverse()
                 Return Found
             End If
@@ -706,7 +706,7 @@ Public MustInherit Class WebSite_Basic
                                          If(Child Is Nothing, Date.MinValue, PageOrdering.Earliest(Child.Occurred, Child.Posted)), Nothing))
             Next
             ' Remainder is Name when the parent has no page file
-            Return PageOrdering.Sorted(Page, ChildSort, If(Says Is Nothing, ChildSorts.Name, Says.Remainder), Reversed).Select(Function(One) One.Path).ToList
+            Return PageOrdering.Sorted(Page, ChildSort, If(Says Is Nothing, ChildSorts.ByFolder, Says.Remainder), Reversed).Select(Function(One) One.Path).ToList
         Catch
             Return Found
         End Try
@@ -777,8 +777,8 @@ Public MustInherit Class WebSite_Basic
             Says.Occurred = If(Page.GetDate("Occurred"), Date.MinValue)
             Says.Posted = If(Page.GetDate("Posted"), Date.MinValue)
             Says.Updated = If(Page.GetDate("Updated"), Date.MinValue)
-            Says.ChildSort = Page.GetChildSort("ChildSortOrder", ChildSorts.Site)
-            Says.Remainder = Page.GetChildSort("ChildSortOrderDefault", ChildSorts.Name)
+            Says.ChildSort = Page.GetChildSort("ChildSortOrder", ChildSorts.ByFolder)
+            Says.Remainder = Page.GetChildSort("ChildSortOrderDefault", ChildSorts.ByFolder)
             Says.Reverse = Page.GetBoolean("ReverseChildPages").GetValueOrDefault(False)
             Says.Published = Page.GetBoolean("Published").GetValueOrDefault(True)
         End If
@@ -1102,8 +1102,8 @@ Public MustInherit Class WebSite_Basic
         If ParentSays Is Nothing Then Return "The parent page is not of the shape the site's pages have, so it is told to go by page order in the page itself."
         If Not ParentSays.CanChange("ChildSortOrder") Then Return "The parent page works out its own order, so it is set in the page's Source."
         ' the parent is only rewritten when it does not already say Custom
-        If ParentSays.GetChildSort("ChildSortOrder", ChildSorts.Site) <> ChildSorts.Custom OrElse Not ParentSays.Has("ChildSortOrder") Then
-            Dim NewPage As AspxPage = ParentSays.SetChildSort("ChildSortOrder", ChildSorts.Custom)
+        If ParentSays.GetChildSort("ChildSortOrder", ChildSorts.ByFolder) <> ChildSorts.ByPageOrder OrElse Not ParentSays.Has("ChildSortOrder") Then
+            Dim NewPage As AspxPage = ParentSays.SetChildSort("ChildSortOrder", ChildSorts.ByPageOrder)
             Changed.Add(ParentFile)
             Before.Add(File.ReadAllBytes(ParentFile))
             After.Add(NewPage.Bytes(NewPage.Body))
@@ -1513,8 +1513,8 @@ Public MustInherit Class WebSite_Basic
         Public Occurred As Date = Nothing
         Public Posted As Date = Nothing
         Public Updated As Date = Nothing
-        Public ChildSort As ChildSorts = ChildSorts.Site
-        Public Remainder As ChildSorts = ChildSorts.Name
+        Public ChildSort As ChildSorts = ChildSorts.ByFolder
+        Public Remainder As ChildSorts = ChildSorts.ByFolder
         Public Reverse As Boolean = False
         Public Published As Boolean = True
 

@@ -89,8 +89,8 @@ Public NotInheritable Class MailFacts
         Dim Stamp As Date
         Try
             ' A missing or unreadable file returns Empty without touching the cache.
-            If Not IO.File.Exists(FullPath) Then Return Empty
-            Stamp = IO.File.GetLastWriteTimeUtc(FullPath)
+            If Not System.IO.File.Exists(FullPath) Then Return Empty
+            Stamp = System.IO.File.GetLastWriteTimeUtc(FullPath)
         Catch ex As Exception
             Return Empty
         End Try
@@ -124,7 +124,7 @@ Public NotInheritable Class MailFacts
     Private Shared Function Opened(FullPath As String, Stamp As Date) As MailFacts
         Try
             Dim Lines As HeaderList
-            Using File = New IO.FileStream(FullPath, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.Read)
+            Using File = New System.IO.FileStream(FullPath, System.IO.FileMode.Open, System.IO.FileAccess.Read, System.IO.FileShare.Read)
                 ' Only the header block is parsed, not the body. A file held open for writing
                 ' elsewhere throws here and yields Empty.
                 Lines = New MimeKit.MimeParser(File).ParseHeaders()
@@ -187,7 +187,7 @@ Public NotInheritable Class MailFacts
     ''' lies in no mailbox or the account cannot be read.</summary>
     Private Shared Function HostOf(FullPath As String) As String
         Try
-            Dim Root = Mailboxes.RootOf(IO.Path.GetDirectoryName(FullPath))
+            Dim Root = Mailboxes.RootOf(System.IO.Path.GetDirectoryName(FullPath))
             If Root = "" Then Return ""
 
             SyncLock Hosts
@@ -299,7 +299,7 @@ Public NotInheritable Class MailOutbox
 
     ''' <summary>Where this machine remembers the mailboxes it may send from: one root path per
     ''' line.</summary>
-    Public Shared RootsFile As String = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
+    Public Shared RootsFile As String = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData),
                                                         "Norbenia", "Desktop Minder", "Mail", "outbox-roots.txt")
 
     Private Shared ReadOnly Gate As New Object
@@ -322,8 +322,8 @@ Public NotInheritable Class MailOutbox
         If Roots IsNot Nothing Then Return Roots
         Roots = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Try
-            If IO.File.Exists(RootsFile) Then
-                For Each Line In IO.File.ReadAllLines(RootsFile)
+            If System.IO.File.Exists(RootsFile) Then
+                For Each Line In System.IO.File.ReadAllLines(RootsFile)
                     ' Lines are trimmed and blank lines skipped.
                     If Line.Trim() <> "" Then Roots.Add(Line.Trim())
                 Next
@@ -340,12 +340,12 @@ Public NotInheritable Class MailOutbox
         SyncLock Gate
             ' Trailing separators are dropped, so "C:\Mail\" and "C:\Mail" count as one root.
             ' The file is rewritten only when a root is new.
-            If Not Known_().Add(Root.TrimEnd(IO.Path.DirectorySeparatorChar)) Then Return
+            If Not Known_().Add(Root.TrimEnd(System.IO.Path.DirectorySeparatorChar)) Then Return
             Try
-                IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(RootsFile))
+                System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(RootsFile))
                 ' A failed write is ignored; the root then stays known only until the program
                 ' exits.
-                IO.File.WriteAllLines(RootsFile, Roots)
+                System.IO.File.WriteAllLines(RootsFile, Roots)
             Catch ex As Exception
             End Try
         End SyncLock
@@ -356,10 +356,10 @@ Public NotInheritable Class MailOutbox
     ''' <summary>Notes what was sent and when in the sending log.</summary>
     Private Shared Sub Logged(Name As String, Said As String)
         Try
-            Dim Folder = IO.Path.GetDirectoryName(RootsFile)
+            Dim Folder = System.IO.Path.GetDirectoryName(RootsFile)
             If String.IsNullOrEmpty(Folder) Then Return
-            IO.Directory.CreateDirectory(Folder)
-            IO.File.AppendAllText(IO.Path.Combine(Folder, "Sending.log"),
+            System.IO.Directory.CreateDirectory(Folder)
+            System.IO.File.AppendAllText(System.IO.Path.Combine(Folder, "Sending.log"),
                                   Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & vbTab & Said & vbCrLf)
         Catch ex As Exception
         End Try
@@ -381,7 +381,7 @@ Public NotInheritable Class MailOutbox
     Public Shared Function Send(Root As String, Tell As Boolean) As String
         ' Trimmed the same way as in Remember, so Busy and Roots use the same key for one
         ' mailbox.
-        Dim Key = If(Root, "").TrimEnd(IO.Path.DirectorySeparatorChar)
+        Dim Key = If(Root, "").TrimEnd(System.IO.Path.DirectorySeparatorChar)
         If Key = "" Then Return ""
 
         SyncLock Gate
@@ -399,7 +399,7 @@ Public NotInheritable Class MailOutbox
 
                 ' Only rows still present and waiting are counted.
                 Dim Waiting = Repository.Index.Rows(MailBasket.Outbox, "").
-                                         Where(Function(R) R.Present AndAlso R.SendState = SendState.Waiting).Count()
+                                         Where(Function(R) R.Present AndAlso R.SendState = SendStage.Queued).Count()
                 If Waiting = 0 Then Return ""
 
                 Dim Who = MailChecks.Called(Account, Key)

@@ -19,4 +19,15 @@ Public Class ContactAddress
             Return If(Line <> "", Line, Value.Trim())
         End Get
     End Property
+
+    ''' <summary>The address on lines as a letter has it: street, further lines, "City, Region Postcode", country; Value when it has no parts.</summary>
+    Public ReadOnly Property Lines As String
+        Get
+            Dim Town As String = String.Join(" ", {Region.Trim(), PostalCode.Trim()}.Where(Function(P) P <> ""))
+            Dim City As String = Locality.Trim() & If(Town <> "", ", " & Town, "")
+            Dim Parts As String() = {Street.Trim(), Extended.Trim(), PoBox.Trim(), City, Country.Trim()}
+            Dim Written As String = String.Join(vbCrLf, Parts.Where(Function(P) P <> ""))
+            Return If(Written <> "", Written, Value.Trim())
+        End Get
+    End Property
 End Class

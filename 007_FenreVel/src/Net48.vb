@@ -16,6 +16,9 @@ Public Module Net48
         End Get
     End Property
 
+    ''' <summary>Encoding.Latin1: each byte one character, and back.</summary>
+    Public ReadOnly Property Latin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+
     ''' <summary>Convert.ToHexString: the bytes as upper-case hex digits.</summary>
     Public Function ToHexString(Bytes As Byte()) As String
         Return BitConverter.ToString(Bytes).Replace("-", "")
@@ -160,4 +163,40 @@ Public Module Net48
         Return Line.ToString()
     End Function
 
+    ''' <summary>
+    ''' TextBox.PlaceholderText of newer .NET: the words an empty box shows, kept for the box and
+    ''' given to it as its cue banner where Windows draws one.
+    ''' </summary>
+    Public Property PlaceholderText(Box As TextBox) As String
+        Get
+            Dim Said As StrongBox(Of String) = Nothing
+            Return If(Placeholders.TryGetValue(Box, Said), Said.Value, "")
+        End Get
+        Set(Value As String)
+            Dim Said As StrongBox(Of String) = Nothing
+            If Not Placeholders.TryGetValue(Box, Said) Then
+                Said = New StrongBox(Of String)("")
+                Placeholders.Add(Box, Said)
+                ' A banner is lost with the window, so a new window gets it again.
+                AddHandler Box.HandleCreated, Sub() CueBanner(Box, Said.Value)
+            End If
+            Said.Value = If(Value, "")
+            If Box.IsHandleCreated Then CueBanner(Box, Said.Value)
+        End Set
+    End Property
+
+    Private ReadOnly Placeholders As New ConditionalWeakTable(Of TextBox, StrongBox(Of String))
+
+    <Runtime.InteropServices.DllImport("user32.dll", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
+    Private Function SendMessage(Window As IntPtr, Message As Integer, WParam As IntPtr, Words As String) As IntPtr
+    End Function
+
+    Private Sub CueBanner(Box As TextBox, Words As String)
+        Try
+            ' EM_SETCUEBANNER, shown while the box is empty.
+            SendMessage(Box.Handle, &H1501, New IntPtr(1), Words)
+        Catch ex As Exception
+            ' Without user32 (Mono) the words are kept but not drawn.
+        End Try
+    End Sub
 End Module
