@@ -105,7 +105,7 @@ Public NotInheritable Class CalendarSink
         Dim Book As New IniFile(Path.Combine(Where, Free & Extension))
         Book.Value(Section, "Name") = Free
         Book.Value(Section, "Background") = ColorTranslator.ToHtml(Palette(Count Mod Palette.Length))
-        Book.Save()
+        Book.Save(True)
         Directory.CreateDirectory(Path.Combine(Where, Free))
         Rescan()
         Return CalendarOf(Free)
@@ -128,7 +128,7 @@ Public NotInheritable Class CalendarSink
             If Info Is Nothing OrElse (OnlyLocal AndAlso Not Info.IsLocal) Then Return False
             Dim Book As New IniFile(Path.Combine(Folder(), StemOf(Id) & Extension))
             If Value Is Nothing Then Book.Remove(Section, Key) Else Book.Value(Section, Key) = Value
-            Dim Saved As Boolean = Book.Save()
+            Dim Saved As Boolean = Book.Save(True)
             Rescan()
             Return Saved
         Catch ex As Exception

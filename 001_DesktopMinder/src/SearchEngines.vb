@@ -93,7 +93,7 @@ Public NotInheritable Class SearchEngines
                     Book.Value(PreferencesSection, EngineKey) = Value
                 End If
                 Directory.CreateDirectory(Path.GetDirectoryName(Preferences.FilePath))
-                If Book.Save() Then RaiseEvent Changed()
+                If Book.Save(True) Then RaiseEvent Changed()
             Catch ex As Exception
             End Try
         End Set
