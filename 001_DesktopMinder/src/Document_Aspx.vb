@@ -1194,6 +1194,13 @@ Partial Public Class Document_Aspx
     End Function
 
     ''' <summary>
+    ''' The renames the program makes anywhere reach the open pages.
+    ''' </summary>
+    Shared Sub New()
+        AddHandler FileChanges.Moved, AddressOf OnFileMoved
+    End Sub
+
+    ''' <summary>
     ''' Hears that a file was renamed, and renames it in the pages of its folder.
     ''' </summary>
     Private Shared Sub OnFileMoved(OldPath As String, NewPath As String)
