@@ -19,7 +19,7 @@ Public NotInheritable Class AudioBuild
         Using Hasher = SHA1.Create()
             ' The tags are emptied before hashing, so editing tags gives the same hash and needs
             ' no rebuild.
-            Return Convert.ToHexString(Hasher.ComputeHash(AudioProjectFile.Bytes(Project.WithScript(Project.Script.WithTags(Array.Empty(Of KeyValuePair(Of String, String)))))))
+            Return FenreVel.Net48.ToHexString(Hasher.ComputeHash(AudioProjectFile.Bytes(Project.WithScript(Project.Script.WithTags(Array.Empty(Of KeyValuePair(Of String, String)))))))
         End Using
     End Function
 
@@ -105,7 +105,7 @@ Public NotInheritable Class AudioBuild
             If Not Result.Succeeded Then Return "The recording could not be made" & If(Result.Messages <> "", ": " & Result.Messages.Trim, ".")
             Dim ItsName = Path.Combine(Folder, "Build.flac")
             ' Overwrites the previous build.
-            File.Move(StagedAt, ItsName, True)
+            FenreVel.Net48.MoveFile(StagedAt, ItsName, True)
             ' Written last, so the new hash is only there once the new Build.flac is in place.
             File.WriteAllText(Path.Combine(Folder, HashName), HashOf(Project))
             Return ""

@@ -567,7 +567,7 @@ Public NotInheritable Class AudioEditView
         If Not InputAsking Then
             ' An InputAskedAt of 0 means the input was never asked for. TickCount64 counts
             ' milliseconds, so 30000 is 30 seconds.
-            If InputAskedAt = 0 OrElse Environment.TickCount64 - InputAskedAt > 30000L Then
+            If InputAskedAt = 0 OrElse FenreVel.Net48.TickCount64 - InputAskedAt > 30000L Then
                 AskInput()
             End If
         End If
@@ -585,7 +585,7 @@ Public NotInheritable Class AudioEditView
                 InputKnown = Facts.Name
                 ' The time is set only when an answer comes; after a failure, the next Shown
                 ' asks again.
-                InputAskedAt = Environment.TickCount64
+                InputAskedAt = FenreVel.Net48.TickCount64
                 InputName.Text = "Input: " & InputKnown & "  ▾"
                 ShowRecordLevel(Facts.Level)
             Catch ex As Exception
@@ -821,7 +821,7 @@ Public NotInheritable Class AudioEditView
         ' The steps in dB
         Dim Steps As Integer() = {12, 6, 3, -3, -6, -12}
         Dim Items As New List(Of ToolStripItem)
-        For Each Add In Steps
+        For Each Add As Integer In Steps
             ' Amount and Louder are declared inside the loop, so each item's click handler
             ' keeps its own step.
             Dim Amount As Integer = Add
@@ -1773,24 +1773,24 @@ Public NotInheritable Class AudioEditView
                                               AudioInput.Chosen = Input.Id
                                               ' A chosen input is known at once, so its name is
                                               ' not asked for again for 30 seconds.
-                                              InputKnown = Input.Name : InputAskedAt = Environment.TickCount64
+                                              InputKnown = Input.Name : InputAskedAt = FenreVel.Net48.TickCount64
                                               ShowRecordLevel(Input.RecordingLevel)
                                               Shown()
                                               RaiseEvent Reshaped()
                                           End Sub
                       Menu.Items.Add(M)
                   End Sub
-        For Each Input In All.Where(Function(I) I.IsLoopback) : Add(Input) : Next
+        For Each Input As AudioInput In All.Where(Function(I) I.IsLoopback) : Add(Input) : Next
         Dim Microphones As List(Of AudioInput) = All.Where(Function(I) Not I.IsLoopback AndAlso Not I.IsProgram).ToList()
         If Microphones.Count > 0 Then
             ' A separator goes in only when items come before it.
             If Menu.Items.Count > 0 Then Menu.Items.Add(New ToolStripSeparator)
-            For Each Input In Microphones : Add(Input) : Next
+            For Each Input As AudioInput In Microphones : Add(Input) : Next
         End If
         Dim Programs As List(Of AudioInput) = All.Where(Function(I) I.IsProgram).ToList()
         If Menu.Items.Count > 0 Then Menu.Items.Add(New ToolStripSeparator)
         If Programs.Count > 0 Then
-            For Each Input In Programs : Add(Input) : Next
+            For Each Input As AudioInput In Programs : Add(Input) : Next
         Else
             Menu.Items.Add(New ToolStripMenuItem("To record one program's sound alone, start it playing first") With {.Enabled = False})
         End If

@@ -101,8 +101,8 @@ Public NotInheritable Class AudioRecorder
     ' resets it.
     Public Sub Level(ByRef Left As Single, ByRef Right As Single)
         ' The bits of 0.0F are zero, so exchanging with 0 resets the level to silence.
-        Left = BitConverter.Int32BitsToSingle(Interlocked.Exchange(LevelLeft, 0))
-        Right = BitConverter.Int32BitsToSingle(Interlocked.Exchange(LevelRight, 0))
+        Left = BitConverter.ToSingle(BitConverter.GetBytes(Interlocked.Exchange(LevelLeft, 0)), 0)
+        Right = BitConverter.ToSingle(BitConverter.GetBytes(Interlocked.Exchange(LevelRight, 0)), 0)
     End Sub
 
     Public Function Start() As String
@@ -289,7 +289,7 @@ Public NotInheritable Class AudioRecorder
     Private Shared Sub Raise(ByRef Slot As Integer, ByVal Value As Single)
         Dim old As Integer = Volatile.Read(Slot)
         ' Compares as Single, not as raw bits; levels are absolute values, so never negative.
-        If Value > BitConverter.Int32BitsToSingle(old) Then Volatile.Write(Slot, BitConverter.SingleToInt32Bits(Value))
+        If Value > BitConverter.ToSingle(BitConverter.GetBytes(old), 0) Then Volatile.Write(Slot, BitConverter.ToInt32(BitConverter.GetBytes(Value), 0))
     End Sub
 
     Private Sub Stopped(ByVal sender As Object, ByVal e As StoppedEventArgs)

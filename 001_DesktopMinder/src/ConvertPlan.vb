@@ -257,7 +257,7 @@ Public NotInheritable Class ConvertPlan
 
             ' An existing file at FullPath is replaced; callers that must not overwrite pass a
             ' path from FreeName.
-            System.IO.File.Move(PartFile, FullPath, True)
+            FenreVel.Net48.MoveFile(PartFile, FullPath, True)
             Return ""
         Catch ex As Exception
             ' A failed delete is ignored so the message returned is the original error.
@@ -406,7 +406,7 @@ Public NotInheritable Class ConvertPlan
         ' not parse stays 0, so the ratio branch is tried next.
         If Pick.EndsWith(" px", StringComparison.OrdinalIgnoreCase) Then
             Dim Parts As String() = Pick.Substring(0, Pick.Length - 3).Split(New Char() {"x"c, "X"c},
-                StringSplitOptions.TrimEntries)
+                StringSplitOptions.None)
             If Parts.Length = 2 Then
                 Integer.TryParse(Parts(0), PxW)
                 Integer.TryParse(Parts(1), PxH)
@@ -417,7 +417,7 @@ Public NotInheritable Class ConvertPlan
                 Close As Integer = Pick.LastIndexOf(")"c)
             If Open >= 0 AndAlso Close > Open Then
                 Dim Parts As String() = Pick.Substring(Open + 1, Close - Open - 1).Split(New Char() {"x"c, "X"c},
-                    StringSplitOptions.TrimEntries)
+                    StringSplitOptions.None)
                 If Parts.Length = 2 Then
                     Integer.TryParse(Parts(0), PxW)
                     Integer.TryParse(Parts(1), PxH)

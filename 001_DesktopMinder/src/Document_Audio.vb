@@ -505,13 +505,13 @@ Public MustInherit Class Document_Audio : Inherits Document_Media
     ' The menu waits at most 200 ms. The Catch swallows a faulted lookup, whose state then shows
     ' as Indeterminate.
     Try : Looking.Wait(SoundEffectGlance) : Catch : End Try
-    Made.Check_State = If(Looking.IsCompletedSuccessfully,
+    Made.Check_State = If(Looking.Status = TaskStatus.RanToCompletion,
       Looking.Result, CheckState.Indeterminate)
     ' A slow answer replaces the Indeterminate mark once it comes; a lookup that fails leaves the
     ' mark as it is.
     If Not Looking.IsCompleted Then _
       Looking.ContinueWith(Sub(Done)
-                             If Done.IsCompletedSuccessfully Then _
+                             If Done.Status = TaskStatus.RanToCompletion Then _
                                Made.Check_State = Done.Result
                            End Sub)
   End Sub
@@ -1219,7 +1219,7 @@ Public MustInherit Class Document_Audio : Inherits Document_Media
     Dim Looking As Task(Of CheckState) = Sound_Effects_Of(S)
     ' This does not wait. The selection is unmarked only when the lookup has already finished with
     ' every one of them marked; otherwise they are all marked.
-    Dim Making As Boolean = Not Looking.IsCompletedSuccessfully _
+    Dim Making As Boolean = Looking.Status <> TaskStatus.RanToCompletion _
       OrElse Not (Looking.Result = CheckState.Checked)
 
     Using New Busy(False)

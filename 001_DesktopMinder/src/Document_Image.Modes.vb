@@ -198,7 +198,7 @@ Partial Public Class Document_Image
         If Made Is Nothing Then
             ' A stroke that selected nothing clears the selection only when it replaces it. Adding
             ' or taking away nothing leaves it as it is.
-            If How = Mask.Joining.Replace Then Choose(Nothing)
+            If How = Mask.Joining.Replacing Then Choose(Nothing)
         Else
             Choose(Mask.Joined(_Chosen, Made, How))
         End If

@@ -297,7 +297,7 @@ Partial Public Class Document_Image : Inherits Document_Base
         If Canvas Is Nothing Then Return False
         ' Tool names match in any case. "Point", the caption on the Pointer button, also names the
         ' Pointer tool.
-        For Each W As PictureCanvas.Pointing In [Enum].GetValues(Of PictureCanvas.Pointing)()
+        For Each W As PictureCanvas.Pointing In [Enum].GetValues(GetType(PictureCanvas.Pointing))
             If String.Equals(W.ToString, Name, StringComparison.OrdinalIgnoreCase) OrElse _
                 (W = PictureCanvas.Pointing.Pointer AndAlso String.Equals(Name, "Point", StringComparison.OrdinalIgnoreCase)) Then
                 PointWith(W)

@@ -95,8 +95,8 @@ Public Class Document_Library : Inherits Document_Base
             .Dock = DockStyle.Right
             .Width = 240
             .Font = New Font("Segoe UI", 9)
-            .PlaceholderText = "Search titles, albums, artists, genres"
         End With
+        FenreVel.Net48.SetPlaceholder(Search, "Search titles, albums, artists, genres")
 
         ' Controls added last dock first, so the heading ends up leftmost, with the view menu
         ' beside it.
@@ -910,7 +910,7 @@ Public Class Document_Library : Inherits Document_Base
     ''' at t=0 and row 40 at t=200 give a view of 10 to 40. A request at t=600 starts afresh.
     ''' </summary>
     Private Sub Noted(Index As Integer)
-        Dim Now As Long = Environment.TickCount64
+        Dim Now As Long = FenreVel.Net48.TickCount64
         If Now - BucketAt > 120 Then
             If Now - BucketAt > 300 Then
                 PrevFrom = Integer.MaxValue : PrevTo = -1
@@ -981,7 +981,7 @@ Public Class Document_Library : Inherits Document_Base
         ' An album asked for less than Patience ago keeps the placeholder rather than asking
         ' again. Retry clears old requests so a fetch that never answered is tried on a later
         ' repaint.
-        If Pending.TryGetValue(Track.AlbumId, Asked) AndAlso Environment.TickCount64 - Asked < Patience Then Return 0
+        If Pending.TryGetValue(Track.AlbumId, Asked) AndAlso FenreVel.Net48.TickCount64 - Asked < Patience Then Return 0
         Dim Whereof = "", AlbumCover = ""
         Try
             Dim Album As LibraryAlbum = Nothing
@@ -995,7 +995,7 @@ Public Class Document_Library : Inherits Document_Base
         ' Album cover file first, then the album's folder, then the folder of the track itself.
         Dim Showing = If(AlbumCover <> "", AlbumCover, Whereof)
         If String.IsNullOrEmpty(Showing) OrElse Onscreen Is Nothing Then Return 0
-        Pending(Track.AlbumId) = Environment.TickCount64
+        Pending(Track.AlbumId) = FenreVel.Net48.TickCount64
         If Not Retry.Enabled Then Retry.Start()
         ' The loader gets checks it can call later: whether the request still belongs to this
         ' generation and lies near the drawn rows, and whether the row is in view now. The cover
@@ -1015,7 +1015,7 @@ Public Class Document_Library : Inherits Document_Base
     Private Sub Retry_Tick(sender As Object, e As EventArgs) Handles Retry.Tick
         Retry.Stop()
         Try
-            Dim Now As Long = Environment.TickCount64
+            Dim Now As Long = FenreVel.Net48.TickCount64
             Dim Gone As New List(Of Long)
             For Each A In Pending
                 If Now - A.Value >= Patience Then Gone.Add(A.Key)
@@ -1327,7 +1327,7 @@ Public Class Document_Library : Inherits Document_Base
                      Try
                          Report = LibraryScan.Sync(Where, Sub(Artist)
                                                               ' Progress updates the heading at most every 400 ms.
-                                                              If Stopwatch.GetElapsedTime(At_).TotalMilliseconds >= 400 Then
+                                                              If FenreVel.Net48.GetElapsedTime(At_).TotalMilliseconds >= 400 Then
                                                                   At_ = Stopwatch.GetTimestamp
                                                                   Said(Mine, "Bringing the library up to date: " & Artist)
                                                               End If

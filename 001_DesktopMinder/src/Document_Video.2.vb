@@ -93,7 +93,7 @@ Partial Public Class Document_Video
                    Dim Found As Dictionary(Of String, String) = TagFields.Read(FullPath)
                    ' Both sides are trimmed only for this comparison, so "1999 " against "1999"
                    ' writes nothing. A real change is stored untrimmed.
-                   If String.Equals(If(Text, "").Trim, Found.GetValueOrDefault(Tag.Field, "").Trim, System.StringComparison.Ordinal) Then
+                   If String.Equals(If(Text, "").Trim, If(Found.ContainsKey(Tag.Field), Found(Tag.Field), "").Trim, System.StringComparison.Ordinal) Then
                        Return ""
                    End If
                    Found(Tag.Field) = If(Text, "")

@@ -291,14 +291,14 @@ Public NotInheritable Class DropPlan
             If Reference.Names(One) Then
                 Followed = Reference.Resolve(One, False, False, Nothing)
                 If Not Followed.Found Then
-                    Return Refusal("Missing: " & What.Replace(".dmref", "", StringComparison.OrdinalIgnoreCase) &
+                    Return Refusal("Missing: " & System.Text.RegularExpressions.Regex.Replace(What, "\.dmref", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase) &
                                    " (the link cannot find its footage).")
                 End If
                 Item.Target = Followed.Path
             End If
 
             Dim NowWhat = IO.Path.GetFileName(Item.Target)
-            If FenreVel.FileKinds.KindOf(Item.Target, False) = FenreVel.FileKind.StillPicture Then
+            If FenreVel.FileKinds.KindOf(Item.Target, False) = FenreVel.FileKind.Picture Then
                 Return Refusal(NowWhat & " is a still picture, and pictures on a layer come later.")
             End If
             ' A file in the video's own folder may be one of its assets

@@ -97,7 +97,7 @@ Public NotInheritable Class DropSite
     Public Shared Sub Exclude(ByVal One As Control)
         ' Exclusion is checked only while covering, so a control already covered stays covered
         ' until detached.
-        If One IsNot Nothing Then Excluded.AddOrUpdate(One, Nothing)
+        If One IsNot Nothing Then Excluded.Remove(One) : Excluded.Add(One, Nothing)
     End Sub
 
     ''' <summary>

@@ -45,7 +45,7 @@ Public Class FilmDialog
 
 		' A thumbnail that can't be made leaves the frame empty rather than stopping the dialog.
 		Try
-			Dim describer As Document_Base = Document_Type_Registry.DescriberFor(Path_, FileKind.Video)
+			Dim describer As Document_Base = Document_Type_Registry.DescriberFor(Path_, FileKind.Film)
 			If describer IsNot Nothing Then Frame.Image = describer.Thumbnail(Path_, Frame.Width, True)
 		Catch ex As Exception
 		End Try

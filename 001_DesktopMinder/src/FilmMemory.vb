@@ -56,9 +56,9 @@ Public NotInheritable Class FilmMemory
     ''' </summary>
     Public Shared Function KeyOf(FullPath As String) As String
         ' The path is lowercased before hashing, so paths differing only in case share one key.
-        Dim Code = SHA256.HashData(Text.Encoding.UTF8.GetBytes(Normal(FullPath).ToLowerInvariant))
+        Dim Code = FenreVel.Net48.Sha256Data(System.Text.Encoding.UTF8.GetBytes(Normal(FullPath).ToLowerInvariant))
         ' Only the first 12 of the 32 hash bytes are used, which gives a 24-character key.
-        Return Convert.ToHexString(Code, 0, 12).ToLowerInvariant
+        Return FenreVel.Net48.ToHexString(Code).Substring(0, 24).ToLowerInvariant
     End Function
 
     ''' <summary>
@@ -541,7 +541,7 @@ Public NotInheritable Class FilmMemory
             If Entry IsNot Nothing Then
                 ' When the list holds a record, it decides, and a Never record gives False.
                 Return Entry.Kind = WatchRules.WatchKind.Done _
-                    OrElse (Entry.Kind = WatchRules.WatchKind.Position _
+                    OrElse (Entry.Kind = WatchRules.WatchKind.Place _
                     AndAlso WatchRules.IsFinished(Entry.Position, Entry.Length))
             End If
             If WatchRules.Keyable(Name) = True Then

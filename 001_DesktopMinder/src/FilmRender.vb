@@ -742,7 +742,7 @@ Public NotInheritable Class FilmRender
         End If
 
         Try
-            File.Move(Working, Final, True)
+            FenreVel.Net48.MoveFile(Working, Final, True)
         Catch Ex As Exception
             SideFile.Tidy(Working)
 
@@ -1076,7 +1076,7 @@ Public NotInheritable Class FilmRender
         Next
 
         Try
-            File.Move(Working, Target, True)
+            FenreVel.Net48.MoveFile(Working, Target, True)
         Catch Ex As Exception
             SideFile.Tidy(Working)
             Said.Why = Ex.Message
@@ -1515,7 +1515,7 @@ Public NotInheritable Class FilmRender
             SideFile.Tidy(Target & ".part")
             SideFile.Tidy(Staged)
 
-            If TypeOf Ex Is IOException AndAlso Ex.Message.Contains("being used by another process", StringComparison.OrdinalIgnoreCase) Then Return Path.GetFileName(Target) & " is open in another program, so the new film could not be put in place. It is tried again at the next put-down."
+            If TypeOf Ex Is IOException AndAlso Ex.Message.IndexOf("being used by another process", StringComparison.OrdinalIgnoreCase) >= 0 Then Return Path.GetFileName(Target) & " is open in another program, so the new film could not be put in place. It is tried again at the next put-down."
 
             Return Ex.Message
         End Try
@@ -1590,7 +1590,7 @@ Public NotInheritable Class FilmRender
 
                 ' Partial files are anything with ".part" in its name, graph files and the
                 ' join listing.
-                Dim [Partial] As Boolean = Path.GetFileName(IsFile).Contains(".part", StringComparison.OrdinalIgnoreCase) OrElse IsFile.EndsWith(".graph", StringComparison.OrdinalIgnoreCase) OrElse IsFile.EndsWith(".txt", StringComparison.OrdinalIgnoreCase)
+                Dim [Partial] As Boolean = Path.GetFileName(IsFile).IndexOf(".part", StringComparison.OrdinalIgnoreCase) >= 0 OrElse IsFile.EndsWith(".graph", StringComparison.OrdinalIgnoreCase) OrElse IsFile.EndsWith(".txt", StringComparison.OrdinalIgnoreCase)
 
                 If OnlyParts AndAlso Not [Partial] Then Continue For
                 'The spans to keep are left alone.

@@ -242,7 +242,7 @@ Partial Public NotInheritable Class FilmStepper
         ' Nothing result is searched again.
         If Counts.TryGetValue(Whole, Existing) AndAlso
                 (Not Existing.IsCompleted OrElse
-                (Existing.IsCompletedSuccessfully AndAlso Existing.Result IsNot Nothing)) Then
+                (Existing.Status = TaskStatus.RanToCompletion AndAlso Existing.Result IsNot Nothing)) Then
             Return Existing
         End If
         ' Searches one second, from Begins to Begins + 1 s, keyed by the whole second.

@@ -307,7 +307,7 @@ Public NotInheritable Class Jukebox
 
     Private Shared Function IsPlayable(ByVal FullPath As String) As Boolean
         ' Audio files and films both count as something to play.
-        Return FileKinds.KindOf(FullPath, False) = FileKind.Document_Audio OrElse Playback.IsFilm(FullPath)
+        Return FileKinds.KindOf(FullPath, False) = FileKind.Audio OrElse Playback.IsFilm(FullPath)
     End Function
 
 End Class

@@ -569,12 +569,12 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
         ' One notch of the wheel is a Delta of 120. Sideways, a notch moves 60 pixels of time, 3 s
         ' at 20 pixels a second. Up and down, a notch moves half a row, 28 pixels.
         Dim Clicks As Double = Delta / 120
-        Select Case FenreVel.Wheel.Use(Modifiers, WheelUse.Vertically)
-            Case WheelUse.Horizontally
+        Select Case FenreVel.Wheel.Use(Modifiers, WheelUse.Scroll)
+            Case WheelUse.PanTime
                 _ScrollX -= Clicks * 60 / _PixelsPerSecond
                 ClampScroll()
                 Invalidate()
-            Case WheelUse.Zooms
+            Case WheelUse.Zoom
                 ZoomBy(FenreVel.Wheel.ZoomFactor(Delta), At.X)
             Case Else
                 _ScrollY -= CInt(Clicks * RowHeight / 2)

@@ -171,7 +171,7 @@ Public NotInheritable Class LosslessGain
 				.RedirectStandardError = True
 			}
 			For Each A In Args
-				Info.ArgumentList.Add(A)
+				FenreVel.Net48.ArgumentList(Info).Add(A)
 			Next
 			Using Proc As Process = Process.Start(Info)
 				' Both pipes are drained so a full buffer cannot stall ffmpeg.

@@ -504,10 +504,8 @@ Public NotInheritable Class Loudness
     Public Shared Function TracksUnder(FolderPath As String) As List(Of String)
         Dim Files As New List(Of String)
         Try
-            Dim Options As New System.IO.EnumerationOptions With
-                {.RecurseSubdirectories = True, .IgnoreInaccessible = True}
-            ' Inaccessible folders are skipped. Any other error gives back the files found so far.
-            For Each File In Directory.EnumerateFiles(FolderPath, "*", Options)
+            ' An inaccessible folder, or any other error, gives back the files found so far.
+            For Each File In Directory.EnumerateFiles(FolderPath, "*", SearchOption.AllDirectories)
                 If AudioConvert.CanRead(File) Then Files.Add(File)
             Next
         Catch

@@ -114,7 +114,7 @@ Public NotInheritable Class Mask
     ''' <summary>A mask taking every pixel of the area - the mask that comes with the drop of a picture.</summary>
     Public Shared Function Everything(Width As Integer, Height As Integer) As Mask
         Dim Made As New Mask(Width, Height)
-        Array.Fill(Made.Cover, Full)
+        For I = 0 To Made.Cover.Length - 1 : Made.Cover(I) = Full : Next
         Return Made
     End Function
 
@@ -124,7 +124,7 @@ Public NotInheritable Class Mask
         ' No overlap gives an empty box, and nothing is filled.
         Dim Inside = Rectangle.Intersect(Area, New Rectangle(0, 0, Width, Height))
         For Y = Inside.Top To Inside.Bottom - 1
-            Array.Fill(Made.Cover, Full, Y * Width + Inside.Left, Inside.Width)
+            For X = Inside.Left To Inside.Right - 1 : Made.Cover(Y * Width + X) = Full : Next
         Next
         Return Made
     End Function
@@ -155,7 +155,7 @@ Public NotInheritable Class Mask
                 ' gives 6.
                 Dim FromX = Math.Max(0, CInt(Math.Ceiling(Crossings(I) - 0.5)))
                 Dim ToX = Math.Min(Width - 1, CInt(Math.Floor(Crossings(I + 1) - 0.5)))
-                If ToX >= FromX Then Array.Fill(Made.Cover, Full, Y * Width + FromX, ToX - FromX + 1)
+                For X = FromX To ToX : Made.Cover(Y * Width + X) = Full : Next
             Next
         Next
         Return Made

@@ -248,7 +248,7 @@ Public NotInheritable Class MatroskaTags
     ' whatever it may then say.
     Public Shared Function BeganWriting(Output As String) As Boolean
         ' Quiet forces English output, which is what lets this fixed English line be matched.
-        Return (If(Output, "")).Contains(WrittenLine, StringComparison.Ordinal)
+        Return (If(Output, "")).IndexOf(WrittenLine, StringComparison.Ordinal) >= 0
     End Function
 
     Public Enum Result
@@ -510,7 +510,7 @@ Public NotInheritable Class MatroskaTags
             If Not GlobalFlat().TryGetValue("ALBUM ARTIST", Value) Then RemoveNamed("ALBUM ARTIST") : Return
             ' This is read through the sheet, so a COLLECTION/ARTIST also counts as an album
             ' artist already kept.
-            Dim Kept As String = Sheet("").GetValueOrDefault("ALBUMARTIST", "")
+            Dim Kept As String = Nothing : If Not Sheet("").TryGetValue("ALBUMARTIST", Kept) Then Kept = ""
             If Kept = "" AndAlso Not Said Then
                 ' With no album artist and the customer silent, the spaced value moves to
                 ' ALBUMARTIST before the spaced tag goes.

@@ -146,7 +146,7 @@ Friend NotInheritable Class MidiCells
     ''' is a program change; its length if it is a note. Unknown events cannot be changed. </summary>
     Public Shared Function Editable(Item As MidiItem, Key As String) As Boolean
         ' An unknown event is refused for every key.
-        If Item Is Nothing OrElse Item.Kind = MidiItemKind.Unknown Then Return False
+        If Item Is Nothing OrElse Item.Kind = MidiItemKind.Other Then Return False
         Select Case Key
             Case Time : Return True
             Case Channel : Return Item.OnChannel
@@ -221,7 +221,7 @@ Friend NotInheritable Class MidiCells
                         ' The shown " BPM" suffix is stripped so the cell text reads back.
                         ' Invariant culture makes "97.5" parse the same everywhere, and "97,5"
                         ' fails.
-                        If Not Double.TryParse(Text.Replace("BPM", "", StringComparison.OrdinalIgnoreCase).Replace("bpm", "").Trim(),
+                        If Not Double.TryParse(System.Text.RegularExpressions.Regex.Replace(Text, "BPM", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase).Replace("bpm", "").Trim(),
                                 System.Globalization.NumberStyles.Float, System.Globalization.CultureInfo.InvariantCulture, Bpm) _
                            OrElse Bpm < 4 OrElse Bpm > 1000 Then Return "A tempo is a number of beats a minute, from 4 to 1000."
                         Item.BeatsPerMinute = Bpm

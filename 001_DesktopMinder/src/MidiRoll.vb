@@ -715,7 +715,7 @@ Public Class MidiRoll : Inherits Control
         ' Over the keys, the wheel is anchored at the lane's left edge. A scroll step moves
         ' three rows.
         Wheel.Apply(_View, SecondsAt(Math.Max(KeyWidth, e.X)), e.Delta, ModifierKeys,
-                    Sub(Toward) ScrollTop = _Scroll - (Toward * 3 * _RowHeight), WheelUse.Both)
+                    Sub(Toward) ScrollTop = _Scroll - (Toward * 3 * _RowHeight), WheelUse.Scroll)
     End Sub
 
     Protected Overrides Function IsInputKey(keyData As Keys) As Boolean

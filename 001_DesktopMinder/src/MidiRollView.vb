@@ -627,10 +627,10 @@ Public Class MidiRollView
                             ' would share a moment and, since offs sort first, the note would be
                             ' left sounding.
                             Cues.Add(New Cue With {.Seconds = Timing.TickToSeconds(Item.Tick + Math.Max(1L, Item.Length)), .Kind = 0, .Channel = Item.Channel, .Number = Item.Number})
-                        Case MidiItemKind.Control, MidiItemKind.Program
+                        Case MidiItemKind.ControlChange, MidiItemKind.ProgramChange
                             Dim Setting As New Cue With {
                                 .Seconds = Math.Max(Seconds, From),
-                                .Kind = If(Item.Kind = MidiItemKind.Program, 1, 2),
+                                .Kind = If(Item.Kind = MidiItemKind.ProgramChange, 1, 2),
                                 .Channel = Item.Channel,
                                 .Number = Item.Number,
                                 .Value = Item.Value}

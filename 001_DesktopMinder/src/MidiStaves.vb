@@ -587,7 +587,7 @@ Public Class MidiStaves
         MyBase.OnMouseWheel(E)
         ' Each unit of Toward scrolls six spaces, and a positive Toward scrolls up. ScrollTop
         ' clamps the result.
-        FenreVel.Wheel.Apply(_View, SecondsAt(Math.Max(HeaderWidth, E.X)), E.Delta, ModifierKeys, Sub(Toward As Integer) ScrollTop = _Scroll - Toward * 6 * _Space, WheelUse.Normal)
+        FenreVel.Wheel.Apply(_View, SecondsAt(Math.Max(HeaderWidth, E.X)), E.Delta, ModifierKeys, Sub(Toward As Integer) ScrollTop = _Scroll - Toward * 6 * _Space, WheelUse.Scroll)
     End Sub
 
     '''<summary> Up and Down reach the control, so they can move the chosen notes. </summary>

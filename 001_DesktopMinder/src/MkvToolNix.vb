@@ -252,7 +252,7 @@ Public NotInheritable Class MkvToolNix
 
         ' Nothing for Arguments runs the tool with no arguments.
         For Each Argument As String In If(Arguments, Array.Empty(Of String)())
-            Info.ArgumentList.Add(Argument)
+            FenreVel.Net48.ArgumentList(Info).Add(Argument)
         Next
 
         Dim Output As New StringBuilder
@@ -284,9 +284,8 @@ Public NotInheritable Class MkvToolNix
                 Using Registration As CancellationTokenRegistration = Cancel.Register(
                     Sub()
                         Try
-                            ' Kill(True) also ends child processes. It throws when the tool has
-                            ' already exited, which is harmless here.
-                            Tool.Kill(True)
+                            ' Kill throws when the tool has already exited, which is harmless here.
+                            Tool.Kill()
                         Catch
                         End Try
                     End Sub)
@@ -302,7 +301,7 @@ Public NotInheritable Class MkvToolNix
                         Result.ExitCode = If(Cancel.IsCancellationRequested, -1, Tool.ExitCode)
                     Else
                         Try
-                            Tool.Kill(True)
+                            Tool.Kill()
                         Catch
                         End Try
                         Try

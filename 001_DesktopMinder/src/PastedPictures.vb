@@ -298,7 +298,7 @@ Public NotInheritable Class PastedPictures
                     Holds.Flush(True)
                 End Using
             End Using
-            IO.File.Move(TempPath, FullPath, True)
+            FenreVel.Net48.MoveFile(TempPath, FullPath, True)
             Return ""
         Catch Bad As Exception
             Try
@@ -336,11 +336,11 @@ Public NotInheritable Class PastedPictures
             Using Pics As New MagickImageCollection(Bytes)
                 ' A picture of several frames is handed back at its own size.
                 If Pics.Count > 1 Then Return (Bytes, False, "")
-                For Each Pic As IMagickImage(Of UInt16) In Pics
+                For Each Pic As IMagickImage(Of Byte) In Pics
                     ' Greater makes Resize only shrink, keeping the shape within 1024 by 600. A
                     ' 2048 by 600 picture becomes 1024 by 300, and a 1200 by 1200 one becomes 600
                     ' by 600.
-                    Pic.Resize(New MagickGeometry(MaxWide, MaxHigh) With {.Greater = True})
+                    Pic.Resize(New MagickGeometry(CUInt(MaxWide), CUInt(MaxHigh)) With {.Greater = True})
                     ' ResetPage clears the page offset and size, so the smaller picture keeps no
                     ' canvas from its old size.
                     Pic.ResetPage()

@@ -1045,7 +1045,7 @@ Friend NotInheritable Class PictureCanvas : Inherits Panel
             Case WheelUse.Zoom : ZoomBy(CSng(Wheel.ZoomFactor(e.Delta)), e.Location)
             ' Each notch pans 40 pixels whatever the size of the delta. Moved then clamps the
             ' result.
-            Case WheelUse.Sideways : Origin = New PointF(Origin.X + Math.Sign(e.Delta) * PanStep, Origin.Y) : Fitted = False : Moved()
+            Case WheelUse.PanTime : Origin = New PointF(Origin.X + Math.Sign(e.Delta) * PanStep, Origin.Y) : Fitted = False : Moved()
             Case Else : Origin = New PointF(Origin.X, Origin.Y + Math.Sign(e.Delta) * PanStep) : Fitted = False : Moved()
         End Select
     End Sub

@@ -199,7 +199,7 @@ Public NotInheritable Class PictureTags
     End Function
 
     ''' <summary> Lays in what an image has in its three tag places. </summary>
-    Private Shared Sub ReadFrom(Image_ As IMagickImage(Of UShort),
+    Private Shared Sub ReadFrom(Image_ As IMagickImage(Of Byte),
                             Said As Dictionary(Of String, String))
         ' The order of the three calls is the order of precedence. Take keeps the first non-empty
         ' value, so XMP beats EXIF, and EXIF beats IPTC.
@@ -336,7 +336,7 @@ Public NotInheritable Class PictureTags
 
     ''' <summary> Lays in what an IPTC profile has; the keywords are joined in order. </summary>
     Private Shared Sub FromIptc(iptc As IIptcProfile, Said As Dictionary(Of String, String))
-        Take(Said, Title, Said_(iptc, IptcTag.ObjectName))
+        Take(Said, Title, Said_(iptc, IptcTag.Title))
         Take(Said, PictureTags.Description, Said_(iptc, IptcTag.Caption))
         ' Doubles among the IPTC keywords are dropped when Take cleans the joined text.
         Take(Said, Tags, String.Join("; ", iptc.GetAllValues(IptcTag.Keyword).Select(Function(V) V.Value)))
@@ -583,7 +583,7 @@ Public NotInheritable Class PictureTags
         Try
             For Each Pair As KeyValuePair(Of String, String) In Fields
                 Select Case Pair.Key
-                    Case PictureTags.Title : Reset(iptc, IptcTag.ObjectName, {Pair.Value}, 64)
+                    Case PictureTags.Title : Reset(iptc, IptcTag.Title, {Pair.Value}, 64)
                     Case PictureTags.Description : Reset(iptc, IptcTag.Caption, {Pair.Value}, 2000)
                     Case PictureTags.Tags : Reset(iptc, IptcTag.Keyword, Listed(Pair.Value), 64)
                     Case PictureTags.Author : Reset(iptc, IptcTag.Byline, {Pair.Value}, 32)

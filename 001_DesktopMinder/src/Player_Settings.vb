@@ -144,7 +144,7 @@ Public NotInheritable Class Player_Settings
             ' the old queue whole.
             Dim Part As String = Where & ".part"
             File.WriteAllLines(Part, Lines)
-            File.Move(Part, Where, True)
+            FenreVel.Net48.MoveFile(Part, Where, True)
         Catch ex As Exception
         End Try
     End Sub

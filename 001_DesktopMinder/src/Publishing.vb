@@ -522,7 +522,7 @@ Public NotInheritable Class Publishing
         Dim Backup As String = Target & ".dmtmp"
         Try
             Writing(Backup)
-            File.Move(Backup, Target, True)
+            FenreVel.Net48.MoveFile(Backup, Target, True)
         Catch
             Try
                 File.Delete(Backup)
@@ -983,7 +983,7 @@ Public NotInheritable Class Publishing
 
     Private Shared Function TryReplace(Temp As String, Instructions As String) As Tried
         Try
-            File.Move(Temp, Instructions, True)
+            FenreVel.Net48.MoveFile(Temp, Instructions, True)
             Return New Tried With {.Why = ""}
         Catch Problem As Exception
             ' As with TryMove, only a held file that is still at Temp is retried.

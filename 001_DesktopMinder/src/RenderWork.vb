@@ -105,7 +105,7 @@ Public NotInheritable Class RenderWork
 			Dim Since As TimeSpan = Now_ - File.GetLastWriteTimeUtc(One)
 			' ".part" is looked for anywhere in the name, so "a.part3" counts as half-finished
 			' too.
-			Dim Waiting As Boolean = Name.Contains(".part", StringComparison.OrdinalIgnoreCase) OrElse
+			Dim Waiting As Boolean = Name.IndexOf(".part", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
 			 Name.EndsWith(".graph", StringComparison.OrdinalIgnoreCase) OrElse Name.EndsWith(".txt", StringComparison.OrdinalIgnoreCase) OrElse
 			 Name.StartsWith("Ready", StringComparison.OrdinalIgnoreCase)
 			' A .txt written 2 days ago goes; an .mp4 written 2 days ago waits until 30 days.

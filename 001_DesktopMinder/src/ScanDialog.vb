@@ -71,7 +71,7 @@ Public Class ScanDialog
 				 ' Report_ is set on the task, before Finished; a stop has no Exception, so
 				 ' Trouble is "stopped". Once Report_ is set, Cancel closes and closing is let
 				 ' through.
-				 Report_ = If(Done.IsCompletedSuccessfully, Done.Result, New LibraryScan.Report With {.Trouble = If(Done.Exception Is Nothing, "stopped", Done.Exception.GetBaseException.Message)})
+				 Report_ = If(Done.Status = TaskStatus.RanToCompletion, Done.Result, New LibraryScan.Report With {.Trouble = If(Done.Exception Is Nothing, "stopped", Done.Exception.GetBaseException.Message)})
 				 ' If the window is gone by now, Finished never runs and AfterChange is not
 				 ' called.
 				 If Not IsDisposed AndAlso IsHandleCreated Then BeginInvoke(New Action(Sub() Finished()))

@@ -256,7 +256,7 @@ Public NotInheritable Class SvgPictures
         If Picture.Width > 1024 OrElse Picture.Height > 600 Then
           ' Shrinks only, keeping proportions; this catches sizes Capped left alone, such as a
           ' picture with no width.
-          Picture.Resize(New MagickGeometry(1024, 600) With {.Greater = True})
+          Picture.Resize(New MagickGeometry(1024UI, 600UI) With {.Greater = True})
         End If
         Dim Alpha As IChannelStatistics = Picture.Statistics.GetChannel(PixelChannel.Alpha)
         ' A highest alpha of 0 means every pixel is fully transparent; a picture with no alpha

@@ -228,7 +228,7 @@ Public NotInheritable Class TagFields
         ' gives up after 300 ms.
         Dim Patience As Long = If(Threading.Thread.CurrentThread.IsThreadPoolThread,
                                   10000L, 300L)
-        Dim Started As Long = Environment.TickCount64
+        Dim Started As Long = FenreVel.Net48.TickCount64
         Dim Pause As Integer = 100
         Dim InWindow As Boolean = False
         Try
@@ -239,7 +239,7 @@ Public NotInheritable Class TagFields
                 Try
                     Work()
                     Return True
-                Catch Ex As IO.IOException When Environment.TickCount64 - Started < Patience
+                Catch Ex As IO.IOException When FenreVel.Net48.TickCount64 - Started < Patience
                     ' Only the first sharing or lock violation calls LettingGoAndWait. Every
                     ' later failure sleeps instead, so that call is made at most once for each
                     ' Attempted.

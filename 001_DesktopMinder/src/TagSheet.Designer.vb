@@ -66,7 +66,7 @@ Partial Class TagSheet
         txt_NewField.CharacterCasing = CharacterCasing.Upper
         txt_NewField.Location = New Point(10, 404)
         txt_NewField.Name = "txt_NewField"
-        txt_NewField.PlaceholderText = "New field: MOOD, CATALOG, anything at all"
+        FenreVel.Net48.SetPlaceholder(txt_NewField, "New field: MOOD, CATALOG, anything at all")
         txt_NewField.Size = New Size(300, 23)
         txt_NewField.TabIndex = 1
         ' 

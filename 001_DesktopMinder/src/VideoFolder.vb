@@ -56,7 +56,7 @@ Public NotInheritable Class VideoFolder
     Public Shared Function IsKeptCopy(FileName As String) As Boolean
         Dim Name = If(FileName, "")
         ' For example, "Holiday.mp4 (accepted).xml", or any name holding "(before changes)".
-        Return Name.Contains("(before changes)", StringComparison.OrdinalIgnoreCase) OrElse
+        Return Name.IndexOf("(before changes)", StringComparison.OrdinalIgnoreCase) >= 0 OrElse
             Name.EndsWith(" (accepted).xml", StringComparison.OrdinalIgnoreCase)
     End Function
 

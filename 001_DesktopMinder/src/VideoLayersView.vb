@@ -408,7 +408,7 @@ Public NotInheritable Class VideoLayersView
                               ' The continuation runs on a pool thread. Arrived is marshalled
                               ' to the UI thread, so Found_, Looking and NoneAt are only ever
                               ' touched there.
-                              BeginInvoke(Sub() Arrived(Key, If(Done.IsCompletedSuccessfully, Done.Result, "")))
+                              BeginInvoke(Sub() Arrived(Key, If(Done.Status = TaskStatus.RanToCompletion, Done.Result, "")))
                           Catch
 
                           End Try

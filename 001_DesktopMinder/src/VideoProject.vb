@@ -422,6 +422,11 @@ Public NotInheritable Class VideoProject
         Return WithLayers(NewLayers)
     End Function
 
+    ''' <summary>The moment with this id replaced by the moments named; naming none deletes it.</summary>
+    Public Function WithMomentReplaced(ByVal Id As String, ByVal ParamArray Replacements() As VideoMoment) As VideoProject
+        Return WithMomentReplaced(Id, DirectCast(Replacements, IEnumerable(Of VideoMoment)))
+    End Function
+
 End Class
 
 ''' <summary>One edit on the film: a step that goes from one state of the film to

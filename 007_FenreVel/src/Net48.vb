@@ -160,4 +160,22 @@ Public Module Net48
         Return Line.ToString()
     End Function
 
+    ''' <summary>
+    ''' TextBox.PlaceholderText of newer .NET: the grey cue an empty box shows, set the net48 way
+    ''' (EM_SETCUEBANNER) once the box has its window; where user32 is absent the box shows none.
+    ''' </summary>
+    Public Sub SetPlaceholder(Box As System.Windows.Forms.TextBox, Cue As String)
+        Dim Send As Action = Sub()
+                                 Try
+                                     SendCue(Box.Handle, &H1501, New IntPtr(1), Cue)
+                                 Catch Ex As Exception When TypeOf Ex Is DllNotFoundException OrElse TypeOf Ex Is EntryPointNotFoundException
+                                 End Try
+                             End Sub
+        If Box.IsHandleCreated Then Send() Else AddHandler Box.HandleCreated, Sub() Send()
+    End Sub
+
+    <Runtime.InteropServices.DllImport("user32.dll", EntryPoint:="SendMessageW", CharSet:=Runtime.InteropServices.CharSet.Unicode)>
+    Private Function SendCue(Window As IntPtr, Msg As Integer, W As IntPtr, L As String) As IntPtr
+    End Function
+
 End Module

@@ -11,5 +11,7 @@ Public Enum AudioQuality
     HQ
     SQ
     LQ
+    ' Not graded: no bit rate or sample rate was found; it shows a disc of its own.
+    Unknown
 End Enum
 End Namespace
