@@ -489,7 +489,7 @@ Public NotInheritable Class AudioEditView
         Buttons("Stop").BackColor = If(RecordingTakes, Color.FromArgb(246, 200, 200), Tone)
         SetReason("Record", Blocked)
         ' While recording, Stop finishes the take
-        SetTip("Stop", If(RecordingTakes, "Stop Recording: Finish the take and put it on the layer; the cursor stays after it", "Stop: Stop, and go back to the start"), If(RecordingTakes, KeyVerb.PlayPause, Nothing))
+        SetTip("Stop", If(RecordingTakes, "Stop Recording: Finish the take and put it on the layer; the cursor stays after it", "Stop: Stop, and go back to the start"), If(RecordingTakes, KeyVerb.Play, Nothing))
         SetReason("Stop", StopWhy)
 
         Dim Playing As Boolean = Output IsNot Nothing AndAlso Output.PlaybackState = PlaybackState.Playing
@@ -502,13 +502,13 @@ Public NotInheritable Class AudioEditView
         SetTip("Play", If(Playing, "Pause: Pause where it is; press again to go on",
                           If(Output Is Nothing, "Play: Play the selection, or from the cursor; press again to pause",
                              If(MarkedWhilePaused(), "Play: Play from the mark made since it paused", "Play: Go on from where it paused"))),
-               KeyVerb.PlayPause)
+               KeyVerb.Play)
         SetReason("Play", If(RecordingTakes, Blocked, StopWhy))
         ' Monitor hears the input without recording it; lit while it listens
         Buttons("Monitor").Enabled = CanChange AndAlso Not RecordingTakes AndAlso Output Is Nothing
         Buttons("Monitor").BackColor = If(Listener IsNot Nothing, PressedTone, Tone)
         SetTip("Monitor", If(Listener IsNot Nothing, "Monitor: Stop listening to the input",
-                             "Monitor: Listen to the input and watch its level, without recording"), KeyVerb.MonitorToggle)
+                             "Monitor: Listen to the input and watch its level, without recording"), KeyVerb.Monitor)
         SetReason("Monitor", If(Blocked <> "", Blocked, PlayWhy))
         Buttons("Split").Enabled = CanChange AndAlso Not RecordingTakes AndAlso Output Is Nothing AndAlso StartWhy = ""
         SetReason("Split", If(Blocked <> "", Blocked, If(Output IsNot Nothing, PlayWhy, StartWhy)))
@@ -1590,7 +1590,7 @@ Public NotInheritable Class AudioEditView
         Dim PlayTip As String = "Play Level: Sets how loud the editor plays, now " & PlayLevel.Value &
                                 "%. Only what you hear here; the recording and what Accept Changes makes are not changed."
         Dim RecordTip As String = If(RecordLevel.Enabled,
-            "Recording Level: Sets how loud " & InputKnown & " records, now " & RecordLevel.Value & "%, as Windows' Sound settings has it. Watch the meter with Monitor (" & Bar.KeyOf(KeyVerb.MonitorToggle) & ") while you set it.",
+            "Recording Level: Sets how loud " & InputKnown & " records, now " & RecordLevel.Value & "%, as Windows' Sound settings has it. Watch the meter with Monitor (" & Bar.KeyOf(KeyVerb.Monitor) & ") while you set it.",
             "Recording Level: None to set, because what a device or a program plays is recorded as loud as it is played. Choose a microphone or line-in to set one.")
         Bar.SetTip(PlayLevel, PlayTip)
         Hints.SetToolTip(PlayWord, PlayTip)
@@ -1803,9 +1803,9 @@ Public NotInheritable Class AudioEditView
     Friend Function Keyed(Verb As KeyVerb) As Boolean
         Select Case Verb
             ' While a take is going, Play/Pause finishes it.
-            Case KeyVerb.PlayPause : If Recorder IsNot Nothing Then FinishRecording() Else Play_()
+            Case KeyVerb.Play : If Recorder IsNot Nothing Then FinishRecording() Else Play_()
             Case KeyVerb.Record : Record_()
-            Case KeyVerb.MonitorToggle : Monitor_()
+            Case KeyVerb.Monitor : Monitor_()
             Case KeyVerb.Delete : Delete_()
             Case KeyVerb.Cut : Cut_()
             Case KeyVerb.Copy : Copy_()
@@ -1814,17 +1814,17 @@ Public NotInheritable Class AudioEditView
             Case KeyVerb.Undo : Undo_()
             Case KeyVerb.Redo : Redo_()
             Case KeyVerb.SelectAll : Surface.SelectAll()
-            Case KeyVerb.LetGo : Return Surface.LetGo()
-            Case KeyVerb.ZoomOut : ZoomBy(0.8)
-            Case KeyVerb.ZoomIn : ZoomBy(1.25)
+            Case KeyVerb.Deselect : Return Surface.LetGo()
+            Case KeyVerb.ZoomOut : ZoomBy(1.25)
+            Case KeyVerb.ZoomIn : ZoomBy(0.8)
             Case KeyVerb.ZoomFit : Surface.ZoomFit()
-            Case KeyVerb.MomentPrevious, KeyVerb.MomentNext, KeyVerb.MovePrevious, KeyVerb.MoveNext,
-                 KeyVerb.MoveStart, KeyVerb.MoveEnd, KeyVerb.SelectPrevious, KeyVerb.SelectNext,
-                 KeyVerb.SelectStart, KeyVerb.SelectEnd : Return Walked(Verb)
+            Case KeyVerb.StepBack, KeyVerb.StepForward, KeyVerb.SecondBack, KeyVerb.SecondForward,
+                 KeyVerb.Home, KeyVerb.[End], KeyVerb.ExtendBack, KeyVerb.ExtendForward,
+                 KeyVerb.ExtendHome, KeyVerb.ExtendEnd : Return Walked(Verb)
             Case KeyVerb.LayerUp, KeyVerb.LayerDown : Return LayerWalked(Verb = KeyVerb.LayerUp)
             Case Else : Return False
         End Select
-        ' True tells the caller the key was used. The walking verbs, LetGo and unknown verbs
+        ' True tells the caller the key was used. The walking verbs, Deselect and unknown verbs
         ' give their own answer.
         Return True
     End Function
@@ -1851,22 +1851,22 @@ Public NotInheritable Class AudioEditView
             If Anchor_ = Chosen.Start OrElse Anchor_ = Chosen.End Then From = Anchor_
         End If
         ' Old is the end that moves. With 1000 to 5000 selected and the anchor at 5000, Old is
-        ' 1000, and SelectPrevious by 200 selects from 5000 to 800.
+        ' 1000, and ExtendBack by 200 selects from 5000 to 800.
         Dim Old As Long = If(Marked, If(From = Chosen.Start, Chosen.End, Chosen.Start), Chosen.Start)
         Dim Next_ As Long
         Dim Expand As Boolean = False
         Select Case Verb
-            Case KeyVerb.MomentPrevious : Next_ = Chosen.Start - Step_
-            Case KeyVerb.MomentNext : Next_ = Chosen.Start + Step_
-            Case KeyVerb.MovePrevious : Next_ = Chosen.Start - One
-            Case KeyVerb.MoveNext : Next_ = Chosen.Start + One
-            Case KeyVerb.MoveStart : Next_ = 0
-            Case KeyVerb.MoveEnd : Next_ = Length
+            Case KeyVerb.StepBack : Next_ = Chosen.Start - Step_
+            Case KeyVerb.StepForward : Next_ = Chosen.Start + Step_
+            Case KeyVerb.SecondBack : Next_ = Chosen.Start - One
+            Case KeyVerb.SecondForward : Next_ = Chosen.Start + One
+            Case KeyVerb.Home : Next_ = 0
+            Case KeyVerb.[End] : Next_ = Length
             ' The selecting verbs move the free end of the selection
-            Case KeyVerb.SelectPrevious : Next_ = Old - Step_ : Expand = True
-            Case KeyVerb.SelectNext : Next_ = Old + Step_ : Expand = True
-            Case KeyVerb.SelectStart : Next_ = 0 : Expand = True
-            Case Else : Next_ = Length : Expand = True ' SelectEnd
+            Case KeyVerb.ExtendBack : Next_ = Old - Step_ : Expand = True
+            Case KeyVerb.ExtendForward : Next_ = Old + Step_ : Expand = True
+            Case KeyVerb.ExtendHome : Next_ = 0 : Expand = True
+            Case Else : Next_ = Length : Expand = True ' ExtendEnd
         End Select
         ' Every move is held inside 0 to Length.
         Next_ = Math.Max(0, Math.Min(Next_, Length))

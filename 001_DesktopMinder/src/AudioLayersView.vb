@@ -95,6 +95,24 @@ Private PeaksOf As Func(Of AudioSource, PeakSet)
 
 #Region "Lifetime"
 
+''' <summary>The zoom bar above the lanes and the scroll bar below them, both on the one view, and
+''' the lanes between, where bare space takes dropped recordings.</summary>
+Friend Sub New()
+
+    ' The bars leave the layer-names column clear, 104 wide as it is on the lanes.
+    Zoom.View = View : Zoom.LeftInset = 104 : Zoom.Dock = DockStyle.Top
+    Scroller.View = View : Scroller.LeftInset = 104 : Scroller.ScrollOnly = True : Scroller.Dock = DockStyle.Bottom
+    Stack.Dock = DockStyle.Fill : Stack.AutoScroll = True : Stack.AllowDrop = True
+    AddHandler Stack.DragOver, AddressOf SpaceDragged
+    AddHandler Stack.DragDrop, AddressOf SpaceDropped
+    AddHandler View.Changed, AddressOf ViewMoved
+    MixRest.Interval = 200
+    ' Docking lays out the last added first, so the bars take their edges and the lanes fill the
+    ' rest.
+    Controls.Add(Stack) : Controls.Add(Scroller) : Controls.Add(Zoom)
+
+End Sub
+
 Protected Overrides Sub Dispose(Disposing As Boolean)
 
     If Disposing Then MixRest.Dispose()
@@ -348,15 +366,15 @@ Private Sub ClipChanged(Lane As AudioEditLayer, Item As StretchItem, Grip As Str
     Dim Clip = TryCast(Item, AudioEditClip)
     If Clip Is Nothing Then Exit Sub
     Select Case Grip
-        Case StretchGrip.Move
+        Case StretchGrip.Body
             ' How many clips across the layers show this same moment.
             Dim ClipSum As Integer = Lanes.Sum(Function(L) L.Items.OfType(Of AudioEditClip).Count(Function(C) C.MomentId = Clip.MomentId))
             RaiseEvent StepAsked(AudioStep.Placing(Clip.MomentId, Lane.Layer, Frames(Clip.Start), ClipSum > 1))
-        Case StretchGrip.Left, StretchGrip.Right
+        Case StretchGrip.StartEdge, StretchGrip.FinishEdge
             ' The length is the difference of two rounded frames, so start plus length always
             ' equals the rounded finish frame.
             RaiseEvent StepAsked(AudioStep.Retiming(Clip.MomentId, Frames(Clip.Start), Frames(Clip.SourceStart), Frames(Clip.Finish) - Frames(Clip.Start)))
-        Case StretchGrip.Top, StretchGrip.Bottom
+        Case StretchGrip.StartStretch, StretchGrip.FinishStretch
             RaiseEvent StretchAsked(Clip.MomentId, Frames(Clip.Start), Frames(Clip.Finish) - Frames(Clip.Start))
         Case Else
             ' No step is asked for other grips, so the lanes are redrawn from the project, undoing

@@ -44,13 +44,13 @@ Public NotInheritable Class VideoLayersView
     Public Sub New()
         MyBase.New()
 
-        View = New TimeView With {.LeftMargin = VideoEditLayer.KeyWidth}
+        View = New TimeView
 
-        Zoom = New ZoomBar With {.AttachTo = View, .Dock = DockStyle.Top, .Height = 18}
+        Zoom = New ZoomBar With {.View = View, .LeftInset = VideoEditLayer.HeaderWidth, .Dock = DockStyle.Top, .Height = 18}
 
         Stack = New Panel With {.Dock = DockStyle.Fill, .Margin = Padding.Empty}
 
-        Scroller = New ZoomBar With {.AttachTo = View, .Dock = DockStyle.Bottom, .Height = 18}
+        Scroller = New ZoomBar With {.View = View, .LeftInset = VideoEditLayer.HeaderWidth, .Dock = DockStyle.Bottom, .Height = 18}
 
         Layers = New List(Of VideoEditLayer)
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, True)
@@ -548,7 +548,7 @@ Public NotInheritable Class VideoLayersView
 
         Select Case Grip
 
-            Case StretchGrip.Piece
+            Case StretchGrip.Body
 
                 ' A moment shown on more than one row is COPIED to the row it was dragged to.
                 Dim AllN = Layers.Sum(Function(L) L.Items.OfType(Of VideoEditClip)().Count(
@@ -574,9 +574,9 @@ Public NotInheritable Class VideoLayersView
                     Want(MomentVerbs.Dragged(_Project, {EditOnClip.MomentId}, At - AtFrame, Layer.Index - Track))
                 End If
 
-            Case StretchGrip.Start, StretchGrip.Finish
+            Case StretchGrip.StartEdge, StretchGrip.FinishEdge
 
-                Dim AtEnd = Grip = StretchGrip.Finish
+                Dim AtEnd = Grip = StretchGrip.FinishEdge
                 Dim Boundary As Long = FrameNear(If(AtEnd, EditOnClip.Finish, EditOnClip.Start))
 
                 ' A trim that lands on the same frame as before commits nothing.
@@ -584,7 +584,7 @@ Public NotInheritable Class VideoLayersView
 
                 Want(MomentVerbs.Trimmed(_Project, EditOnClip.MomentId, AtEnd, Boundary, Footage))
 
-            Case StretchGrip.TransitionStart, StretchGrip.TransitionEnd
+            Case StretchGrip.StartStretch, StretchGrip.FinishStretch
 
                 Dim At As Long = FrameNear(EditOnClip.Start)
                 Dim Till As Long = FrameNear(EditOnClip.Finish)
