@@ -99,18 +99,18 @@ Partial Public Class Document_Image
     Public Overrides Function Keyed(Verb As KeyVerb) As Boolean
         If Canvas Is Nothing OrElse Not Canvas.Editing Then Return False
         ' While a crop frame stands, deleting, copying and cutting do nothing.
-        If Canvas.Framing AndAlso (Verb = KeyVerb.Delete OrElse Verb = KeyVerb.C OrElse Verb = KeyVerb.X) Then Return True
+        If Canvas.Framing AndAlso (Verb = KeyVerb.Delete OrElse Verb = KeyVerb.Copy OrElse Verb = KeyVerb.Cut) Then Return True
         Select Case Verb
-            Case KeyVerb.Z : Undo()
-            Case KeyVerb.Y : Redo()
-            Case KeyVerb.V : Return PasteAsLayer()
-            Case KeyVerb.A : If Working IsNot Nothing Then Choose(Mask.Everything(Working.Width, Working.Height))
+            Case KeyVerb.Undo : Undo()
+            Case KeyVerb.Redo : Redo()
+            Case KeyVerb.Paste : Return PasteAsLayer()
+            Case KeyVerb.SelectAll : If Working IsNot Nothing Then Choose(Mask.Everything(Working.Width, Working.Height))
             ' With no selection, the key is not taken and goes on to others.
-            Case KeyVerb.D : If _Chosen Is Nothing Then Return False Else Choose(Nothing)
+            Case KeyVerb.Deselect : If _Chosen Is Nothing Then Return False Else Choose(Nothing)
             Case KeyVerb.Delete : If _Chosen Is Nothing Then Return False Else Done(New Operation_Clear, New Thing_Selection(Me, _Chosen))
-            Case KeyVerb.C : Copied(_Chosen)
+            Case KeyVerb.Copy : Copied(_Chosen)
             ' Cut copies first, then clears what is selected.
-            Case KeyVerb.X : If _Chosen Is Nothing Then Return False Else Copied(_Chosen) : Done(New Operation_Clear, New Thing_Selection(Me, _Chosen))
+            Case KeyVerb.Cut : If _Chosen Is Nothing Then Return False Else Copied(_Chosen) : Done(New Operation_Clear, New Thing_Selection(Me, _Chosen))
             Case Else : Return Canvas.Viewed(Verb)
         End Select
         Return True

@@ -1196,7 +1196,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
     ''' </summary>
     Public Function Keyed(Key As Keys) As Boolean Implements IVideoSurface.Keyed
         Dim Verb As KeyVerb = KeyMap.VerbOf(EditorKind.Video, Key)
-        Return Verb <> KeyVerb.Nothing_ AndAlso Keyed(Verb)
+        Return Verb <> KeyVerb.None AndAlso Keyed(Verb)
     End Function
 
     ''' <summary>
@@ -1212,27 +1212,27 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
             Case KeyVerb.StepForward
                 MoveTo(_Playhead + 1)
 
-            Case KeyVerb.PageBack
+            Case KeyVerb.SecondBack
                 MoveTo(_Playhead - SecondFrames())
 
-            Case KeyVerb.PageForward
+            Case KeyVerb.SecondForward
                 MoveTo(_Playhead + SecondFrames())
 
             Case KeyVerb.Home
                 MoveTo(0)
 
-            Case KeyVerb.End_
+            Case KeyVerb.[End]
                 MoveTo(LastFrame)
 
-            Case KeyVerb.TogglePlay
+            Case KeyVerb.Play
                 RaiseEvent Asked(VideoSurfaceAsk.PlayPause)
 
-            Case KeyVerb.Remove
+            Case KeyVerb.Delete
                 ' With no project, Delete is not used, and the key is left for others.
                 If _Project Is Nothing Then Return False
                 RaiseEvent Wanted(MomentVerbs.Delete(_Project, Chosen.ToList()))
 
-            Case KeyVerb.Cancel
+            Case KeyVerb.Deselect
                 ' Escape with no drag is not used, so another handler may take it.
                 If Dragging Is Nothing Then Return False
                 CancelDrag()

@@ -213,7 +213,7 @@ Public Class MidiNotesView
                 Time.ZoomAbout((Time.Start + Time.Finish) / 2.0, 1.25)
             Case KeyVerb.ZoomOut
                 Time.ZoomAbout((Time.Start + Time.Finish) / 2.0, 0.8)
-            Case KeyVerb.Whole
+            Case KeyVerb.ZoomFit
                 Time.ShowAll()
             Case Else
                 Return Staves_.Keyed(Verb)

@@ -730,13 +730,13 @@ Public Class MidiRoll : Inherits Control
     ''' <summary>The gestures of the keyboard that this editor turns into edits; True when it turned one.</summary>
     Public Function Keyed(Verb As KeyVerb) As Boolean
         Select Case Verb
-            Case KeyVerb.Leave : Return LetGo()
+            Case KeyVerb.Deselect : Return LetGo()
             Case KeyVerb.Delete
                 If Chosen_.Count = 0 Then Return False
                 ' Returns True even when the step is refused; the reason goes out through
                 ' Said.
                 DeleteNotes(Chosen_.ToList())
-            Case KeyVerb.Every : ChooseAll()
+            Case KeyVerb.SelectAll : ChooseAll()
             Case KeyVerb.Play : RaiseEvent PlayAsked()
             Case KeyVerb.Copy
                 If Chosen_.Count = 0 Then Return False
@@ -749,20 +749,20 @@ Public Class MidiRoll : Inherits Control
             Case KeyVerb.Paste
                 If Held.Count = 0 Then Return False
                 Pasted()
-            Case KeyVerb.TickLeft, KeyVerb.TickRight
+            Case KeyVerb.NudgeLeft, KeyVerb.NudgeRight
                 If Chosen_.Count = 0 Then Return False
                 ' Left moves back one grid line, or less, so the earliest chosen note stops at
                 ' tick 0. At tick 100 with a grid of 240, it moves by -100. Right has no such
                 ' limit.
                 Dim First As Long = Notes.Where(Function(N) Chosen_.Contains(N.Id)).Min(Function(N) N.Tick)
-                MoveNotes(Chosen_.ToList(), If(Verb = KeyVerb.TickRight, GridTicks, -Math.Min(GridTicks, First)), 0)
-            Case KeyVerb.TickUp, KeyVerb.TickDown, KeyVerb.TickOctaveUp, KeyVerb.TickOctaveDown
+                MoveNotes(Chosen_.ToList(), If(Verb = KeyVerb.NudgeRight, GridTicks, -Math.Min(GridTicks, First)), 0)
+            Case KeyVerb.NudgeUp, KeyVerb.NudgeDown, KeyVerb.OctaveUp, KeyVerb.OctaveDown
                 If Chosen_.Count = 0 Then Return False
                 ' Up and down move one semitone, and the octave verbs move 12. Unlike a drag,
                 ' these are not clamped to 0 through 127 here.
-                Dim Step_ As Integer = If(Verb = KeyVerb.TickUp OrElse Verb = KeyVerb.TickOctaveUp, 1, -1)
+                Dim Step_ As Integer = If(Verb = KeyVerb.NudgeUp OrElse Verb = KeyVerb.OctaveUp, 1, -1)
                 MoveNotes(Chosen_.ToList(), 0,
-                          Step_ * If(Verb = KeyVerb.TickOctaveUp OrElse Verb = KeyVerb.TickOctaveDown, 12, 1))
+                          Step_ * If(Verb = KeyVerb.OctaveUp OrElse Verb = KeyVerb.OctaveDown, 12, 1))
             Case Else : Return False
         End Select
         Return True

@@ -527,7 +527,7 @@ Public Class MidiRollView
                 Time.ZoomAbout((Time.Start + Time.Finish) / 2, 1.25)
             Case KeyVerb.ZoomOut
                 Time.ZoomAbout((Time.Start + Time.Finish) / 2, 0.8)
-            Case KeyVerb.Fit
+            Case KeyVerb.ZoomFit
                 Time.ShowAll()
             Case Else
                 ' Verbs not handled here go to the roll, whose answer is returned; the ones above

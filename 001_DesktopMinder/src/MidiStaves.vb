@@ -603,8 +603,8 @@ Public Class MidiStaves
     Public Function Keyed(Verb As KeyVerb) As Boolean
         Select Case Verb
 
-            Case KeyVerb.Choose
-                ' Choose cancels a drag without applying it. With Holding false and DragSteps 0,
+            Case KeyVerb.Deselect
+                ' Deselect cancels a drag without applying it. With Holding false and DragSteps 0,
                 ' the later Release only hushes nothing and returns.
                 If Holding Then
                     Holding = False
@@ -624,9 +624,9 @@ Public Class MidiStaves
                 Return True
 
 
-            Case KeyVerb.Up, KeyVerb.Down
+            Case KeyVerb.NudgeUp, KeyVerb.NudgeDown
                 If Chosen_.Count = 0 Then Return False
-                Nudge(If(Verb = KeyVerb.Up, 1, -1))
+                Nudge(If(Verb = KeyVerb.NudgeUp, 1, -1))
                 Return True
 
             Case Else : Return False

@@ -1098,14 +1098,14 @@ Friend NotInheritable Class PictureCanvas : Inherits Panel
             ' space. Brush size may still change.
             Case KeyVerb.ZoomIn : If Not Drawing Then ZoomBy(1.25!, Center)
             Case KeyVerb.ZoomOut : If Not Drawing Then ZoomBy(0.8!, Center)
-            Case KeyVerb.FitWhole : If Not Drawing Then Fit()
-            Case KeyVerb.ActualSize : If Not Drawing Then ActualSize()
+            Case KeyVerb.ZoomFit : If Not Drawing Then Fit()
+            Case KeyVerb.ZoomActual : If Not Drawing Then ActualSize()
             ' Round here uses banker's rounding. The floor of 4 keeps the brush from shrinking
             ' below 4, since 4 / 1.25 = 3.2 rounds to 3.
             Case KeyVerb.BrushSmaller : BrushSize = Math.Max(4, CInt(Math.Round(BrushSize / 1.25))) : Invalidate() : RaiseEvent BrushResized(BrushSize)
             ' Adding 1 makes each step grow the brush by at least 1, up to 400. For example, 10
             ' becomes 13.
-            Case KeyVerb.BrushBigger : BrushSize = Math.Min(400, CInt(Math.Round(BrushSize * 1.25)) + 1) : Invalidate() : RaiseEvent BrushResized(BrushSize)
+            Case KeyVerb.BrushLarger : BrushSize = Math.Min(400, CInt(Math.Round(BrushSize * 1.25)) + 1) : Invalidate() : RaiseEvent BrushResized(BrushSize)
             Case KeyVerb.PanLeft, KeyVerb.PanRight, KeyVerb.PanUp, KeyVerb.PanDown
                 If Not Drawing Then
                     Dim DX As Single = If(Verb = KeyVerb.PanRight, PanStep, If(Verb = KeyVerb.PanLeft, -PanStep, 0))

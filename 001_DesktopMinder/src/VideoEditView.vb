@@ -95,9 +95,9 @@ Partial Public Class VideoEditView
         Bar.Items.Add(BackButton)
         Bar.Items.Add(ForwardButton)
         TipPlay()
-        Bar.SetTip(StartButton, "To Start: Move the playhead to the start", KeyVerb.Start)
-        Bar.SetTip(BackButton, "Back: Back one frame (" & Bar.KeyOf(KeyVerb.Previous) & "; " & Bar.KeyOf(KeyVerb.PreviousSecond) & " for a second)")
-        Bar.SetTip(ForwardButton, "Forward: Forward one frame (" & Bar.KeyOf(KeyVerb.Next) & "; " & Bar.KeyOf(KeyVerb.NextSecond) & " for a second)")
+        Bar.SetTip(StartButton, "To Start: Move the playhead to the start", KeyVerb.Home)
+        Bar.SetTip(BackButton, "Back: Back one frame (" & Bar.KeyOf(KeyVerb.StepBack) & "; " & Bar.KeyOf(KeyVerb.SecondBack) & " for a second)")
+        Bar.SetTip(ForwardButton, "Forward: Forward one frame (" & Bar.KeyOf(KeyVerb.StepForward) & "; " & Bar.KeyOf(KeyVerb.SecondForward) & " for a second)")
         TimeLabel.TextAlign = ContentAlignment.MiddleLeft
         TimeLabel.Font = New Font("Consolas", 10.5!)
         TimeLabel.AutoSize = False

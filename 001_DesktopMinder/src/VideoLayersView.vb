@@ -842,25 +842,25 @@ Public NotInheritable Class VideoLayersView
 
         Select Case Verb
 
-            Case KeyVerb.PreviousFrame
+            Case KeyVerb.StepBack
                 MoveTo(_Playhead - 1) : Return True
 
-            Case KeyVerb.NextFrame
+            Case KeyVerb.StepForward
                 MoveTo(_Playhead + 1) : Return True
 
-            Case KeyVerb.PreviousBig
+            Case KeyVerb.SecondBack
                 MoveTo(_Playhead - SecondFrames()) : Return True
 
-            Case KeyVerb.NextBig
+            Case KeyVerb.SecondForward
                 MoveTo(_Playhead + SecondFrames()) : Return True
 
             Case KeyVerb.Home
                 MoveTo(0) : Return True
 
-            Case KeyVerb.End_
+            Case KeyVerb.[End]
                 MoveTo(LastFrame()) : Return True
 
-            Case KeyVerb.PlayPause
+            Case KeyVerb.Play
                 RaiseEvent Asked(VideoSurfaceAsk.PlayPause) : Return True
 
             Case KeyVerb.Undo
@@ -869,7 +869,7 @@ Public NotInheritable Class VideoLayersView
             Case KeyVerb.Redo
                 RaiseEvent Asked(VideoSurfaceAsk.Redo) : Return True
 
-            Case KeyVerb.DeleteMoment
+            Case KeyVerb.Delete
 
                 If _Project Is Nothing OrElse Selected.Count = 0 Then Return False
                 RaiseEvent Wanted(MomentVerbs.Delete(_Project, Selected))
@@ -889,7 +889,7 @@ Public NotInheritable Class VideoLayersView
             Case KeyVerb.ZoomOut
                 View.ZoomAbout((View.Start + View.Finish) / 2, 0.8) : Return True
 
-            Case KeyVerb.ZoomAll
+            Case KeyVerb.ZoomFit
                 View.ShowAll() : Return True
 
             Case Else
