@@ -54,6 +54,17 @@ Partial Public NotInheritable Class Albums
         Return Kept
     End Function
 
+    ''' <summary>What a file counts for in the vote: the earlier its kind stands in <see cref="Ranked"/>, the more. A kind not
+    ''' ranked, or a path that cannot be read for its kind, counts for nothing.</summary>
+    Private Shared Function Worth(ByVal FullPath As String) As Integer
+        Try
+            Dim At As Integer = Array.IndexOf(Ranked, IO.Path.GetExtension(FullPath).ToLowerInvariant())
+            Return If(At < 0, 0, Ranked.Length - At)
+        Catch Ex As Exception
+            Return 0
+        End Try
+    End Function
+
     ''' <summary>
     ''' The recordings that sit beside the one recording: its own folder read for what can be played, sorted by name.
     ''' The list comes back empty should the file have no folder to call its own, or should the folder not be read.

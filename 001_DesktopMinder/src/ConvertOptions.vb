@@ -34,6 +34,66 @@ Partial Public Class ConvertOptions
 
 	#Region "Layout"
 
+	''' <summary>The box for converting the picture at FullPath by the Plan: the preview at the left, the choices at the
+	''' right, each edit shown again in the preview after a pause.</summary>
+	Public Sub New(FullPath As String, Plan As ConvertPlan)
+
+		OriginalPath = FullPath
+		Me.Plan = Plan
+		Text = "Convert: " & IO.Path.GetFileName(FullPath)
+		Font = New Font("Segoe UI", 9.0F)
+		FormBorderStyle = FormBorderStyle.Sizable : MinimizeBox = False : MaximizeBox = False : ShowInTaskbar = False
+		StartPosition = FormStartPosition.CenterParent : ClientSize = New Size(900, 600)
+		Tips = New ToolTip With {.ShowAlways = True}
+		Settle = New Timer With {.Interval = 300}
+
+		Preview = New PictureBox With {.Dock = DockStyle.Fill, .SizeMode = PictureBoxSizeMode.Zoom, .BackColor = Color.FromArgb(40, 40, 40)}
+		Info = New Label With {.Dock = DockStyle.Bottom, .Height = 22, .TextAlign = ContentAlignment.MiddleLeft, .Padding = New Padding(8, 0, 0, 0)}
+		Dim Choices As New FlowLayoutPanel With {.Dock = DockStyle.Right, .Width = 300, .FlowDirection = FlowDirection.TopDown, .WrapContents = False, .AutoScroll = True, .Padding = New Padding(12, 4, 12, 4)}
+
+		HueBar = New TrackBar With {.Minimum = -180, .Maximum = 180, .TickFrequency = 30, .Width = 260}
+		SatBar = New TrackBar With {.Minimum = -180, .Maximum = 180, .TickFrequency = 30, .Width = 260}
+		GrayBox = New CheckBox With {.Text = "Grayscale", .AutoSize = True}
+		Kinds = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 260}
+		For Each Kind In ConvertPlan.Formats : Kinds.Items.Add(Kind.Item1 & " (" & Kind.Item2 & ")") : Next
+		QualityBar = New TrackBar With {.Minimum = 10, .Maximum = 100, .TickFrequency = 10, .Width = 260}
+		QualityNote = New Label With {.AutoSize = True, .ForeColor = SystemColors.GrayText}
+		Depths = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Width = 260}
+		Estimate = New Label With {.AutoSize = True}
+		Visible_ = New TextBox With {.Width = 260}
+		Hidden = New TextBox With {.Width = 260}
+		Choices.Controls.AddRange(New Control() {
+			Heading("Colour"), Caption("Hue"), HueBar, Caption("Saturation"), SatBar, GrayBox,
+			Heading("Kind"), Kinds, Caption("Quality"), QualityBar, QualityNote, Caption("Bit depth"), Depths, Estimate,
+			Heading("Marks"), Caption("Written on the picture"), Visible_, Caption("Hidden in its tags"), Hidden})
+		Tips.SetToolTip(Visible_, "Words written in a corner of the converted picture; empty writes none")
+		Tips.SetToolTip(Hidden, "Words kept in the converted picture's tags, unseen; empty keeps none")
+
+		Go = New Button With {.Text = "Convert", .AutoSize = True}
+		GoAs = New Button With {.Text = "Convert As...", .AutoSize = True}
+		Leave = New Button With {.Text = "Cancel", .AutoSize = True, .DialogResult = DialogResult.Cancel}
+		Tips.SetToolTip(Go, "Write the converted picture beside the original, under a name not taken")
+		Tips.SetToolTip(GoAs, "Choose where the converted picture is written")
+		Dim Buttons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 40, .FlowDirection = FlowDirection.RightToLeft, .Padding = New Padding(8, 4, 8, 4)}
+		Buttons.Controls.AddRange(New Control() {Leave, GoAs, Go})
+		AcceptButton = Go : CancelButton = Leave
+
+		AddHandler HueBar.ValueChanged, AddressOf Edited
+		AddHandler SatBar.ValueChanged, AddressOf Edited
+		AddHandler GrayBox.CheckedChanged, AddressOf Edited
+		AddHandler Kinds.SelectedIndexChanged, AddressOf Edited
+		AddHandler QualityBar.ValueChanged, AddressOf Edited
+		AddHandler Depths.SelectedIndexChanged, AddressOf Edited
+		AddHandler Visible_.TextChanged, AddressOf Edited
+		AddHandler Hidden.TextChanged, AddressOf Edited
+		AddHandler Go.Click, Sub() Converted(False)
+		AddHandler GoAs.Click, Sub() Converted(True)
+
+		' Docking lays out the last added first: the buttons along the bottom, the choices at the right.
+		Controls.Add(Preview) : Controls.Add(Info) : Controls.Add(Choices) : Controls.Add(Buttons)
+
+	End Sub
+
 	Private Shared Function Heading(Text As String) As Label
 
 		Return New Label With {.Text = Text, .AutoSize = True, .Font = New Font("Segoe UI Semibold", 10.0F), .Margin = New Padding(0, 10, 0, 4)}
