@@ -612,7 +612,7 @@ Public MustInherit Class Document_Audio : Inherits Document_Media
     ' just one of the two shows.
     Ffmpeg_Needed(Normalize, "Loudness", Heard)
 
-    Dim Loudness As New Menu_Item("Loudness", Nothing) With {
+    Dim Loudness As New Menu_Item("Loudness") With {
       .Tip = StandardLevel,
       .Offered = Function(S As Menu_Selection)
                    Return AudioConvert.Ready AndAlso Heard(S)

@@ -73,6 +73,26 @@ Partial Public NotInheritable Class FilmStepper
         End SyncLock
     End Function
 
+    ''' <summary>Hooks the stepper to its Box: a step asked, a still shown, a move to another
+    ''' place or film and a new size each reach it, and the parked frame carries the copy menu.
+    ''' When the Box goes, every search for it stops.</summary>
+    Private Sub New(ByVal Box As MediaBox, ByVal Fetcher As FrameFetcher)
+        Me.Box = Box
+        Me.Fetcher = Fetcher
+        ' 150 ms after the last resize of a burst, the frame is fetched again.
+        Refit = New System.Windows.Forms.Timer With {.Interval = 150}
+        Box.ParkedMenu = BuiltMenu()
+        AddHandler Box.StepAsked, AddressOf Stepping
+        AddHandler Box.Stilled, AddressOf Stilling
+        AddHandler Box.MovedOn, AddressOf Leaving
+        AddHandler Box.PictureResized, AddressOf Resized
+        AddHandler Box.Disposed, Sub()
+                                     Refit.Stop() : Refit.Dispose()
+                                     Leaving()
+                                     Try : Lasting.Cancel() : Catch : End Try
+                                 End Sub
+    End Sub
+
 #End Region
 
 #Region "Still"

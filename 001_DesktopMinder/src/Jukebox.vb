@@ -62,11 +62,11 @@ Public NotInheritable Class Jukebox
             .Dock = DockStyle.Fill,
             .Name = "Queue",
             .NoCover = Artwork.ForMusic()}
-        Box.Sleeves = Function(Track) If(FileKinds.IsRecording(Track), Document_Audio.SleeveOf(Track, 256), PictureOf(Track, 256))
+        Box.Sleeves = Function(Track) If(FileKinds.IsRecording(Track), Document_Audio.SleeveOf(Track, 256), Desktop_General.PictureOf(Track, 256))
         ' queue a playlist shortcut as what it points at, so adding a playlist
         ' to the queue puts in the tracks and not the shortcut itself, same as
         ' the other place playlists get played from
-        Box.Unfolds = Function(Dropped) If(IsShortcut(Dropped), TargetOf(Dropped), Dropped)
+        Box.Unfolds = Function(Dropped) If(Shortcuts.IsShortcut(Dropped), Shortcuts.TargetOf(Dropped), Dropped)
         ' keep the text on the queue and the played marks the same as the
         ' folder listing uses, so a track looks the same wherever it is
         Box.Naming = AddressOf SongTitles.Of_
@@ -261,7 +261,7 @@ Public NotInheritable Class Jukebox
             Function(S) S.Known(Of PlaylistBox)("Jukebox.Queue", Function() Jukebox.For_(S.Owner))
 
         Dim Play As Func(Of String, String, Action(Of PlaylistBox, IEnumerable(Of String)), Menu_Item) =
-            Function(Caption, Tip, Does) New Menu_Item(Caption, Nothing) With {
+            Function(Caption, Tip, Does) New Menu_Item(Caption) With {
                 .Does_With = Sub(S)
                                  If Playing(S) IsNot Nothing Then Does(Playing(S), Chosen(S))
                              End Sub,

@@ -179,6 +179,17 @@ Public Class MediaScreen
 
     Private ReadOnly KeysDown As New HashSet(Of Integer)
 
+    ''' <summary>
+    ''' Whether the keys are heard now: the screen shows, a track is on, and the window in front is
+    ''' the one holding the screen, or the player's own full screen.
+    ''' </summary>
+    Private Function Listening() As Boolean
+        If IsDisposed OrElse Not Visible OrElse Queue.Playing < 0 Then Return False
+        If Queue.IsFullScreen Then Return True
+        Dim Holder As Form = FindForm()
+        Return Holder IsNot Nothing AndAlso GetForegroundWindow() = Holder.Handle
+    End Function
+
     Private Sub Keys_Tick(sender As Object, e As EventArgs) Handles Keys_.Tick
         Try
             If Not Listening() Then
