@@ -16,6 +16,14 @@ Partial Public NotInheritable Class PictureEdits
         Me.New(PictureLayers.Starting(Opened))
     End Sub
 
+    '  The history starts from a copy that holds the layers' pictures once
+    '  more, so the layers handed in stay as they are whatever the steps do;
+    '  earlier values are replayed from it, and a step is taken out only
+    '  where Removability lets it.
+    Public Sub New(Opened As PictureLayers)
+        MyBase.New(Opened, False, Function(Layers) Layers.Shared_(), AddressOf Removability)
+    End Sub
+
     Public ReadOnly Property Layers As PictureLayers
         Get
             Return Current
