@@ -4,6 +4,7 @@ Partial Public NotInheritable Class DropStep : Inherits VideoStep
     ''' <summary>The new files, and the timing to give them.</summary>
     Public ReadOnly Property NewAssets As IReadOnlyList(Of VideoAsset)
     Public ReadOnly Property Placed As IReadOnlyList(Of PlacedMoment)
+    Private ReadOnly Said_ As String
 
     Public Sub New(NewAssets As IEnumerable(Of VideoAsset), Placed As IEnumerable(Of PlacedMoment), Said As String)
         Me.NewAssets = NewAssets.ToList

@@ -298,9 +298,9 @@ Public NotInheritable Class Publishing
                                     Choice As AcceptChoice) As Decision
         Try
             Dim AcceptButton = New TaskDialogButton(
-             "Accept Changes", True, True) With {.Enabled = Choice.CanAccept}
+             "Accept Changes", Choice.CanAccept, True)
             Dim ForgetButton = New TaskDialogButton(
-             ForgetCaption, True, True) With {.Enabled = Choice.CanForget}
+             ForgetCaption, Choice.CanForget, True)
             Dim Page As New TaskDialogPage With {
                 .Caption = "Accept Changes",
                 .Heading = Choice.Heading,
