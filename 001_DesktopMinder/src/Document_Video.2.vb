@@ -148,27 +148,41 @@ Partial Public Class Document_Video
         Dim Moment As VideoMoment = MomentVerbs.Locate(Session_.Project, MomentId, Slot)
         Dim Asset As VideoAsset = Session_.Project.AssetById(Moment.Asset)
         Dim Owner As VideoEditSession = Session_
-        Dim InsideItAt As Long = Moment.In
+        Dim InsideItAt As Instant = Moment.In
         ' The path lookup runs off the calling thread. If it threw, Found.Result rethrows inside
         ' the Later callback.
-        Task.Run(Of String)(Function() ProjectFolders.FileFor(Asset.Path)).ContinueWith(
+        Task.Run(Of String)(Function() ProjectFolders.FileFor(Owner.PathOf(Asset))).ContinueWith(
             Sub(Found As Task(Of String))
                 Later(Sub()
                           Dim FullPath As String = Found.Result
-                          ' A playable film opens at the moment's start, with its In frame
-                          ' converted to milliseconds. Any other found file is only selected. An
+                          ' A playable film opens at the moment's start, with its In time
+                          ' in milliseconds. Any other found file is only selected. An
                           ' empty result marks the asset missing.
-                          If FullPath <> "" AndAlso Document_Media.IsAMovie(FullPath) AndAlso HasVideo(FullPath) Then
+                          If FullPath <> "" AndAlso FenreVel.Playback.IsFilm(FullPath) AndAlso HasVideo(FullPath) Then
                               ' Showing_ may be Nothing, in which case nothing is shown.
-                              Document_Video.Showing_?.Invoke(FullPath, FrameMath.MillisecondsFromFrames(InsideItAt))
+                              Document_Video.Showing_?.Invoke(FullPath, InsideItAt.Milliseconds)
                           ElseIf FullPath <> "" Then
-                              SelectAndPost(New FileItem(FullPath))
+                              ActivatePath(FullPath)
                           ElseIf Owner IsNot Nothing AndAlso Not Owner.IsGone Then
                               Owner.MarkMissing(Asset.Id)
                           End If
                       End Sub)
             End Sub)
     End Sub
+
+    ''' <summary>
+    ''' Whether the film holds a picture, not only sound, as its own properties tell. A file that
+    ''' cannot be read counts as none.
+    ''' </summary>
+    Private Shared Function HasVideo(ByVal FullPath As String) As Boolean
+        Try
+            Using Tagged As TagLib.File = TagLib.File.Create(FullPath)
+                Return Tagged.Properties IsNot Nothing AndAlso Tagged.Properties.VideoWidth > 0
+            End Using
+        Catch ex As Exception
+            Return False
+        End Try
+    End Function
 
     Private Sub FootageLooked()
         Try

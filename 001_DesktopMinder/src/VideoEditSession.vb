@@ -464,6 +464,26 @@ Partial Public NotInheritable Class VideoEditSession
 
     End Function
 
+    ''' <summary>Whether the session has been closed.</summary>
+    Public ReadOnly Property IsGone As Boolean
+        Get
+            Return Disposed
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Marks a footage as missing, found so outside a check of the footage (its file was looked
+    ''' for and is not there), and tells the marks changed.
+    ''' </summary>
+    Public Sub MarkMissing(AssetId As String)
+        If Disposed Then Exit Sub
+        Dim Piece As VideoAsset = Edits_.Current.AssetById(AssetId)
+        SyncLock Notes
+            Notes(AssetId) = New AssetNote(AssetMark.Missing, "Missing: " & If(Piece Is Nothing, AssetId, LayerRows.NameOf_(Piece)))
+        End SyncLock
+        RaiseEvent Checked()
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         ' A second Dispose does nothing. Pins are released before the history is disposed.
         If Disposed Then Exit Sub
