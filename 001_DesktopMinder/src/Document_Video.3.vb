@@ -144,7 +144,7 @@ Partial Public Class Document_Video
             ' changes before it runs.
             Dim Which = Folder
             Later(Sub()
-                      ProjectFolders.Join(Which)
+                      RenderQueue.Install(Which)
                   End Sub)
         Catch ex As Exception
         End Try
@@ -248,7 +248,7 @@ Partial Public Class Document_Video
     End Function
 
     Private Shared Function Beside(S As Menu_Selection) As String
-        Return S.Known("project beside", Function() ProjectFolders.FolderBeside(S.First))
+        Return S.Known("project beside", Function() ProjectFolders.ProjectFor(S.First))
     End Function
 
     '''<summary>Adds the video menu commands shared by every viewing.</summary>
@@ -285,8 +285,8 @@ Partial Public Class Document_Video
         Declared.Document_Commands.Add_With("Accept Changes?",
             Sub(S) Publish(Root(S), Onscreen),
             Function(S) Root(S) <> "" AndAlso
-                Not RenderQueue.IsOn(Root(S)) AndAlso Not FileChanges.Adjusting(Root(S))).Refresh =
-            Sub(S, Here) Here.Visible = RenderQueue.IsCurrent(Root(S))
+                Not RenderQueue.IsPublishing(Root(S)) AndAlso Not FileChanges.Adjusting(Root(S)) AndAlso
+                RenderQueue.IsCurrent(Root(S)))
     End Sub
 
     Public Overrides Function OwnSubject() As PropertySheet
@@ -350,6 +350,18 @@ Partial Public Class Document_Video
         ' rounded. It is raised later, not during this call.
         If Why = "" AndAlso Even <> Value Then Later(Sub() RaiseSelectionChanged())
         Return Why
+    End Function
+
+    '''<summary>Sets how many layers the video has; says why not when the
+    '''    value can not be read or taken.</summary>
+    Private Function ByLayers(Mine As VideoEditSession, Typed As String) As String
+        Dim Value As Integer
+        If Not Integer.TryParse(If(Typed, "").Trim, NumberStyles.Integer, CultureInfo.InvariantCulture, Value) Then
+            Return "A number of layers, please."
+        End If
+        Dim Count = Mine.Project.Layers.Count
+        If Value = Count Then Return ""
+        Return Mine.Take(New LayerCountStep(Count, Value), Nothing)
     End Function
 
     '''<summary>The change history of the session, if any.</summary>

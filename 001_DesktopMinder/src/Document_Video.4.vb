@@ -199,7 +199,9 @@ Partial Public Class Document_Video
                 Dim Pointing = FilmPath()
                 Editor_.Note = "Looking at the film..."
                 Dim Got = Await Task.Run(Function()
-                                             Return VideoProjects.Findings(Pointing)
+                                             ' The film is read as a project of its own, or says why not.
+                                             Dim Why As String = ""
+                                             Return New ProjectFile.Reading With {.Project = VideoFolder.DescribeFilm(Pointing, Why), .Why = Why}
                                          End Function)
                 ' The document or editor may have closed during the await.
                 If IsDisposed OrElse Editor_ Is Nothing OrElse Editor_.IsDisposed Then Return
@@ -268,7 +270,7 @@ Partial Public Class Document_Video
         Catch ex As Exception
 
         End Try
-        Dim Got = Await Task.Run(Function() ProjectFile.Read(DisplayPath))
+        Dim Got = Await Task.Run(Function() ProjectFile.Read(VideoFolder.InstructionsOf(DisplayPath)))
         ' An unreadable project still returns True; Unreadable is set and the reason is shown.
         If Got.Project Is Nothing Then
             Unreadable = True

@@ -228,7 +228,7 @@ Partial Public Class Document_Video
 			.Refresh = Sub(S As Menu_Selection, Entry As Menu_Item) Shown_Flac(S, Entry)
 		End With
 		With Declared.Document_Commands.Add_With("Watched", AddressOf Mark, AddressOf Is_Film)
-			.Refresh = Sub(S As Menu_Selection, Entry As Menu_Item) Entry.CheckState = Watching(S)
+			.Refresh = Sub(S As Menu_Selection, Entry As Menu_Item) Entry.Check_State = Watching(S)
 		End With
 	End Sub
 	Public Shared Function MarkAll(ByVal Paths As IEnumerable(Of String), ByVal Watched As Boolean) As Integer

@@ -121,6 +121,18 @@ Public NotInheritable Class FilmTags
       Return ReasonFor(Failure, Tag)
    End Function
 
+   ''' <summary>Sets the tag named Caption on the video of the session to what was typed, as a
+   ''' step that can be undone. Returns an empty string when it is set or already so; otherwise
+   ''' why not.</summary>
+   Public Shared Function Type(Session As VideoEditSession, Caption As String, Typed As String) As String
+      If Session Is Nothing Then Return "The video is not open for editing."
+      Dim Was As String = Session.Project.Tag(Caption)
+      Dim Now_ As String = If(Typed, "").Trim
+      ' The same text again makes no step.
+      If String.Equals(Was, Now_, StringComparison.Ordinal) Then Return ""
+      Return Session.Take(New TagStep(Caption, Was, Now_), Nothing)
+   End Function
+
    ''' <summary>What a failure to write a tag means, in words to put in a message.</summary>
    Public Shared Function ReasonFor(Failure As Exception, Tag As FilmTag) As String
       ' No exception but still a failed write: the tag writer reported false on its own.

@@ -71,6 +71,23 @@ Public NotInheritable Class ProjectFile
     Return Result
   End Function
 
+  ''' <summary>Puts back the instructions of a video whose last write was left half done. A part
+  ''' file that reads whole holds the newest instructions and is swapped into place; one cut short
+  ''' is removed, and the instructions stay as they were. Returns "" or what went wrong.</summary>
+  ''' <param name="VideoFolder">The video's folder.</param>
+  Public Shared Function Recover(VideoFolder As String) As String
+    Dim FullPath As String = PathFor(VideoFolder)
+    Dim Part As String = FullPath & ".part"
+    If Not IO.File.Exists(Part) Then Return ""
+    Try
+      Parse(IO.File.ReadAllText(Part, Encoding.UTF8))
+    Catch Ex As Exception
+      SideFile.Tidy(Part)
+      Return ""
+    End Try
+    Return SideFile.Swapped(Part, FullPath, "The instructions")
+  End Function
+
   ''' <summary>Write a project into its instructions file at the given full
   ''' path, by way of a part file that is swapped in.</summary>
   ''' <param name="Project">The project.</param>

@@ -444,6 +444,22 @@ Public NotInheritable Class RenderQueue
         End SyncLock
     End Function
 
+    ''' <summary>
+    ''' Whether the folder's film is made from its instructions as they stand now: the recipe the
+    ''' film carries is the instructions' own. False when either cannot be read.
+    ''' </summary>
+    Public Shared Function IsCurrent(Folder As String) As Boolean
+        If String.IsNullOrWhiteSpace(Folder) Then Return False
+        Try
+            Dim Reading = ProjectFile.Read(VideoFolder.InstructionsOf(Folder))
+            If Reading.Project Is Nothing Then Return False
+            Dim Film = Path.Combine(Folder, BuildNameOf(Reading.Project))
+            Return File.Exists(Film) AndAlso FilmRender.RecipeOf(Film) = Planner.Recipe(Reading.Project, 0, 6).Hash
+        Catch Ex As Exception
+            Return False
+        End Try
+    End Function
+
     Public Shared Function IsHeld(Folder As String) As Boolean
         If String.IsNullOrWhiteSpace(Folder) Then Return False
         SyncLock Gate

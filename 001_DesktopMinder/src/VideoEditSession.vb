@@ -464,6 +464,17 @@ Partial Public NotInheritable Class VideoEditSession
 
     End Function
 
+    ''' <summary>
+    ''' Sets the background of the video of the session to the colour chosen, as a step that can
+    ''' be undone; "" when it is set or already so, otherwise why not.
+    ''' </summary>
+    Public Shared Function ToBackground(Session As VideoEditSession, Chosen As Color) As String
+        If Session Is Nothing Then Return "The video is not open for editing."
+        Dim Was As Color = Session.Project.Background
+        If Was.R = Chosen.R AndAlso Was.G = Chosen.G AndAlso Was.B = Chosen.B Then Return ""
+        Return Session.Take(New BackgroundStep(Was, Chosen), Nothing)
+    End Function
+
     ''' <summary>Whether the session has been closed.</summary>
     Public ReadOnly Property IsGone As Boolean
         Get

@@ -508,6 +508,27 @@ Public NotInheritable Class FrameRates
         Globalization.CultureInfo.InvariantCulture)
     End Function
 
+    ''' <summary>Sets the video of the session to play at the rate named, as a step that can be
+    ''' undone; "" when it is set or already so, otherwise why not.</summary>
+    Public Shared Function Choose(ByVal Session As VideoEditSession, ByVal Typed As String) As String
+        If Session Is Nothing Then Return "The video is not open for editing."
+        Dim Rate As Instant = Of_(Typed)
+        If Rate <= Instant.Zero Then Return "There is no such frame rate."
+        If Rate = Session.Project.Rate Then Return ""
+        Return Session.Take(New RateStep(Session.Project.Rate, Rate), Nothing)
+    End Function
+
+    ''' <summary>Sets how the video of the session times moments of other frame rates, by the
+    ''' name chosen, as a step that can be undone; "" when it is set or already so, otherwise
+    ''' why not.</summary>
+    Public Shared Function ChooseTiming(ByVal Session As VideoEditSession, ByVal Typed As String) As String
+        If Session Is Nothing Then Return "The video is not open for editing."
+        Dim Timing As MomentTiming? = TimingOf(Typed)
+        If Not Timing.HasValue Then Return "There is no such choice."
+        If Timing.Value = Session.Project.OtherRates Then Return ""
+        Return Session.Take(New OtherRatesStep(Session.Project.OtherRates, Timing.Value), Nothing)
+    End Function
+
     ''' <summary>The name a moment timing is told by.</summary>
     Public Shared Function TimingName(ByVal Timing As MomentTiming) As String
         ' Every value other than Frames is named as the rate.
