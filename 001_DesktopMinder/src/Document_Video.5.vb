@@ -24,7 +24,7 @@ Partial Public Class Document_Video
             Try
                 ' A hash failure is swallowed, and the film is then handled as if no hash had been
                 ' found.
-                FoundHash = Await Task.Run(Function() FilmMakers.Hash(Film))
+                FoundHash = Await Task.Run(Function() FilmRender.RecipeOf(Film))
             Catch Ex As Exception
             End Try
         End If

@@ -19,10 +19,14 @@ Partial Public Class Document_Video
             ' This is read before the forget runs, so the wording describes the project as it
             ' was.
             Dim ex = Not IO.File.Exists(ProjectFolders.FileOf(Root))
+            ' Once the forget is agreed the timed save stops, so it cannot write the session
+            ' meanwhile; a cleared project lets go of what was kept for making its film.
             Dim Outcome = Await Publishing.ForgetProjectAsync(Root,
-                Sub() GeneralCommands.SinkNotice(),
+                Sub()
+                    If Mine Then Saver?.Stop() : Session_?.Keep()
+                End Sub,
                 If(Mine, New Action(Of String)(AddressOf PublishTells), Nothing),
-                Sub() Community.MenuMode())
+                Sub() RenderQueue.Unmade(Root))
             Dim Words = ForgottenWords(Outcome.Item4, ex)
             ' An error shows a dialog only when Item2 is set, and otherwise reaches just the
             ' open session.
@@ -36,7 +40,7 @@ Partial Public Class Document_Video
             If IsDisposed Then Return
             ' Nothing is marked forgotten after an error, or when the project was already
             ' forgotten.
-            If Mine AndAlso Outcome.Item1 = "" AndAlso Outcome.Item4 <> Publishing.ForgetOutcome.Already Then Forgotten(Outcome.Item4)
+            If Mine AndAlso Outcome.Item1 = "" AndAlso Outcome.Item4 <> Publishing.ForgetOutcome.NothingDone Then Forgotten(Outcome.Item4)
             If Mine Then PublishTells(If(Outcome.Item1 <> "", Outcome.Item1, If(Outcome.Item2, Words & If(Outcome.Item3 <> "", " " & Outcome.Item3, ""), "")))
         Catch
         End Try
@@ -70,7 +74,7 @@ Partial Public Class Document_Video
         Dim State As FilmState = FilmState.Never
         If Found <> "" Then
             Try
-                State = Await Task.Run(Function() PlayedOf(Folder, Found))
+                State = Await Task.Run(Function() FilmMemory.StateOf(Found))
             Catch
             End Try
         End If
@@ -80,7 +84,7 @@ Partial Public Class Document_Video
         Screen_.AutoPlay = False
         If Found <> "" Then
             Try
-                Dim NoCover As Image = Await Task.Run(Function() NoCoverOf(Found))
+                Dim NoCover As Image = Await Task.Run(Function() Document_Audio.ListenPictureOf(Found, 512))
                 If Turn <> WatchTurn Then Return True
                 If NoCover IsNot Nothing Then Screen_.NoCover = NoCover
             Catch
@@ -107,7 +111,7 @@ Partial Public Class Document_Video
         Dim Paths = S.Paths.ToList
         Dim Failed As Integer
         Using Wait As New Busy(False)
-            Failed = Await Task.Run(Function() MarkWatched(Paths, Seen))
+            Failed = Await Task.Run(Function() MarkAll(Paths, Seen))
         End Using
         If Failed > 0 Then
             MessageBox.Show(GeneralCommands.Window_(S.Owner), CStr(Failed) & " of the films could not be marked: your list of what you have watched could not be written. It may be open in another program, or OneDrive may not have it just now. Try again in a moment.", "Watched", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)

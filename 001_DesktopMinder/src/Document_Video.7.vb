@@ -14,7 +14,8 @@ Partial Public Class Document_Video : Inherits Document_Media : Implements IHist
         Dim target = "", name = ""
 
         If Not hasLink Then
-            name = Await Task.Run(Function() FilmLinks.NameOf_(asset))
+            ' A file of the folder just the size the footage was stands for it.
+            name = Await Task.Run(Function() AssetFiles.Lookalike(Folder, asset, session.Project.Assets.Select(Function(One) One.Name).ToList()))
             If name <> "" Then target = Path.Combine(Folder, name)
         End If
         ' With no name known, the user is asked; a blank answer ends quietly with no change.
@@ -79,7 +80,7 @@ Partial Public Class Document_Video : Inherits Document_Media : Implements IHist
         Dim snap = If(Editor_ Is Nothing, 0L, Editor_.Surface.SnapFramesWide())
         Dim playAt = Playhead
 
-        Dim plan = Await Task.Run(Function() Tool.First(Of DropPlan)(New DropPlan.Entering(film, links, Files, Layer, Frame, snap, playAt)))
+        Dim plan = Await Task.Run(Function() DropPlan.PlanAsync(film, links, AddressOf session.PathOf, Files, Layer, Frame, Nothing, snap, playAt))
         ' What the plan took in from outside is kept,
         ' whether or not the placing then goes through,
         ' for what is not needed can wait its turn.
@@ -90,7 +91,7 @@ Partial Public Class Document_Video : Inherits Document_Media : Implements IHist
         End If
 
         Dim writes = plan.Writes
-        Dim problem = session.Take(plan.Doing, Function(W) links.Make(W, writes))
+        Dim problem = session.Take(plan.Doing, Function(W) LinksWritten(W, writes))
         If problem <> "" Then
             If Editor_ IsNot Nothing Then Editor_.Perform(VerbPlan.No(problem))
             Return problem

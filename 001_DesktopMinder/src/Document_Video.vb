@@ -120,7 +120,7 @@ Partial Public Class Document_Video
 			' Played is copied first so that the background Mark records the film that was playing
 			' when the snap was taken.
 			Dim TheFilm As String = Played
-			Task.Run(Function() FilmMemory.Mark(TheFilm, Watched, Length))
+			Task.Run(Function() FilmMemory.Checkpoint(TheFilm, Watched, Length))
 		Catch ex As Exception
 		End Try
 	End Sub
