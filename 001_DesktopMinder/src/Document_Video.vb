@@ -199,7 +199,7 @@ Partial Public Class Document_Video
 		Return S.Count > 0 AndAlso Not Is_Video(S)
 	End Function
 	Private Shared Function Among_Recordings(ByVal S As Menu_Selection) As Boolean
-		Return S.Known("among recordings", Function() S.All_(Function(P As MinderMenu.FileItem) MinderMenu.Is_Recording(P)))
+		Return S.Known("among recordings", Function() S.Count > 0 AndAlso S.Paths.All(AddressOf FileKinds.IsRecording))
 	End Function
 	Protected Overrides Sub Declare_Commands(ByVal Declared As Menu_Commands)
 		MyBase.Declare_Commands(Declared)
@@ -207,7 +207,7 @@ Partial Public Class Document_Video
 		Dim IsOwnFile As Func(Of Menu_Selection, Boolean) = Function(S As Menu_Selection) Own_File(S)
 		HistoryMenu.Add_To(Declared, AddressOf IOwnHistory)
 		Declared.Document_Commands.Add_Separator(Function(S As Menu_Selection) FilmOnly(S))
-		Declared.Document_Commands.Add_With("Show Properties", Sub(S As Menu_Selection) ShowProperties(S), IsOwnFile)
+		Declared.Document_Commands.Add_With("Show Properties", Sub(S As Menu_Selection) ShowProperties(), IsOwnFile)
 		Declared.Document_Commands.Add_Separator(IsOwnFile)
 		Add_Video_Commands(Declared)
 		Jukebox.Add_Play_Commands(Declared, AddressOf Is_Film, Nothing)
@@ -220,8 +220,8 @@ Partial Public Class Document_Video
 		Document_Audio.Add_Tag_Commands(Declared, AddressOf Is_Film)
 		Declared.Document_Commands.Add_Separator(Nothing)
 		Document_Audio.Add_Filename_Command(Declared, IsFilmOnly)
-		Declared.Document_Commands.Submenu("Normalize").Submenus.Add_With("Filename...", Sub(S As Menu_Selection) DoNormalizeAllFiles(S), Function(S As Menu_Selection) S.ContainsAFile)
-		With Declared.Document_Commands.Add_With("Convert...", Sub(S As Menu_Selection) ConvertVideo(S), Function(S As Menu_Selection) S.ContainsAFile)
+		Declared.Document_Commands.Submenu("Normalize").Submenus.Add_With("Filename...", Sub(S As Menu_Selection) DoNormalizeAllFiles(S), AddressOf ContainsAFile)
+		With Declared.Document_Commands.Add_With("Convert...", Sub(S As Menu_Selection) ConvertVideo(S), AddressOf ContainsAFile)
 			.Refresh = Sub(S As Menu_Selection, Entry As Menu_Item) Shown_Converting(S, Entry)
 		End With
 		With Declared.Document_Commands.Add_With(FlacVerb, Sub(S As Menu_Selection) ToFlac(S), IsFilmOnly)
@@ -245,9 +245,9 @@ Partial Public Class Document_Video
 									   ' Checked only if all are watched, Unchecked only if none
 									   ' are, and Indeterminate for a mix. The answer is kept
 									   ' under "watching" for this selection.
-									   If Not S.ContainsAFile Then Return System.Windows.Forms.CheckState.Indeterminate
-									   If S.All_(Function(P As FileItem) FilmMemory.Watched(P.FullName)) Then Return System.Windows.Forms.CheckState.Checked
-									   If S.All_(Function(P As FileItem) Not FilmMemory.Watched(P.FullName)) Then Return System.Windows.Forms.CheckState.Unchecked
+									   If Not ContainsAFile(S) Then Return System.Windows.Forms.CheckState.Indeterminate
+									   If S.Paths.All(Function(P As String) FilmMemory.IsFinished(P)) Then Return System.Windows.Forms.CheckState.Checked
+									   If S.Paths.All(Function(P As String) Not FilmMemory.IsFinished(P)) Then Return System.Windows.Forms.CheckState.Unchecked
 									   Return System.Windows.Forms.CheckState.Indeterminate
 								   End Function)
 	End Function
@@ -298,6 +298,115 @@ Partial Public Class Document_Video
 	Public Overrides Sub Describing(ByVal Sheet As PropertySheet, ByVal Items As IList(Of FileItem))
 		MyBase.Describing(Sheet, Items)
 		FilmFacts(Sheet, Items)
+	End Sub
+	''' <summary>
+	''' Each checkpoint of the ticker notes how far the film has been played, while it plays.
+	''' </summary>
+	Private Sub Clock()
+		If Screen_ IsNot Nothing AndAlso Screen_.IsPlaying Then Snap()
+	End Sub
+	''' <summary>
+	''' Whether a file, not only folders, is among the selection.
+	''' </summary>
+	Private Shared Function ContainsAFile(ByVal S As Menu_Selection) As Boolean
+		Return S.Paths.Any(Function(P As String) File.Exists(P))
+	End Function
+	''' <summary>
+	''' Whether every one of the selection is a film.
+	''' </summary>
+	Private Shared Function FilmOnly(ByVal S As Menu_Selection) As Boolean
+		Return S.Count > 0 AndAlso S.Paths.All(Function(P As String) FileKinds.KindOf(P, False) = FileKind.Film)
+	End Function
+	''' <summary>
+	''' This document, when the selection is its own file being edited: the one the history
+	''' commands work on.
+	''' </summary>
+	Private Function IOwnHistory(ByVal S As Menu_Selection) As IHistoryOwner
+		Return If(Own_File(S), Me, Nothing)
+	End Function
+	''' <summary>
+	''' Renames the selected films to the normal filename form, one film dialog each, and writes
+	''' the tags that changed.
+	''' </summary>
+	Private Shared Sub DoNormalizeAllFiles(ByVal S As Menu_Selection)
+		Dim Films As List(Of String) = S.Paths.Where(Function(P As String) File.Exists(P)).ToList()
+		If FilmDialog.Normalize(GeneralCommands.Window_(S.Owner), Films) Then GeneralCommands.Told(S.After_Change)
+	End Sub
+	''' <summary>
+	''' The kinds of film the films can be written as, by extension.
+	''' </summary>
+	Private Shared ReadOnly FilmKinds As String() = {"mp4", "mkv", "webm", "mov", "avi"}
+	''' <summary>
+	''' Asks which kind of film the selected films are to be, and writes each beside itself as
+	''' that kind, under a name not taken; the films themselves stay as they are.
+	''' </summary>
+	Private Shared Async Sub ConvertVideo(ByVal S As Menu_Selection)
+		If Not VideoConvert.Ready Then Exit Sub
+		Dim Window As IWin32Window = GeneralCommands.Window_(S.Owner)
+		Dim Films As List(Of String) = S.Paths.Where(Function(P As String) File.Exists(P)).ToList()
+		If Films.Count = 0 Then Exit Sub
+		Dim Asked As String = Interaction.InputBox("Write " & If(Films.Count = 1, Path.GetFileName(Films(0)), Films.Count & " films") & " as which kind of film? (" & String.Join(", ", FilmKinds) & ")", "Convert", FilmKinds(0)).Trim().TrimStart("."c).ToLowerInvariant()
+		' An empty answer is a cancel.
+		If Asked = "" Then Exit Sub
+		If Not FilmKinds.Contains(Asked) Then
+			MessageBox.Show(Window, "A film is written as one of: " & String.Join(", ", FilmKinds) & ".", "Convert", MessageBoxButtons.OK, MessageBoxIcon.Information)
+			Exit Sub
+		End If
+		Dim Failed As New List(Of String)
+		Using New Busy(False)
+			For Each Film As String In Films
+				' A film already of the kind is left alone.
+				If String.Equals(Path.GetExtension(Film).TrimStart("."c), Asked, StringComparison.OrdinalIgnoreCase) Then Continue For
+				Dim Target As String = ConvertPlan.FreeName(Path.ChangeExtension(Film, Asked))
+				Dim Made As Boolean = Await Task.Run(Function() Filmed(Film, Target))
+				If Not Made Then Failed.Add(Path.GetFileName(Film))
+			Next
+		End Using
+		If Failed.Count > 0 Then MessageBox.Show(Window, "Could not write as " & Asked & ":" & vbCrLf & vbCrLf & String.Join(vbCrLf, Failed), "Convert", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+		GeneralCommands.Told(S.After_Change)
+	End Sub
+	''' <summary>
+	''' Writes the film into Target, in the kind Target's extension names, with the converter;
+	''' true when it ended well. A part left by a failure is taken away.
+	''' </summary>
+	Private Shared Function Filmed(ByVal Film As String, ByVal Target As String) As Boolean
+		Try
+			Dim Info As New ProcessStartInfo(VideoConvert.Tool, FenreVel.Net48.ArgumentLine({"-y", "-hide_banner", "-nostdin", "-loglevel", "error", "-i", Film, "-map_metadata", "0", Target})) With {
+				.UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardError = True}
+			Using Running As Process = Process.Start(Info)
+				' The complaints are read as they come, so a full pipe cannot stall the converter.
+				Running.StandardError.ReadToEnd()
+				Running.WaitForExit()
+				If Running.ExitCode = 0 AndAlso File.Exists(Target) Then Return True
+			End Using
+		Catch ex As Exception
+		End Try
+		Try
+			If File.Exists(Target) Then File.Delete(Target)
+		Catch ex As Exception
+		End Try
+		Return False
+	End Function
+	''' <summary>
+	''' Convert... is offered only where the converter is found; otherwise it says what it needs.
+	''' </summary>
+	Private Shared Sub Shown_Converting(ByVal S As Menu_Selection, ByVal Entry As Menu_Item)
+		Entry.Enabled = VideoConvert.Ready
+		Entry.Tip = If(VideoConvert.Ready, "Write the films beside themselves as another kind of film; they stay as they are", "Needs " & VideoConvert.Missing)
+	End Sub
+	''' <summary>
+	''' Writes the sound of the selected films beside each as FLAC.
+	''' </summary>
+	Private Shared Sub ToFlac(ByVal S As Menu_Selection)
+		Sounds(S.Paths.ToList(), AudioConvert.KindOf("Sound.flac"), S.Owner, S.After_Change)
+	End Sub
+	''' <summary>
+	''' The FLAC entry is offered only where the converter is found; otherwise it says what it
+	''' needs.
+	''' </summary>
+	Private Shared Sub Shown_Flac(ByVal S As Menu_Selection, ByVal Entry As Menu_Item)
+		Entry.Enabled = AudioConvert.Ready
+		Entry.Tip = If(AudioConvert.Ready, "Write the sound of the films beside them as FLAC, losing nothing of it", "Needs " & AudioConvert.Missing)
 	End Sub
 
 End Class
