@@ -8,7 +8,7 @@ Partial Public Class Document_Video
     ''' <summary>
     ''' Receives a path and a start time in milliseconds and reports whether it was shown.
     ''' </summary>
-    Public Shared Property Showing_ As Func(Of String, Long, Boolean)
+    Public Shared Property Showing_ As Func(Of String, Long, Boolean) = AddressOf ShownInJukebox
     Public Shared ReadOnly Property LastShown As (String, Long)
         Get
             Return LastShown_
@@ -209,7 +209,7 @@ Partial Public Class Document_Video
 
 #Disable Warning BC42105 ' Function doesn't return a value on all code paths
 #Disable Warning BC42106 ' Operator doesn't return a value on all code paths
-    Public Shared Property Finding As Func(Of String, String)
+    Public Shared Property Finding As Func(Of String, String) = AddressOf FoundByAsking
 
     ''' <summary>
     ''' Returns "" when the dialog is cancelled or fails. CheckFileExists means a returned path
