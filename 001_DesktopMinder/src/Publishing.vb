@@ -298,9 +298,9 @@ Public NotInheritable Class Publishing
                                     Choice As AcceptChoice) As Decision
         Try
             Dim AcceptButton = New TaskDialogButton(
-             "Accept Changes", True, True) With {.Enabled = Choice.CanAccept}
+             "Accept Changes", Choice.CanAccept, True)
             Dim ForgetButton = New TaskDialogButton(
-             ForgetCaption, True, True) With {.Enabled = Choice.CanForget}
+             ForgetCaption, Choice.CanForget, True)
             Dim Page As New TaskDialogPage With {
                 .Caption = "Accept Changes",
                 .Heading = Choice.Heading,
@@ -522,7 +522,7 @@ Public NotInheritable Class Publishing
         Dim Backup As String = Target & ".dmtmp"
         Try
             Writing(Backup)
-            File.Move(Backup, Target, True)
+            FenreVel.Net48.MoveFile(Backup, Target, True)
         Catch
             Try
                 File.Delete(Backup)
@@ -983,7 +983,7 @@ Public NotInheritable Class Publishing
 
     Private Shared Function TryReplace(Temp As String, Instructions As String) As Tried
         Try
-            File.Move(Temp, Instructions, True)
+            FenreVel.Net48.MoveFile(Temp, Instructions, True)
             Return New Tried With {.Why = ""}
         Catch Problem As Exception
             ' As with TryMove, only a held file that is still at Temp is retried.

@@ -44,13 +44,13 @@ Public NotInheritable Class VideoLayersView
     Public Sub New()
         MyBase.New()
 
-        View = New TimeView With {.LeftMargin = VideoEditLayer.KeyWidth}
+        View = New TimeView
 
-        Zoom = New ZoomBar With {.AttachTo = View, .Dock = DockStyle.Top, .Height = 18}
+        Zoom = New ZoomBar With {.View = View, .LeftInset = VideoEditLayer.HeaderWidth, .Dock = DockStyle.Top, .Height = 18}
 
         Stack = New Panel With {.Dock = DockStyle.Fill, .Margin = Padding.Empty}
 
-        Scroller = New ZoomBar With {.AttachTo = View, .Dock = DockStyle.Bottom, .Height = 18}
+        Scroller = New ZoomBar With {.View = View, .LeftInset = VideoEditLayer.HeaderWidth, .Dock = DockStyle.Bottom, .Height = 18}
 
         Layers = New List(Of VideoEditLayer)
         SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer, True)
@@ -408,7 +408,7 @@ Public NotInheritable Class VideoLayersView
                               ' The continuation runs on a pool thread. Arrived is marshalled
                               ' to the UI thread, so Found_, Looking and NoneAt are only ever
                               ' touched there.
-                              BeginInvoke(Sub() Arrived(Key, If(Done.IsCompletedSuccessfully, Done.Result, "")))
+                              BeginInvoke(Sub() Arrived(Key, If(Done.Status = TaskStatus.RanToCompletion, Done.Result, "")))
                           Catch
 
                           End Try
@@ -548,7 +548,7 @@ Public NotInheritable Class VideoLayersView
 
         Select Case Grip
 
-            Case StretchGrip.Piece
+            Case StretchGrip.Body
 
                 ' A moment shown on more than one row is COPIED to the row it was dragged to.
                 Dim AllN = Layers.Sum(Function(L) L.Items.OfType(Of VideoEditClip)().Count(
@@ -574,9 +574,9 @@ Public NotInheritable Class VideoLayersView
                     Want(MomentVerbs.Dragged(_Project, {EditOnClip.MomentId}, At - AtFrame, Layer.Index - Track))
                 End If
 
-            Case StretchGrip.Start, StretchGrip.Finish
+            Case StretchGrip.StartEdge, StretchGrip.FinishEdge
 
-                Dim AtEnd = Grip = StretchGrip.Finish
+                Dim AtEnd = Grip = StretchGrip.FinishEdge
                 Dim Boundary As Long = FrameNear(If(AtEnd, EditOnClip.Finish, EditOnClip.Start))
 
                 ' A trim that lands on the same frame as before commits nothing.
@@ -584,7 +584,7 @@ Public NotInheritable Class VideoLayersView
 
                 Want(MomentVerbs.Trimmed(_Project, EditOnClip.MomentId, AtEnd, Boundary, Footage))
 
-            Case StretchGrip.TransitionStart, StretchGrip.TransitionEnd
+            Case StretchGrip.StartStretch, StretchGrip.FinishStretch
 
                 Dim At As Long = FrameNear(EditOnClip.Start)
                 Dim Till As Long = FrameNear(EditOnClip.Finish)
@@ -842,25 +842,25 @@ Public NotInheritable Class VideoLayersView
 
         Select Case Verb
 
-            Case KeyVerb.PreviousFrame
+            Case KeyVerb.StepBack
                 MoveTo(_Playhead - 1) : Return True
 
-            Case KeyVerb.NextFrame
+            Case KeyVerb.StepForward
                 MoveTo(_Playhead + 1) : Return True
 
-            Case KeyVerb.PreviousBig
+            Case KeyVerb.SecondBack
                 MoveTo(_Playhead - SecondFrames()) : Return True
 
-            Case KeyVerb.NextBig
+            Case KeyVerb.SecondForward
                 MoveTo(_Playhead + SecondFrames()) : Return True
 
             Case KeyVerb.Home
                 MoveTo(0) : Return True
 
-            Case KeyVerb.End_
+            Case KeyVerb.[End]
                 MoveTo(LastFrame()) : Return True
 
-            Case KeyVerb.PlayPause
+            Case KeyVerb.Play
                 RaiseEvent Asked(VideoSurfaceAsk.PlayPause) : Return True
 
             Case KeyVerb.Undo
@@ -869,7 +869,7 @@ Public NotInheritable Class VideoLayersView
             Case KeyVerb.Redo
                 RaiseEvent Asked(VideoSurfaceAsk.Redo) : Return True
 
-            Case KeyVerb.DeleteMoment
+            Case KeyVerb.Delete
 
                 If _Project Is Nothing OrElse Selected.Count = 0 Then Return False
                 RaiseEvent Wanted(MomentVerbs.Delete(_Project, Selected))
@@ -889,7 +889,7 @@ Public NotInheritable Class VideoLayersView
             Case KeyVerb.ZoomOut
                 View.ZoomAbout((View.Start + View.Finish) / 2, 0.8) : Return True
 
-            Case KeyVerb.ZoomAll
+            Case KeyVerb.ZoomFit
                 View.ShowAll() : Return True
 
             Case Else
