@@ -91,7 +91,7 @@ Partial Public Class Desktop_General
             ' itself by timer.
             Dim OpenPass As Boolean = Warmed AndAlso Not Awake
 			Dim [Next] As FileViewer = Viewers.FirstOrDefault(
-				Function(P) P.Pending AndAlso P.MyRow < 0 AndAlso (P.Visible OrElse Not Heavy(P)))
+				Function(P) P.Pending AndAlso (P.Visible OrElse Not Heavy(P)))
             'No pane left pending: done.
             If [Next] Is Nothing Then Trickling = False : WarmedThrough() : Return
 			' Quiet is restored in the Finally, so a throwing pane cannot leave Busy muted.

@@ -23,7 +23,7 @@ Public NotInheritable Class PimFolders
     ''' <summary>The book of contacts in the PIM folder.</summary>
     Public Shared Function ContactsPath() As String
         Dim Pim As String = PimPath()
-        Return If(Pim = "", "", Path.Combine(Pim, ContactList.HouseName))
+        Return If(Pim = "", "", Path.Combine(Pim, FenreVel.ContactList.HouseName))
     End Function
 
     ''' <summary>The folder of calendars in the PIM folder.</summary>
@@ -39,7 +39,7 @@ Public NotInheritable Class PimFolders
             If PimPath() = "" Then Exit Sub
             Directory.CreateDirectory(MailPath())
             Directory.CreateDirectory(CalendarsPath())
-            ContactList.ReadyBook(ContactsPath())
+            FenreVel.ContactList.ReadyBook(ContactsPath())
         Catch ex As Exception
             ' A PIM folder that cannot be made leaves each part to make its own when used.
         End Try

@@ -231,7 +231,7 @@ Partial Public NotInheritable Class ProgramSound
     ''' The id of the process of that name whose parent is not of that name too, so a program
     ''' that runs as many processes is known by the one at the top; 0 when none runs.
     ''' </summary>
-    Private Shared Function TopProcess(Wanted As String) As Integer
+    Friend Shared Function TopProcess(Wanted As String) As Integer
         If Wanted = "" Then Return 0
         Dim Processes As Generic.Dictionary(Of Integer, Entry) = Everything()
         For Each Pair As Generic.KeyValuePair(Of Integer, Entry) In Processes
