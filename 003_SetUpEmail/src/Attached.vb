@@ -26,6 +26,20 @@ Public NotInheritable Class Attached
   End Sub
 
 
+  ''' <summary>
+  ''' Desktop Minder's main window, for a dialog to stand over; IntPtr.Zero when Desktop Minder is
+  ''' not running or shows no window.
+  ''' </summary>
+  Public Shared Function Minder() As IntPtr
+    Try
+      For Each Running As Process In Process.GetProcessesByName(Theirs)
+        If Running.MainWindowHandle <> IntPtr.Zero Then Return Running.MainWindowHandle
+      Next
+    Catch NotListed As Exception
+    End Try
+    Return IntPtr.Zero
+  End Function
+
   Public Shared Function Under(Box As Form,
                                Owner As IntPtr) As Boolean
     If Box Is Nothing OrElse Owner = IntPtr.Zero Then Return False

@@ -326,6 +326,38 @@ Friend NotInheritable Class GmailHelper
   }
 }"
 
+    ''' <summary>
+    ''' Builds the window: what is going on at the top, Google's pages below it, and at the foot the
+    ''' box for a key typed by hand and the Try Again, Done and Cancel buttons, all but Cancel hidden
+    ''' until they are wanted. The timer looks at the page once a second, from OnShown on.
+    ''' </summary>
+    Friend Sub New(Wanted As Keeping, NeedKey As Boolean)
+        Me.Wanted = Wanted
+        Me.NeedKey = NeedKey
+        Text = If(NeedKey, "Gmail: App Key", "Gmail: Settings")
+        ClientSize = New Size(1000, 760)
+        StartPosition = FormStartPosition.CenterParent
+        Says = New Label With {.Dock = DockStyle.Top, .Height = 60, .Padding = New Padding(10, 8, 10, 0)}
+        Browser = New WebView2 With {.Dock = DockStyle.Fill}
+        Foot = New Panel With {.Dock = DockStyle.Bottom, .Height = 44}
+        Hand = New TextBox With {.Left = 10, .Top = 10, .Width = 220, .Visible = False}
+        Handed = New Button With {.Text = "Use Key", .Left = 238, .Top = 8, .Width = 90, .Visible = False}
+        Again = New Button With {.Text = "Try Again", .Width = 90, .Visible = False}
+        Finish = New Button With {.Text = "Done", .Width = 90, .Visible = False}
+        Cancelling = New Button With {.Text = "Cancel", .Width = 90, .DialogResult = DialogResult.Cancel}
+        Ticking = New Timer With {.Interval = 1000}
+        AddHandler Handed.Click, AddressOf Handed_Click
+        AddHandler Again.Click, AddressOf Again_Click
+        AddHandler Finish.Click, AddressOf Finish_Click
+        AddHandler Foot.Resize, Sub() PlaceButtons()
+        Foot.Controls.AddRange(New Control() {Hand, Handed, Again, Finish, Cancelling})
+        Controls.Add(Browser)
+        Controls.Add(Foot)
+        Controls.Add(Says)
+        CancelButton = Cancelling
+        PlaceButtons()
+    End Sub
+
     Friend ReadOnly Property Key As String
         Get
             Return _Key
@@ -379,8 +411,8 @@ Friend NotInheritable Class GmailHelper
     ''' again on every tick. Setting LastMoved to 0 lets the next call go through at once.
     ''' </summary>
     Private Sub Moved(Where As String)
-        If Environment.TickCount64 - LastMoved >= 8000 Then
-            LastMoved = Environment.TickCount64
+        If Net48.TickCount64 - LastMoved >= 8000 Then
+            LastMoved = Net48.TickCount64
             Browser.CoreWebView2.Navigate(Where)
         End If
     End Sub
@@ -405,7 +437,7 @@ Friend NotInheritable Class GmailHelper
         ' This has to come before Moved(PopPage) in the callers, because clearing LastMoved here
         ' is what lets that navigation go through immediately. Every settings counter starts again
         ' from zero.
-        Phase = Phases.Settings : PhaseSince = Environment.TickCount64 : LastMoved = 0
+        Phase = Phases.Settings : PhaseSince = Net48.TickCount64 : LastMoved = 0
         Saves = 0 : Wronged = 0 : Missed = 0 : Refused = 0 : Touched = False : LookAfter = 0 : Verifying = 0
     End Sub
 
@@ -414,7 +446,7 @@ Friend NotInheritable Class GmailHelper
         Say("Trying again...")
         ' Only the key-phase state is reset here. The settings counters are cleared by
         ' SettingsBegin once a key is found.
-        Phase = Phases.Key : PhaseSince = Environment.TickCount64 : LastMoved = 0
+        Phase = Phases.Key : PhaseSince = Net48.TickCount64 : LastMoved = 0
         Moved(KeyPage)
         Ticking.Start()
     End Sub
@@ -590,7 +622,7 @@ Friend NotInheritable Class GmailHelper
             AddHandler Browser.CoreWebView2.ScriptDialogOpening, AddressOf Dialogued
             Ready = True
             NotesBegun()
-            PhaseSince = Environment.TickCount64
+            PhaseSince = Net48.TickCount64
             Browser.CoreWebView2.Navigate(If(NeedKey, KeyPage, PopPage))
             Ticking.Start()
         Catch ex As Exception
@@ -614,7 +646,7 @@ Friend NotInheritable Class GmailHelper
                 ' PhaseSince is reset while the sign-in page shows, so time spent signing in never
                 ' counts toward the 25-second and 60-second limits.
                 Say("Sign in to Google in this window. Nothing is typed for you, and this program does not see it. It carries on by itself when you are in.")
-                PhaseSince = Environment.TickCount64
+                PhaseSince = Net48.TickCount64
                 Return
             End If
             If Phase = Phases.Key Then
@@ -669,7 +701,7 @@ Friend NotInheritable Class GmailHelper
             Say("Making the App Key...")
             ' After 25 seconds on the key page without a key, fall back to having the person type
             ' the key.
-            If Environment.TickCount64 - PhaseSince > 25000 Then
+            If Net48.TickCount64 - PhaseSince > 25000 Then
                 Ticking.Stop()
                 Say("I could not make the key for you. On this page, name an app 'Desktop Minder', press Create, and type or paste the sixteen letters Google shows into the box below.")
                 Hand.Visible = True : Handed.Visible = True
@@ -687,7 +719,7 @@ Friend NotInheritable Class GmailHelper
         ' After Save Changes, wait 4500 ms for Gmail to store the change, then log the page and
         ' reload it. The next read then shows what Gmail holds, not the page as it was edited.
         If Verifying <> 0 Then
-            If Environment.TickCount64 - Verifying < 4500 Then Return
+            If Net48.TickCount64 - Verifying < 4500 Then Return
             Verifying = 0
             ' Cleared so a navigation Gmail needs after the reload is not held back by the
             ' 8-second limit in Moved.
@@ -695,13 +727,13 @@ Friend NotInheritable Class GmailHelper
             Say("Checking that Gmail kept the settings...")
             Await Describe("the page after Save Changes, before it is loaded again")
             Browser.CoreWebView2.Reload()
-            LookAfter = Environment.TickCount64 + ReloadMoment
-            PhaseSince = Environment.TickCount64
+            LookAfter = Net48.TickCount64 + ReloadMoment
+            PhaseSince = Net48.TickCount64
             Return
         End If
         ' A reload was just started, so the old document may still be in place. Nothing is read
         ' until ReloadMoment has passed.
-        If Environment.TickCount64 < LookAfter Then Return
+        If Net48.TickCount64 < LookAfter Then Return
         Dim Found As String = Await Asked(SettingsScript(Wanted = Keeping.Move, False))
         Await Noted(Found)
         Select Case Found
@@ -713,7 +745,7 @@ Friend NotInheritable Class GmailHelper
                     Touched = False
                     Say("Checking what Gmail really holds...")
                     Browser.CoreWebView2.Reload()
-                    LookAfter = Environment.TickCount64 + ReloadMoment
+                    LookAfter = Net48.TickCount64 + ReloadMoment
                     Return
                 End If
                 _GmailSet = True
@@ -736,7 +768,7 @@ Friend NotInheritable Class GmailHelper
                 If Did = "SAVING" Then
                     Saves += 1
                     Say("Saving Gmail's settings...")
-                    Verifying = Environment.TickCount64
+                    Verifying = Net48.TickCount64
                     Return
                 ElseIf Did = "MISSING" Then
                     ' The script would not change the page. Three refusals hand over.
@@ -766,7 +798,7 @@ Friend NotInheritable Class GmailHelper
         Say(If(Wanted = Keeping.Move, "Setting Gmail to delete its own copy of mail collected here...", "Setting Gmail to keep its own copy of mail collected here..."))
         ' PhaseSince is reset at sign-in and at each verifying reload, so this minute counts only
         ' unbroken time on the settings page.
-        If Environment.TickCount64 - PhaseSince > 60000 Then
+        If Net48.TickCount64 - PhaseSince > 60000 Then
             Await HandOver("nothing was settled in a minute")
         End If
     End Function

@@ -26,13 +26,13 @@ Partial Class Wizard
         Me.lbl_Kind = New System.Windows.Forms.Label()
         Me.cbo_Kind = New System.Windows.Forms.ComboBox()
         Me.lbl_Called = New System.Windows.Forms.Label()
-        Me.txt_Called = New System.Windows.Forms.TextBox()
+        Me.txt_Called = New PlaceholderTextBox()
         Me.lbl_Name = New System.Windows.Forms.Label()
         Me.txt_Name = New System.Windows.Forms.TextBox()
         Me.lbl_Address = New System.Windows.Forms.Label()
         Me.txt_Address = New System.Windows.Forms.TextBox()
         Me.lbl_Password = New System.Windows.Forms.Label()
-        Me.txt_Password = New System.Windows.Forms.TextBox()
+        Me.txt_Password = New PlaceholderTextBox()
         Me.chk_Show = New System.Windows.Forms.CheckBox()
         Me.lnk_Note = New System.Windows.Forms.LinkLabel()
         Me.lbl_Where = New System.Windows.Forms.Label()
@@ -682,11 +682,11 @@ Partial Class Wizard
     Friend WithEvents lbl_Address As Label
     Friend WithEvents txt_Address As TextBox
     Friend WithEvents lbl_Password As Label
-    Friend WithEvents txt_Password As TextBox
+    Friend WithEvents txt_Password As PlaceholderTextBox
     Friend WithEvents chk_Show As CheckBox
     Friend WithEvents lnk_Note As LinkLabel
     Friend WithEvents lbl_Called As Label
-    Friend WithEvents txt_Called As TextBox
+    Friend WithEvents txt_Called As PlaceholderTextBox
     Friend WithEvents lbl_Where As Label
     Friend WithEvents grp_Servers As GroupBox
     Friend WithEvents lbl_In As Label

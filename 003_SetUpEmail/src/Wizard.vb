@@ -55,10 +55,10 @@ Public Class Wizard
         ByRef Size As Integer) As Boolean
     End Function
 
-    <DllImport("user32.dll")> Private Shared Function GetFocus() As IntPtr
+    <DllImport("user32.dll", EntryPoint:="GetFocus")> Private Shared Function FocusedWindow() As IntPtr
     End Function
-    <DllImport("user32.dll", SetLastError:=True)>
-    Private Shared Function SetFocus(ByVal hWnd As IntPtr) As IntPtr
+    <DllImport("user32.dll", EntryPoint:="SetFocus", SetLastError:=True)>
+    Private Shared Function FocusWindow(ByVal hWnd As IntPtr) As IntPtr
     End Function
     <DllImport("user32.dll")> Private Shared Function GetAncestor(
         ByVal hWnd As IntPtr, ByVal Flags As UInteger) As IntPtr
@@ -66,13 +66,43 @@ Public Class Wizard
     <DllImport("user32.dll")> Private Shared Function GetWindowThreadProcessId(
         ByVal hWnd As IntPtr, ByRef ProcessId As UInteger) As UInteger
     End Function
-    <DllImport("kernel32.dll")> Private Shared Function GetCurrentThreadId() As UInteger
+    <DllImport("kernel32.dll", EntryPoint:="GetCurrentThreadId")> Private Shared Function ThreadId() As UInteger
     End Function
     <DllImport("user32.dll", SetLastError:=True)>
     Private Shared Function AttachThreadInput(
         ByVal From As UInteger,
         ByVal [To] As UInteger,
         ByVal Attach As Boolean) As Boolean
+    End Function
+
+    ''' <summary>
+    ''' GetFocus, SetFocus and GetCurrentThreadId. Where Windows' user32 and kernel32 lack them
+    ''' (Mono), the form's active control is the focus, focus is given through the control, and the
+    ''' thread is 0, as HostThread gives there too, so no input is joined.
+    ''' </summary>
+    Private Function GetFocus() As IntPtr
+        Try
+            Return FocusedWindow()
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Return If(ActiveControl Is Nothing, IntPtr.Zero, ActiveControl.Handle)
+        End Try
+    End Function
+
+    Private Shared Function SetFocus(ByVal hWnd As IntPtr) As IntPtr
+        Try
+            Return FocusWindow(hWnd)
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Control.FromHandle(hWnd)?.Focus()
+            Return IntPtr.Zero
+        End Try
+    End Function
+
+    Private Shared Function GetCurrentThreadId() As UInteger
+        Try
+            Return ThreadId()
+        Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+            Return 0
+        End Try
     End Function
 
     ''' <summary>
@@ -193,15 +223,18 @@ Public Class Wizard
             Dim Bottomless As Integer = ClientSize.Height - cmd_OK.Bottom
             Dim DialogSpace As Integer = Math.Max(0, cmd_OK.Top - Bottomless)
 
+            ' Both start at the size they will have once docked: a new panel is 200 wide, and the
+            ' right-anchored controls moved into it would keep their distance from that edge.
             Body = New Panel() With {
                 .Dock = DockStyle.Fill,
                 .AutoScroll = True,
+                .Size = New Size(ClientSize.Width, DialogSpace),
                 .TabIndex = 0
             }
 
             Foot = New Panel() With {
                 .Dock = DockStyle.Bottom,
-                .Height = ClientSize.Height - DialogSpace,
+                .Size = New Size(ClientSize.Width, ClientSize.Height - DialogSpace),
                 .TabIndex = 1
             }
 

@@ -160,4 +160,39 @@ Public Module Net48
         Return Line.ToString()
     End Function
 
+    ''' <summary>
+    ''' TextBox.PlaceholderText of newer .NET: a TextBox that shows its placeholder in grey while it
+    ''' is empty.
+    ''' </summary>
+    Public Class PlaceholderTextBox : Inherits TextBox
+
+        Private Placeholder As String = ""
+
+        Public Property PlaceholderText As String
+            Get
+                Return Placeholder
+            End Get
+            Set(Value As String)
+                Placeholder = If(Value, "")
+                Invalidate()
+            End Set
+        End Property
+
+        ''' <summary>The placeholder is drawn on WM_PAINT, over what the box drew of itself.</summary>
+        Protected Overrides Sub WndProc(ByRef m As Message)
+            MyBase.WndProc(m)
+            If m.Msg <> &HF OrElse Text <> "" OrElse Placeholder = "" Then Return
+            Using Canvas As Graphics = CreateGraphics()
+                TextRenderer.DrawText(Canvas, Placeholder, Font, ClientRectangle, SystemColors.GrayText,
+                                      TextFormatFlags.Left Or TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis)
+            End Using
+        End Sub
+
+        Protected Overrides Sub OnTextChanged(e As EventArgs)
+            MyBase.OnTextChanged(e)
+            Invalidate()
+        End Sub
+
+    End Class
+
 End Module
