@@ -233,6 +233,21 @@ Partial Public Class Document_App
         Bar.Items.Add(Making)
     End Sub
 
+    ''' <summary>
+    ''' Asks the Set Up Email window held here to save, through the event it watches: the stem and
+    ''' its window's handle in decimal.
+    ''' </summary>
+    Private Sub Making_Click(sender As Object, e As EventArgs) Handles Making.Click
+        If Handle_ = IntPtr.Zero Then Return
+        Try
+            Using Asked As Threading.EventWaitHandle = Threading.EventWaitHandle.OpenExisting(SaveEventStem & Handle_.ToInt64.ToString)
+                Asked.Set()
+            End Using
+        Catch ex As Exception
+            ' A window that watches no such event is not asked.
+        End Try
+    End Sub
+
     Public Overrides ReadOnly Property Toolbar As Control
         Get
             Return Bar

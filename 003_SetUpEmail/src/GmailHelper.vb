@@ -338,7 +338,11 @@ Friend NotInheritable Class GmailHelper
         ClientSize = New Size(1000, 760)
         StartPosition = FormStartPosition.CenterParent
         Says = New Label With {.Dock = DockStyle.Top, .Height = 60, .Padding = New Padding(10, 8, 10, 0)}
-        Browser = New WebView2 With {.Dock = DockStyle.Fill}
+        ' The browser shows once its engine runs: before that it has nothing to draw, and where the
+        ' engine cannot start (under Mono) its painting calls user32, which is not there.
+        Browser = New WebView2 With {.Dock = DockStyle.Fill, .Visible = False}
+        AddHandler Browser.CoreWebView2InitializationCompleted,
+            Sub(Sender As Object, Done As CoreWebView2InitializationCompletedEventArgs) Browser.Visible = Done.IsSuccess
         Foot = New Panel With {.Dock = DockStyle.Bottom, .Height = 44}
         Hand = New TextBox With {.Left = 10, .Top = 10, .Width = 220, .Visible = False}
         Handed = New Button With {.Text = "Use Key", .Left = 238, .Top = 8, .Width = 90, .Visible = False}
@@ -409,11 +413,12 @@ Friend NotInheritable Class GmailHelper
     ''' <summary>
     ''' Navigates at most once every 8000 ms, so a page that is still redirecting is not sent away
     ''' again on every tick. Setting LastMoved to 0 lets the next call go through at once.
+    ''' A browser whose engine never started (the key typed by hand) goes nowhere.
     ''' </summary>
     Private Sub Moved(Where As String)
         If Net48.TickCount64 - LastMoved >= 8000 Then
             LastMoved = Net48.TickCount64
-            Browser.CoreWebView2.Navigate(Where)
+            Browser.CoreWebView2?.Navigate(Where)
         End If
     End Sub
 
