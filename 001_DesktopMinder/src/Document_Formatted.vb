@@ -169,7 +169,7 @@ Public MustInherit Class Document_Formatted
 	''' Builds and returns the browser and the label that explains a failure.
 	''' </summary>
 	Protected Overrides Function BuiltDisplay() As Control
-		Browser = New WebView2()
+		Browser = FenreVel.ShownWhenReady(New WebView2())
 		Excuse = New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter,
 								 .ForeColor = Color.DimGray, .Font = New Font("Segoe UI", 10.0!), .Visible = False}
 		Browser.Dock = DockStyle.Fill
@@ -975,7 +975,7 @@ Public MustInherit Class Document_Formatted
 
 		' The point arrives in browser pixels, while the menu is laid down
 		' in the scale the browser is shown at, which is not always one.
-		Dim Scale As Double = Browser.DeviceDpi / 96.0R
+		Dim Scale As Double = FenreVel.Net48.DeviceDpi(Browser) / 96.0R
 		' For example, at 144 DPI the scale is 1.5, and a click at (100, 40) becomes (150, 60).
 		Dim Point As New Point(CInt(e.Location.X * Scale), CInt(e.Location.Y * Scale))
 		Later(Sub() BuildContextMenu(New List(Of String)).Show(Browser, Point))

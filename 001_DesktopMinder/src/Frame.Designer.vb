@@ -37,7 +37,6 @@ Partial Class Frame
         Desktops.Name = "Desktops"
         Desktops.Dock = DockStyle.Fill
         Desktops.Location = New Point(0, 0)
-        Desktops.SelectedIndex = 0
         Desktops.Size = New Size(894, 488)
         Desktops.TabIndex = 0
         '

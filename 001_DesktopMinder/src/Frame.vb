@@ -118,7 +118,7 @@ Public Class Frame
         End Get
     End Property
     ' The message the shell broadcasts when the taskbar is made afresh.
-    Private Shared ReadOnly TaskbarCreated As Integer = RegisterWindowMessage("TaskbarCreated")
+    Private Shared ReadOnly TaskbarCreated As Integer = FenreVel.Tried(Function() RegisterWindowMessage("TaskbarCreated"), 0)
     ' The clock in the bottom band, beside the buttons. The shadow stands the
     ' digits out over a wallpaper with light in it.
     Private Shared ReadOnly Clock As New FenreVel.ShadowLabel With {
@@ -159,8 +159,8 @@ Public Class Frame
         If Not ShellDetection.IsShellMode() Then Exit Sub
         ' The screenshot keys, systemwide: Print Screen for the whole screen,
         ' Alt+Print Screen for the window in front.
-        Dim A = RegisterHotKey(Handle, HotWhole, 0, VK_SNAPSHOT)
-        Dim B = RegisterHotKey(Handle, HotWindow, MOD_ALT, VK_SNAPSHOT)
+        Dim A = FenreVel.Tried(Function() RegisterHotKey(Handle, HotWhole, 0, VK_SNAPSHOT), False)
+        Dim B = FenreVel.Tried(Function() RegisterHotKey(Handle, HotWindow, MOD_ALT, VK_SNAPSHOT), False)
         ' RegisterHotKey returns False when another program already holds the key combination. The
         ' result is logged so that case can be traced.
         ShotLog("registered Print Screen " & A & ", Alt+Print Screen " & B)
@@ -178,8 +178,8 @@ Public Class Frame
     Protected Overrides Sub OnHandleDestroyed(e As EventArgs)
         ' Runs before the base call, while Handle is still valid. Unregistering an id that was
         ' never registered just returns False.
-        UnregisterHotKey(Handle, HotWhole)
-        UnregisterHotKey(Handle, HotWindow)
+        FenreVel.Tried(Function() UnregisterHotKey(Handle, HotWhole), False)
+        FenreVel.Tried(Function() UnregisterHotKey(Handle, HotWindow), False)
         MyBase.OnHandleDestroyed(e)
     End Sub
     Private Sub Shoot(WindowInFront As Boolean)

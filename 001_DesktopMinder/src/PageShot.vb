@@ -44,7 +44,7 @@ Public NotInheritable Class PageShot
     Private NotInheritable Class ShotWindow : Inherits Form
 
         ''' <summary>The renderer, filling the window.</summary>
-        Public ReadOnly View As New Microsoft.Web.WebView2.WinForms.WebView2 With {.Dock = DockStyle.Fill}
+        Public ReadOnly View As Microsoft.Web.WebView2.WinForms.WebView2 = FenreVel.ShownWhenReady(New Microsoft.Web.WebView2.WinForms.WebView2 With {.Dock = DockStyle.Fill})
 
         ''' <summary>Borderless, placed far off any monitor, kept out of the taskbar.</summary>
         Public Sub New(ByVal Width As Integer, ByVal Height As Integer)

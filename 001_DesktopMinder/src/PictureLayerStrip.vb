@@ -73,7 +73,7 @@ Friend NotInheritable Class PictureLayerStrip
     ' <summary>Pixels at 96 dpi scaled to this card's dpi.</summary>
     Private Function Scaled(Pixels_ As Integer) As Integer
         ' At 120 dpi, 40 becomes 50.
-        Return CInt(Pixels_ * Me.DeviceDpi / 96.0)
+        Return CInt(Pixels_ * FenreVel.Net48.DeviceDpi(Me) / 96.0)
     End Function
     ' <summary>One line's drawing room, its height in this card's font.</summary>
     Private Function LineHeight() As Integer

@@ -22,7 +22,7 @@ Partial Class SearchPane
     Private ReadOnly cbo_Engine As New ComboBox
     Private ReadOnly txt_Words As New TextBox
 
-    Private ReadOnly Page As New WebView2
+    Private ReadOnly Page As WebView2 = FenreVel.ShownWhenReady(New WebView2)
     Private ReadOnly lbl_None As New Label
 
     ''' <summary>The tips of the bar's buttons and boxes.</summary>

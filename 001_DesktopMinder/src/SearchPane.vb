@@ -189,7 +189,7 @@ Partial Public NotInheritable Class SearchPane
         Dim Showing As New SearchPane(DesktopInFront) With {.Dock = DockStyle.Fill}
         Panel.Controls.Add(Showing)
         ' A dpi below 96 counts as 96. At 144 dpi the narrowest width is 360 * 144 \ 96 = 540.
-        Panel.MinWidth = (MinimumWidth * Math.Max(Panel.DeviceDpi, 96)) \ 96
+        Panel.MinWidth = (MinimumWidth * Math.Max(FenreVel.Net48.DeviceDpi(Panel), 96)) \ 96
         ' the tab's tip names the engine in use.
         Panel.TabTipWanted = Function() As String
                                  Dim E = Showing.InUse
@@ -324,7 +324,7 @@ Partial Public NotInheritable Class SearchPane
     ''' <summary><paramref name="Pixels"/> at 96 dpi, for this screen.</summary>
     Private Function Scaled(Pixels As Integer) As Integer
         ' Integer division rounds down: 30 at 120 dpi gives 37.
-        Return (Pixels * Math.Max(DeviceDpi, 96)) \ 96
+        Return (Pixels * Math.Max(FenreVel.Net48.DeviceDpi(Me), 96)) \ 96
     End Function
 
     ''' <summary>Where the buttons and boxes are, at this size.</summary>

@@ -338,11 +338,7 @@ Friend NotInheritable Class GmailHelper
         ClientSize = New Size(1000, 760)
         StartPosition = FormStartPosition.CenterParent
         Says = New Label With {.Dock = DockStyle.Top, .Height = 60, .Padding = New Padding(10, 8, 10, 0)}
-        ' The browser shows once its engine runs: before that it has nothing to draw, and where the
-        ' engine cannot start (under Mono) its painting calls user32, which is not there.
-        Browser = New WebView2 With {.Dock = DockStyle.Fill, .Visible = False}
-        AddHandler Browser.CoreWebView2InitializationCompleted,
-            Sub(Sender As Object, Done As CoreWebView2InitializationCompletedEventArgs) Browser.Visible = Done.IsSuccess
+        Browser = ShownWhenReady(New WebView2 With {.Dock = DockStyle.Fill})
         Foot = New Panel With {.Dock = DockStyle.Bottom, .Height = 44}
         Hand = New TextBox With {.Left = 10, .Top = 10, .Width = 220, .Visible = False}
         Handed = New Button With {.Text = "Use Key", .Left = 238, .Top = 8, .Width = 90, .Visible = False}

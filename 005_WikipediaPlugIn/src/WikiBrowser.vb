@@ -24,7 +24,7 @@ Public NotInheritable Class WikiBrowser
     Private ReadOnly cmd_History As New Button
     Private ReadOnly cmd_View As New Button
     Private ReadOnly txt_Topic As New TextBox
-    Private ReadOnly Page As New WebView2
+    Private ReadOnly Page As WebView2 = FenreVel.ShownWhenReady(New WebView2)
     Private ReadOnly Saver As New Timer With {.Interval = 1500}
     Private ReadOnly Tips As New ToolTip
 

@@ -9,7 +9,7 @@ Partial Public Class HtmlBox
     ''' <summary>
     ''' Lets files dragged from outside the application into the browser area reach the page.
     ''' </summary>
-    Private ReadOnly Browser As New WebView2 With {.Dock = DockStyle.Fill, .AllowExternalDrop = True}
+    Private ReadOnly Browser As WebView2 = ShownWhenReady(New WebView2 With {.Dock = DockStyle.Fill, .AllowExternalDrop = True})
     Private ReadOnly _Toolbar As New HtmlToolbar
     Private _ToolbarWanted As Boolean = True
     Private ReadOnly Notice As New Label With {.Dock = DockStyle.Fill, .TextAlign = ContentAlignment.MiddleCenter, .ForeColor = SystemColors.GrayText, .Visible = False}

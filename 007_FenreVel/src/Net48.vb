@@ -19,6 +19,14 @@ Public Module Net48
     ''' <summary>Encoding.Latin1: each byte one character, and back.</summary>
     Public ReadOnly Property Latin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
 
+    ''' <summary>Control.DeviceDpi of .NET Framework 4.7, which Mono's Windows Forms lacks: the dots per
+    ''' inch the control is drawn at.</summary>
+    Public Function DeviceDpi(Of_ As Control) As Integer
+        Using Drawn As Graphics = Of_.CreateGraphics()
+            Return CInt(Drawn.DpiX)
+        End Using
+    End Function
+
     ''' <summary>Convert.ToHexString: the bytes as upper-case hex digits.</summary>
     Public Function ToHexString(Bytes As Byte()) As String
         Return BitConverter.ToString(Bytes).Replace("-", "")

@@ -4,6 +4,17 @@
 ''' </summary>
 Public Module WindowsCalls
 
+    ''' <summary>
+    ''' Keeps a WebView2 hidden until its browser engine has started. Where the engine cannot run
+    ''' (under Mono there is no WebView2Loader.dll), a WebView2 on show fails at its first paint,
+    ''' in user32's BeginPaint; hidden, it is never painted.
+    ''' </summary>
+    Public Function ShownWhenReady(Browser As Microsoft.Web.WebView2.WinForms.WebView2) As Microsoft.Web.WebView2.WinForms.WebView2
+        Browser.Visible = False
+        AddHandler Browser.CoreWebView2InitializationCompleted, Sub(Sender, Done) Browser.Visible = Done.IsSuccess
+        Return Browser
+    End Function
+
     ''' <summary>What Work gives, or Otherwise where its Windows DLL or entry point is not there.</summary>
     Public Function Tried(Of T)(Work As Func(Of T), Otherwise As T) As T
         Try
