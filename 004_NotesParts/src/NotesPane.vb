@@ -18,7 +18,7 @@ Public NotInheritable Class NotesPane : Inherits FileViewer
 		Host = NewHost
 		Folder = NotesFolder
 		Opener = Function(Item As FileItem) Host.OpenDocument(Item.ItemPath)
-		ViewMode = PaneView.Columns
+		ViewMode = PaneView.List
 		Populate(Folder)
 	End Sub
 	Private ReadOnly Host As IPlugInHost, Folder As String

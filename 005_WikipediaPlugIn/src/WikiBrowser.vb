@@ -305,7 +305,7 @@ Public NotInheritable Class WikiBrowser
         ' Addresses that are not allowed are cancelled here and passed to Handoff instead.
         If Not Allowed(e.Uri) Then
             e.Cancel = True
-            Handoff(e.Uri)
+            Handoff.Invoke(e.Uri)
         End If
     End Sub
 
@@ -316,7 +316,7 @@ Public NotInheritable Class WikiBrowser
         If Allowed(e.Uri) Then
             Page.CoreWebView2.Navigate(e.Uri)
         Else
-            Handoff(e.Uri)
+            Handoff.Invoke(e.Uri)
         End If
     End Sub
     Private Sub Page_Completed(ByVal sender As Object, ByVal e As CoreWebView2NavigationCompletedEventArgs)

@@ -104,7 +104,7 @@ Public NotInheritable Class WikiHistory
             ' leaves the previous file whole.
             Dim NewPath = FilePath & ".tmp"
             File.WriteAllText(NewPath, Text)
-            File.Move(NewPath, FilePath, True)
+            FenreVel.Net48.MoveFile(NewPath, FilePath, True)
             ' This is cleared only after the move succeeds, so a failed save leaves the list
             ' marked as changed and a later Save writes it again.
             _Dirty = False

@@ -254,7 +254,7 @@ Public Class Document_Meme
             Dim Drawn As New Bitmap(Side, Side)
             Using G As Graphics = Graphics.FromImage(Drawn)
                 G.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
-                G.TextRenderingHint = Drawing.Text.TextRenderingHint.AntiAliasGridFit
+                G.TextRenderingHint = System.Drawing.Text.TextRenderingHint.AntiAliasGridFit
                 Using Field As New Drawing2D.LinearGradientBrush(New Rectangle(0, 0, Side, Side),
                                                                  Color.FromArgb(31, 78, 121), Color.FromArgb(140, 192, 238), 60.0F)
                     ' The 1-pixel inset leaves a transparent rim around the badge.
@@ -298,7 +298,7 @@ Public Class Document_Meme
 
     Public Overrides ReadOnly Property SupportedModes As DocumentMode()
         Get
-            Return New DocumentMode() {DocumentMode.Browse, DocumentMode.Write, DocumentMode.Code}
+            Return New DocumentMode() {DocumentMode.View, DocumentMode.Edit, DocumentMode.Source}
         End Get
     End Property
 
@@ -306,7 +306,7 @@ Public Class Document_Meme
     ''' Browse is called [View].
     ''' </summary>
     Public Overrides Function VerbCaption(Mode As DocumentMode) As String
-        If Mode = DocumentMode.Browse Then Return "View"
+        If Mode = DocumentMode.View Then Return "View"
         Return MyBase.VerbCaption(Mode)
     End Function
 
@@ -316,9 +316,9 @@ Public Class Document_Meme
     ''' Viewing shows the editor, held read-only.
     ''' </summary>
     Public Overrides Sub ApplyMode(Mode As DocumentMode)
-        Viewing = Mode = DocumentMode.Browse
-        ' The editor runs in Write mode, and Held makes it read-only for View.
-        MyBase.ApplyMode(If(Mode = DocumentMode.Browse, DocumentMode.Write, Mode))
+        Viewing = Mode = DocumentMode.View
+        ' The editor runs in Edit mode, and Held makes it read-only for View.
+        MyBase.ApplyMode(If(Mode = DocumentMode.View, DocumentMode.Edit, Mode))
         Held()
     End Sub
 
@@ -331,7 +331,7 @@ Public Class Document_Meme
 
     Public Overrides ReadOnly Property DefaultMode As DocumentMode
         Get
-            Return DocumentMode.Write
+            Return DocumentMode.Edit
         End Get
     End Property
 #End Region
@@ -695,9 +695,9 @@ Public Class Document_Meme
                 "makes the picture, with its words, beside the Meme, and asks what is to become of the Meme's folder, with the original picture in it.",
                 "")
         Select Case Decide.Invoke(Form_, Choice)
-            Case Decision.Publish
+            Case Decision.Accept
                 Await PublishAsync()
-            Case Decision.Discard
+            Case Decision.Forget
                 Await ForgetAsync()
         End Select
     End Function
