@@ -418,7 +418,7 @@ Public NotInheritable Class Volumes
   Private Const ERROR_ACCESS_DENIED As Int32 = 5
 
   ' The drive Windows is installed on.
-  Private Shared ReadOnly SystemRoot_ As String = IO.Path.GetPathRoot(Environment.SystemDirectory)
+  Private Shared ReadOnly SystemRoot_ As String = IO.Path.GetPathRoot(If(Environment.SystemDirectory = "", "/", Environment.SystemDirectory))
 
   ''' <summary>
   ''' Set (or, given an empty label, clear) a volume's label.
