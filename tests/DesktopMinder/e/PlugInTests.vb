@@ -9,14 +9,20 @@ Imports Xunit
 ''' worked through its own classes. The user's folders are under a temp folder (the OneDrive variable
 ''' the program reads), the preferences file with them.
 ''' </summary>
-Public Class PlugInTests
+Public Class PlugInTests : Implements IDisposable
 
     Private ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "dm-e-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+    Private ReadOnly WasHome As String = Environment.GetEnvironmentVariable("OneDrive"), WasFile As String = Preferences.FilePath
 
     Public Sub New()
         Directory.CreateDirectory(Home)
         Environment.SetEnvironmentVariable("OneDrive", Home)
         Preferences.FilePath = Path.Combine(IconLibrary.Norbenia(), Preferences.FileName)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("OneDrive", WasHome)
+        Preferences.FilePath = WasFile
     End Sub
 
     ''' <summary>The plug-in holding Kind, put in Plugins\(its name)\(its name).dll under the user's
