@@ -1111,7 +1111,9 @@ Public MustInherit Class Document_Formatted
 	''' </summary>
 	Protected Overrides Async Function LoadDocument(NewItem As FileItem) As Task(Of Boolean)
 		If NewItem Is Nothing Then Return False
-		If Not Await EnsureBrowser() Then Return False
+		' Without the engine (no WebView2 runtime) the complaint says why nothing is drawn, and
+		' the document is still read, so what needs no page (saving, converting) goes on.
+		Await EnsureBrowser()
 		Try
 			Return Await Present(NewItem)
 		Catch ex As Exception

@@ -46,6 +46,7 @@ Partial Public Class Document_Host
                 Await Going
                 Return True
             End If
+            If Not SaveIfDirty() Then Return False
             LetGo(Current.Item.FullName)
             Await Back()
             Return True

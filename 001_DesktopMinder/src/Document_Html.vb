@@ -821,6 +821,8 @@ Public Class Document_Html
     End Function
 
     Private Async Function Rendered(ByVal Mode As DocumentMode) As Task(Of Boolean)
+        ' With no engine to draw it the page is shown nowhere: the mode is taken and the text kept.
+        If Not Ready Then Return True
         If Mode = DocumentMode.Source Then Return Await ShowSource()
         If Mode = DocumentMode.Edit Then Return Await ShowEditor(False)
         If ReadsInBox Then Return Await ShowEditor(True)

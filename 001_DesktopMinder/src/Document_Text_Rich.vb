@@ -1,7 +1,7 @@
 Imports FenreVel
 
 ''' <summary>The view of a <c>.rtf</c> file, shown and edited as an editor page.</summary>
-<Opens(FileKind.Markup)>
+<Opens(FileKind.RichText)>
 Public Class Document_Text_Rich
     Inherits Document_Html
 

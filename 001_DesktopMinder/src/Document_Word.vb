@@ -586,12 +586,10 @@ Public Class Document_Word
             Await Box.WhenReady()
 
         Catch ex As Exception
-            ' If the editor fails to start, Loaded stays False, so Insert and Replace stay
-            ' off.
+            ' Without the editor (no WebView2 runtime) the letter is shown nowhere, yet it is
+            ' loaded, so what needs no page (saving as Word, tags, versions) goes on.
             Waiting.Visible = False
             Complain("The editor could not start: " & ex.Message)
-
-            Return False
 
         End Try
 

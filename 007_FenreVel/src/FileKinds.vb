@@ -17,7 +17,7 @@ Public NotInheritable Class FileKinds
             {FileKind.Application, ".exe .com .bat .cmd .msi .appref-ms .ps1 .vbs"},
             {FileKind.PlainText, ".txt .text .log .ini .cfg .md .nfo"},
             {FileKind.RichText, ".rtf"},
-            {FileKind.Markup, ".htm .html .xhtml .mht .mhtml"},
+            {FileKind.Web, ".htm .html .xhtml .mht .mhtml"},
             {FileKind.Pictures, ".jpg .jpeg .jfif .png .gif .bmp .tif .tiff .webp .heic .heif .avif .ico .svg"},
             {FileKind.Music, ".mp3 .flac .wav .ogg .oga .opus .m4a .aac .wma .aif .aiff .ape .wv .mka " & String.Join(" ", Scores)},
             {FileKind.Videos, ".mp4 .m4v .mkv .webm .avi .mov .wmv .mpg .mpeg .ts .m2ts .3gp .flv .ogv"},
