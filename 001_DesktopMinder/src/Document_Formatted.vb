@@ -507,7 +507,8 @@ Public MustInherit Class Document_Formatted
 	Protected Sub Visit(ByVal Address As String)
 		' Set before Navigate, because NavigationStarting compares the address against it.
 		Intended = Address
-		Browser.CoreWebView2.Navigate(Address)
+		' Without the engine there is nowhere to go; the complaint already says why.
+		If Ready Then Browser.CoreWebView2.Navigate(Address)
 	End Sub
 
 	''' <summary>
