@@ -507,7 +507,8 @@ Public MustInherit Class Document_Formatted
 	Protected Sub Visit(ByVal Address As String)
 		' Set before Navigate, because NavigationStarting compares the address against it.
 		Intended = Address
-		Browser.CoreWebView2.Navigate(Address)
+		' Without the engine there is nowhere to go; the complaint already says why.
+		If Ready Then Browser.CoreWebView2.Navigate(Address)
 	End Sub
 
 	''' <summary>
@@ -1111,7 +1112,9 @@ Public MustInherit Class Document_Formatted
 	''' </summary>
 	Protected Overrides Async Function LoadDocument(NewItem As FileItem) As Task(Of Boolean)
 		If NewItem Is Nothing Then Return False
-		If Not Await EnsureBrowser() Then Return False
+		' Without the engine (no WebView2 runtime) the complaint says why nothing is drawn, and
+		' the document is still read, so what needs no page (saving, converting) goes on.
+		Await EnsureBrowser()
 		Try
 			Return Await Present(NewItem)
 		Catch ex As Exception

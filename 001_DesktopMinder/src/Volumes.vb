@@ -417,7 +417,7 @@ Public NotInheritable Class Volumes
   Private Const SHCNF_IDLIST As UInt32 = &H0
   Private Const ERROR_ACCESS_DENIED As Int32 = 5
 
-  ' The drive Windows is installed on.
+  ' The drive Windows is installed on (under Mono there is no system directory: the root, "/").
   Private Shared ReadOnly SystemRoot_ As String = IO.Path.GetPathRoot(If(Environment.SystemDirectory = "", "/", Environment.SystemDirectory))
 
   ''' <summary>
