@@ -46,6 +46,8 @@ Partial Public Class Document_Host
                 Await Going
                 Return True
             End If
+            ' A file's changes are written before it is put away, as a shell item's are.
+            If Not SaveIfDirty() Then Return False
             LetGo(Current.Item.FullName)
             Await Back()
             Return True

@@ -131,7 +131,9 @@ Public NotInheritable Class Handover
         ' A FileDropList is set only when real files are aboard, so a Butterflies-only Load offers
         ' no file format.
         If SystemFiles.Count > 0 Then
-            Outgoing.SetFileDropList(SystemFiles)
+            ' Set as the array of paths SetFileDropList stores on Windows (Mono's keeps the collection,
+            ' which readers of FileDrop do not take).
+            Outgoing.SetData(DataFormats.FileDrop, SystemFiles.Cast(Of String).ToArray())
         End If
         ' Files that are not cut also carry their contents.
         If Not Cut AndAlso SystemFiles.Count > 0 Then ItemMenu.AddContents(Outgoing, Files(), 6291456L)

@@ -349,7 +349,8 @@ Public NotInheritable Class ItemMenu
             Dim Collection As New StringCollection
             For Each Item In Source : Collection.Add(Item) : Next
             Dim Load As New DataObject
-            Load.SetFileDropList(Collection)
+            ' The array of paths SetFileDropList stores on Windows (Mono's keeps the collection).
+            Load.SetData(DataFormats.FileDrop, Collection.Cast(Of String).ToArray())
             ' The content comes only with a copy.
             If Not Moving Then AddContents(Load, Source, MostPicture)
             ' The drop effect tells a cut from a copy.

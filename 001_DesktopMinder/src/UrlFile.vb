@@ -52,7 +52,10 @@ Public NotInheritable Class UrlFile
         ' At most 20 tries 25 ms apart, so a held file is waited on for about half a second before
         ' giving up.
         For Attempt As Integer = 1 To 20
-            If WriteProfile(SectionName, Key, Value, FileName) Then Return True
+            ' Where kernel32's profile functions are not there, FenreVel's IniFile writes the file.
+            Dim Wrote As Boolean? = FenreVel.Tried(Function() CType(WriteProfile(SectionName, Key, Value, FileName), Boolean?), Nothing)
+            If Not Wrote.HasValue Then Return WrittenAsIni(SectionName, Key, Value, FileName)
+            If Wrote.Value Then Return True
             ' This only works because a VB Declare sets SetLastError; moving WriteProfile to
             ' DllImport without it would end the retries at once.
             Dim Refusal = Marshal.GetLastWin32Error()
@@ -60,6 +63,22 @@ Public NotInheritable Class UrlFile
             Thread.Sleep(25)
         Next
         Return False
+    End Function
+
+    ' The profile writer's work done through FenreVel's IniFile: no key takes the section away,
+    ' no value the key.
+    Private Shared Function WrittenAsIni(ByVal SectionName As String, ByVal Key As String,
+                                         ByVal Value As String, ByVal FileName As String) As Boolean
+        Dim Ini As New FenreVel.IniFile(FileName)
+        If Ini.ReadFailed Then Return False
+        If Key Is Nothing Then
+            Ini.RemoveSection(SectionName)
+        ElseIf Value Is Nothing Then
+            Ini.Remove(SectionName, Key)
+        Else
+            Ini(SectionName, Key) = Value
+        End If
+        Return Ini.Save(False)
     End Function
 
     ' The wide twin, mapped back. Its text is in UTF-7, with a plus sign starting
@@ -81,7 +100,7 @@ Public NotInheritable Class UrlFile
         Try
             If String.IsNullOrWhiteSpace(FullPath) OrElse Not IO.File.Exists(FullPath) Then Return ""
             Dim Said As New StringBuilder(4096)
-            GetPrivateProfileString(SectionName, Key, "", Said, Said.Capacity, FullPath)
+            If FenreVel.Tried(Function() GetPrivateProfileString(SectionName, Key, "", Said, Said.Capacity, FullPath), -1) < 0 Then Return New FenreVel.IniFile(FullPath).Value(SectionName, Key).Trim
             ' Values longer than the 4096-character buffer come back cut short, and outer spaces
             ' are dropped.
             Return Said.ToString.Trim

@@ -1,0 +1,73 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports DesktopMinder
+Imports Xunit
+
+''' <summary>
+''' The folder view (J16): a folder made for the try opens in Document_Folder, as a desktop opens
+''' it, and its listing follows the view's settings.
+''' </summary>
+Public Class FolderViewTests
+
+    ''' <summary>A fresh folder under the temp folder with the given files (a name ending in / is a folder).</summary>
+    Friend Shared Function Made(ParamArray Names As String()) As String
+        Dim Folder As String = Path.Combine(Path.GetTempPath(), "dm-b-" & Guid.NewGuid().ToString("N").Substring(0, 8))
+        Directory.CreateDirectory(Folder)
+        For Each Name As String In Names
+            Dim Full As String = Path.Combine(Folder, Name.TrimEnd("/"c))
+            If Name.EndsWith("/") Then
+                Directory.CreateDirectory(Full)
+            Else
+                Directory.CreateDirectory(Path.GetDirectoryName(Full))
+                File.WriteAllText(Full, Name & " holds " & New String("x"c, Name.Length * 3))
+            End If
+        Next
+        Return Folder
+    End Function
+
+    ''' <summary>Lets the window's messages run until Done says so, or two seconds pass.</summary>
+    Friend Shared Sub Until(Done As Func(Of Boolean))
+        Dim Stop_ As Date = Date.Now.AddSeconds(2)
+        Do Until Done() OrElse Date.Now > Stop_
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        Loop
+    End Sub
+
+    ''' <summary>The folder opened as the host opens it: the view's control made, then the item loaded.</summary>
+    Friend Shared Function Opened(Folder As String) As Document_Folder
+        Dim View As Document_Folder = CType(Document_Type_Registry.CreateFor(New FileItem(Folder)), Document_Folder)
+        Dim Shown As New Form With {.Width = 900, .Height = 600}
+        Shown.Controls.Add(View.Display)
+        Shown.Show()
+        Assert.True(View.Open(New FileItem(Folder)).Result)
+        Until(Function() View.ListedPaths.Count > 0)
+        Return View
+    End Function
+
+    Private Shared Function Names(View As Document_Folder) As List(Of String)
+        Return View.ListedPaths.Select(Function(P) Path.GetFileName(P)).ToList()
+    End Function
+
+    <Fact>
+    Public Sub FolderOpensWithItsFilesAndFollowsTheViewSettings()
+        ' A name starting with a dot is hidden here.
+        Dim Folder As String = Made("b.txt", ".a.txt", "Inner/c.txt")
+        File.WriteAllText(Path.Combine(Folder, "big.txt"), New String("y"c, 4000))
+        Dim View As Document_Folder = Opened(Folder)
+        Assert.Equal({"b.txt", "big.txt", "Inner"}, Names(View).OrderBy(Function(N) N))
+        ' Biggest first, by size.
+        View.SortOn("Size", False)
+        Until(Function() Names(View).FirstOrDefault() = "big.txt")
+        Assert.Equal("big.txt", Names(View)(0))
+        ' Hidden files shown, then the tree flattened: the file inside Inner is listed, Inner is not.
+        View.ShowHidden = True
+        Until(Function() Names(View).Contains(".a.txt"))
+        Assert.Contains(".a.txt", Names(View))
+        View.Flatten = True
+        Until(Function() Names(View).Contains("c.txt"))
+        Assert.Contains("c.txt", Names(View))
+        Assert.DoesNotContain("Inner", Names(View))
+    End Sub
+
+End Class
