@@ -133,7 +133,8 @@ Public NotInheritable Class RecycleBin
         Try
           Dim Folder As String = IO.Path.GetDirectoryName(Path)
           Dim ItemName As String = IO.Path.GetFileName(Path)
-          If Not ItemName.StartsWith("$R", StringComparison.OrdinalIgnoreCase) Then Return ""
+          ' An item of the stand-in bin has its .trashinfo for a twin.
+          If Not ItemName.StartsWith("$R", StringComparison.OrdinalIgnoreCase) Then Return TrashCan.InfoOf(Path)
           ' For example, "$RAB12CD.docx" pairs with "$IAB12CD.docx".
           Return IO.Path.Combine(Folder, "$I" & ItemName.Substring(2))
         Catch
@@ -164,6 +165,10 @@ Public NotInheritable Class RecycleBin
       Next
     Catch ex As Exception
     End Try
+    ' Without the shell (under Mono) the stand-in bin, the user's Trash, is read.
+    If Found.Count = 0 AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
+      Found.AddRange(TrashCan.Items().Select(Function(One) New Entry(One.Name, One.Path, One.CameFrom)))
+    End If
     ' This never throws. A failure partway returns whatever was gathered so far, possibly nothing.
     Return Found
   End Function
@@ -254,6 +259,9 @@ Public NotInheritable Class RecycleBin
     Try
       ' A Nothing root path empties the bin on every drive. Zero is S_OK.
       Return SHEmptyRecycleBin(Owner, Nothing, SHERB_NOCONFIRMATION Or SHERB_NOSOUND) = 0
+    Catch ex As DllNotFoundException
+      ' Without shell32 (under Mono) the stand-in bin is emptied.
+      Return TrashCan.Empty()
     Catch ex As Exception
       Return False
     End Try

@@ -101,9 +101,10 @@ Public NotInheritable Class ShellFiles
 
 #Region "The Recycle Bin"
 
-    ''' <summary>Whether the item's drive has a Recycle Bin: a drive fixed in this Windows PC.</summary>
+    ''' <summary>Whether the item's drive has a Recycle Bin: a drive fixed in this PC (under Mono the
+    ''' bin is the stand-in, the user's Trash).</summary>
     Public Shared Function Recyclable(FullPath As String) As Boolean
-        If String.IsNullOrWhiteSpace(FullPath) OrElse Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return False
+        If String.IsNullOrWhiteSpace(FullPath) OrElse (Environment.OSVersion.Platform <> PlatformID.Win32NT AndAlso Environment.OSVersion.Platform <> PlatformID.Unix) Then Return False
         Try
             Return New DriveInfo(Path.GetPathRoot(Path.GetFullPath(FullPath))).DriveType = DriveType.Fixed
         Catch ex As Exception
@@ -220,7 +221,10 @@ Public NotInheritable Class ShellFiles
             Job.Current = Path.GetFileName(Item)
             Try
                 Dim Binned As Boolean = Not ForGood AndAlso Recyclable(Item)
-                If Directory.Exists(Item) Then
+                If Binned AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
+                    ' Mono's SendToRecycleBin deletes for good: the stand-in bin takes it.
+                    TrashCan.Put(Item)
+                ElseIf Directory.Exists(Item) Then
                     If Binned Then
                         FileIO.FileSystem.DeleteDirectory(Item, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
                     Else

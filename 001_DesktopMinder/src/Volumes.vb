@@ -27,7 +27,7 @@ Public NotInheritable Class Volumes
 
       ' GetDiskFreeSpaceEx takes any path on the drive; on a volume
       ' too big for an Int64 you get the largest an Int64 can hold.
-      If Not GetDiskFreeSpaceExW(FullPath, toCaller, total, free) Then Return -1L
+      If Not DiskFreeSpace(FullPath, toCaller, total, free) Then Return -1L
 
       ' Without the clamp, CLng would overflow for a value above Int64.MaxValue.
       Return CLng(Math.Min(toCaller, CULng(Int64.MaxValue)))
@@ -52,7 +52,7 @@ Public NotInheritable Class Volumes
       Dim free As UInt64 = 0
 
       ' Both come from this one call, so they come together too.
-      If Not GetDiskFreeSpaceExW(FullPath, toCaller, total, free) Then Return Nothing
+      If Not DiskFreeSpace(FullPath, toCaller, total, free) Then Return Nothing
 
       ' Capacity is passed first and free-to-caller second, each clamped the same way.
       Return New DiskSpace(CLng(Math.Min(total, CULng(Int64.MaxValue))), CLng(Math.Min(toCaller, CULng(Int64.MaxValue))))
@@ -433,6 +433,24 @@ Public NotInheritable Class Volumes
   <DllImport("shell32.dll", CharSet:=CharSet.Unicode)>
   Private Shared Sub SHChangeNotify(EventId As Int32, Flags As UInt32, Item1 As IntPtr, Item2 As IntPtr)
   End Sub
+
+  ''' <summary>
+  ''' GetDiskFreeSpaceEx, or where kernel32 does not have it (under Mono) the same three
+  ''' numbers from the drive mounted deepest above Directory.
+  ''' </summary>
+  Private Shared Function DiskFreeSpace(Directory As String, ByRef FreeToCaller As UInt64,
+                                        ByRef Total As UInt64, ByRef TotalFree As UInt64) As Boolean
+    Try
+      Return GetDiskFreeSpaceExW(Directory, FreeToCaller, Total, TotalFree)
+    Catch ex As Exception When TypeOf ex Is DllNotFoundException OrElse TypeOf ex Is EntryPointNotFoundException
+      Dim Full As String = Path.GetFullPath(Directory)
+      Dim Holding As DriveInfo = DriveInfo.GetDrives().Where(Function(D) Full.StartsWith(D.RootDirectory.FullName, StringComparison.Ordinal)).
+        OrderByDescending(Function(D) D.RootDirectory.FullName.Length).FirstOrDefault()
+      If Holding Is Nothing OrElse Not Holding.IsReady Then Return False
+      FreeToCaller = CULng(Holding.AvailableFreeSpace) : Total = CULng(Holding.TotalSize) : TotalFree = CULng(Holding.TotalFreeSpace)
+      Return True
+    End Try
+  End Function
 
   ''' <summary>
   ''' In bytes: free to the caller, total, and total free, for the
