@@ -317,12 +317,9 @@ Partial Public NotInheritable Class FolderIcons
                 Writer.Write(22)
                 Writer.Write(Raw, Only.At, Only.Length)
                 Writer.Flush()
-                Little.Position = 0
-                ' ToBitmap gives a picture that outlives the icon and the stream, both of which
-                ' close here.
-                Using Got As New Icon(Little)
-                    Return Got.ToBitmap
-                End Using
+                ' FenreVel reads the one entry: a picture kept as PNG as it is (Mono's Icon reads
+                ' none), any other through an icon, as a picture that outlives the stream.
+                Return FenreVel.Favicons.Largest(Little.ToArray())
             End Using
         End Using
     End Function

@@ -163,6 +163,9 @@ Public Class IconGallery
             Using Ico As New Icon(FullPath, Me.Pictures.ImageSize.Width, Me.Pictures.ImageSize.Height)
                 Return Ico.ToBitmap
             End Using
+        Catch ex As ArgumentException
+            ' Mono's Icon reads no picture kept as PNG; FenreVel reads it as it is.
+            Return FenreVel.Favicons.Largest(IO.File.ReadAllBytes(FullPath))
         Catch ex As Exception
             Return Nothing
         End Try
