@@ -25,13 +25,24 @@ Public Class FolderViewTests
         Return Folder
     End Function
 
-    ''' <summary>Lets the window's messages run until Done says so, or two seconds pass.</summary>
-    Friend Shared Sub Until(Done As Func(Of Boolean))
-        Dim Stop_ As Date = Date.Now.AddSeconds(2)
+    ''' <summary>Lets the window's messages run until Done says so, or Seconds pass.</summary>
+    Friend Shared Sub Until(Done As Func(Of Boolean), Optional Seconds As Integer = 2)
+        Dim Stop_ As Date = Date.Now.AddSeconds(Seconds)
         Do Until Done() OrElse Date.Now > Stop_
             Application.DoEvents()
             Threading.Thread.Sleep(10)
         Loop
+    End Sub
+
+    ''' <summary>The end of work that comes back to the window's thread, the messages running meanwhile.</summary>
+    Friend Shared Function Awaited(Of T)(Work As Task(Of T)) As T
+        Until(Function() Work.IsCompleted, 20)
+        Return Work.Result
+    End Function
+
+    Friend Shared Sub Awaited(Work As Task)
+        Until(Function() Work.IsCompleted, 20)
+        Work.Wait()
     End Sub
 
     ''' <summary>The folder opened as the host opens it: the view's control made, then the item loaded.</summary>
@@ -40,7 +51,7 @@ Public Class FolderViewTests
         Dim Shown As New Form With {.Width = 900, .Height = 600}
         Shown.Controls.Add(View.Display)
         Shown.Show()
-        Assert.True(View.Open(New FileItem(Folder)).Result)
+        Assert.True(Awaited(View.Open(New FileItem(Folder))))
         Until(Function() View.ListedPaths.Count > 0)
         Return View
     End Function
