@@ -81,4 +81,37 @@ Public Class FolderViewTests
         Assert.DoesNotContain("Inner", Names(View))
     End Sub
 
+    <Fact>
+    Public Sub DeleteAskedOnceInAFolderIsRememberedForTheViewAlone()
+        Dim Folder As String = Made("a.txt", "b.txt", "Other/c.txt")
+        Dim Asked As Integer = 0, Confirmed As Integer = 0
+        Dim WasAsking As Func(Of String, String, DeleteAsks.Reply) = DeleteAsks.Asking
+        Dim WasConfirming As Func(Of String, String, Boolean) = ItemMenu.Confirming
+        DeleteAsks.Asking = Function(Question, Title)
+                                Asked += 1
+                                Return New DeleteAsks.Reply(True, True)
+                            End Function
+        ItemMenu.Confirming = Function(Question, Title)
+                                  Confirmed += 1
+                                  Return True
+                              End Function
+        Using View As New Document_Host, Another As New Document_Host
+            Try
+                ' Yes with the box ticked: this view's later deletes in the folder are not asked.
+                Assert.True(DeleteAsks.Allowed(View, {Path.Combine(Folder, "a.txt")}, "Delete?"))
+                Assert.True(DeleteAsks.Allowed(View, {Path.Combine(Folder, "b.txt")}, "Delete?"))
+                Assert.Equal(1, Asked)
+                ' Another folder, another view, or a delete for good is asked again.
+                DeleteAsks.Allowed(View, {Path.Combine(Folder, "Other", "c.txt")}, "Delete?")
+                DeleteAsks.Allowed(Another, {Path.Combine(Folder, "a.txt")}, "Delete?")
+                Assert.Equal(3, Asked)
+                DeleteAsks.Allowed(View, {Path.Combine(Folder, "a.txt")}, "Delete?", True)
+                Assert.Equal(1, Confirmed)
+            Finally
+                DeleteAsks.Asking = WasAsking
+                ItemMenu.Confirming = WasConfirming
+            End Try
+        End Using
+    End Sub
+
 End Class

@@ -62,6 +62,9 @@ Public Class TorrentTests
     <Fact>
     Public Sub TorrentAndMagnetMakeDownloadFoldersThatTheListFollows()
         Dim Folder As String = FolderViewTests.Made()
+        ' The list of all torrents is kept in the test's folder.
+        Dim Kept As String = Torrenting.KnownPath
+        Torrenting.KnownPath = Path.Combine(Folder, "Downloads.dmini")
         Dim Info As Byte() = Made(Path.Combine(Folder, "Songs.torrent"))
         Dim Whole As Byte() = File.ReadAllBytes(Path.Combine(Folder, "Songs.torrent"))
         Dim Owner As New Form : Owner.Show()
@@ -75,6 +78,7 @@ Public Class TorrentTests
             Assert.Equal(Torrenting.Phases.Paused, Torrenting.Everything().Single(Function(S) S.Folder = Seen.Folder).Phase)
         Finally
             FolderViewTests.Awaited(Torrenting.RemoveFromListAsync(Seen.Folder, Owner))
+            Torrenting.KnownPath = Kept
             Owner.Dispose()
         End Try
         Assert.DoesNotContain(Torrenting.Everything(), Function(S) S.Folder = Seen.Folder)
