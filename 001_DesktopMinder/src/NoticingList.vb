@@ -39,6 +39,31 @@ Friend Class NoticingList
         Row.BeginEdit()
     End Sub
 
+    ''' <summary>The list's messages: a scroll is told to the owner, the cloud badges are painted
+    ''' over the items, and the header's shortcut menu is handed to the owner.</summary>
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        If m.Msg = WM_CONTEXTMENU AndAlso OnHeader(m.WParam) Then
+            RaiseEvent HeaderMenuWanted(Spot(m.LParam))
+            Return
+        End If
+        MyBase.WndProc(m)
+        Select Case m.Msg
+            Case WM_VSCROLL, WM_HSCROLL, WM_MOUSEWHEEL, WM_KEYUP
+                If Not AncestorIsGoing() Then RaiseEvent Scrolled()
+            Case WM_PAINT
+                If Cloud.Count > 0 Then PaintCloud()
+        End Select
+    End Sub
+
+    ''' <summary>Whether the window is the list's header: the one LVM_GETHEADER names, or where
+    ''' user32 cannot say (under Mono) the header control the list holds.</summary>
+    Private Function OnHeader(Window As IntPtr) As Boolean
+        Dim Header As IntPtr = FenreVel.Tried(Function() SendMessage(Handle, LVM_GETHEADER, IntPtr.Zero, IntPtr.Zero), IntPtr.Zero)
+        If Header <> IntPtr.Zero Then Return Window = Header
+        Dim Pressed As Control = Control.FromHandle(Window)
+        Return Pressed IsNot Nothing AndAlso Pressed.Parent Is Me AndAlso Pressed.GetType().Name = "HeaderControl"
+    End Function
+
     Private Sub PaintCloud()
         Try
             Dim Count As Integer = Items.Count

@@ -79,6 +79,12 @@ Public Class FolderViewTests
         Until(Function() Names(View).Contains("c.txt"))
         Assert.Contains("c.txt", Names(View))
         Assert.DoesNotContain("Inner", Names(View))
+        ' A column chosen from the header's menu is shown.
+        Dim Created As ToolStripMenuItem = View.ColumnsMenu().Items.OfType(Of ToolStripMenuItem)().Single(Function(I) I.Text = "Created")
+        Assert.False(Created.Checked)
+        Created.PerformClick()
+        Until(Function() View.ShownColumns.Count = 5)
+        Assert.Contains(View.ShownColumns, Function(C) C.Contains("Created"))
     End Sub
 
     <Fact>
