@@ -605,7 +605,6 @@ Partial Public Class Document_Folder
                 RemoveHandler MailReading.Marked, AddressOf MailMarked
                 _HearingMail = False
             End If
-            If _Bold IsNot Nothing Then _Bold.Dispose()
             If _Ears IsNot Nothing Then _Ears.Dispose()
             Tips.Dispose()
             Dresser.Dispose()
@@ -614,6 +613,8 @@ Partial Public Class Document_Folder
             Keeper.Dispose()
         End If
         MyBase.Dispose(disposing)
+        ' The bold font of the unread rows goes only once the list drawing them is gone.
+        If disposing AndAlso _Bold IsNot Nothing Then _Bold.Dispose()
     End Sub
 
     Public Overrides Function TitleOf(Subject As FileItem) As String
