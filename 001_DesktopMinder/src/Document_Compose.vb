@@ -323,6 +323,10 @@ Public Class Document_Compose : Inherits Document_Base
     Protected Overrides Function BuiltDisplay() As Control
         Sheet = New ComposeSheet With {.Dock = DockStyle.Fill}
 
+        ' Never squeezed below its own size: squeezed, Mono loses the body's anchoring and grows
+        ' it over the buttons.
+        Sheet.MinimumSize = Sheet.Size
+
         Dim Holder As New DocumentSurface()
         Holder.Controls.Add(Sheet)
 
