@@ -52,7 +52,9 @@ Public NotInheritable Class UrlFile
         ' At most 20 tries 25 ms apart, so a held file is waited on for about half a second before
         ' giving up.
         For Attempt As Integer = 1 To 20
-            If WriteProfile(SectionName, Key, Value, FileName) Then Return True
+            Dim Written As Boolean? = FenreVel.Tried(Function() CType(WriteProfile(SectionName, Key, Value, FileName), Boolean?), Nothing)
+            If Not Written.HasValue Then Return Profiled(SectionName, Key, Value, FileName)
+            If Written.Value Then Return True
             ' This only works because a VB Declare sets SetLastError; moving WriteProfile to
             ' DllImport without it would end the retries at once.
             Dim Refusal = Marshal.GetLastWin32Error()
@@ -60,6 +62,22 @@ Public NotInheritable Class UrlFile
             Thread.Sleep(25)
         Next
         Return False
+    End Function
+
+    ' Where the profile functions are not there (Mono), the file is written as FenreVel's IniFile
+    ' does: a Value of Nothing deletes the key, a Key of Nothing the whole section.
+    Private Shared Function Profiled(ByVal SectionName As String, ByVal Key As String,
+                                     ByVal Value As String, ByVal FileName As String) As Boolean
+        Dim Book As New FenreVel.IniFile(FileName)
+        If Book.ReadFailed Then Return False
+        If Key Is Nothing Then
+            Book.RemoveSection(SectionName)
+        ElseIf Value Is Nothing Then
+            Book.Remove(SectionName, Key)
+        Else
+            Book(SectionName, Key) = Value
+        End If
+        Return Book.Save(False)
     End Function
 
     ' The wide twin, mapped back. Its text is in UTF-7, with a plus sign starting
@@ -81,7 +99,9 @@ Public NotInheritable Class UrlFile
         Try
             If String.IsNullOrWhiteSpace(FullPath) OrElse Not IO.File.Exists(FullPath) Then Return ""
             Dim Said As New StringBuilder(4096)
-            GetPrivateProfileString(SectionName, Key, "", Said, Said.Capacity, FullPath)
+            If FenreVel.Tried(Function() GetPrivateProfileString(SectionName, Key, "", Said, Said.Capacity, FullPath), -1) < 0 Then
+                Return New FenreVel.IniFile(FullPath).ValueOr(SectionName, Key, "").Trim
+            End If
             ' Values longer than the 4096-character buffer come back cut short, and outer spaces
             ' are dropped.
             Return Said.ToString.Trim
