@@ -362,7 +362,9 @@ Public MustInherit Class WebSite_Basic
         ' the root itself, and the root with a separator, give ""
         If Full.Length <= Root.Length + 1 Then Return ""
         If Not Full.StartsWith(Root & Path.DirectorySeparatorChar, System.StringComparison.OrdinalIgnoreCase) Then Return ""
-        Return Full.Substring(Root.Length + 1)
+        ' written as the project file writes its items, with backslashes, where the system's own
+        ' separator is another
+        Return Full.Substring(Root.Length + 1).Replace(Path.DirectorySeparatorChar, "\"c)
 
     End Function
 
@@ -370,7 +372,7 @@ Public MustInherit Class WebSite_Basic
     Public Function FullPathOf(ByVal RelativePath As String) As String
 
         ' a leading separator is trimmed because Path.Combine keeps only a rooted second path
-        Return Path.Combine(Root, If(RelativePath, "").Replace("/"c, "\"c).TrimStart("\"c))
+        Return Path.Combine(Root, If(RelativePath, "").Replace("/"c, "\"c).TrimStart("\"c).Replace("\"c, Path.DirectorySeparatorChar))
 
     End Function
 
@@ -1161,7 +1163,7 @@ Public MustInherit Class WebSite_Basic
             If IsFolderPath(FullPath, Relative) Then
                 ' a page folder counts as included when its page file is an item, even if no other
                 ' file of it is
-                If File.Exists(Path.Combine(Root, Relative, PageName)) Then Return IsFileItem(Joined(Relative, PageName))
+                If File.Exists(Path.Combine(FullPathOf(Relative), PageName)) Then Return IsFileItem(Joined(Relative, PageName))
                 Return Folders.Contains(Relative)
             End If
             Return IsFileItem(Relative)
