@@ -133,12 +133,13 @@ Public Class WebJobsTests
             SearchEngines.CurrentName = Named
             Dim Pane As New SearchPane(Nothing) With {.Dock = DockStyle.Fill}
             Owner.Controls.Add(Pane)
+            ' The drawer starts with the words it has: none.
+            Pumped(Function() False, 1)
             Assert.Equal(Named, Pane.InUse.Name)
             Dim Words As TextBox = Shown(Pane).OfType(Of TextBox)().Single()
             Words.Text = "tulips & roses"
-            Words.Focus()
-            SendKeys.SendWait("{ENTER}")
-            Application.DoEvents()
+            ' Enter pressed in the box, as the box hands its key on.
+            GetType(Control).GetMethod("OnKeyDown", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Words, {New KeyEventArgs(Keys.Enter)})
             ' Without a browser engine the page keeps the address it is to show.
             Assert.Equal("https://search.example/find?q=tulips%20%26%20roses",
                          GetType(SearchPane).GetField("Wanted", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Pane))
