@@ -374,7 +374,9 @@ Partial Public Class Desktop_General
         Get
             ' Rectangle.Empty stands for no band until the area has a handle.
             If DocumentArea Is Nothing OrElse Not DocumentArea.IsHandleCreated Then Return Rectangle.Empty
-            Return New Rectangle(DocumentArea.PointToScreen(Point.Empty), DocumentArea.Size)
+            ' Found through the desktop, which has not moved: under Mono a window just moved learns
+            ' where it is on the screen only later.
+            Return New Rectangle(PointToScreen(DocumentArea.Location), DocumentArea.Size)
         End Get
     End Property
 

@@ -1189,7 +1189,10 @@ Partial Public Class Desktop_Tabs
         Desktop.BackgroundImageName = BackgroundName
         Desktop.BackgroundImage = DesktopDefinition.ResolveBackgroundImage(BackgroundName)
         Desktop.DesktopFolderPath = FolderPath
+        Dim Showing As TabPage = SelectedTab
         TabPages.Insert(InsertPositionFor(Title), Desktop)
+        ' Mono's strip keeps the number selected, not the page, when a page goes in before it.
+        If Showing IsNot Nothing AndAlso SelectedTab IsNot Showing Then SelectedTab = Showing
         If Desktop.WearsOutsidePicture() Then
             Desktop.Wear(Desktop.BackgroundImageName)
             ' SaveDesktops is held while Building, so the write asked for by a worn picture waits

@@ -127,8 +127,9 @@ Public Module ShellDetection
 
     Private Function OurExecutablePath() As String
         Try
-            ' A missing or unreadable main module gives "", which makes PointsAtUs answer False.
-            Return If(Process.GetCurrentProcess().MainModule?.FileName, "")
+            ' The program's own file, as SetRegisteredShell writes it (under Mono the main module is
+            ' mono itself). An unreadable path gives "", which makes PointsAtUs answer False.
+            Return If(Application.ExecutablePath, "")
         Catch ex As Exception
             Return ""
         End Try
