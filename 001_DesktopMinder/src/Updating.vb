@@ -22,6 +22,13 @@ Public NotInheritable Class Updating
     Public Shared Property Reporter As Action(Of String) = AddressOf OpenReport
     Public Shared Property VersionNow As Func(Of String) = AddressOf Frame.BuildVersion
     Public Shared Property BuiltNow As Func(Of Date) = AddressOf RunningBuilt
+    ''' <summary>
+    ''' A list of pieces on this computer to update from instead of the website's, and the key it is
+    ''' signed with (DM_UPDATELIST and DM_UPDATEKEY), for trying an update before it is posted. The
+    ''' Updater then takes this copy as it is, whether Setup put it here or not.
+    ''' </summary>
+    Public Shared Property LocalList As String = If(Environment.GetEnvironmentVariable("DM_UPDATELIST"), "")
+    Public Shared Property LocalKey As String = If(Environment.GetEnvironmentVariable("DM_UPDATEKEY"), "")
 
     Private Const CloseSeconds As Integer = 4
     Public Shared Property StartUpDelay As Integer = 20_000
@@ -273,7 +280,7 @@ Public NotInheritable Class Updating
             If Not IO.File.Exists(Path) Then Return "The Updater is not beside Desktop Minder."
             Info = New ProcessStartInfo(Path) With
                 {.UseShellExecute = False, .CreateNoWindow = True, .WorkingDirectory = AppContext.BaseDirectory}
-            Info.Arguments = "/apply"
+            Info.Arguments = "/apply" & Trying()
             If Restart Then Info.Arguments &= " /restart"
             Process.Start(Info)
             Problem = ""
@@ -282,14 +289,19 @@ Public NotInheritable Class Updating
         End Try
         Return Problem
     End Function
+    ' What the Updater is told of a list on this computer, when there is one.
+    Private Shared Function Trying() As String
+        If LocalList = "" Then Return ""
+        Return " /anywhere /list:" & LocalList & If(LocalKey = "", "", " /publickey:" & LocalKey)
+    End Function
     Private Shared Function UpdaterExe() As String
         Return IO.Path.Combine(AppContext.BaseDirectory, "Desktop Minder Updater.exe")
     End Function
     Private Shared Function UpdaterThere() As Boolean
         Try
-            ' The Updater is used only when Setup installed this copy (an uninstaller path exists)
-            ' and the Updater executable sits beside it.
-            Return Uninstalling.UninstallerPath() <> "" AndAlso IO.File.Exists(UpdaterExe())
+            ' The Updater is used only when Setup installed this copy (an uninstaller path exists),
+            ' or a list on this computer is tried, and the Updater executable sits beside it.
+            Return (Uninstalling.UninstallerPath() <> "" OrElse LocalList <> "") AndAlso IO.File.Exists(UpdaterExe())
         Catch
             Return False
         End Try
@@ -419,7 +431,7 @@ Public NotInheritable Class Updating
     End Function
 
     Private Shared Function RunUpdaterProcess(ByVal Arguments As String, ByVal OnLine As Action(Of String)) As Integer
-        Dim Info As New ProcessStartInfo(UpdaterExe(), Arguments) With
+        Dim Info As New ProcessStartInfo(UpdaterExe(), Arguments & Trying()) With
             {.UseShellExecute = False, .CreateNoWindow = True, .RedirectStandardOutput = True, .WorkingDirectory = AppContext.BaseDirectory}
         Using Checks As Process = Process.Start(Info)
             ' Standard output is read to the end before WaitForExit, so the Updater never blocks
