@@ -497,7 +497,11 @@ Partial Public Class Desktop_Add
     Private Sub MeShowing(sender As Object, e As EventArgs)
         ' Tabs may have been opened or closed since the page was last shown, so the offered
         ' definitions are rebuilt each time it becomes visible.
-        If Me.Visible Then RefreshPrevious()
+        If Not Me.Visible Then Return
+        ' Mono joins a list bound before its page had a window to its source only once the list
+        ' is handed a binding context.
+        If cmb_DesktopTitle.Items.Count <> Listed.Count Then cmb_DesktopTitle.BindingContext = BindingContext
+        RefreshPrevious()
     End Sub
 
 End Class

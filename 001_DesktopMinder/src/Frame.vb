@@ -35,6 +35,14 @@ Public Class Frame
                 ' Without this removal, a disposed frame would stay reachable and keep being
                 ' called on color changes.
                 RemoveHandler DesktopColors.Changed, AddressOf ColorsChanged
+                ' The same for the bottom band's shared sources and the shared clock.
+                RemoveHandler Transfers.Changed, AddressOf Transfers_Changed
+                RemoveHandler MailChecks.Changed, AddressOf MailChecks_Changed
+                RemoveHandler Loudness.Changed, AddressOf MailChecks_Changed
+                RemoveHandler CloudFetch.Changed, AddressOf CloudFetch_Changed
+                RemoveHandler Document_Base.TallyChanged, AddressOf Tally_Changed
+                RemoveHandler Document_Formatted.Hovering, AddressOf Hovered
+                RemoveHandler Clock.MouseUp, AddressOf Clock_MouseUp
                 ' Cleared only if no later frame has taken its place.
                 If Current Is Me Then Current = Nothing
             End Sub
@@ -240,6 +248,24 @@ Public Class Frame
 
         End Try
 
+    End Sub
+    ' The messages the window answers itself: a second start asking it forward, the screenshot
+    ' keys, the work area or the taskbar made afresh, and the window in front changing.
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        If m.Msg = WM_HOTKEY Then
+            ' The key's id tells the window in front from the whole screen.
+            Shoot(m.WParam.ToInt32() = HotWindow)
+            Exit Sub
+        End If
+        If SingleInstance.WakeMessage <> 0 AndAlso m.Msg = SingleInstance.WakeMessage Then
+            BringForward()
+            Exit Sub
+        End If
+        If (m.Msg = WM_SETTINGCHANGE AndAlso m.WParam.ToInt32() = SPI_SETWORKAREA) OrElse
+           (TaskbarCreated <> 0 AndAlso m.Msg = TaskbarCreated) Then FitWorkArea()
+        ' Activation moving to or from this window: the chrome is coloured once it settles.
+        If m.Msg = WM_NCACTIVATE Then Settling.Stop() : Settling.Start()
+        MyBase.WndProc(m)
     End Sub
 #End Region
 

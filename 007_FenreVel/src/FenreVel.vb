@@ -272,6 +272,9 @@ Public Class InitializationBox
     ''' </summary>
     Public Shared Function Begin(Name As String, Optional FirstStatus As String = "Setting things up...", Optional Logo As String = "", Optional MinimumSeconds As Double = 2, Optional Background As Color = Nothing, Optional AppVersion As String = "", Optional PoweredBy As String = "") As InitializationBox
         Dim Box As InitializationBox = Nothing
+        ' Mono's Windows Forms does not bear a second thread drawing windows beside the first (its
+        ' drawing library's memory is spoiled), so there the box is built on the calling thread.
+        If Type.GetType("Mono.Runtime") IsNot Nothing Then Return Fallback(Name, FirstStatus, Logo, MinimumSeconds, Background, AppVersion, PoweredBy)
         Dim Built As New Threading.ManualResetEventSlim(False)
 
         ' The splash runs on its own STA thread with its own message loop, so it keeps

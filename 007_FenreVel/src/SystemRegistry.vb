@@ -12,34 +12,33 @@ Public NotInheritable Class SystemRegistry
     ''' <summary>Where every program's key lies under the hive.</summary>
     Public Shared Property Root As String = "Software\Norbenia\Desktop Minder"
 
-    Private ReadOnly Named As String
-    Private ReadOnly Under As RegistryKey
+    Private Key As RegistryKey
+
+    ' Each key is opened once and kept open: under Mono, closing one handle on a key spoils every
+    ' other handle on it that is still open.
+    Private Shared ReadOnly Held As New Dictionary(Of String, RegistryKey)(StringComparer.OrdinalIgnoreCase)
 
     ''' <param name="SubKey">A key beneath the program's own, or "" for the program's own.</param>
     ''' <param name="Hive">The hive, the current user's when Nothing.</param>
     Public Sub New(Optional SubKey As String = "", Optional Hive As RegistryKey = Nothing)
-        Named = If(String.IsNullOrEmpty(SubKey), Root, Root & "\" & SubKey)
-        Under = If(Hive, Registry.CurrentUser)
-        Opened().Dispose()
+        Dim Named As String = If(String.IsNullOrEmpty(SubKey), Root, Root & "\" & SubKey)
+        Dim Under As RegistryKey = If(Hive, Registry.CurrentUser)
+        SyncLock Held
+            If Not Held.TryGetValue(Under.Name & "\" & Named, Key) Then
+                Key = Under.CreateSubKey(Named)
+                Held(Under.Name & "\" & Named) = Key
+            End If
+        End SyncLock
     End Sub
-
-    ''' <summary>The key, opened for one read or write: under Mono, closing one handle on a key
-    ''' spoils every other handle on it that is still open.</summary>
-    Private Function Opened() As RegistryKey
-        Return Under.CreateSubKey(Named)
-    End Function
 
     ''' <summary>The text of a value, "" when it is not there.</summary>
     Default Public Property Value(Name As String) As String
         Get
-            Dim Found As Object
-            Using Key As RegistryKey = Opened()
-                Found = Key.GetValue(Name)
-            End Using
+            Dim Found As Object = Key.GetValue(Name)
             Return If(Found Is Nothing, "", Convert.ToString(Found, Globalization.CultureInfo.InvariantCulture))
         End Get
         Set(Said As String)
-            If Said Is Nothing Then DeleteValue(Name) Else SetValue(Name, Said)
+            If Said Is Nothing Then DeleteValue(Name) Else Key.SetValue(Name, Said)
         End Set
     End Property
 
@@ -65,21 +64,18 @@ Public NotInheritable Class SystemRegistry
         If Said Is Nothing Then
             DeleteValue(Name)
         Else
-            Using Key As RegistryKey = Opened()
-                Key.SetValue(Name, Convert.ToString(Said, Globalization.CultureInfo.InvariantCulture))
-            End Using
+            Key.SetValue(Name, Convert.ToString(Said, Globalization.CultureInfo.InvariantCulture))
         End If
     End Sub
 
     ''' <summary>Removes a value; one that is not there is no fault.</summary>
     Public Sub DeleteValue(Name As String)
-        Using Key As RegistryKey = Opened()
-            Key.DeleteValue(Name, False)
-        End Using
+        Key.DeleteValue(Name, False)
     End Sub
 
-    ''' <summary>Nothing is held open between reads and writes.</summary>
+    ''' <summary>The key itself stays open for the next to use it.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
+        Key = Nothing
     End Sub
 
 End Class
