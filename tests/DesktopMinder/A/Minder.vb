@@ -19,11 +19,14 @@ Public NotInheritable Class Minder
 
     Public Sub New()
         Directory.CreateDirectory(Desktop)
+        ' The program's log is fixed where it is first used, and written to up to the run's end: it
+        ' stays in the runner's own home rather than in a folder that is taken away.
+        Dim Logs As String = FenreVel.Busy.Log
         For Each Pair In {("XDG_DESKTOP_DIR", Desktop), ("XDG_DATA_HOME", Path.Combine(Home, "data")), ("XDG_CONFIG_HOME", Path.Combine(Home, "config"))}
             Was(Pair.Item1) = Environment.GetEnvironmentVariable(Pair.Item1)
             Environment.SetEnvironmentVariable(Pair.Item1, Pair.Item2)
         Next
-        FenreVel.SystemRegistry.Root = "Software\Norbenia\Desktop Minder Tests\" & Path.GetFileName(Home)
+        FenreVel.SystemRegistry.Root = "Software\Norbenia\Desktop Minder " & Path.GetFileName(Home)
         Preferences.FilePath = Path.Combine(Home, "Apps", Preferences.FileName)
         DesktopsKnown.StorePath = Path.Combine(Home, "Apps", "Desktop Minder Desktops.dmini")
         Butterflies.Folder = Path.Combine(Home, "Butterflies")
