@@ -14,11 +14,21 @@ Public NotInheritable Class SystemRegistry
 
     Private Key As RegistryKey
 
+    ' Each key is opened once and kept open: under Mono, closing one handle on a key spoils every
+    ' other handle on it that is still open.
+    Private Shared ReadOnly Held As New Dictionary(Of String, RegistryKey)(StringComparer.OrdinalIgnoreCase)
+
     ''' <param name="SubKey">A key beneath the program's own, or "" for the program's own.</param>
     ''' <param name="Hive">The hive, the current user's when Nothing.</param>
     Public Sub New(Optional SubKey As String = "", Optional Hive As RegistryKey = Nothing)
         Dim Named As String = If(String.IsNullOrEmpty(SubKey), Root, Root & "\" & SubKey)
-        Key = If(Hive, Registry.CurrentUser).CreateSubKey(Named)
+        Dim Under As RegistryKey = If(Hive, Registry.CurrentUser)
+        SyncLock Held
+            If Not Held.TryGetValue(Under.Name & "\" & Named, Key) Then
+                Key = Under.CreateSubKey(Named)
+                Held(Under.Name & "\" & Named) = Key
+            End If
+        End SyncLock
     End Sub
 
     ''' <summary>The text of a value, "" when it is not there.</summary>
@@ -63,8 +73,8 @@ Public NotInheritable Class SystemRegistry
         Key.DeleteValue(Name, False)
     End Sub
 
+    ''' <summary>The key itself stays open for the next to use it.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Key IsNot Nothing Then Key.Dispose()
         Key = Nothing
     End Sub
 
