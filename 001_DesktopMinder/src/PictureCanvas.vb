@@ -478,7 +478,7 @@ Friend NotInheritable Class PictureCanvas : Inherits Panel
         Return Coarse
     End Function
 
-    Private WithEvents Marching As Timer
+    Private WithEvents Marching As New Timer With {.Interval = 100}
     Private Ants As Drawing2D.GraphicsPath
     Private AntsOnScreen As Drawing2D.GraphicsPath
     Private Stride_ As Single

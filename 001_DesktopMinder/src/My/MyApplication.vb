@@ -11,6 +11,7 @@ Namespace My
                 IO.Directory.SetCurrentDirectory(AppContext.BaseDirectory)
             Catch ex As Exception
             End Try
+            FenreVel.MagickNative.Ready()
             FenreVel.ToolTips.ServeAllMenus()
             FenreVel.MailCharsets.Ready()
             ExitNotes.Install()
