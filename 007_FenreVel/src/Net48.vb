@@ -22,7 +22,9 @@ Public Module Net48
     ''' <summary>Control.DeviceDpi of .NET Framework 4.7, which Mono's Windows Forms lacks: the dots per
     ''' inch the control is drawn at.</summary>
     Public Function DeviceDpi(Of_ As Control) As Integer
-        Using Drawn As Graphics = Of_.CreateGraphics()
+        ' The screen's while the control has no window yet: none is made for it here (under Mono a
+        ' window made before the control has its parent never shows in it).
+        Using Drawn As Graphics = If(Of_.IsHandleCreated, Of_.CreateGraphics(), Graphics.FromHwnd(IntPtr.Zero))
             Return CInt(Drawn.DpiX)
         End Using
     End Function
