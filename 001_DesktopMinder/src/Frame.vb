@@ -161,6 +161,7 @@ Public Class Frame
         ' Alt+Print Screen for the window in front.
         Dim A = FenreVel.Tried(Function() RegisterHotKey(Handle, HotWhole, 0, VK_SNAPSHOT), False)
         Dim B = FenreVel.Tried(Function() RegisterHotKey(Handle, HotWindow, MOD_ALT, VK_SNAPSHOT), False)
+        Hotkeyed = A OrElse B
         ' RegisterHotKey returns False when another program already holds the key combination. The
         ' result is logged so that case can be traced.
         ShotLog("registered Print Screen " & A & ", Alt+Print Screen " & B)
@@ -181,6 +182,14 @@ Public Class Frame
         FenreVel.Tried(Function() UnregisterHotKey(Handle, HotWhole), False)
         FenreVel.Tried(Function() UnregisterHotKey(Handle, HotWindow), False)
         MyBase.OnHandleDestroyed(e)
+    End Sub
+    ' Whether the screenshot keys are registered systemwide; where they could not be (no user32
+    ' under Mono), ProcessCmdKey takes them when they reach this window.
+    Private Hotkeyed As Boolean = False
+    Protected Overrides Sub WndProc(ByRef m As Message)
+        ' A registered screenshot key arrives as WM_HOTKEY, its id in WParam.
+        If m.Msg = WM_HOTKEY Then Shoot(m.WParam.ToInt32() = HotWindow) : Return
+        MyBase.WndProc(m)
     End Sub
     Private Sub Shoot(WindowInFront As Boolean)
         ' Takes the picture, logs what came of it, chimes when a picture was
@@ -530,6 +539,10 @@ Public Class Frame
         ' outside shell mode.
         If keyData = Keys.Escape AndAlso WindowState <> FormWindowState.Normal AndAlso Not ShellDetection.IsShellMode() Then
             RestoreToVisible()
+            Return True
+        End If
+        If (keyData And Keys.KeyCode) = Keys.PrintScreen AndAlso Not Hotkeyed AndAlso ShellDetection.IsShellMode() Then
+            Shoot((keyData And Keys.Alt) = Keys.Alt)
             Return True
         End If
         ' F5 reloads the formatted document in front.
