@@ -56,7 +56,9 @@ Public NotInheritable Class Screenshots
                     Graph.CopyFromScreen(Box.Location, Point.Empty, Box.Size)
                 End Using
                 Try
-                    Clipboard.SetImage(Shot)
+                    ' The clipboard gets a copy of its own: under Mono it keeps the picture it is
+                    ' given, to hand out when asked, and Shot is disposed below.
+                    Clipboard.SetImage(New Bitmap(Shot))
                 Catch ex As Exception
                 End Try
                 IO.Directory.CreateDirectory(Folder)
