@@ -47,7 +47,7 @@ Public Class PictureFileTests
     Public Sub ConvertWithOptionsWritesWhatWasChosen()
         Dim Doc As Document_Image = Try_.Opened(Try_.Made("try.png"))
         ConvertOptions.AnswerFor = Function(Plan As ConvertPlan)
-                                       Plan.Extension = ".gif" : Plan.Grayscale = True : Plan.HiddenMark = "Minder"
+                                       Plan.Extension = ".gif" : Plan.Grayscale = True : Plan.VisibleMark = "Minder" : Plan.HiddenMark = "Minder"
                                        Return True
                                    End Function
         PictureTry.Click(Doc, New Point(5, 5), "Convert to", "Options")
