@@ -26,7 +26,9 @@ Public NotInheritable Class ImageResizer
                         Dim Full As String = Path.Combine(Folder, Exe)
                         ' The exe alone does not count; a .dll of the same name must sit beside
                         ' it. Folders that throw are skipped.
-                        If File.Exists(Full) AndAlso File.Exists(Path.ChangeExtension(Full, ".dll")) Then Return Full
+                        ' In full, as a process is started from it: under Mono, Program Files is
+                        ' "" and the path found is one in the working folder.
+                        If File.Exists(Full) AndAlso File.Exists(Path.ChangeExtension(Full, ".dll")) Then Return Path.GetFullPath(Full)
                     Catch Ex As Exception
                     End Try
                 Next
