@@ -148,6 +148,42 @@ Public Class PictureEditorTests
     End Sub
 
     <Fact>
+    Public Sub LayersAnAdjusterAndTagsAreAcceptedIntoTheFile()
+        Dim File As String = Try_.Made("try.png")
+        Dim Doc As Document_Image = Try_.Edited(File)
+        ' A copy of the layer, its colours inverted, seen through at half strength.
+        Assert.True(Doc.DuplicateLayer(Doc.ActiveLayerId))
+        PictureTry.Click(Doc, New Point(25, 5), "Background copy", "Invert the Colors")
+        Assert.True(Doc.SetOpacity(Doc.ActiveLayerId, 0.5))
+        ' The Exposure tab of the pullout, its slider moved and applied.
+        Doc.CropPullout.OpenOnly({Doc.CropPullout.Panels.ToList().FindIndex(Function(P) P.Caption = "Exposure")})
+        Application.DoEvents()
+        Dim Exposure As Object = Nothing
+        Dim Walk As Action(Of Control) = Sub(C) If C.GetType().Name = "ExposureSidebar" Then Exposure = C Else For Each K As Control In C.Controls : Walk(K) : Next
+        Walk(Try_.Host)
+        Exposure.Put("Exposure", 2.0)
+        Application.DoEvents()
+        Assert.True(Exposure.PressApplyNow())
+        PictureTagsDialog.Asker = Function(W, Name, Tags)
+                                      Dim Edited As New Dictionary(Of String, String)(Tags)
+                                      Edited(PictureTags.Title) = "Sunset"
+                                      Return Edited
+                                  End Function
+        Doc.TagsWith.PerformClick()
+        Assert.Equal("Sunset", Doc.CurrentTags()(PictureTags.Title))
+        Assert.Equal(5, Doc.Changes)
+
+        Publishing.Decide = Function(W, Choice) Publishing.Decision.Accept
+        Doc.AcceptWith.PerformClick()
+        Assert.True(Directory.Exists(File & ".edit"))
+        Using Written As New Bitmap(File)
+            Dim Mixed As Color = Written.GetPixel(5, 5)
+            Assert.InRange(CInt(Mixed.R), 100, 200)
+        End Using
+        Assert.Equal("Sunset", Try_.Opened(File).CurrentTags()(PictureTags.Title))
+    End Sub
+
+    <Fact>
     Public Sub AFileChangedElsewhereIsKeptBesideWhenWrittenOver()
         Dim File As String = Try_.Made("try.png")
         Dim Doc As Document_Image = Try_.Edited(File)

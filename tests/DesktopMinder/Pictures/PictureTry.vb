@@ -18,6 +18,10 @@ Public NotInheritable Class PictureTry
     Public Shared ReadOnly Blue As Color = Color.FromArgb(255, 0, 0, 255)
     Public Shared ReadOnly Red As Color = Color.FromArgb(255, 255, 0, 0)
 
+    ' The program's own answers, put back after a test has answered in their place.
+    Private ReadOnly Decide As Func(Of IWin32Window, Publishing.AcceptChoice, Publishing.Decision) = Publishing.Decide
+    Private ReadOnly Asker As Func(Of IWin32Window, String, Dictionary(Of String, String), Dictionary(Of String, String)) = PictureTagsDialog.Asker
+
     Public Sub New()
         Directory.CreateDirectory(Folder)
     End Sub
@@ -90,6 +94,8 @@ Public NotInheritable Class PictureTry
         SaveAsking.Answering = Nothing
         CropDialog.AnswerFor = Nothing
         ConvertOptions.AnswerFor = Nothing
+        Publishing.Decide = Decide
+        PictureTagsDialog.Asker = Asker
         Window.Dispose()
         Try : Directory.Delete(Folder, True) : Catch : End Try
     End Sub
