@@ -194,11 +194,6 @@ Public Class Frame
     ' Whether the screenshot keys are registered systemwide; where they could not be (no user32
     ' under Mono), ProcessCmdKey takes them when they reach this window.
     Private Hotkeyed As Boolean = False
-    Protected Overrides Sub WndProc(ByRef m As Message)
-        ' A registered screenshot key arrives as WM_HOTKEY, its id in WParam.
-        If m.Msg = WM_HOTKEY Then Shoot(m.WParam.ToInt32() = HotWindow) : Return
-        MyBase.WndProc(m)
-    End Sub
     Private Sub Shoot(WindowInFront As Boolean)
         ' Takes the picture, logs what came of it, chimes when a picture was
         ' made, and says so in a bubble.
