@@ -417,8 +417,8 @@ Public NotInheritable Class Volumes
   Private Const SHCNF_IDLIST As UInt32 = &H0
   Private Const ERROR_ACCESS_DENIED As Int32 = 5
 
-  ' The drive Windows is installed on.
-  Private Shared ReadOnly SystemRoot_ As String = IO.Path.GetPathRoot(Environment.SystemDirectory)
+  ' The drive Windows is installed on (none where there is no system folder, as under Mono).
+  Private Shared ReadOnly SystemRoot_ As String = If(Environment.SystemDirectory = "", "", IO.Path.GetPathRoot(Environment.SystemDirectory))
 
   ''' <summary>
   ''' Set (or, given an empty label, clear) a volume's label.
