@@ -177,10 +177,13 @@ Public NotInheritable Class MidiRender
         ' An unset variable is Nothing, which compares equal to "" here, so it is skipped.
         If FromEnv <> "" AndAlso IO.File.Exists(FromEnv) Then Return FromEnv
         Try
-            ' Appending "" turns an unset PATH into "". Blank entries are skipped.
-            For Each folder In (Environment.GetEnvironmentVariable("PATH") & "").Split(";"c)
-                Dim Candidate = IO.Path.Combine(folder.Trim(), "fluidsynth.exe")
-                If folder.Trim() <> "" AndAlso IO.File.Exists(Candidate) Then Return Candidate
+            ' Appending "" turns an unset PATH into "". Blank entries are skipped. Away from
+            ' Windows the same program carries no .exe.
+            For Each folder In (Environment.GetEnvironmentVariable("PATH") & "").Split(IO.Path.PathSeparator)
+                For Each Name In If(IO.Path.DirectorySeparatorChar = "\"c, {"fluidsynth.exe"}, {"fluidsynth.exe", "fluidsynth"})
+                    Dim Candidate = IO.Path.Combine(folder.Trim(), Name)
+                    If folder.Trim() <> "" AndAlso IO.File.Exists(Candidate) Then Return Candidate
+                Next
             Next
         Catch : End Try
         Dim local = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
