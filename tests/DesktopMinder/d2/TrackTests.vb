@@ -1,0 +1,73 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports DesktopMinder
+Imports Xunit
+
+''' <summary>
+''' J35, the track commands: tags edited in the tags dialog and written by TagLib, copied from one
+''' track and pasted into another through the recordings' Tags menu, a folder's tracks numbered
+''' in Set Track Numbers, and their loudness written as ReplayGain.
+''' </summary>
+<Collection("Desktop Minder")>
+Public Class TrackTests
+
+    ''' <summary>A FLAC of Seconds of a tone, made by ffmpeg, untagged.</summary>
+    Friend Shared Sub Track(FullPath As String, Optional Seconds As Integer = 3, Optional Hertz As Integer = 440)
+        Using Making = Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("ffmpeg",
+            $"-v error -y -f lavfi -i sine=frequency={Hertz}:duration={Seconds} -ac 2 ""{FullPath}""") With {.UseShellExecute = False})
+            Making.WaitForExit()
+        End Using
+    End Sub
+
+    ''' <summary>Does the command at Captions in the Document menu of Thing for the paths; with
+    ''' Told, waits until it tells of the change.</summary>
+    Friend Shared Sub Command(Thing As Thing_Base, Paths As IEnumerable(Of String), Told As Boolean, ParamArray Captions As String())
+        Dim Item = Thing.Commands.Document_Commands.Named(Captions(0))
+        For Each Caption In Captions.Skip(1) : Item = Item.Submenus.Named(Caption) : Next
+        Dim Done = False
+        Item.Does_With.Invoke(New Menu_Selection(Paths, Nothing, Sub() Done = True))
+        If Told Then Assert.True(Workbench.Pumped(Function() Done))
+    End Sub
+
+    <Fact>
+    Public Sub TagsAreEditedCopiedAndPasted()
+        Using Bench As New Workbench
+            Dim One = Bench.Within("Album", "one.flac"), Two = Bench.Within("Album", "two.flac")
+            Track(One) : Track(Two)
+            Using Dialog As New TagsDialog({One})
+                Dialog.Choose("TITLE", "Morning")
+                Dialog.Choose("ARTIST", "The Testers")
+                Assert.Equal(0, Dialog.Apply())
+            End Using
+            Assert.Equal("Morning", TagLib.File.Create(One).Tag.Title)
+            Assert.Equal("The Testers", TagLib.File.Create(One).Tag.FirstPerformer)
+
+            Dim Recording As New Document_Audio_Recording
+            Command(Recording, {One}, False, "Tags", "Copy")
+            Command(Recording, {Two}, True, "Tags", "Paste")
+            Assert.Equal("The Testers", TagFields.Read(Two)("ARTIST"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FolderIsNumberedAndItsLoudnessWritten()
+        Using Bench As New Workbench, Shown As New Form
+            Dim Tracks = {"a.flac", "b.flac"}.Select(Function(N) Bench.Within("Album", N)).ToList()
+            Track(Tracks(0), 3, 440) : Track(Tracks(1), 3, 660)
+            Using Dialog As New TrackNumbersDialog(Tracks)
+                Dialog.Show(Shown)
+                Dialog.OK.PerformClick()
+                Assert.True(Workbench.Pumped(Function() Dialog.DialogResult = DialogResult.OK))
+            End Using
+            Assert.Equal({"01", "02"}, Tracks.Select(Function(T) TagFields.Read(T)("TRACK")))
+
+            Dim Measured = Workbench.Awaited(Loudness.NormalizeAsync(Tracks, True, False, Threading.CancellationToken.None, Nothing), 120)
+            Assert.Empty(Measured.Failed)
+            For Each One In Tracks
+                Assert.EndsWith(" dB", TagFields.Read(One)("REPLAYGAIN_TRACK_GAIN"))
+                Assert.EndsWith(" dB", TagFields.Read(One)("REPLAYGAIN_ALBUM_GAIN"))
+            Next
+        End Using
+    End Sub
+
+End Class
