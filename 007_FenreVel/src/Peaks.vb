@@ -168,6 +168,8 @@ Public NotInheritable Class AudioReaders
         Catch e As Exception
             mf.Dispose()
         End Try
+        ' Away from Windows there is no Media Foundation: ffmpeg decodes in its place.
+        If Environment.OSVersion.Platform <> PlatformID.Win32NT Then Return New MediaFoundationStandIn(VideoConvert.Tool, FullPath)
         Return New Exact(New MediaFoundationReader(FullPath))
     End Function
 

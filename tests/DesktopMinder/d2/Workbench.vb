@@ -58,6 +58,23 @@ Friend NotInheritable Class Workbench
     Public Shared Function SecondsOf(FullPath As String) As Double
         Return Samples(FullPath).Length / 88200
     End Function
+    ''' <summary>Answers every message box that comes up, as a person pressing Answer, while it lasts.</summary>
+    Public NotInheritable Class Answering
+        Implements IDisposable
+        Private ReadOnly Ticks As New Windows.Forms.Timer With {.Interval = 50}
+        Public Sub New(Answer As DialogResult)
+            AddHandler Ticks.Tick,
+                Sub()
+                    For Each Box As Form In Application.OpenForms.Cast(Of Form)().ToList()
+                        If Box.GetType().Name = "MessageBoxForm" AndAlso Box.Visible AndAlso Box.DialogResult = DialogResult.None Then Box.DialogResult = Answer
+                    Next
+                End Sub
+            Ticks.Start()
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Ticks.Dispose()
+        End Sub
+    End Class
     Public Sub Dispose() Implements IDisposable.Dispose
         Try : Directory.Delete(Folder, True) : Catch : End Try
     End Sub
