@@ -82,6 +82,8 @@ Partial Public NotInheritable Class FilmStepper
         ' 150 ms after the last resize of a burst, the frame is fetched again.
         Refit = New System.Windows.Forms.Timer With {.Interval = 150}
         Box.ParkedMenu = BuiltMenu()
+        ' The box offers its step buttons once there is a stepper to land the frames.
+        Box.Steps = True
         AddHandler Box.StepAsked, AddressOf Stepping
         AddHandler Box.Stilled, AddressOf Stilling
         AddHandler Box.MovedOn, AddressOf Leaving
@@ -313,7 +315,8 @@ Partial Public NotInheritable Class FilmStepper
             If Picture Is Nothing Then Box.Tell("Could not copy") : Return
             Try
                 Dim Carry As New DataObject()
-                Carry.SetData(DataFormats.Bitmap, True, Picture)
+                ' A copy of its own: Mono's clipboard keeps the picture, and this one is disposed below.
+                Carry.SetData(DataFormats.Bitmap, True, New Bitmap(Picture))
                 Using Carried As New MemoryStream()
                     Picture.Save(Carried, ImageFormat.Png)
                     ' The PNG bytes go into a fresh stream because Carried is disposed at the

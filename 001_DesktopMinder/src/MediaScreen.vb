@@ -177,6 +177,10 @@ Public Class MediaScreen
     <DllImport("user32.dll")> Private Shared Function GetAsyncKeyState(Key As Integer) As Short : End Function
     <DllImport("user32.dll")> Private Shared Function GetForegroundWindow() As IntPtr : End Function
 
+    ' Whether the keys can be polled at all; where user32 is not there (Mono), ProcessCmdKey acts on
+    ' them itself.
+    Private Shared ReadOnly Polled As Boolean = FenreVel.Tried(Function() GetAsyncKeyState(VK_SPACE) >= Short.MinValue, False)
+
     Private ReadOnly KeysDown As New HashSet(Of Integer)
 
     ''' <summary>
@@ -233,8 +237,11 @@ Public Class MediaScreen
         Select Case keyData
             Case VK_SPACE, VK_LEFT, VK_RIGHT, VK_COMMA, VK_PERIOD
                 ' Keys values equal these virtual-key codes, and keyData carries modifier bits, so
-                ' only the bare keys are swallowed here. Keys_Tick does the acting.
-                If ContainsFocus AndAlso Not Queue.IsFullScreen AndAlso Queue.Playing >= 0 Then Return True
+                ' only the bare keys are swallowed here. Keys_Tick does the acting where it can poll them.
+                If ContainsFocus AndAlso Not Queue.IsFullScreen AndAlso Queue.Playing >= 0 Then
+                    If Not Polled Then Press(CInt(keyData))
+                    Return True
+                End If
         End Select
         Return MyBase.ProcessCmdKey(msg, keyData)
     End Function

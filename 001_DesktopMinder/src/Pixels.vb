@@ -102,7 +102,9 @@ Friend NotInheritable Class Pixels
         ' A Bitmap takes no zero size, so width and height are at least 1. Values must still match
         ' the size actually made, or Write throws.
         Dim Picture As New Bitmap(Math.Max(1, Width), Math.Max(1, Height), Drawing.Imaging.PixelFormat.Format32bppArgb)
-        If Like_ IsNot Nothing Then Picture.SetResolution(Like_.HorizontalResolution, Like_.VerticalResolution)
+        ' A picture that tells no resolution (a BMP from ffmpeg, read by Mono's GDI+) leaves the
+        ' default, which SetResolution would refuse.
+        If Like_ IsNot Nothing AndAlso Like_.HorizontalResolution > 0 AndAlso Like_.VerticalResolution > 0 Then Picture.SetResolution(Like_.HorizontalResolution, Like_.VerticalResolution)
         Write(Picture, Values)
         Return Picture
     End Function
