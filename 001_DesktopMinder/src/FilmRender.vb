@@ -53,7 +53,7 @@ Public NotInheritable Class FilmRender
     End Function
 
     ''' <summary>The ffmpeg arguments that write a planned recording; the graph goes on the command line when no graph file is given.</summary>
-    Private Shared Function SoundArguments(Plan As SoundPlan, Target As String, GraphFile As String) As List(Of String)
+    Private Shared Function SoundArguments(Plan As SoundPlan, Target As String, GraphFile As String, Optional FromFile As String = "-/filter_complex") As List(Of String)
         Dim Specifics As New List(Of String) From {"-hide_banner", "-nostdin", "-nostats", "-v", "error", "-y", "-copyts"}
 
         Specifics.AddRange(Plan.Inputs)
@@ -63,7 +63,7 @@ Public NotInheritable Class FilmRender
             Specifics.AddRange({"-filter_complex", Plan.Graph.Replace(vbLf, "")})
         Else
             ' The "-/" prefix makes ffmpeg read the option's value from the named file.
-            Specifics.AddRange({"-/filter_complex", GraphFile})
+            Specifics.AddRange({FromFile, GraphFile})
         End If
         Specifics.AddRange({"-map", "[a]"})
         ' PlanSoundAsync refuses other file types first, so an encoding is always found here.
@@ -710,7 +710,7 @@ Public NotInheritable Class FilmRender
 
         Specifics.AddRange(Inputs)
 
-        Specifics.AddRange({"-/filter_complex", GraphFile, "-map", "[v]", "-map", "[a]"})
+        Specifics.AddRange({Await GraphOptionAsync(), GraphFile, "-map", "[v]", "-map", "[a]"})
 
         Specifics.AddRange(EncoderArguments(Kind, Encoder, Recipe.Rate))
         ' Span sound is kept as PCM and encoded to AAC only once, at the join, so no lossy
@@ -955,6 +955,14 @@ Public NotInheritable Class FilmRender
         End SyncLock
     End Function
 
+    ''' <summary>The option that reads a filtergraph from a file: "-/filter_complex" from ffmpeg 7 on,
+    ''' "-filter_complex_script" in the ffmpeg before it (Debian 12 has 5.1).</summary>
+    Private Shared Async Function GraphOptionAsync() As Task(Of String)
+        Dim Major As Integer
+        Dim Version As String = Await FfmpegVersionAsync().ConfigureAwait(False)
+        Return If(Integer.TryParse(Version.Split("."c, "-"c)(0), Major) AndAlso Major < 7, "-filter_complex_script", "-/filter_complex")
+    End Function
+
     ''' <summary>Reads the version of ffmpeg from its own first line.</summary>
     Private Shared Async Function VersionReadAsync() As Task(Of String)
         Dim Output As FfmpegPipe.Result = Await FfmpegPipe.RunAsync(FenreVel.VideoConvert.Tool, {"-hide_banner", "-version"}, CancellationToken.None, TimeSpan.FromSeconds(30), ProcessPriorityClass.Normal).ConfigureAwait(False)
@@ -1048,7 +1056,7 @@ Public NotInheritable Class FilmRender
         End Try
 
         ' The timeout grows with length. For example, a 60 s recording gets 600 + 240 = 840 s.
-        Dim Run As FfmpegPipe.Result = Await FfmpegPipe.RunAsync(FenreVel.VideoConvert.Tool, SoundArguments(Plan, Working, GraphFile), Cancel,
+        Dim Run As FfmpegPipe.Result = Await FfmpegPipe.RunAsync(FenreVel.VideoConvert.Tool, SoundArguments(Plan, Working, GraphFile, Await GraphOptionAsync()), Cancel,
              TimeSpan.FromSeconds(600 + 4 * Plan.Seconds), ProcessPriorityClass.Normal, True).ConfigureAwait(False)
 
         Try : File.Delete(GraphFile) : Catch : End Try
