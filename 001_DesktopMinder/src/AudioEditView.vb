@@ -34,7 +34,7 @@ Public NotInheritable Class AudioEditView
     Private ReadOnly Tips As Dictionary(Of String, String)
 
     ' ===== Playing and recording the audio =====
-    Private Output As WaveOutEvent
+    Private Output As IWavePlayer
     ' Whether the sound that is playing has raised the editor's priority
     ' (SoundPriority.Raise), so that it is lowered once.
     Private PlayRaised As Boolean
@@ -1332,7 +1332,8 @@ Public NotInheritable Class AudioEditView
             ' stereo at 44100 is 882000. The cap at Integer.MaxValue is about 6.7 hours of
             ' that.
             Dim Part As New OffsetSampleProvider(Reader) With {.TakeSamples = CInt(Math.Min(Integer.MaxValue, (PlayTo - PlayFrom) * Project.Channels))}
-            Output = New WaveOutEvent With {.DesiredLatency = 120}
+            ' Away from Windows (as under Mono) there is no waveOut: the stand-in plays at the pace of sound.
+            Output = If(Environment.OSVersion.Platform = PlatformID.Win32NT, New WaveOutEvent With {.DesiredLatency = 120}, CType(New SoundOutputStandIn(), IWavePlayer))
             AddHandler Output.PlaybackStopped, AddressOf PlaybackStopped_
             ' The play level turns down only what is heard here; the peak
             ' tap sees what is actually heard
@@ -1416,7 +1417,7 @@ Public NotInheritable Class AudioEditView
             Try
                 ' The play head follows what has been heard: four bytes
                 ' per sample
-                Dim Heard As Long = Output.GetPosition \ (4L * Math.Max(1, PlayChannels))
+                Dim Heard As Long = CType(Output, IWavePosition).GetPosition \ (4L * Math.Max(1, PlayChannels))
                 Dim Now As Long = PlayFrom + Heard
                 Surface.MovePlayhead(Now)
                 Surface.EnsureVisible(Now)
