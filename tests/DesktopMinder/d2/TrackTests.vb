@@ -50,6 +50,44 @@ Public Class TrackTests
     End Sub
 
     <Fact>
+    Public Sub TagsSheetWritesEveryTrack()
+        Using Bench As New Workbench
+            Dim Tracks = {"one.flac", "two.flac"}.Select(Function(N) Bench.Within("Album", N)).ToList()
+            For Each One In Tracks : Track(One) : Next
+            Dim Sheet = Document_Tags.Written(Tracks)
+            Assert.True(Document_Tags.ClaimsFile(Sheet))
+            Using Document As New Document_Tags
+                Assert.True(Workbench.Awaited(Document.Open(New FileItem(Sheet))))
+                Document.Contents.Choose("ALBUM", "Together")
+                Assert.True(Document.IsDirty)
+                Assert.True(Document.SaveDocument())
+            End Using
+            Assert.All(Tracks, Sub(One) Assert.Equal("Together", TagFields.Read(One)("ALBUM")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TrackIsNamedFromItsTagsAndConverted()
+        Using Bench As New Workbench, Shown As New Form
+            Dim One = Bench.Within("Album", "one.flac")
+            Track(One)
+            TagFields.Write(One, "TITLE", "Morning: Early")
+            Dim Recording As New Document_Audio_Recording
+            Command(Recording, {One}, True, "Normalize", "Filename")
+            Dim Named = Bench.Within("Album", "[01] Morning - Early.flac")
+            Assert.True(File.Exists(Named))
+
+            Dim Done = False
+            Dim Kinds = Recording.Commands.Document_Commands.Single(Function(C) C.Caption = "Convert to" AndAlso C.Make_Submenus IsNot Nothing).Make_Submenus.Invoke(New Menu_Selection({Named}, Shown, Sub() Done = True))
+            Kinds.Single(Function(K) K.Caption = "MP3 (.mp3)").Submenus(0).Action.Invoke()
+            Assert.True(Workbench.Pumped(Function() Done, 120))
+            Dim Made = Path.ChangeExtension(Named, ".mp3")
+            Assert.Equal("Morning: Early", TagFields.Read(Made)("TITLE"))
+            Assert.Equal(3.0, Workbench.SecondsOf(Made), 1)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FolderIsNumberedAndItsLoudnessWritten()
         Using Bench As New Workbench, Shown As New Form
             Dim Tracks = {"a.flac", "b.flac"}.Select(Function(N) Bench.Within("Album", N)).ToList()
