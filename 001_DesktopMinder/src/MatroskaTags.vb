@@ -39,7 +39,8 @@ Public NotInheritable Class MatroskaTags
     }
     ' These flags keep the tool's output in English and UTF-8, whatever
     ' the language and character set of the machine.
-    Private Shared ReadOnly Quiet As String() = {"--ui-language", "en", "--output-charset", "UTF-8"}
+    ' Away from Windows MKVToolNix names English by its locale, en_US.
+    Private Shared ReadOnly Quiet As String() = {"--ui-language", If(IO.Path.DirectorySeparatorChar = "\"c, "en", "en_US"), "--output-charset", "UTF-8"}
 
     Private Sub New()
     End Sub

@@ -112,6 +112,8 @@ Public NotInheritable Class MkvToolNix
 
         Try
             Dim Pull As String = Path.Combine(Path.GetDirectoryName(Edit), ExtractExe)
+            ' Away from Windows the tools carry no .exe, as mkvpropedit itself.
+            If Not Edit.EndsWith(".exe", StringComparison.OrdinalIgnoreCase) Then Pull = Path.ChangeExtension(Pull, Nothing)
             If File.Exists(Pull) Then Return Pull
         Catch
         End Try
@@ -166,7 +168,7 @@ Public NotInheritable Class MkvToolNix
         Suggests.Add(Path.Combine(Local, "Programs", "MKVToolNix"))
         Suggests.Add("C:\Tools\MKVToolNix")
 
-        For Each Part As String In If(Environment.GetEnvironmentVariable("PATH"), "").Split(";"c)
+        For Each Part As String In If(Environment.GetEnvironmentVariable("PATH"), "").Split(Path.PathSeparator)
             ' Blank PATH entries, such as those from ";;" or a trailing ";", are skipped.
             If Part.Trim() <> "" Then Suggests.Add(Part.Trim())
         Next
@@ -196,6 +198,9 @@ Public NotInheritable Class MkvToolNix
             If String.IsNullOrWhiteSpace(Folder) Then Return ""
             Dim Exe As String = Path.Combine(Folder, PropEditExe)
             If File.Exists(Exe) Then Return Exe
+            ' Away from Windows the same tool carries no .exe.
+            Exe = Path.ChangeExtension(Exe, Nothing)
+            If Path.DirectorySeparatorChar <> "\"c AndAlso File.Exists(Exe) Then Return Exe
         Catch
         End Try
 

@@ -55,19 +55,19 @@ Public Class FilmTests
     End Sub
 
     <Fact>
-    Public Sub FilmDialogRenamesAndTags()
+    Public Sub FilmDialogRenamesAndTagsMatroska()
         Using Bench As New Workbench
-            Dim Made = Bench.Within("the.test.film.2019.1080p.mp4")
+            Dim Made = Bench.Within("the.test.film.2019.1080p.mkv")
             Film(Made, 1)
             Dim Became As String
-            Using Dialog As New FilmDialog(Made)
+            Using Dialog As New FilmDialog(Made), New Workbench.Answering(DialogResult.OK)
                 Dialog.Show()
                 Dialog.Director.Text = "A. Tester"
                 Dialog.OK.PerformClick()
                 Became = Dialog.Became
             End Using
             Assert.False(File.Exists(Made))
-            Assert.Equal(Path.Combine(Bench.Folder, "Test Film, The (2019) [1080p].mp4"), Became)
+            Assert.Equal(Path.Combine(Bench.Folder, "Test Film, The (2019) [1080p].mkv"), Became)
             Dim Tags = TagFields.Read(Became)
             Assert.Equal("The Test Film", Tags("TITLE"))
             Assert.Equal("2019", Tags("YEAR"))
