@@ -60,7 +60,7 @@ Public Class FilmTests
             Dim Made = Bench.Within("the.test.film.2019.1080p.mkv")
             Film(Made, 1)
             Dim Became As String
-            Using Dialog As New FilmDialog(Made), New Workbench.Answering(DialogResult.OK)
+            Using Dialog As New FilmDialog(Made), Answers As New Workbench.Answering(DialogResult.OK)
                 Dialog.Show()
                 Dialog.Director.Text = "A. Tester"
                 Dialog.OK.PerformClick()
