@@ -522,8 +522,10 @@ Partial Public Class Document_Video
                                                  If Folder <> "" Then AcceptOrForget(Folder, Editor_)
                                              End Sub
             AddHandler Editor_.TagsAsked, AddressOf TagsAsked_
-            Screen_.Controls.Add(Editor_)
+            ' The editor takes its drops before it joins the screen, whose own cover then leaves them
+            ' to it.
             AttachDrops()
+            Screen_.Controls.Add(Editor_)
         End If
         Editor_.Visible = True
         Editor_.BringToFront()

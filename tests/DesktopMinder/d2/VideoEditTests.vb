@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.IO
 Imports System.Windows.Forms
 Imports DesktopMinder
@@ -36,22 +37,39 @@ Public Class VideoEditTests
             Dim Project = Bench.Within("Cut" & Blank.Extension)
             Blank.Make.Invoke(Project)
 
-            Dim Document = DirectCast(Document_Type_Registry.CreateFor(New FileItem(Project)), Document_Video)
-            Shown.Controls.Add(Document.Display) : Shown.Show()
-            Assert.True(Workbench.Awaited(Document.Open(New FileItem(Project))))
-            Document.ApplyMode(DocumentMode.Edit)
+            Dim Host As New Document_Host With {.Dock = DockStyle.Fill, .Visible = True}
+            Shown.Controls.Add(Host) : Shown.Show()
+            Assert.True(Workbench.Awaited(Host.OpenDocument(New FileItem(Project))))
+            Dim Document = DirectCast(Host.CurrentDocument, Document_Video)
+            Host.UseMode(DocumentMode.Edit)
             Workbench.Awaited(Document.EditReady.ContinueWith(Function(T) True))
-            Assert.Equal("", Workbench.Awaited(Document.DropFiles({Footage}, 0, 0), 120))
+
+            ' The film is dropped where the user lets go of it: on the first layer's lane.
+            Dim Surface = Document.Editor.Surface, Area = Surface.Area
+            Dim Lane = Enumerable.Range(0, Area.Height).First(Function(Y) Surface.LayerAt(New Point(Area.Width \ 2, Y)) = 0) + 5
+            Dim Aim As New Point(Enumerable.Range(0, Area.Width).First(Function(X) Surface.LayerAt(New Point(X, Lane)) = 0 AndAlso Surface.FrameAtX(X) >= 0) + 2, Lane)
+            Dim Under As Control = Area
+            Do
+                Dim Inner = Under.GetChildAtPoint(Under.PointToClient(Area.PointToScreen(Aim)))
+                If Inner Is Nothing Then Exit Do
+                Under = Inner
+            Loop
+            Dim Carried As New DataObject(DataFormats.FileDrop, {Footage})
+            Dim Screened = Area.PointToScreen(Aim)
+            GetType(Control).GetMethod("OnDragDrop", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Under,
+                {New DragEventArgs(Carried, 0, Screened.X, Screened.Y, DragDropEffects.All, DragDropEffects.Link)})
+            Assert.NotNull(Document.DropTaken)
+            Assert.Equal("", Workbench.Awaited(Document.DropTaken, 120))
             Dim Moments = Function() Document.Video.Layers(0).Moments
             Assert.Single(Moments())
 
-            Dim Rate = Document.Video.Rate
-            Document.Editor.Playhead = CLng(4 * Rate.Seconds)
+            Dim Rate = Document.Video.Rate.Seconds, Begins = Moments()(0).Start.Seconds
+            Document.Editor.Playhead = CLng((Begins + 4) * Rate)
             Command(Document, Moments()(0).Id, "Split Here")
             Assert.Equal(2, Moments().Count)
             Command(Document, Moments()(1).Id, "Delete")
             Assert.Single(Moments())
-            Assert.Equal("", Document.Perform(MomentVerbs.Trimmed(Document.Video, Moments()(0).Id, True, CLng(3 * Rate.Seconds), AddressOf Document.Session.SpanOf)))
+            Assert.Equal("", Document.Perform(MomentVerbs.Trimmed(Document.Video, Moments()(0).Id, True, CLng((Begins + 3) * Rate), AddressOf Document.Session.SpanOf)))
 
             Publishing.Choose = Function(Owner, Words, Binless) Publishing.FolderFate.Keep
             Dim Chosen As New Menu_Selection({Project}, Shown)
@@ -60,7 +78,7 @@ Public Class VideoEditTests
             Document.Commands.Document_Commands.Named("Accept Changes?").Does_With.Invoke(Chosen)
             Dim Film = ProjectFolders.FileOf(Project)
             Assert.True(Workbench.Pumped(Function() File.Exists(Film) AndAlso Not RenderQueue.IsPublishing(Project), 180))
-            Assert.Equal(3.0, SecondsOf(Film), 1)
+            Assert.Equal(Begins + 3, SecondsOf(Film), 1)
         End Using
     End Sub
 
