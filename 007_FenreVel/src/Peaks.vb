@@ -216,6 +216,19 @@ Public NotInheritable Class AudioReaders
             Me.Held = Source
         End Sub
 
+        ''' <summary>An extensible WAV (ffmpeg writes one for float or 24-bit samples) is told as
+        ''' the plain format its samples are in, which the sample readers take.</summary>
+        Public Overrides ReadOnly Property WaveFormat As WaveFormat
+            Get
+                Dim Told = MyBase.WaveFormat
+                If Told.Encoding <> WaveFormatEncoding.Extensible Then Return Told
+                ' The sub-format's first two bytes, after six of the extension, name it: 3 for float.
+                Dim Extra = TryCast(Told, WaveFormatExtraData)?.ExtraData
+                If Extra IsNot Nothing AndAlso Extra.Length >= 8 AndAlso BitConverter.ToUInt16(Extra, 6) = 3 Then Return WaveFormat.CreateIeeeFloatWaveFormat(Told.SampleRate, Told.Channels)
+                Return New WaveFormat(Told.SampleRate, Told.BitsPerSample, Told.Channels)
+            End Get
+        End Property
+
         Protected Overrides Sub Dispose(disposing As Boolean)
             ' The reader is disposed before its stream. Errors closing the stream are swallowed so
             ' Dispose never throws.

@@ -60,4 +60,30 @@ Public Class AudioEditTests
         End Using
     End Sub
 
+    ''' <summary>How often the left channel crosses zero in the second from At.</summary>
+    Private Shared Function Crossings(FullPath As String, At As Double) As Integer
+        Dim Left = Workbench.Samples(FullPath).Skip(CInt(At * 88200)).Take(88200).Where(Function(S, I) I Mod 2 = 0).ToArray()
+        Return Enumerable.Range(1, Left.Length - 1).Count(Function(I) Math.Sign(Left(I)) <> Math.Sign(Left(I - 1)) AndAlso Left(I) <> 0)
+    End Function
+
+    <Fact>
+    Public Sub PitchShiftRaisesTheClipAnOctave()
+        Using Bench As New Workbench, Shown As New Form
+            Dim Sound = Bench.Within("Tune.wav")
+            Recording(Sound, 2)
+            Assert.InRange(Crossings(Sound, 0.5), 860, 900)
+            Dim Why = ""
+            Dim Session As New AudioEditSession(AudioFolder.Describe(Sound, Why), Sound, True)
+            Dim Editor As New AudioEditView With {.Dock = DockStyle.Fill}
+            Shown.Controls.Add(Editor) : Shown.Show()
+            Editor.Attach(Session)
+            Dim Clip = Session.Project.Script.Layers(0).Moments(0).Id
+            Assert.Equal("", Workbench.Awaited(Editor.PitchAsync(Clip, New PitchChoice With {.Semitones = 12}), 120))
+            Assert.Equal("", Session.Save())
+            Publishing.Choose = Function(Owner, Words, Binless) Publishing.FolderFate.Keep
+            Assert.Equal("", Workbench.Awaited(AudioPublish.RunAsync(Nothing, Session.Where, Nothing)).Why)
+            Assert.InRange(Crossings(Sound, 0.5), 1600, 1950)
+        End Using
+    End Sub
+
 End Class
