@@ -49,7 +49,6 @@ Public Class FilmTests
             Dim Stopped = Screen.Position \ 1000
             Document.Dispose()
             Assert.True(FilmMemory.Flush(TimeSpan.FromSeconds(20)))
-            WatchRules.LookSeconds = 60
             Assert.Equal(Stopped, FilmMemory.StateOf(Made).ResumeSeconds)
         End Using
     End Sub

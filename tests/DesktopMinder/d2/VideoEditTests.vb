@@ -64,12 +64,21 @@ Public Class VideoEditTests
             Assert.Single(Moments())
 
             Dim Rate = Document.Video.Rate.Seconds, Begins = Moments()(0).Start.Seconds
-            Document.Editor.Playhead = CLng((Begins + 4) * Rate)
+            Dim At = Function(Seconds As Double) CLng((Begins + Seconds) * Rate)
+            Document.Editor.Playhead = At(4)
             Command(Document, Moments()(0).Id, "Split Here")
             Assert.Equal(2, Moments().Count)
+            Command(Document, Moments()(1).Id, "Join with Previous")
+            Assert.True(Workbench.Pumped(Function() Moments().Count = 1))
+            For Each Place In {2, 4}
+                Document.Editor.Playhead = At(Place)
+                Command(Document, Moments().Last().Id, "Split Here")
+            Next
             Command(Document, Moments()(1).Id, "Delete")
-            Assert.Single(Moments())
-            Assert.Equal("", Document.Perform(MomentVerbs.Trimmed(Document.Video, Moments()(0).Id, True, CLng((Begins + 3) * Rate), AddressOf Document.Session.SpanOf)))
+            Dim Gap = MomentVerbs.GapAt(Document.Video, 0, True, At(3))
+            Call New Thing_Gap(Document, Gap).Commands.Document_Commands.Named("Close Up").Action.Invoke()
+            Assert.Equal(At(2), CLng(Moments()(1).Start.Seconds * Rate))
+            Assert.Equal("", Document.Perform(MomentVerbs.Trimmed(Document.Video, Moments()(1).Id, True, At(3.5), AddressOf Document.Session.SpanOf)))
 
             Publishing.Choose = Function(Owner, Words, Binless) Publishing.FolderFate.Keep
             Dim Chosen As New Menu_Selection({Project}, Shown)
@@ -78,7 +87,7 @@ Public Class VideoEditTests
             Document.Commands.Document_Commands.Named("Accept Changes?").Does_With.Invoke(Chosen)
             Dim Film = ProjectFolders.FileOf(Project)
             Assert.True(Workbench.Pumped(Function() File.Exists(Film) AndAlso Not RenderQueue.IsPublishing(Project), 180))
-            Assert.Equal(Begins + 3, SecondsOf(Film), 1)
+            Assert.Equal(Begins + 3.5, SecondsOf(Film), 1)
         End Using
     End Sub
 

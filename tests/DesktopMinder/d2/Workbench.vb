@@ -7,6 +7,9 @@ Imports System.Windows.Forms
 Friend NotInheritable Class Workbench
     Implements IDisposable
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "d2 " & Guid.NewGuid().ToString("N"))
+    ''' <summary>The program's settings a test points elsewhere, put back afterwards.</summary>
+    Private ReadOnly Choose = DesktopMinder.Publishing.Choose, Watched = DesktopMinder.FilmMemory.StorePath,
+        Queue = DesktopMinder.Player_Settings.QueueFile, Renders = DesktopMinder.RenderQueue.WorkRoot, Look = DesktopMinder.WatchRules.LookSeconds
     Public Sub New()
         Directory.CreateDirectory(Folder)
     End Sub
@@ -76,6 +79,8 @@ Friend NotInheritable Class Workbench
         End Sub
     End Class
     Public Sub Dispose() Implements IDisposable.Dispose
+        DesktopMinder.Publishing.Choose = Choose : DesktopMinder.FilmMemory.StorePath = Watched
+        DesktopMinder.Player_Settings.QueueFile = Queue : DesktopMinder.RenderQueue.WorkRoot = Renders : DesktopMinder.WatchRules.LookSeconds = Look
         Try : Directory.Delete(Folder, True) : Catch : End Try
     End Sub
 End Class
