@@ -15,6 +15,7 @@ Public NotInheritable Class Minder
     Public ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "dm-a-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly Desktop As String = Path.Combine(Home, "Desktop")
     Private ReadOnly Was As New Dictionary(Of String, String)
+    Private ReadOnly WasShelf As String = Helpers.Shelf
     Private Made As Frame
 
     Public Sub New()
@@ -104,6 +105,9 @@ Public NotInheritable Class Minder
         Next
         Try : Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree(FenreVel.SystemRegistry.Root, False) : Catch : End Try
         Try : Directory.Delete(Home, True) : Catch : End Try
+        ' A helper fetched onto this home's shelf is not looked for again once the home is gone.
+        Helpers.Shelf = WasShelf
+        Helpers.Forget()
         ' What the closed window leaves behind is finished now: under Mono, a domain unloaded
         ' with its finalizers still to run can hang at the end of the run.
         GC.Collect()
