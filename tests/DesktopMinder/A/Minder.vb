@@ -108,6 +108,11 @@ Public NotInheritable Class Minder
         ' A helper fetched onto this home's shelf is not looked for again once the home is gone.
         Helpers.Shelf = WasShelf
         Helpers.Forget()
+        ' The closed window stood the player and the renders down for good, as at the program's end;
+        ' the next test starts as a new run would, with both working again.
+        For Each Mark In {(GetType(Jukebox), "Leaving"), (GetType(RenderQueue), "Closing")}
+            Mark.Item1.GetField(Mark.Item2, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, False)
+        Next
         ' What the closed window leaves behind is finished now: under Mono, a domain unloaded
         ' with its finalizers still to run can hang at the end of the run.
         GC.Collect()
