@@ -72,16 +72,6 @@ Public Class SetUpEmailTests
         End Sub
     End Class
 
-    ''' <summary>Pumps the window messages until Done, for at most Seconds.</summary>
-    Private Shared Function Pumped(Done As Func(Of Boolean), Optional Seconds As Integer = 30) As Boolean
-        Dim Ends As Date = Date.UtcNow.AddSeconds(Seconds)
-        While Not Done() AndAlso Date.UtcNow < Ends
-            Application.DoEvents()
-            Thread.Sleep(10)
-        End While
-        Return Done()
-    End Function
-
     Private Shared Function Field(Of T As Control)(Box As Wizard, Name As String) As T
         Return CType(Box.Controls.Find(Name, True).Single(), T)
     End Function
@@ -104,14 +94,14 @@ Public Class SetUpEmailTests
     ''' <summary>Presses a button and waits for the wizard to close.</summary>
     Private Shared Sub Pressed(Box As Wizard, Button As String)
         Field(Of Button)(Box, Button).PerformClick()
-        Assert.True(Pumped(Function() Box.IsDisposed OrElse Not Box.Visible), "The wizard did not close.")
+        Assert.True(Minder.Pumped(Function() Box.IsDisposed OrElse Not Box.Visible), "The wizard did not close.")
     End Sub
 
     ''' <summary>What the line beside Check Server says once the knock is over.</summary>
     Private Shared Function Checked(Box As Wizard) As String
         Dim Result As Label = Field(Of Label)(Box, "lbl_Result")
         Field(Of Button)(Box, "cmd_Check").PerformClick()
-        Assert.True(Pumped(Function() Result.Text <> "" AndAlso Not Result.Text.StartsWith("Knocking", StringComparison.Ordinal)))
+        Assert.True(Minder.Pumped(Function() Result.Text <> "" AndAlso Not Result.Text.StartsWith("Knocking", StringComparison.Ordinal)))
         Return Result.Text
     End Function
 
@@ -193,7 +183,7 @@ Public Class SetUpEmailTests
             Using Asked As EventWaitHandle = EventWaitHandle.OpenExisting(Wizard.SaveEventStem & Box.Handle.ToInt64().ToString())
                 Asked.Set()
             End Using
-            Assert.True(Pumped(Function() Box.IsDisposed OrElse Not Box.Visible), "The wizard did not save and close.")
+            Assert.True(Minder.Pumped(Function() Box.IsDisposed OrElse Not Box.Visible), "The wizard did not save and close.")
         End Using
         Dim Saved As MailAccount = MailAccount.Read(Root)
         Assert.Equal("New Name", Saved.DisplayName)
@@ -205,7 +195,7 @@ Public Class SetUpEmailTests
         Using Answers As New Answering(DialogResult.OK), Box As Wizard = Filled("Nobody", "localhost", 1110, False, Secret)
             Field(Of TextBox)(Box, "txt_Address").Text = ""
             Field(Of Button)(Box, "cmd_OK").PerformClick()
-            Assert.True(Pumped(Function() Answers.Said.Count > 0))
+            Assert.True(Minder.Pumped(Function() Answers.Said.Count > 0))
             Assert.Equal("A mailbox needs an email address.", Answers.Said.Single())
             Assert.True(Box.Visible)
             Assert.False(Directory.Exists(Path.Combine(House, "Nobody")))
@@ -237,7 +227,7 @@ Public Class SetUpEmailTests
                     End Sub
                 Ticks.Start()
                 Field(Of Button)(Box, "cmd_Check").PerformClick()
-                Assert.True(Pumped(Function() Field(Of TextBox)(Box, "txt_Password").Text <> ""))
+                Assert.True(Minder.Pumped(Function() Field(Of TextBox)(Box, "txt_Password").Text <> ""))
             End Using
             Assert.Equal("abcdefghijklmnop", Field(Of TextBox)(Box, "txt_Password").Text)
             Assert.True(Box.Visible)

@@ -73,16 +73,6 @@ Public Class MailJobsTests
         SynchronizationContext.SetSynchronizationContext(WasContext)
     End Sub
 
-    ''' <summary>Pumps the window messages until Done, for at most Seconds.</summary>
-    Private Shared Function Pumped(Done As Func(Of Boolean), Optional Seconds As Integer = 40) As Boolean
-        Dim Ends As Date = Date.UtcNow.AddSeconds(Seconds)
-        While Not Done() AndAlso Date.UtcNow < Ends
-            Application.DoEvents()
-            Thread.Sleep(10)
-        End While
-        Return Done()
-    End Function
-
     ''' <summary>
     ''' Answers the dialogs that come up as a person pressing their OK (or Answer in a message
     ''' box), and keeps their titles.
@@ -149,7 +139,7 @@ Public Class MailJobsTests
     Private Function Checked() As Boolean
         Dim Over As Boolean = False
         Item(MailVerbs.ForPlace(Root, Owner, Sub() Over = True), "Check Mail").PerformClick()
-        Return Pumped(Function() Over)
+        Return Minder.Pumped(Function() Over)
     End Function
 
     ''' <summary>A letter from Friend_ filed in a basket of the mailbox, as collected mail is.</summary>
@@ -220,7 +210,7 @@ Public Class MailJobsTests
     ''' <summary>Opens a compose pointer as the program does (Desktop_General.TryOpenInline).</summary>
     Private Function Composing(Host As Document_Host, Pointer As String) As Document_Compose
         Dim Opening = Host.OpenDocument(New FileItem(Pointer))
-        Assert.True(Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The letter did not open.")
+        Assert.True(Minder.Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The letter did not open.")
         Return DirectCast(Host.CurrentDocument, Document_Compose)
     End Function
 
@@ -235,7 +225,7 @@ Public Class MailJobsTests
         AddHandler MailOutbox.Reported, Heard
         Try
             DirectCast(Sheet.Controls.Find("cmd_Send", True).Single(), Button).PerformClick()
-            Assert.True(Pumped(Function() Told <> ""), "The Outbox did not report.")
+            Assert.True(Minder.Pumped(Function() Told <> ""), "The Outbox did not report.")
         Finally
             RemoveHandler MailOutbox.Reported, Heard
         End Try

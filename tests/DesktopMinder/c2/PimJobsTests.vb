@@ -38,18 +38,9 @@ Public Class PimJobsTests
         SynchronizationContext.SetSynchronizationContext(WasContext)
     End Sub
 
-    Private Shared Function Pumped(Done As Func(Of Boolean), Optional Seconds As Integer = 20) As Boolean
-        Dim Ends As Date = Date.UtcNow.AddSeconds(Seconds)
-        While Not Done() AndAlso Date.UtcNow < Ends
-            Application.DoEvents()
-            Thread.Sleep(10)
-        End While
-        Return Done()
-    End Function
-
     Private Function Opened(Item As FileItem, Optional [As] As Type = Nothing) As Document_Base
         Dim Opening = Host.OpenDocument(Item, [As])
-        Assert.True(Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, Item.FullName & " did not open.")
+        Assert.True(Minder.Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, Item.FullName & " did not open.")
         Return Host.CurrentDocument
     End Function
 
@@ -65,7 +56,7 @@ Public Class PimJobsTests
         Book.SelectRows({Book.Contacts.WithEmail("ada@example.com").Uid})
         Assert.True(Book.EditChosen())
         Dim Card = DirectCast(Host.CurrentDocument, Document_Contact)
-        Assert.True(Pumped(Function() Host.CurrentDocument Is Card AndAlso Card.Contents IsNot Nothing))
+        Assert.True(Minder.Pumped(Function() Host.CurrentDocument Is Card AndAlso Card.Contents IsNot Nothing))
         Card.Contents.Controls.Find("txt_Nickname", True).Single().Text = "Enchantress"
         Assert.True(Card.IsDirty)
         Assert.True(Card.SaveDocument())
@@ -121,7 +112,7 @@ Public Class PimJobsTests
             Dim Kept As String = Path.Combine(Folder, "Passwords.dmpass")
             File.WriteAllBytes(Kept, Array.Empty(Of Byte))
             Dim Book = DirectCast(Opened(New FileItem(Kept)), Document_Passwords)
-            Assert.True(Pumped(Function() Not Book.IsLocked), "The new book did not open.")
+            Assert.True(Minder.Pumped(Function() Not Book.IsLocked), "The new book did not open.")
             Assert.True(Book.NewLogin())
             Assert.Equal({"Example"}, Book.Listed)
             Book.Lock()

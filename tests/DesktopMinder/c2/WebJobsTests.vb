@@ -86,15 +86,6 @@ Public Class WebJobsTests
     ''' <summary>What the message boxes that came up said; each is answered OK.</summary>
     Private ReadOnly Told As New List(Of String)
 
-    Private Shared Function Pumped(Done As Func(Of Boolean), Optional Seconds As Integer = 30) As Boolean
-        Dim Ends As Date = Date.UtcNow.AddSeconds(Seconds)
-        While Not Done() AndAlso Date.UtcNow < Ends
-            Application.DoEvents()
-            Thread.Sleep(10)
-        End While
-        Return Done()
-    End Function
-
     Private Shared Function Item(Items As IEnumerable(Of ToolStripItem), ParamArray Captions As String()) As ToolStripMenuItem
         Dim Found As ToolStripMenuItem = Items.OfType(Of ToolStripMenuItem)().FirstOrDefault(Function(I) I.Text = Captions(0))
         Assert.True(Found IsNot Nothing, "No " & Captions(0) & " in the menu: " & String.Join(", ", Items.Select(Function(I) I.Text)))
@@ -105,16 +96,16 @@ Public Class WebJobsTests
     ''' <summary>The website, opened in a view as a folder of the desktop is.</summary>
     Private Function Opened() As Document_Website
         Dim Opening = Host.OpenDocument(New FileItem(New DirectoryInfo(Site)))
-        Assert.True(Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The website did not open.")
+        Assert.True(Minder.Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The website did not open.")
         Dim Made = DirectCast(Host.CurrentDocument, Document_Website)
-        Assert.True(Pumped(Function() Not Made.Reading AndAlso Made.SiteModel() IsNot Nothing), "The website was not read.")
+        Assert.True(Minder.Pumped(Function() Not Made.Reading AndAlso Made.SiteModel() IsNot Nothing), "The website was not read.")
         Return Made
     End Function
 
     ''' <summary>The boxes of the chart's row under a box, once the box is opened.</summary>
     Private Shared Function Under(Chart As OrgChart, Box As ChartNode) As List(Of String)
         Chart.Open(Box)
-        Assert.True(Pumped(Function() Box.Children IsNot Nothing AndAlso Box.Children.Count > 0), Box.Caption & " shows no pages.")
+        Assert.True(Minder.Pumped(Function() Box.Children IsNot Nothing AndAlso Box.Children.Count > 0), Box.Caption & " shows no pages.")
         Return Box.Children.Select(Function(C) C.Caption).ToList()
     End Function
 
@@ -134,7 +125,7 @@ Public Class WebJobsTests
             Dim Pane As New SearchPane(Nothing) With {.Dock = DockStyle.Fill}
             Owner.Controls.Add(Pane)
             ' The drawer starts with the words it has: none.
-            Pumped(Function() False, 1)
+            Minder.Pumped(Function() False, 1)
             Assert.Equal(Named, Pane.InUse.Name)
             Dim Words As TextBox = Shown(Pane).OfType(Of TextBox)().Single()
             Words.Text = "tulips & roses"
@@ -183,13 +174,13 @@ Public Class WebJobsTests
             Document_Website.Asking = WasAsking
         End Try
         Dim Team As String = Path.Combine(Site, "Contents", "About", "Our_Team")
-        Assert.True(Pumped(Function() File.ReadAllText(Path.Combine(Site, "TrySite.vbproj")).Contains("Our_Team")), "The page was not made.")
+        Assert.True(Minder.Pumped(Function() File.ReadAllText(Path.Combine(Site, "TrySite.vbproj")).Contains("Our_Team")), "The page was not made.")
         Assert.Contains(".Properties.Title = ""Our Team""", File.ReadAllText(Path.Combine(Team, "Default.aspx")))
         Assert.Contains("Contents\About\Our_Team\Default.aspx", File.ReadAllText(Path.Combine(Site, "TrySite.vbproj")))
         ' News is moved before About: the pages are numbered, their folders stay.
         Item(Website.MenuFor(Contents.Children.Single(Function(C) C.Caption = "News")).Items.Cast(Of ToolStripItem)(), "Move Earlier").PerformClick()
         Dim Order As Func(Of String()) = Function() Website.SiteModel().PagesUnder(Path.Combine(Site, "Contents")).Select(Function(P) Path.GetFileName(P)).ToArray()
-        Pumped(Function() Order().SequenceEqual({"News", "About"}) OrElse Told.Count > 0)
+        Minder.Pumped(Function() Order().SequenceEqual({"News", "About"}) OrElse Told.Count > 0)
         Assert.Empty(Told)
         Assert.Equal({"News", "About"}, Order())
         Assert.True(Directory.Exists(Path.Combine(Site, "Contents", "News")))
@@ -222,7 +213,7 @@ Public Class WebJobsTests
         ' Search finds the pages that hold the words.
         Website.OpenSearch()
         Dim Found = Website.SearchBox.Ask(New SiteQuestion With {.Pattern = "tulips", .Places = SitePlaces.Text})
-        Assert.True(Pumped(Function() Found.IsCompleted))
+        Assert.True(Minder.Pumped(Function() Found.IsCompleted))
         Assert.Equal(1, Found.Result)
         Assert.Equal("News", Website.SearchBox.Hits.Single().Title)
         Website.SearchBox.Close()
@@ -256,7 +247,7 @@ Public Class WebJobsTests
         Dim About As String = Path.Combine(Site, "Contents", "About")
         Item(HostUploadVerbs.SiteItems(Site, Owner, About), "Upload", "Page").PerformClick()
         Dim Arrived As String = Path.Combine(Hosted, "trysite", "Contents", "About", "Default.aspx")
-        Assert.True(Pumped(Function() File.Exists(Arrived) AndAlso Not HostUpload.UnderWay, 60), "The page did not reach the host's folder.")
+        Assert.True(Minder.Pumped(Function() File.Exists(Arrived) AndAlso Not HostUpload.UnderWay, 60), "The page did not reach the host's folder.")
         Assert.Equal(File.ReadAllText(Path.Combine(About, "Default.aspx")), File.ReadAllText(Arrived))
         ' Only the page went.
         Assert.False(File.Exists(Path.Combine(Hosted, "trysite", "Contents", "News", "Default.aspx")))
