@@ -50,7 +50,7 @@ Public Class UpdaterJobsTests
     End Sub
 
     ''' <summary>A P-256 key pair made for the test.</summary>
-    Private Shared Function MadeKey() As ECDsa
+    Friend Shared Function MadeKey() As ECDsa
         Dim Curve = NistNamedCurves.GetByName("P-256")
         Dim D = New Org.BouncyCastle.Math.BigInteger(255, New SecureRandom()).Add(Org.BouncyCastle.Math.BigInteger.One)
         Dim Q = Curve.G.Multiply(D).Normalize()
@@ -68,6 +68,11 @@ Public Class UpdaterJobsTests
         Catch
             Return
         End Try
+        Answer(Client, Site, Asked)
+    End Sub
+
+    ''' <summary>Answers one HTTP request with what Site holds at its path, and notes the path in Asked.</summary>
+    Friend Shared Sub Answer(Client As TcpClient, Site As Dictionary(Of String, Byte()), Asked As List(Of String))
         Using Client
             Dim Stream As NetworkStream = Client.GetStream()
             Dim Reader As New StreamReader(Stream, Encoding.ASCII)
@@ -93,7 +98,7 @@ Public Class UpdaterJobsTests
         End Using
     End Function
 
-    Private Shared Function Zipped(Name As String, Text As String) As Byte()
+    Friend Shared Function Zipped(Name As String, Text As String) As Byte()
         Using Kept As New MemoryStream()
             Using Pack As New ZipArchive(Kept, ZipArchiveMode.Create, True)
                 Using Writer As New StreamWriter(Pack.CreateEntry(Name).Open())
@@ -104,7 +109,7 @@ Public Class UpdaterJobsTests
         End Using
     End Function
 
-    Private Shared Function Component(Name As String, Zip As String, Bytes As Byte(), FileName As String, Text As String) As String
+    Friend Shared Function Component(Name As String, Zip As String, Bytes As Byte(), FileName As String, Text As String) As String
         Dim Content As Byte() = Encoding.UTF8.GetBytes(Text)
         Return "{""Name"": """ & Name & """, ""Zip"": """ & Zip & """, ""ZipSize"": " & Bytes.Length & ", ""ZipSha256"": """ & Hex(Bytes) &
             """, ""Files"": [{""Path"": """ & FileName & """, ""Size"": " & Content.Length & ", ""Sha256"": """ & Hex(Content) &

@@ -1,14 +1,9 @@
 Imports System.IO
-Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Security.Cryptography
 Imports System.Text
 Imports DesktopMinder
 Imports FenreVel
-Imports Org.BouncyCastle.Asn1.Nist
-Imports Org.BouncyCastle.Security
-Imports Org.BouncyCastle.Utilities
 Imports Xunit
 
 ''' <summary>
@@ -28,48 +23,16 @@ Public Class UpdatingTests
             Catch
                 Return
             End Try
-            Using Client
-                Dim Stream As NetworkStream = Client.GetStream()
-                Dim Reader As New StreamReader(Stream, Encoding.ASCII)
-                Dim Asking As String = Reader.ReadLine().Split(" "c)(1)
-                Do While Reader.ReadLine() <> ""
-                Loop
-                Dim Body As Byte() = Nothing
-                Dim Found As Boolean = Site.TryGetValue(Asking, Body)
-                If Not Found Then Body = {}
-                Dim Head As Byte() = Encoding.ASCII.GetBytes(If(Found, "HTTP/1.1 200 OK", "HTTP/1.1 404 Not Found") & vbCrLf &
-                                                            "Content-Length: " & Body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
-                Stream.Write(Head, 0, Head.Length)
-                Stream.Write(Body, 0, Body.Length)
-            End Using
+            UpdaterJobsTests.Answer(Client, Site, New List(Of String))
         Loop
     End Sub
 
-    Private Shared Function Hex(Bytes As Byte()) As String
-        Return Net48.ToHexString(Net48.Sha256Data(Bytes)).ToLowerInvariant()
-    End Function
-
     <Fact>
     Public Sub CheckNowRunsTheUpdaterAndAsksAboutTheNewPieces()
-        Dim Curve = NistNamedCurves.GetByName("P-256")
-        Dim D = New Org.BouncyCastle.Math.BigInteger(255, New SecureRandom()).Add(Org.BouncyCastle.Math.BigInteger.One)
-        Dim Q = Curve.G.Multiply(D).Normalize()
-        Dim Made As New ECParameters With {.Curve = ECCurve.NamedCurves.nistP256, .D = BigIntegers.AsUnsignedByteArray(32, D)}
-        Made.Q.X = BigIntegers.AsUnsignedByteArray(32, Q.AffineXCoord.ToBigInteger())
-        Made.Q.Y = BigIntegers.AsUnsignedByteArray(32, Q.AffineYCoord.ToBigInteger())
-        Dim Key As New P256Ecdsa(Made)
-        Dim Content As Byte() = Encoding.UTF8.GetBytes("new notes")
-        Dim Zip As Byte()
-        Using Kept As New MemoryStream()
-            Using Pack As New ZipArchive(Kept, ZipArchiveMode.Create, True)
-                Using Entry As Stream = Pack.CreateEntry("notes.txt").Open()
-                    Entry.Write(Content, 0, Content.Length)
-                End Using
-            End Using
-            Zip = Kept.ToArray()
-        End Using
-        Site("/list.json") = Encoding.UTF8.GetBytes("{""ListVersion"": 1, ""Version"": ""2.0.0"", ""Made"": ""2030-01-01T00:00:00Z"", ""Components"": [{""Name"": ""Notes"", ""Zip"": ""notes.zip"", ""ZipSize"": " & Zip.Length &
-            ", ""ZipSha256"": """ & Hex(Zip) & """, ""Files"": [{""Path"": ""notes.txt"", ""Size"": " & Content.Length & ", ""Sha256"": """ & Hex(Content) & """, ""Written"": ""2030-01-01T00:00:00Z""}]}]}")
+        Dim Key = UpdaterJobsTests.MadeKey()
+        Dim Zip As Byte() = UpdaterJobsTests.Zipped("notes.txt", "new notes")
+        Site("/list.json") = Encoding.UTF8.GetBytes("{""ListVersion"": 1, ""Version"": ""2.0.0"", ""Made"": ""2030-01-01T00:00:00Z"", ""Components"": [" &
+            UpdaterJobsTests.Component("Notes", "notes.zip", Zip, "notes.txt", "new notes") & "]}")
         Site("/list.json.sig") = Encoding.ASCII.GetBytes(UpdateSigning.Sign(Site("/list.json"), Key))
         Site("/notes.zip") = Zip
         Dim Listener As New TcpListener(IPAddress.Loopback, 0)
