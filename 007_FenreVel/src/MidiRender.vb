@@ -177,13 +177,11 @@ Public NotInheritable Class MidiRender
         ' An unset variable is Nothing, which compares equal to "" here, so it is skipped.
         If FromEnv <> "" AndAlso IO.File.Exists(FromEnv) Then Return FromEnv
         Try
-            ' Appending "" turns an unset PATH into "". Blank entries are skipped. Away from
-            ' Windows the same program carries no .exe.
+            ' Appending "" turns an unset PATH into "". Blank entries are skipped.
             For Each folder In (Environment.GetEnvironmentVariable("PATH") & "").Split(IO.Path.PathSeparator)
-                For Each Name In If(IO.Path.DirectorySeparatorChar = "\"c, {"fluidsynth.exe"}, {"fluidsynth.exe", "fluidsynth"})
-                    Dim Candidate = IO.Path.Combine(folder.Trim(), Name)
-                    If folder.Trim() <> "" AndAlso IO.File.Exists(Candidate) Then Return Candidate
-                Next
+                If folder.Trim() = "" Then Continue For
+                Dim Candidate = ProgramIn(folder.Trim(), "fluidsynth.exe")
+                If Candidate <> "" Then Return Candidate
             Next
         Catch : End Try
         Dim local = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)

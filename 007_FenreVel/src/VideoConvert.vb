@@ -78,8 +78,6 @@ Public NotInheritable Class VideoConvert
                 If Not String.IsNullOrEmpty(p) AndAlso IO.File.Exists(p) Then Return p
             End If
         Catch : End Try
-        ' Away from Windows the same program carries no .exe.
-        Dim Names = If(IO.Path.DirectorySeparatorChar = "\"c, {FileName}, {FileName, IO.Path.GetFileNameWithoutExtension(FileName)})
         Dim local = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
         Dim Folders As New List(Of String) From {
             IO.Path.Combine(local, "Norbenia", "ffmpeg", "bin"), IO.Path.Combine(local, "Norbenia", "ffmpeg")}
@@ -87,12 +85,10 @@ Public NotInheritable Class VideoConvert
         Folders.AddRange((Environment.GetEnvironmentVariable("PATH") & "").Split(IO.Path.PathSeparator))
         For Each Folder In Folders
             If Folder.Trim() = "" Then Continue For
-            For Each Name In Names
-                Try
-                    Dim Candidate = IO.Path.Combine(Folder.Trim(), Name)
-                    If IO.File.Exists(Candidate) Then Return Candidate
-                Catch : End Try
-            Next
+            Try
+                Dim Candidate = ProgramIn(Folder.Trim(), FileName)
+                If Candidate <> "" Then Return Candidate
+            Catch : End Try
         Next
         Return ""
     End Function

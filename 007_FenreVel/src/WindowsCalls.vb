@@ -32,4 +32,16 @@ Public Module WindowsCalls
         End Try
     End Sub
 
+    ''' <summary>
+    ''' The program FileName (such as ffmpeg.exe) in Folder, or "" when it is not there. Away from
+    ''' Windows the same program carries no .exe, and is found by that name too.
+    ''' </summary>
+    Public Function ProgramIn(Folder As String, FileName As String) As String
+        Dim Full As String = IO.Path.Combine(Folder, FileName)
+        If IO.File.Exists(Full) Then Return Full
+        Full = IO.Path.ChangeExtension(Full, Nothing)
+        If IO.Path.DirectorySeparatorChar <> "\"c AndAlso IO.File.Exists(Full) Then Return Full
+        Return ""
+    End Function
+
 End Module
