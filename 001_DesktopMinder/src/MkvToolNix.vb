@@ -196,7 +196,11 @@ Public NotInheritable Class MkvToolNix
     Private Shared Function In_(Folder As String) As String
         Try
             If String.IsNullOrWhiteSpace(Folder) Then Return ""
-            Return FenreVel.ProgramIn(Folder, PropEditExe)
+            Dim Exe As String = Path.Combine(Folder, PropEditExe)
+            If File.Exists(Exe) Then Return Exe
+            ' Away from Windows the same tool carries no .exe.
+            Exe = Path.ChangeExtension(Exe, Nothing)
+            If Path.DirectorySeparatorChar <> "\"c AndAlso File.Exists(Exe) Then Return Exe
         Catch
         End Try
 
