@@ -451,7 +451,7 @@ Public Class Document_Calendar : Inherits Document_Base
         If Picked.AllDay OrElse Picked.LastDay > Picked.Start.Date Then
             [When] = Picked.Start.ToString("ddd MMM d", Globalization.CultureInfo.CurrentCulture) & If(Picked.LastDay > Picked.Start.Date, " - " & Picked.LastDay.ToString("ddd MMM d", Globalization.CultureInfo.CurrentCulture), "")
         Else
-            [When] = Picked.Start.ToString("ddd MMM d, t", Globalization.CultureInfo.CurrentCulture) & " - " & Picked.Finish.ToString("t", Globalization.CultureInfo.CurrentCulture)
+            [When] = Picked.Start.ToString("ddd MMM d, ", Globalization.CultureInfo.CurrentCulture) & Picked.Start.ToString("t", Globalization.CultureInfo.CurrentCulture) & " - " & Picked.Finish.ToString("t", Globalization.CultureInfo.CurrentCulture)
         End If
         Dim Lines As New List(Of String) From {Picked.Title, [When]}
         If Owner IsNot Nothing Then Lines.Add(Owner.Name)

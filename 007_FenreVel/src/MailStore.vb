@@ -212,7 +212,7 @@ Public NotInheritable Class MailStore
         Summary.FromAddress = If(From Is Nothing, "", If(From.Address, "").Trim())
         Summary.FromName = If(From Is Nothing, "", If(From.Name, "").Trim())
         Summary.Subject = If(Headers(HeaderId.Subject), "").Trim()
-        Summary.MessageId = If(Headers(HeaderId.MessageId), "").Trim()
+        Summary.MessageId = Bare(Headers(HeaderId.MessageId))
         Dim Reply As MailboxAddress = MailAddresses.OnHeader(Headers, HeaderId.ReplyTo)
         Summary.ReplyTo = If(Reply Is Nothing, "", Reply.Address)
         Summary.ReturnPath = If(Headers(HeaderId.ReturnPath), "").Trim().Trim("<"c, ">"c)

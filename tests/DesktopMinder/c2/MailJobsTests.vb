@@ -166,6 +166,17 @@ Public Class MailJobsTests
         Assert.Empty(InBasket(MailBasket.Inbox))
         ' Collected mail is read from the folder view as unread.
         Assert.Contains(InBasket(MailBasket.Unknown).Single(), MailReading.Unread(Path.Combine(Root, MailStore.Folder(MailBasket.Unknown))))
+        ' The mailbox moves its mail off the host: once checked, the host keeps none of it, and the
+        ' next Check Mail collects none of it again.
+        Using Pop As New MailKit.Net.Pop3.Pop3Client()
+            Pop.Connect("localhost", 1995, True)
+            Pop.Authenticate(Mine, MySecret)
+            Assert.DoesNotContain(Enumerable.Range(0, Pop.Count), Function(I) Pop.GetMessageHeaders(I)(HeaderId.Subject).Contains(Word))
+            Pop.Disconnect(True)
+        End Using
+        Assert.True(Checked(), "Check Mail did not finish.")
+        Assert.Single(InBasket(MailBasket.Unknown))
+        Assert.Single(InBasket(MailBasket.Spam))
     End Sub
 
     <Fact>

@@ -91,6 +91,12 @@ Public Class PimJobsTests
         Dim Kept As CalendarEvent = Again.EntriesOn(Date.Today).Single()
         Assert.Equal("Dentist", Kept.Title)
         Assert.Equal(Date.Today.AddHours(9), Kept.Start)
+        ' The day, then the event, chosen in the grid: the detail pane gives its start and finish times.
+        Dim Flags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
+        GetType(Document_Calendar).GetMethod("Grid_DayChosen", Flags).Invoke(Again, {Date.Today})
+        GetType(Document_Calendar).GetMethod("Grid_EntryChosen", Flags).Invoke(Again, {Kept})
+        Dim Details = DirectCast(GetType(Document_Calendar).GetField("Details", Flags).GetValue(Again), TextBox)
+        Assert.Contains(", " & Kept.Start.ToString("t") & " - " & Kept.Finish.ToString("t"), Details.Text)
     End Sub
 
     <Fact>
