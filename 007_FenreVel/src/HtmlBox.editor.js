@@ -3,7 +3,7 @@
 // body); the frame runs none of the page's own scripts. hb answers every call HtmlBox makes, and
 // the script tells HtmlBox what happens in the page through messages ({k: 'ready'}, 'loaded',
 // 'snapshot', 'changed', 'mounted', 'state', 'key', 'link', 'rightclick', 'placed', 'scope',
-// 'dropped', 'pictureDragged', 'alignNotFloated').
+// 'dropped', 'pictureDragged', 'alignNotFloated', 'pasterich', 'pasted', 'refused').
 (function () {
     'use strict';
     var frame = document.getElementById('doc');
@@ -981,6 +981,26 @@
     doc.addEventListener('beforeinput', function (e) {
         var range = selected();
         if (tableOnly && !(range && element(range.startContainer).closest('td,th'))) { e.preventDefault(); }
+    });
+    // A paste goes to HtmlBox, which lets the program take it first: words (with the clip's picture,
+    // if any) as 'pasterich', which HtmlBox answers with hb.pasteRich, and a picture alone as
+    // 'pasted'. Plain text takes the words as the browser pastes them and refuses a picture alone.
+    doc.addEventListener('paste', function (e) {
+        var range = selected(), clip = e.clipboardData;
+        if (locked || !range || (tableOnly && !element(range.startContainer).closest('td,th'))) { return; }
+        var html = clip.getData('text/html').replace(/^[\s\S]*<!--StartFragment-->|<!--EndFragment-->[\s\S]*$/g, '').trim(), value = clip.getData('text/plain');
+        var image = Array.prototype.filter.call(clip.files, function (file) { return /^image\//.test(file.type); })[0];
+        if (support === 'plain') {
+            if (image && !value) { e.preventDefault(); post({ k: 'refused', why: 'A picture cannot be put in plain text.' }); }
+            return;
+        }
+        if (!html && !value && !image) { return; }
+        e.preventDefault();
+        var send = function (address) { post(html || value ? { k: 'pasterich', html: html, text: value, image: address } : { k: 'pasted', address: address }); };
+        if (!image) { send(''); return; }
+        var reader = new FileReader();
+        reader.onload = function () { send(reader.result); };
+        reader.readAsDataURL(image);
     });
     doc.addEventListener('contextmenu', function (e) {
         context = e.target;
