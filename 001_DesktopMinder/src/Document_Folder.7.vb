@@ -272,6 +272,10 @@ Partial Public Class Document_Folder
         Finally
             Lifting = False
             HideRule()
+            ' Under Mono the drag takes the button's release, so the list's Rows would keep the press
+            ' and, at the next one on empty space, start renaming the pressed row, which the drop's
+            ' refresh may have taken out of the list (index -1): the release is told to them here.
+            List.Rows?.GetType().GetMethod("ResetMouseState", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(List.Rows, Nothing)
         End Try
     End Sub
 

@@ -29,6 +29,9 @@ Friend Class NoticingList
     Public Event HeaderMenuWanted(ByVal Where As Point)
     ' The home card of the shadowed file's mark, keyed by the raw name.
     Public ReadOnly Cloud As New Dictionary(Of String, CloudMarks.Mark)(StringComparer.OrdinalIgnoreCase)
+    ''' <summary>Under Mono, the list's inner control that paints its items and takes their presses
+    ''' (its own window hears no WM_PAINT); Nothing elsewhere.</summary>
+    Friend ReadOnly Rows As Control = TryCast(GetType(ListView).GetField("item_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(Me), Control)
 
     ''' <summary>Starts renaming the chosen item in place, as F2 does: the focused one when it is
     ''' chosen, else the first chosen.</summary>

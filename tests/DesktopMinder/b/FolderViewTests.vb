@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.IO
 Imports System.Windows.Forms
 Imports DesktopMinder
@@ -5,7 +6,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The folder view (J16): a folder made for the try opens in Document_Folder, as a desktop opens
-''' it, and its listing follows the view's settings.
+''' it, its listing follows the view's settings, and a press after a drop is taken as a press.
 ''' </summary>
 Public Class FolderViewTests
 
@@ -85,6 +86,25 @@ Public Class FolderViewTests
         Created.PerformClick()
         Until(Function() View.ShownColumns.Count = 5)
         Assert.Contains(View.ShownColumns, Function(C) C.Contains("Created"))
+    End Sub
+
+    <Fact>
+    Public Sub APressOnEmptySpaceAfterADropRenamesNothing()
+        Dim Folder As String = Made("a.txt", "Inner/")
+        Dim View As Document_Folder = Opened(Folder)
+        Dim List As NoticingList = Minder.Found(Of NoticingList)(View.Display, "")
+        Dim Mouse = Sub(Name As String, Spot As Point) GetType(Control).GetMethod(Name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
+                        Invoke(List.Rows, {New MouseEventArgs(MouseButtons.Left, 1, Spot.X, Spot.Y, 0)})
+        ' a.txt pressed and dragged into Inner: the drop's move is made first, so the drag (which under
+        ' Mono takes the button's release) ends at once, and the refresh then lists Inner alone.
+        Dim At As Point = List.Items.Cast(Of ListViewItem)().Single(Function(R) R.Tag.Equals(Path.Combine(Folder, "a.txt"))).GetBounds(ItemBoundsPortion.Label).Location + New Size(2, 2)
+        Mouse("OnMouseDown", At)
+        File.Move(Path.Combine(Folder, "a.txt"), Path.Combine(Folder, "Inner", "a.txt"))
+        Mouse("OnMouseMove", At + New Size(30, 30))
+        View.Redrawn()
+        Until(Function() View.ListedPaths.Count = 1)
+        ' A press on the empty part of the list then starts no rename of the row that went.
+        Assert.Null(Record.Exception(Sub() Mouse("OnMouseDown", New Point(List.Rows.Width - 5, List.Rows.Height - 5))))
     End Sub
 
     <Fact>
