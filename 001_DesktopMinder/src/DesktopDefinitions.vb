@@ -434,7 +434,7 @@ Public Class DesktopDefinition
             ' With no settings file there is nothing left to delete, so this counts as success.
             If Target = "" Then Return True
             If Recycle Then
-                FileIO.FileSystem.DeleteFile(Target, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                FenreVel.ToRecycleBin(Target)
             Else
                 ' Clears read-only so File.Delete does not fail on such a file.
                 IO.File.SetAttributes(Target, IO.FileAttributes.Normal)

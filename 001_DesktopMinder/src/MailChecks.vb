@@ -559,7 +559,7 @@ Public NotInheritable Class MailChecks
       ' Stamping before and after the delete makes Tidying true while the delete runs and for 1500
       ' ms afterward.
       Stamped()
-      FileIO.FileSystem.DeleteFile(Full, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+      FenreVel.ToRecycleBin(Full)
       Stamped()
       ' The result is whether the file is gone afterward, not whether DeleteFile itself reported
       ' success.

@@ -276,7 +276,7 @@ Friend NotInheritable Class PictureFile
             KeptAt = Path.GetFileName(Saved)
             If Document_Image.Binning AndAlso Binned(Saved) Then
                 Try
-                    Microsoft.VisualBasic.FileIO.FileSystem.DeleteFile(Saved, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.SendToRecycleBin)
+                    FenreVel.ToRecycleBin(Saved)
                     ' KeptAt becomes "Recycle Bin" only once the copy is really gone; otherwise it
                     ' keeps the file name.
                     If Not File.Exists(Saved) Then KeptAt = "Recycle Bin"

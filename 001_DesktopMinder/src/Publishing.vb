@@ -246,14 +246,8 @@ Public NotInheritable Class Publishing
                         FileIO.UIOption.OnlyErrorDialogs,
                         FileIO.RecycleOption.DeletePermanently)
                 End If
-            ElseIf Value Then
-                FileIO.FileSystem.DeleteFile(Folder,
-                    FileIO.UIOption.AllDialogs,
-                    FileIO.RecycleOption.SendToRecycleBin)
             Else
-                FileIO.FileSystem.DeleteDirectory(Folder,
-                    FileIO.UIOption.AllDialogs,
-                    FileIO.RecycleOption.SendToRecycleBin)
+                FenreVel.ToRecycleBin(Folder, FileIO.UIOption.AllDialogs)
             End If
             If Directory.Exists(Folder) OrElse
              File.Exists(Folder) Then Return "it could not be put in the " &

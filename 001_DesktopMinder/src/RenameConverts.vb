@@ -125,8 +125,7 @@ Public NotInheritable Class RenameConverts
         ' fails.
         FileChanges.LettingGo( FullPath )
         Try
-            FileIO.FileSystem.DeleteFile( FullPath, FileIO.UIOption.OnlyErrorDialogs,
-                                          FileIO.RecycleOption.SendToRecycleBin )
+            FenreVel.ToRecycleBin( FullPath )
         Catch ex as Exception
             FileChanges.Kept( FullPath )
             Say( "The new file was made, but " & Path.GetFileName( FullPath ) & " " &

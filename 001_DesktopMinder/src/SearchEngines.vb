@@ -158,7 +158,7 @@ Public NotInheritable Class SearchEngines
             Return False
         End If
         Try
-            FileIO.FileSystem.DeleteFile(Engine.Pathname, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+            FenreVel.ToRecycleBin(Engine.Pathname)
         Catch ex As Exception
             Said = Engine.Name & " could not be deleted: " & ex.Message
             Return False

@@ -221,18 +221,15 @@ Public NotInheritable Class ShellFiles
             Job.Current = Path.GetFileName(Item)
             Try
                 Dim Binned As Boolean = Not ForGood AndAlso Recyclable(Item)
-                If Binned AndAlso Environment.OSVersion.Platform = PlatformID.Unix Then
-                    ' Mono's SendToRecycleBin deletes for good: the stand-in bin takes it.
-                    TrashCan.Put(Item)
-                ElseIf Directory.Exists(Item) Then
+                If Directory.Exists(Item) Then
                     If Binned Then
-                        FileIO.FileSystem.DeleteDirectory(Item, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                        FenreVel.ToRecycleBin(Item)
                     Else
                         Directory.Delete(Item, True)
                     End If
                 ElseIf File.Exists(Item) Then
                     If Binned Then
-                        FileIO.FileSystem.DeleteFile(Item, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                        FenreVel.ToRecycleBin(Item)
                     Else
                         File.SetAttributes(Item, FileAttributes.Normal)
                         File.Delete(Item)

@@ -68,7 +68,7 @@ Friend NotInheritable Class SideFile
         If Not PictureFile.Binned(FullPath) Then Return False
         Try
             ' OnlyErrorDialogs may show a dialog on failure, so this can block on user input.
-            FileIO.FileSystem.DeleteFile(FullPath, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+            FenreVel.ToRecycleBin(FullPath)
             ' Success is judged by whether the file is gone, not by the call returning.
             Return Not File.Exists(FullPath)
         Catch

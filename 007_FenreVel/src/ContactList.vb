@@ -1221,7 +1221,7 @@ Public Class ContactList
         Try
             If Not File.Exists(OneFile) Then Return
             If RecycleDeleted Then
-                FileIO.FileSystem.DeleteFile(OneFile, FileIO.UIOption.OnlyErrorDialogs, FileIO.RecycleOption.SendToRecycleBin)
+                ToRecycleBin(OneFile)
             Else
                 File.Delete(OneFile)
             End If

@@ -44,4 +44,18 @@ Public Module WindowsCalls
         Return ""
     End Function
 
+    ''' <summary>
+    ''' Puts a file or folder in the Recycle Bin, showing the shell's dialogs as Shown says. Mono's
+    ''' SendToRecycleBin deletes for good, so away from Windows the stand-in bin takes it.
+    ''' </summary>
+    Public Sub ToRecycleBin(FullPath As String, Optional Shown As FileIO.UIOption = FileIO.UIOption.OnlyErrorDialogs)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            TrashCan.Put(FullPath)
+        ElseIf IO.Directory.Exists(FullPath) Then
+            FileIO.FileSystem.DeleteDirectory(FullPath, Shown, FileIO.RecycleOption.SendToRecycleBin)
+        Else
+            FileIO.FileSystem.DeleteFile(FullPath, Shown, FileIO.RecycleOption.SendToRecycleBin)
+        End If
+    End Sub
+
 End Module

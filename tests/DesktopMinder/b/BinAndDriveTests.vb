@@ -1,3 +1,4 @@
+Imports System.Drawing
 Imports System.IO
 Imports System.Windows.Forms
 Imports DesktopMinder
@@ -5,7 +6,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The Recycle Bin and This PC (J21): a delete from the item menu goes to the bin, the bin lists it
-''' with where it came from, and Restore puts it back; the drives come with their space.
+''' with where it came from, and Restore puts it back; a picture renamed into another kind leaves its
+''' original there; the drives come with their space.
 ''' </summary>
 Public Class BinAndDriveTests
 
@@ -26,6 +28,15 @@ Public Class BinAndDriveTests
         Assert.Equal("gone.txt holds " & New String("x"c, 24), File.ReadAllText(Gone))
         Assert.DoesNotContain(RecycleBin.Items(), Function(E) E.RestoreTo = Gone)
         Owner.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub PictureRenamedToAnotherKindLeavesItsOriginalInTheBin()
+        Dim Pic As String = Path.Combine(FolderViewTests.Made(), "pic.png")
+        Using Red As New Bitmap(8, 8) : Red.Save(Pic, Imaging.ImageFormat.Png) : End Using
+        Assert.True(ItemMenu.Renamed(Pic, "pic.jpg"))
+        Assert.True(File.Exists(Path.ChangeExtension(Pic, ".jpg")))
+        Assert.Contains(RecycleBin.Items(), Function(E) E.RestoreTo = Pic)
     End Sub
 
     <Fact>
