@@ -173,8 +173,10 @@ Partial Public Class Document_Folder
         Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
             If Listing IsNot Nothing Then
                 Dim K As KeyVerb = KeyMap.VerbOf(EditorKind.Folder, keyData)
-                ' Returning True stops further key handling once the folder has acted on the verb.
-                If K <> Nothing AndAlso Listing.Keyed(K) Then Return True
+                ' Returning True stops further key handling once the folder has acted on the verb. A
+                ' verb is taken only when KeyMap.Leaves is false for the focused control, as the host
+                ' takes it, so a text box in the view keeps its keys.
+                If K <> Nothing AndAlso Not KeyMap.Leaves(Document_Host.WithFocus(msg, Me), keyData) AndAlso Listing.Keyed(K) Then Return True
             End If
             Return MyBase.ProcessCmdKey(msg, keyData)
         End Function

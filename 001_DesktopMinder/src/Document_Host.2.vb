@@ -397,11 +397,11 @@ Partial Public Class Document_Host
 				' A verb is taken only when KeyMap.Leaves is false for the focused control and the
 				' view's Keyed returns True. Otherwise the key goes on to paste handling and the
 				' base class.
-				If Verb <> KeyVerb.None AndAlso Not KeyMap.Leaves(WithFocus(msg), keyData) AndAlso Current.Keyed(Verb) Then Return True
+				If Verb <> KeyVerb.None AndAlso Not KeyMap.Leaves(WithFocus(msg, Me), keyData) AndAlso Current.Keyed(Verb) Then Return True
 			End If
 		End If
 		If keyData = (Keys.Control Or Keys.V) AndAlso Current IsNot Nothing Then
-			Dim Focused As Control = WithFocus(msg)
+			Dim Focused As Control = WithFocus(msg, Me)
 			' Text boxes and browsers keep their own Ctrl+V text paste.
 			If Not (TypeOf Focused Is TextBoxBase OrElse TypeOf Focused Is WebBrowserBase) Then
 				Dim Pasted As Handover = Handover.FromClipboard()
@@ -416,13 +416,13 @@ Partial Public Class Document_Host
 		Return MyBase.ProcessCmdKey(msg, keyData)
 	End Function
 
-	Private Function WithFocus(ByRef msg As Message) As Control
+	Friend Shared Function WithFocus(ByRef msg As Message, Within As Control) As Control
 		' The window behind the message is used only when KeyMap.Leaves accepts it. Otherwise the
 		' ActiveControl chain is followed down from the form, which gives Nothing when there is no
 		' form.
 		Dim Found As Control = Control.FromChildHandle(msg.HWnd)
 		If Found IsNot Nothing AndAlso KeyMap.Leaves(Found, Keys.None) Then Return Found
-		Dim Deepest As Control = FindForm()
+		Dim Deepest As Control = Within.FindForm()
 		Do While TypeOf Deepest Is ContainerControl AndAlso CType(Deepest, ContainerControl).ActiveControl IsNot Nothing
 			Deepest = CType(Deepest, ContainerControl).ActiveControl
 		Loop

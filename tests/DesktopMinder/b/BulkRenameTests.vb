@@ -5,7 +5,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Bulk Rename (J18): the panel the folder view pulls out, set up as a user ticks and types,
-''' shows the new names, renames, and puts the names back.
+''' shows the new names, renames, and puts the names back; keys typed in its boxes stay there.
 ''' </summary>
 Public Class BulkRenameTests
 
@@ -29,6 +29,17 @@ Public Class BulkRenameTests
             Assert.Equal(BulkOutcome.Ended.Done, FolderViewTests.Awaited(Shown.RevertNow(False)).Result)
             Assert.Equal({"one.txt", "three.txt", "two.txt"}, Directory.GetFiles(Folder).Select(AddressOf Path.GetFileName).OrderBy(Function(N) N))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub KeysTypedInThePanelOfAFolderViewStayInItsBox()
+        Dim Folder As String = FolderViewTests.Made("one.txt", "Inner/two.txt")
+        Dim View As Document_Folder = FolderViewTests.Opened(Path.Combine(Folder, "Inner"))
+        Dim Box As Control = Minder.Found(Of BulkRenamePanel)(View.Display, "").FieldControl("InsertPrefix")
+        ' Backspace, which takes the list up to the folder above, is the box's own.
+        Box.PreProcessControlMessage(Message.Create(Box.Handle, &H100, CType(Keys.Back, IntPtr), IntPtr.Zero))
+        FolderViewTests.Until(Function() View.ListedPaths.Count <> 1, 1)
+        Assert.Equal({Path.Combine(Folder, "Inner", "two.txt")}, View.ListedPaths)
     End Sub
 
     <Fact>
