@@ -633,6 +633,8 @@ Partial Public Class Document_Folder
 		If _Unread IsNot Nothing AndAlso _Unread.Contains(Entry.FullName) Then Row.Font = BoldFont()
 		Subjects(Entry.FullName) = Entry
 		Lines(Entry.FullName) = Row
+		' In a OneDrive folder each item carries its cloud mark, which the list paints on its icon.
+		If _InCloud Then List.Cloud(Entry.FullName) = CloudMarks.MarkFor(Entry.Attributes, IsFolder)
 		Return Row
 
 	End Function

@@ -33,6 +33,11 @@ Friend Class NoticingList
     ''' (its own window hears no WM_PAINT); Nothing elsewhere.</summary>
     Friend ReadOnly Rows As Control = TryCast(GetType(ListView).GetField("item_control", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(Me), Control)
 
+    Public Sub New()
+        ' Where the items are painted by Rows, the cloud badges are painted on its paint.
+        If Rows IsNot Nothing Then AddHandler Rows.Paint, Sub(Sender, Painted) If Cloud.Count > 0 Then PaintCloud(Painted.Graphics)
+    End Sub
+
     ''' <summary>Starts renaming the chosen item in place, as F2 does: the focused one when it is
     ''' chosen, else the first chosen.</summary>
     Public Sub EditSelected()
@@ -67,14 +72,15 @@ Friend Class NoticingList
         Return Pressed IsNot Nothing AndAlso Pressed.Parent Is Me AndAlso Pressed.GetType().Name = "HeaderControl"
     End Function
 
-    Private Sub PaintCloud()
+    Private Sub PaintCloud(Optional Onto As Graphics = Nothing)
         Try
             Dim Count As Integer = Items.Count
             If Count = 0 Then Exit Sub
             Dim First As Integer = 0
-            ' Icon views sweep at most MostIconRows items; with 10000 items, indices 0 to 3999.
+            ' Icon views, and a paint handed over (Onto), sweep at most MostIconRows items; with 10000
+            ' items, indices 0 to 3999.
             Dim Last As Integer = Math.Min(Count, MostIconRows) - 1
-            If (View = View.Details OrElse View = View.List) Then
+            If Onto Is Nothing AndAlso (View = View.Details OrElse View = View.List) Then
                 ' LVM_GETTOPINDEX is honest about how far the list has been scrolled sideways, unlike
                 ' the old rectangle arithmetic - and the items per page bounds the row sweep underneath
                 First = Math.Max(0, SendMessage(Handle, LVM_GETTOPINDEX, IntPtr.Zero, IntPtr.Zero).ToInt32())
@@ -83,9 +89,10 @@ Friend Class NoticingList
                 Last = Math.Min(Count - 1, First + SendMessage(Handle, LVM_GETCOUNTPERPAGE, IntPtr.Zero, IntPtr.Zero).ToInt32() + 1)
             End If
             Dim Viewport As Rectangle = ClientRectangle
-            ' This draws straight onto the window, outside a paint event, so the clip keeps badges
-            ' inside the client area.
-            Using Graph As Graphics = Graphics.FromHwnd(Handle)
+            ' This draws straight onto the window, outside a paint event (unless handed one), so the
+            ' clip keeps badges inside the client area.
+            Using Own As Graphics = If(Onto Is Nothing, Graphics.FromHwnd(Handle), Nothing)
+                Dim Graph As Graphics = If(Onto, Own)
                 Graph.SetClip(Viewport)
                 For Index As Integer = First To Last
                     Dim Thing As ListViewItem = Items(Index)
