@@ -32,7 +32,7 @@ Public NotInheritable Class Operation_Resize
         Dim Height As Integer = Math.Max(1, CInt(Picture.Height * Ratio))
         Dim Result As New Bitmap(Width, Height, PixelFormat.Format32bppArgb)
         ' The source's dots per inch carry over unchanged.
-        Result.SetResolution(Picture.HorizontalResolution, Picture.VerticalResolution)
+        Pixels.TakeResolution(Result, Picture)
         Using Draw As Graphics = Graphics.FromImage(Result)
             ' Pixels, alpha included, are written straight in rather than blended onto the blank
             ' result.
@@ -81,7 +81,7 @@ Public NotInheritable Class Operation_ResizeTo
         Dim Width As Integer = Math.Max(1, Wide)
         Dim Height As Integer = Math.Max(1, Tall)
         Dim Result As New Bitmap(Width, Height, PixelFormat.Format32bppArgb)
-        Result.SetResolution(Picture.HorizontalResolution, Picture.VerticalResolution)
+        Pixels.TakeResolution(Result, Picture)
         Using Draw As Graphics = Graphics.FromImage(Result)
             Draw.CompositingMode = CompositingMode.SourceCopy
             Draw.InterpolationMode = InterpolationMode.HighQualityBicubic

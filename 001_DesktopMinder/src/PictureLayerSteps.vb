@@ -97,7 +97,7 @@ Public NotInheritable Class NewLayerStep
             ' The resolution is taken from the bottom layer
             Dim TopA = Before.Layers(Before.Count - 1).Picture
             ' Before.Layers is never empty, and its last entry is the bottom layer.
-            Picture.SetResolution(TopA.HorizontalResolution, TopA.VerticalResolution)
+            Pixels.TakeResolution(Picture, TopA)
 
             ' A new layer is fully opaque and unmarked. Added clamps At.
             Dim After = Before.Added(New PictureLayer(LayerId, Name, Picture, 1, False, False), At)

@@ -474,7 +474,7 @@ Public NotInheritable Class PictureLayers : Implements IDisposable
             ' A new picture of the full size with nothing drawn on it. It still carries the
             ' bottom layer's resolution.
             Dim Plain As New Bitmap(Width, Height, Imaging.PixelFormat.Format32bppArgb)
-            Plain.SetResolution(Top.HorizontalResolution, Top.VerticalResolution)
+            Pixels.TakeResolution(Plain, Top)
             Return Plain
 
             ' One fully opaque layer is copied as it is

@@ -20,7 +20,7 @@ Friend NotInheritable Class Pixels
         Dim Existing As Bitmap = TryCast(Picture, Bitmap)
         If Existing IsNot Nothing Then Return Copied(Existing)
         Dim Own_ As New Bitmap(Picture.Width, Picture.Height, Drawing.Imaging.PixelFormat.Format32bppArgb)
-        Own_.SetResolution(Picture.HorizontalResolution, Picture.VerticalResolution)
+        TakeResolution(Own_, Picture)
         Using Draughtsman As Graphics = Graphics.FromImage(Own_)
             ' SourceCopy writes the picture's alpha as it is instead of blending it over the empty
             ' bitmap.
@@ -48,6 +48,13 @@ Friend NotInheritable Class Pixels
         ' from the source.
         Return Made(Picture.Width, Picture.Height, Read(Picture), Picture)
     End Function
+
+    '''  Gives a bitmap the resolution of another picture. A picture that tells no resolution (a BMP
+    ''' from ffmpeg, a JPEG without density, read by Mono's GDI+ as 0 dpi) leaves the default, which
+    ''' SetResolution would refuse.
+    Public Shared Sub TakeResolution(ByVal Picture As Bitmap, ByVal Like_ As Image)
+        If Like_ IsNot Nothing AndAlso Like_.HorizontalResolution > 0 AndAlso Like_.VerticalResolution > 0 Then Picture.SetResolution(Like_.HorizontalResolution, Like_.VerticalResolution)
+    End Sub
 
 #End Region
 
@@ -102,9 +109,7 @@ Friend NotInheritable Class Pixels
         ' A Bitmap takes no zero size, so width and height are at least 1. Values must still match
         ' the size actually made, or Write throws.
         Dim Picture As New Bitmap(Math.Max(1, Width), Math.Max(1, Height), Drawing.Imaging.PixelFormat.Format32bppArgb)
-        ' A picture that tells no resolution (a BMP from ffmpeg, read by Mono's GDI+) leaves the
-        ' default, which SetResolution would refuse.
-        If Like_ IsNot Nothing AndAlso Like_.HorizontalResolution > 0 AndAlso Like_.VerticalResolution > 0 Then Picture.SetResolution(Like_.HorizontalResolution, Like_.VerticalResolution)
+        TakeResolution(Picture, Like_)
         Write(Picture, Values)
         Return Picture
     End Function

@@ -84,6 +84,26 @@ Public Class PictureEditorTests
     End Sub
 
     <Fact>
+    Public Sub APictureWithoutAResolutionIsResizedAndCroppedToASize()
+        ' A BMP tells no resolution: Mono reads it as 0 x 0 dpi.
+        Dim File As String = Path.Combine(Try_.Folder, "plain.bmp")
+        Using Made As New Bitmap(Try_.Made("try.png"))
+            Made.Save(File, Imaging.ImageFormat.Bmp)
+        End Using
+        Dim Doc As Document_Image = Try_.Edited(File)
+        Answering("Size", 50.0)
+        ' "That could not be done to this picture." is answered, so a refusal fails the test.
+        Using New Workbench.Answering(DialogResult.OK)
+            PictureTry.Click(Doc, New Point(25, 5), "The whole picture", "Resize")
+            Assert.Equal(New Size(20, 15), Doc.Picture.Size)
+            ' The Crop tab's size, scaled to: the frame held square, the crop made 170 x 170.
+            DirectCast(Doc.CropPullout.Panels.Last().Controls(0), CropSidebar).Choose("Facebook: Profile (170 x 170)")
+            PictureTry.Click(Doc, New Point(5, 5), "Crop")
+            Assert.Equal(New Size(170, 170), Doc.Picture.Size)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ASelectionIsMadeGrownAndWorkedOn()
         Dim Doc As Document_Image = Try_.Edited(Try_.Made("try.png"))
         Answering("Tolerance", 12.0)
