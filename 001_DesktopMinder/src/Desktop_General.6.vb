@@ -10,8 +10,11 @@ Partial Public Class Desktop_General
     Public Async Function OpenFresh(ByVal Item As FileItem) As Task(Of Boolean)
         Dim Now = ActiveView
         Dim Opened As Boolean = Await OpenIn(Item, Now)
-        ' Edit mode is applied only when the item actually opened.
-        If Opened Then Now.UseMode(DocumentMode.Edit)
+        ' Edit mode is applied only when the item actually opened, and its view then takes the keys.
+        If Opened Then
+            Now.UseMode(DocumentMode.Edit)
+            Now.CurrentDocument?.Display?.Focus()
+        End If
         Return Opened
     End Function
 

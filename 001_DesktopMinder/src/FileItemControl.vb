@@ -95,6 +95,8 @@ Public Class FileItemControl
 
     Private Editor As TextBox = Nothing
     Private Keeping As Func(Of String, Boolean) = Nothing
+    '   What held the keys when the rename began, given them back when it ends.
+    Private Returning As Control = Nothing
     Private ClickedAway As ClickAway = Nothing
 
     '   The meter's fill while a transfer runs, and while it rests.
@@ -1051,6 +1053,10 @@ Public Class FileItemControl
         ' rename.
         Application.AddMessageFilter(ClickedAway)
 
+        Returning = FindForm()
+        Do While TypeOf Returning Is ContainerControl AndAlso DirectCast(Returning, ContainerControl).ActiveControl IsNot Nothing
+            Returning = DirectCast(Returning, ContainerControl).ActiveControl
+        Loop
         Box.Focus()
 
         '   Everything is selected but the extension, when it shows.
@@ -1094,6 +1100,9 @@ Public Class FileItemControl
         ' Focus is handed back while the box is still in the tile, so the box is removed only once
         ' it no longer holds focus.
         Released(Holder)
+        ' The keys go back where they were, such as to the editor of a new file opened for editing.
+        If Returning IsNot Nothing AndAlso Returning.CanFocus Then Returning.Focus()
+        Returning = Nothing
         Try
             Controls.Remove(Holder)
             Holder.Dispose()

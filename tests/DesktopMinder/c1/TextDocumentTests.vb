@@ -38,6 +38,24 @@ Public Class TextDocumentTests
     End Sub
 
     <Fact>
+    Public Sub ANewPlainFileTakesTheKeysOnceItsNameIsLeft()
+        Using Place As New Minder()
+            Dim Home As Desktop_General = Place.Desktops().Single()
+            Dim Items As FileViewer = Home.AllPanes.First(Function(P) P IsNot Nothing AndAlso P.Name = "DesktopItems")
+            ' Document > New > Text > Plain: the file opens in Edit, its tile's name offered to be typed.
+            Items.AddNew(Document_Type_Registry.Blanks().Single(Function(B) B.Caption = "Plain"))
+            Dim Tile As FileItemControl = Nothing
+            Assert.True(Minder.Pumped(Function()
+                                          Tile = Items.Controls.OfType(Of FileItemControl)().FirstOrDefault(Function(T) T.IsRenaming)
+                                          Return Tile IsNot Nothing
+                                      End Function))
+            ' Escape leaves the name as it was; the keys then go to the new file's editor.
+            Tile.EndRename(False)
+            Assert.True(Assert.IsType(Of HighlightBox)(Home.ActiveView.CurrentDocument.Display).Focused)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ReplaceAllTakesEveryWholeWordOnlyWhileEditing()
         Using Bench As New DocumentBench
             Dim Notes = Bench.Made("fruit.txt", "apple pie, pineapple and Apple")
