@@ -1005,6 +1005,28 @@ Public Class Document_Word
 
             End Try
         End If
+
+        ' The open letter's own tags can be changed here; they are written with its next save.
+        If Loaded AndAlso Docx IsNot Nothing AndAlso Item IsNot Nothing AndAlso
+           String.Equals(FullPath, Item.FullName, StringComparison.OrdinalIgnoreCase) Then TagGroup(Sheet)
+    End Sub
+
+    ''' <summary>
+    ''' The letter's tags as rows to type in, each showing the change still waiting for the save.
+    ''' </summary>
+    Private Sub TagGroup(Sheet As PropertySheet)
+        Dim Group = Sheet.GroupNamed("Tags")
+        Group.StartsOpen = True
+        For Each Found In WordTags.Read(Docx.SourcePath).Tags
+            Dim Tag = If(PendingTags.FirstOrDefault(Function(P) String.Equals(P.Key, Found.Key, StringComparison.OrdinalIgnoreCase)), Found)
+            Group.AddText(Tag.Caption, Tag.Value, Function(Typed)
+                                                      Dim Changed = Tag.Copy()
+                                                      Changed.Value = Typed
+                                                      ChangeTags({Changed})
+                                                      Return ""
+                                                  End Function, True)
+        Next
+        Sheet.Lead("Tags")
     End Sub
 
 

@@ -62,8 +62,9 @@ Public Class PageDocumentTests
                     Assert.NotNull(Body.Descendants(Of W.Bold).SingleOrDefault())
                 End Using
 
-                ' A tag changed is written with the save, the letter as it was kept first.
-                Word.ChangeTags({New WordTag With {.Key = "title", .Value = "Thanks"}})
+                ' A tag typed in the Properties drawer is written with the save, the letter as it was kept first.
+                Dim Tags = PropertySubjects.SheetFor(Word.SelectedItems(), Word, Function() Word).GroupNamed("Tags")
+                Assert.Equal("", Tags.Rows.Single(Function(R) R.Label = "Title").OnEdit.Invoke("Thanks"))
                 Assert.True(Bench.Host.SaveIfDirty())
                 Assert.Equal("Thanks", WordTags.QuickTitle(Letter))
                 Assert.Equal("", WordTags.QuickTitle(WordBackups.ListFor(Letter).Single().FullName))
