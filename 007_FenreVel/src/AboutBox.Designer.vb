@@ -108,6 +108,9 @@ Partial Class AboutBox
         Me.AutoScaleDimensions = New System.Drawing.SizeF(7.0!, 15.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.BackColor = System.Drawing.Color.White
+        ' Titled before it is sized: under Mono a caption that comes to a form with no control box
+        ' later is taken out of its client area, and the OK button was cut off.
+        Me.Text = "About"
         Me.ClientSize = New System.Drawing.Size(384, 306)
         Me.ControlBox = False
         Me.Controls.Add(Me.cmd_OK)
@@ -123,7 +126,6 @@ Partial Class AboutBox
         Me.ShowIcon = False
         Me.ShowInTaskbar = False
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        Me.Text = "About"
         CType(Me.pic_Logo, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
         Me.PerformLayout()
