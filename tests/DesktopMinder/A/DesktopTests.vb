@@ -20,6 +20,10 @@ Public Class DesktopTests
             Dim Plus As Desktop_Add = Strip.TabPages.OfType(Of Desktop_Add)().Single()
             Strip.SelectedTab = Plus
             Dim Title As ComboBox = DirectCast(Plus.Controls("cmb_DesktopTitle"), ComboBox)
+            ' The program's templates are offered, each with its folder beside Desktop and its picture.
+            Dim Internet As DesktopDefinition = Title.Items.OfType(Of DesktopDefinition)().Single(Function(D) D.Title = "Internet")
+            Assert.Equal((Path.Combine(Place.Home, "Desktop (Internet)"), "Desktop (Internet)"), (Internet.DesktopPath, Internet.BackgroundImagePath))
+            Title.SelectedIndex = -1
             Title.Text = "Work"
             Plus.Controls.OfType(Of TextBox)().Single(Function(B) B.Multiline).Text = "Things to do"
             Plus.Controls.OfType(Of TextBox)().Single(Function(B) Not B.Multiline).Text = Folder
