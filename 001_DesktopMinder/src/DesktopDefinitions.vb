@@ -94,6 +94,7 @@ Public Class DesktopDefinitions
         Next
 
         'Scan to see if we can pick up titles, descriptions, wallpapers. Also see if they left their location.
+        Dim Known = DesktopsKnown.All
         Try
 
             Dim LevelFolder = If(Beside <> "", Beside, DesktopDefinition.Level())
@@ -102,8 +103,10 @@ Public Class DesktopDefinitions
                                         Enumerable.Empty(Of String))
             For Each x In ThereFolders
                 Try
-                    ' Skips folders on the roster and folders already defined here.
+                    ' Skips folders on the roster and folders already defined here. A folder known
+                    ' by the title it was given is left to the known desktops below, which keep it.
                     If MineFolders.Any(Function(T) DesktopDefinition.SameFolder(T, x)) Then Continue For
+                    If Known.Any(Function(K) DesktopDefinition.SameFolder(K.Folder, x)) Then Continue For
                     Dim SessionFile = SettingsFiles.Existing(x)
                     If SessionFile = "" Then Continue For
 
@@ -139,7 +142,7 @@ Public Class DesktopDefinitions
         Next
 
         'Now check SESSIONS
-        For Each hs In DesktopsKnown.All
+        For Each hs In Known
             Try
                 ' Known entries are skipped when their folder is gone, or when it is already
                 ' listed or was found by the scan.

@@ -220,7 +220,10 @@ Partial Public Class Desktop_Add
             If InList IsNot Nothing Then
                 cmb_DesktopTitle.SelectedItem = InList
                 CurrentDefinition = InList
-            ElseIf Listed.Count > 0 AndAlso Defs.Any(Function(D) D.Title.Equals(MoveOn, StringComparison.InvariantCultureIgnoreCase)) Then
+            ElseIf Listed.Count > 0 AndAlso (Defs.Any(Function(D) D.Title.Equals(MoveOn, StringComparison.InvariantCultureIgnoreCase)) OrElse
+                    (MyDesktops IsNot Nothing AndAlso MyDesktops.HasDesktop(MoveOn))) Then
+                ' The title was a definition's, or a desktop's now on the strip: the page moves on to
+                ' the first entry, its fields with it, and keeps no folder of an open desktop.
                 Dim D As DesktopDefinition = Listed.Item(0)
                 cmb_DesktopTitle.SelectedItem = D
                 CurrentDefinition = D

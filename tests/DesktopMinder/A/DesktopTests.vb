@@ -38,13 +38,16 @@ Public Class DesktopTests
             Assert.Equal("There is already a desktop called Home.", Why)
             Assert.True(Strip.CloseDesktop(Made))
             Assert.True(Minder.Pumped(Function() Made.IsDisposed))
-            ' Put away with its settings in its folder, the + page offers it again.
+            ' Put away with its settings in its folder, the + page offers it again under its new name.
             Strip.SelectedTab = Plus
             Title.SelectedIndex = -1
             Title.SelectedItem = Title.Items.OfType(Of DesktopDefinition)().Single(Function(D) D.IsPrevious)
             DirectCast(Plus.Controls("cmd_AddDesktop"), Button).PerformClick()
             Dim Again As Desktop_General = Assert.IsType(Of Desktop_General)(Strip.SelectedTab)
-            Assert.Equal(("Things to do", Folder, DesktopDefinition.ColorName(Color.Teal)), (Again.Description, Again.DesktopFolderPath, Again.BackgroundImageName))
+            Assert.Equal(("Office", "Things to do", Folder, DesktopDefinition.ColorName(Color.Teal)), (Again.Title, Again.Description, Again.DesktopFolderPath, Again.BackgroundImageName))
+            ' Shown again, the page holds the entry it shows, not the folder of the desktop just made.
+            Strip.SelectedTab = Plus
+            Assert.Equal(Title.Items.OfType(Of DesktopDefinition)().Single(Function(D) D.Title = Title.Text).DesktopPath, Plus.Controls.OfType(Of TextBox)().Single(Function(B) Not B.Multiline).Text)
             Assert.True(Strip.DeleteDesktop(Again, True))
             Assert.True(Minder.Pumped(Function() Again.IsDisposed))
             Strip.SelectedTab = Plus
