@@ -547,7 +547,7 @@ Public NotInheritable Class Helpers
         Dim Said As New Verdict With {.Called = "Version " & Version, .How = Standing.Able}
         ' mkvextract.exe must be in the same folder as mkvpropedit.exe, which is where Chosen
         ' looks for it too.
-        If Not IO.File.Exists(IO.Path.Combine(IO.Path.GetDirectoryName(Where), "mkvextract.exe")) Then
+        If ProgramIn(IO.Path.GetDirectoryName(Where), "mkvextract.exe") = "" Then
             Said.How = Standing.Partly
             Said.Lacking = "has no mkvextract.exe beside it, which is what keeps a film's other tags when its tags are changed"
         End If
