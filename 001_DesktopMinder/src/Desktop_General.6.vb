@@ -90,6 +90,8 @@ Partial Public Class Desktop_General
     ''' <param name="Into">The view to show the item in</param>
     Private Async Function OpenIn(ByVal Item As FileItem, ByVal Into As Document_Host) As Task(Of Boolean)
         If Item Is Nothing OrElse Not Document_Type_Registry.HasViewerFor(Item) Then Return False
+        ' A program is started into a view of its own.
+        If Document_Type_Registry.OwnerFor(Item) Is GetType(Document_App) Then Return Await OpenApp(Item)
 
         Me.Furnish()
         ' Shell items and web pages are never taken over from another view. They are always opened

@@ -26,7 +26,7 @@ Partial Public Class Desktop_General
     End Function
 
     ''' <summary>
-    ''' Opens an app file in the active view,
+    ''' Opens an app file in the active view, and starts it there,
     ''' reporting whether it opened.
     ''' </summary>
     Public Async Function OpenApp(Item As FileItem) As Task(Of Boolean)
@@ -36,11 +36,30 @@ Partial Public Class Desktop_General
             Dim ok As Boolean = Await N.OpenDocument(Item, GetType(Document_App), Nothing)
             ' Remembered only when the open succeeded.
             If ok Then Remember()
+            If ok Then StartApp(Item)
             Return ok
         Catch
             Return False
         End Try
     End Function
+
+    ''' <summary>
+    ''' Starts the program of an app view and hands the window it opens to that view; with no
+    ''' window (none comes, or user32 cannot find it), the view is told it failed.
+    ''' </summary>
+    Private Async Sub StartApp(Item As FileItem)
+        ' Taken before starting, so Arrival can tell the program's window from those already open.
+        Dim Seen = WindowWatch.Snapshot()
+        Dim Since = Date.Now
+        Try
+            Dim Started As Process = FileItem.Starting(New ProcessStartInfo(Item.FullName) With {.UseShellExecute = True, .WorkingDirectory = IO.Path.GetDirectoryName(Item.FullName)})
+            RegisterProcess(Started)
+            Dim Window As IntPtr = Await WindowWatch.Arrival(Seen, Since)
+            If Window <> IntPtr.Zero Then Document_App.Arrived(Item.FullName, Window, Started, Me) : Return
+        Catch
+        End Try
+        Document_App.Failed(Item.FullName, Me)
+    End Sub
 
     'PANE NAMES
     ''' <summary>

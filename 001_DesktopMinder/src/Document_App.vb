@@ -1,4 +1,5 @@
 Imports System.Runtime.InteropServices
+<Opens(".exe")>
 Partial Public Class Document_App
     Inherits Document_Base
 
@@ -127,7 +128,15 @@ Partial Public Class Document_App
 
     Public Shared Sub Failed(FullName As String, Optional On_ As Control = Nothing)
         Dim Loser As Document_App = Waiting(FullName, On_)
-        If Loser IsNot Nothing Then Loser.Gone()
+        If Loser Is Nothing Then Return
+        ' It waits no more, and its view stays to say so, as the Calculator drawer does, until it
+        ' is closed.
+        SyncLock Live
+            Live.Remove(Loser)
+        End SyncLock
+        Loser.Wait(False)
+        Loser.Patience.Stop()
+        Loser.Says.Text = Loser.Title_ & " did not open."
     End Sub
 
     ' The Document this resulting window should go to: the first one waiting

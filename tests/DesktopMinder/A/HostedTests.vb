@@ -1,13 +1,43 @@
+Imports System.IO
 Imports System.Windows.Forms
 Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Hosted programs (job J10): the Claude drawer's chat moves into a view on the desktop in front
-''' and back to its drawer. (Claude's own window, the Calculator and Store apps are Windows
-''' programs reached through user32; here the drawer holds what it says instead.)
+''' Hosted programs (job J10): a program opened in a view from its menu, and the Claude drawer's
+''' chat moved into a view on the desktop in front and back to its drawer. (A program's window,
+''' Claude's own, the Calculator and Store apps are reached through user32; here the view or the
+''' drawer holds what it says instead.)
 ''' </summary>
 Public Class HostedTests
+
+    <Fact>
+    Public Sub AProgramOpensInAViewFromItsMenuAndSaysItDidNotOpen()
+        Using Place As New Minder()
+            Dim Program As String = Path.Combine(Place.Desktop, "Tool.exe")
+            File.WriteAllText(Program, "")
+            Dim Home As Desktop_General = Place.Desktops().Single()
+            Dim Items As FileViewer = Home.AllPanes.First(Function(P) P IsNot Nothing AndAlso P.Name = "DesktopItems")
+            Assert.True(Minder.Pumped(Function() Items.LaidPaths.Contains(Program)))
+            Dim Started As New List(Of String)
+            Dim Was = FileItem.Starting
+            FileItem.Starting = Function(Info)
+                                    Started.Add(Info.FileName)
+                                    Return Nothing
+                                End Function
+            Try
+                ' The program's Open shows it in a view and starts it; no window of it can be found here.
+                Dim Tile As FileItemControl = Items.Controls.OfType(Of FileItemControl)().Single(Function(T) T.Item.FullName = Program)
+                Items.ItemMenuFor(Tile).Items.OfType(Of ToolStripMenuItem)().Single(Function(I) I.Text = "Open").PerformClick()
+                Assert.True(Minder.Pumped(Function() TypeOf Home.ActiveView.CurrentDocument Is Document_App))
+                Dim Shown As Document_App = DirectCast(Home.ActiveView.CurrentDocument, Document_App)
+                Assert.True(Minder.Pumped(Function() Minder.Found(Of Label)(Shown.Display, Shown.TitleOf(Shown.Item) & " did not open.") IsNot Nothing))
+                Assert.Equal({Program}, Started)
+            Finally
+                FileItem.Starting = Was
+            End Try
+        End Using
+    End Sub
 
     <Fact>
     Public Sub TheClaudeDrawerMovesIntoAViewAndBack()
