@@ -1053,10 +1053,7 @@ Public Class FileItemControl
         ' rename.
         Application.AddMessageFilter(ClickedAway)
 
-        Returning = FindForm()
-        Do While TypeOf Returning Is ContainerControl AndAlso DirectCast(Returning, ContainerControl).ActiveControl IsNot Nothing
-            Returning = DirectCast(Returning, ContainerControl).ActiveControl
-        Loop
+        Returning = HelpPages.Innermost(FindForm())
         Box.Focus()
 
         '   Everything is selected but the extension, when it shows.

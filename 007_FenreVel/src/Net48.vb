@@ -22,11 +22,16 @@ Public Module Net48
     ''' <summary>Control.DeviceDpi of .NET Framework 4.7, which Mono's Windows Forms lacks: the dots per
     ''' inch the control is drawn at.</summary>
     Public Function DeviceDpi(Of_ As Control) As Integer
-        ' A control whose window is not made yet is measured on the screen: made here, the window
-        ' of a hidden control is never shown under Mono once the control is.
-        Using Drawn As Graphics = If(Of_.IsHandleCreated, Of_.CreateGraphics(), Graphics.FromHwnd(IntPtr.Zero))
+        Using Drawn As Graphics = MeasuredOn(Of_)
             Return CInt(Drawn.DpiX)
         End Using
+    End Function
+
+    ''' <summary>What a control is measured on: its own window once it is made, else the screen. A
+    ''' window made here for a hidden control is never shown under Mono once the control is (and
+    ''' can fail with BadMatch).</summary>
+    Public Function MeasuredOn(Of_ As Control) As Graphics
+        Return If(Of_.IsHandleCreated, Of_.CreateGraphics(), Graphics.FromHwnd(IntPtr.Zero))
     End Function
 
     ''' <summary>Convert.ToHexString: the bytes as upper-case hex digits.</summary>

@@ -30,9 +30,8 @@ Friend Class SlideTab
   End Property
   Public ReadOnly Property PreferredExtent As Integer
     Get
-      ' Measured on the screen while the tab has no window yet: none is made for it here (under
-      ' Mono the window made here failed with BadMatch, and the tab showed only after a restart).
-      Using G As Graphics = If(Me.IsHandleCreated, Me.CreateGraphics, Graphics.FromHwnd(IntPtr.Zero)), _
+      ' Measured on the screen while the tab has no window yet, so none is made for it here.
+      Using G As Graphics = MeasuredOn(Me), _
             F As New Font(Me.Font, FontStyle.Bold)
         ' The text is measured in bold so the tab also fits its selected, wider label. The 14 adds
         ' 7 on each side to match the 7 offset in OnPaint, e.g. 60 wide text gives 74.
