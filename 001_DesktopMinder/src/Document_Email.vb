@@ -752,9 +752,11 @@ Public Class Document_Email
         Me.Pictures = False
         Offered(NewItem)
         Dim Held As Boolean = Await Me.Render(DocumentMode.View)
-        ' A message is marked read only once it has actually been laid into the page.
+        ' A message is marked read only once it has actually been laid into the page. Without the
+        ' engine it still opens, the complaint saying why it is not drawn, so its bar and commands
+        ' go on.
         If Held Then MailReading.Mark(New String() {NewItem.FullName}, True)
-        Return Held
+        Return Held OrElse Not Ready
     End Function
 
     ''' <summary>Shows the message anew, as read or as its source.</summary>

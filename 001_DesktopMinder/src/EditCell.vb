@@ -179,7 +179,7 @@ Friend NotInheritable Class EditCell : Inherits Panel
          Choose()
          Return
       ElseIf Row.Kind = RowKind.EditChoice Then
-         Box = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Fill, .Font = Plain}
+         Box = New ComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList, .Dock = DockStyle.Top, .Font = Plain}
          If Row.MayBeEmpty Then Box.Items.Add("(none)")
          Box.Items.AddRange(Row.Choices.Cast(Of Object).ToArray)
          ' The match ignores case, in the current culture. With no match, SelectedItem stays
@@ -194,7 +194,7 @@ Friend NotInheritable Class EditCell : Inherits Panel
       ElseIf Row.Kind = RowKind.EditDate Then
          Editor = DayPicker()
       Else
-         Tree = New TextBox With {.Dock = DockStyle.Fill, .Font = Plain, .Text = Row.Value, .BorderStyle = BorderStyle.FixedSingle}
+         Tree = New TextBox With {.Dock = DockStyle.Top, .Font = Plain, .Text = Row.Value, .BorderStyle = BorderStyle.FixedSingle}
          If Row.IsDefault Then FenreVel.Net48.PlaceholderText(Tree) = Row.Default
          If Row.Secret Then Tree.UseSystemPasswordChar = True
          Editor = Tree
@@ -223,7 +223,7 @@ Friend NotInheritable Class EditCell : Inherits Panel
       ' throws, hence the pinning below.
       Dim Earliest As New Date(1753, 1, 1)
       Dim Latest As New Date(9998, 12, 31)
-      Dim Calendar = New DateTimePicker With {.Dock = DockStyle.Fill,
+      Dim Calendar = New DateTimePicker With {.Dock = DockStyle.Top,
                                               .Font = Plain,
                                               .Format = DateTimePickerFormat.Short,
                                               .ShowCheckBox = True,

@@ -418,10 +418,13 @@ Friend NotInheritable Class PictureFile
             If New DriveInfo(root).DriveType <> DriveType.Fixed Then Return False
             ' A drive letter made to point at a folder names its target with \??\ in front.
             Dim device As New System.Text.StringBuilder(1024)
-            ' QueryDosDevice takes "C:" with no trailing backslash; a 0 result leaves the drive
-            ' taken as plain.
-            If QueryDosDevice(root.TrimEnd("\"c), device, device.Capacity) > 0 _
-                    AndAlso device.ToString.StartsWith("\??\") Then Return False
+            ' QueryDosDevice takes "C:" with no trailing backslash; a 0 result, or no kernel32 to
+            ' ask (away from Windows), leaves the drive taken as plain.
+            Try
+                If QueryDosDevice(root.TrimEnd("\"c), device, device.Capacity) > 0 _
+                        AndAlso device.ToString.StartsWith("\??\") Then Return False
+            Catch ex As TypeLoadException
+            End Try
             Return True
         Catch ex As Exception
             Return False

@@ -40,10 +40,12 @@ Public Class PictureEditorTests
         Assert.Equal(PictureTry.Blue.ToArgb(), PictureTry.Pixel(Doc, 5, 5).ToArgb())
 
         PictureTry.Click(Doc, New Point(25, 5), "The whole picture", "Invert the Colors")
-        ' This drive has no Recycle Bin, so writing over the file is asked first: Yes.
-        SaveAsking.Answering = Function(D) DialogResult.Yes
+        ' The drive has a Recycle Bin, so nothing is asked (No would put the changes away) and
+        ' the file as it was goes to the bin.
+        SaveAsking.Answering = Function(D) DialogResult.No
         Assert.True(Doc.SaveDocument())
         Assert.False(Doc.IsDirty)
+        Assert.Contains(RecycleBin.Items(), Function(E) E.RestoreTo = Path.Combine(Try_.Folder, "try (before changes).png"))
         Using Written As New Bitmap(File)
             Assert.Equal(Color.FromArgb(255, 255, 255, 0).ToArgb(), Written.GetPixel(5, 5).ToArgb())
             Assert.Equal(Color.FromArgb(255, 0, 255, 255).ToArgb(), Written.GetPixel(25, 5).ToArgb())
@@ -209,6 +211,9 @@ Public Class PictureEditorTests
         Dim Doc As Document_Image = Try_.Edited(File)
         PictureTry.Click(Doc, New Point(25, 5), "The whole picture", "Make Gray")
         IO.File.SetLastWriteTimeUtc(File, Date.UtcNow.AddMinutes(-5))
+        ' On a drive with no Recycle Bin, writing over the file is asked first: Yes.
+        SaveAsking.BinlessFor = Function(P) True
+        Document_Image.Binning = False
         SaveAsking.Answering = Function(D) DialogResult.Yes
         Assert.True(Doc.SaveDocument())
         Dim Kept As String() = Directory.GetFiles(Try_.Folder, "try*.png").Where(Function(P) P <> File).ToArray()

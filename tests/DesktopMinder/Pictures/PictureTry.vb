@@ -92,6 +92,8 @@ Public NotInheritable Class PictureTry
     Public Sub Dispose() Implements IDisposable.Dispose
         Operations.AnswerFor = Nothing
         SaveAsking.Answering = Nothing
+        SaveAsking.BinlessFor = Nothing
+        Document_Image.Binning = True
         CropDialog.AnswerFor = Nothing
         ConvertOptions.AnswerFor = Nothing
         Publishing.Decide = Decide

@@ -62,9 +62,19 @@ Public Class PageDocumentTests
                     Assert.NotNull(Body.Descendants(Of W.Bold).SingleOrDefault())
                 End Using
 
-                ' A tag typed in the Properties drawer is written with the save, the letter as it was kept first.
-                Dim Tags = PropertySubjects.SheetFor(Word.SelectedItems(), Word, Function() Word).GroupNamed("Tags")
-                Assert.Equal("", Tags.Rows.Single(Function(R) R.Label = "Title").OnEdit.Invoke("Thanks"))
+                ' A tag typed in the Properties drawer, its editor seen in the cell while it works, is
+                ' written with the save, the letter as it was kept first.
+                Dim Sheet = PropertySubjects.SheetFor(Word.SelectedItems(), Word, Function() Word)
+                Dim Drawer As New PropertyView With {.Dock = Windows.Forms.DockStyle.Right, .Width = 300}
+                Bench.Host.Parent.Controls.Add(Drawer)
+                Drawer.Present(Sheet)
+                Dim Title = Sheet.GroupNamed("Tags").Rows.Single(Function(R) R.Label = "Title")
+                Assert.True(Drawer.BeginEditing(Title))
+                Windows.Forms.Application.DoEvents()
+                Dim Field = Drawer.FieldOf(Title)
+                Assert.InRange(Field.Height, 15, Field.Parent.Height)
+                Field.Text = "Thanks"
+                DirectCast(Field.Parent, EditCell).Commit()
                 Assert.True(Bench.Host.SaveIfDirty())
                 Assert.Equal("Thanks", WordTags.QuickTitle(Letter))
                 Assert.Equal("", WordTags.QuickTitle(WordBackups.ListFor(Letter).Single().FullName))
