@@ -184,15 +184,15 @@ Public Class MailJobsTests
         Dim Message As String = Filed(MailBasket.Unknown, "Friday")
         Dim Unknown As String = Path.GetDirectoryName(Message)
         ' Opened as a double-click opens it: its own view, which without WebView2's engine lays
-        ' nothing out, so the letter is not taken as read; Mark > Read of the view marks it.
+        ' nothing out, so the letter is not taken as read.
         Using Host As New Document_Host With {.Dock = DockStyle.Fill}
             Owner.Controls.Add(Host)
             Dim Opening = Host.OpenDocument(New FileItem(Message))
             Assert.True(Minder.Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The letter did not open.")
-            Dim Letter As Document_Email = Assert.IsType(Of Document_Email)(Host.CurrentDocument)
-            Assert.Contains(Message, MailReading.Unread(Unknown))
-            Letter.Commands.Document_Commands.Named("Mark").Submenus.Named("Read").Does_With.Invoke(New Menu_Selection({Message}))
+            Assert.IsType(Of Document_Email)(Host.CurrentDocument)
         End Using
+        Assert.Contains(Message, MailReading.Unread(Unknown))
+        Item(MenuOf(Message), "Mark", "Read").PerformClick()
         Assert.DoesNotContain(Message, MailReading.Unread(Unknown))
         ' Contacts are offered for mail in the Inbox, so it is moved there first.
         Item(MenuOf(Message), "Move To", "Inbox").PerformClick()
