@@ -753,8 +753,7 @@ Public Class Document_Email
         Offered(NewItem)
         Dim Held As Boolean = Await Me.Render(DocumentMode.View)
         ' A message is marked read only once it has actually been laid into the page. Without the
-        ' engine it still opens, the complaint saying why it is not drawn, so its bar and commands
-        ' go on.
+        ' engine it still opens, the complaint saying why it is not drawn, and its bar goes on.
         If Held Then MailReading.Mark(New String() {NewItem.FullName}, True)
         Return Held OrElse Not Ready
     End Function

@@ -187,9 +187,7 @@ Public Class MailJobsTests
         ' nothing out, so the letter is not taken as read.
         Using Host As New Document_Host With {.Dock = DockStyle.Fill}
             Owner.Controls.Add(Host)
-            Dim Opening = Host.OpenDocument(New FileItem(Message))
-            Assert.True(Minder.Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The letter did not open.")
-            Assert.IsType(Of Document_Email)(Host.CurrentDocument)
+            Assert.IsType(Of Document_Email)(Opened(Host, Message))
         End Using
         Assert.Contains(Message, MailReading.Unread(Unknown))
         Item(MenuOf(Message), "Mark", "Read").PerformClick()
@@ -226,11 +224,16 @@ Public Class MailJobsTests
         Assert.Single(InBasket(MailBasket.Inbox))
     End Sub
 
+    ''' <summary>Opens a file in the view as the program does (Desktop_General.OpenIn); the document shown.</summary>
+    Private Shared Function Opened(Host As Document_Host, FullPath As String) As Document_Base
+        Dim Opening = Host.OpenDocument(New FileItem(FullPath))
+        Assert.True(Minder.Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The letter did not open.")
+        Return Host.CurrentDocument
+    End Function
+
     ''' <summary>Opens a compose pointer as the program does (Desktop_General.TryOpenInline).</summary>
     Private Function Composing(Host As Document_Host, Pointer As String) As Document_Compose
-        Dim Opening = Host.OpenDocument(New FileItem(Pointer))
-        Assert.True(Minder.Pumped(Function() Opening.IsCompleted) AndAlso Opening.Result, "The letter did not open.")
-        Return DirectCast(Host.CurrentDocument, Document_Compose)
+        Return DirectCast(Opened(Host, Pointer), Document_Compose)
     End Function
 
     ''' <summary>Fills a letter's sheet as it is typed, and presses Send; True once it is reported.</summary>
