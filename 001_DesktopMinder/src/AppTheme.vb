@@ -186,7 +186,9 @@ Public NotInheritable Class AppTheme
 
     ''' <summary>Forgets every theme read and picture drawn, so all is read afresh.</summary>
     Public Shared Sub Reset()
-        Made.Clear()
+        SyncLock Made
+            Made.Clear()
+        End SyncLock
         Forgotten()
         ActiveName_ = Nothing
     End Sub
