@@ -120,9 +120,12 @@ Partial NotInheritable Class AudioEditView
                 StopListening()
                 Hushed?.Restore()
                 StopPlaying()
+            Catch ex As Exception
+                ' A failure while closing is written to the recording log, not lost.
+                TookDown("closing failed: " & ex.ToString())
+            Finally
                 Tick.Dispose()
                 Hints.Dispose()
-            Catch ex As Exception
             End Try
         End If
         MyBase.Dispose(disposing)
