@@ -135,10 +135,11 @@ Private Sub SpaceDropped(Sender As Object, E As DragEventArgs)
 
     RaiseEvent Said("")
     Dim Recordings = AudioEditLayer.RecordingsIn(E.Data)
-    If Recordings.Length = 0 OrElse Lanes.Count = 0 Then Exit Sub
-    ' All lanes share one View, so the first lane converts for all; a drop left of time zero lands
-    ' on frame 0. Lanes.Count is the index one past the last layer.
-    Dim At As Double = Math.Max(0, Lanes(0).FromPixel(Lanes(0).PointToClient(New Point(E.X, E.Y)).X))
+    If Recordings.Length = 0 Then Exit Sub
+    ' All lanes share one View, so the first lane converts for all; a drop left of time zero, or
+    ' onto a project with no lanes yet, lands on frame 0. Lanes.Count is the index one past the
+    ' last layer.
+    Dim At As Double = If(Lanes.Count = 0, 0, Math.Max(0, Lanes(0).FromPixel(Lanes(0).PointToClient(New Point(E.X, E.Y)).X)))
     RaiseEvent FilesDropped(Recordings, Lanes.Count, Frames(At))
 
 End Sub
