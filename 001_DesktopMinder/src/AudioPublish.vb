@@ -12,6 +12,12 @@ Public NotInheritable Class AudioPublish
     ' in place. Zero keeps the wait Publishing has.
     Public Shared Property Breaking As Integer = 0
 
+    ' How many runs have Publishing.Breaking set now, and the value it had
+    ' before the first of them set it.
+    Private Shared ReadOnly Overriding As New Object
+    Private Shared Overriders As Integer = 0
+    Private Shared Saved As Integer = 0
+
     ' The projects whose changes are being accepted now.
     Private Shared ReadOnly Doing As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
@@ -403,15 +409,28 @@ Public NotInheritable Class AudioPublish
                 Return "The recording was changed while it was being made, so nothing was replaced. Accept the changes again."
             End If
 
-            ' Publishing.Breaking is shared, so the value it had is put back in Finally even
-            ' when PutInPlaceAsync throws. A Breaking of zero leaves it alone.
-            Dim Was = Publishing.Breaking
+            ' Publishing.Breaking is shared, so the value it had before the first run set it
+            ' is put back in Finally by the last run to finish, even when PutInPlaceAsync
+            ' throws. A Breaking of zero leaves it alone.
+            Dim Was = False
             Dim Asked As (String, String)
             Try
-                If Breaking <> 0 Then Publishing.Breaking = Breaking
+                If Breaking <> 0 Then
+                    SyncLock Overriding
+                        If Overriders = 0 Then Saved = Publishing.Breaking
+                        Overriders += 1
+                        Was = True
+                        Publishing.Breaking = Breaking
+                    End SyncLock
+                End If
                 Asked = Await Publishing.PutInPlaceAsync(Folder, Staged, Report, "Accepting changes")
             Finally
-                Publishing.Breaking = Was
+                If Was Then
+                    SyncLock Overriding
+                        Overriders -= 1
+                        If Overriders = 0 Then Publishing.Breaking = Saved
+                    End SyncLock
+                End If
             End Try
 
             If Asked.Item1 <> "" Then
