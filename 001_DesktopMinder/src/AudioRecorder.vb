@@ -305,6 +305,8 @@ Public NotInheritable Class AudioRecorder
         ' Start never succeeded, or Finish or Abandon already released the capture; repeat calls
         ' return zeros.
         If Capture Is Nothing Then Return (0, 0, 0)
+        ' The clock stops with capture, so the wait for the writer is not counted as recording.
+        Clock.Stop()
         Try : Capture.StopRecording() : Catch ex As Exception : End Try
         Try
             ' Lets the consuming loop end once the queue is drained; the join then waits up to
