@@ -219,7 +219,7 @@ Public NotInheritable Class AudioStep
                 ' In and start are clamped at zero. Out is In plus Length, for example 100 and
                 ' 50 give 100 to 150.
                 If Here.Moment Is Nothing OrElse Length <= 0 Then Return Nothing
-                Crowded(Script, Here.Layer, Start, Length, MomentId)
+                Crowded(Script, Here.Layer, Math.Max(0L, Start), Length, MomentId)
                 Dim Done = Here.Moment.Changed(SoundOps.Time(Script, Math.Max(0L, [In])),
                     SoundOps.Time(Script, Math.Max(0L, [In]) + Length), SoundOps.Time(Script, Math.Max(0L, Start)), Nothing)
                 Return P.WithScript(Script.WithMomentReplaced(MomentId, Done))
