@@ -639,6 +639,7 @@ Public Class BackgroundGroup
     Private Sub Shown()
         cmb_Picture.Enabled = rdo_Image.Checked
         cmd_Browse.Enabled = rdo_Image.Checked
+        Tips.SetToolTip(cmb_Picture, If(PictureValue = "" OrElse BuiltIns.Contains(PictureValue), "", PictureValue))
         ' The Style only applies when a picture is held.
         grp_Style.Enabled = rdo_Image.Checked AndAlso PictureValue <> ""
         cmb_Color.Enabled = rdo_Color.Checked
