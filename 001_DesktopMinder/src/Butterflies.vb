@@ -182,7 +182,8 @@ Public NotInheritable Class Butterflies
             Held.Becomes(Kept.Name, Kept.Bytes, Kept.Origin)
             Held.RemainsChanged = Kept.Changed
             Return Held
-        Catch
+        Catch E As Exception
+            Logged("could not revive the Butterfly: " & E.Message)
             Return Nothing
         End Try
     End Function
