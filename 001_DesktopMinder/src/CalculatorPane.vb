@@ -182,6 +182,7 @@ Partial Friend NotInheritable Class CalculatorPane
 
             ' Given no window within 6000, Arrival returns zero.
             Dim Arrived As IntPtr = Await WindowWatch.Arrival(Seen, Since, 6000, False)
+            If IsDisposed Then Return
             If Arrived = IntPtr.Zero Then
                 Gave = True
                 Says.Text = "Calculator did not open."
