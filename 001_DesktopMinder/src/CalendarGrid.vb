@@ -242,10 +242,17 @@ Public NotInheritable Class CalendarGrid
         Dim Rolled As Boolean = Not InMonth(Chosen)
         _Selected = Chosen
         Invalidate()
-        ' DayChosen is raised before MonthStepped. The month step is always one month, to
-        ' whichever side of the shown month the day falls.
+        ' DayChosen is raised before MonthStepped. Each month step is one month, toward
+        ' whichever side of the shown month the day falls, repeated until its month is reached.
         RaiseEvent DayChosen(Chosen)
-        If Rolled Then RaiseEvent MonthStepped(If(Chosen < _Month, -1, 1))
+        If Rolled Then
+            Dim Steps As Integer = (Chosen.Year - _Month.Year) * 12 + Chosen.Month - _Month.Month
+            For Index As Integer = 1 To Math.Abs(Steps)
+                RaiseEvent MonthStepped(Math.Sign(Steps))
+            Next
+            If InMonth(Chosen) Then _Selected = Chosen
+            Invalidate()
+        End If
     End Sub
 
     ''' <summary>Take one step of a key: a day with the left and right arrows, a
