@@ -130,7 +130,7 @@ Public NotInheritable Class CalendarIcs
                  Notes As String = "", Page As String = "", JoinAddress As String = "",
                  Response As String = "", Kind As String = "", Status As String = "", Transp As String = ""
             Dim AllDay As Boolean = False, Dated As Boolean = False, Ended As Boolean = False,
-                 InEvent As Boolean = False, Done As Boolean = False
+                 InEvent As Boolean = False, Done As Boolean = False, Nested As Integer = 0
             For Each Line As String In Unfolded(Text)
                 Dim Name As String = "", Params As String = "", Value As String = ""
                 If Split(Line, Name, Params, Value) Then
@@ -143,7 +143,13 @@ Public NotInheritable Class CalendarIcs
                         ' An END with no open event does not count as a finished one.
                         If InEvent Then Done = True
                         InEvent = False
-                    ElseIf InEvent Then
+                    ElseIf InEvent AndAlso Name = "BEGIN" Then
+                        ' A component nested in the event, such as an alarm, keeps its own
+                        ' properties, which are not the event's.
+                        Nested += 1
+                    ElseIf InEvent AndAlso Name = "END" Then
+                        If Nested > 0 Then Nested -= 1
+                    ElseIf InEvent AndAlso Nested = 0 Then
                         Select Case Name
                             Case "UID" : Id = Unescaped(Value)
                             Case "SUMMARY" : Title = Unescaped(Value)
