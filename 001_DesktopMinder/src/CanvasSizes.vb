@@ -13,7 +13,9 @@ Public NotInheritable Class CanvasSizes
 
     Public Shared Function Written(Points As Decimal, CanvasWidth As Integer) As String
         ' Points divided by 0.75 give CSS pixels, then a percentage of the canvas width. For
-        ' example, 9 points on a 600 canvas gives 12px, written as "2cqw".
+        ' example, 9 points on a 600 canvas gives 12px, written as "2cqw". A zero or negative width
+        ' writes the unscaled pixels instead.
+        If CanvasWidth <= 0 Then Return (CDbl(Points) / 0.75).ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "px"
         Return (CDbl(Points) / 0.75 / CanvasWidth * 100).ToString("0.###", Globalization.CultureInfo.InvariantCulture) & "cqw"
     End Function
 End Class
