@@ -509,10 +509,12 @@ Partial Public NotInheritable Class ClaudeHalf
             'Let Claude go from the top band and from the dock.
             SetWindowPos(Window, HWND_NOTOPMOST, 0, 0, 0, 0, SWP_NOMOVE Or SWP_NOSIZE Or SWP_NOACTIVATE)
             Dim Freed = Window
-            Careful(Function() As Boolean
-                        ViewDock.Undock(Freed)
-                        Return True
-                    End Function, False)
+            Dim Undocked = Careful(Function() As Boolean
+                                       ViewDock.Undock(Freed)
+                                       Return True
+                                   End Function, False)
+            ' Without an answer the record is kept, so a later start can still put Claude back.
+            If Not Undocked Then Return
             ClearRecord()
 
             ' Rectangle.Empty here means nothing was noted.
