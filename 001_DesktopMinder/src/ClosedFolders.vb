@@ -21,9 +21,10 @@ Public NotInheritable Class ClosedFolders
     ''' <summary>YES if <paramref name="Folder"/> is a torrent folder or lies below one.</summary>
     Public Shared Function Closed(Folder As String) As Boolean
         If Not Enforced OrElse String.IsNullOrWhiteSpace(Folder) Then Return False
-        ' Trailing separators are trimmed and keys ignore case, so "D:\T\" and "d:\t" share
-        ' one kept answer.
+        ' Trailing separators are trimmed (a drive root keeps one) and keys ignore case, so
+        ' "D:\T\" and "d:\t" share one kept answer.
         Dim key As String = Folder.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar)
+        If key.Length < Folder.Length AndAlso key.EndsWith(System.IO.Path.VolumeSeparatorChar) Then key &= System.IO.Path.DirectorySeparatorChar
         Dim at As Long = FenreVel.Net48.TickCount64
         SyncLock Kept
             Dim remembered As KeyValuePair(Of Boolean, Long)
