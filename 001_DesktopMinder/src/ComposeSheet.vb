@@ -126,7 +126,7 @@ Public Class ComposeSheet
                 If One Is Nothing Then
                     ' no email was given at all.
                     Named.Add(If(Contact.DisplayName <> "", Contact.DisplayName, System.IO.Path.GetFileNameWithoutExtension(Path)))
-                ElseIf Line.Text.IndexOf(One.Value, StringComparison.OrdinalIgnoreCase) < 0 Then
+                ElseIf Not Holds(Line.Text, One.Value) Then
                     ' it is not yet in the field.
                     Typed.Add(If(Contact.DisplayName <> "", New MailboxAddress(Contact.DisplayName, One.Value).ToString, One.Value))
                 End If
@@ -141,6 +141,17 @@ Public Class ComposeSheet
         ' Contacts with no email are named on the status line and are not added.
         If Named.Count > 0 Then Say($"{String.Join(", ", Named)}{If(Named.Count = 1, " has", " have")} no email address.")
     End Sub
+
+    ''' <summary>Whether the line already names the given email address
+    ''' as one of its own addresses.</summary>
+    Private Shared Function Holds(Text As String, Wanted As String) As Boolean
+        Dim List As InternetAddressList = Nothing
+        If InternetAddressList.TryParse(Text, List) Then
+            Return List.Mailboxes.Any(Function(M) String.Equals(M.Address, Wanted, StringComparison.OrdinalIgnoreCase))
+        End If
+        Return Text.Split(","c, ";"c).Select(Function(T) T.Trim).Any(Function(T) T.Equals(Wanted, StringComparison.OrdinalIgnoreCase) OrElse
+                                                                   T.EndsWith("<" & Wanted & ">", StringComparison.OrdinalIgnoreCase))
+    End Function
 
     #Region " Filling from the items "
 
@@ -224,7 +235,8 @@ Public Class ComposeSheet
                 Dim Written As String = Butterfly.Written(Staging)
                 If Written <> "" Then Gathered.Add(Written)
             Catch ex As Exception
-                ' the item's file could not be copied: the next comes next.
+                ' the item's file could not be copied: it is named on the status line, and the next comes next.
+                Say("An item could not be attached: " & ex.Message)
             End Try
         Next
 
