@@ -262,6 +262,8 @@ Public NotInheritable Class ContactBooks
                 If Seen = LastSeen AndAlso Seen > 0 AndAlso Readable(VcfPath) Then Exit Do
                 LastSeen = Seen : Tries += 1
             Loop While Tries <= 60
+            ' A file that never settled is left alone, and the watch keeps running.
+            If Tries > 60 Then Return
             Arrived(ListPath, VcfPath)
         Catch ex As Exception
         End Try
