@@ -1018,6 +1018,7 @@ Public Partial Class ContactSheet
             LinksApplied(Fresh, Touched)
             ' Set before Filled, so IsNew and Caption no longer treat the contact as new.
             Added = True
+            If Book IsNot Nothing Then PhotoChanged = False
             'The sheet shows the contact as it now is.
             Filled()
             Return 1
@@ -1031,6 +1032,7 @@ Public Partial Class ContactSheet
             For Each Card As Contact In Touched
                 Book.Touch(Card)
             Next
+            PhotoChanged = False
         End If
         ' Last, since Filled resets Started, CategoryWas, Links and Unlinked from the cards;
         ' afterwards the boxes, categories and links count as unchanged.
@@ -1051,6 +1053,7 @@ Public Partial Class ContactSheet
     Public Async Function BringIn() As Task(Of Boolean)
         If WebPicture = "" Then Return False
         Dim Address As String = WebPicture
+        Dim Showing As List(Of Contact) = Cards
         ' Disabled while fetching, so the button cannot start a second fetch; ShowWeb enables it
         ' again when the fetch fails.
         cmd_BringIn.Enabled = False
@@ -1064,6 +1067,8 @@ Public Partial Class ContactSheet
         ' The fetch can end after the sheet has been closed; from then on no control or picture
         ' state is touched.
         If IsDisposed Then Return False
+        ' Another picture taken, or other contacts presented, while fetching: the result is dropped.
+        If Not ReferenceEquals(Showing, Cards) OrElse WebPicture <> Address Then Return False
         If Raw Is Nothing Then
             'Nothing came in; the link stays and can be tried again.
             ShowWeb(Address)
