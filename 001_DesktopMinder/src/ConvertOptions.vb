@@ -120,7 +120,11 @@ Partial Public Class ConvertOptions
 			If Not AnswerFor(Plan) Then Return ""
 
 			Using Box As New ConvertOptions(FullPath, Plan)
-				Box.Source = Opened(FullPath)
+				Try
+					Box.Source = Opened(FullPath)
+				Catch
+					Return ""
+				End Try
 
 				Box.SourceDepth = CInt(Box.Source.Depth)
 
