@@ -320,7 +320,10 @@ Partial Public Class Desktop_Add
         If Not MatchingFound Then
             ' No match: the fields are emptied for a new definition, but a background the user
             ' chose is kept.
+            Refreshing = True
             cmb_DesktopTitle.SelectedItem = Nothing
+            Refreshing = False
+            CurrentDefinition = Nothing
             txt_Description.Text = ""
             txt_DesktopFolderPath.Text = ""
             If Not Touched Then
@@ -356,7 +359,7 @@ Partial Public Class Desktop_Add
             If Not Touched Then
                 Picker.Value = Current.BackgroundImagePath
             End If
-            cmd_AddDesktop.Enabled = True
+            cmd_AddDesktop.Enabled = IsValidFolderPath(txt_DesktopFolderPath.Text)
         End If
         AddHandler cmb_DesktopTitle.TextChanged, AddressOf cmb_DesktopTitle_TextChanged
         ShowDelete()
