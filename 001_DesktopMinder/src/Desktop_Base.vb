@@ -361,6 +361,9 @@ Partial Public Class Desktop_Base : Inherits TabPage
         Next W
 
         ' And finally, forget the processes and windows we recorded
+        For Each P In LaunchedProcesses
+            P.Dispose()
+        Next P
         LaunchedProcesses.Clear()
         ' These lists are cleared even when closing or killing failed, so this desktop stops
         ' tracking those processes and windows.
