@@ -465,7 +465,7 @@ Partial Public Class Desktop_General
             AllItem.Enabled = False
             AllItem.ToolTipText = "Nothing but Items and This PC is on the strip."
         Else
-            AddHandler AllItem.Click, Sub() CloseFolderPanes()
+            AddHandler AllItem.Click, Sub() CloseAllLaunchers()
         End If
         Return AllItem
     End Function
