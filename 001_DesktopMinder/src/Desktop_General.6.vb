@@ -83,7 +83,7 @@ Partial Public Class Desktop_General
         Using Busy = New FenreVel.Busy(False)
             Opened = Await OpenIn(Item, From)
         End Using
-        If Not Opened Then
+        If Not Opened AndAlso Item IsNot Nothing Then
             If Not IsWebPage(Item) Then Item.Run(Me)
         End If
     End Sub
