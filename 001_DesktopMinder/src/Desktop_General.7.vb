@@ -12,9 +12,9 @@ Partial Public Class Desktop_General
                 Case Reach.Found.AFile, Reach.Found.AFolder
                     Dim L As New FileItem(Wanted)
                     If Document_Type_Registry.HasViewerFor(L) Then
-                        Await PrimaryView.OpenDocument(L, Nothing, Nothing)
+                        Dim ok As Boolean = Await PrimaryView.OpenDocument(L, Nothing, Nothing)
                         ' Launchers are handed on only after the document itself opened.
-                        If WantedOpen <> "" Then OpenLaunchers = WantedOpen
+                        If ok AndAlso WantedOpen <> "" Then OpenLaunchers = WantedOpen
                     End If
             End Select
         Catch
