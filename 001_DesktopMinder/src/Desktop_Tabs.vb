@@ -92,7 +92,10 @@ Partial Public Class Desktop_Tabs
         If Not StripFont.Equals(Font) Then Font = StripFont
         ' The strip is kept as tall as a row in a larger font needs, so the
         ' picture fits into it.
-        Dim Needed As Integer = HeightUnder(New Font("Segoe UI", 14, FontStyle.Bold))
+        Dim Needed As Integer
+        Using Measured As New Font("Segoe UI", 14, FontStyle.Bold)
+            Needed = HeightUnder(Measured)
+        End Using
         If Needed > 0 Then
             ' A fixed height, with no width, so the strip still fills the
             ' width of the window.
@@ -1148,7 +1151,8 @@ Partial Public Class Desktop_Tabs
             Name = Named & " (" & Count.ToString() & ")"
             Count += 1
         End While
-        Dim Made As Desktop_General = AddDesktopAsLeft(Name, "", FolderPath, "")
+        Dim KeptAway As New Desktop_Store(FolderPath)
+        Dim Made As Desktop_General = AddDesktopAsLeft(Name, If(KeptAway.Value("Description"), ""), FolderPath, If(KeptAway.Value("Background"), ""))
         SelectedTab = Made
         DesktopsKnown.Remember(Name, FolderPath)
         SaveDesktops(False)
