@@ -495,6 +495,8 @@ Partial Public NotInheritable Class DocumentFaces
             End Using
         Catch
             Return Nothing
+        Finally
+            Drawn.Dispose()
         End Try
 
     End Function
