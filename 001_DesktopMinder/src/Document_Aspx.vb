@@ -1295,7 +1295,7 @@ Partial Public Class Document_Aspx
             If Page IsNot Nothing AndAlso String.Equals(Page.GetString("ThumbnailPath"), Src, StringComparison.OrdinalIgnoreCase) Then
                 Page = Page.SetString("ThumbnailPath", Said)
                 MarkDirty()
-                ShowThumbnail(IO.Path.Combine(PageFolder, Said.TrimStart("/"c).Replace("/"c, IO.Path.DirectorySeparatorChar)), Said)
+                ShowThumbnail(ThumbnailFile(), Said)
             End If
         Catch ex As Exception
             Tell("That could not be put on the page: " & ex.Message, "Open File")
@@ -1998,7 +1998,8 @@ Partial Public Class Document_Aspx
     ''' A title typed: the page retitled, and renamed after it where it may be.
     ''' </summary>
     Private Function TitleTyped(Words As String) As String
-        Changed(Function() Page.SetString("Title", Words), Retitles:=True)
+        Dim Problem As String = Changed(Function() Page.SetString("Title", Words), Retitles:=True)
+        If Problem <> "" Then Return Problem
         MirrorTitle() : RenameToTitle(Words) : Return ""
     End Function
 
@@ -2019,7 +2020,8 @@ Partial Public Class Document_Aspx
         Dim Typed As String = If(Words, "").Trim().Replace("\"c, "/"c)
         ' The typed name is kept as typed, with slashes. The picture row shows "" when the name
         ' names no file.
-        Changed(Function() Page.SetString("ThumbnailPath", Typed))
+        Dim Problem As String = Changed(Function() Page.SetString("ThumbnailPath", Typed))
+        If Problem <> "" Then Return Problem
         If ThumbnailRow IsNot Nothing Then ThumbnailRow.Value = ThumbnailFile()
         Return ""
     End Function
