@@ -509,7 +509,7 @@ Partial Public Class Document_Audio_MIDI
                 Return True
             Case DialogResult.No
                 Discard()
-                Return True
+                Return Not IsDirty
             Case DialogResult.Cancel
                 Return False
         End Select
@@ -524,6 +524,7 @@ Partial Public Class Document_Audio_MIDI
             Try
                 History_ = New Edits(Of MidiScore)(MidiScore.Load(Item.FullName), False, Nothing, Nothing)
             Catch Ex As Exception
+                MailChecks.Tell("The score could not be read again, so the edits were kept: " & Ex.Message)
             End Try
         End If
         ' The source view is attached again because the history may be a new object.
