@@ -190,7 +190,7 @@ Public Class Document_Audio_Recording
         Screen_.Quiet()
         'The editor carries the words itself, so the recording's do not
         'speak over its waveform.
-        Say("")
+        If Words IsNot Nothing Then Words.Text = "" : Words.Visible = False
         If Editor_ Is Nothing Then
             ' The editor is made once, and its handlers are added once; later visits to Edit reuse
             ' it.
