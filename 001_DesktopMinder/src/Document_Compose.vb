@@ -435,8 +435,13 @@ Public Class Document_Compose : Inherits Document_Base
                     ' file name. Parts without one are not carried over.
                     Directory.CreateDirectory(Fresh)
                     ' Only the last part of the attachment's name is kept, so the file is written
-                    ' directly into the fresh folder.
+                    ' inside the fresh folder; a name already taken there goes in a folder of its own.
                     Dim Saved As String = Path.Combine(Fresh, Path.GetFileName(Piece.FileName))
+                    If File.Exists(Saved) Then
+                        Dim Apart As String = Path.Combine(Fresh, Guid.NewGuid().ToString("N").Substring(0, 8))
+                        Directory.CreateDirectory(Apart)
+                        Saved = Path.Combine(Apart, Path.GetFileName(Piece.FileName))
+                    End If
                     Using Wrote As New FileStream(Saved, FileMode.Create, FileAccess.Write)
                         ' DecodeTo undoes the transfer encoding, so the file holds the attachment
                         ' itself.
