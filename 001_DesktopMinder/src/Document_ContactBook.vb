@@ -830,13 +830,14 @@ Public Class Document_ContactBook
 
         Try
             If Held.Rescan > 0 _
-                OrElse (Not _Stuck AndAlso Held.Contacts.Any(Function(C As Contact) C.Unsaved)) Then
+                OrElse Held.Contacts.Any(Function(C As Contact) C.Unsaved) Then
                 Try
                     Held.Save
                     _Stuck = False
                 Catch ex As Exception
-                    ' A failing save is only recorded, and Researching below still runs on the
-                    ' book as loaded.
+                    ' A failing save is told once and tried again on later passes, and
+                    ' Researching below still runs on the book as loaded.
+                    If Not _Stuck Then MailChecks.Tell("The contacts could not be saved: " & ex.Message)
                     _Stuck = True
                 End Try
             End If
