@@ -170,6 +170,11 @@ Public Class Document_Contacts
     ''' </summary>
     Private Stopping As Threading.CancellationTokenSource = Nothing
 
+    ''' <summary>
+    ''' The grid's menu last shown, let go when the next is made or the document goes.
+    ''' </summary>
+    Private Menued As ContextMenuStrip = Nothing
+
     Protected Overrides Function BuiltDisplay() As Control
 
         Furnish()
@@ -439,6 +444,10 @@ Public Class Document_Contacts
             StopBringing()
 
             Flush.Dispose()
+            Pause.Stop()
+            Pause.Dispose()
+            Tips.Dispose()
+            If Menued IsNot Nothing Then Menued.Dispose()
 
             Unhooked()
 
@@ -958,7 +967,9 @@ Public Class Document_Contacts
             Grid.Rows(e.RowIndex).Selected = True
 
         End If
-        MenuFor().Show(Cursor.Position)
+        If Menued IsNot Nothing Then Menued.Dispose()
+        Menued = MenuFor()
+        Menued.Show(Cursor.Position)
 
     End Sub
 
@@ -968,7 +979,9 @@ Public Class Document_Contacts
         ' menu offers only a new contact and pictures.
         If e.Button <> MouseButtons.Right OrElse Grid.HitTest(e.X, e.Y).RowIndex >= 0 Then Return
         Grid.ClearSelection()
-        MenuFor().Show(Grid, e.Location)
+        If Menued IsNot Nothing Then Menued.Dispose()
+        Menued = MenuFor()
+        Menued.Show(Grid, e.Location)
 
     End Sub
     Private Sub Grid_CellDoubleClick(sender As Object, e As DataGridViewCellEventArgs) Handles Grid.CellDoubleClick
