@@ -386,6 +386,7 @@ Public Class Document_DesktopSettings
             ' When there is no surface, the picker opens with no owner window.
             If Picker.ShowDialog(Onscreen?.FindForm()) <> DialogResult.OK Then Exit Sub
             Relocate(Picker.SelectedPath)
+            txt_Where.Text = Subject.DesktopFolderPath
         End Using
     End Sub
     Private Sub txt_Where_Leave(ByVal sender As Object, ByVal e As EventArgs) Handles txt_Where.Leave
