@@ -27,7 +27,7 @@ Partial Public Class Document_Folder
         SyncLock Listing
             Found = Listing.ToList()
         End SyncLock
-        Found.RemoveAll(Function(F) Not String.Equals(F.CurrentFolder.FullName, FolderPath, StringComparison.OrdinalIgnoreCase))
+        Found.RemoveAll(Function(F) F.CurrentFolder Is Nothing OrElse Not String.Equals(F.CurrentFolder.FullName.TrimEnd(IO.Path.DirectorySeparatorChar), FolderPath.TrimEnd(IO.Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase))
         Try
             Dim Settings As New Folder_Settings(FolderPath)
             Settings.SetWatchedMode(Mode.ToString())
