@@ -105,19 +105,21 @@ Partial Public Class Document_Folder
     Private Function Enlarged(Kind As Image) As Image
         If Kind Is Nothing OrElse _Side <= MediumSide Then Return Kind
         If Kind.Width >= BigSide() Then Return Kind
+        Dim Enlarge As Bitmap = Nothing
         Try
             '    16:14:27.046729  7000 Desktop_Minder.rte ERROR:     System.ArgumentException: Parameter is not valid.
             ' When I make a registry shortcut 
 
 
 
-            Dim Enlarge As New Bitmap(BigSide(), BigSide())
+            Enlarge = New Bitmap(BigSide(), BigSide())
             Using g = System.Drawing.Graphics.FromImage(Enlarge)
                 g.DrawImage(Kind, (Enlarge.Width - Kind.Width) \ 2, (Enlarge.Height - Kind.Height) \ 2, Kind.Width, Kind.Height)
             End Using
             Return Enlarge
 
         Catch ex As Exception
+            If Enlarge IsNot Nothing Then Enlarge.Dispose()
             Return Kind
         End Try
     End Function
