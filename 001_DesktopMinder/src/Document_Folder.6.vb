@@ -228,11 +228,11 @@ Partial Public Class Document_Folder
     '''   the described kind otherwise.
     ''' </summary>
     Private Shared Function KindForSort(Entry As FileSystemInfo) As String
-        ' A folder registered as a document type sorts by that type, and other entries sort by
-        ' their described kind.
+        ' A folder registered as a document type sorts by that type, any other folder as a
+        ' Folder, and files sort by their described kind.
         If TypeOf Entry Is DirectoryInfo Then
             Dim Kind = Document_Type_Registry.KindTextOf(Entry.FullName)
-            If Kind <> "" Then Return Kind
+            Return If(Kind = "", "Folder", Kind)
         End If
         Return DescribeKind(Entry.FullName)
     End Function
