@@ -561,7 +561,7 @@ Public MustInherit Class Document_Formatted
 	''' Lets a navigation proceed when its address is the stated destination, a
 	''' blank page, text contained inside the address (data:), a file of the
 	''' program's own web host, or one the page follows. Every other navigation
-	''' is stopped and handed on.
+	''' is stopped, and handed on unless the page itself went to a non-web address.
 	''' </summary>
 	Private Sub Browser_NavigationStarting(ByVal sender As Object, ByVal e As CoreWebView2NavigationStartingEventArgs) Handles Browser.NavigationStarting
 		' WebHost ends with a slash, so a host such as app.norbenia.other does not pass as our own.
@@ -574,11 +574,16 @@ Public MustInherit Class Document_Formatted
 			Return
 		End If
 		e.Cancel = True
+		' A page that moves itself, without the user, to something other than a web address is
+		' only stopped.
+		If Not e.IsUserInitiated AndAlso Not (e.Uri.StartsWith("https://", StringComparison.OrdinalIgnoreCase) OrElse e.Uri.StartsWith("http://", StringComparison.OrdinalIgnoreCase)) Then Return
 		Hand(e.Uri)
 	End Sub
 
 	Private Sub Browser_NavigationCompleted(ByVal sender As Object, ByVal e As CoreWebView2NavigationCompletedEventArgs) Handles Browser.NavigationCompleted
 		Loading(False)
+		' A document that loads removes any earlier complaint.
+		If e.IsSuccess AndAlso Excuse IsNot Nothing Then Excuse.Visible = False
 	End Sub
 
 	''' <summary>
@@ -979,7 +984,12 @@ Public MustInherit Class Document_Formatted
 		Dim Scale As Double = FenreVel.Net48.DeviceDpi(Browser) / 96.0R
 		' For example, at 144 DPI the scale is 1.5, and a click at (100, 40) becomes (150, 60).
 		Dim Point As New Point(CInt(e.Location.X * Scale), CInt(e.Location.Y * Scale))
-		Later(Sub() BuildContextMenu(New List(Of String)).Show(Browser, Point))
+		Later(Sub()
+				  Dim Menu As ContextMenuStrip = BuildContextMenu(New List(Of String))
+				  ' The menu is made anew each time, so it goes once it closes.
+				  AddHandler Menu.Closed, Sub() Later(Sub() Menu.Dispose())
+				  Menu.Show(Browser, Point)
+			  End Sub)
 	End Sub
 
 	''' <summary>
@@ -1022,7 +1032,14 @@ Public MustInherit Class Document_Formatted
 		' Callers that arrive while creation is under way all await the same task, so only one
 		' environment is created. A folder of Nothing uses the installed WebView2 runtime.
 		If Starting Is Nothing Then Starting = CoreWebView2Environment.CreateAsync(Nothing, UserDataFolder(), Options_())
-		Environment_ = Await Starting
+		Dim Attempt As Task(Of CoreWebView2Environment) = Starting
+		Try
+			Environment_ = Await Attempt
+		Catch
+			' A failed creation is forgotten, so a later caller tries again.
+			If Starting Is Attempt Then Starting = Nothing
+			Throw
+		End Try
 		Return Environment_
 	End Function
 
