@@ -445,8 +445,9 @@ Partial Public Class Document_Host
                     ' Only one place is dropped per insert. If every place has a kept or stored
                     ' view behind it, the trail can grow past Remembered.
                     If Trail.Count > Remembered Then
-                        ' Drop the first place that has no kept or stored view behind it
-                        Dim Forgotten = Trail.FindIndex(
+                        ' Drop the oldest place, other than the one just added, that has no kept
+                        ' or stored view behind it
+                        Dim Forgotten = Trail.FindIndex(1,
                             Function(Place) ParkedAt(Place) Is Nothing AndAlso
                             Not Store.ContainsKey(Place))
                         If Forgotten >= 0 Then Trail.RemoveAt(Forgotten)
