@@ -18,6 +18,7 @@ Partial Public Class Document_Host
     End Function
 
     Private Async Function BackToPlace(Index As Integer, Where As String) As Task(Of Boolean)
+        Dim Restore As List(Of String) = Nothing
         Try
             '         The back record may have gained or lost entries since the back control was laid
             ' out, that is index for index valid or built too late to match the position the click
@@ -40,7 +41,10 @@ Partial Public Class Document_Host
             Dim Ahead As String = If(Current Is Nothing, "", Current.Whereabouts)
             Dim AheadTitle = Strip.Title
             Trail.RemoveRange(Index, Trail.Count - Index)
-            Select Case Await Attempt(ItemFor(Where), True, Where)
+            Restore = Longer
+            Dim Result = Await Attempt(ItemFor(Where), True, Where)
+            Restore = Nothing
+            Select Case Result
                 Case Outcome.Arrived
                     If Ahead <> "" Then
                         Onward.Add(Ahead)
@@ -78,6 +82,10 @@ Partial Public Class Document_Host
 
             End Select
         Catch Ex As Exception
+            If Restore IsNot Nothing Then
+                Trail.Add(Where)
+                Trail.AddRange(Restore)
+            End If
         End Try
         Refit()
         ' Any exception ends here, swallowed, with the record refitted and False returned.
@@ -97,6 +105,7 @@ Partial Public Class Document_Host
     End Function
 
     Private Async Function AheadToPlace(Index As Integer, Where As String) As Task(Of Boolean)
+        Dim Restore As List(Of String) = Nothing
         Try
             '         The same tolerance the going back has, an index at which the place named is no
             ' more, the record then searched by the place, the latest step forward of it; one
@@ -115,7 +124,10 @@ Partial Public Class Document_Host
             End If
             Dim Longer = Onward.GetRange(Index + 1, Onward.Count - Index - 1)
             Onward.RemoveRange(Index, Onward.Count - Index)
-            Select Case Await Attempt(ItemFor(Where), False, Where)
+            Restore = Longer
+            Dim Result = Await Attempt(ItemFor(Where), False, Where)
+            Restore = Nothing
+            Select Case Result
                 Case Outcome.Arrived
                     '         Arrived, the steps passed over are put on the back of the record, and
                     ' the oldest entries beyond what is remembered are gone.
@@ -143,6 +155,10 @@ Partial Public Class Document_Host
                     Onward.AddRange(Longer)
             End Select
         Catch Ex As Exception
+            If Restore IsNot Nothing Then
+                Onward.Add(Where)
+                Onward.AddRange(Restore)
+            End If
         End Try
         Refit()
         Return False
@@ -157,7 +173,7 @@ Partial Public Class Document_Host
         If Item Is Nothing Then Return False
 
         Dim NowMade = As_ IsNot Nothing
-        Dim Parkable = Not NowMade AndAlso (Exact IsNot Nothing OrElse Has(Item))
+        Dim Parkable = Not NowMade AndAlso ((Exact IsNot Nothing AndAlso Parked.Contains(Exact)) OrElse Has(Item))
         ' Refuses before saving or touching any record when no new, parked or registered owner can
         ' show the item.
         If Not NowMade AndAlso Not Parkable AndAlso Document_Type_Registry.OwnerFor(Item) Is Nothing Then Return False
