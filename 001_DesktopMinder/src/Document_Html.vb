@@ -576,6 +576,10 @@ Public Class Document_Html
             ' Whether the box holds the current text must be read before Text_ changes. Afterwards
             ' the key is renewed, and the box gets the title in place rather than a full reload at
             ' the next ShowEditor.
+            If Showing = DocumentMode.Source Then
+                Dim Pulled As String = PulledSource()
+                If Pulled <> "" Then SourceEdited(Pulled)
+            End If
             Dim Live As Boolean = BoxHolds = HeldKey()
             Text_ = WithTitle(Text_, Words)
             If Live Then
@@ -647,8 +651,27 @@ Public Class Document_Html
             Loop
             Text_ = Box.Html
             BoxHolds = HeldKey()
+        ElseIf Showing = DocumentMode.Source Then
+            Dim Pulled As String = PulledSource()
+            If Pulled <> "" Then
+                SourceEdited(Pulled)
+                RaiseTitleChanged()
+            End If
         End If
         Return MyBase.SaveDocument()
+    End Function
+
+    Private Function PulledSource() As String
+        ' Messages are pumped for up to one second while the source editor hands back its
+        ' content. An empty result means nothing arrived in time.
+        Dim Pulling As Task(Of String) = Collect("window.getContent()")
+        Dim Stop_Waiting As DateTime = DateTime.UtcNow.AddSeconds(1)
+        Do While Not Pulling.IsCompleted AndAlso DateTime.UtcNow < Stop_Waiting
+            Application.DoEvents()
+            Threading.Thread.Sleep(5)
+        Loop
+        If Pulling.Status <> TaskStatus.RanToCompletion Then Return ""
+        Return Pulling.Result
     End Function
 
     Public Overrides Sub Quieten()
@@ -740,6 +763,7 @@ Public Class Document_Html
             Dim Picked As String = Await Box.GetSelectedTextAsync()
             TextConversions.Convert(One, Picked, If(Item Is Nothing, "", ConvertFolder), Box)
         Catch ex As Exception
+            Complain("The selection could not be converted: " & ex.Message)
         End Try
     End Sub
 
