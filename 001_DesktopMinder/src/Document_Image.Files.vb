@@ -182,7 +182,7 @@ Partial Public Class Document_Image
     Private Shared Sub Iconised(S As Menu_Selection)
         Dim Parent As IWin32Window = GeneralCommands.Window_(S.Owner)
         Dim Files As List(Of String) = S.Paths.ToList
-        Dim Have As List(Of String) = Files.Where(Function(P) IO.File.Exists(IO.Path.ChangeExtension(P, ".ico"))).ToList
+        Dim Have As List(Of String) = Files.Where(Function(P) Not String.Equals(IO.Path.ChangeExtension(P, ".ico"), P, StringComparison.OrdinalIgnoreCase) AndAlso IO.File.Exists(IO.Path.ChangeExtension(P, ".ico"))).ToList
         If Have.Count > 0 AndAlso Not SuperMessages.AskBox(
             If(Have.Count = 1, IO.Path.GetFileName(IO.Path.ChangeExtension(Have(0), ".ico")) & " is", CStr(Have.Count) & " of the icons are") &
             " already there. Replace?", "Create Icon", MessageBoxIcon.Question) Then Exit Sub
