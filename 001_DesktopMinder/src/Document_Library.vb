@@ -413,10 +413,12 @@ Public Class Document_Library : Inherits Document_Base
         ' A job queued after the loop found the queue empty but before the count went down would
         ' otherwise wait for the next ReadLater. Recheck and take the slot again. If both slots
         ' are taken, another worker will drain the queue.
-        If Not ReadJobs.IsEmpty AndAlso Threading.Interlocked.Increment(Readers) <= 2 Then
-            ReadJobsThrough()
-        ElseIf Not ReadJobs.IsEmpty Then
-            Threading.Interlocked.Decrement(Readers)
+        If Not ReadJobs.IsEmpty Then
+            If Threading.Interlocked.Increment(Readers) <= 2 Then
+                ReadJobsThrough()
+            Else
+                Threading.Interlocked.Decrement(Readers)
+            End If
         End If
     End Sub
 
@@ -657,6 +659,7 @@ Public Class Document_Library : Inherits Document_Base
         Heading.Text = Read.Counted
         ShowSortIndicator()
         Charts = MakeCharts(Read)
+        StartAbove = Nothing
         Chart.Roots = Charts.Roots()
         ' Removing first keeps a reopen in the same view from subscribing twice.
         RemoveHandler LibraryLive.Updated, AddressOf OnLibraryUpdated
