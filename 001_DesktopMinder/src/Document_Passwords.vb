@@ -303,12 +303,18 @@ Imports FenreVel
     ''' the book already locked. </summary>
     Public Sub Lock()
         If Book IsNot Nothing Then
-            ' Unsaved changes are written before the book is locked.
+            ' Unsaved changes are written before the book is locked; when that write fails the
+            ' book stays open, so the changes are not lost.
             Try
                 If Book.IsUnlocked AndAlso Book.IsDirty Then
-                    SaveNow()
+                    If Not SaveNow() Then
+                        Touched = Date.UtcNow
+                        Return
+                    End If
                 End If
             Catch
+                Touched = Date.UtcNow
+                Return
             End Try
             ' The book is disposed and read again from its own file, so the document keeps a
             ' locked book for the same path rather than Nothing. The save above runs first, so the
