@@ -257,6 +257,10 @@ Partial Public Class Document_Reference
             ' This runs whether or not anything was found, replacing "Looking in OneDrive...".
             Tell()
         Catch ex As Exception
+            If Not IsDisposed Then
+                Says.ForeColor = Color.Firebrick
+                Says.Text = "Could not look in OneDrive: " & ex.Message
+            End If
         Finally
             ' This also runs after the early return for a disposed page, so the button works
             ' again.
