@@ -551,6 +551,12 @@ Partial Public Class Document_Settings
         Body.Controls.AddRange({cmb_Theme, Note})
         AddHandler PlugIns.Changed, AddressOf PlugInsChanged
         AddHandler AppTheme.Changed, AddressOf PlugInsChanged
+        ' Both come off when the sheet is disposed, so Settle is not sent to a document that is gone.
+        AddHandler Sheet.Disposed,
+            Sub()
+                RemoveHandler PlugIns.Changed, AddressOf PlugInsChanged
+                RemoveHandler AppTheme.Changed, AddressOf PlugInsChanged
+            End Sub
     End Sub
 
     Private Sub FurnishColors(Plain As Font)
