@@ -707,7 +707,9 @@ Public Class Document_Table
         If e.Button = MouseButtons.Right _
           AndAlso Grid.HitTest(e.X, e.Y).Type = DataGridViewHitTestType.Cell Then
 
-            CellMenu().Show(Grid, e.Location)
+            Dim M As ContextMenuStrip = CellMenu()
+            AddHandler M.Closed, Sub() M.BeginInvoke(New Action(AddressOf M.Dispose))
+            M.Show(Grid, e.Location)
         End If
     End Sub
 
