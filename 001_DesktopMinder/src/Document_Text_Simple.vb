@@ -240,7 +240,9 @@ Imports FenreVel
                 ' keeps the same hanging indent.
                 Remainder = Remainder.Substring(Break).TrimStart(" "c)
             Loop
-            Output.Add(Indent & Remainder & Ending)
+            ' A remainder the breaks used up adds no line of indent alone; a line of nothing but
+            ' indent is kept as it was.
+            If Remainder.Length > 0 OrElse Indent.Length = LineBody.Length Then Output.Add(Indent & Remainder & Ending)
         Next
         Return String.Join(vbLf, Output)
     End Function
@@ -291,7 +293,11 @@ Imports FenreVel
     End Sub
 
     Private Sub Editor_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles Editor.MouseUp     'the menu pops up at the cursor
-        If e.Button = MouseButtons.Right Then BuildContextMenu(New List(Of String)).Show(Editor, e.Location)
+        If e.Button = MouseButtons.Right Then
+            Dim Shown As ContextMenuStrip = BuildContextMenu(New List(Of String))
+            AddHandler Shown.Closed, Sub() Editor.BeginInvoke(Sub() Shown.Dispose())
+            Shown.Show(Editor, e.Location)
+        End If
     End Sub
 
     Protected Overrides Function LoadDocument(ByVal NewItem As FileItem) As Task(Of Boolean)
