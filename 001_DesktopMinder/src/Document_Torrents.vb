@@ -16,6 +16,9 @@ Partial Public Class Document_Torrents
     ' something is going.
     Private Reading As Torrenting.Verbs = Torrenting.Verbs.Download
 
+    ' True while a verb started from the bar's button is still running.
+    Private Working As Boolean = False
+
     ' Ticks once a second while this page is shown; stopped by Quieten.
     Private WithEvents Beat As New Timer With {.Interval = 1000}
 
@@ -257,7 +260,8 @@ Partial Public Class Document_Torrents
         Dim Done As Boolean = _All.Any(
             Function(S) S.Phase = Torrenting.Phases.Complete OrElse
                         S.Phase = Torrenting.Phases.Sharing OrElse S.Phase = Torrenting.Phases.SharingEnded)
-        ' A running torrent wins, and the button then reads Pause and is always enabled. Otherwise
+        ' A running torrent wins, and the button then reads Pause and is enabled unless a verb from
+        ' the bar is still running. Otherwise
         ' it downloads, enabled only when some torrent is not running and is neither Complete nor
         ' SharingEnded. A Sharing torrent that is not running still counts.
         If Running Then
@@ -266,7 +270,7 @@ Partial Public Class Document_Torrents
             cmd_Download.Text = "Pause"
             Bar.SetTip(cmd_Download, "Stop fetching the files of every download that is going.")
             Bar.SetReason(cmd_Download, "")
-            cmd_Download.Enabled = True
+            cmd_Download.Enabled = Not Working
         Else
             Reading = Torrenting.Verbs.Download
             cmd_Download.Text = "Download"
@@ -278,7 +282,7 @@ Partial Public Class Document_Torrents
                    If(_All.Count = 0, "there are no downloads",
                    If(Done, "every download has all it needs: choose Accept Downloads on one to finish with it",
                                 "none of them has anything left to fetch"))))
-            cmd_Download.Enabled = Downloadable
+            cmd_Download.Enabled = Downloadable AndAlso Not Working
         End If
     End Sub
 
@@ -390,21 +394,25 @@ Partial Public Class Document_Torrents
     Private Async Sub DownloadAll_Click()
         ' The button stays off while the verb runs, so a second click can't start it again.
         ' Refresh then sets it back through Tools from the new state.
+        Working = True
         cmd_Download.Enabled = False
         Try
             Await Torrenting.StartAllAsync(Rows)
         Catch ex As Exception
         End Try
+        Working = False
         ' An Async Sub has no caller to catch for it, so anything Refresh threw here would go
         ' unhandled. The verbs below wrap it for the same reason.
         Try : Refresh() : Catch : End Try
     End Sub
     Private Async Sub PauseAll_Click()
+        Working = True
         cmd_Download.Enabled = False
         Try
             Await Torrenting.PauseAllAsync(Rows)
         Catch ex As Exception
         End Try
+        Working = False
         Try : Refresh() : Catch : End Try
     End Sub
     Private Async Sub Rows_RenameAsked(Row As Torrenting.RowInfo, NewText As String)
