@@ -152,12 +152,11 @@ Public NotInheritable Class Document_Type_Registry
     ' the current answer rather than a stale cached one.
     Private Shared Sub Forget()
 
-        ' Cached view objects are disposed because no reader can reach them after Clear. The
-        ' shared Unknown object in Nobody is left alone.
-        For Each D As Document_Base In Asked.Values
-            If D IsNot Nothing Then D.Dispose()
-        Next
-        Asked.Clear()
+        ' Cached view objects are only dropped, not disposed, because a reader may still hold
+        ' one from DescriberFor. The shared Unknown object in Nobody is left alone.
+        SyncLock Asked
+            Asked.Clear()
+        End SyncLock
 
         ' Forces MadeFolderKinds to rebuild from the current judges on its next call.
         MadeFolders = Nothing
