@@ -221,7 +221,7 @@ Partial Public Class Document_Video
             Session_.CheckFootage(False, Nothing)
             RaiseSelectionChanged()
         Catch ex As Exception
-
+            If Editor_ IsNot Nothing AndAlso Not Editor_.IsDisposed Then Editor_.Note = ex.Message
         End Try
     End Function
 
