@@ -99,7 +99,7 @@ Partial Public Class Document_Video : Inherits Document_Media : Implements IHist
         ' The placed clips become the selection.
         If Editor_ IsNot Nothing Then Editor_.ClearRefusal() : Editor_.Surface.Choose(plan.Doing.Placed.Select(Function(P) P.Moment.Id))
         session.Keep(plan.Uses)
-        session.CheckFootage(True, Nothing)
+        Await session.CheckFootage(True, Nothing)
         Return ""
     End Function
 
