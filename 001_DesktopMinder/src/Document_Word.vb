@@ -527,8 +527,15 @@ Public Class Document_Word
 
         Dim Made = Await Task.Run(Function() ReadFile(NewItem.FullName, Where))
 
-        ' The window may have closed during the read. Older is then disposed, because Use
-        ' never took it over.
+        ' The window may have closed during the read, or the read may have failed. The
+        ' pictures folder is then deleted, and Older disposed, because Use never took them
+        ' over.
+        If IsDisposed OrElse Made.Docx Is Nothing Then
+            Try
+                If IO.Directory.Exists(Where) Then IO.Directory.Delete(Where, True)
+            Catch
+            End Try
+        End If
         If IsDisposed Then
             Made.Older?.Dispose()
 
@@ -639,8 +646,8 @@ Public Class Document_Word
         MyBase.Awaken()
         Finding.Awake()
         Try
-            ' The editor stays hidden until a document is loaded, behind the Waiting label.
-            If Loaded AndAlso Box IsNot Nothing Then Box.Visible = True
+            ' Until a document is loaded, the editor sits behind the Waiting label.
+            If Box IsNot Nothing Then Box.Visible = True
         Catch
 
         End Try
@@ -897,6 +904,9 @@ Public Class Document_Word
         ' The page is taken here, on the UI thread, because the save may run on another thread
         ' that must not touch the editor.
         Dim Portrait = PageNow()
+        ' Modified is cleared before writing, so edits made while the save runs set it again.
+        Dim Edited = Box IsNot Nothing AndAlso Box.Modified
+        If Edited Then Box.Modified = False
 
         Dim Result As WordWriteResult
         Using New Busy(False)
@@ -910,6 +920,7 @@ Public Class Document_Word
         End Using
 
         If Not Result.Succeeded Then
+            If Edited Then Box.Modified = True
 
             SuperMessages.MsgBox("Could not save " & Item.Title & ":" & vbCrLf & vbCrLf & Result.Message,
                 "Save", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -928,9 +939,9 @@ Public Class Document_Word
         End If
 
 
-        If Box IsNot Nothing Then Box.Modified = False
-
-        MarkClean()
+        ' Edits made while the save ran set Modified again and keep the document marked
+        ' changed.
+        If Box Is Nothing OrElse Not Box.Modified Then MarkClean()
 
         'A note made this time gets its real number once read again.
         If Portrait.Contains("data-footnote-id=""new") OrElse
