@@ -207,9 +207,10 @@ Public NotInheritable Class DownloadSettings
 
         ' An exception at any step is swallowed, and the values after it are not handed over.
         Try
-            ' Kilobytes to bytes: 500 becomes 512000, and zero stays zero, meaning no limit.
-            Torrenting.Limits.DownloadBytesPerSecond = DownloadKBps * 1024
-            Torrenting.Limits.UploadBytesPerSecond = UploadKBps * 1024
+            ' Kilobytes to bytes: 500 becomes 512000, and zero stays zero, meaning no limit. A
+            ' speed too big for the Integer the transfers take is held at the largest it can be.
+            Torrenting.Limits.DownloadBytesPerSecond = CInt(Math.Min(CLng(DownloadKBps) * 1024L, Integer.MaxValue))
+            Torrenting.Limits.UploadBytesPerSecond = CInt(Math.Min(CLng(UploadKBps) * 1024L, Integer.MaxValue))
             Torrenting.Limits.Mode = ShareMode
             Torrenting.Limits.SeedRatio = ShareRatio
             Torrenting.Limits.ShareHours = ShareHours
@@ -315,7 +316,10 @@ Public NotInheritable Class DownloadSettings
 
         If String.IsNullOrEmpty(Stored) Then Return AnyConnection
         If NetworkGuard.IsAnyVpn(Stored) Then Return AnyVpnChoice
-        Return Stored
+        Dim match = NetworkGuard.Connections().FirstOrDefault(
+            Function(N) String.Equals(N, Stored, StringComparison.OrdinalIgnoreCase))
+        If match IsNot Nothing Then Return match
+        Return NotConnectedLabel(Stored)
 
     End Function
 
