@@ -458,7 +458,14 @@ Public NotInheritable Class DropPlan
                 ' Frame 0 holds at any rate, so it stays a magnet.
                 magnets.Add(0)
             End If
-            If Playhead >= 0 Then magnets.Add(Playhead)
+            If Playhead >= 0 Then
+                ' The playhead is moved into the new rate the same way as the drop frame.
+                If rateChanges AndAlso Video.Rate > Instant.Zero Then
+                    magnets.Add((New Instant(Playhead, 1) / Video.Rate * videoNow.Rate).Rounded())
+                Else
+                    magnets.Add(Playhead)
+                End If
+            End If
             ' The start of the drop snaps first, to the nearest edge.
             Dim bestFree As Long = -1L
             For Each M In magnets
