@@ -29,6 +29,8 @@ Public NotInheritable Class DropSite
     ' Every control taking part in a cover. Cover adds to it, Uncover takes from it, and a control's
     ' Disposed event takes a lone one away.
     ReadOnly Covered As New HashSet(Of Control)
+    ' Controls that keep drops of their own but are still followed for the controls added to them.
+    ReadOnly Watched As New HashSet(Of Control)
     ' The tooltip state, one per attach. Nothing is shared between attaches.
     ReadOnly Tip As New ToolTip() With {.ShowAlways = True}
     ''' <summary>
@@ -81,6 +83,11 @@ Public NotInheritable Class DropSite
         For Each One In Covered.ToArray
             Uncover(One)
         Next
+        For Each One In Watched.ToArray
+            RemoveHandler One.ControlAdded, AddressOf Added
+            RemoveHandler One.Disposed, AddressOf Gone
+        Next
+        Watched.Clear()
         Tip.Dispose()
     End Sub
 
@@ -126,6 +133,10 @@ Public NotInheritable Class DropSite
                 AddHandler One.ControlAdded, AddressOf Added
                 AddHandler One.Disposed, AddressOf Gone
             End If
+        ElseIf Watched.Add(One) Then
+            ' A control that keeps its own drops still has the controls added to it later covered.
+            AddHandler One.ControlAdded, AddressOf Added
+            AddHandler One.Disposed, AddressOf Gone
         End If
         ' Children are visited even when their parent was skipped, so controls inside one with its
         ' own AllowDrop are still covered.
@@ -163,11 +174,11 @@ Public NotInheritable Class DropSite
     End Sub
 
     ''' <summary>
-    ''' A control disposed leaves Covered, so Covered never keeps one alive.
+    ''' A control disposed leaves Covered and Watched, so neither keeps one alive.
     ''' </summary>
     Private Sub Gone(ByVal sender As Object, ByVal e As EventArgs)
         Dim One = TryCast(sender, Control)
-        If One IsNot Nothing Then Covered.Remove(One)
+        If One IsNot Nothing Then Covered.Remove(One) : Watched.Remove(One)
     End Sub
 
     ''' <summary>
