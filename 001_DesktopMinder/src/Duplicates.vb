@@ -166,6 +166,8 @@ Public NotInheritable Class Duplicates
               If Copying Then Results.Clear() Else Discard(Source, Target) : Top(Source) = Target
             End If
           End If
+        Catch ex As OperationCanceledException
+          Throw
         Catch
           Results.Clear()
           Results.Add(Source)
