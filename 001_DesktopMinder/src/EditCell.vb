@@ -411,11 +411,11 @@ Friend NotInheritable Class EditCell : Inherits Panel
       Said.Cursor = If(Not Row.Enabled, Cursors.Default,
                        If(Row.Kind = RowKind.EditChoice OrElse Row.Kind = RowKind.EditColor OrElse Row.Kind = RowKind.EditDate,
                           Cursors.Hand, Cursors.IBeam))
-      ' A colour with a shade keeps Swatch pixels on the left. Otherwise a default keeps
+      ' A colour with a shade keeps Swatch pixels on the left, and a default keeps
       ' DefaultRoom on the right.
       Said.Padding = If(Row.Kind <> RowKind.EditColor OrElse Row.Shade.IsEmpty,
                         If(Defaulted, New Padding(0, 0, DefaultRoom, 0), New Padding(0)),
-                        New Padding(Swatch, 0, 0, 0))
+                        New Padding(Swatch, 0, If(Defaulted, DefaultRoom, 0), 0))
       Said.Invalidate()
       Why.Text = Told
       Why.Visible = (Told <> "")
@@ -424,7 +424,7 @@ Friend NotInheritable Class EditCell : Inherits Panel
                                                                 TextFormatFlags.WordBreak).Height + 3
    End Sub
    ''' <summary>
-   '''   Draws the default marker at the right of the label, or the colour swatch at its left.
+   '''   Draws the default marker at the right of the label, and the colour swatch at its left.
    ''' </summary>
    Private Sub Said_Paint(sender As Object, e As PaintEventArgs)
       If Defaulted Then
@@ -432,7 +432,8 @@ Friend NotInheritable Class EditCell : Inherits Panel
                                New Rectangle(Said.Width - DefaultRoom, 0, DefaultRoom, Said.Height),
                                SystemColors.GrayText, TextFormatFlags.Right Or
                                TextFormatFlags.VerticalCenter Or TextFormatFlags.SingleLine)
-      ElseIf Row.Kind = RowKind.EditColor AndAlso Not Row.Shade.IsEmpty Then
+      End If
+      If Row.Kind = RowKind.EditColor AndAlso Not Row.Shade.IsEmpty Then
          Dim Size, Top As Integer
          Size = 12
          ' Centres the swatch. Example: (17 - 12) \ 2 = 2.
