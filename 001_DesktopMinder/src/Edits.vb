@@ -152,7 +152,11 @@ Public Class Edits(Of T)
 
     ''' <summary>Marks the current value as the one the owner decided to keep. Does nothing without keep every value.</summary>
     Public Sub Decide()
-        If KeepsEach Then Agreed = Now_
+        If Not KeepsEach Then Return
+        Dim Was As T = Agreed
+        Agreed = Now_
+        ' The value agreed before is released once nothing else holds it.
+        Release(Was)
     End Sub
 
     ''' <summary>Goes back to the agreed value. When the agreed value still sits among the kept values, the machine rewinds or redoes to it; otherwise it adds a step carrying it back. Returns true at once when the current value already is the agreed one, or when keep every value is off.</summary>
@@ -281,6 +285,7 @@ Public Class Edits(Of T)
         Dim Seen As New HashSet(Of Object)(Net48.SameObjects)
         Dim Owned As New List(Of T) From {Now_}
         If KeepsEach Then Owned.AddRange(States)
+        If KeepsEach Then Owned.Add(Agreed)
         ' The source is disposed too, so the opened value is unusable after the machine is
         ' disposed.
         Owned.Add(Source)
@@ -304,6 +309,7 @@ Public Class Edits(Of T)
     'A value is held by the source, the current value, or a kept state, and must not be released.
     Private Function Held(Value As T) As Boolean
         If Object.ReferenceEquals(Value, Source) OrElse Object.ReferenceEquals(Value, Now_) Then Return True
+        If KeepsEach AndAlso Object.ReferenceEquals(Value, Agreed) Then Return True
         Return KeepsEach AndAlso States.Any(Function(One) Object.ReferenceEquals(One, Value))
     End Function
 
