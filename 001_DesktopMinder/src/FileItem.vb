@@ -415,6 +415,7 @@ Partial Public Class FileItem
     End Function
     Private Shared Arrow_ As Image = Nothing
     Private Shared ArrowAsked As Boolean = False
+    Private Shared ReadOnly ArrowLock As New Object
     Friend Shared Starting As Func(Of ProcessStartInfo, Process) = Function(Info As ProcessStartInfo) Process.Start(Info)
     <ThreadStatic>
     Private Shared InFaces As Boolean
@@ -462,6 +463,7 @@ Partial Public Class FileItem
         Public szPath As String
     End Structure
     Private Shared Function LinkArrow() As Image
+        SyncLock ArrowLock
         If ArrowAsked Then Return Arrow_
         ' Set before trying, so a failed lookup is not retried; the arrow is fetched at most once.
         ArrowAsked = True
@@ -485,6 +487,7 @@ Partial Public Class FileItem
             Arrow_ = Nothing
         End Try
         Return Arrow_
+        End SyncLock
     End Function
     'A shortcut to a folder takes the folder's own custom face first.
     Private Shared Function FolderBehind(Path As String, Side As Integer) As Image
@@ -613,7 +616,9 @@ Stand:      Return KindPicture(Ext, False, Side)
             If SHGetFileInfo(Path, 0UI, Info, CUInt(Marshal.SizeOf(Of SHFILEINFO)(Info)), SHGFI_ICON Or If(Small, SHGFI_SMALLICON, SHGFI_LARGEICON)) <> IntPtr.Zero AndAlso Info.hIcon <> IntPtr.Zero Then
                 Try
                     Using Got As Icon = Icon.FromHandle(Info.hIcon)
-                        Return New Bitmap(Got.ToBitmap())
+                        Using Shown As Bitmap = Got.ToBitmap()
+                            Return New Bitmap(Shown)
+                        End Using
                     End Using
                 Finally
                     DestroyIcon(Info.hIcon)
@@ -635,7 +640,9 @@ Stand:      Return KindPicture(Ext, False, Side)
             If SHGetFileInfo(If(ForFolder, "folder", "file" & Extension), If(ForFolder, FILE_ATTRIBUTE_DIRECTORY, FILE_ATTRIBUTE_NORMAL), Info, CUInt(Marshal.SizeOf(Of SHFILEINFO)(Info)), Flags) <> IntPtr.Zero AndAlso Info.hIcon <> IntPtr.Zero Then
                 Try
                     Using Got As Icon = Icon.FromHandle(Info.hIcon)
-                        Return New Bitmap(Got.ToBitmap())
+                        Using Shown As Bitmap = Got.ToBitmap()
+                            Return New Bitmap(Shown)
+                        End Using
                     End Using
                 Finally
                     DestroyIcon(Info.hIcon)
