@@ -6,6 +6,7 @@ Public NotInheritable Class FilmMakers
     Private Shared ReadOnly Gate As New Object
     Private Shared Known As Dictionary(Of String, String) = Nothing
     Private Shared Order As New List(Of String)
+    Private Shared Unread As Boolean = False
     ''' <summary>
     ''' The file where the record is kept, one line a folder and its name each, or 
     ''' empty for the ordinary place.
@@ -42,6 +43,7 @@ Public NotInheritable Class FilmMakers
         End If
         Known = New Dictionary(Of String, String)
         Order = New List(Of String)
+        Unread = False
         Try
             If IO.File.Exists(PathOfRecord) Then
                 For Each SingleLine In IO.File.ReadAllLines(PathOfRecord, System.Text.Encoding.UTF8)
@@ -58,11 +60,16 @@ Public NotInheritable Class FilmMakers
                 Next
             End If
         Catch Ex As Exception
+            ' A record that could not be read is left as it is on disk until Reload.
+            Unread = True
         End Try
     End Sub
 
     ''' Call only with the gate held, after the change is in Known and the order updated.
     Private Shared Sub Written()
+        If Unread Then
+            Return
+        End If
         Try
             Dim SinglePath = PathOfRecord()
             IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(SinglePath))
