@@ -390,8 +390,10 @@ Public NotInheritable Class FilmNames
         Dim Worked As String() = Said.Split(" "c)
         Dim Kept As List(Of String) = new List (Of String)
         Dim Part As String
+        Dim Place As Integer = -1
 
         For Each TitleWord As String In Worked
+            Place += 1
 
             'Doubled spaces leave empty words.
             If TitleWord = "" then continue for
@@ -399,8 +401,10 @@ Public NotInheritable Class FilmNames
             ' Dashes and commas are trimmed only for matching; the word is kept as written.
             Part = TitleWord.Trim("-"c, ","c)
 
-            'A resolution or a release word ends the title.
-            If Regex.IsMatch(Part, "^\d{3,4}(p|i)$", RegexOptions.IgnoreCase) = true OrElse Junk.Contains(Part) = true Then Exit For
+            'A resolution, a telling word, or a release word with more release words after it ends the title.
+            If Regex.IsMatch(Part, "^\d{3,4}(p|i)$", RegexOptions.IgnoreCase) = true OrElse Telling.Contains(Part) = true OrElse
+                (Junk.Contains(Part) = true AndAlso Worked.Skip(Place + 1).Any(Function(W As String) Junk.Contains(W.Trim("-"c, ","c)) OrElse
+                    Regex.IsMatch(W.Trim("-"c, ","c), "^\d{3,4}(p|i)$", RegexOptions.IgnoreCase))) Then Exit For
 
             'So does a hyphened word with a release word among its parts - 'x265-GalaxyRG'.
             if Part.Contains("-"c) = true then
