@@ -341,7 +341,14 @@ Partial Public NotInheritable Class FilmStepper
         ' The still is fetched while the dialog is open, which shortens the wait after OK.
         Dim Picturing As Task(Of Bitmap) = Fetcher.StillAsync(Film, At, Lasting.Token)
         Using AsFile As SaveFileDialog = ConfiguredDialog(Film, Caption, LastType)
-            If AsFile.ShowDialog(Box.FindForm()) <> DialogResult.OK Then Return
+            If AsFile.ShowDialog(Box.FindForm()) <> DialogResult.OK Then
+                Try
+                    Using Unused As Bitmap = Await Picturing
+                    End Using
+                Catch
+                End Try
+                Return
+            End If
             ' Shared by all steppers, so the next dialog starts on the type chosen last.
             LastType = TypeFromPath(AsFile.FileName)
             Dim Picture As Bitmap = Nothing
