@@ -17,10 +17,15 @@ Public NotInheritable Class FindKeys
     ''' </summary>
     Private Shared ReadOnly Wired As New ConditionalWeakTable(Of TextBoxBase, FindKeys)
     ''' <summary>
-    ''' Holds every undisposed attachment strongly until Dispose removes it. Others scans it to find
-    ''' dialogs on the same form.
+    ''' Holds every undisposed attachment weakly, so only its box keeps it alive, until Dispose
+    ''' removes it. Others scans it to find dialogs on the same form.
     ''' </summary>
-    Private Shared ReadOnly Live As New List(Of FindKeys)
+    Private Shared ReadOnly Live As New List(Of WeakReference(Of FindKeys))
+
+    Private Shared Function Gone(ByVal Ref As WeakReference(Of FindKeys)) As Boolean
+        Dim Other As FindKeys = Nothing
+        Return Not Ref.TryGetTarget(Other)
+    End Function
 
 	''' <summary>
 	''' Why replacing is off when the <see cref="TextBox"/> cannot be edited.
@@ -47,7 +52,8 @@ Public NotInheritable Class FindKeys
 								Target = New TextBoxFindTarget(Editor) With {.SeedsFromClipboard = Clipboard_}
 								Return Target
 							End Function)
-		Live.Add(Me)
+		Live.RemoveAll(AddressOf Gone)
+		Live.Add(New WeakReference(Of FindKeys)(Me))
 		' Find is always allowed here. Replace follows ReadOnly from the start, and then on every
 		' ReadOnlyChanged.
 		Allowing()
@@ -127,10 +133,11 @@ Public NotInheritable Class FindKeys
 		Dim Form_ As Form = Box.FindForm
 		' Loops over a copy of Live, so the loop is not broken if the list changes while dialogs
 		' hide.
-		For Each Other As FindKeys In Live.ToArray
+		For Each Ref As WeakReference(Of FindKeys) In Live.ToArray
+			Dim Other As FindKeys = Nothing
 			' A reference comparison. Boxes without a form all match each other's Nothing form, so
 			' their dialogs still hide one another.
-			If Other Is Me OrElse Other.Disposed OrElse Other.Box Is Nothing OrElse CObj(Other.Box.FindForm) IsNot Form_ Then Continue For
+			If Not Ref.TryGetTarget(Other) OrElse Other Is Me OrElse Other.Disposed OrElse Other.Box Is Nothing OrElse CObj(Other.Box.FindForm) IsNot Form_ Then Continue For
 			Dim Existing As FindDialog = Other.Menu.Existing
 			If Existing IsNot Nothing AndAlso Existing.Visible Then Existing.Hide()
 		Next
@@ -207,7 +214,10 @@ Public NotInheritable Class FindKeys
 		If Disposed Then Return
 		' Set first, so events raised during teardown return early.
 		Disposed = True
-		Live.Remove(Me)
+		Live.RemoveAll(Function(Ref As WeakReference(Of FindKeys))
+						   Dim Other As FindKeys = Nothing
+						   Return Not Ref.TryGetTarget(Other) OrElse Other Is Me
+					   End Function)
 		Try
             Unwatch()
             If Box IsNot Nothing Then RemoveHandler Box.ParentChanged, AddressOf Moved
