@@ -267,9 +267,11 @@ Public Class FlowPanel : Inherits System.Windows.Forms.Panel
         ' rows scroll on the side bar
 
         Dim VisibleBar As Boolean = Across AndAlso Extent.Height > Field.Height    ' only a row flow that overflows uses the side bar
-        ' The side bar stays docked and keeps its width even while disabled, so Field() does not
-        ' change when the content fits. The wheel checks Enabled before scrolling.
+        ' Unless AlwaysShowScrollBar is False, the side bar stays docked and keeps its width even
+        ' while disabled, so Field() does not change when the content fits. The wheel checks
+        ' Enabled before scrolling.
         Bar.Enabled = VisibleBar    ' disable the side bar when it has nothing to scroll
+        If Bar.Visible <> (AlwaysShowScrollBar OrElse VisibleBar) Then Bar.Visible = (AlwaysShowScrollBar OrElse VisibleBar)    ' hide it when not asked to stay and not needed
         Bar.LargeChange = Math.Max(1, Field.Height) : Bar.Maximum = If(VisibleBar, Extent.Height - 1, 0)
         ' The value is clamped to 0 through Extent.Height - Field.Height, so content that shrank
         ' cannot leave the view past its end. For example, an extent of 1000 and a field of 400
