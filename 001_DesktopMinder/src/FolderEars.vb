@@ -140,11 +140,11 @@ Public NotInheritable Class FolderEars
     Private Sub Heard(ByVal sender As System.Object, ByVal e As System.IO.FileSystemEventArgs)
         ' This runs on a watcher thread, not the UI thread. Only the lock, the flag and Poke's
         ' BeginInvoke reach shared state.
-        If Ignored(e.Name) Then Return
         Dim Moved As System.IO.RenamedEventArgs = TryCast(e, System.IO.RenamedEventArgs)
-        ' A rename to or from an ignored name is dropped whole. A temp file renamed to a real name
-        ' is therefore not reported.
-        If Moved IsNot Nothing AndAlso Ignored(Moved.OldName) Then Return
+        If Ignored(e.Name) AndAlso (Moved Is Nothing OrElse Ignored(Moved.OldName)) Then Return
+        ' A rename is dropped only when both names are ignored. A rename with one ignored side still
+        ' marks the view stale, but is not announced as a move.
+        Dim Quiet As Boolean = Moved IsNot Nothing AndAlso (Ignored(e.Name) OrElse Ignored(Moved.OldName))
         ' A drawing not caring for what is changed meant nothing here, let it pass ...
         If Moved IsNot Nothing Then
             ' A rename is kept when either side matters, so a move into or out of what matters is
@@ -168,7 +168,7 @@ Public NotInheritable Class FolderEars
             SyncLock Noted
                 ' Only renames and deletes are queued for announcing. Creates and content changes
                 ' only mark the view stale.
-                If Moved IsNot Nothing Then
+                If Moved IsNot Nothing AndAlso Not Quiet Then
                     ' A move, the losing old before the landing new - a pair, the one
                     ' said before the other, that a mid-head burst fall to them but once,
                     ' and so to, past the Relocated heard, what tracks them ...
