@@ -71,6 +71,9 @@ Public NotInheritable Class FrameStack
             ' WhenAll keeps the order of Works, so Layers(C) belongs to the C-th shown layer.
             Dim Layers = Await Task.WhenAll(Works).ConfigureAwait(False)
             If Cancel.IsCancellationRequested Then
+                For Each One In Layers
+                    One.Picture?.Dispose()
+                Next
                 Picture.Dispose()
                 ' A cancelled run yields a fresh Outcome with no picture and empty lists.
                 Return New Outcome
