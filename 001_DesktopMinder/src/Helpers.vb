@@ -384,7 +384,7 @@ Public NotInheritable Class Helpers
         Dim Said As Verdict
         Try
             ' Any exception, including a missing Examine or a cancelled run, becomes Absent.
-            ' That Absent verdict is then stored like any other.
+            ' That Absent verdict is then stored like any other, unless the run was cancelled.
             Said = Await H.Examine.Invoke(Where, Cancel).ConfigureAwait(False)
         Catch ex As Exception
             Said = New Verdict With {.How = Standing.Absent}
@@ -396,9 +396,11 @@ Public NotInheritable Class Helpers
 
         SyncLock Answers
             ' Absent verdicts are stored too, so a missing program is not run for again until
-            ' its fingerprint changes. The lock is not held across the examination, so two
-            ' calls made at once may both examine; the later one replaces the earlier.
-            Answers(H.Key) = Tuple.Create(Mark, Said)
+            ' its fingerprint changes. A cancelled run says nothing of the program, so its
+            ' verdict is handed back but not stored, and the next call examines again. The lock
+            ' is not held across the examination, so two calls made at once may both examine;
+            ' the later one replaces the earlier.
+            If Not Cancel.IsCancellationRequested Then Answers(H.Key) = Tuple.Create(Mark, Said)
         End SyncLock
         Return Said
     End Function
