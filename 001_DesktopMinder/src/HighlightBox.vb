@@ -75,7 +75,7 @@ Public Class HighlightBox
         ' each is washed on its own, so overlaps come out darker.
         Marks.Clear()
         If Spans IsNot Nothing Then Marks.AddRange(Spans)
-        ' Earliest and the early exit in Wash both rely on this order by start.
+        ' The early exit in Wash relies on this order by start.
         Marks.Sort(Function(A, B) A.Start.CompareTo(B.Start))
         Invalidate()
 
@@ -145,7 +145,7 @@ Public Class HighlightBox
                 Board.SetClip(Where)
                 Using Cover As New SolidBrush(MarkColor)
 
-                    For S As Integer = Earliest(Start) To Marks.Count - 1
+                    For S As Integer = 0 To Marks.Count - 1
                         Dim Passage As TextSpan = Marks(S)
                         ' Marks are sorted by start, so nothing after the first mark that starts
                         ' past the repainted text can be seen.
@@ -168,32 +168,6 @@ Public Class HighlightBox
         End Try
 
     End Sub
-
-
-    ''' <summary>The last mark that starts at or before the given text index, or the
-    ''' first mark if there is none.</summary>
-    ''' <param name="Index">The text index.</param>
-    ' ------------------------------------------------------------------------------------
-    Private Function Earliest(Index As Integer) As Integer
-
-        Dim Low As Integer = 0
-        Dim High As Integer = Marks.Count - 1
-        ' If every mark starts after Index, the scan begins at the first mark. With starts 3, 10,
-        ' 20 and Index 12, this gives 1; with Index 2, it gives 0.
-        Dim Last As Integer = 0
-
-        Do While Low <= High
-            Dim Mid As Integer = (Low + High) \ 2
-            ' On a match, keep searching to the right so the last such mark is found.
-            If Marks(Mid).Start <= Index Then
-                Last = Mid : Low = Mid + 1
-            Else
-                High = Mid - 1
-            End If
-        Loop
-
-        Return Last
-    End Function
 
 
     ''' <summary>The width of the character at the given index; a control character is
