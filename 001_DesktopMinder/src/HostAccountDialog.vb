@@ -33,7 +33,7 @@ Public NotInheritable Class HostAccountDialog
         MinimizeBox = False
         ShowInTaskbar = False
         StartPosition = FormStartPosition.CenterParent
-        ClientSize = New Size(560, 372)
+        ClientSize = New Size(560, 434)
         ' Enter runs Save_Click, and Esc closes the window as Cancel.
         AcceptButton = cmd_Save
         CancelButton = cmd_Cancel
@@ -111,8 +111,8 @@ Public NotInheritable Class HostAccountDialog
     Private Sub Fit()
         Try
             Dim Margin As Integer = Math.Max(12, cmd_Cancel.Height \ 2)
-            ' The window only grows. Cancel's bottom is 372 - 40 + 28 = 360, and the margin is
-            ' Max(12, 28 \ 2) = 14, so the height becomes 374. The width stays 560, because the
+            ' The window only grows. Cancel's bottom is 434 - 40 + 28 = 422, and the margin is
+            ' Max(12, 28 \ 2) = 14, so the height becomes 436. The width stays 560, because the
             ' rightmost edge is 542 plus 18.
             Dim NeededH As Integer = CInt(Controls.Cast(Of Control)().Max(Function(One) One.Bottom)) + Margin
             Dim NeededW As Integer = CInt(Controls.Cast(Of Control)().Max(Function(One) One.Right)) + 18
