@@ -297,6 +297,7 @@ Public NotInheritable Class HostUpload
                 ' folder itself.
                 Dim Left As List(Of String) = If(String.Equals(Source.TrimEnd("\"c), Site.TrimEnd("\"c), StringComparison.OrdinalIgnoreCase),
                                                  RootFoldersLeftOut(Site), New List(Of String))
+                Found.AddRange(CodeBehindOf(Source))
                 For Each Folder As String In Directory.GetDirectories(Source)
                     ' Sub-folders that are pages are not walked here, matching the dirPath rule
                     ' Skips adds for them.
@@ -976,7 +977,8 @@ Public NotInheritable Class HostUpload
             If Ran.Item1 <> 0 Then
                 ' When a sub-folder is missing on the host, nothing of it can be left over, so the
                 ' run counts as worked. A failure for the whole site is still reported.
-                If Not Whole AndAlso Regex.IsMatch(String.Join(" ", Ran.Item2), "does not exist|could not be found|not found|ERROR_PATH_NOT_FOUND|ERROR_SITE_DOES_NOT_EXIST", RegexOptions.IgnoreCase) Then
+                If Not Whole AndAlso Regex.IsMatch(String.Join(" ", Ran.Item2), "does not exist|could not be found|not found|ERROR_PATH_NOT_FOUND|ERROR_SITE_DOES_NOT_EXIST", RegexOptions.IgnoreCase) AndAlso
+                   Not Regex.IsMatch(String.Join(" ", Ran.Item2), "\(404\)", RegexOptions.IgnoreCase) Then
                     Result.Worked = True
                     Return Result
                 End If
