@@ -79,7 +79,7 @@ Public NotInheritable Class HostUploadVerbs
    Private Shared Function Shown(Name As String, Account As HostAccount) As String
       ' With a SiteName of "/mysite/", "mysite/css/a.css" shows as "css\a.css". The prefix match
       ' ignores case, and other names are only turned to backslashes.
-      Dim At As String = Account.SiteName.Trim.Trim("/"c) & "\"
+      Dim At As String = Account.SiteName.Trim.Trim("/"c).Replace("/"c, "\"c) & "\"
       Name = Name.Replace("/"c, "\"c)
       If Name.StartsWith(At, StringComparison.OrdinalIgnoreCase) = False Then Return Name
       Return Name.Substring(At.Length)
@@ -268,15 +268,6 @@ Public NotInheritable Class HostUploadVerbs
             End If
             Return Moved.Why
          End If
-         If Moved.Files.Count = 0 AndAlso OnTheSite.Count = 0 Then
-            Say(Where, Title & ": " & If(Sent IsNot Nothing AndAlso Sent.Count = 0,
-                  "nothing in " & Name & " has changed since it was last sent (" & LastWords & ")",
-                  "the host already has " & Name & " as it is here") & ".", True)
-            ' Only a whole-site pass moves the last-uploaded time, since ChangedSince measures
-            ' from it; a page upload leaves the rest of the site unsent.
-            If Kind = HostUpload.Reach.SiteContent Then HostAccount.NoteUploaded(Site, Started)
-            Return ""
-         End If
          Dim Left As String = ""
          If BuiltHere > 0 Then
             Left &= "; " & CStr(BuiltHere) & If(BuiltHere = 1, " page with code was", " pages with code were") &
@@ -287,6 +278,15 @@ Public NotInheritable Class HostUploadVerbs
                     " not in the project"
          End If
          If Unreadable <> "" Then Left &= "; nothing was removed, since the host would not say what it has"
+         If Moved.Files.Count = 0 AndAlso OnTheSite.Count = 0 Then
+            Say(Where, Title & ": " & If(Sent IsNot Nothing AndAlso Sent.Count = 0,
+                  "nothing in " & Name & " has changed since it was last sent (" & LastWords & ")",
+                  "the host already has " & Name & " as it is here") & Left & ".", True)
+            ' Only a whole-site pass moves the last-uploaded time, since ChangedSince measures
+            ' from it; a page upload leaves the rest of the site unsent.
+            If Kind = HostUpload.Reach.SiteContent Then HostAccount.NoteUploaded(Site, Started)
+            Return ""
+         End If
          Dim Placed As Integer = 0
          If Moved.Files.Count > 0 Then
             Say(Where, Title & ": sending " & CStr(Moved.Files.Count) & If(Moved.Files.Count = 1, " file", " files") &
