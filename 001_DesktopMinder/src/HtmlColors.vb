@@ -23,7 +23,9 @@ Public NotInheritable Class HtmlColors
       ' same RGB.
       knownColors.Add(New KeyValuePair(Of String, Color)(search.Name, Color.FromArgb(255, search.R, search.G, search.B)))
     Next
-    knownColors.Add(New KeyValuePair(Of String, Color)("RebeccaPurple", Color.FromArgb(255, 102, 51, 153)))  '#663399, added by the W3C in 2014
+    If Not knownColors.Exists(Function(P) String.Equals(P.Key, "RebeccaPurple", StringComparison.OrdinalIgnoreCase)) Then
+      knownColors.Add(New KeyValuePair(Of String, Color)("RebeccaPurple", Color.FromArgb(255, 102, 51, 153)))  '#663399, added by the W3C in 2014
+    End If
     ' Sorted by name, so where two names share a value the first one wins in ByValue, e.g. Aqua
     ' over Cyan.
     For Each Entry As KeyValuePair(Of String, Color) In knownColors.OrderBy(Function(P) P.Key, StringComparer.OrdinalIgnoreCase)
