@@ -601,7 +601,9 @@ Public NotInheritable Class IconDll
                 Using Ic As Icon = Icon.FromHandle(IconHandle)
                     ' The bitmap is copied so it stays valid after DestroyIcon and FreeLibrary
                     ' have run.
-                    Return New Bitmap(Ic.ToBitmap())
+                    Using Shown As Bitmap = Ic.ToBitmap()
+                        Return New Bitmap(Shown)
+                    End Using
                 End Using
             Finally
                 DestroyIcon(IconHandle)
