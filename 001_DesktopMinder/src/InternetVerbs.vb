@@ -112,10 +112,10 @@ Public NotInheritable Class InternetVerbs
             ' "example.com_8080".
             For Each Bad In IO.Path.GetInvalidFileNameChars : Name = Name.Replace(Bad, "_"c) : Next
             Dim Path = IO.Path.Combine(Folder, Name & ".url")
-            ' A file is reused only while it holds the same address, ignoring case; otherwise it
+            ' A file is reused only while it holds the same address, case and all; otherwise it
             ' is written again.
             If IO.File.Exists(Path) AndAlso
-               String.Equals(Document_Web.AddressIn(Path), Address, StringComparison.OrdinalIgnoreCase) Then Return Path
+               String.Equals(Document_Web.AddressIn(Path), Address, StringComparison.Ordinal) Then Return Path
             Return WebShortcuts.Write(Folder, Name, Address)
         Catch Ex As Exception
             Return ""
