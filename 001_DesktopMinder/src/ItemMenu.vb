@@ -469,9 +469,9 @@ Public NotInheritable Class ItemMenu
         Dim Found As String = Path.Combine(ToFolder, Called)
         Dim i As Integer = 0
 
-        ' At most 100 numbered names are tried: "Pasted Text.txt", then "Pasted Text-1.txt" up to
-        ' "Pasted Text-100.txt". After that the last candidate is returned as it is.
-        While Taken(Found) AndAlso i < 100
+        ' Numbered names are tried in turn: "Pasted Text.txt", then "Pasted Text-1.txt",
+        ' "Pasted Text-2.txt" and on, until one is free.
+        While Taken(Found)
             i += 1
             Found = Path.Combine(ToFolder, Stem & "-" & i & Kind.Extension)
         End While
@@ -682,7 +682,7 @@ Public NotInheritable Class ItemMenu
             ' The watcher lets go of the item's own change.
             FileChanges.LettingGo(FullPath)
             Try
-                If Directory.Exists(FullPath) Then Directory.Move(FullPath, Landing2) Else File.Move(FullPath, Landing2)
+                If Directory.Exists(FullPath) Then MoveFolder(FullPath, Landing2) Else File.Move(FullPath, Landing2)
             Catch Ex As Exception
                 ' Kept undoes LettingGo, so the watcher sees changes to the item again.
                 FileChanges.Kept(FullPath)
