@@ -36,6 +36,13 @@ Public NotInheritable Class Jukebox
     ''' </summary>
     Private Shared Wired As Boolean = False
 
+    ''' <summary>
+    ''' The film checkpoints still to be written, in the order they were taken.
+    ''' </summary>
+    Private Shared Filing As Task = Task.CompletedTask
+
+    Private Shared ReadOnly FilingLock As New Object()
+
     Private Sub New()
     End Sub
 
@@ -115,11 +122,27 @@ Public NotInheritable Class Jukebox
                                       ' Milliseconds become whole seconds by integer division, so
                                       ' 61999 ms is kept as 61 s. The checkpoint runs on a worker
                                       ' thread so the playback frame is not held up by the write.
-                                      If Not Filmed(Track) Then Task.Run(Sub() FilmMemory.Checkpoint(Track, Position \ 1000, Length \ 1000))
+                                      If Not Filmed(Track) Then
+                                          SyncLock FilingLock
+                                              Filing = Filing.ContinueWith(Sub(Prior) FilmMemory.Checkpoint(Track, Position \ 1000, Length \ 1000), TaskScheduler.Default)
+                                          End SyncLock
+                                      End If
                                   End Sub
-        ' Unlike the checkpoint, the closing position is written on the calling thread, so it
-        ' finishes before the handler returns.
-        AddHandler Box.FilmPutDown, Sub(Track, Position, Length) If Not Filmed(Track) Then FilmMemory.Close(Track, Position \ 1000, Length \ 1000)
+        ' The closing position is handed to FilmMemory only after every checkpoint still queued
+        ' has been written, so an older checkpoint cannot land over it.
+        AddHandler Box.FilmPutDown, Sub(Track, Position, Length)
+                                        If Not Filmed(Track) Then
+                                            Dim Pending As Task
+                                            SyncLock FilingLock
+                                                Pending = Filing
+                                            End SyncLock
+                                            Try
+                                                Pending.Wait()
+                                            Catch ex As Exception
+                                            End Try
+                                            FilmMemory.Close(Track, Position \ 1000, Length \ 1000)
+                                        End If
+                                    End Sub
         ' tell the sound keeper when the queue starts playing, and how to
         ' pause it
         AddHandler Box.Woke, Sub() Sound.Began(Box, Sub() Box.Pause())
