@@ -132,6 +132,9 @@ Public NotInheritable Class LayerReader
             For I = 0 To Count - 1 Step Channels
                 Mix(Offset + I) += Heard(I) * LeftGain
                 Mix(Offset + I + 1) += Heard(I + 1) * RightGain
+                For Channel = 2 To Channels - 1
+                    Mix(Offset + I + Channel) += Heard(I + Channel) * Volume
+                Next
             Next
         End Sub
 
