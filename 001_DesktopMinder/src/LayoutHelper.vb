@@ -118,10 +118,10 @@ Public Class LayoutHelper
                                                 ByVal Height As Integer) As Double
         ' The result is height over width, the factor Position multiplies width by. For example,
         ' 300 wide by 150 high gives 0.5.
-        If Height <> 0 Then
+        If Width <> 0 Then
             Return Height / Width
         Else
-            Throw New ArgumentException("Height cannot be zero.")
+            Throw New ArgumentException("Width cannot be zero.")
         End If
     End Function
 
