@@ -293,7 +293,7 @@ Public NotInheritable Class Loudness
             As List(Of KeyValuePair(Of String, String))
         Dim Fields As New List(Of KeyValuePair(Of String, String))
         Dim HasAlbum = Not Double.IsNaN(AlbumLufs)
-        If String.Equals(Path.GetExtension(Heard.Path), ".opus", StringComparison.OrdinalIgnoreCase) Then
+        If IsOpus(Heard.Path) Then
             ' Opus gain fields are relative to -23 and move with the target. A target of -18 gives
             ' -23, and -16 gives -21.
             Dim OpusTarget As Double = OpusReference + (Target - Reference)
@@ -317,6 +317,17 @@ Public NotInheritable Class Loudness
         ' Written as "-18.00 LUFS", the form TargetOf reads back.
         Fields.Add(Pair("REPLAYGAIN_REFERENCE_LOUDNESS", Target.ToString("0.00", Globalization.CultureInfo.InvariantCulture) & " LUFS"))
         Return Fields
+    End Function
+
+    Private Shared Function IsOpus(FullPath As String) As Boolean
+        Dim Extension = Path.GetExtension(FullPath)
+        If String.Equals(Extension, ".opus", StringComparison.OrdinalIgnoreCase) Then Return True
+        If Not String.Equals(Extension, ".ogg", StringComparison.OrdinalIgnoreCase) Then Return False
+        Try
+            Return OpusGain.Is_(FullPath)
+        Catch
+            Return False
+        End Try
     End Function
 
     Private Shared Function WantLossless() As Boolean
@@ -474,6 +485,7 @@ Public NotInheritable Class Loudness
         ' either the ReplayGain or the R128 form.
         For Each Item In Album
             Dim Whole = TagFields.Read(Item)
+            If Whole Is Nothing Then Return False
             If Not (Whole.ContainsKey("REPLAYGAIN_TRACK_GAIN") OrElse Whole.ContainsKey("R128_TRACK_GAIN")) OrElse
                Not (Whole.ContainsKey("REPLAYGAIN_ALBUM_GAIN") OrElse Whole.ContainsKey("R128_ALBUM_GAIN")) Then
                 Return False
