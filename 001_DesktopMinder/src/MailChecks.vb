@@ -471,7 +471,7 @@ Public NotInheritable Class MailChecks
                                              End If
                                              Post(Sub() Say(Name & ": " & What))
                                            End Sub)
-          Found = (New MailScan(Folder, Reach, Judged.Filter) With {.Sweeping = Mode, .Judgment = Judged, .Discard = New Func(Of String, Boolean)(AddressOf Recycled)}).Check(Told, Nothing)
+          Found = (New MailScan(Folder, Reach, Judged.Filter) With {.Sweeping = Mode, .Judgment = Judged, .Discard = Disposal}).Check(Told, Nothing)
         End If
       End Using
     Catch ex As Exception
