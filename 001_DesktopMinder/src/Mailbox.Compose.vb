@@ -67,6 +67,13 @@ Public NotInheritable Class MailComposing
             ' staged.
             MailOutbox.SendNow(Root)
         Catch ex As Exception
+            ' Letters already staged before the error are still sent, and the user is told the
+            ' rest were not.
+            Try
+                MailOutbox.SendNow(Root)
+            Catch
+            End Try
+            MailChecks.Tell("Not every letter could be sent again: " & ex.Message)
         End Try
     End Sub
 
