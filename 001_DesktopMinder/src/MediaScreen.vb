@@ -104,7 +104,7 @@ Public Class MediaScreen
             Begin = Nothing
             If Go IsNot Nothing AndAlso Not IsDisposed Then Go()
         Catch Except As Exception
-
+            RaiseEvent Stilled()
         End Try
     End Sub
 
