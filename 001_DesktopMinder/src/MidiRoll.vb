@@ -542,7 +542,8 @@ Public Class MidiRoll : Inherits Control
         If Clicks >= 2 Then
             Hold = Holding.None
             If Note Is Nothing AndAlso CreateNote(TickAt(At.X), PitchAt(At.Y), Ctrl) > 0 Then
-                Hear(PitchAt(At.Y), 90)
+                SoundingPitch = PitchAt(At.Y)
+                Hear(SoundingPitch, 90)
                 Hold = Holding.Keys 'So you hear it until you let go.
             End If
             Return
