@@ -1059,7 +1059,7 @@ Public Class MidiStaves
     Private Sub Tie(G As Graphics, FromX As Single, ToX As Single, Y As Single, StemUp As Boolean)
         Dim Width As Single = _Space
         ' A tie with no room to the right still gets a two-space arc.
-        If ToX <= FromX + 2 Then ToX = FromX + 2 * Width
+        If ToX <= FromX + Width + 2 Then ToX = FromX + 3 * Width
         ' The tie curves below for a stem up and above for a stem down.
         Dim Skews As Single = If(StemUp, 1, -1), Top As Single = Y + Skews * 0.6F * Width
         Using Stem As New Pen(Color.FromArgb(40, 40, 40), Math.Max(1, 0.15F * Width))
