@@ -170,6 +170,10 @@ Friend NotInheritable Class MomentFaces
                     ' serving.
                     Await One(Asked_).ConfigureAwait(False)
                 Catch
+                    SyncLock Kept
+                        Asked.Remove(Asked_.Key)
+                        FailedAt(Asked_.Key) = Date.UtcNow
+                    End SyncLock
                 End Try
             Loop While Not Done
         Catch
