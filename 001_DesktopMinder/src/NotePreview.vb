@@ -215,6 +215,7 @@ Public NotInheritable Class NotePreview
         ' The read can end partway through a UTF-8 letter of up to four bytes. Dropping up to
         ' three bytes from the end lets such a cut letter go.
         For Drop As Integer = 0 To 3
+            If Drop > 0 AndAlso Not CutLetter(Bytes, Bytes.Length - Drop, At) Then Continue For
             Try
                 ' A bad UTF-8 byte raises DecoderFallbackException, and a count below zero on
                 ' a very short head raises ArgumentOutOfRangeException. Both are
@@ -230,6 +231,19 @@ Public NotInheritable Class NotePreview
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Return Encoding.GetEncoding(Globalization.CultureInfo.CurrentCulture.TextInfo.ANSICodePage) _
             .GetString(Bytes, At, Bytes.Length - At)
+    End Function
+
+    ' True when the bytes from Start to the end are the opening part of a
+    ' UTF-8 letter that the end of the bytes cut short.
+    Private Shared Function CutLetter(ByVal Bytes As Byte(), ByVal Start As Integer, ByVal At As Integer) As Boolean
+        If Start < At OrElse Start >= Bytes.Length Then Return False
+        Dim Lead As Byte = Bytes(Start)
+        Dim Need As Integer = If(Lead >= &HF0, 4, If(Lead >= &HE0, 3, If(Lead >= &HC0, 2, 0)))
+        If Need <= Bytes.Length - Start Then Return False
+        For Index As Integer = Start + 1 To Bytes.Length - 1
+            If (Bytes(Index) And &HC0) <> &H80 Then Return False
+        Next
+        Return True
     End Function
 
     ' The words, with the blank lines at the start and the blank lines at the
