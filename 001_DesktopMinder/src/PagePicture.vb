@@ -39,9 +39,8 @@ Friend NotInheritable Class PagePicture
     Public Shared Function Would(Load As Handover, Held As Keys) As Landing
         If Load Is Nothing Then Return Landing.No("Nothing to drop")
         If Not Load.Documents.OfType(Of Document_Image).Any() Then Return Landing.No("Only pictures can be dropped on a page")
-        ' Holding Control asks for something other than a copy, and a page only copies, so the
-        ' drop is refused with the reason shown.
-        If CBool(Held And Keys.Control) Then Return Landing.No("A page keeps its own copy of a picture; the original stays where it is")
+        ' A page only copies, so a drop with Control held, which asks for a copy, is taken as
+        ' any other; the original stays where it is.
         Return Landing.Yes(DragDropEffects.Copy, "")
     End Function
 
