@@ -49,7 +49,8 @@ Public NotInheritable Class PageRenames
                                                       Dim kept As String = InOne(M.Groups("v").Value, OldName, NewName)
                                                       If kept Is Nothing Then Return M.Value
                                                       changed = True
-                                                      Return M.Groups("pre").Value & """" & kept & """"
+                                                      ' A code string is not an attribute, so the name's & is written bare.
+                                                      Return M.Groups("pre").Value & """" & kept.Replace("&amp;", "&") & """"
                                                   End Function)
         ' When nothing changed, the very same array is returned; Rewrite relies on that identity.
         Return If(changed, FenreVel.Net48.Latin1.GetBytes(result), Bytes)
