@@ -110,8 +110,8 @@ Friend NotInheritable Class PasswordDialogs
                         Phrase.Focus()
                         Return
                     End If
-                    ' Spaces at either end are ignored when matching the two entries.
-                    If Phrase.Text.Trim() <> Again.Text.Trim() Then
+                    ' The two entries must match exactly, spaces at either end included.
+                    If Phrase.Text <> Again.Text Then
                         Worry.Text = "The two are not the same."
                         Again.Focus()
                         Return
