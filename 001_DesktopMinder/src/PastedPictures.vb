@@ -408,7 +408,7 @@ Public NotInheritable Class PastedPictures
             If Found Is Nothing OrElse Found.Length = 0 Then Return (Nothing, Shown(Src) & " answered with nothing.")
             If Found.Length > MostBytes Then Return (Nothing, TooBig(Found.Length))
             Return (Found, "")
-        Catch Miss As TaskCanceledException
+        Catch Miss As OperationCanceledException
             Return (Nothing, "The picture at " & Shown(Src) & " did not arrive in " &
                     CInt(Patience.TotalSeconds) & " seconds, so it was not brought in.")
         Catch Miss As HttpRequestException
@@ -423,17 +423,22 @@ Public NotInheritable Class PastedPictures
     Private Shared Async Function FromTheWeb(Web As Uri) As Task(Of Byte())
         ' A client is made for each download, with Timeout set from Patience as it stands at that
         ' moment.
-        Using Box As New HttpClient With {.Timeout = Patience}
+        ' Timeout ends at the headers, so Limit holds the reading of the body to Patience as well.
+        Using Box As New HttpClient With {.Timeout = Patience},
+              Limit As New Threading.CancellationTokenSource(Patience)
             Box.DefaultRequestHeaders.UserAgent.ParseAdd(
                 "Mozilla/5.0 (Windows NT 10.0; Win64; x64) DesktopMinder")
             Using Gives As HttpResponseMessage =
-                        Await Box.GetAsync(Web, HttpCompletionOption.ResponseHeadersRead)
+                        Await Box.GetAsync(Web, HttpCompletionOption.ResponseHeadersRead, Limit.Token)
                 Gives.EnsureSuccessStatusCode()
                 Dim Size As Long? = Gives.Content.Headers.ContentLength
                 ' A missing ContentLength lets the download go on; the count kept in the loop
                 ' below still holds it to MostBytes.
                 If Size.HasValue AndAlso Size.Value > MostBytes Then Throw New InvalidOperationException(TooBig(Size.Value))
-                Using Stream As IO.Stream = Await Gives.Content.ReadAsStreamAsync()
+                ' On .NET Framework a read already waiting does not heed the token, so the stream
+                ' is also closed under it when Patience runs out.
+                Using Stream As IO.Stream = Await Gives.Content.ReadAsStreamAsync(),
+                      Cut As Threading.CancellationTokenRegistration = Limit.Token.Register(AddressOf Stream.Dispose)
                     Using Held As New IO.MemoryStream
                         ' Array bounds in VB are last indices, so this buffer holds 81920 bytes.
                         ' The size is checked after every read, so a download stops at most one
@@ -441,7 +446,11 @@ Public NotInheritable Class PastedPictures
                         Dim Trim As Byte() = New Byte(81919) {}
                         Dim Got As Integer
                         Do
-                            Got = Await Stream.ReadAsync(Trim, 0, Trim.Length)
+                            Try
+                                Got = Await Stream.ReadAsync(Trim, 0, Trim.Length, Limit.Token)
+                            Catch Closed As Exception When Limit.IsCancellationRequested
+                                Throw New OperationCanceledException(Limit.Token)
+                            End Try
                             If Got > 0 Then
                                 Held.Write(Trim, 0, Got)
                                 If Held.Length > MostBytes Then _
