@@ -333,7 +333,7 @@ Friend NotInheritable Class PictureCanvas : Inherits Panel
     Protected Overrides Sub OnResize(e As EventArgs)
         MyBase.OnResize(e)
         If Not _Editing Then Return
-        Refit()
+        If Fitted Then Refit() Else Moved()
         Stale()
     End Sub
 
