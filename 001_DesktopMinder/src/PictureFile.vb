@@ -368,6 +368,9 @@ Friend NotInheritable Class PictureFile
                 If source.Quality >= 50 AndAlso source.Quality <= 100 Then Wanting = source.Quality
             End Using
         Catch ex As Exception
+            ' A file not there yet has nothing to carry. Any other failure stops the write, so a
+            ' file is never written over without what belonged to it.
+            If File.Exists(FullPath) Then Throw
         End Try
         ' Set after the Exif is carried, so the picture itself is marked upright as well.
         Made.Orientation = OrientationType.TopLeft
