@@ -60,6 +60,9 @@ Friend NotInheritable Class PictureLayerStrip
     '''</summary>
     Private Showing As ContextMenuStrip = Nothing
 
+    ''' <summary>The parent whose resizes this listens to, Nothing when none.</summary>
+    Private Hosted As Control = Nothing
+
     ''' <summary>How many rows the card means to show at most.</summary>
     Private Const RowsShown As Integer = 4
 
@@ -368,9 +371,10 @@ Friend NotInheritable Class PictureLayerStrip
 
     ' <summary>One layer's thumbnail, the whole layer fitted to the square with its own alpha kept.</summary>
     Private Function Pictured(Layer As Bitmap) As Bitmap
+        Dim Target As Bitmap = Nothing
         Try
             Dim S = Me.ThumbSide()
-            Dim Target As New Bitmap(S, S, PixelFormat.Format32bppArgb)
+            Target = New Bitmap(S, S, PixelFormat.Format32bppArgb)
             Using G As Graphics = Graphics.FromImage(Target)
                 G.InterpolationMode = InterpolationMode.HighQualityBilinear
                 G.PixelOffsetMode = PixelOffsetMode.HighQuality
@@ -385,6 +389,7 @@ Friend NotInheritable Class PictureLayerStrip
             End Using
             Return Target
         Catch Ex As Exception
+            If Target IsNot Nothing Then Target.Dispose()
             Return Nothing
         End Try
     End Function
@@ -434,6 +439,9 @@ Friend NotInheritable Class PictureLayerStrip
 
     Protected Overrides Sub OnParentChanged(e As EventArgs)
         MyBase.OnParentChanged(e)
+        ' The old parent stops being listened to, whether the strip moved or was removed.
+        If Me.Hosted IsNot Nothing Then RemoveHandler Me.Hosted.Resize, AddressOf Me.ParentResized
+        Me.Hosted = Me.Parent
         If Me.Parent IsNot Nothing Then
             ' The handler is removed first, so a second ParentChanged to the same parent does
             ' not subscribe twice.
@@ -612,6 +620,7 @@ Friend NotInheritable Class PictureLayerStrip
             Next
         End Using
         G.Clip = Was
+        Was.Dispose()
     End Sub
 
 #End Region
@@ -820,6 +829,7 @@ Friend NotInheritable Class PictureLayerStrip
         If Index < 0 Then Exit Sub
         ' Scroll the row into view first, so the box lands over it.
         Me.Seen(Id)
+        Me.Invalidate()
         Index = Me.IndexOfId(Id)
         Me.EditingId = Id
         Me.Editor.Font = Me.Font
