@@ -411,6 +411,7 @@ Public NotInheritable Class PictureLayers : Implements IDisposable
     Friend Function Scaled(Wide As Integer, Tall As Integer) As PictureLayers
 
         Dim Stock As New List(Of PictureLayer)
+        Dim Pictures As New List(Of Bitmap)
 
         Try
             For Each Layer In Held
@@ -418,13 +419,16 @@ Public NotInheritable Class PictureLayers : Implements IDisposable
                 ' Every scaled picture is 32-bit ARGB whatever the layer's format. A width or
                 ' height of zero or less makes the Bitmap throw, which ends in Nothing.
                 Dim Small As New Bitmap(Wide, Tall, Imaging.PixelFormat.Format32bppArgb)
-                Using G = Graphics.FromImage(Small)
+                Pictures.Add(Small)
+                Using G = Graphics.FromImage(Small), Attributes As New Imaging.ImageAttributes
 
                     G.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
                     ' HighQuality pixel offset samples at pixel centres, so the scaled picture
                     ' is not shifted by half a pixel at its edges.
                     G.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
-                    G.DrawImage(Layer.Picture, New Rectangle(0, 0, Wide, Tall))
+                    ' Mirrored wrapping keeps the outer edge pixels as opaque as the layer.
+                    Attributes.SetWrapMode(Drawing2D.WrapMode.TileFlipXY)
+                    G.DrawImage(Layer.Picture, New Rectangle(0, 0, Wide, Tall), 0, 0, Layer.Picture.Width, Layer.Picture.Height, GraphicsUnit.Pixel, Attributes)
 
                 End Using
                 Stock.Add(Layer.With_(New PictureBits(Small)))
@@ -435,6 +439,11 @@ Public NotInheritable Class PictureLayers : Implements IDisposable
 
         Catch ex As Exception
 
+            For Each Picture In Pictures
+
+                Picture.Dispose()
+
+            Next Picture
             Return Nothing
 
         End Try
