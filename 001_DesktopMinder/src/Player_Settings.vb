@@ -65,6 +65,7 @@ Public NotInheritable Class Player_Settings
 
     ''' <summary>Saves the settings of the playing queue, such as a crossfade, at an exit.</summary>
     Public Shared Sub Save(Queue As PlaylistBox)
+        If Not Persisting Then Return
         If Queue Is Nothing Then Return
         Try
             Using Key As New SystemRegistry("", Nothing)
@@ -131,6 +132,7 @@ Public NotInheritable Class Player_Settings
     ''' <summary>Saves the tracks to play next and where to resume, at an exit.</summary>
     Public Shared Sub SaveQueue(Queue As PlaylistBox, Optional Where As String = Nothing)
         If Queue Is Nothing Then Return
+        If Not Persisting AndAlso String.IsNullOrEmpty(Where) Then Return
         If String.IsNullOrEmpty(Where) Then Where = QueueFile
         Try
             ' The file is the At line, then the Elapsed line, then one track to a line; LoadQueue
