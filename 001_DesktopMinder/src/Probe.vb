@@ -56,7 +56,9 @@ Module Probe
                 LastKey = Key & Beat
                 Play.Stop()
                 Pump(200)
-                Play.Media = New Media(Vlc, New Uri(File))
+                Using Med As New Media(Vlc, New Uri(File))
+                    Play.Media = Med
+                End Using
                 Play.Play()
                 Dim Spun = 0
                 ' The wait gives up after about 10 seconds and the run continues even if playback
