@@ -284,6 +284,8 @@ Friend NotInheritable Partial Class ProcessLoopbackCapture
       Why = Trouble
     End Try
 
+    Thread_ = Nothing
+
     Try
       RaiseEvent RecordingStopped(Me, New NAudio.Wave.StoppedEventArgs(Why))
     Catch
@@ -305,8 +307,10 @@ Friend NotInheritable Partial Class ProcessLoopbackCapture
     Halting = True
     Try
       Wake.Set()
-      If Thread_ IsNot Nothing AndAlso Not ReferenceEquals(Thread_, System.Threading.Thread.CurrentThread) Then
-        Thread_.Join(3000)
+      ' Read once, as the listening thread clears Thread_ when it ends.
+      Dim Running As System.Threading.Thread = Thread_
+      If Running IsNot Nothing AndAlso Not ReferenceEquals(Running, System.Threading.Thread.CurrentThread) Then
+        Running.Join(3000)
       End If
     Catch
     End Try
