@@ -287,22 +287,25 @@ Partial Public NotInheritable Class ProgramSound
                         Dim Sessions As NAudio.CoreAudioApi.SessionCollection = Device.AudioSessionManager.Sessions
 
                         For Index As Integer = 0 To Sessions.Count - 1
-                            Dim Control As NAudio.CoreAudioApi.AudioSessionControl = Sessions(Index)
-                            If Control.IsSystemSoundsSession Then Continue For
+                            Using Control As NAudio.CoreAudioApi.AudioSessionControl = Sessions(Index)
+                                If Control.IsSystemSoundsSession Then Continue For
 
-                            Dim Pid As Integer = CInt(Control.GetProcessID)
-                            ' Sessions with process id 0 are skipped, and so are this app's
-                            ' own sessions.
-                            If Pid = 0 OrElse Pid = Self Then Continue For
+                                Dim Pid As Integer = CInt(Control.GetProcessID)
+                                ' Sessions with process id 0 are skipped, and so are this app's
+                                ' own sessions.
+                                If Pid = 0 OrElse Pid = Self Then Continue For
 
-                            Dim Found As Entry = Nothing
-                            If Processes.TryGetValue(Pid, Found) AndAlso
-                               Found.Name <> "" AndAlso
-                               Listed.Add(Found.Name) Then
-                                Result.Add(Found.Name)
-                            End If
+                                Dim Found As Entry = Nothing
+                                If Processes.TryGetValue(Pid, Found) AndAlso
+                                   Found.Name <> "" AndAlso
+                                   Listed.Add(Found.Name) Then
+                                    Result.Add(Found.Name)
+                                End If
+                            End Using
                         Next
                     Catch ex As Exception
+                    Finally
+                        Device.Dispose()
                     End Try
                 Next
             End Using
