@@ -759,7 +759,9 @@ Public Class PropertyView : Inherits UserControl
                 ' A hint from the row takes precedence over both built-in messages.
                 Dim Why As String = If(Row.Hint <> "", Row.Hint,
                     If(Row.Value = "", "(none)", "The picture could not be shown."))
-                TextRenderer.DrawText(e.Graphics, Why, New Font("Segoe UI", 8.25F, FontStyle.Italic), Frame.ClientRectangle, SystemColors.GrayText, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
+                Using WhyFont As New Font("Segoe UI", 8.25F, FontStyle.Italic)
+                    TextRenderer.DrawText(e.Graphics, Why, WhyFont, Frame.ClientRectangle, SystemColors.GrayText, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter Or TextFormatFlags.WordBreak)
+                End Using
             End If
         End Sub
 
