@@ -162,6 +162,12 @@ Public NotInheritable Class QuietSounds
     ''' were borrowed for the work.</summary>
     Private Sub Release()
         Try
+            For Each Listened In Devices
+                Try
+                    Listened.Dispose()
+                Catch Ex As Exception
+                End Try
+            Next
             Devices.Clear()
             Finder.Dispose()
         Catch Ex As Exception
@@ -248,17 +254,20 @@ Public NotInheritable Class QuietSounds
 
                         For Counter = 0 To Sessions.Count - 1
 
-                            Dim Session = Sessions(Counter)
-                            If Session.IsSystemSoundsSession = False Then Continue For
+                            Using Session = Sessions(Counter)
+                                If Session.IsSystemSoundsSession = False Then Continue For
 
-                            Dim Volume = Session.SimpleAudioVolume
-                            ' The line written reads the state after any switching on.
-                            If Unmute AndAlso Volume.Mute Then Volume.Mute = False
-                            Reading.Add(Listener.FriendlyName & ": " & If(Volume.Mute, "off", "on"))
+                                Dim Volume = Session.SimpleAudioVolume
+                                ' The line written reads the state after any switching on.
+                                If Unmute AndAlso Volume.Mute Then Volume.Mute = False
+                                Reading.Add(Listener.FriendlyName & ": " & If(Volume.Mute, "off", "on"))
+                            End Using
 
                         Next
 
                     Catch Ex As Exception
+                    Finally
+                        Listener.Dispose()
                     End Try
 
                 Next
