@@ -334,10 +334,12 @@ Public NotInheritable Class TorrentTiles
 
     Private Function PlaceOf(ByVal Where As String) As Place
         Dim Note As Place = Nothing
-        If Not Places.TryGetValue(Where, Note) Then
-            Note = New Place
-            Places(Where) = Note
-        End If
+        SyncLock Places
+            If Not Places.TryGetValue(Where, Note) Then
+                Note = New Place
+                Places(Where) = Note
+            End If
+        End SyncLock
         Return Note
     End Function
 
@@ -398,11 +400,21 @@ Public NotInheritable Class TorrentTiles
         End If
         Try
             ' If the pane is already gone, the answer is dropped.
-            If Gone OrElse Pane.IsDisposed OrElse Not Pane.IsHandleCreated Then Return
+            If Gone OrElse Pane.IsDisposed OrElse Not Pane.IsHandleCreated Then
+                Release(Where)
+                Return
+            End If
             Pane.BeginInvoke(Sub() Heard(Where, Is_, Working, Seen))
         Catch ex As Exception
-
+            Release(Where)
         End Try
+    End Sub
+
+    Private Sub Release(ByVal Where As String)
+        Dim Note As Place = Nothing
+        SyncLock Places
+            If Places.TryGetValue(Where, Note) Then Note.InFlight = False
+        End SyncLock
     End Sub
 
     Public Shared Function ProgressOf(ByVal Seen As Torrenting.Summary) As TileProgress
