@@ -371,6 +371,7 @@ Public NotInheritable Class RenderQueue
             Landed(One, New Result With {.Folder = One.Folder,
                 .Outcome = Outcomes.Dropped, .Why = "Accepting the changes was canceled."})
         Next
+        If Dropped.Count > 0 Then Concluded(Key)
         If Stopping IsNot Nothing Then Stopping.Stopper.Cancel()
     End Sub
 
@@ -1037,7 +1038,7 @@ Public NotInheritable Class RenderQueue
     End Function
 
     Private Shared Sub Told(Finished As String, Folder As String, Had As Boolean)
-        If Had Then FileChanges.Kept(Finished)
+        FileChanges.Kept(Finished)
         FileChanges.Kept(Folder)
     End Sub
 
@@ -1304,6 +1305,7 @@ Public NotInheritable Class RenderQueue
                         .Tries = One.Tries, .Publish = One.Publish, .Adopts = One.Adopts})
                 End If
             End SyncLock
+            If Rendered.Staging IsNot Nothing Then FilmRender.Discard(Rendered.Staging)
             Return
         End If
 
@@ -1452,11 +1454,14 @@ Public NotInheritable Class RenderQueue
     Private Shared Sub HeardGone(Where As String)
         ' Unlike the other handlers, this one is not silenced by Announcing.
         If String.IsNullOrWhiteSpace(Where) Then Exit Sub
+        Dim Gone As New List(Of String)
         Dim Stop_ As Job = Nothing
         Dim Descending As New List(Of FilmRender.Staging)
         SyncLock Gate
             ' Only waiting jobs whose folder is within the place are dropped. A job that merely
             ' reads a file there stays in the line.
+            Gone.AddRange(Waiting.Where(Function(One As Job) Touches(One, Where) AndAlso
+                FileChanges.Within(One.Folder, Where)).Select(Function(One As Job) KeyOf(One.Folder)))
             Waiting.RemoveAll(Function(One As Job) Touches(One, Where) AndAlso
                 FileChanges.Within(One.Folder, Where))
             ' The running job is stopped if it reads from the place at all. Dropped as the cause
@@ -1477,6 +1482,9 @@ Public NotInheritable Class RenderQueue
             FilmRender.Discard(Inflight)
         Next
         Halt(Stop_)
+        For Each Gone_ In Gone
+            Concluded(Gone_)
+        Next
     End Sub
 
     '----------------------------------------------------------------------
