@@ -93,6 +93,7 @@ Public Class ScanDialog
 			Progress.Text = "Not scanned: " & If(Report_ Is Nothing, "", Report_.Trouble)
 		End If
 		Cancel.Text = "Close"
+		Cancel.Enabled = True
 		Try
 			If AfterChange IsNot Nothing Then AfterChange()
 		Catch ex As Exception
