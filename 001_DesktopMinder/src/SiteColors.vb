@@ -92,6 +92,7 @@ Public NotInheritable Class SiteColors
             ' The stamp is taken before the read; a Save that finds it moved
             ' knows the file was written since.
             Dim Stamp = New FileInfo(Path)
+            Stamp.Refresh()
             Dim Data = File.ReadAllBytes(Path)
             Dim This As New SiteColors(Path) With {
                 .StampTime = Stamp.LastWriteTimeUtc,
