@@ -127,7 +127,7 @@ Public NotInheritable Class SoundEffects
     Private Shared Function WriteGenre(FullPath As String, Wanted As Boolean) As Boolean
         Dim Read = TagFields.Read(FullPath)
         Dim Text = "" : If Read IsNot Nothing Then Read.TryGetValue("GENRE", Text)
-        Dim GenreList = If(Text, "").Split(New Char() {";"c}, StringSplitOptions.RemoveEmptyEntries) _
+        Dim GenreList = If(Text, "").Split(New Char() {";"c, "/"c, ","c}, StringSplitOptions.RemoveEmptyEntries) _
                         .Select(Function(G) G.Trim()) _
                         .Where(Function(G) G <> "").ToList()
         ' Nothing is written when the tag already agrees, and that counts as success.
@@ -137,7 +137,7 @@ Public NotInheritable Class SoundEffects
         Else
             GenreList.RemoveAll(Function(G) G.Equals(GenreName, StringComparison.OrdinalIgnoreCase))
         End If
-        ' Genres are split only on ";" here and joined with "; ". For example "Rock; Pop" becomes
+        ' Genres are split on ";", "/" or "," here and joined with "; ". For example "Rock; Pop" becomes
         ' "Rock; Pop; Sound effect".
         Return TagFields.Write(FullPath, "GENRE", String.Join("; ", GenreList))
     End Function
