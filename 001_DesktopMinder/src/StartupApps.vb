@@ -152,7 +152,7 @@ Public NotInheritable Class StartupApps
             Return If(Until_ > 1, Line_.Substring(1, Until_ - 1), Line_.Trim(""""c))
         End If
 
-        Dim Space_ As Integer = Line_.IndexOf(" "c)
+        Dim Space_ As Integer = Cut(Line_)
         ' A trimmed line cannot begin with a space, so anything found here is after the program;
         ' "a.exe /min" gives a.exe.
         Return If(Space_ > 0, Line_.Substring(0, Space_), Line_)
@@ -167,8 +167,19 @@ Public NotInheritable Class StartupApps
             Return If(Until_ > 1, Until_ + 1, Line_.Length)
         End If
 
-        Dim Space_ As Integer = Line_.IndexOf(" "c)
+        Dim Space_ As Integer = Cut(Line_)
         Return If(Space_ > 0, Space_, Line_.Length)
+    End Function
+
+    ''' <summary>Where an unquoted program ends: the first space after which the part before is a file, as windows reads it</summary>
+    Private Shared Function Cut(Line_ As String) As Integer
+        Dim At As Integer = Line_.IndexOf(" "c)
+        Do While At > 0
+            If IO.File.Exists(Line_.Substring(0, At)) Then Return At
+            At = Line_.IndexOf(" "c, At + 1)
+        Loop
+        If IO.File.Exists(Line_) Then Return -1
+        Return Line_.IndexOf(" "c)
     End Function
 
     ''' <summary>To take a run once thing out of the key it goes from</summary>
