@@ -324,9 +324,8 @@ Public NotInheritable Class StorageFacts
 
 					 Try
 						 For Each Path In On_
-							 ' Errors raised while the tree is being walked surface here, outside
-							 ' the per-file Try. They end the whole count with "(could not be
-							 ' read)".
+							 ' A folder that cannot be read is passed over by the walk itself,
+							 ' so it does not end the whole count.
 							 For Each File In Underneath(Path)
 								 Try
 									 Length += New FileInfo(File).Length
@@ -352,10 +351,36 @@ Public NotInheritable Class StorageFacts
 			' A plain file yields itself, so files and folders share one loop in Weigh.
 			If Not Directory.Exists(FullPath) Then Return {FullPath}
 
-			Return Directory.EnumerateFiles(FullPath, "*", SearchOption.AllDirectories)
+			Return Walk(FullPath)
 		Catch Ex As Exception
 			Return Enumerable.Empty(Of String)
 		End Try
+	End Function
+
+	''' <summary>Every file under <paramref name="Folder"/>, passing over any folder that cannot be read.</summary>
+	Private Shared Iterator Function Walk(Folder As String) As IEnumerable(Of String)
+		Dim Files As String() = {}
+		Dim Folders As String() = {}
+
+		Try
+			Files = Directory.GetFiles(Folder)
+		Catch Ex As Exception
+		End Try
+
+		Try
+			Folders = Directory.GetDirectories(Folder)
+		Catch Ex As Exception
+		End Try
+
+		For Each File In Files
+			Yield File
+		Next
+
+		For Each Inner In Folders
+			For Each File In Walk(Inner)
+				Yield File
+			Next
+		Next
 	End Function
 
 	''' <summary>What the file takes up on disk, rounded up to whole clusters.</summary>
