@@ -1500,7 +1500,7 @@ Friend NotInheritable Class StylePanel
         ' overtaken leaves the flag set for the next one.
         Dim Stale = UsedStale : UsedStale = False
         Try
-            Dim Selector = SelectorOf(Current())
+            Dim Selector = If(IsPage(), SelectorOf(Current()), Scoped(SelectorOf(Current())))
             Dim Look = Await Box.GetStyleLookAsync(Selector)
             Dim Back = Look.Background
             ' The page's own background is read from the html element.
@@ -1510,12 +1510,12 @@ Friend NotInheritable Class StylePanel
             End If
             Dim Gap As Single = 0
             ' This is read from the same items selector that GapBox writes margin-bottom to.
-            If IsList() Then Gap = (Await Box.GetStyleLookAsync(ItemsOf())).SpaceAfter
+            If IsList() Then Gap = (Await Box.GetStyleLookAsync(Scoped(ItemsOf()))).SpaceAfter
             ' The stripe is shown only when every second row differs from the cells.
             Dim Cell As String = ""
             If Current().Kind = StyleKind.Table Then
-                Dim CellLook = Await Box.GetStyleLookAsync(StripeSelector)
-                Dim TableLook = Await Box.GetStyleLookAsync("td")
+                Dim CellLook = Await Box.GetStyleLookAsync(Scoped(StripeSelector))
+                Dim TableLook = Await Box.GetStyleLookAsync(Scoped("td"))
                 ' When the even rows have the same background as the plain cells, the stripe stays
                 ' "", which Paint shows as none.
                 If CellLook.Background <> TableLook.Background Then Cell = CellLook.Background
