@@ -44,7 +44,7 @@ Public NotInheritable Class SvgPictures
   ''' import or run code. A #same-page reference is allowed.
   ''' </summary>
   Private Shared ReadOnly OutsideUrl As New Regex(
-      "url\(\s*[""']?\s*(?!#)", RegexOptions.IgnoreCase)
+      "url\((?>\s*[""']?\s*)(?!#)", RegexOptions.IgnoreCase)
   Private Shared ReadOnly ImportRule As New Regex(
       "@import|expression\s*\(|javascript\s*:|behavior\s*:", RegexOptions.IgnoreCase)
 
@@ -187,7 +187,7 @@ Public NotInheritable Class SvgPictures
       Dim W As Double = LengthOf(Document.Root.Attribute("width"))
       Dim H As Double = LengthOf(Document.Root.Attribute("height"))
       ' Width 2048 and height 600 give Fit = Min(0.5, 1) = 0.5, so 1024 by 300.
-      If W > 1024 OrElse H > 600 Then
+      If W > 0 AndAlso H > 0 AndAlso (W > 1024 OrElse H > 600) Then
         Dim Is1 As CultureInfo = CultureInfo.InvariantCulture
         If Document.Root.Attribute("viewBox") Is Nothing Then
           ' Without a viewBox the smaller size would crop the drawing instead of scaling it.
