@@ -184,6 +184,7 @@ Public NotInheritable Class TagClipboard
         ' Pairs up to the shorter list: 3 held files and 5 paths write only the first 3 paths.
         ' Empty paths were dropped first, so {"a", "", "b"} pairs "b" with the second held file.
         Dim Over As Integer = Math.Min(Waiting.Count, Sheets.Count)
+        Dim Done As New List(Of String)()
 
         For At As Integer = 0 To Over - 1
             If Progress IsNot Nothing Then
@@ -197,14 +198,17 @@ Public NotInheritable Class TagClipboard
             ' Reset per file, so each entry in Reasons belongs to one file; an entry may be empty
             ' when ReasonOf finds nothing worth showing.
             Dim Broken As String = ""
-            Dim Bad As Integer = Pasted(Sheets(At), Waiting(At), Broken)
+            Dim Wrote As Boolean = False
+            Dim Bad As Integer = Pasted(Sheets(At), Waiting(At), Broken, Wrote)
             ' A file can add up to 2 failures here, one for the fields and one for the cover.
             Tuned += Bad
             If (Bad > 0) AndAlso (Reasons IsNot Nothing) Then Reasons.Add(Broken)
+            ' A file is told of when something was written to it, even if another write failed.
+            If Wrote Then Done.Add(Waiting(At))
         Next
 
         ' Tell listeners which files had their tags changed
-        Announce(Waiting.Take(Math.Min(Waiting.Count, Sheets.Count)))
+        Announce(Done)
 
         Return Tuned
 
@@ -230,10 +234,10 @@ Public NotInheritable Class TagClipboard
     ''' <para>
     ''' Writes one copied file's tags onto a target: the target's gain fields are cleared, and TITLE and TRACK are only
     ''' written where the target has no value for them; the cover is set when one was copied. Returns the number of
-    ''' failed writes and sets Why to the first reason.
+    ''' failed writes, sets Why to the first reason and Wrote when the fields or the cover were written.
     ''' </para>
     ''' </summary>
-    Private Shared Function Pasted(ByVal Held_ As Sheet, ByVal FullPath As String, ByRef Why As String) As Integer
+    Private Shared Function Pasted(ByVal Held_ As Sheet, ByVal FullPath As String, ByRef Why As String, ByRef Wrote As Boolean) As Integer
 
         Dim Missed As Integer = 0
 
@@ -243,7 +247,7 @@ Public NotInheritable Class TagClipboard
         Dim Broken As Exception = Nothing
 
         ' The target's gain fields are cleared
-        Dim Held As Dictionary(Of String, String) = TagFields.Read(FullPath)
+        Dim Held As Dictionary(Of String, String) = If(TagFields.Read(FullPath), New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase))
         ' The key list is copied before the loop. Gain keys come first in the list, the copied
         ' fields after them.
         For Each Gone As String In Held.Keys.Where(Function(K) IsGain(K)).ToList()
@@ -265,12 +269,18 @@ Public NotInheritable Class TagClipboard
 
             ' Only the first reason is kept.
             If Why = "" Then Why = ReasonOf(Broken, FullPath)
+        ElseIf Count.Count > 0 Then
+            Wrote = True
         End If
 
         ' The cover
-        If (Held_.Cover IsNot Nothing) AndAlso (Held_.Cover.Data IsNot Nothing) AndAlso (Held_.Cover.Data.Length > 0) AndAlso Not TagFields.SetCover(FullPath, Held_.Cover.Data, Held_.Cover.Mime) Then
-            ' A cover failure counts but gives no reason.
-            Missed += 1
+        If (Held_.Cover IsNot Nothing) AndAlso (Held_.Cover.Data IsNot Nothing) AndAlso (Held_.Cover.Data.Length > 0) Then
+            If TagFields.SetCover(FullPath, Held_.Cover.Data, Held_.Cover.Mime) Then
+                Wrote = True
+            Else
+                ' A cover failure counts but gives no reason.
+                Missed += 1
+            End If
         End If
 
         Return Missed
