@@ -177,10 +177,11 @@ Public NotInheritable Class TagFields
                             End If
                         Next
                     End If
-                    ' The film fields, where an Apple or a Matroska tag holds them.
+                    ' The film fields, where an Apple or a Matroska tag holds them; an Apple
+                    ' tag's dash boxes also hold the AI fields and the lyrics.
                     Dim Apple As TagLib.Mpeg4.AppleTag = TryCast(T.GetTag(TagLib.TagTypes.Apple, False), TagLib.Mpeg4.AppleTag)
                     If Not Apple Is Nothing Then
-                        For Each Field As String In FilmFields
+                        For Each Field As String In FilmFields.Concat({AiAudio, AiLyrics, AiMusic, Lyrics})
                             Put(All, Field, Apple.GetDashBox("com.apple.iTunes", Field))
                         Next
                     End If
