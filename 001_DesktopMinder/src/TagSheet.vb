@@ -250,6 +250,11 @@ Partial Public Class TagSheet
                     AddRow(Tag.Name, Choices(Tag.Name), Shared_)
                 End If
             Next
+            ' A page without lyrics shows the lyrics box empty and closed, so it never shows the
+            ' previous page's lyrics nor takes typing that Apply would not write.
+            Lyrics.Enabled = Rows.ContainsKey(LyricsName)
+            LyricsBlank.Enabled = Lyrics.Enabled
+            If Not Lyrics.Enabled Then Lyrics.Text = ""
             'The last row takes up the empty space below
             FieldRows.RowStyles.Add(New RowStyle(SizeType.Percent, 100))
             FieldRows.RowCount += 1
@@ -692,6 +697,8 @@ Partial Public Class TagSheet
                 TakeCover(IO.File.ReadAllBytes(Picture), TagFields.MimeOf(Picture))
             End If
         Catch ex As Exception
+            MessageBox.Show(Me, "That picture could not be read.",
+                "Cover", MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 
