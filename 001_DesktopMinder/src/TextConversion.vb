@@ -446,7 +446,7 @@ Public NotInheritable Class TextConversion
     Case Role.Item
      ' The text starts at Hang + 360 twips with the marker 360 to its left, so level 0 gives
      ' \li720\fi-360\tx720.
-     Dim Hang As Integer = 360 * (One.Level + 1)
+     Dim Hang As Integer = 720 * One.Level + 360
      Body.Append("\pard\li").Append(Hang + 360).Append("\fi-360\tx").Append(Hang + 360).Append("\sa40 ")
      If One.Ordered Then
       ' \pntext holds the visible marker. The starred \pn group after it is skipped by readers
@@ -519,7 +519,7 @@ Public NotInheritable Class TextConversion
     Body.Append("\line ") : I += 1
    ElseIf R.Link <> "" Then
     Dim Target As String = R.Link
-    Body.Append("{\field{\*\fldinst{HYPERLINK """).Append(Target.Replace("\", "\\").Replace("{", "\{").Replace("}", "\}")).Append("""}}{\fldrslt ")
+    Body.Append("{\field{\*\fldinst{HYPERLINK """).Append(RtfText(Target)).Append("""}}{\fldrslt ")
     While I < One.Runs.Count AndAlso Not One.Runs(I).IsBreak AndAlso One.Runs(I).Link = Target
      Body.Append(RtfRun(One.Runs(I), Colors, True)) : I += 1
     End While
