@@ -578,8 +578,8 @@ Public Class TorrentList
 
         ' The Files cell is only compared while that column is shown.
 
-        If _ShowFiles AndAlso Line.SubItems.Count > FilesColumn AndAlso
-            Line.SubItems(FilesColumn).Text <> Row.FilesText Then Return True
+        If _ShowFiles AndAlso (Line.SubItems.Count <= FilesColumn OrElse
+            Line.SubItems(FilesColumn).Text <> Row.FilesText) Then Return True
 
         If Line.ImageKey <> PictureFor(Row) Then Return True
 
@@ -613,9 +613,12 @@ Public Class TorrentList
             Line.Checked = Not Row.Skipped
         End If
 
-        ' Lines made before the Files column was added have no Files cell; they are left without
-        ' one.
-        If _ShowFiles AndAlso Line.SubItems.Count > FilesColumn Then
+        ' Lines made before the Files column was added have no Files cell; it is added to them
+        ' here.
+        If _ShowFiles Then
+            Do While Line.SubItems.Count <= FilesColumn
+                Line.SubItems.Add("")
+            Loop
             Put(Line, FilesColumn, Row.FilesText)
         End If
 
