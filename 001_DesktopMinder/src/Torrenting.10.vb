@@ -75,9 +75,8 @@ Partial Public NotInheritable Class Torrenting
             Dim Facts = TorrentFolder.Read(One.Folder)
             Facts.SharingDone = One.Reached
             Facts.SentBytes = One.Sent
-            TorrentFolder.Write(One.Folder, Facts)
             ' Marks the count as saved, so SaveResumeAsync doesn't write it again.
-            One.SentSaved = One.Sent
+            If TorrentFolder.Write(One.Folder, Facts) = True Then One.SentSaved = One.Sent
             Await Torrenting.SaveResumeAsync(One).ConfigureAwait(False)
             Await One.Manager.StopAsync(StopLimit).ConfigureAwait(False)
             DocumentFaces.Refreshed(One.Folder)
