@@ -33,14 +33,14 @@ Partial Public NotInheritable Class Torrenting
         Dim Under As List(Of String)
         SyncLock Lock
             Under = (From E In Entries.Values
-                     Where Paths.Any(Function(P) E.Folder.StartsWith(P, System.StringComparison.OrdinalIgnoreCase))
+                     Where Paths.Any(Function(P) IsUnderPath(E.Folder, P))
                      Select E.Folder).ToList
         End SyncLock
 
         ' Commands are searched too, so folders in use but not listed are also reserved.
         SyncLock Commands
             Under.AddRange(From C In Commands.Keys
-                           Where Paths.Any(Function(P) C.StartsWith(P, System.StringComparison.OrdinalIgnoreCase)))
+                           Where Paths.Any(Function(P) IsUnderPath(C, P)))
         End SyncLock
 
         ' A folder both listed and under a running command appears once, so it is reserved and
@@ -68,21 +68,23 @@ Partial Public NotInheritable Class Torrenting
         ' The window shows it is busy until everything has been let go.
         Dim UI = WindowOf(Owner)
         Waiting(UI, True)
+        Dim Finished = False
         Try
             For Each Rip In Under
 
                 Say("Letting go of " & System.IO.Path.GetFileName(Rip) & "...", False)
 
                 ' Folders are released one at a time; if one fails, the rest stay unreleased and
-                ' the error propagates with their reservations still held.
+                ' the error propagates after the reservations are ended.
                 Shell.Folders.AddRange(Await ReleaseAsync(Rip, True))
             Next Rip
+            Finished = True
         Finally
             ' Runs even on failure, so the window never stays busy.
             Waiting(UI, False)
 
-            ' End the reservations when asked to.
-            If Keep Then
+            ' End the reservations when asked to, or when letting go failed.
+            If Keep OrElse Not Finished Then
                 For Each Release In Shell.Keys
                     EndCommand(Release)
                 Next Release
@@ -96,6 +98,14 @@ Partial Public NotInheritable Class Torrenting
 
         Return Shell
 
+    End Function
+
+    ' True when the folder is the given path itself or lies underneath it.
+    Private Shared Function IsUnderPath(Folder As String, Parent As String) As Boolean
+        If Folder.Equals(Parent, System.StringComparison.OrdinalIgnoreCase) Then Return True
+        Dim Root = Parent.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar)
+        Return Folder.StartsWith(Root & System.IO.Path.DirectorySeparatorChar, System.StringComparison.OrdinalIgnoreCase) OrElse
+            Folder.StartsWith(Root & System.IO.Path.AltDirectorySeparatorChar, System.StringComparison.OrdinalIgnoreCase)
     End Function
 
 End Class
