@@ -201,7 +201,8 @@ Partial Public NotInheritable Class Torrenting
             ' This await keeps the caller's context, unlike those in StartAsync, so the Finally
             ' runs back where the pause began.
             Dim Stopped = Await PauseCoreAsync(Root)
-            Say.Invoke("Paused " & What & ".", True)
+            ' A pause that did not take is said too, so "Pausing" does not stay on the strip.
+            Say.Invoke(If(Stopped, "Paused ", "Could not pause ") & What & ".", True)
             Return Stopped
         Finally
             Waiting(Document, False)
