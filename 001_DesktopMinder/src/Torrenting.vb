@@ -282,11 +282,19 @@ Partial Public NotInheritable Class Torrenting
             ' This returns before the new settings are applied. When no engine exists, nothing
             ' is changed until one is made.
             Task.Run(Async Function()
-                         Await StillEngine.UpdateSettingsAsync(EngineSettings.Invoke())
+                         Try
+                             Await StillEngine.UpdateSettingsAsync(EngineSettings.Invoke())
+                         Catch Ex As Exception
+                             Say.Invoke(Ex.Message, True)
+                         End Try
                          For Each Down As Entry In Holding
                              ' The torrent settings are built again for each download, so each
                              ' one reads Limits as they are at that moment.
-                             Await Down.Manager.UpdateSettingsAsync(TorrentSettingsNow())
+                             Try
+                                 Await Down.Manager.UpdateSettingsAsync(TorrentSettingsNow())
+                             Catch Ex As Exception
+                                 Say.Invoke(Ex.Message, True)
+                             End Try
                          Next
 
                      End Function)
@@ -317,9 +325,6 @@ Partial Public NotInheritable Class Torrenting
                     If m.PrivatePort = Limits.Port Then Return PortStates.Open
 
                 Next
-
-                ' A mapping that was made for a different private port still counts as Open.
-                If Mappings.Created.Count > 0 Then Return PortStates.Open
 
                 For Each f As PortForwarding.Mapping In Mappings.Failed
 
