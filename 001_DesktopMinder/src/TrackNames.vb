@@ -70,7 +70,7 @@ Public NotInheritable Class TrackNames
     Private Shared Function Artists(Said As String) As List(Of String)
         ' "A feat. B, C" gives A, B and C; the match ignores case.
         Dim Names As String() = System.Text.RegularExpressions.Regex.
-            Split(Said, "\s*(?:&|,|;|\bfeat\.?|\bft\.?|\bfeaturing\b)\s*", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            Split(Said, "\s*(?:&|,|;|\bfeat(?:\.|\b)|\bft(?:\.|\b)|\bfeaturing\b)\s*", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         Return Names.Select(Function(A) A.Trim).Where(Function(A) A <> "").ToList
     End Function
 
