@@ -421,8 +421,11 @@ Public NotInheritable Class Updating
             End If
             Return Outcome.Started
         End If
+        Dim WasPending As Boolean = PendingAtClose
+        PendingAtClose = False
         Dim Problem As String = Finisher(True)
         If Problem <> "" Then
+            PendingAtClose = WasPending
             MailChecks.Tell("Desktop Minder was not restarted. " & Problem)
             Warner.Invoke(Owner, Problem)
             Return Outcome.Failed
