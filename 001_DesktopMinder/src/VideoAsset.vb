@@ -61,25 +61,32 @@ Public NotInheritable Class VideoAsset
         Me.Kept = Kept
     End Sub
 
+    ' The copy behind WithSound, WithName and WithFile: geometry and Kept come from Source.
+    Private Sub New(Source As VideoAsset, Name As String, Size As Long, Length As Instant,
+                    SampleRate As Integer, Channels As Integer)
+        Me.New(Source.Id, Name, Size, Length, Source.TimeBase, Source.Rate,
+               Source.Width, Source.Height, Source.Kept)
+        Me.SampleRate = SampleRate
+        Me.Channels = Channels
+    End Sub
+
     '## the asset learned its sound's shape (store: AssetPool.Sounded)
     Public Function WithSound(NewSampleRate As Integer, NewChannels As Integer) As VideoAsset
-        ' MemberwiseClone is shallow: the copy shares Kept and every other field, and the original
-        ' is never altered. The ReadOnly backing fields can only be written here, inside the
-        ' class.
-        Dim Renewed As VideoAsset = MemberwiseClone()
+        ' The copy is shallow: it shares Kept and every other field, and the original
+        ' is never altered. The ReadOnly backing fields can only be written in a
+        ' constructor.
         ' A negative report floors to zero, e.g. -2 channels become 0, which reads the same as
         ' "not yet reported".
-        Renewed._SampleRate = Math.Max(0, NewSampleRate)
-        Renewed._Channels = Math.Max(0, NewChannels)
+        Dim Renewed As New VideoAsset(Me, Name, Size, Length,
+                                      Math.Max(0, NewSampleRate), Math.Max(0, NewChannels))
         Return Renewed
     End Function
 
     '## only the name follows the file (store: AssetPool.Renamed); the fact
     '## itself - size, length, geometry - stays
     Public Function WithName(NewName As String) As VideoAsset
-        Dim Renewed As VideoAsset = MemberwiseClone()
         ' A null name becomes empty; size, length, geometry and sound shape carry over unchanged.
-        Renewed._Name = If(NewName, "")
+        Dim Renewed As New VideoAsset(Me, If(NewName, ""), Size, Length, SampleRate, Channels)
         Return Renewed
     End Function
 
@@ -87,12 +94,9 @@ Public NotInheritable Class VideoAsset
     '## name, size and length are its fact
     Public Function WithFile(NewName As String, NewSize As Long,
                              NewLength As Instant) As VideoAsset
-        Dim Renewed As VideoAsset = MemberwiseClone()
-        Renewed._Name = If(NewName, "")
         ' Size is taken as given, unchecked. TimeBase, Rate, Width, Height, SampleRate and
         ' Channels stay those of the original.
-        Renewed._Size = NewSize
-        Renewed._Length = NewLength
+        Dim Renewed As New VideoAsset(Me, If(NewName, ""), NewSize, NewLength, SampleRate, Channels)
         Return Renewed
     End Function
 
