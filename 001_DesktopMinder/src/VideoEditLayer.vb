@@ -85,6 +85,7 @@ Public NotInheritable Class VideoEditLayer
                 End Using
             Finally
                 G.Clip = OldClip
+                OldClip.Dispose()
             End Try
         End If
     End Sub
