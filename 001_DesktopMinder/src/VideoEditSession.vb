@@ -195,6 +195,8 @@ Partial Public NotInheritable Class VideoEditSession
     ''' </summary>
     Private Looked As IReadOnlyList(Of VideoAsset) = Nothing
     Private Checking As Task = Task.CompletedTask
+    ''' <summary> Counts the checks started, so only the latest one keeps its statuses. </summary>
+    Private Round As Integer = 0
     ''' <summary> Raised when a check of the footage is done. </summary>
     Public Event Checked()
 
@@ -235,6 +237,7 @@ Partial Public NotInheritable Class VideoEditSession
         Looked = Assets
         Dim Video As VideoProject = Edits_.Current
         ' The project is taken now, so the check works on this snapshot even if edits follow.
+        Threading.Interlocked.Increment(Round)
         Checking = LookedFor(Video, Prober)
         Return Checking
 
@@ -251,6 +254,7 @@ Partial Public NotInheritable Class VideoEditSession
     ''' Checks each asset of the project and keeps the statuses found.
     ''' </summary>
     Private Async Function LookedFor(Video As VideoProject, Prober As Func(Of String, Task(Of FilmRender.SourceFacts))) As Task
+        Dim Mine As Integer = Threading.Volatile.Read(Round)
         Dim Fresh As Dictionary(Of String, AssetNote) = Nothing
         Try
             ' Assets are examined one after another. A later asset with the same Id overwrites the
@@ -270,6 +274,9 @@ Partial Public NotInheritable Class VideoEditSession
             Return
         End If
         SyncLock Notes
+            If Mine <> Threading.Volatile.Read(Round) Then
+                Return
+            End If
             ' Notes is replaced as a whole and keeps only marks other than Fine. NoteOf reports
             ' Fine for every id left out.
             Notes.Clear()
