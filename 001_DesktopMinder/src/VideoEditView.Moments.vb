@@ -88,9 +88,9 @@ Partial Public Class VideoEditView
         ' The new id is drawn from Here.Project as it is now, not from Video as captured before
         ' the render.
         Dim JoinedAsset = Made.Facts.AsAsset(Here.Project.NextId("a"), "Joined/" & FileName)
-        ' Sound is kept only if the left clip had sound, with at least 1 channel even when the
+        ' Sound is kept only if either clip had sound, with at least 1 channel even when the
         ' file reports 0.
-        If Joined.Left.Sound Then JoinedAsset = JoinedAsset.WithSound(48000, Math.Max(1, Made.Facts.Channels))
+        If Joined.Left.Sound OrElse Joined.Right.Sound Then JoinedAsset = JoinedAsset.WithSound(48000, Math.Max(1, Made.Facts.Channels))
         ' Take calls the mover with the folder the file belongs in. A failed move refuses the
         ' step, and the made file is then forgotten.
         Dim Wish = Here.Take(New JoinedStep(LeftMark, RightMark, JoinedAsset, Made.Facts.Start),
