@@ -51,6 +51,15 @@ Partial Public Class VideoEditView
             Player.Play()
             OnPlayerPath = FullPath
         Catch Trouble As Exception
+            ' A moment whose footage cannot be put on the player shows the background instead,
+            ' with the player put out of the way so it does not cover it.
+            If Playing AndAlso Not IsDisposed AndAlso OnPlayer IsNot Nothing AndAlso OnPlayer.Id = Asked.Id Then
+                Try
+                    If Player IsNot Nothing Then Player.Quiet() : Player.Visible = False
+                Catch Hidden As Exception
+                End Try
+                ShowBackground()
+            End If
         End Try
     End Sub
 
