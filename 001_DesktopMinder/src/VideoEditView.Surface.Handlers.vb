@@ -107,7 +107,10 @@ Partial Public Class VideoEditView
         Dim Done As FrameStack.Outcome = Nothing
         Try
             Done = Await Task.Run(Function() FrameStack.StackAsync(Video, Where, Frame, Size, FrameFetcher.Common, Mine.Token))
-        Catch
+        Catch Ex As OperationCanceledException
+            Done = Nothing
+        Catch Ex As Exception
+            If Not IsDisposed AndAlso Number = PaintNumber AndAlso Not Mine.IsCancellationRequested Then Note = "The picture could not be painted: " & Ex.Message
             Done = Nothing
         End Try
         ' A stale or cancelled painting's picture is never shown, so it is disposed here.
