@@ -107,10 +107,16 @@ Public NotInheritable Class Watchdog
       }
 
       Using ps As System.Diagnostics.Process = System.Diagnostics.Process.Start(info)
-        Dim whole As String = ps.StandardOutput.ReadToEnd()
-        Dim trouble As String = ps.StandardError.ReadToEnd()
-        ps.WaitForExit(30000)
-        Return whole & If(trouble <> "", Environment.NewLine & trouble, "")
+        Dim whole As System.Threading.Tasks.Task(Of String) = ps.StandardOutput.ReadToEndAsync()
+        Dim trouble As System.Threading.Tasks.Task(Of String) = ps.StandardError.ReadToEndAsync()
+        If Not ps.WaitForExit(30000) Then
+          Try
+            ps.Kill()
+          Catch
+          End Try
+          Return "  (dotnet-stack did not finish within 30 s)"
+        End If
+        Return whole.Result & If(trouble.Result <> "", Environment.NewLine & trouble.Result, "")
       End Using
 
     Catch ex As Exception
