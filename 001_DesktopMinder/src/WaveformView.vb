@@ -92,7 +92,10 @@ Public NotInheritable Class WaveformView
   End Sub
 
   Protected Overrides Sub Dispose(ByVal disposing As Boolean)
-    If disposing Then Growing.Dispose()
+    If disposing Then
+      HeaderTips.Dispose()
+      Growing.Dispose()
+    End If
     MyBase.Dispose(disposing)
   End Sub
 
