@@ -591,7 +591,8 @@ Public NotInheritable Class WebFindTarget : Implements IFindTarget
         Try
             Dim Told As New List(Of String)
             For Each Segment As Segment In Segments.ToList()
-                Told.Add(Await Ask(Segment.Frame, "dmFind.info()"))
+                Dim Answer As String = Await Ask(Segment.Frame, "dmFind.info()")
+                If Answer <> "" Then Told.Add(Answer)
             Next
             Return "[" & String.Join(",", Told) & "]"
         Finally
