@@ -198,7 +198,7 @@ Public NotInheritable Class WebSite_VisualStudio2022 : Inherits WebSite_Basic
 
     For Line As Integer = FirstLine + 1 To Lines.Count - 1
       ' The first closing tag of that name beneath the opening line ends the element.
-      If Lines(Line).TrimStart.StartsWith(Closing, StringComparison.Ordinal) Then Return Line
+      If Regex.IsMatch(Lines(Line), "^\s*" & Regex.Escape(Closing) & "\s*>") Then Return Line
     Next
 
     ' With no closing tag found, the element is taken to stand on its opening line alone.
@@ -252,10 +252,11 @@ Public NotInheritable Class WebSite_VisualStudio2022 : Inherits WebSite_Basic
       Dim Folder As String = FolderOf(Pattern)
       Dim Name As String = IO.Path.GetFileName(Pattern)
 
-      Dim Descend As Boolean = Folder.Contains("**")
+      Dim Descend As Boolean = Folder.Contains("**") OrElse Name = "**"
+      If Name = "**" Then Name = "*"
       ' Everything from the "**" on is dropped, and the search then runs through every folder
       ' beneath. Here that leaves "Images".
-      If Descend Then Folder = Folder.Substring(0, Folder.IndexOf("**", StringComparison.Ordinal)).TrimEnd("\"c)
+      If Folder.Contains("**") Then Folder = Folder.Substring(0, Folder.IndexOf("**", StringComparison.Ordinal)).TrimEnd("\"c)
 
       ' A wildcard left in the folder part spells out no files here.
       If Folder.IndexOfAny({"*"c, "?"c}) >= 0 Then Return Found
