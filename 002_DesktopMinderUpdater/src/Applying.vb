@@ -86,8 +86,8 @@ Public NotInheritable Class Applying
                 End If
             Next
 
-            ' UndoOne keeps its own errors to itself, so this is reached even when some entries
-            ' could not be put back.
+            ' This is reached only when every entry was put back; otherwise the journal is kept
+            ' for the next try.
             File.Delete(Place.JournalFile)
             Place.Log("Put back the files an update that did not finish had set aside.")
         Catch ex As Exception
@@ -104,11 +104,12 @@ Public NotInheritable Class Applying
         Try
             If File.Exists(Target) Then
                 ' An entry with neither a set-aside copy nor a staged file has nothing to undo at
-                ' the target.
-                If Aside <> "" OrElse Staged <> "" Then
+                ' the target, nor has one whose set-aside copy was never made.
+                If (Aside <> "" OrElse Staged <> "") AndAlso (Aside = "" OrElse File.Exists(Aside)) Then
                     ' When the staged file is gone, the target is moved back to the stage; when it
-                    ' is still there, the target is deleted.
-                    If Staged <> "" AndAlso Not File.Exists(Staged) Then
+                    ' is still there, or the stage itself was cleared meanwhile, the target is
+                    ' deleted.
+                    If Staged <> "" AndAlso Not File.Exists(Staged) AndAlso Directory.Exists(Path.GetDirectoryName(Staged)) Then
                         File.Move(Target, Staged)
                     Else
                         File.Delete(Target)
@@ -121,7 +122,8 @@ Public NotInheritable Class Applying
                 File.Move(Aside, Target)
             End If
         Catch ex As Exception
-            ' Best separated than stuck.
+            ' The caller decides whether the journal is kept.
+            Throw
         End Try
     End Sub
 
@@ -152,6 +154,9 @@ Public NotInheritable Class Applying
         Dim ToTake As List(Of String) = If(Which = Subset.UpdaterOnly, New List(Of String)(), Plan.Remove)
 
         Recover(Place)
+        If File.Exists(Place.JournalFile) Then
+            Return "Desktop Minder was not updated; an earlier update could not be fully put back yet."
+        End If
 
         ' Everything but the .NET part is put in first.
         ToPut = ToPut.OrderBy(Function(F) If(F.Component = ".NET", 1, 0)).ToList()
@@ -234,9 +239,19 @@ Public NotInheritable Class Applying
             If Record IsNot Nothing Then Record.Dispose()
             ' Put every file back the way it was, so that the install is not
             ' left half changed.
+            Dim AllBack As Boolean = True
             For i As Integer = Aside.Count - 1 To 0 Step -1
-                UndoOne(Aside(i).Item1, Aside(i).Item2, Aside(i).Item3)
+                Try
+                    UndoOne(Aside(i).Item1, Aside(i).Item2, Aside(i).Item3)
+                Catch
+                    AllBack = False
+                End Try
             Next
+            If Not AllBack Then
+                ' The journal stays, so the next Recover tries again.
+                Place.Log("Could not put everything back after: " & ex.Message)
+                Return "Desktop Minder was not updated, and some of its files could not be put back yet. " & ex.Message
+            End If
             ' Once the files are back, the journal is deleted so the next Recover does not undo
             ' them a second time.
             Try : File.Delete(Place.JournalFile) : Catch
@@ -378,6 +393,8 @@ Public NotInheritable Class Applying
     ''' that were left behind.
     ''' </summary>
     Public Shared Sub Finish(Place As Workplace)
+        ' A journal left means files still wait to be put back, so the stage and copies are kept.
+        If File.Exists(Place.JournalFile) Then Return
         Staging.ClearStage(Place)
         SweepAsides(Place.Install)
     End Sub
