@@ -77,7 +77,7 @@ Public Module Program
         End If
         Dim Place As New Workplace(Install)
         ' /anywhere skips this check for an uninstaller beside the program.
-        If Not WithLook AndAlso Directory.GetFiles(Install, "unins*.exe").Length = 0 Then
+        If Not WithLook AndAlso (Not Directory.Exists(Install) OrElse Directory.GetFiles(Install, "unins*.exe").Length = 0) Then
             Result("Failed", "This copy was not put here by Setup, so it is not updated.")
             Return Failure(Command)
         End If
