@@ -256,6 +256,7 @@ Public NotInheritable Class Staging
         End Sub).ConfigureAwait(False)
         If Fault <> "" Then
           ClearStage(Place)
+          Options.Token.ThrowIfCancellationRequested()
           Return New StageResult(UpdateOutcome.Unreachable, Fault, Nothing)
         End If
         ' After a good download, progress is set to the listed size.
@@ -292,6 +293,8 @@ Public NotInheritable Class Staging
       Return New StageResult(UpdateOutcome.Staged, Words, Plan)
     Catch Ex As OperationCanceledException
       Return New StageResult(UpdateOutcome.Failed, "Cancelled.", Nothing)
+    Catch Ex As HttpRequestException
+      Return New StageResult(UpdateOutcome.Unreachable, "The website could not be reached: " & Ex.Message, Nothing)
     Catch Ex As Exception
       Place.Log("Looking failed: " & Ex.ToString())
       Return New StageResult(UpdateOutcome.Failed, Ex.Message, Nothing)
@@ -325,6 +328,12 @@ Public NotInheritable Class Staging
           Return Kept.Take(Total).ToArray()
         End Using
       End Using
+    Catch Ex As OperationCanceledException When Token.IsCancellationRequested
+      Throw
+    Catch Ex As Exception When TypeOf Ex Is OperationCanceledException OrElse TypeOf Ex Is IOException
+      Throw New HttpRequestException("The website did not answer: " & Ex.Message, Ex)
+    Catch Ex As HttpRequestException
+      Throw
     Catch Ex As Exception
       Return Nothing
     End Try
