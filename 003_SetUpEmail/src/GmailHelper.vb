@@ -428,6 +428,10 @@ Friend NotInheritable Class GmailHelper
         End If
         _Key = Read
         Hand.Visible = False : Handed.Visible = False
+        If Not Ready Then
+            HandSettings()
+            Return
+        End If
         Say("The App Key is saved. Now Gmail's own settings...")
         SettingsBegin()
         Moved(PopPage)
