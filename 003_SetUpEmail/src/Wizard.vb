@@ -622,9 +622,11 @@ Public Class Wizard
                 Dim Mine As UInteger = HostThread()
                 Dim Ours As UInteger = GetCurrentThreadId()
                 ' SetFocus only reaches windows whose thread shares input with the caller. When
-                ' the root window belongs to another thread, the two inputs are joined first.
+                ' the root window belongs to another thread, the two inputs are joined first and
+                ' parted again afterwards.
                 If Mine <> 0 AndAlso Mine <> Ours Then AttachThreadInput(Ours, Mine, True)
                 SetFocus(Goal)
+                If Mine <> 0 AndAlso Mine <> Ours Then AttachThreadInput(Ours, Mine, False)
                 ' Body scrolls, so a control reached by Tab may be off screen.
                 If Body IsNot Nothing Then Body.ScrollControlIntoView(Looking)
                 If TypeOf Looking Is TextBox Then CType(Looking, TextBox).SelectAll()
@@ -1033,12 +1035,12 @@ Public Class Wizard
         Dim Answer As String = ""
         If Kind = Kinds.Gmail Then
             ' A Gmail edit that switches Copy/Move offers to tell Gmail too, unless the helper
-            ' already set Gmail in this dialog.
+            ' already set Gmail to that same choice in this dialog.
             If NeedsKey() Then
                 If Not GmailHelped(True) Then Exit Sub
                 Secret = txt_Password.Text
-            ElseIf Existing IsNot Nothing AndAlso Existing.LeaveOnServer <> opt_Copy.Checked AndAlso
-                   Not HelpedKeeping.HasValue AndAlso
+            ElseIf Existing IsNot Nothing AndAlso
+                   If(HelpedKeeping.HasValue, HelpedKeeping.Value <> GmailKeeps(), Existing.LeaveOnServer <> opt_Copy.Checked) AndAlso
                    MessageBox.Show(Me, "Gmail keeps or deletes its own copy of collected mail, so it has to be told about this change too." & ControlChars.CrLf & ControlChars.CrLf & "Open Google now, to set it?", "Set Up Email",
                    MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
                 GmailHelped(False)
