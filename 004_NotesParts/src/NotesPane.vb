@@ -113,6 +113,7 @@ Public Overrides Sub OnItemLeftClicked(sender As Object, e As EventArgs)
 				Host.OpenDocument(Name)
 			End If
 		Catch ex As Exception
+			MessageBox.Show(Me, ex.Message, "New Note", MessageBoxButtons.OK, MessageBoxIcon.Error)
 		End Try
 	End Sub
 	Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
@@ -151,6 +152,7 @@ Public Overrides Sub OnItemLeftClicked(sender As Object, e As EventArgs)
 				ItemMenu.Paste(Folder, Me, Sub() Rebuild())
 			End If
 		Catch ex As Exception
+			MessageBox.Show(Me, ex.Message, "Paste", MessageBoxButtons.OK, MessageBoxIcon.Error)
 		End Try
 	End Sub
 	''' <summary>
