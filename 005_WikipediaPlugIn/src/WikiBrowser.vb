@@ -27,6 +27,7 @@ Public NotInheritable Class WikiBrowser
     Private ReadOnly Page As WebView2 = FenreVel.ShownWhenReady(New WebView2)
     Private ReadOnly Saver As New Timer With {.Interval = 1500}
     Private ReadOnly Tips As New ToolTip
+    Private ReadOnly Glyph As Font
 
     Private Started As Boolean = False
     Private Wanted As String = ""
@@ -42,7 +43,7 @@ Public NotInheritable Class WikiBrowser
     Sub New(ByVal NewHistory As WikiHistory)
         Me.Topics = NewHistory
 
-        Dim Glyph As New Font(DesktopMinder.SettingsShortcuts.GlyphFace(), 10, FontStyle.Regular, GraphicsUnit.Point)
+        Glyph = New Font(DesktopMinder.SettingsShortcuts.GlyphFace(), 10, FontStyle.Regular, GraphicsUnit.Point)
         For Each One As Button In New Button() {cmd_Back, cmd_Ahead, cmd_History, cmd_View}
             One.Width = 30
             ' Clicking these buttons does not trigger validation of the focused control.
@@ -399,6 +400,7 @@ Public NotInheritable Class WikiBrowser
             End Try
         End If
         MyBase.Dispose(disposing)
+        If disposing Then Glyph?.Dispose()
     End Sub
 
     ''' <summary>
