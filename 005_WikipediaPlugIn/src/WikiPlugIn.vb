@@ -68,6 +68,7 @@ Public NotInheritable Class WikiPlugIn
             File.WriteAllText(Shortcut, WikiRules.ShortcutText(Address))
             Host.OpenDocument(Shortcut)
         Catch ex As Exception
+            MessageBox.Show(ex.Message, Name, MessageBoxButtons.OK, MessageBoxIcon.Warning)
         End Try
     End Sub
 End Class
