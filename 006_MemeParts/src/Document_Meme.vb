@@ -530,7 +530,7 @@ Public Class Document_Meme
         If Busy OrElse Not Bare Then Return
         Busy = True
         Try
-            Begin(MemeLook.ForWords(), If(Words <> "", Words, WordsWaiting()))
+            Begin(MemeLook.ForWords(), Words)
         Catch ex As Exception
             Tell.Invoke(Surface_.FindForm(), "Meme", "The words could not be used: " & ex.ToString())
         Finally
@@ -538,13 +538,14 @@ Public Class Document_Meme
         End Try
     End Sub
 
-    ''' <summary>The page made once the Meme has been given its picture or its words: its words laid on it, and the folder cleared of any leftover Words file.</summary>
+    ''' <summary>The page made once the Meme has been given its picture or its words: its words laid on it, and the folder cleared of the Words file once its words are on the page.</summary>
     Private Sub Begin(Look As MemeLook, Words As String)
-        ' UsePicture passes "", so words waiting in Words.txt are laid on the picture here.
+        ' UsePicture, and UseWords with no words of its own, pass "", so words waiting in Words.txt
+        ' are laid on the page here.
         Dim Heading As String = If(Words <> "", Words, WordsWaiting())
         Text_ = MemePage.NewPage(Look, Heading)
         ' Words.txt is deleted only once its words are on the page. A failed delete is ignored.
-        If Heading <> "" Then
+        If Words = "" AndAlso Heading <> "" Then
             Try
                 File.Delete(Path.Combine(Folder, WordsFile))
             Catch ex As Exception
