@@ -106,7 +106,7 @@ Public NotInheritable Class MemeMemory
             For Each p In Rule
                 ' Keys equal after trimming collapse to one, and the later value wins.
                 If Not String.IsNullOrWhiteSpace(p.Key) AndAlso Not String.IsNullOrWhiteSpace(p.Value) _
-                   AndAlso Not Layouts.Contains(p.Key, StringComparer.OrdinalIgnoreCase) _
+                   AndAlso Not Layouts.Contains(p.Key.Trim(), StringComparer.OrdinalIgnoreCase) _
                    AndAlso Clean(p.Value) Then
                     got(p.Key.Trim()) = p.Value.Trim()
                 End If
