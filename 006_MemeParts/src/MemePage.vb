@@ -321,8 +321,9 @@ Public NotInheritable Class MemePage
             Dim Till As Integer = Sheet.IndexOf(EndMark, At, StringComparison.Ordinal)
             If Till >= 0 Then
                 Dim Stop_ As Integer = Till + EndMark.Length
-                ' One line feed right after the end mark goes with the old part, since the new
-                ' part brings its own line ending.
+                ' One line ending (LF or CRLF) right after the end mark goes with the old part,
+                ' since the new part brings its own line ending.
+                If Stop_ + 1 < Sheet.Length AndAlso Sheet(Stop_) = vbCr(0) AndAlso Sheet(Stop_ + 1) = vbLf(0) Then Stop_ += 1
                 If Stop_ < Sheet.Length AndAlso Sheet(Stop_) = vbLf(0) Then Stop_ += 1
                 Return Sheet.Substring(0, At) & Layout & Sheet.Substring(Stop_)
             End If
