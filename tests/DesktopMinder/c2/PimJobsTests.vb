@@ -100,6 +100,16 @@ Public Class PimJobsTests
     End Sub
 
     <Fact>
+    Public Sub AnEventWithAnAlarmKeepsItsOwnTitleAndNotes()
+        Dim Text As String = String.Join(vbCrLf, "BEGIN:VCALENDAR", "BEGIN:VEVENT", "UID:dentist-1", "DTSTART:20250310T090000Z",
+                                         "SUMMARY:Dentist", "DESCRIPTION:Bring the card", "BEGIN:VALARM", "ACTION:DISPLAY",
+                                         "SUMMARY:Soon", "DESCRIPTION:Reminder", "TRIGGER:-PT15M", "END:VALARM", "END:VEVENT", "END:VCALENDAR")
+        Dim Kept As CalendarEvent = CalendarIcs.Read(Text, "local", TimeZoneInfo.Utc)
+        Assert.Equal("Dentist", Kept.Title)
+        Assert.Equal("Bring the card", Kept.Notes)
+    End Sub
+
+    <Fact>
     Public Sub APasswordBookIsMadeLockedAndOpenedOnlyByItsPassphrase()
         Dim Phrases As New Queue(Of String)
         Dim Was = (Document_Passwords.NewPhraser, Document_Passwords.Phraser, Document_Passwords.Editor, Document_Passwords.HelloKey, Document_Passwords.WindowsKey)
