@@ -38,6 +38,11 @@ Public Class NamesTests
     End Sub
 
     <Fact>
+    Public Sub AnArtistWhoseNameBeginsWithFeatStaysWhole()
+        Assert.Equal({"Featherweight"}, TrackNames.Parsed("/music/03 - Featherweight - Song.flac").Artists)
+    End Sub
+
+    <Fact>
     Public Sub WatchingIsJudged()
         Assert.True(WatchRules.IsFinished(6900, 7200))
         Assert.False(WatchRules.IsFinished(6899, 7200))
