@@ -9,6 +9,12 @@ Imports Xunit
 Public Class TextDocumentTests
 
     <Fact>
+    Public Sub ANestedListKeepsItsDepthThroughRichText()
+        Dim Rich = TextConversion.Convert("<ul><li>one<ul><li>two</li></ul></li></ul>", TextForm.Page, TextForm.Rich, "")
+        Assert.Equal("- one" & vbCrLf & "  - two", TextConversion.Convert(Rich, TextForm.Rich, TextForm.Plain, "").Trim())
+    End Sub
+
+    <Fact>
     Public Sub PlainTextIsEditedSavedOnCloseAndWrittenAsAnotherForm()
         Using Bench As New DocumentBench
             Dim Notes = Bench.Made("notes.txt", "Hello apple" & vbLf)
