@@ -172,6 +172,18 @@ Public Class UpdaterJobsTests
     End Sub
 
     <Fact>
+    Public Sub RecoverKeepsTheFileOfAnApplyCutOffBeforeItsFirstMove()
+        Updater("/check")
+        ' The journal line is written, but the file was never set aside.
+        Dim Target As String = Path.Combine(Install, "app.txt")
+        Dim Staged As String = Path.Combine(Install, "Update", "stage", "app.txt")
+        File.WriteAllText(Path.Combine(Install, "Update", "journal.txt"), Target & vbTab & Target & ".upd-old" & vbTab & Staged & vbLf)
+        Assert.Equal(Program.AppliedOk, Updater("/recover").Code)
+        Assert.Equal("old program", File.ReadAllText(Target))
+        Assert.False(File.Exists(Path.Combine(Install, "Update", "journal.txt")))
+    End Sub
+
+    <Fact>
     Public Sub ListSignedByAnotherKeyIsRejected()
         Site("/list.json.sig") = Encoding.ASCII.GetBytes(UpdateSigning.Sign(Site("/list.json"), MadeKey()))
         Dim Answer = Updater("/check")
