@@ -78,6 +78,21 @@ Public Class DesktopTests
     End Sub
 
     <Fact>
+    Public Sub AFolderMadeADesktopKeepsTheDescriptionAndPictureItsFolderHolds()
+        Using Place As New Minder()
+            Dim Folder As String = Path.Combine(Place.Home, "Garden")
+            Directory.CreateDirectory(Folder)
+            Dim Kept As New IniFile(Path.Combine(Folder, "Desktop.dmini"))
+            Kept("Desktop", "Description") = "Seeds and beds"
+            Kept("Desktop", "Background") = DesktopDefinition.ColorName(Color.Teal)
+            Assert.True(Kept.Save(True))
+            Dim Made As Desktop_General = Minder.Tabs(Place.Window()).NewDesktopFor(Folder)
+            Assert.Equal(("Seeds and beds", DesktopDefinition.ColorName(Color.Teal)), (Made.Description, Made.BackgroundImageName))
+            Assert.Equal("Seeds and beds", New IniFile(Path.Combine(Folder, "Desktop.dmini")).ValueOr("Desktop", "Description", ""))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DesktopSettingsRenameTheDesktopAndPutAPictureBehindIt()
         Using Place As New Minder()
             Dim Picture As String = Path.Combine(Place.Home, "Sky.png")
