@@ -115,4 +115,20 @@ Public Class TorrentTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub AFastDownloadSpeedStillHandsOverEverySetting()
+        Dim Was = (DownloadSettings.DownloadKBps, DownloadSettings.UploadKBps)
+        DownloadSettings.DownloadKBps = 3000000
+        DownloadSettings.UploadKBps = 500
+        Try
+            DownloadSettings.Apply()
+            Assert.True(Torrenting.Limits.DownloadBytesPerSecond > 0)
+            Assert.Equal(512000, Torrenting.Limits.UploadBytesPerSecond)
+        Finally
+            DownloadSettings.DownloadKBps = Was.Item1
+            DownloadSettings.UploadKBps = Was.Item2
+            DownloadSettings.Apply()
+        End Try
+    End Sub
+
 End Class
