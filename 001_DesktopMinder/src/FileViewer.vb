@@ -1600,7 +1600,10 @@ Public Class FileViewer
     ' Only a right click on blank background shows the pane's menu; tiles show their own.
     If e IsNot Nothing AndAlso e.Button = MouseButtons.Right AndAlso GetChildAtPoint(e.Location) Is Nothing Then
       Try
-        BlankMenu().Show(Me, e.Location)
+        Dim Menu As ContextMenuStrip = BlankMenu()
+        ' The menu is made anew each time, so it goes once it closes.
+        AddHandler Menu.Closed, Sub() BeginInvoke(New Action(AddressOf Menu.Dispose))
+        Menu.Show(Me, e.Location)
       Catch ex As Exception
       End Try
     End If
