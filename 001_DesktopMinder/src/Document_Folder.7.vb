@@ -174,7 +174,12 @@ Partial Public Class Document_Folder
                     Dim Path As String = TryCast(R.Tag, String)
                     If Path <> "" Then Paths.Add(Path)
                 Next
-                If Paths.Count <> 0 Then BuildContextMenu(Paths).Show(List, e.Location)
+                If Paths.Count <> 0 Then
+                    Dim Menu As ContextMenuStrip = BuildContextMenu(Paths)
+                    ' The menu is made anew each time, so it goes once it closes.
+                    AddHandler Menu.Closed, Sub() List.BeginInvoke(New Action(AddressOf Menu.Dispose))
+                    Menu.Show(List, e.Location)
+                End If
             End If
         End If
     End Sub
