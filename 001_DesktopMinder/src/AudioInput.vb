@@ -115,6 +115,7 @@ Public NotInheritable Class AudioInput
                ' a device id repeated.
                Dim Input_ As New AudioInput("loopback:" & Device_.ID, "What you hear: " & What_, True, Default_, Device_.ID)
                If Default_ Then Listen_.Insert(0, Input_) Else Listen_.Add(Input_)
+               Device_.Dispose()
             Next Device_
             ' Only speaker devices can be default, since microphones are always made with
             ' IsDefault False.
@@ -123,6 +124,7 @@ Public NotInheritable Class AudioInput
             ' The microphones.
             For Each Device_ As MMDevice In Enumerator_.EnumerateAudioEndPoints(DataFlow.Capture, DeviceState.Active)
                Result_.Add(New AudioInput("capture:" & Device_.ID, Device_.FriendlyName, False, False, Device_.ID))
+               Device_.Dispose()
             Next Device_
          End Using
       Catch e As Exception
