@@ -398,7 +398,9 @@ Partial Public NotInheritable Class FolderIcons
             Try
                 If Wanted = IntPtr.Zero Then Return Nothing
                 Using Got As Icon = Icon.FromHandle(Wanted)
-                    Return Fitted(New Bitmap(Got.ToBitmap()), Side)
+                    Using Shown As Bitmap = Got.ToBitmap()
+                        Return Fitted(New Bitmap(Shown), Side)
+                    End Using
                 End Using
             Finally
                 If Big <> IntPtr.Zero Then DestroyIcon(Big)
