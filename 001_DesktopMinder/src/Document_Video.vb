@@ -11,6 +11,8 @@ Partial Public Class Document_Video
 	Private Remembering As Boolean = False
 	Private Ticker As Timer = Nothing
 	Private LastSnap As Long = -1
+	' The checkpoints taken, written one after another in the order they were taken.
+	Private Snapping As Task = Task.CompletedTask
 	Private Shared ReadOnly Frames As New Dictionary(Of String, Image)(StringComparer.OrdinalIgnoreCase)
 	Private Const Most As Integer = 2000
 	Public Const FlacVerb As String = "Convert to FLAC (audio only)"
@@ -120,7 +122,7 @@ Partial Public Class Document_Video
 			' Played is copied first so that the background Mark records the film that was playing
 			' when the snap was taken.
 			Dim TheFilm As String = Played
-			Task.Run(Function() FilmMemory.Checkpoint(TheFilm, Watched, Length))
+			Snapping = Snapping.ContinueWith(Function(Prior) FilmMemory.Checkpoint(TheFilm, Watched, Length), TaskScheduler.Default)
 		Catch ex As Exception
 		End Try
 	End Sub
@@ -150,7 +152,12 @@ Partial Public Class Document_Video
 		End If
 		If disposing Then LetGoOfEditing()
 		MyBase.Dispose(disposing)
-		If TheFilm <> "" Then FilmMemory.Close(TheFilm, Watched, Length)
+		If TheFilm <> "" Then
+			' Any checkpoint still being written goes first, so an older one cannot land over the
+			' closing position.
+			Try : Snapping.Wait() : Catch : End Try
+			FilmMemory.Close(TheFilm, Watched, Length)
+		End If
 	End Sub
 	Public Overrides Function Badge(ByVal Side As Integer) As Image
 		Return Artwork.Sized(Artwork.ForVideo(), Side, New Dictionary(Of Integer, Image)())
