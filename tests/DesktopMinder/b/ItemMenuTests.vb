@@ -47,4 +47,16 @@ Public Class ItemMenuTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PastedTextNeverWritesOverAnEarlierPaste()
+        Dim Folder As String = FolderViewTests.Made()
+        ' A hundred and two pastes at once, more than the numbered names up to -100.
+        For Paste As Integer = 0 To 101
+            Assert.NotEqual("", ItemMenu.PastedText("paste " & Paste, Folder))
+        Next
+        Dim Kept = Directory.GetFiles(Folder).Select(Function(F) File.ReadAllText(F)).ToList()
+        Assert.Equal(102, Kept.Count)
+        Assert.Equal(102, Kept.Distinct().Count())
+    End Sub
+
 End Class
