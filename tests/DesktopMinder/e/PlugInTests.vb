@@ -13,16 +13,20 @@ Public Class PlugInTests : Implements IDisposable
 
     Private ReadOnly Home As String = Path.Combine(Path.GetTempPath(), "dm-e-" & Guid.NewGuid().ToString("N").Substring(0, 8))
     Private ReadOnly WasHome As String = Environment.GetEnvironmentVariable("OneDrive"), WasFile As String = Preferences.FilePath
+    ' A main window an earlier test closed is not the desktop in front of these panes.
+    Private ReadOnly WasFront As Func(Of Desktop_General) = PlugIns.DesktopInFront
 
     Public Sub New()
         Directory.CreateDirectory(Home)
         Environment.SetEnvironmentVariable("OneDrive", Home)
         Preferences.FilePath = Path.Combine(IconLibrary.Norbenia(), Preferences.FileName)
+        PlugIns.DesktopInFront = Nothing
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Environment.SetEnvironmentVariable("OneDrive", WasHome)
         Preferences.FilePath = WasFile
+        PlugIns.DesktopInFront = WasFront
     End Sub
 
     ''' <summary>The plug-in holding Kind, put in Plugins\(its name)\(its name).dll under the user's
