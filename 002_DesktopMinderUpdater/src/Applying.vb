@@ -98,33 +98,29 @@ Public NotInheritable Class Applying
 
     ''' <summary>
     ''' Puts one entry back: throws the installed file away, takes the staged
-    ''' file back out of the install, and sets the set-aside copy back.
+    ''' file back out of the install, and sets the set-aside copy back. A failure is thrown:
+    ''' the caller decides whether the journal is kept.
     ''' </summary>
     Private Shared Sub UndoOne(Target As String, Aside As String, Staged As String)
-        Try
-            If File.Exists(Target) Then
-                ' An entry with neither a set-aside copy nor a staged file has nothing to undo at
-                ' the target, nor has one whose set-aside copy was never made.
-                If (Aside <> "" OrElse Staged <> "") AndAlso (Aside = "" OrElse File.Exists(Aside)) Then
-                    ' When the staged file is gone, the target is moved back to the stage; when it
-                    ' is still there, or the stage itself was cleared meanwhile, the target is
-                    ' deleted.
-                    If Staged <> "" AndAlso Not File.Exists(Staged) AndAlso Directory.Exists(Path.GetDirectoryName(Staged)) Then
-                        File.Move(Target, Staged)
-                    Else
-                        File.Delete(Target)
-                    End If
+        If File.Exists(Target) Then
+            ' An entry with neither a set-aside copy nor a staged file has nothing to undo at
+            ' the target, nor has one whose set-aside copy was never made.
+            If (Aside <> "" OrElse Staged <> "") AndAlso (Aside = "" OrElse File.Exists(Aside)) Then
+                ' When the staged file is gone, the target is moved back to the stage; when it
+                ' is still there, or the stage itself was cleared meanwhile, the target is
+                ' deleted.
+                If Staged <> "" AndAlso Not File.Exists(Staged) AndAlso Directory.Exists(Path.GetDirectoryName(Staged)) Then
+                    File.Move(Target, Staged)
+                Else
+                    File.Delete(Target)
                 End If
             End If
-            ' This must come after the target is cleared, because moving onto an existing file
-            ' fails.
-            If Aside <> "" AndAlso File.Exists(Aside) Then
-                File.Move(Aside, Target)
-            End If
-        Catch ex As Exception
-            ' The caller decides whether the journal is kept.
-            Throw
-        End Try
+        End If
+        ' This must come after the target is cleared, because moving onto an existing file
+        ' fails.
+        If Aside <> "" AndAlso File.Exists(Aside) Then
+            File.Move(Aside, Target)
+        End If
     End Sub
 
     ''' <summary>
