@@ -33,14 +33,14 @@ Partial Public NotInheritable Class Torrenting
         Dim Under As List(Of String)
         SyncLock Lock
             Under = (From E In Entries.Values
-                     Where Paths.Any(Function(P) IsUnderPath(E.Folder, P))
+                     Where Paths.Any(Function(P) FenreVel.FileChanges.Within(E.Folder, P))
                      Select E.Folder).ToList
         End SyncLock
 
         ' Commands are searched too, so folders in use but not listed are also reserved.
         SyncLock Commands
             Under.AddRange(From C In Commands.Keys
-                           Where Paths.Any(Function(P) IsUnderPath(C, P)))
+                           Where Paths.Any(Function(P) FenreVel.FileChanges.Within(C, P)))
         End SyncLock
 
         ' A folder both listed and under a running command appears once, so it is reserved and
@@ -98,14 +98,6 @@ Partial Public NotInheritable Class Torrenting
 
         Return Shell
 
-    End Function
-
-    ' True when the folder is the given path itself or lies underneath it.
-    Private Shared Function IsUnderPath(Folder As String, Parent As String) As Boolean
-        If Folder.Equals(Parent, System.StringComparison.OrdinalIgnoreCase) Then Return True
-        Dim Root = Parent.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar)
-        Return Folder.StartsWith(Root & System.IO.Path.DirectorySeparatorChar, System.StringComparison.OrdinalIgnoreCase) OrElse
-            Folder.StartsWith(Root & System.IO.Path.AltDirectorySeparatorChar, System.StringComparison.OrdinalIgnoreCase)
     End Function
 
 End Class
