@@ -129,7 +129,7 @@ Public Class Desktop_Store
         If Not Usable Then Return False
         Try
             Dim Ini As IniFile = Book()
-            If SettingsFiles.Existing(Where) <> "" AndAlso Ini.ReadFailed Then Return False 'keep the book -- blank could cost everything
+            If Ini.ReadFailed Then Return False 'keep the book -- blank could cost everything
             ' Keys only get added or overwritten; a setting absent from Settings keeps its old
             ' value in the file. A Nothing dictionary throws here and ends as False.
             For Each Entry In Settings
