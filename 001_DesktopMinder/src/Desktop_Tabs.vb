@@ -1152,7 +1152,7 @@ Partial Public Class Desktop_Tabs
             Count += 1
         End While
         Dim KeptAway As New Desktop_Store(FolderPath)
-        Dim Made As Desktop_General = AddDesktopAsLeft(Name, If(KeptAway.Value("Description"), ""), FolderPath, If(KeptAway.Value("Background"), ""))
+        Dim Made As Desktop_General = AddDesktopAsLeft(Name, KeptAway.Value("Description"), FolderPath, KeptAway.Value("Background"))
         SelectedTab = Made
         DesktopsKnown.Remember(Name, FolderPath)
         SaveDesktops(False)
