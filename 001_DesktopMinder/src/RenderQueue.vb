@@ -994,7 +994,7 @@ Public NotInheritable Class RenderQueue
             ' The instructions are read again after the places are let go, because they may have
             ' changed since the first check.
             If Not SameInstructions(Folder, One.Hash) Then
-                Told(Finished, Folder, Had)
+                Told(Finished, Folder)
                 FilmRender.Discard(Plan)
                 Return Failing("The video was changed while its film was being made, so nothing was replaced. Accept the changes again.")
             End If
@@ -1002,7 +1002,7 @@ Public NotInheritable Class RenderQueue
             If Placing.Item1 <> "" Then
                 ' Every LettingGo that is not followed by a move is answered with Kept, so
                 ' listeners do not stay waiting on the place.
-                Told(Finished, Folder, Had)
+                Told(Finished, Folder)
                 ' When the message names the ready file, the staging is kept, so the file it names
                 ' stays.
                 If Not Placing.Item1.Contains(ReadyFile) Then FilmRender.Discard(Plan)
@@ -1037,7 +1037,7 @@ Public NotInheritable Class RenderQueue
             .Film = Plan.Target, .Note = Note}
     End Function
 
-    Private Shared Sub Told(Finished As String, Folder As String, Had As Boolean)
+    Private Shared Sub Told(Finished As String, Folder As String)
         FileChanges.Kept(Finished)
         FileChanges.Kept(Folder)
     End Sub
@@ -1305,7 +1305,7 @@ Public NotInheritable Class RenderQueue
                         .Tries = One.Tries, .Publish = One.Publish, .Adopts = One.Adopts})
                 End If
             End SyncLock
-            If Rendered.Staging IsNot Nothing Then FilmRender.Discard(Rendered.Staging)
+            FilmRender.Discard(Rendered.Staging)
             Return
         End If
 
