@@ -439,15 +439,11 @@ Friend NotInheritable Class PictureLayerStrip
 
     Protected Overrides Sub OnParentChanged(e As EventArgs)
         MyBase.OnParentChanged(e)
-        ' The old parent stops being listened to, whether the strip moved or was removed.
+        ' The old parent stops being listened to, whether the strip moved, was removed or was
+        ' given the same parent again, so no parent is subscribed twice.
         If Me.Hosted IsNot Nothing Then RemoveHandler Me.Hosted.Resize, AddressOf Me.ParentResized
         Me.Hosted = Me.Parent
-        If Me.Parent IsNot Nothing Then
-            ' The handler is removed first, so a second ParentChanged to the same parent does
-            ' not subscribe twice.
-            RemoveHandler Me.Parent.Resize, AddressOf Me.ParentResized
-            AddHandler Me.Parent.Resize, AddressOf Me.ParentResized
-        End If
+        If Me.Parent IsNot Nothing Then AddHandler Me.Parent.Resize, AddressOf Me.ParentResized
     End Sub
 
     Private Sub ParentResized(Sender As Object, E As EventArgs)
