@@ -25,6 +25,7 @@ Public Class BetterTextbox
     End Function
 
     Private Sub PasteFromClipboard()
+        If [ReadOnly] Then Return
         Dim clipVal As String = Clipboard.GetText(TextDataFormat.Text)
         Dim selectionIndex As Integer = SelectionStart
         ' The pasted text replaces the selection, and the caret lands right after it. Setting
