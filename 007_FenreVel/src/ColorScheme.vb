@@ -411,8 +411,8 @@ Public Class ColorScheme
     If Kind = SchemeKind.Custom Then
       Return HashCode.Combine(Kind, _bases(0), _bases(1), _bases(2), _bases(3))
     Else
-      ' Rounding to 4 decimals lets values that differ only by tiny drift hash alike.
-      Return HashCode.Combine(Kind, Math.Round(Hue, 4), Math.Round(Angle, 4), Math.Round(Saturation, 4), Math.Round(Lightness, 4))
+      ' Equals compares the doubles within a tolerance, so only the kind is hashed to keep equal schemes hashing alike.
+      Return HashCode.Combine(Kind)
     End If
   End Function
   ''' <summary>
