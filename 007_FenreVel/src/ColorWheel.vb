@@ -144,6 +144,7 @@ Public Class ColorWheel
 
         Dim d As Integer = Math.Min(Width, Height)
         wheelRadius = d \ 2
+        wheelBitmap?.Dispose()
         wheelBitmap = New Bitmap(d, d)
 
         Dim cx As Integer = wheelRadius
