@@ -832,7 +832,8 @@ Public Class ContactList
     '   anything else is brought in.
     Private Function Taken(Card As Contact, Address As String, Got As Byte()) As Looked
         Dim print As String = Fingerprint(Got)
-        Dim hasPhoto As Boolean = Card.PhotoBytes IsNot Nothing AndAlso Card.PhotoBytes.Length > 0
+        Dim held As Byte() = PhotoBytesOf(Card)
+        Dim hasPhoto As Boolean = held IsNot Nothing AndAlso held.Length > 0
         Dim known As String = ExtraValue(Card, FingerprintName)
         If hasPhoto AndAlso PhotoChosen(Card) Then
             If known <> "" AndAlso known <> print Then Return Looked.Disputed
@@ -1257,6 +1258,22 @@ Public Class ContactList
                                 If Reread(0).Uid <> Known.Uid AndAlso Uids.Contains(Reread(0).Uid) Then Reread(0).Uid = Known.Uid
                                 _Contacts(Index) = Reread(0)
                                 Changes += 1
+                            End If
+                        ElseIf Reread.Count > 1 Then
+                            Dim Index As Integer = _Contacts.IndexOf(Known)
+                            If Index >= 0 Then
+                                _Contacts.RemoveAt(Index)
+                                Uids.Remove(Known.Uid)
+                                For Each Card In Reread
+                                    If Uids.Contains(Card.Uid) Then
+                                        Card.Uid = Contact.NewUid()
+                                        Card.Links.Clear()
+                                        Card.Unsaved = True
+                                    End If
+                                    Uids.Add(Card.Uid)
+                                    _Contacts.Add(Card)
+                                    Changes += 1
+                                Next
                             End If
                         End If
                     End If
