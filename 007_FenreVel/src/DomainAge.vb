@@ -39,10 +39,13 @@ Public Class DomainAge
     ' out counts it down
     Public Property Budget As Integer = 0
 
-    ' How many lookups in a row got no answer. Enough of them and the
+    ' How many lookups in a row could not reach the network. Enough of them and the
     ' budget runs out too, so a transient network failure does not spend
     ' a whole inbox's allowance at once
     Private Misses As Integer = 0
+
+    ' Set on this thread when a lookup could not reach the network
+    <ThreadStatic> Private Shared Unreached As Boolean
 
     ''' <summary>
     ''' Does the lookup instead of the registry when it is set.
@@ -97,6 +100,7 @@ Public Class DomainAge
         ' network, and everything else that uses this has to keep running
         ' meanwhile
         Dim [When] As Date? = Nothing
+        Unreached = False
         Try
             ' An exception from Source or the registry counts as no answer.
             [When] = If(Source IsNot Nothing, Source(Key), Registry(Key))
@@ -105,8 +109,9 @@ Public Class DomainAge
         End Try
 
         SyncLock Gate
-            If [When] Is Nothing Then
-                ' The count runs across domains and is reset by any answer.
+            If [When] Is Nothing AndAlso (Source IsNot Nothing OrElse Unreached) Then
+                ' The count runs across domains. It only counts lookups that could not reach the
+                ' network, and is reset by any other.
                 Misses += 1
             Else
                 Misses = 0
@@ -211,7 +216,10 @@ Public Class DomainAge
         Dim Ending As String = Name.Substring(Dot + 1)
 
         Dim Zone As Text.Json.JsonElement? = Servers(IO.Path.GetDirectoryName(Where))
-        If Zone Is Nothing Then Return Nothing
+        If Zone Is Nothing Then
+            Unreached = True
+            Return Nothing
+        End If
 
         Dim Link As String = ""
         ' Each service pairs a list of suffixes with a list of base URLs. The first https URL of
@@ -232,6 +240,7 @@ Public Class DomainAge
         ' The base must end in "/" before "domain/" is appended.
         If Not Link.EndsWith("/") Then Link &= "/"
 
+        Unreached = False
         Return Registered(Fetched(Link & "domain/" & Uri.EscapeDataString(Name)))
     End Function
 
@@ -286,6 +295,7 @@ Public Class DomainAge
             End Using
 
         Catch Ex As Exception
+            Unreached = True
             Return Nothing
 
         End Try
