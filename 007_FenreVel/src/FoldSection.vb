@@ -278,15 +278,16 @@ Friend Class FoldHeader
             ' Drawn at Height - 1 so the dividing line stays inside the client area.
             e.Graphics.DrawLine(Dividing, 0, Height - 1, Width, Height - 1)
         End Using
-        Dim Layout As New StringFormat With {
+        Using Layout As New StringFormat With {
             .LineAlignment = StringAlignment.Center,
             .Trimming = StringTrimming.EllipsisCharacter,
             .FormatFlags = StringFormatFlags.NoWrap}
-        Using TextBrush As New SolidBrush(ForeColor)
-            Using Bold As New Font(Font, FontStyle.Bold)
-                ' The text box starts 10 pixels in and ends at Width - 24. A width under 34 leaves
-                ' no room for text.
-                e.Graphics.DrawString(_Caption, Bold, TextBrush, New RectangleF(10, 0, Math.Max(0, Width - ChevronRoom), Height), Layout)
+            Using TextBrush As New SolidBrush(ForeColor)
+                Using Bold As New Font(Font, FontStyle.Bold)
+                    ' The text box starts 10 pixels in and ends at Width - 24. A width under 34 leaves
+                    ' no room for text.
+                    e.Graphics.DrawString(_Caption, Bold, TextBrush, New RectangleF(10, 0, Math.Max(0, Width - ChevronRoom), Height), Layout)
+                End Using
             End Using
         End Using
         DrawChevron(e.Graphics)
