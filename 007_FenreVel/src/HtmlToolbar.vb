@@ -392,7 +392,12 @@ Public Class HtmlToolbar
     ''' color button lists the palette of swatches and a "More colors..."
     ''' dialog.</summary>
     Private Sub BuildPalette(Button As ToolStripSplitButton, Highlight As Boolean)
+        Dim oldItems = Button.DropDownItems.Cast(Of ToolStripItem).ToArray()
         Button.DropDownItems.Clear()
+        For Each old In oldItems
+            If old.Image IsNot Nothing Then old.Image.Dispose()
+            old.Dispose()
+        Next
         ' First, an item that removes the highlight or the text color.
         Dim none As New ToolStripMenuItem(If(Highlight, "No highlight", "Automatic"))
         AddHandler none.Click,
@@ -514,7 +519,9 @@ Public Class HtmlToolbar
         End If
         ' This mirrors Chosen, so the face still repeats a theme pick as a plain color.
         LastColor = Picked
+        Dim oldFace = ColorButton.Image
         ColorButton.Image = Pictures.TextColor(Picked)
+        If oldFace IsNot Nothing Then oldFace.Dispose()
         ' Box can't be Nothing here, because a non-empty style is only read from a box.
         Box.ApplyColorVariable(style, Picked)
         Box.FocusEditor()
@@ -533,7 +540,9 @@ Public Class HtmlToolbar
         If highlights IsNot Nothing AndAlso Not highlights.Any(
                 Function(x) x.Swatch.ToArgb = LastHighlight.ToArgb) _
             Then LastHighlight = highlights(0).Swatch
+        Dim oldFace = HighlightButton.Image
         HighlightButton.Image = Pictures.Highlight(LastHighlight)
+        If oldFace IsNot Nothing Then oldFace.Dispose()
     End Sub
 
     ''' <summary>The dropdown's swatches: black, two grays, red, orange,
@@ -558,11 +567,15 @@ Public Class HtmlToolbar
         If Box Is Nothing Then Return
         If Highlight Then
             LastHighlight = Picked
+            Dim oldFace = HighlightButton.Image
             HighlightButton.Image = Pictures.Highlight(Picked)
+            If oldFace IsNot Nothing Then oldFace.Dispose()
             Box.ApplyHighlight(Picked)
         Else
             LastColor = Picked
+            Dim oldFace = ColorButton.Image
             ColorButton.Image = Pictures.TextColor(Picked)
+            If oldFace IsNot Nothing Then oldFace.Dispose()
             Box.ApplyColor(Picked)
         End If
         Box.FocusEditor()
