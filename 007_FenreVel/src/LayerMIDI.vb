@@ -88,6 +88,7 @@ Public Class LayerMIDI : Inherits LayerBasic
             Part.Start = 0
             Part.Finish = Math.Max(0.05, Finish)
             Part.Text = Caption
+            Part.Channel = _Channel
             Part.Fill = _NoteColor
         End If
         Invalidate()
