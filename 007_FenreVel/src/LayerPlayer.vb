@@ -247,6 +247,10 @@ Public NotInheritable Class LayerPlayer : Implements IDisposable
         Try
             'Read the first blocks of every clip now, before the clocked timer is held by the driver, so a slow disk does not hold the timer up at the start
             Await Task.Run(Sub() Mixed.Prepare())
+        Catch
+            ' This mixer was never handed to the output, so Release would not dispose it.
+            Mixed.Dispose()
+            Throw
         Finally
             SetWait(False)
             Busy = False
