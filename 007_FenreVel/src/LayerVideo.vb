@@ -253,6 +253,7 @@ Public Class LayerVideo
                 ' The clip trims the tiles, which start at the cell's left and may overrun its
                 ' right.
                 G.SetClip(Spot)
+                G.InterpolationMode = InterpolationMode.Bilinear
                 If Picture Is Nothing Then
                     G.FillRectangle(Fallback, Spot)
                 Else
