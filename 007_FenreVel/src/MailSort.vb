@@ -203,14 +203,14 @@ Public NotInheritable Class MailSort
         ' This comes before the doubtful count, so a mail the filter sends to the Inbox is never
         ' counted as doubtful.
         If Heads.Basket = MailBasket.Inbox Then Return MailBasket.Inbox
-        ' A known sender whose mail the host calls forged is counted as doubtful.
-        If Current <> MailBasket.Inbox AndAlso Judged.KnowsSender(Heads.FromAddress) AndAlso MailAuth.Forged(Heads.Verdict) Then Report.Doubtful += 1
         ' A mail already in the Inbox stays there.
         If Current = MailBasket.Inbox Then Return MailBasket.Inbox
         ' The mail scores as spam (Task 171).
         If Heads.Basket = MailBasket.Spam OrElse Heads.SpamScore + content.Points >= Judged.Filter.SpamAt Then Return MailBasket.Spam
         ' A newsletter in Unknown Senders is filed, not spammed (Task 197).
         If Current = MailBasket.Unknown AndAlso MailKind.Newsletter(Heads) Then Return MailBasket.Newsletters
+        ' A known sender whose mail the host calls forged, left in Unknown Senders, is counted as doubtful.
+        If Current = MailBasket.Unknown AndAlso Judged.KnowsSender(Heads.FromAddress) AndAlso MailAuth.Forged(Heads.Verdict) Then Report.Doubtful += 1
         ' Newsletters that do not score as spam and non-newsletters in Unknown Senders stay put.
         Return Current
     End Function
