@@ -65,8 +65,13 @@ Public Class Mailbox : Implements IDisposable
             ' Mailbox.dmini gets no index.
             Dim Book As New MailIndex(Known.IndexPath, True)
             Dim Connected As New Mailbox(FolderPath, Known, Book)
-            MailStore.Tidy(FolderPath)
-            Connected.Arranged()
+            Try
+                MailStore.Tidy(FolderPath)
+                Connected.Arranged()
+            Catch
+                Connected.Dispose()
+                Throw
+            End Try
             Return Connected
         Catch Ex As Exception
             _WhyNot = Ex.GetType.Name & ": " & Ex.Message
