@@ -27,10 +27,10 @@ Public Class MeaningMapStore
         Dim vectorsPath = Path.Combine(folder.FullName, VectorFileName)
         Dim metadataPath = Path.Combine(folder.FullName, MetadataFileName)
 
-        ' The list is cleared before the file check, so if either file is missing the store ends
-        ' up empty.
+        ' The list is cleared before the file check, so if the vectors file is missing the store
+        ' ends up empty.
         _maps.Clear()
-        If Not File.Exists(vectorsPath) OrElse Not File.Exists(metadataPath) Then Return
+        If Not File.Exists(vectorsPath) Then Return
 
         Dim metaDoc As List(Of XElement)
         Try
@@ -45,8 +45,10 @@ Public Class MeaningMapStore
             Dim badPath As String = metadataPath & ".bad"
             ' File.Move fails when the target already exists, so an older .bad file is removed
             ' first.
-            If File.Exists(badPath) Then File.Delete(badPath)
-            File.Move(metadataPath, badPath)
+            If File.Exists(metadataPath) Then
+                If File.Exists(badPath) Then File.Delete(badPath)
+                File.Move(metadataPath, badPath)
+            End If
             metaDoc = New List(Of XElement)()
         End Try
 
