@@ -158,11 +158,11 @@ Partial Public Class MediaBox : Inherits UserControl
             Trouble.Text = "Starting the player..."
             Trouble.Visible = True
             Trouble.BringToFront()
-            ' The continuation runs on the thread pool. The handle check comes first because
-            ' BeginInvoke needs a window handle.
-            Warm().ContinueWith(Sub()
-                                    If IsDisposed OrElse Not IsHandleCreated Then Exit Sub
-                                    BeginInvoke(Sub()
+            ' The continuation runs on the window thread through its synchronization context, so
+            ' it needs no window handle.
+            Warm().ContinueWith(Sub(Done As Task(Of LibVLC))
+                                    If IsDisposed Then Exit Sub
+                                    Dim Again As Action = Sub()
                                                     ' The repeat is dropped when another file was
                                                     ' presented, or Quiet ran, in the meantime.
                                                     If IsDisposed OrElse Wanted <> FullPath Then Exit Sub
@@ -172,8 +172,9 @@ Partial Public Class MediaBox : Inherits UserControl
                                                     Dim patience As Long = StartingAt
                                                     Present(FullPath)
                                                     If patience >= 0 Then StartingAt = patience
-                                                End Sub)
-                                End Sub)
+                                                End Sub
+                                    Again()
+                                End Sub, TaskScheduler.FromCurrentSynchronizationContext())
             ' True here means the file exists and will be opened once the engine is up, not that
             ' it is open yet.
             Return True
@@ -1032,7 +1033,8 @@ Partial Public Class MediaBox : Inherits UserControl
     ''' </summary>
     Public Sub Tell(ByVal Message As String)
         If Parked < 0 Then Exit Sub
-        TellTimer.Stop() : TellBack = Bar.Caption
+        If Not TellTimer.Enabled Then TellBack = Bar.Caption
+        TellTimer.Stop()
         Bar.Caption = If(Message, "")
         TellTimer.Start()
     End Sub
@@ -1302,6 +1304,7 @@ Partial Public Class MediaBox : Inherits UserControl
         Catch ex As Exception
         End Try
         If Choosing.Items.Count = 0 Then Choosing.Items.Add(New ToolStripMenuItem("No subtitles in this film") With {.Enabled = False})
+        AddHandler Choosing.Closed, Sub() Anchor.BeginInvoke(New MethodInvoker(AddressOf Choosing.Dispose))
         Choosing.Show(Anchor, New Point(Anchor.WordsAt, 0))
     End Sub
 
@@ -1331,6 +1334,10 @@ Partial Public Class MediaBox : Inherits UserControl
 
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         If disposing Then
+            Try
+                If IsFullScreen Then Stage_.Close()
+            Catch ex As Exception
+            End Try
             Try
                 If Held_ IsNot Nothing Then Held_.Dispose() : Held_ = Nothing : RaiseEvent WaitOver(Me)
             Catch ex As Exception
