@@ -470,6 +470,7 @@ Public NotInheritable Class MidiScore
         Do While At + 8 <= Bytes.Length
             Dim Identity = Text.Encoding.ASCII.GetString(Bytes, At, 4)
             Dim Length = BitConverter.ToInt32(Bytes, At + 4)
+            If Length < 0 OrElse CLng(At) + 8 + Length > Bytes.Length Then Exit Do
             ' Only the first "data" chunk lying wholly inside the bytes is taken.
             If Identity = "data" AndAlso Length > 0 AndAlso At + 8 + Length <= Bytes.Length Then
                 Dim MIDI(Length - 1) As Byte
