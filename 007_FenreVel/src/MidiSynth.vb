@@ -417,13 +417,15 @@ Partial Public NotInheritable Class MidiSynth
             ' A failed sound device still counts as success. The engine stays FluidSynth but is
             ' not Audible, and Why explains.
             If Not Silent Then
+                Dim wavePlayer As WasapiOut = Nothing
                 Try
                     ' This opens the device in shared mode with event sync and 40 ms latency.
-                    Dim wavePlayer = New WasapiOut(NAudio.CoreAudioApi.AudioClientShareMode.Shared, True, 40)
+                    wavePlayer = New WasapiOut(NAudio.CoreAudioApi.AudioClientShareMode.Shared, True, 40)
                     wavePlayer.Init(New Voices(Me, Rate))
                     wavePlayer.Play()
                     Output = wavePlayer
                 Catch ex As Exception
+                    If wavePlayer IsNot Nothing Then wavePlayer.Dispose()
                     Output = Nothing
                     Why_ = "No sound device could be opened: " & ex.Message
                 End Try
@@ -465,6 +467,7 @@ Partial Public NotInheritable Class MidiSynth
             Return
         End If
 
+        Dim Earlier = Why_
         Engine_ = Engines.Windows
         Why_ &= If(Why_ = "", "", " ") & "Windows' own synthesizer plays instead."
         ' When silent, the engine reads Windows, but no port is opened, so nothing sounds.
@@ -474,6 +477,8 @@ Partial Public NotInheritable Class MidiSynth
             Port = New MidiOut(Device)
         Catch ex As Exception
             Port = Nothing
+            Engine_ = Engines.None
+            Why_ = Earlier & If(Earlier = "", "", " ") & "The MIDI out port could not be opened: " & ex.Message
         End Try
     End Sub
 
