@@ -482,11 +482,16 @@ Public NotInheritable Class MusicLibrary
             ' Matching the original's write time lets the size-and-time check above skip the
             ' next copy.
             IO.File.SetLastWriteTimeUtc(Incoming, Reached.LastWriteTimeUtc)
-            If IO.File.Exists(Copy) Then IO.File.Delete(Copy)
-            IO.File.Move(Incoming, Copy)
+            Try
+                If IO.File.Exists(Copy) Then IO.File.Delete(Copy)
+                IO.File.Move(Incoming, Copy)
+            Catch When IO.File.Exists(Copy)
+                ' The mirror still in use is kept; the fresh copy is dropped and taken again next time.
+                Try : IO.File.Delete(Incoming) : Catch : End Try
+            End Try
             Return Copy
         Catch
-            ' Any failure, including while copying, gives "".
+            ' Any other failure, including while copying, gives "".
             Return ""
         End Try
     End Function
