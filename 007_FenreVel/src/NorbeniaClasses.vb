@@ -25,7 +25,8 @@ Public Module UpdateChecker
                     Environment.Exit(0)
                 End If
             End If
-        Catch
+        Catch ex As Exception
+            MessageBox.Show($"The update for {AppName} could not be installed.{vbCrLf}{vbCrLf}{ex.Message}", $"{AppName} Update", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -41,11 +42,13 @@ Public Module UpdateChecker
         Dim url As String = $"https://updates.example/Updates/{AppName}.json"
         Dim json As String = Await Client.GetStringAsync(url)
 
-        Dim root As JsonElement = JsonDocument.Parse(json).RootElement
+        Using doc As JsonDocument = JsonDocument.Parse(json)
+            Dim root As JsonElement = doc.RootElement
 
-        LatestVersion = root.GetProperty("Version").GetString()
-        LatestSetupUrl = root.GetProperty("SetupUrl").GetString()
-        LatestReleaseNotes = root.GetProperty("ReleaseNotes").GetString()
+            LatestVersion = root.GetProperty("Version").GetString()
+            LatestSetupUrl = root.GetProperty("SetupUrl").GetString()
+            LatestReleaseNotes = root.GetProperty("ReleaseNotes").GetString()
+        End Using
 
         Dim Latest As New Version(LatestVersion)
         Dim Current As New Version(CurrentVersion)
