@@ -454,7 +454,7 @@ Public Class OrgChart
                     ' This keeps the one-open-per-row rule. The first open node in list order
                     ' wins, and any later open sibling is closed here with no ChildrenWanted and
                     ' no repaint of its own.
-                    If Laid.Open Is Nothing Then Laid.Open = Node Else Node.IsOpen = False
+                    If Laid.Open Is Nothing Then Laid.Open = Node Else Shut(Node)
                 End If
             Next
             If Above IsNot Nothing Then
