@@ -81,6 +81,8 @@ Public NotInheritable Class PasswordBook
     Private _Entries As New List(Of PasswordEntry)
     Private _Closed As New Dictionary(Of String, Closed)(StringComparer.Ordinal)
     Private _Gone As New Dictionary(Of String, Date)(StringComparer.Ordinal)
+    ''' <summary>The machine roads taken away here, each with the time it was taken, so a merge does not bring them back.</summary>
+    Private _KeysGone As New List(Of Slot)
     Private _FileKey() As Byte = Nothing
     Private _Unlocked As Boolean = False
     Private _Dirty As Boolean = False
@@ -436,6 +438,10 @@ Public NotInheritable Class PasswordBook
     ''' <summary>Every road through this machine but the passphrase is taken away.</summary>
     Public Function RemoveMachineKeys(Optional Machine As String = Nothing) As Boolean
         Dim Owner As String = If(Machine, Environment.MachineName)
+        Dim Now As Date = Date.UtcNow
+        _KeysGone.AddRange(_Keys.Where(Function(K) K.Kind <> KindPassphrase AndAlso
+                                           String.Equals(K.Machine, Owner, StringComparison.OrdinalIgnoreCase)).
+                                 Select(Function(K) New Slot With {.Kind = K.Kind, .Machine = K.Machine, .Changed = Now}))
         Dim Removed As Integer =
             _Keys.RemoveAll(Function(K)
                                 Return K.Kind <> KindPassphrase AndAlso
@@ -598,8 +604,12 @@ Public NotInheritable Class PasswordBook
             Why = "The password file on disk is a different book, with a different key, so it was left as it is."
             Return False
         End If
+        ' Unless an entry has opened under this key, or the file still holds a key record of this
+        ' book's own, the file's keys are not taken in.
+        If Opened = 0 AndAlso Not Keys.Any(Function(T) _Keys.Any(Function(M) M.Wrapped.Cipher.SequenceEqual(T.Wrapped.Cipher))) Then Keys.Clear()
 
         For Each Theirs As Slot In Keys
+            If _KeysGone.Any(Function(G) G.Same(Theirs) AndAlso G.Changed >= Theirs.Changed) Then Continue For
             Dim Mine As Slot = _Keys.FirstOrDefault(Function(K) K.Same(Theirs))
             If Mine Is Nothing Then
                 _Keys.Add(Theirs)
