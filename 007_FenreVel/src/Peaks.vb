@@ -59,7 +59,7 @@ Public NotInheritable Class AudioPeaks
 
             ' When full, every set is dropped at once, not just the oldest. Sets already handed
             ' out stay with their holders, and their decoders keep filling them.
-            If Known.Count >= MostKept Then Known.Clear()
+            If Known.Count >= MostKept Then ClearAll()
             Dim set_ = New PeakSet(Rate, Channels)
             ' The set is stored before its decoder starts, so another call for this key while it
             ' decodes returns the same set rather than starting a second decoder.
@@ -81,9 +81,18 @@ Public NotInheritable Class AudioPeaks
     Public Shared Sub Keep(FullPath As String, Peaks As PeakSet)
         SyncLock Gate
             ' Clears the same way as [Of], so the lookup never holds more than MostKept sets.
-            If Known.Count >= MostKept Then Known.Clear()
+            If Known.Count >= MostKept Then ClearAll()
             Known(KeyOf(FullPath)) = Peaks
         End SyncLock
+    End Sub
+
+    ''' <summary>Empties both lookups; the caller holds <see cref="Gate"/>.</summary>
+    Private Shared Sub ClearAll()
+        Known.Clear()
+        For Each source In Making.Values
+            source.Dispose()
+        Next
+        Making.Clear()
     End Sub
 
     ''' <summary>Drops a track's peaks from the lookup.</summary>
