@@ -349,7 +349,8 @@ Partial Public Class PlaylistBox
         Waiting(True)
         Task.Run(
             Sub()
-                Dim Found = All.SelectMany(AddressOf Gathered).ToList
+                Dim Found = All.SelectMany(Function(P) If(Directory.Exists(P), Gathered(P),
+                                                      New List(Of String) From {P})).ToList
                 ' Landed touches the queue and controls, so it must run on the UI thread.
                 BeginInvoke(
                     Sub()
