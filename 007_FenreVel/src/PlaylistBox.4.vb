@@ -32,6 +32,10 @@ Partial Public Class PlaylistBox
                     Engine.Slide(Side, 1, Dip)
                 Else
                     Engine.Play(Side)
+                    If Hush.Enabled Then
+                        Hush.Stop()
+                        Engine.Slide(Side, 1, Dip)
+                    End If
                 End If
                 ' Hush pauses the crossing deck too, so it must be restarted. While crossing,
                 ' Ticks_Tick calls Schedule once the crossing ends.
@@ -54,6 +58,7 @@ Partial Public Class PlaylistBox
             If Hush.Enabled Then
                 Hush.Stop()
                 Engine.Slide(Side, 1, Dip)
+                If Not Crossing_ Then Schedule()
             Else
                 If Engine.IsPlaying(Side) Then Pause() Else Play()
             End If
