@@ -87,8 +87,8 @@ Partial Public Class PlaylistBox
             Joins.Visible = Not Value
             Aside.Visible = Not Value
             Songs.Visible = Not Value
-            ' Hidden at first; ShowWords decides whether it shows.
-            Room.Visible = False
+            ' Hidden at first in solo, where ShowWords decides whether it shows.
+            Room.Visible = Not Value
             If Value Then
                 ' Lays the player out whole and docks the Room across the bottom,
                 ' invisible until there are words to show
@@ -469,7 +469,9 @@ Partial Public Class PlaylistBox
             End If
             ' Reading the whole file first leaves no handle open on the art file.
             Using Source As New IO.MemoryStream(IO.File.ReadAllBytes(Path))
-                Sleeve.Image = Image.FromStream(Source)
+                Using Loaded As Image = Image.FromStream(Source)
+                    Sleeve.Image = New Bitmap(Loaded)
+                End Using
             End Using
         Catch
             ' Any failure, from the host or the file, ends on the placeholder.
@@ -552,7 +554,8 @@ Partial Public Class PlaylistBox
             ' Gray only when unselected, so highlight text stays readable.
             If Not Selected AndAlso Voiceless(e.Index) Then Ink = SystemColors.GrayText
             If Playing Then
-                If BoldSong Is Nothing OrElse Not BoldSong.Equals(Songs.Font) Then
+                If BoldSong Is Nothing OrElse BoldSong.Name <> Songs.Font.Name OrElse BoldSong.Size <> Songs.Font.Size OrElse BoldSong.Unit <> Songs.Font.Unit Then
+                    If BoldSong IsNot Nothing Then BoldSong.Dispose()
                     BoldSong = New Font(Songs.Font, FontStyle.Bold)
                 End If
             End If
