@@ -44,8 +44,13 @@ Public Class Pop3Service
         ' Without UseSsl, STARTTLS is used only when the host offers it; otherwise the session
         ' stays in plain text.
         Dim Security = If(UseSsl, SecureSocketOptions.SslOnConnect, SecureSocketOptions.StartTlsWhenAvailable)
-        Client.Connect(Host, Port, Security)
-        Client.Authenticate(Username, Password)
+        Try
+            Client.Connect(Host, Port, Security)
+            Client.Authenticate(Username, Password)
+        Catch
+            Client.Dispose()
+            Throw
+        End Try
         Return Client
     End Function
 
@@ -66,7 +71,12 @@ Public Class Pop3Service
         Held = Connected()
         ' POP3 message numbers stay fixed for the life of a connection, even after deletion
         ' marks, so places found in this listing stay valid until it closes.
-        HeldUids = ListedUids(Held)
+        Try
+            HeldUids = ListedUids(Held)
+        Catch
+            Release()
+            Throw
+        End Try
         Return New Hold(Me)
     End Function
 
