@@ -40,12 +40,17 @@ Public NotInheritable Class ProjectAssets
 
 		'Write the copy to an unreserved name first, the rename onto Target happens
 		'directly afterwards.
-		Dim Part = Target & ".part"
-		File.Copy(Source, Part, True)
-		' Copying the modification time lets a later Bring recognise this copy as the same file.
-		File.SetLastWriteTimeUtc(Part, Original.LastWriteTimeUtc)
-		' The move does not overwrite, so it throws if Target appeared in the meantime.
-		File.Move(Part, Target)
+		Dim Part = Target & "." & Guid.NewGuid().ToString("N") & ".part"
+		Try
+			File.Copy(Source, Part, True)
+			' Copying the modification time lets a later Bring recognise this copy as the same file.
+			File.SetLastWriteTimeUtc(Part, Original.LastWriteTimeUtc)
+			' The move does not overwrite, so it throws if Target appeared in the meantime.
+			File.Move(Part, Target)
+		Catch
+			File.Delete(Part)
+			Throw
+		End Try
 		Return Target
 
 	End Function
