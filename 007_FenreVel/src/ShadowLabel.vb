@@ -18,6 +18,7 @@ Public Class ShadowLabel
 		If ForeColor.IsEmpty OrElse ForeColor = SystemColors.ControlText Then
 			ForeColor = Color.White
 		End If
+		MyBase.TextAlign = ContentAlignment.MiddleCenter
 		' UserPaint sends all drawing through OnPaint, and double buffering hides the two drawing
 		' passes from view.
 		SetStyle(ControlStyles.AllPaintingInWmPaint Or ControlStyles.OptimizedDoubleBuffer Or ControlStyles.UserPaint, True)
@@ -132,7 +133,7 @@ Public Class ShadowLabel
 		OnPaintBackground(e)
 		' NoClip lets the shifted shadow draw past the layout rectangle instead of being cut at
 		' its edge.
-		Dim sf As New StringFormat() With {
+		Using sf As New StringFormat() With {
 			.Alignment = ContentAlignmentToStringAlignment(TextAlign),
 			.LineAlignment = ContentAlignmentToLineAlignment(TextAlign),
 			.FormatFlags = StringFormatFlags.NoClip
@@ -150,6 +151,7 @@ Public Class ShadowLabel
 		Dim textRect As New Rectangle(0, 0, Width, Height)
 		Using textBrush As New SolidBrush(ForeColor)
 			e.Graphics.DrawString(Text, Font, textBrush, textRect, sf)
+		End Using
 		End Using
 	End Sub
 
