@@ -741,7 +741,7 @@ Public Class SlideBox
         If Not Resizable OrElse e.Button <> MouseButtons.Left OrElse MyOpen.Count = 0 Then Return
         Dragging = True
         ' With one panel open, the drag starts from at least the widest MinWidth.
-        WasWide = If(MyOpen.Count = 1, Math.Max(_PanelExtent, OpenMin()), _PanelExtent)
+        WasWide = If(MyOpen.Count = 1, Math.Max(_PanelExtent, OpenMin()), _MultiPanelExtent)
         GrabbedAt = Cursor.Position.X
         Grip.Capture = True
     End Sub
@@ -762,7 +762,11 @@ Public Class SlideBox
             Wanted = OpenLow
         End If
         ' The setter lays everything out again, so it is skipped when the width hasn't changed.
-        If Wanted <> _PanelExtent Then PanelExtent = Wanted
+        If MyOpen.Count > 1 Then
+            If Wanted <> _MultiPanelExtent Then MultiPanelExtent = Wanted
+        ElseIf Wanted <> _PanelExtent Then
+            PanelExtent = Wanted
+        End If
     End Sub
 
     Private Sub Grip_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs) Handles Grip.MouseUp
