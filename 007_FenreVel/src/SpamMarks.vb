@@ -299,7 +299,7 @@ Public Class SpamMarks
         End Select
     End Function
 
-    ''' <summary>Add a mark of class Kind and save the settings file; False when there is nothing to mark or the marks already hold it. A domain given as a sender address is cut to its host first.</summary>
+    ''' <summary>Add a mark of class Kind and save the settings file; False when there is nothing to mark, the marks already hold it or the settings file cannot be saved. A domain given as a sender address is cut to its host first.</summary>
     Public Function Accuse(Kind As SpamMark, What As String) As Boolean
         If String.IsNullOrWhiteSpace(What) Then Return False
         Dim Text As String = What.Trim()
@@ -320,15 +320,27 @@ Public Class SpamMarks
         ' Only your set is checked, so a mark already shipped can still be added. A case-only
         ' duplicate returns False without saving.
         If Not Kept(Kind).Add(Text) Then Return False
-        Persist(Kind)
+        Try
+            Persist(Kind)
+        Catch ex As Exception
+            Kept(Kind).Remove(Text)
+            Return False
+        End Try
         Return True
     End Function
 
     ''' <summary>Take a mark of class Kind back off the marks when it is there, and save the settings file.</summary>
     Public Function Excuse(Kind As SpamMark, What As String) As Boolean
         ' Only your set is touched. A shipped mark cannot be taken back and gives False.
-        If String.IsNullOrWhiteSpace(What) OrElse Not Kept(Kind).Remove(What.Trim()) Then Return False
-        Persist(Kind)
+        If String.IsNullOrWhiteSpace(What) Then Return False
+        Dim Held As String = Nothing
+        If Not Kept(Kind).TryGetValue(What.Trim(), Held) OrElse Not Kept(Kind).Remove(Held) Then Return False
+        Try
+            Persist(Kind)
+        Catch ex As Exception
+            Kept(Kind).Add(Held)
+            Return False
+        End Try
         Return True
     End Function
 
@@ -416,11 +428,15 @@ Public Class SpamMarks
     Private Sub Persist(Kind As SpamMark)
         ' Without a settings store, changes live only in memory.
         If Store Is Nothing Then Return
+        Dim Before As String = Nothing
         Try
+            Before = Store.GetValue(SectionName, KeyFor(Kind), "")
             ' Only this class's line is rewritten, in sorted order.
             Store.SetValue(SectionName, KeyFor(Kind), String.Join(";", Kept(Kind).OrderBy(Function(S) S)))
-            Store.Save(False)
+            If Not Store.Save(False) Then Throw New IO.IOException("The spam marks could not be saved.")
         Catch ex As Exception
+            If Before IsNot Nothing Then Store.SetValue(SectionName, KeyFor(Kind), Before)
+            Throw
         End Try
     End Sub
 
