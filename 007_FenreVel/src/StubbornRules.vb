@@ -56,7 +56,7 @@ Public Class TaughtRule : Implements ISpamRule, ILearningRule
                 Taught.Pardon(Summary.FromAddress, Summary.Subject, Summary.ListId, Summary.FromName)
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 
