@@ -95,6 +95,7 @@ Public Module WallpaperBackground
             End If
         Finally
             e.Graphics.Transform = Held
+            Held.Dispose()
         End Try
     End Sub
 
