@@ -194,10 +194,10 @@ Friend NotInheritable Class ParaLook
             ' left/right always travel as the explicit attribute; start/end are
             ' never written, or the re-read look would not match
             SetOrDrop(ind, "left", want.Left, had.Left, Function(i) i.ToString(CultureInfo.InvariantCulture))
-            ' Whenever this block runs, start/end are cleared even if Left itself did not change.
-            ind.SetAttributeValue(Ox.W + "start", Nothing)
+            ' start/end are cleared only when Left or Right itself changed.
+            If want.Left <> had.Left Then ind.SetAttributeValue(Ox.W + "start", Nothing)
             SetOrDrop(ind, "right", want.Right, had.Right, Function(i) i.ToString(CultureInfo.InvariantCulture))
-            ind.SetAttributeValue(Ox.W + "end", Nothing)
+            If want.Right <> had.Right Then ind.SetAttributeValue(Ox.W + "end", Nothing)
             If want.First <> had.First Then
                 ' hanging is the only way down, firstLine the only way up
                 ind.SetAttributeValue(Ox.W + "firstLine", Nothing)
