@@ -30,11 +30,11 @@ Namespace WordHtml
             Next
             For Each marker In el.QuerySelectorAll("sup.footnote-ref")
                 Dim i As Integer = IdFor(marker, "data-footnote-id", NewFootIds, Nothing)
-                If i >= 0 Then RefsFoot.Add(i)
+                If i >= 0 AndAlso Not InNote Then RefsFoot.Add(i)
             Next
             For Each marker In el.QuerySelectorAll("sup.endnote-ref")
                 Dim i As Integer = IdFor(marker, "data-endnote-id", NewEndIds, Nothing)
-                If i >= 0 Then RefsEnd.Add(i)
+                If i >= 0 AndAlso Not InNote Then RefsEnd.Add(i)
             Next
             ' A comment marker keeps a comment from being dropped.
             For Each marker In el.QuerySelectorAll("data[data-comment-id]")
@@ -280,7 +280,7 @@ Namespace WordHtml
                 ' Text that arrives in pieces, such as two text nodes with the same look, is
                 ' joined into one element. Anything in between, like a tab, keeps the pieces
                 ' apart.
-                If last IsNot Nothing AndAlso last.Name = tag Then s = last.Value + s : last.Remove() : Content.RemoveAt(Content.Count - 1)
+                If last IsNot Nothing AndAlso last.Name = tag Then s = last.Value + s : Content.RemoveAt(Content.Count - 1)
                 Dim el As New XElement(tag, s)
                 ' Without xml:space="preserve" Word drops leading and trailing spaces. The joined
                 ' string is checked, not just the new piece.
@@ -1451,6 +1451,9 @@ Namespace WordHtml
             ' while the loop walks the container. The new p has no data-w and is built as new, but
             ' units named inside it can still be claimed.
             Dim flush As Action = Sub()
+                                      While loose.Count > 0 AndAlso loose(loose.Count - 1).NodeType = NodeType.Text AndAlso loose(loose.Count - 1).TextContent.Trim().Length = 0
+                                          loose.RemoveAt(loose.Count - 1)
+                                      End While
                                       If loose.Count = 0 Then Return
                                       Dim p As IElement = Doc.CreateElement("p")
                                       For Each n In loose : p.AppendChild(n.Clone(True)) : Next
@@ -1462,7 +1465,7 @@ Namespace WordHtml
                 Dim e As IElement = TryCast(n, IElement)
                 If e Is Nothing Then
                     ' Whitespace between blocks is dropped.
-                    If n.NodeType = NodeType.Text AndAlso n.TextContent.Trim().Length > 0 Then loose.Add(n)
+                    If n.NodeType = NodeType.Text AndAlso (n.TextContent.Trim().Length > 0 OrElse loose.Count > 0) Then loose.Add(n)
                     Continue For
                 End If
 
