@@ -87,7 +87,7 @@ Private Sub PrepareNoteLabels(body As XElement)
     Dim section = 0, fn = 0, en = 0
     Dim fnSection = -1, enSection = -1
     For Each p In body.Descendants(Ox.W + "p")
-        For Each ref In p.Descendants().Where(Function(x) x.Name = Ox.W + "footnoteReference" OrElse x.Name = Ox.W + "endnoteReference")
+        For Each ref In p.Descendants().Where(Function(x) (x.Name = Ox.W + "footnoteReference" OrElse x.Name = Ox.W + "endnoteReference") AndAlso x.Ancestors(Ox.W + "p").FirstOrDefault() Is p)
             Dim isFoot = ref.Name = Ox.W + "footnoteReference", id = Ox.ToInt(Ox.WAttr(ref, "id"), 0)
             ' The index is clamped to the last section. With no section properties at all, only
             ' the settings and defaults apply.
@@ -227,10 +227,10 @@ End Function
 Private Sub WriteThread(root As CommentInfo, sb As StringBuilder)
     If root.Emitted Then Return
     WriteComment(root, sb, Nothing)
-    ' Only direct replies to the root are written here, ordered by id.
-    For Each reply In Comments.Values.Where(Function(c) c.ParentParaId <> "" AndAlso c.ParentParaId = root.ParaId).OrderBy(Function(c) c.Id).ToList()
+    ' All replies in the root's thread are written here, ordered by id.
+    For Each reply In Comments.Values.Where(Function(c) c IsNot root AndAlso c.ParentParaId <> "" AndAlso RootOf(c) Is root).OrderBy(Function(c) c.Id).ToList()
         If reply.Emitted Then Continue For
-        WriteComment(reply, sb, root)
+        WriteComment(reply, sb, If(Comments.Values.FirstOrDefault(Function(c) c.ParaId = reply.ParentParaId), root))
     Next
 End Sub
 
