@@ -510,7 +510,7 @@ Namespace WordHtml
                     ' A value with an offset is turned into UTC. A value without one is taken as
                     ' UTC already.
                     t = 3 : v = Date.Parse(tag.Value, Globalization.CultureInfo.InvariantCulture, _
-                        Globalization.DateTimeStyles.AdjustToUniversal Or Globalization.DateTimeStyles.AssumeUniversal)
+                        Globalization.DateTimeStyles.AdjustToUniversal Or Globalization.DateTimeStyles.AssumeUniversal).ToLocalTime()
                 Case Else
                     ' A Nothing value is stored as an empty string.
                     t = 4 : v = If(tag.Value, "")
