@@ -333,12 +333,12 @@ Friend NotInheritable Class StyleBook
 
     ''' <summary>
     ''' Paragraph styles leave out declarations that match the body exactly, since the body already
-    ''' carries them. Character styles keep all of theirs. The match is on the whole text, so
+    ''' carries them. Character styles and headings keep all of theirs. The match is on the whole text, so
     ''' font-size:11pt and font-size:12pt both differ.
     ''' </summary>
     Private Function RunDeclsDiff(d As StyleDef, docTheme As Theme) As List(Of String)
         Dim own As List(Of String) = RunDecls(Effective(d.Id, True), docTheme)
-        If d.Kind <> "paragraph" Then Return own
+        If d.Kind <> "paragraph" OrElse d.Level > 0 Then Return own
         Dim baseline As New HashSet(Of String)(RunDecls(Effective(DefaultParagraphId(), True), docTheme))
         Return own.Where(Function(x) Not baseline.Contains(x)).ToList()
     End Function
