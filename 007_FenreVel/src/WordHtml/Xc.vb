@@ -39,7 +39,7 @@ Friend NotInheritable Class Xc
             For Each k In el.Elements() : kids.Add(Canon(k, True)) : Next
             kids.Sort(StringComparer.Ordinal)
             For Each k In kids : sb.Append(k) : Next
-            For Each t In el.Nodes().OfType(Of XText)() : sb.Append(t.Value) : Next
+            For Each t In el.Nodes().OfType(Of XText)() : sb.Append(t.Value.Replace("&", "&amp;").Replace("<", "&lt;")) : Next
         Else
             For Each n In el.Nodes()
                 If TypeOf n Is XElement Then
