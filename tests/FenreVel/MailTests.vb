@@ -347,6 +347,26 @@ Public Class MailTests
         Assert.Equal({"Ann Lee"}, Read.Contacts.Select(Function(C) C.DisplayName).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub BookKeepsTheCardsOfAFileRewrittenWithSeveral()
+        Dim Where As String = ContactList.ReadyBook(Path.Combine(Folder, "Contacts"))
+        Dim Book As New ContactList(Where)
+        Dim Ann As New Contact
+        Ann.SetName("Ann Lee")
+        Book.Add(Ann)
+        Book.Save()
+        ' Another program writes a second card into Ann's file.
+        Dim AnnFile As String = Path.Combine(Where, "Ann Lee.vcf")
+        File.WriteAllText(AnnFile, "BEGIN:VCARD" & vbCrLf & "VERSION:3.0" & vbCrLf & "FN:Ann Lee" & vbCrLf & "N:Lee;Ann;;;" & vbCrLf & "END:VCARD" & vbCrLf &
+                                   "BEGIN:VCARD" & vbCrLf & "VERSION:3.0" & vbCrLf & "FN:Bo Chen" & vbCrLf & "N:Chen;Bo;;;" & vbCrLf & "END:VCARD" & vbCrLf)
+        File.SetLastWriteTimeUtc(AnnFile, DateTime.UtcNow.AddMinutes(1))
+        Book.Rescan()
+        Book.Save()
+        Dim Read As New ContactList(Where)
+        Read.Load()
+        Assert.Equal({"Ann Lee", "Bo Chen"}, Read.Contacts.Select(Function(C) C.DisplayName).OrderBy(Function(N) N).ToArray())
+    End Sub
+
     ' ---- J47: the password book ----
 
     <Fact>
