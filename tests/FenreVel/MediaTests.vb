@@ -218,6 +218,30 @@ Public Class MediaTests
 
     ' ---- Jukebox ------------------------------------------------------------------------
 
+    ''' <summary>Runs a jukebox on a window thread of its own, its messages pumped while it plays,
+    ''' and asks Tick every tenth of a second, with the count of ticks, until it answers True.</summary>
+    Private Shared Sub OnJukebox(Tick As Func(Of PlaylistBox, Integer, Boolean))
+        Dim Done As New Threading.ManualResetEventSlim(False)
+        Dim Window As New Threading.Thread(
+            Sub()
+                Using Form As New Form With {.Size = New Size(400, 700)}, Box As New PlaylistBox With {.Dock = DockStyle.Fill}
+                    Form.Controls.Add(Box)
+                    Dim Ticks As New Timer With {.Interval = 100}, Count = 0
+                    AddHandler Ticks.Tick, Sub()
+                                               Count += 1
+                                               If Tick(Box, Count) OrElse Count > 60 Then Ticks.Stop() : Form.Close()
+                                           End Sub
+                    AddHandler Form.Shown, Sub() Ticks.Start()
+                    Application.Run(Form)
+                End Using
+                Done.Set()
+            End Sub)
+        Window.SetApartmentState(Threading.ApartmentState.STA)
+        Window.IsBackground = True
+        Window.Start()
+        Assert.True(Done.Wait(30000), "The jukebox stopped answering.")
+    End Sub
+
     <Fact>
     Public Sub TheJukeboxPlaysItsQueueOneTrackAfterAnother()
         Using Here As New Scratch
@@ -225,32 +249,33 @@ Public Class MediaTests
             Recording(First, (0.4, 0.5F))
             Recording(Second, (5.0, 0.5F))
             Dim Seen As New List(Of String)
-            Dim Done As New Threading.ManualResetEventSlim(False)
-            ' The box lives on a window thread of its own, its messages pumped while it plays.
-            Dim Window As New Threading.Thread(
-                Sub()
-                    Using Form As New Form With {.Size = New Size(400, 700)}, Box As New PlaylistBox With {.Dock = DockStyle.Fill}
-                        Form.Controls.Add(Box)
-                        Dim Ticks As New Timer With {.Interval = 100}, Count = 0
-                        AddHandler Ticks.Tick, Sub()
-                                                   Count += 1
-                                                   If Count = 1 Then Box.PlayNow({First, Second})
-                                                   Seen.Add(Box.Playing & " " & Path.GetFileName(Box.OnDecks))
-                                                   If Box.Playing = 1 OrElse Count > 60 Then Ticks.Stop() : Form.Close()
-                                               End Sub
-                        AddHandler Form.Shown, Sub() Ticks.Start()
-                        Application.Run(Form)
-                    End Using
-                    Done.Set()
-                End Sub)
-            Window.SetApartmentState(Threading.ApartmentState.STA)
-            Window.IsBackground = True
-            Window.Start()
-            Assert.True(Done.Wait(30000), "The jukebox stopped answering.")
+            OnJukebox(Function(Box, Count)
+                          If Count = 1 Then Box.PlayNow({First, Second})
+                          Seen.Add(Box.Playing & " " & Path.GetFileName(Box.OnDecks))
+                          Return Box.Playing = 1
+                      End Function)
             ' The first track plays on the first deck, then the box moves on to the second.
             Assert.Contains("0 01 First.wav", Seen)
             Assert.Equal(1, CInt(Seen.Last().Split(" "c)(0)))
             Assert.Contains("02 Second.wav", Seen.Last())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheJukeboxQueuesFilesChosenBesideAFolder()
+        Using Here As New Scratch
+            Dim Album = Here.Within("Album", "01 Inside.wav"), Loose = Here.Within("Loose.wav")
+            Recording(Album, (0.4, 0.5F))
+            Recording(Loose, (0.4, 0.5F))
+            Dim Queued As New List(Of String)
+            OnJukebox(Function(Box, Count)
+                          If Count = 1 Then Box.PlayLast({Path.GetDirectoryName(Album), Loose})
+                          If Box.Tracks.Count < 2 Then Return False
+                          Queued.AddRange(Box.Tracks.Select(AddressOf Path.GetFileName))
+                          Return True
+                      End Function)
+            ' The file chosen on its own is queued after the folder's, not dropped with it.
+            Assert.Equal({"01 Inside.wav", "Loose.wav"}, Queued.ToArray())
         End Using
     End Sub
 
