@@ -413,6 +413,32 @@ Public Class MailTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub PasswordBookKeepsItsKeyWhenAnEmptyBookOfAnotherKeyLiesOnDisk()
+        Dim Where As String = Path.Combine(Folder, PasswordBook.FileName)
+        Dim Other As String = Path.Combine(Folder, "Other" & PasswordBook.Extension)
+        Dim Why As String = ""
+        Using Book As PasswordBook = PasswordBook.Open(Where)
+            Assert.True(Book.Start("correct horse battery", Why), Why)
+            Book.Add(New PasswordEntry With {.Site = "Bank", .UserName = "ann", .Password = "s3cret!"})
+            Assert.True(Book.Save(Why), Why)
+            ' Another PC starts a book of its own, with no entries, and it lands on this file.
+            Using Theirs As PasswordBook = PasswordBook.Open(Other)
+                Assert.True(Theirs.Start("correct horse battery", Why), Why)
+                Assert.True(Theirs.Save(Why), Why)
+            End Using
+            File.Copy(Other, Where, True)
+            Book.Add(New PasswordEntry With {.Site = "Shop", .UserName = "bo", .Password = "pa55word"})
+            Assert.True(Book.Save(Why), Why)
+        End Using
+
+        Using Book As PasswordBook = PasswordBook.Open(Where)
+            Assert.True(Book.UnlockWith("correct horse battery"))
+            Assert.Equal(2, Book.Entries.Count)
+            Assert.Equal(0, Book.DamagedCount)
+        End Using
+    End Sub
+
     ' ---- settings files the mail keeps ----
 
     <Fact>
