@@ -33,11 +33,12 @@ Public Class Allowlist
         Next
     End Sub
 
-    Private Sub Persist()
+    Private Function Persist() As Boolean
         ' Sorted before joining, so the same set always saves as the same string.
         MySettings.SetValue(SectionName, KeyName, String.Join(";", Addresses.OrderBy(Function(A) A)))
-        MySettings.Save(False)
-    End Sub
+        ' A list with no file (no account) lives only in memory.
+        Return MySettings.Save(False) OrElse MySettings.FullPath = ""
+    End Function
 
     Public Function Contains(Address As String) As Boolean
         Return Not String.IsNullOrWhiteSpace(Address) AndAlso Addresses.Contains(Address.Trim)
@@ -46,11 +47,11 @@ Public Class Allowlist
     Public Sub Add(Address As String)
         ' HashSet.Add is False for a duplicate, so the settings are written only when the set
         ' really changed.
-        If Not String.IsNullOrWhiteSpace(Address) AndAlso Addresses.Add(Address.Trim) Then Persist()
+        If Not String.IsNullOrWhiteSpace(Address) AndAlso Addresses.Add(Address.Trim) AndAlso Not Persist() Then Addresses.Remove(Address.Trim)
     End Sub
 
     Public Sub Remove(Address As String)
-        If Not String.IsNullOrWhiteSpace(Address) AndAlso Addresses.Remove(Address.Trim) Then Persist()
+        If Not String.IsNullOrWhiteSpace(Address) AndAlso Addresses.Remove(Address.Trim) AndAlso Not Persist() Then Addresses.Add(Address.Trim)
     End Sub
 
     Public ReadOnly Property Items As IEnumerable(Of String)
