@@ -190,6 +190,30 @@ Public Class MailTests
     End Sub
 
     <Fact>
+    Public Sub SortCountsAsDoubtfulOnlyForgedMailLeftInUnknownSenders()
+        Dim Known As MailAccount = Account()
+        Dim Book As New ContactList(ContactList.ReadyBook(Path.Combine(Folder, ContactList.HouseName)))
+        Dim Sender As New Contact With {.FormattedName = "Weekly News"}
+        Sender.Emails.Add(New ContactField("news@weekly.example"))
+        Book.Add(Sender)
+        Book.Save()
+        Using Box As Mailbox = Opened(Known)
+            Dim Judged As MailJudgment = MailScan.Judging(Box.Account, Path.Combine(Folder, "Feeds"))
+            Dim Port As New FakePort()
+            ' A newsletter from a sender in the contacts that the host says is forged; it is filed in Newsletters.
+            Dim Forged As MimeMessage = Message("Weekly News <news@weekly.example>", "This week in gardening", Bulk:=True)
+            Forged.Headers.Add("Authentication-Results", "pop.home.example; dmarc=fail")
+            Port.Hold("1", Forged)
+            Call New MailScan(Box, Port, New SpamFilter()).Check()
+
+            Dim Sorted As SortReport = MailSort.Rejudge(Box, Judged)
+
+            Assert.NotEqual(MailBasket.Unknown, Box.Index.Everything().Single().Basket)
+            Assert.Equal(0, Sorted.Doubtful)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub IndexIsRebuiltFromTheFilesAlone()
         Dim Known As MailAccount = Account()
         Using Box As Mailbox = Opened(Known)
