@@ -139,6 +139,36 @@ Public Class WordTests
     End Sub
 
     <Fact>
+    Public Sub TextSplitByAPlainSpanIsSaved()
+        Dim file = MakeDocx("s.docx")
+        Dim doc = WordHtmlDocument.Open(file)
+        Dim result = doc.Save(doc.Html.Replace(">The end.<", ">The <span>very</span> end.<"), file)
+        Assert.True(result.Succeeded, result.Message)
+        Assert.Contains("|The very end.|", TextOf(file))
+    End Sub
+
+    <Fact>
+    Public Sub AReplyToAReplyIsKeptOnSave()
+        Dim file = MakeDocx("r.docx")
+        Using doc = WordprocessingDocument.Open(file, True)
+            Dim main = doc.MainDocumentPart
+            Dim note = Function(id As String, para As String) New Comment(New Paragraph(New Run(New Text("Remark " & id))) With {.ParagraphId = para}) With {.Id = id, .Author = "Ann"}
+            main.AddNewPart(Of WordprocessingCommentsPart)().Comments = New Comments(note("0", "00000001"), note("1", "00000002"), note("2", "00000003"))
+            main.AddNewPart(Of WordprocessingCommentsExPart)().CommentsEx = New DocumentFormat.OpenXml.Office2013.Word.CommentsEx(
+                New DocumentFormat.OpenXml.Office2013.Word.CommentEx With {.ParaId = "00000001"},
+                New DocumentFormat.OpenXml.Office2013.Word.CommentEx With {.ParaId = "00000002", .ParaIdParent = "00000001"},
+                New DocumentFormat.OpenXml.Office2013.Word.CommentEx With {.ParaId = "00000003", .ParaIdParent = "00000002"})
+            Dim last = main.Document.Body.Elements(Of Paragraph)().Last()
+            For Each id In {"0", "1", "2"} : last.AppendChild(New Run(New CommentReference With {.Id = id})) : Next
+        End Using
+        Dim opened = WordHtmlDocument.Open(file)
+        Assert.True(opened.Save(opened.Html.Replace("A1", "A-one"), file).Succeeded)
+        Using saved = WordprocessingDocument.Open(file, False)
+            Assert.Equal(3, saved.MainDocumentPart.WordprocessingCommentsPart.Comments.Elements(Of Comment)().Count())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SavingOverTheDocumentKeepsItsVersions()
         Dim file = MakeDocx("v.docx")
         Dim before = TextOf(file)
