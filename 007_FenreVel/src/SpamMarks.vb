@@ -320,13 +320,9 @@ Public Class SpamMarks
         ' Only your set is checked, so a mark already shipped can still be added. A case-only
         ' duplicate returns False without saving.
         If Not Kept(Kind).Add(Text) Then Return False
-        Try
-            Persist(Kind)
-        Catch ex As Exception
-            Kept(Kind).Remove(Text)
-            Return False
-        End Try
-        Return True
+        If Persist(Kind) Then Return True
+        Kept(Kind).Remove(Text)
+        Return False
     End Function
 
     ''' <summary>Take a mark of class Kind back off the marks when it is there, and save the settings file.</summary>
@@ -335,13 +331,9 @@ Public Class SpamMarks
         If String.IsNullOrWhiteSpace(What) Then Return False
         Dim Held As String = Nothing
         If Not Kept(Kind).TryGetValue(What.Trim(), Held) OrElse Not Kept(Kind).Remove(Held) Then Return False
-        Try
-            Persist(Kind)
-        Catch ex As Exception
-            Kept(Kind).Add(Held)
-            Return False
-        End Try
-        Return True
+        If Persist(Kind) Then Return True
+        Kept(Kind).Add(Held)
+        Return False
     End Function
 
     ''' <summary>Take back whatever mark hits a message - matched the way Matched finds it. Returns what was hit, or none when nothing hit.</summary>
@@ -424,21 +416,21 @@ Public Class SpamMarks
         Next
     End Sub
 
-    ''' <summary>Save one class's list as a line separated by semicolons and save the settings file.</summary>
-    Private Sub Persist(Kind As SpamMark)
+    ''' <summary>Save one class's list as a line separated by semicolons and save the settings file; False when it cannot be saved, and the line is then put back as it was.</summary>
+    Private Function Persist(Kind As SpamMark) As Boolean
         ' Without a settings store, changes live only in memory.
-        If Store Is Nothing Then Return
+        If Store Is Nothing Then Return True
         Dim Before As String = Nothing
         Try
             Before = Store.GetValue(SectionName, KeyFor(Kind), "")
             ' Only this class's line is rewritten, in sorted order.
             Store.SetValue(SectionName, KeyFor(Kind), String.Join(";", Kept(Kind).OrderBy(Function(S) S)))
-            If Not Store.Save(False) Then Throw New IO.IOException("The spam marks could not be saved.")
+            If Store.Save(False) Then Return True
         Catch ex As Exception
-            If Before IsNot Nothing Then Store.SetValue(SectionName, KeyFor(Kind), Before)
-            Throw
         End Try
-    End Sub
+        If Before IsNot Nothing Then Store.SetValue(SectionName, KeyFor(Kind), Before)
+        Return False
+    End Function
 
 #End Region
 
