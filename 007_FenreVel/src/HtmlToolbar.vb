@@ -519,9 +519,7 @@ Public Class HtmlToolbar
         End If
         ' This mirrors Chosen, so the face still repeats a theme pick as a plain color.
         LastColor = Picked
-        Dim oldFace = ColorButton.Image
-        ColorButton.Image = Pictures.TextColor(Picked)
-        If oldFace IsNot Nothing Then oldFace.Dispose()
+        Reface(ColorButton, Pictures.TextColor(Picked))
         ' Box can't be Nothing here, because a non-empty style is only read from a box.
         Box.ApplyColorVariable(style, Picked)
         Box.FocusEditor()
@@ -540,8 +538,14 @@ Public Class HtmlToolbar
         If highlights IsNot Nothing AndAlso Not highlights.Any(
                 Function(x) x.Swatch.ToArgb = LastHighlight.ToArgb) _
             Then LastHighlight = highlights(0).Swatch
-        Dim oldFace = HighlightButton.Image
-        HighlightButton.Image = Pictures.Highlight(LastHighlight)
+        Reface(HighlightButton, Pictures.Highlight(LastHighlight))
+    End Sub
+
+    ''' <summary>Puts Picture on Button and disposes the one it showed before, which was drawn for
+    ''' that button alone.</summary>
+    Private Shared Sub Reface(Button As ToolStripItem, Picture As Image)
+        Dim oldFace = Button.Image
+        Button.Image = Picture
         If oldFace IsNot Nothing Then oldFace.Dispose()
     End Sub
 
@@ -567,15 +571,11 @@ Public Class HtmlToolbar
         If Box Is Nothing Then Return
         If Highlight Then
             LastHighlight = Picked
-            Dim oldFace = HighlightButton.Image
-            HighlightButton.Image = Pictures.Highlight(Picked)
-            If oldFace IsNot Nothing Then oldFace.Dispose()
+            Reface(HighlightButton, Pictures.Highlight(Picked))
             Box.ApplyHighlight(Picked)
         Else
             LastColor = Picked
-            Dim oldFace = ColorButton.Image
-            ColorButton.Image = Pictures.TextColor(Picked)
-            If oldFace IsNot Nothing Then oldFace.Dispose()
+            Reface(ColorButton, Pictures.TextColor(Picked))
             Box.ApplyColor(Picked)
         End If
         Box.FocusEditor()
