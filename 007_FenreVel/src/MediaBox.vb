@@ -161,19 +161,15 @@ Partial Public Class MediaBox : Inherits UserControl
             ' The continuation runs on the window thread through its synchronization context, so
             ' it needs no window handle.
             Warm().ContinueWith(Sub(Done As Task(Of LibVLC))
-                                    If IsDisposed Then Exit Sub
-                                    Dim Again As Action = Sub()
-                                                    ' The repeat is dropped when another file was
-                                                    ' presented, or Quiet ran, in the meantime.
-                                                    If IsDisposed OrElse Wanted <> FullPath Then Exit Sub
-                                                    ' Present calls Quiet, which clears StartingAt. A
-                                                    ' place asked for with StartAt while the engine was
-                                                    ' starting is kept and put back after the repeat.
-                                                    Dim patience As Long = StartingAt
-                                                    Present(FullPath)
-                                                    If patience >= 0 Then StartingAt = patience
-                                                End Sub
-                                    Again()
+                                    ' The repeat is dropped when another file was
+                                    ' presented, or Quiet ran, in the meantime.
+                                    If IsDisposed OrElse Wanted <> FullPath Then Exit Sub
+                                    ' Present calls Quiet, which clears StartingAt. A
+                                    ' place asked for with StartAt while the engine was
+                                    ' starting is kept and put back after the repeat.
+                                    Dim patience As Long = StartingAt
+                                    Present(FullPath)
+                                    If patience >= 0 Then StartingAt = patience
                                 End Sub, TaskScheduler.FromCurrentSynchronizationContext())
             ' True here means the file exists and will be opened once the engine is up, not that
             ' it is open yet.
