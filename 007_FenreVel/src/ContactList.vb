@@ -1244,6 +1244,16 @@ Public Class ContactList
             Dim Present As New HashSet(Of String)(OnDisk, StringComparer.OrdinalIgnoreCase)
             Dim Vanished As List(Of Contact) = _Contacts.Where(Function(C) C.FilePath <> "" AndAlso Not C.Unsaved AndAlso Not Present.Contains(C.FilePath)).ToList()
             Dim Uids As New HashSet(Of String)(_Contacts.Select(Function(C) C.Uid), StringComparer.OrdinalIgnoreCase)
+            ' A card joins the book under a new uid when its own is taken.
+            Dim Adopt As Action(Of Contact) = Sub(Card)
+                                                  If Uids.Contains(Card.Uid) Then
+                                                      Card.Uid = Contact.NewUid()
+                                                      Card.Links.Clear()
+                                                      Card.Unsaved = True
+                                                  End If
+                                                  Uids.Add(Card.Uid)
+                                                  _Contacts.Add(Card)
+                                              End Sub
             For Each OneFile In OnDisk
                 Dim Known As Contact = Nothing
                 If ByFile.TryGetValue(OneFile, Known) Then
@@ -1265,13 +1275,7 @@ Public Class ContactList
                                 _Contacts.RemoveAt(Index)
                                 Uids.Remove(Known.Uid)
                                 For Each Card In Reread
-                                    If Uids.Contains(Card.Uid) Then
-                                        Card.Uid = Contact.NewUid()
-                                        Card.Links.Clear()
-                                        Card.Unsaved = True
-                                    End If
-                                    Uids.Add(Card.Uid)
-                                    _Contacts.Add(Card)
+                                    Adopt(Card)
                                     Changes += 1
                                 Next
                             End If
@@ -1287,13 +1291,7 @@ Public Class ContactList
                             _Contacts(_Contacts.IndexOf(Moved)) = Card
                             Vanished.Remove(Moved)
                         Else
-                            If Uids.Contains(Card.Uid) Then
-                                Card.Uid = Contact.NewUid()
-                                Card.Links.Clear()
-                                Card.Unsaved = True
-                            End If
-                            Uids.Add(Card.Uid)
-                            _Contacts.Add(Card)
+                            Adopt(Card)
                         End If
                         Changes += 1
                     Next
