@@ -49,11 +49,11 @@ Partial Public NotInheritable Class DocumentFaces
 
         ' A message without a qualifier is looked up by its basket's qualifier. RealFace still
         ' gets the caller's.
-        Dim Betweenq As String = Qualifier
-        If Kind = FenreVel.FileKind.Mail AndAlso Betweenq = "" _
-                Then Betweenq = MailQualifier(FullPath)
+        Dim LookupQualifier As String = Qualifier
+        If Kind = FenreVel.FileKind.Mail AndAlso LookupQualifier = "" _
+                Then LookupQualifier = MailQualifier(FullPath)
 
-        Dim Taught As Looked = Resolve(Ext, Kind, Betweenq)
+        Dim Taught As Looked = Resolve(Ext, Kind, LookupQualifier)
 
         ' PerFile from any matched candidate sends the file to its own face, even when that
         ' candidate has no maker, as for pictures, music and .url.
