@@ -170,26 +170,26 @@ Friend NotInheritable Class ColorRoleList
                     End Using
                 End If
 
-                Dim Swatchat As New Rectangle(Band.X + 14, Band.Y + 4, Swatch, Swatch)
+                Dim SwatchRect As New Rectangle(Band.X + 14, Band.Y + 4, Swatch, Swatch)
                 Dim Value As Color? = Item.Role.Resolved
                 If Value IsNot Nothing Then
                     ' The checkerboard goes under the fill, so a colour with alpha below 255 shows
                     ' the checks through it.
                     Using Hatch As New Drawing2D.HatchBrush(Drawing2D.HatchStyle.LargeCheckerBoard, Color.White, Color.Gainsboro)
-                        G.FillRectangle(Hatch, Swatchat)
+                        G.FillRectangle(Hatch, SwatchRect)
                     End Using
                     Using Fill As New SolidBrush(Value.Value)
-                        G.FillRectangle(Fill, Swatchat)
+                        G.FillRectangle(Fill, SwatchRect)
                     End Using
                 Else
                     ' A diagonal stroke marks a role that has no resolved colour.
-                    G.DrawLine(Pens.Gray, Swatchat.Left, Swatchat.Bottom, Swatchat.Right, Swatchat.Top)
+                    G.DrawLine(Pens.Gray, SwatchRect.Left, SwatchRect.Bottom, SwatchRect.Right, SwatchRect.Top)
                 End If
-                G.DrawRectangle(Pens.Gray, Swatchat)
+                G.DrawRectangle(Pens.Gray, SwatchRect)
 
                 Dim FixedField As Boolean = Item.Role.Kind = ColorRoleKind.Other
                 Dim Grey As Color = If(IsSelected, SystemColors.HighlightText, SystemColors.GrayText)
-                Dim Beside As Integer = Swatchat.Right + 8
+                Dim Beside As Integer = SwatchRect.Right + 8
 
                 ' The name leads, then the meaning.
                 TextRenderer.DrawText(G, Item.Role.Part.Replace("_"c, " "c), Font,
