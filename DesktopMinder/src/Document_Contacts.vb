@@ -311,20 +311,20 @@ Public Class Document_Contacts
             .Size = New Drawing.Size(80, 26)
             .UseVisualStyleBackColor = True
         End With
-        Dim Offertoolkit As New FlowLayoutPanel With {.Dock = DockStyle.Right,
+        Dim OfferButtons As New FlowLayoutPanel With {.Dock = DockStyle.Right,
                                                       .Width = 250,
                                                       .FlowDirection = FlowDirection.LeftToRight,
                                                       .Padding = New Padding(0, 20, 0, 0),
                                                       .WrapContents = False}
-        Offertoolkit.Controls.Add(cmd_Google)
-        Offertoolkit.Controls.Add(cmd_NotNow)
+        OfferButtons.Controls.Add(cmd_Google)
+        OfferButtons.Controls.Add(cmd_NotNow)
         With Notice
             .Dock = DockStyle.Top
             .Height = 70
             .BackColor = System.Drawing.Color.LightYellow
             .Visible = False
             .Controls.Add(lbl_Notice)
-            .Controls.Add(Offertoolkit)
+            .Controls.Add(OfferButtons)
         End With
 
         With Status
