@@ -459,20 +459,20 @@ Public NotInheritable Class Archives
             ' Reading, trimming and rewriting have to happen as one step, or two writers would
             ' lose lines.
             SyncLock LogGate
-                Dim Logdotlog As String = LogPath()
-                Directory.CreateDirectory(Path.GetDirectoryName(Logdotlog))
+                Dim LogFile As String = LogPath()
+                Directory.CreateDirectory(Path.GetDirectoryName(LogFile))
                 Dim Month As New List(Of String)
-                If File.Exists(Logdotlog) Then
-                    Month.AddRange(File.ReadAllLines(Logdotlog))
+                If File.Exists(LogFile) Then
+                    Month.AddRange(File.ReadAllLines(LogFile))
                     ' The hidden attribute is lifted before writing: rewriting a hidden file with
                     ' File.WriteAllLines fails with UnauthorizedAccessException.
-                    File.SetAttributes(Logdotlog, FileAttributes.Normal)
+                    File.SetAttributes(LogFile, FileAttributes.Normal)
                 End If
                 Month.Add($"{Date.Now:yyyy-MM-dd HH:mm:ss}  {Line}")
                 ' Only the newest 300 lines are kept. With 301 lines, the oldest is dropped.
                 If Month.Count > 300 Then Month.RemoveRange(0, Month.Count - 300)
-                File.WriteAllLines(Logdotlog, Month)
-                File.SetAttributes(Logdotlog, FileAttributes.Hidden)
+                File.WriteAllLines(LogFile, Month)
+                File.SetAttributes(LogFile, FileAttributes.Hidden)
             End SyncLock
         Catch
         End Try
