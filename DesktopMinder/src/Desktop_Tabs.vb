@@ -176,13 +176,13 @@ Partial Public Class Desktop_Tabs
     End Sub
     Private Shared Function AscentOf(ByVal Shown As Font, ByVal Canvas As Graphics) As Single
         ' From the font's own metrics.
-        Dim Dob As FontFamily = Shown.FontFamily
-        Dim LineSpacing As Integer = Dob.GetLineSpacing(Shown.Style)
+        Dim Family As FontFamily = Shown.FontFamily
+        Dim LineSpacing As Integer = Family.GetLineSpacing(Shown.Style)
         If LineSpacing = 0 Then Return Shown.GetHeight(Canvas)
         ' Ascent in pixels is the height scaled by cell ascent over line spacing: at 20 pixels
         ' high, an ascent of 1500 over a spacing of 2000 gives 15. A font reporting no line
         ' spacing falls back to its full height.
-        Return Shown.GetHeight(Canvas) * Dob.GetCellAscent(Shown.Style) / LineSpacing
+        Return Shown.GetHeight(Canvas) * Family.GetCellAscent(Shown.Style) / LineSpacing
     End Function
     Private Shared Function BaselineIn(ByVal Area As Rectangle, ByVal Shown As Font, ByVal Canvas As Graphics) As Single
         ' Drawn centred, as the image is.
