@@ -110,16 +110,16 @@ Public Class DesktopDefinitions
                     Dim SessionFile = SettingsFiles.Existing(x)
                     If SessionFile = "" Then Continue For
 
-                    Dim VM As New FenreVel.IniFile(SessionFile)
+                    Dim Ini As New FenreVel.IniFile(SessionFile)
                     ' A settings file with no Desktop keys does not make the folder a desktop.
-                    If VM.ReadFailed OrElse VM.Keys("Desktop").Count = 0 Then Continue For
+                    If Ini.ReadFailed OrElse Ini.Keys("Desktop").Count = 0 Then Continue For
 
                     ' The folder path is passed as the title for now. The loop after the scan
                     ' turns it into a readable title.
                     R.Add(New DesktopDefinition(x,
-                                                VM.ValueOr("Desktop", "Description", ""),
+                                                Ini.ValueOr("Desktop", "Description", ""),
                                                 x,
-                                                VM.ValueOr("Desktop", "Background", "")) With {.IsPrevious = True})
+                                                Ini.ValueOr("Desktop", "Background", "")) With {.IsPrevious = True})
                 Catch ex As Exception
                     'Deliberately blank
                 End Try
@@ -164,10 +164,10 @@ Public Class DesktopDefinitions
                 ' blank.
                 Dim SessionFile = SettingsFiles.Existing(hs.Folder)
                 If SessionFile <> "" Then
-                    Dim SetVa As New FenreVel.IniFile(SessionFile)
-                    If Not SetVa.ReadFailed Then
-                        Desc = SetVa.ValueOr("Desktop", "Description", "")
-                        Back = SetVa.ValueOr("Desktop", "Background", "")
+                    Dim Ini As New FenreVel.IniFile(SessionFile)
+                    If Not Ini.ReadFailed Then
+                        Desc = Ini.ValueOr("Desktop", "Description", "")
+                        Back = Ini.ValueOr("Desktop", "Background", "")
                     End If
                 End If
                 R.Add(New DesktopDefinition(Title, Desc, hs.Folder, Back) With {.IsPrevious = True})
@@ -411,8 +411,8 @@ Public Class DesktopDefinition
         Try
             Dim SessionFile = SettingsFiles.Existing(Folder)
             If SessionFile = "" Then Return False
-            Dim VM As New FenreVel.IniFile(SessionFile)
-            Return VM.ReadFailed OrElse VM.Keys("Desktop").Count > 0
+            Dim Ini As New FenreVel.IniFile(SessionFile)
+            Return Ini.ReadFailed OrElse Ini.Keys("Desktop").Count > 0
         Catch ex As Exception
 
         End Try
