@@ -428,8 +428,8 @@ Public NotInheritable Class AspxPage
                 Dim Pin = WhereBeforeIt.Groups(1).Value, Opens = StatementEnd(WhereBeforeIt)
                 ' When the anchor does not end in a line feed, a line end goes first so the new
                 ' statement starts its own line.
-                Dim PreceedsByLineTerminator = If(Opens > 0 AndAlso Head(Opens - 1) <> ControlChars.Lf, Newline, "")
-                NewHead = Head.Insert(Opens, PreceedsByLineTerminator & Pin & ".Properties." & Name2 &
+                Dim PrecedingNewline = If(Opens > 0 AndAlso Head(Opens - 1) <> ControlChars.Lf, Newline, "")
+                NewHead = Head.Insert(Opens, PrecedingNewline & Pin & ".Properties." & Name2 &
                                       " = " & Value & Newline)
             End If
         End If
