@@ -301,8 +301,8 @@ Partial Public Class Document_Folder
             For Each Column As FolderColumn In Showing
                 List.Columns.Add(Column.Caption, WidthFor(Column.Key, Column.Width), Column.Alignment)
             Next
-            For Pl As Integer = 0 To List.Columns.Count - 1
-                Given(KeyForColumn(Pl)) = List.Columns(Pl).Width 'The width the system will hand back, so to know a change going in from a change coming out
+            For Index As Integer = 0 To List.Columns.Count - 1
+                Given(KeyForColumn(Index)) = List.Columns(Index).Width 'The width the system will hand back, so to know a change going in from a change coming out
             Next
         Finally
             Heading = False
