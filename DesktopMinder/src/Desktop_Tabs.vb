@@ -679,10 +679,10 @@ Partial Public Class Desktop_Tabs
         ' The parts of the control outside the tabs and the page are painted
         ' in the caption colour.
         Select Case m.Msg
-            Case WM_ERASEBKGND : WashStrip(CType(m.WParam, IntPtr))
+            Case WM_ERASEBKGND : WashStrip(m.WParam)
             Case WM_PAINT : Edged(IntPtr.Zero)
             ' For WM_PRINTCLIENT the device context comes in WParam.
-            Case WM_PRINTCLIENT : Edged(CType(m.WParam, IntPtr))
+            Case WM_PRINTCLIENT : Edged(m.WParam)
         End Select
     End Sub
 
