@@ -628,21 +628,21 @@ Public NotInheritable Class AudioEditView
             Dim Whole As Long = Math.Max(1, Surface.TotalFrames)
             Dim View As Long = Math.Max(1, Surface.VisibleFrames)
             ' Whole and View are at least 1, so nothing below divides by zero. For 3,000,000
-            ' frames Snue is 100, and the bar's 30000 steps cover the sound. Under 60000
-            ' frames Snue is 1, so a step is one frame.
-            Dim Snue As Long = Math.Max(1, Whole \ 30000) ' frames per scroll step
+            ' frames FramesPerStep is 100, and the bar's 30000 steps cover the sound. Under 60000
+            ' frames FramesPerStep is 1, so a step is one frame.
+            Dim FramesPerStep As Long = Math.Max(1, Whole \ 30000) ' frames per scroll step
             Scroll.Minimum = 0
-            ' A view of 441,000 frames at a Snue of 100 gives a LargeChange of 4410. The Min
+            ' A view of 441,000 frames at a FramesPerStep of 100 gives a LargeChange of 4410. The Min
             ' keeps it at 30000 or under, and SmallChange is a tenth of it.
-            Scroll.LargeChange = CInt(Math.Max(1, Math.Min(30000L, View \ Snue)))
+            Scroll.LargeChange = CInt(Math.Max(1, Math.Min(30000L, View \ FramesPerStep)))
             Scroll.SmallChange = Math.Max(1, Scroll.LargeChange \ 10)
             ' A scroll bar reaches only Maximum - LargeChange + 1, so Maximum is the whole
             ' sound in steps plus one LargeChange: 30000 and 4410 give 34410. The cap of
             ' 1073741823 keeps the sum inside an Integer.
-            Scroll.Maximum = CInt(Math.Max(CLng(Scroll.LargeChange), Math.Min(1073741823L, Whole \ Snue + Scroll.LargeChange)))
+            Scroll.Maximum = CInt(Math.Max(CLng(Scroll.LargeChange), Math.Min(1073741823L, Whole \ FramesPerStep + Scroll.LargeChange)))
             ' Value stays between 0 and the highest step the bar can reach, 30001 in that
             ' example. A first frame of 1,500,000 sits at step 15000.
-            Scroll.Value = CInt(Math.Max(0L, Math.Min(Surface.FirstFrame \ Snue, CLng(Scroll.Maximum - Scroll.LargeChange + 1))))
+            Scroll.Value = CInt(Math.Max(0L, Math.Min(Surface.FirstFrame \ FramesPerStep, CLng(Scroll.Maximum - Scroll.LargeChange + 1))))
             Scroll.Enabled = Whole > View
 
             ' The vertical bar counts in pixels of the layers
@@ -676,12 +676,12 @@ Public NotInheritable Class AudioEditView
     Private Sub Scroll_Scrolled(sender As Object, e As ScrollEventArgs) Handles Scroll.Scroll
         If Quiet_ Then Return
         ' The same frames per step as Wave_ViewChanged set
-        Dim Snue As Long = Math.Max(1, Math.Max(1, Surface.TotalFrames) \ 30000)
+        Dim FramesPerStep As Long = Math.Max(1, Math.Max(1, Surface.TotalFrames) \ 30000)
         Quiet_ = True
         Try
-            ' At 100 frames a step, step 15000 is frame 1,500,000. This holds only while Snue
+            ' At 100 frames a step, step 15000 is frame 1,500,000. This holds only while FramesPerStep
             ' matches the one Wave_ViewChanged used.
-            Surface.ScrollTo(CLng(e.NewValue) * Snue)
+            Surface.ScrollTo(CLng(e.NewValue) * FramesPerStep)
         Finally
             Quiet_ = False
         End Try
