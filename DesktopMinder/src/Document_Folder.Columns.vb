@@ -316,10 +316,10 @@ Partial Public Class Document_Folder
         ' -1 means this folder has no width for the key.
         Dim Carrying As Integer = If(Settings Is Nothing, -1, Settings.Width(Key))
         ' No stored width goes under 24. A stored 10 comes back as 24.
-        If Carrying >= 0 Then Return Math.Max(24, Carrying)
+        If Carrying >= 0 Then Return Math.Max(Narrowest, Carrying)
         ' Carried is shared by every view, so a width dragged in one folder serves others that
         ' have none of their own.
-        If Carried.TryGetValue(Key, Carrying) Then Return Math.Max(24, Carrying)
+        If Carried.TryGetValue(Key, Carrying) Then Return Math.Max(Narrowest, Carrying)
         Return Otherwise
 
     End Function
