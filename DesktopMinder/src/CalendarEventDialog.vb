@@ -25,7 +25,7 @@ Partial Public Class CalendarEventDialog
     ''' <summary>
     ''' Left edge of every input box and of the All day check box. Captions sit at 14.
     ''' </summary>
-    Private Const SpaceToCheckBox As Integer = 84
+    Private Const InputLeft As Integer = 84
     Private ReadOnly Original As CalendarEvent
 
     Public Sub New(Seed As CalendarEvent, Calendars As IList(Of CalendarInfo))
@@ -46,7 +46,7 @@ Partial Public Class CalendarEventDialog
         Row("Title", txt_Title, Y, 330)
         Y += 32
         Row("Calendar", cmb_Calendar, Y, 330)
-        Y += 34 : chk_AllDay.Location = New Point(SpaceToCheckBox, Y)
+        Y += 34 : chk_AllDay.Location = New Point(InputLeft, Y)
         Y += 28 : Row("Starts", dtp_StartDate, Y, 130)
         dtp_StartTime.SetBounds(224, Y, 110, 24)
         Y += 32 : Row("Ends", dtp_EndDate, Y, 130)
@@ -92,7 +92,7 @@ Partial Public Class CalendarEventDialog
 
     Private Sub Row(Caption As String, Box As Control, Y As Integer, Width As Integer)
         Controls.Add(New Label With {.Text = Caption, .AutoSize = True, .Location = New Point(14, Y + 4)})
-        Box.SetBounds(SpaceToCheckBox, Y, Width, 24)
+        Box.SetBounds(InputLeft, Y, Width, 24)
         Controls.Add(Box)
     End Sub
 
