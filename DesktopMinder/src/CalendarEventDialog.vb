@@ -55,7 +55,7 @@ Partial Public Class CalendarEventDialog
         Y += 32 : Row("Notes", txt_Notes, Y, 330)
         txt_Notes.Height = 96 : Call FindKeys.Attach(txt_Notes, True)
         Y += 104
-        lbl_Problem.SetBounds(84, Y, 330, 20)
+        lbl_Problem.SetBounds(InputLeft, Y, 330, 20)
         cmd_OK.SetBounds(254, ClientSize.Height - 40, 76, 28)
         cmd_Cancel.SetBounds(338, ClientSize.Height - 40, 76, 28)
         ' Controls not placed through Row are added here.
