@@ -814,8 +814,8 @@ Partial Public NotInheritable Class DocumentFaces
     ''' <summary>
     ''' Limits below 1 act as 1. Reset restores 1000, 150 and 30 seconds.
     ''' </summary>
-    Public Shared CoversKept As Integer = 1000
-    Public Shared DecodedKept As Integer = 150
+    Public Shared CoversKept As Integer = MostCovers
+    Public Shared DecodedKept As Integer = MostDecoded
     Public Shared RecheckAfter As Integer = 30000
 
     ''' <summary>
