@@ -128,7 +128,7 @@ Public NotInheritable Class CalendarGrid
     Private Function CellHeight() As Integer
         ' Integer division can leave a few pixels unpainted at the bottom. With Height 401, rows
         ' are (401 - 22) \ 6 = 63 high and one pixel is spare.
-        Return Math.Max(0, (Height - HeaderHeight) \ 6)
+        Return Math.Max(0, (Height - HeaderHeight) \ CalendarLayout.Rows)
     End Function
 
     ' The number of ledger lines one day row takes, under the numeral band.
