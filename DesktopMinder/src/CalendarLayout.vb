@@ -42,7 +42,7 @@ Public NotInheritable Class CalendarPlaced
     ' all.
     Public Function More(Row As Integer, Col As Integer) As Integer
         ' A cell off the grid reads as 0 rather than throwing.
-        If Row < 0 OrElse Row >= 6 OrElse Col < 0 OrElse Col > 6 Then Return 0
+        If Row < 0 OrElse Row >= CalendarLayout.Rows OrElse Col < 0 OrElse Col > 6 Then Return 0
         Return Hidden(Row, Col)
     End Function
 
