@@ -203,7 +203,7 @@ Partial Public NotInheritable Class DocumentFaces
         Dim Where As String = Dir.FullName
         ' Icon files are drawn at their tier side, so one stored file serves every side in that
         ' tier.
-        Dim Tie As Integer = TierSide(Side)
+        Dim Tier As Integer = TierSide(Side)
 
         ' The icon of a Desktop.dmini comes first.
         Dim DmIcon As System.IO.FileInfo = Rel.Find(".Icon.ico")
@@ -212,9 +212,9 @@ Partial Public NotInheritable Class DocumentFaces
         If DmIcon IsNot Nothing AndAlso Rel.Find("Desktop.dmini") IsNot Nothing _
                 AndAlso DressedName(Where) <> "" Then
 
-            Dim FromDm As Drawing.Bitmap = Owned(FolderIcons.Pictured(DmIcon.FullName, Tie))
+            Dim FromDm As Drawing.Bitmap = Owned(FolderIcons.Pictured(DmIcon.FullName, Tier))
             If FromDm IsNot Nothing _
-                Then Return Keep(Key, Rel.Stamp, "dmini", SpecOf("dmini", DmIcon), True, Tie, FromDm, Side)
+                Then Return Keep(Key, Rel.Stamp, "dmini", SpecOf("dmini", DmIcon), True, Tier, FromDm, Side)
 
         End If
 
@@ -250,13 +250,13 @@ Partial Public NotInheritable Class DocumentFaces
         Dim Dressed As Boolean = Rel.Find("desktop.ini") IsNot Nothing
 
         ' The folder's own icon, as Windows knows it.
-        Dim OwnIcon As Drawing.Bitmap = Owned(FolderIcons.CustomFor(Where, If(Dressed, Tie, Side)))
+        Dim OwnIcon As Drawing.Bitmap = Owned(FolderIcons.CustomFor(Where, If(Dressed, Tier, Side)))
         If OwnIcon IsNot Nothing Then
             If Dressed Then
                 ' The spec joins the ini's path with the folder stamp, so any change among the
                 ' relevant files makes a new entry.
                 Return Keep(Key, Rel.Stamp, "ini",
-                            "ini|" & TargetKey(Rel.Find("desktop.ini").FullName) & "|" & Rel.Stamp, True, Tie, OwnIcon, Side)
+                            "ini|" & TargetKey(Rel.Find("desktop.ini").FullName) & "|" & Rel.Stamp, True, Tier, OwnIcon, Side)
             End If
 
             Return Remember(Key, Rel, Side, Qualifier, OwnIcon, Across)
@@ -273,10 +273,10 @@ Partial Public NotInheritable Class DocumentFaces
             ' An .ico is tiered like other icon files; one that cannot be drawn passes on to the
             ' next prefix.
             If From.Extension.Equals(".ico", StringComparison.OrdinalIgnoreCase) Then
-                Dim Pic As Drawing.Bitmap = Owned(FolderIcons.Pictured(From.FullName, Tie))
+                Dim Pic As Drawing.Bitmap = Owned(FolderIcons.Pictured(From.FullName, Tier))
                 If Pic Is Nothing Then Continue For
 
-                Return Keep(Key, Rel.Stamp, Rule, [Spec], True, Tie, Pic, Side)
+                Return Keep(Key, Rel.Stamp, Rule, [Spec], True, Tier, Pic, Side)
             End If
 
             ' Other pictures are kept once, untiered in slot 0, at most LargestCover on the longer
