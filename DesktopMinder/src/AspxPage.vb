@@ -740,8 +740,8 @@ Public NotInheritable Class AspxPage
         End If
 
         Dim InSound = Block.InnerStart + (Inner.Length - Inner.TrimStart().Length)
-        Dim Lineize = Head.LastIndexOf(ControlChars.Lf, InSound - 1) + 1
-        Dim PropertyLineIndent = Head.Substring(Lineize, InSound - Lineize)
+        Dim LineStart = Head.LastIndexOf(ControlChars.Lf, InSound - 1) + 1
+        Dim PropertyLineIndent = Head.Substring(LineStart, InSound - LineStart)
         If PropertyLineIndent.Trim() = "" Then
             ' The first content starts its own line: the style takes its indentation.
             Return Head.Substring(0, InSound) & StyleElementText(Css, PropertyLineIndent) &
