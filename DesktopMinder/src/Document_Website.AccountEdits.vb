@@ -3,28 +3,28 @@ Imports System.Threading
 Partial Public Class Document_Website
     Inherits Document_Base
 
-    Partial Friend NotInheritable Class afx
+    Partial Friend NotInheritable Class HostEdits
 
         ''' <summary>Which host account this edits</summary>
-        Public jkn As String
+        Public Site As String
 
         ''' <summary>Writes a change to the account and returns why saving failed</summary>
-        Public jko As Func(Of Action(Of HostAccount), String)
+        Public Write As Func(Of Action(Of HostAccount), String)
 
         ''' <summary>The row the validation result is shown in</summary>
-        Public jkp As PropertyRow
+        Public ResultRow As PropertyRow
 
         ''' <summary>Posts work back to the window's own thread</summary>
-        Public jkq As SynchronizationContext
+        Public Context As SynchronizationContext
 
         ''' <summary>Shows the validation result</summary>
-        Public jkr As Action(Of String)
+        Public ShowValidation As Action(Of String)
 
         ''' <summary>Has Doing edit the account, saves it and returns why saving failed</summary>
         Friend Function WriteThrough(Doing As Action(Of HostAccount)) As String
 
             ' Gets the account
-            Dim Account As HostAccount = HostAccount.Of_(jkn)
+            Dim Account As HostAccount = HostAccount.Of_(Site)
 
             ' Has Doing edit it and saves it
             Doing(Account)
@@ -40,59 +40,59 @@ Partial Public Class Document_Website
         End Function
 
         Friend Function ReplaceServer(Typed As String) As String
-            Return jko(Sub(A As HostAccount) A.Server = Typed.Trim)
+            Return Write(Sub(A As HostAccount) A.Server = Typed.Trim)
         End Function
 
         Friend Function ReplaceSiteName(Typed As String) As String
-            Return jko(Sub(A As HostAccount) A.SiteName = Typed.Trim)
+            Return Write(Sub(A As HostAccount) A.SiteName = Typed.Trim)
         End Function
 
         Friend Function ReplaceUserName(Typed As String) As String
-            Return jko(Sub(A As HostAccount) A.UserName = Typed.Trim)
+            Return Write(Sub(A As HostAccount) A.UserName = Typed.Trim)
         End Function
 
         Friend Function ReplacePassword(Typed As String) As String
             ' The password is kept exactly as typed, spaces included; the other text fields are
             ' trimmed.
-            Return jko(Sub(A As HostAccount) A.Password = Typed)
+            Return Write(Sub(A As HostAccount) A.Password = Typed)
         End Function
 
         Friend Sub ReplaceSavePassword(Ticked As Boolean)
             ' The reason saving failed is not handed back to the caller here.
-            jko(Sub(A As HostAccount) A.SavePassword = Ticked)
+            Write(Sub(A As HostAccount) A.SavePassword = Ticked)
         End Sub
 
         Friend Function ReplaceDestinationUrl(Typed As String) As String
-            Return jko(Sub(A As HostAccount) A.DestinationUrl = Typed.Trim)
+            Return Write(Sub(A As HostAccount) A.DestinationUrl = Typed.Trim)
         End Function
 
         Friend Sub ReplaceOpenAfter(Ticked As Boolean)
-            jko(Sub(A As HostAccount) A.OpenAfter = Ticked)
+            Write(Sub(A As HostAccount) A.OpenAfter = Ticked)
         End Sub
 
         Friend Sub Validate()
 
             ' Shows a result in the window's own thread
-            If jkr Is Nothing Then
+            If ShowValidation Is Nothing Then
                 ' Built once and reused by later checks.
-                jkr = Sub(Words As String)
+                ShowValidation = Sub(Words As String)
                           Dim Shown As Action = Sub()
-                                                    jkp.Value = Words
-                                                    jkp.Pending = False
+                                                    ResultRow.Value = Words
+                                                    ResultRow.Pending = False
                                                 End Sub
-                          If jkq IsNot Nothing Then
+                          If Context IsNot Nothing Then
                               ' The result is queued to the window's thread because the check runs
                               ' on a pool thread.
-                              jkq.Post(Sub(State As Object) Shown(), Nothing)
+                              Context.Post(Sub(State As Object) Shown(), Nothing)
                               Return
                           End If
-                          ' With no context, jkp is set on whichever thread the result came from.
+                          ' With no context, ResultRow is set on whichever thread the result came from.
                           Shown()
                       End Sub
             End If
-            ' Captured now so this run reports through the handler set at this moment, even if jkr
+            ' Captured now so this run reports through the handler set at this moment, even if ShowValidation
             ' is replaced before the check ends.
-            Dim ShowResult As Action(Of String) = jkr
+            Dim ShowResult As Action(Of String) = ShowValidation
 
             ' Validate returns at once and the task is never awaited, so every failure must be
             ' caught inside and shown as a message.
@@ -100,7 +100,7 @@ Partial Public Class Document_Website
 
                          Try
 
-                             Dim Account As HostAccount = HostAccount.Of_(jkn)
+                             Dim Account As HostAccount = HostAccount.Of_(Site)
 
                              ' Runs the hook when there is one
                              If Validating IsNot Nothing Then
@@ -129,7 +129,7 @@ Partial Public Class Document_Website
 
         End Sub
 
-    End Class 'afx
+    End Class 'HostEdits
 
     Private Enum NodeKind
         Root

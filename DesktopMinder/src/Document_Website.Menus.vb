@@ -359,11 +359,11 @@ Private Shared Sub DescribeHost(ByVal Sheet As PropertySheet, ByVal Site As Stri
 	Dim Account As HostAccount = HostAccount.Of_(Site)
 	' The validation result is posted back here. With no context, the row is set on whatever
 	' thread the result comes on.
-	Dim Edits As New afx With {.jkn = Site, .jkq = SynchronizationContext.Current}
+	Dim Edits As New HostEdits With {.Site = Site, .Context = SynchronizationContext.Current}
 	' Each edit reloads the account from disk, applies that one change and saves it. An edit never
 	' writes back stale values from the Account read when the sheet was built. Save's result is
 	' returned to the row.
-	Edits.jko = AddressOf Edits.WriteThrough
+	Edits.Write = AddressOf Edits.WriteThrough
 	g.AddText("Server", Account.Server, AddressOf Edits.ReplaceServer, True).Hint = "https://host.example.net:8172/msdeploy.axd?site=name"
 	g.AddText("Site name", Account.SiteName, AddressOf Edits.ReplaceSiteName, True)
 	g.AddText("User name", Account.UserName, AddressOf Edits.ReplaceUserName, True)
@@ -372,7 +372,7 @@ Private Shared Sub DescribeHost(ByVal Sheet As PropertySheet, ByVal Site As Stri
 	g.AddText("Destination URL", Account.DestinationUrl, AddressOf Edits.ReplaceDestinationUrl, True)
 	g.AddTick("Open it when an upload is done", Account.OpenAfter, AddressOf Edits.ReplaceOpenAfter)
 	' This validates the account as last saved, not text still being typed in a row.
-	Edits.jkp = g.AddPress("Connection", "Validate", AddressOf Edits.Validate)
+	Edits.ResultRow = g.AddPress("Connection", "Validate", AddressOf Edits.Validate)
 End Sub
 
 Private NotInheritable Class NodeInfo
