@@ -121,8 +121,8 @@ Partial Public Class Document_Website
                              Dim Outcome As HostUpload.Outcome = Await HostUpload.ValidateAsync(Account, CancellationToken.None)
                              ShowResult(If(Outcome.Worked, "The host accepted this account.", Outcome.Why))
 
-                         Catch Grr As Exception
-                             ShowResult(Grr.Message)
+                         Catch ex As Exception
+                             ShowResult(ex.Message)
                          End Try
 
                      End Function)
