@@ -172,16 +172,16 @@ Public NotInheritable Class InternetVerbs
         If Address = "" Then
             ' The separator is trimmed so a folder path keeps its name: "C:\Sites\Blog\" gives
             ' "Blog", where GetFileName alone would give "".
-            Dim Electing = System.IO.Path.GetFileName(Site.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar))
-            Dim Electen = Asking(Electing)
+            Dim SiteName = System.IO.Path.GetFileName(Site.TrimEnd(System.IO.Path.DirectorySeparatorChar, System.IO.Path.AltDirectorySeparatorChar))
+            Dim Answer = Asking(SiteName)
             ' A cancelled or blank answer ends quietly, with nothing stored and no message.
-            If String.IsNullOrWhiteSpace(Electen) Then Return ""
+            If String.IsNullOrWhiteSpace(Answer) Then Return ""
             ' An opened site keeps the answer itself; otherwise it is stored against the path.
             ' Either way "" comes back when the answer is refused.
-            Address = If(Asked IsNot Nothing, Asked.Remember(Electen), WebSite_Basic.Store(Site, Electen))
+            Address = If(Asked IsNot Nothing, Asked.Remember(Answer), WebSite_Basic.Store(Site, Answer))
             If Address = "" Then
                 Telling("That is not an address I can open. It should start with http:// or https://, as in https://example.com.",
-                        Electing)
+                        SiteName)
                 Return ""
             End If
         End If
