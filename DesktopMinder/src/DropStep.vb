@@ -62,15 +62,15 @@ Partial Public NotInheritable Class DropStep : Inherits VideoStep
         'This goes down on a layer each, all new.
         Dim Layers As New List(Of VideoLayer)(After.Layers)
         Dim Touched As New List(Of Integer)
-        For Each Plased In Placed
-            Dim At As Integer = Layers.FindIndex(Function(Layer) Layer.Id = Plased.LayerId)
-            If At < 0 Then Return EditResult(Of VideoProject).Lost("The footage was to be put on layer " & Plased.LayerId & ", and there is no such layer.")
+        For Each Placement In Placed
+            Dim At As Integer = Layers.FindIndex(Function(Layer) Layer.Id = Placement.LayerId)
+            If At < 0 Then Return EditResult(Of VideoProject).Lost("The footage was to be put on layer " & Placement.LayerId & ", and there is no such layer.")
             ' This checks the project and also the layers being built, so two placements in
             ' this step with the same moment Id are caught too.
-            If After.MomentById(Plased.Moment.Id) IsNot Nothing OrElse Layers.Any(Function(Layer) Layer.Moments.Any(Function(M) M.Id = Plased.Moment.Id)) Then Return EditResult(Of VideoProject).Lost("A moment called " & Plased.Moment.Id & " was to be put down, and there is one already.")
+            If After.MomentById(Placement.Moment.Id) IsNot Nothing OrElse Layers.Any(Function(Layer) Layer.Moments.Any(Function(M) M.Id = Placement.Moment.Id)) Then Return EditResult(Of VideoProject).Lost("A moment called " & Placement.Moment.Id & " was to be put down, and there is one already.")
             ' This looks at After, which already holds this step's new files.
-            If After.AssetById(Plased.Moment.Asset) Is Nothing Then Return EditResult(Of VideoProject).Lost("The footage " & Plased.Moment.Asset & " is not among the video's files.")
-            Layers(At) = Layers(At).WithMoments(Layers(At).Moments.Concat({Plased.Moment}))
+            If After.AssetById(Placement.Moment.Asset) Is Nothing Then Return EditResult(Of VideoProject).Lost("The footage " & Placement.Moment.Asset & " is not among the video's files.")
+            Layers(At) = Layers(At).WithMoments(Layers(At).Moments.Concat({Placement.Moment}))
             ' Each layer index is kept only once, even when several moments go on the same
             ' layer.
             If Not Touched.Contains(At) Then Touched.Add(At)
