@@ -165,30 +165,30 @@ Partial Public Class Document_Website
                     Say("Reading the site...")
 
                     Chart.Enabled = False
-                    Dim Rebult As Rebuilt = Nothing
+                    Dim Built As Rebuilt = Nothing
                     Try
-                        Rebult = Await Threading.Tasks.Task.Run(
+                        Built = Await Threading.Tasks.Task.Run(
                             Function()
                                 Return Rebuild(SiteBase, Line)
                             End Function)
                     Catch ex As Exception
-                        Rebult = Nothing
+                        Built = Nothing
                     End Try
                     If Start <> Opening OrElse IsDisposed OrElse Chart Is Nothing OrElse Chart.IsDisposed Then Exit Function
-                    If Rebult Is Nothing Then Say("The website's project file could not be read, so the chart is as it was.") : Exit Function
+                    If Built Is Nothing Then Say("The website's project file could not be read, so the chart is as it was.") : Exit Function
 
                     Say("")
-                    Model = Rebult.Model
-                    Started = Rebult.Start
+                    Model = Built.Model
+                    Started = Built.Start
 
                     ' A new generation begins with the new roots, so any wait captured against the
                     ' old chart returns without touching this one.
                     Opening += 1
                     Start = Opening
 
-                    Chart.Roots = Rebult.Roots
-                    Pictured(Rebult.Roots)
-                    For Each Node As ChartNode In Rebult.Chain
+                    Chart.Roots = Built.Roots
+                    Pictured(Built.Roots)
+                    For Each Node As ChartNode In Built.Chain
                         Chart.Open(Node)
                         Pictured(Node.Children)
                     Next
@@ -197,7 +197,7 @@ Partial Public Class Document_Website
                     Dim Found As ChartNode = If(Selection = "", Nothing, NodeOf(Selection))
                     ' With no earlier selection found, falls back to the deepest node of the
                     ' chain, or to none if the chain is empty.
-                    Chart.Selected = If(Found, If(Rebult.Chain.Count > 0, Rebult.Chain(Rebult.Chain.Count - 1), Nothing))
+                    Chart.Selected = If(Found, If(Built.Chain.Count > 0, Built.Chain(Built.Chain.Count - 1), Nothing))
                     If Found IsNot Nothing Then
                         Chart.AutoScrollPosition = New Point(0, There)
                     Else
