@@ -381,10 +381,10 @@ Public Class Edits(Of T)
         End If
         Try
             For Next_ As Integer = Index + 1 To Steps.Count - 1
-                Dim Tryit As EditResult(Of T) = Tried(Steps(Next_), Across)
+                Dim Trial As EditResult(Of T) = Tried(Steps(Next_), Across)
                 ' Next_ + 1 makes the number 1-based for the user: index 2 reads as Step 3.
-                If Not Tryit.Succeeded Then Return "Step " & (Next_ + 1) & " (" & Steps(Next_).Summary & ") would no longer find what it expects" & If(Tryit.Why = "", ".", ": " & Tryit.Why & If(Tryit.Why.EndsWith("."), "", "."))
-                Across = Tryit.Value
+                If Not Trial.Succeeded Then Return "Step " & (Next_ + 1) & " (" & Steps(Next_).Summary & ") would no longer find what it expects" & If(Trial.Why = "", ".", ": " & Trial.Why & If(Trial.Why.EndsWith("."), "", "."))
+                Across = Trial.Value
                 Given.Add(Across)
             Next
             Return ""
@@ -411,10 +411,10 @@ Public Class Edits(Of T)
             Dim Across As T = NewStates(Index)
             ' Undone steps are rebuilt too, so redo still has a value for each of them.
             For Next_ As Integer = Index To RemainingSteps.Count - 1
-                Dim Tryit As EditResult(Of T) = Tried(RemainingSteps(Next_), Across)
+                Dim Trial As EditResult(Of T) = Tried(RemainingSteps(Next_), Across)
                 ' A step that declines carries the previous value forward, so the same reference
                 ' can sit in two kept states; Held and Dispose both cope with that.
-                If Tryit.Succeeded Then Across = Tryit.Value
+                If Trial.Succeeded Then Across = Trial.Value
                 NewStates.Add(Across)
             Next
             Dim OldStates = States
