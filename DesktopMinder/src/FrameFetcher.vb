@@ -756,12 +756,12 @@ Public NotInheritable Class FrameFetcher
                 Return False
             End If
             Kept_.AddFirst(Found)
-            Dim Bytesinfo As Long = Kept_.Sum(Function(S) S.Bytes)
+            Dim KeptBytes As Long = Kept_.Sum(Function(S) S.Bytes)
             ' The newest stretch is always kept, even when it alone is over the budget.
-            While Bytesinfo > Budget AndAlso Kept_.Count > 1
+            While KeptBytes > Budget AndAlso Kept_.Count > 1
                 Dim Prior As FrameStretch = Kept_.Last.Value
                 Kept_.RemoveLast()
-                Bytesinfo -= Prior.Bytes
+                KeptBytes -= Prior.Bytes
                 Prior.Release()
             End While
 
