@@ -1552,7 +1552,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
                               TextFormatFlags.NoPadding)
 
         ' the clips stay within the lanes of their row.
-        Dim CheckdThrough As GraphicsState = G.Save()
+        Dim State As GraphicsState = G.Save()
         ' Intersected with the clip of OnPaint, and the top is held at the ruler, so clips of a
         ' row partly scrolled away never draw over the ruler.
         G.SetClip(New Rectangle(LabelWidth, Math.Max(RulerHeight, Top),
@@ -1567,7 +1567,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
                 DrawBlock(G, Moment, Block, Picture, TakesPart)
             Next
         Next
-        G.Restore(CheckdThrough)
+        G.Restore(State)
 
         ' the exclude box and the include box.
         Const CheckSize As Integer = 14
