@@ -686,16 +686,16 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
         ' Distinct keeps the first place of each id. The comparison is in order, so the same ids
         ' in another order count as a change and raise SelectionChanged. With no project, nothing
         ' is chosen.
-        Dim Needonetofour As List(Of String) =
+        Dim Found As List(Of String) =
             (From Id In Ids Where _Project IsNot Nothing AndAlso
              _Project.MomentById(Id) IsNot Nothing
              Distinct).ToList()
         ' SelectionChanged is raised only on a real change, and clearing chosen layers counts as
         ' one.
-        If Not Needonetofour.SequenceEqual(Chosen) OrElse
+        If Not Found.SequenceEqual(Chosen) OrElse
            ChosenLayers.Count <> 0 Then
             Chosen.Clear()
-            Chosen.AddRange(Needonetofour)
+            Chosen.AddRange(Found)
             ChosenLayers.Clear()
             Invalidate()
             RaiseEvent SelectionChanged()
