@@ -288,9 +288,9 @@ Public NotInheritable Class MailChecks
           End If
           Return
         End If
-        Dim Tooked As DateTime = Nothing
+        Dim LastBegan As DateTime = Nothing
         ' An automatic check waits until the last one began long enough ago
-        If Automatic AndAlso Began.TryGetValue(Key, Tooked) AndAlso DateTime.UtcNow - Tooked < NotSooner Then Return
+        If Automatic AndAlso Began.TryGetValue(Key, LastBegan) AndAlso DateTime.UtcNow - LastBegan < NotSooner Then Return
         Active.Add(Key)
         Taken = True
         Began(Key) = DateTime.UtcNow
