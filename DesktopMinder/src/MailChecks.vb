@@ -479,15 +479,15 @@ Public NotInheritable Class MailChecks
     End Try
     ' Seconds are whole and rounded down: 4999 ms shows as 4 s.
     Noted(Name & ": check over after " & (Took.ElapsedMilliseconds \ 1000).ToString() & " s: " & If(Found IsNot Nothing, MailScan.Summed(Found), "could not check mail: " & FoundAfter))
-    Dim Morefolk As Integer = 0
+    Dim Arrived As Integer = 0
     Try
       If Found IsNot Nothing Then
         ' New mail: files in the inbox now that were not there before the check
         Dim Afterwards As HashSet(Of String) = InboxNames(Key)
-        Morefolk = Enumerable.Count(Afterwards, Function(N) Not Inbox.Contains(N))
+        Arrived = Enumerable.Count(Afterwards, Function(N) Not Inbox.Contains(N))
       End If
     Catch ex As Exception
-      Morefolk = 0
+      Arrived = 0
     End Try
     Post(Sub()
            ' Freeing happens in the posted callback, so on the window's thread when a Context is
@@ -505,7 +505,7 @@ Public NotInheritable Class MailChecks
            Catch ex As Exception
            End Try
            Try
-             If Morefolk > 0 Then RaiseEvent InboxReceived(Key, Morefolk)
+             If Arrived > 0 Then RaiseEvent InboxReceived(Key, Arrived)
            Catch ex As Exception
            End Try
            Try
