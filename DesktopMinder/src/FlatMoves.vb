@@ -801,16 +801,16 @@ Public NotInheritable Class FlatMoves
             Hold = WorkingHold.Over(Owner, AddressOf CancelNow)
             ' Esc pressed before this point ends the move with nothing changed.
             If Canceling Then Report.Canceled = True : Say(Plan, Report, Name, Complaints) : Return Report
-            Dim Std_text As New List(Of String)
+            Dim Lines As New List(Of String)
             ' The whole plan is logged before anything moves, so the log shows where each item was
             ' meant to go even when the move stops part of the way.
-            Std_text.Add("MOVE ALL  into " & Root & "  " & Plan.Movers.Count & " item(s), " & Plan.Folders.Count & " folder(s) read")
+            Lines.Add("MOVE ALL  into " & Root & "  " & Plan.Movers.Count & " item(s), " & Plan.Folders.Count & " folder(s) read")
             For Each Item In Plan.Movers
                 Dim Finished As String = Nothing
                 If Not Plan.Names.TryGetValue(Item, Finished) Then Finished = Path.GetFileName(Item)
-                Std_text.Add("will move  " & Item & "  to  " & Path.Combine(Root, Finished))
+                Lines.Add("will move  " & Item & "  to  " & Path.Combine(Root, Finished))
             Next
-            Log(Std_text)
+            Log(Lines)
             ' Ours holds the items to move, so CancelNow stops this transfer and no other.
             SyncLock Ours
                 Ours.Clear()
