@@ -1434,7 +1434,7 @@ Public NotInheritable Class FilmRender
         Dropped.Add("RESUMEPOINT")
 
         'The project's own upper-case fields are written as they are.
-        Dim CallFingered As New List(Of KeyValuePair(Of String, String))
+        Dim OwnFields As New List(Of KeyValuePair(Of String, String))
 
         For Each IsField In Project.Tags
             Dim KnowTold As Boolean = False
@@ -1447,7 +1447,7 @@ Public NotInheritable Class FilmRender
             ' the old film's.
             If Not KnowTold AndAlso IsField.Key = IsField.Key.ToUpperInvariant() AndAlso Not String.IsNullOrWhiteSpace(IsField.Value) Then
                 Dropped.Add(IsField.Key)
-                CallFingered.Add(New KeyValuePair(Of String, String)(IsField.Key, IsField.Value.Trim()))
+                OwnFields.Add(New KeyValuePair(Of String, String)(IsField.Key, IsField.Value.Trim()))
             End If
         Next
 
@@ -1479,7 +1479,7 @@ Public NotInheritable Class FilmRender
 
         ' The order is carried fields, then known fields, then the project's own upper-case
         ' fields.
-        Carried.AddRange(CallFingered)
+        Carried.AddRange(OwnFields)
         If Carried.Count > 0 AndAlso Not TagFields.Write(Staged, Carried) Then Return "The film's tags could not be written."
 
         If Not TagFields.WriteRecipe(Staged, RecipeValue) Then Return "The film's recipe could not be written."
