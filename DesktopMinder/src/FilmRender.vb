@@ -1437,15 +1437,15 @@ Public NotInheritable Class FilmRender
         Dim OwnFields As New List(Of KeyValuePair(Of String, String))
 
         For Each IsField In Project.Tags
-            Dim KnowTold As Boolean = False
+            Dim Known As Boolean = False
 
             For Index As Integer = 0 To TagNames.GetLength(0) - 1
-                If String.Equals(TagNames(Index, 0), IsField.Key, StringComparison.OrdinalIgnoreCase) Then KnowTold = True
+                If String.Equals(TagNames(Index, 0), IsField.Key, StringComparison.OrdinalIgnoreCase) Then Known = True
             Next
             ' Only an upper-case key that is not one of the known fields, with a non-blank
             ' value, is written. It also goes into Dropped, so the project's value wins over
             ' the old film's.
-            If Not KnowTold AndAlso IsField.Key = IsField.Key.ToUpperInvariant() AndAlso Not String.IsNullOrWhiteSpace(IsField.Value) Then
+            If Not Known AndAlso IsField.Key = IsField.Key.ToUpperInvariant() AndAlso Not String.IsNullOrWhiteSpace(IsField.Value) Then
                 Dropped.Add(IsField.Key)
                 OwnFields.Add(New KeyValuePair(Of String, String)(IsField.Key, IsField.Value.Trim()))
             End If
