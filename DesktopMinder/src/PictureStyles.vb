@@ -31,66 +31,66 @@ Public NotInheritable Class PictureStyles
         If Picture Is Nothing OrElse Window.Width <= 0 OrElse Window.Height <= 0 OrElse
             Picture.Width <= 0 OrElse Picture.Height <= 0 Then Return Nothing
 
-        Dim viwWidth As Integer = Window.Width, viwHeight As Integer = Window.Height
+        Dim WindowWidth As Integer = Window.Width, WindowHeight As Integer = Window.Height
 
-        Dim cloWidth As Integer, cloHeight As Integer
+        Dim DrawnWidth As Integer, DrawnHeight As Integer
 
         ' First get the size the picture is drawn at.
         Select Case Style
             Case PictureStyle.Fit
                 ' Show the whole picture in the window, keeping its proportions.
-                Dim mulFitting As Double = Math.Min(viwWidth / Picture.Width,
-                                                    viwHeight / Picture.Height)
+                Dim FitScale As Double = Math.Min(WindowWidth / Picture.Width,
+                                                    WindowHeight / Picture.Height)
                 ' Example: 1000 by 500 into 800 by 600 scales by 0.8 to 800 by 400, 100 pixels
                 ' down. Max keeps a very thin picture at least one pixel wide.
-                cloWidth = Math.Max(1, CInt(Picture.Width * mulFitting))
-                cloHeight = Math.Max(1, CInt(Picture.Height * mulFitting))
+                DrawnWidth = Math.Max(1, CInt(Picture.Width * FitScale))
+                DrawnHeight = Math.Max(1, CInt(Picture.Height * FitScale))
 
             Case PictureStyle.Stretch
                 ' Fill the whole window and stretch the picture.
-                cloWidth = viwWidth
-                cloHeight = viwHeight
+                DrawnWidth = WindowWidth
+                DrawnHeight = WindowHeight
 
             Case PictureStyle.Centered
                 ' Drawn at its own size; a larger picture is cropped evenly on each side by
                 ' the negative offset.
-                cloWidth = Picture.Width
-                cloHeight = Picture.Height
+                DrawnWidth = Picture.Width
+                DrawnHeight = Picture.Height
 
             Case Else
                 ' Fill the window, and overflow the picture to each side.
-                Dim mulScale As Double = Math.Max(viwWidth / Picture.Width,
-                                                  viwHeight / Picture.Height)
+                Dim FillScale As Double = Math.Max(WindowWidth / Picture.Width,
+                                                  WindowHeight / Picture.Height)
                 ' Ceiling stops rounding from leaving a one pixel gap. Example: 1000 by 500
                 ' into 800 by 600 scales by 1.2 to 1200 by 600, starting 200 pixels left.
-                cloWidth = Math.Max(1, CInt(Math.Ceiling(Picture.Width * mulScale)))
-                cloHeight = Math.Max(1, CInt(Math.Ceiling(Picture.Height * mulScale)))
+                DrawnWidth = Math.Max(1, CInt(Math.Ceiling(Picture.Width * FillScale)))
+                DrawnHeight = Math.Max(1, CInt(Math.Ceiling(Picture.Height * FillScale)))
         End Select
         ' Centre the picture on both sides.
 
-        Dim siwWidth As Integer = (viwWidth - cloWidth) \ 2,
-            siwHeight As Integer = (viwHeight - cloHeight) \ 2
+        Dim DrawnLeft As Integer = (WindowWidth - DrawnWidth) \ 2,
+            DrawnTop As Integer = (WindowHeight - DrawnHeight) \ 2
 
         ' Create the new image, 32 bit so transparency shows.
-        Dim viwNew As New Bitmap(viwWidth, viwHeight, PixelFormat.Format32bppArgb)
-        Using givNew As Graphics = Graphics.FromImage(viwNew)
+        Dim NewPicture As New Bitmap(WindowWidth, WindowHeight, PixelFormat.Format32bppArgb)
+        Using Canvas As Graphics = Graphics.FromImage(NewPicture)
             ' Make the backdrop the ground colour.
-            givNew.Clear(Ground)
+            Canvas.Clear(Ground)
             ' Draw the picture by high quality settings.
 
-            givNew.InterpolationMode = InterpolationMode.HighQualityBicubic
-            givNew.PixelOffsetMode = PixelOffsetMode.HighQuality
-            Using imaAttr As New ImageAttributes
+            Canvas.InterpolationMode = InterpolationMode.HighQualityBicubic
+            Canvas.PixelOffsetMode = PixelOffsetMode.HighQuality
+            Using Attributes As New ImageAttributes
                 ' The bicubic filter samples beyond the picture's edges. Mirroring stops those
                 ' samples from fading the edges into a faint border.
-                imaAttr.SetWrapMode(WrapMode.TileFlipXY)
-                givNew.DrawImage(Picture, New Rectangle(siwWidth, siwHeight, cloWidth, cloHeight), 0, 0,
-                    Picture.Width, Picture.Height, GraphicsUnit.Pixel, imaAttr)
+                Attributes.SetWrapMode(WrapMode.TileFlipXY)
+                Canvas.DrawImage(Picture, New Rectangle(DrawnLeft, DrawnTop, DrawnWidth, DrawnHeight), 0, 0,
+                    Picture.Width, Picture.Height, GraphicsUnit.Pixel, Attributes)
             End Using
         End Using
 
         ' A new bitmap that the caller must dispose; Picture itself is left open.
-        Return viwNew
+        Return NewPicture
     End Function
 
     ''' <summary>Gives the picture style named Name, for example from the XML.
