@@ -231,9 +231,9 @@ Public NotInheritable Class PitchRender
 
         ' The output is probed so the outcome carries its facts. A file that cannot be read
         ' back is handed to Forget and reported as a failure.
-        Dim Szenenbild As FilmRender.SourceFacts = Await FilmRender.ProbeAsync(Target, Cancel).ConfigureAwait(False)
-        If Szenenbild Is Nothing Then JoinRender.Forget(Target) : Return New JoinRender.Outcome With {.Why = "The shifted file was made, and could not be read back."}
-        Return New JoinRender.Outcome With {.FullPath = Target, .Facts = Szenenbild}
+        Dim Made As FilmRender.SourceFacts = Await FilmRender.ProbeAsync(Target, Cancel).ConfigureAwait(False)
+        If Made Is Nothing Then JoinRender.Forget(Target) : Return New JoinRender.Outcome With {.Why = "The shifted file was made, and could not be read back."}
+        Return New JoinRender.Outcome With {.FullPath = Target, .Facts = Made}
     End Function
 
     ''' <summary>
@@ -333,9 +333,9 @@ Public NotInheritable Class PitchRender
         If Wrong <> "" Then Return New JoinRender.Outcome With {.Why = Wrong.Replace("The joined file", "The stretched file")}
 
         ' Same read-back rule as the shifted film.
-        Dim Szenenbild As FilmRender.SourceFacts = Await FilmRender.ProbeAsync(Target, Cancel).ConfigureAwait(False)
-        If Szenenbild Is Nothing Then JoinRender.Forget(Target) : Return New JoinRender.Outcome With {.Why = "The stretched file was made, and could not be read back."}
-        Return New JoinRender.Outcome With {.FullPath = Target, .Facts = Szenenbild}
+        Dim Made As FilmRender.SourceFacts = Await FilmRender.ProbeAsync(Target, Cancel).ConfigureAwait(False)
+        If Made Is Nothing Then JoinRender.Forget(Target) : Return New JoinRender.Outcome With {.Why = "The stretched file was made, and could not be read back."}
+        Return New JoinRender.Outcome With {.FullPath = Target, .Facts = Made}
     End Function
 
 End Class
