@@ -175,11 +175,11 @@ Public NotInheritable Class MomentVerbs
         Dim OfLayer = Project.Layers(Depth).Moments
         ' Only moments starting exactly at a Left's end instant are candidates. SeamBetween
         ' then checks the rest.
-        Dim Startin = OfLayer.ToLookup(Function(One) One.Start)
+        Dim StartingAt = OfLayer.ToLookup(Function(One) One.Start)
         For Each Left As VideoMoment In OfLayer
             ' A Right may carry either lane. What matters is that it starts exactly where the
             ' Left ends.
-            For Each Right As VideoMoment In Startin(Planner.EndOf(Left, Planner.StretchOf(Project, Left)))
+            For Each Right As VideoMoment In StartingAt(Planner.EndOf(Left, Planner.StretchOf(Project, Left)))
                 If MomentVerbs.SeamBetween(Project, Left, Right) Then All.Add(New KeyValuePair(Of VideoMoment, VideoMoment)(Left, Right))
             Next
         Next
