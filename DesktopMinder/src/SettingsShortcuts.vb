@@ -423,8 +423,8 @@ Public NotInheritable Class SettingsShortcuts
             ' first image starts after both. With the 7 sizes in Sides that is 6 + 16 × 7 =
             ' 118 bytes.
             Dim At As Integer = 6 + 16 * Sides.Length
-            For Wears As Integer = 0 To Sides.Length - 1
-                Dim Side As Integer = Sides(Wears)
+            For Index As Integer = 0 To Sides.Length - 1
+                Dim Side As Integer = Sides(Index)
                 ' Width and height take one byte each, and 0 stands for 256, so the 256 image
                 ' is written as 0. Then come colour count 0, reserved 0, one plane and 32 bits
                 ' per pixel.
@@ -432,8 +432,8 @@ Public NotInheritable Class SettingsShortcuts
                 ' Image length and offset are written as 4-byte Integers, which completes the
                 ' 16-byte entry. Each offset moves past the image before it, so the images
                 ' must be written below in the same order as Sides.
-                Out.Write(Made(Wears).Length) : Out.Write(At)
-                At += Made(Wears).Length
+                Out.Write(Made(Index).Length) : Out.Write(At)
+                At += Made(Index).Length
             Next
             For Each Graven As Byte() In Made
                 Out.Write(Graven)
@@ -453,10 +453,10 @@ Public NotInheritable Class SettingsShortcuts
 
             ' At 0.8 of Side, a 32-pixel icon gets a 25.6-pixel glyph. GenericTypographic
             ' drops the usual padding so the glyph centres exactly in the square.
-            Using Drawnfont As New Font(GlyphFace, Side * 0.8F, FontStyle.Regular, GraphicsUnit.Pixel),
+            Using GlyphFont As New Font(GlyphFace, Side * 0.8F, FontStyle.Regular, GraphicsUnit.Pixel),
                 Alignment As New StringFormat(StringFormat.GenericTypographic) With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center},
                 Pencil As New SolidBrush(Ink)
-                Graphic.DrawString(Glyph, Drawnfont, Pencil, New RectangleF(0.0F, 0.0F, Side, Side), Alignment)
+                Graphic.DrawString(Glyph, GlyphFont, Pencil, New RectangleF(0.0F, 0.0F, Side, Side), Alignment)
             End Using
         End Using
 
@@ -478,10 +478,10 @@ Public NotInheritable Class SettingsShortcuts
             Dim Center As Single = Side / 2.0F, Edge As Single = Math.Max(1.0F, Side / 64.0F), Tooth As Single = Side / 2.0F - Edge, Valley As Single = Tooth * 0.8F
             Dim [Step] As Double = Math.PI / 4
             Dim Shape As New List(Of PointF)
-            For Wear As Integer = 0 To 7
+            For Index As Integer = 0 To 7
                 ' The angles step by 45°, and −90° puts the first tooth straight up, since y
                 ' grows downwards.
-                Dim Th As Double = Wear * [Step] - Math.PI / 2
+                Dim Th As Double = Index * [Step] - Math.PI / 2
                 ' Each tooth adds four points. Its top spans ±0.17 of a step (about ±7.7°),
                 ' and its flanks fall to the valley at ±0.28 (about ±12.6°). That makes a
                 ' 32-point polygon.
