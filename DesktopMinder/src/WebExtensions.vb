@@ -333,13 +333,13 @@ Public NotInheritable Class WebExtensions
         If Not IO.File.Exists(IO.Path.Combine(From_, "manifest.json")) Then _
             Return "There is no copy of " & Name & " to load."
         ' find the copy already in the profile, by its id or by its name
-        Dim In_Den = Await Profile.GetBrowserExtensionsAsync()
+        Dim InProfile = Await Profile.GetBrowserExtensionsAsync()
         Dim Old As CoreWebView2BrowserExtension = Nothing
         Dim WasId As String = Remembered()
-        If In_Den IsNot Nothing Then
-          For Each Exter In In_Den
-            If Matches(Exter, WasId) Then
-              Old = Exter
+        If InProfile IsNot Nothing Then
+          For Each Seen In InProfile
+            If Matches(Seen, WasId) Then
+              Old = Seen
               Exit For
             End If
           Next
@@ -347,10 +347,10 @@ Public NotInheritable Class WebExtensions
         ' Only an extension loaded in place is stamped. For the others, the stamp stays empty.
         Dim NowStamp As String = If(InPlace, Stamp(From_), "")
         If Old IsNot Nothing Then
-          Dim ops = If(Old.Id, "")
-          If InPlace AndAlso ops = "" Then Logged("found in the profile with no id")
+          Dim OldId = If(Old.Id, "")
+          If InPlace AndAlso OldId = "" Then Logged("found in the profile with no id")
           ' keep track of the id, whatever else
-          If InPlace AndAlso ops <> "" AndAlso Not String.Equals(ops, WasId, StringComparison.OrdinalIgnoreCase) Then Remember(ops)
+          If InPlace AndAlso OldId <> "" AndAlso Not String.Equals(OldId, WasId, StringComparison.OrdinalIgnoreCase) Then Remember(OldId)
           ' if the copy on disk has not changed since it went in, done
           If Not InPlace OrElse NowStamp = Stamped Then Return ""
           ' otherwise it goes in again with the changes of the home folder
@@ -392,14 +392,14 @@ Public NotInheritable Class WebExtensions
         ' forgotten first, whatever the removal does
         Remember("")
         Stamped = ""
-        Dim In_Den = Await Profile.GetBrowserExtensionsAsync()
-        If In_Den Is Nothing Then Return
-        For Each Exter In In_Den
+        Dim InProfile = Await Profile.GetBrowserExtensionsAsync()
+        If InProfile Is Nothing Then Return
+        For Each Seen In InProfile
           ' KnownId also catches AdBlock when no id was remembered. The helpers have an empty
           ' KnownId, so they are found only by id or name.
-          If Matches(Exter, WasId) OrElse
-              (KnownId <> "" AndAlso String.Equals(Exter.Id, KnownId, StringComparison.OrdinalIgnoreCase)) Then _
-              Await Exter.RemoveAsync()
+          If Matches(Seen, WasId) OrElse
+              (KnownId <> "" AndAlso String.Equals(Seen.Id, KnownId, StringComparison.OrdinalIgnoreCase)) Then _
+              Await Seen.RemoveAsync()
         Next
       Catch ex As Exception
         Logged("removing: " & ex.Message)
