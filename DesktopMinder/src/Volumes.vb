@@ -215,9 +215,9 @@ Public NotInheritable Class Volumes
         Dim share As String = RemoteShare(drive)
         If share <> "" Then
           ' The key or its value may be absent; either way the volume label is used.
-          Using didWeBreakin As RegistryKey = Registry.CurrentUser.OpenSubKey(MountPointFor(share))
-            If didWeBreakin IsNot Nothing Then
-              Dim said As String = TryCast(didWeBreakin.GetValue("_LabelFromReg"), String)
+          Using key As RegistryKey = Registry.CurrentUser.OpenSubKey(MountPointFor(share))
+            If key IsNot Nothing Then
+              Dim said As String = TryCast(key.GetValue("_LabelFromReg"), String)
               If Not String.IsNullOrEmpty(said) Then Return said
             End If
           End Using
