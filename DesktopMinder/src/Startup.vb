@@ -7,8 +7,8 @@ Public Module Startup
 	Public Function IsWindowed() As Boolean
 		' The switch is read once; later calls give the first answer.
 		If Checked Then Return _Windowed
-		Dim in1 As New FenreVel.CommandLineArgs()
-		_Windowed = in1.Has("window") OrElse in1.Has("windowed")
+		Dim Switches As New FenreVel.CommandLineArgs()
+		_Windowed = Switches.Has("window") OrElse Switches.Has("windowed")
 		Checked = True
 		Return _Windowed
 	End Function
