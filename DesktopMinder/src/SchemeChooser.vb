@@ -103,13 +103,13 @@ Friend NotInheritable Class SchemeChooser
     ''' <summary>Lays the controls above into the stack, top to bottom.</summary>
     Private Sub Build()
         ' The row the kind of scheme sits in, beside its caption.
-        Dim TopSpH As New System.Windows.Forms.TableLayoutPanel With {.AutoSize = True, .ColumnCount = 2, .Dock = System.Windows.Forms.DockStyle.Fill, .Margin = New System.Windows.Forms.Padding(0, 4, 0, 4)}
-        TopSpH.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.AutoSize))
-        TopSpH.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 100.0!))
+        Dim KindRow As New System.Windows.Forms.TableLayoutPanel With {.AutoSize = True, .ColumnCount = 2, .Dock = System.Windows.Forms.DockStyle.Fill, .Margin = New System.Windows.Forms.Padding(0, 4, 0, 4)}
+        KindRow.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.AutoSize))
+        KindRow.ColumnStyles.Add(New System.Windows.Forms.ColumnStyle(System.Windows.Forms.SizeType.Percent, 100.0!))
         Dim KindLabel As New System.Windows.Forms.Label With {.Text = "Scheme", .AutoSize = True, .Anchor = System.Windows.Forms.AnchorStyles.Left, .Margin = New System.Windows.Forms.Padding(0, 0, 8, 0)}
-        TopSpH.Controls.Add(KindLabel, 0, 0)
-        TopSpH.Controls.Add(Me.KindBox, 1, 0)
-        Me.Place(TopSpH)
+        KindRow.Controls.Add(KindLabel, 0, 0)
+        KindRow.Controls.Add(Me.KindBox, 1, 0)
+        Me.Place(KindRow)
         Me.Wheel.Margin = New System.Windows.Forms.Padding(0, 2, 0, 2)
         Me.Place(Me.Wheel)
         ' A label, slider and number for each of the three.
