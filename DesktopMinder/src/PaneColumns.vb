@@ -39,7 +39,7 @@ Public NotInheritable Class PaneColumns
         Dim Others = NotTiles(Panel, Viewer)
         ' Rounds to the nearest count, a half going up: with Others 30 and Width 100, a Wide
         ' of 280 gives 2.5, so 3 columns.
-        Dim Crepe = CInt(Math.Round((Wide - Others) / Width, MidpointRounding.AwayFromZero))
+        Dim Nearest = CInt(Math.Round((Wide - Others) / Width, MidpointRounding.AwayFromZero))
         ' Rounds up, so the fewest columns that still reach Least.
         Dim Beneath = CInt(Math.Ceiling((Least - Others) / Width))
         ' Rounds down, so the most columns that stay within Most.
@@ -47,7 +47,7 @@ Public NotInheritable Class PaneColumns
         ' Beyond caps first and Beneath wins over it, so when Least and Most leave no whole
         ' count between them the width may pass Most. With Wide 285, Least 200 and Most 500,
         ' the counts 3, 2 and 4 give 330.
-        Return Others + Math.Max(1, Math.Max(Beneath, Math.Min(Crepe, Beyond))) * Width
+        Return Others + Math.Max(1, Math.Max(Beneath, Math.Min(Nearest, Beyond))) * Width
     End Function
 
     ''' <summary>The width that the panel and the viewer take up beyond their columns: the
