@@ -74,18 +74,18 @@ Partial Public NotInheritable Class Torrenting
             Retry.InFlight = (Volatile.Read(One.Nudging) = 1)
             Dim Wall As DateTime = AskClock()
             If Retry.Running Then
-                Dim Dancers As IList(Of ITorrentManagerFile) = One.Manager.Files
+                Dim ManagerFiles As IList(Of ITorrentManagerFile) = One.Manager.Files
                 Dim Skipped As HashSet(Of Integer) = One.Skipped
-                Dim Thinking() As DateTime = One.Asking.AskedSince
-                For Dancing As Integer = 0 To Math.Min(Dancers.Count, One.Files.Length) - 1
-                    Dim Track As FileTrack = One.Files(Dancing)
-                    If Skipped.Contains(Dancing) OrElse Track.Length = 0 OrElse Dancers(Dancing).BitField.AllTrue Then Continue For
+                Dim AskedSince() As DateTime = One.Asking.AskedSince
+                For Index As Integer = 0 To Math.Min(ManagerFiles.Count, One.Files.Length) - 1
+                    Dim Track As FileTrack = One.Files(Index)
+                    If Skipped.Contains(Index) OrElse Track.Length = 0 OrElse ManagerFiles(Index).BitField.AllTrue Then Continue For
                     If Track.Rate.Moving Then
                         Retry.Arriving += 1
-                    ElseIf Dancing < Thinking.Length AndAlso Thinking(Dancing) <> Nothing Then
+                    ElseIf Index < AskedSince.Length AndAlso AskedSince(Index) <> Nothing Then
                         Retry.Waiting += 1
                         ' Example: asked at 10:00:00 with Wall at 10:00:45 gives 45 seconds.
-                        Retry.LongestWaitSeconds = Math.Max(Retry.LongestWaitSeconds, (Wall - Thinking(Dancing)).TotalSeconds)
+                        Retry.LongestWaitSeconds = Math.Max(Retry.LongestWaitSeconds, (Wall - AskedSince(Index)).TotalSeconds)
                     End If
                 Next
                 For Each Tier As MonoTorrent.Trackers.TrackerTier In One.Manager.TrackerManager.Tiers
@@ -131,17 +131,17 @@ Partial Public NotInheritable Class Torrenting
                 ' Keys outside the file range are skipped; each file has its own Try, so one
                 ' failure does not stop the rest.
                 If Gone.Key < 0 OrElse Gone.Key >= Manager.Files.Count Then Continue For
-                Dim Dancer As ITorrentManagerFile = Manager.Files(Gone.Key)
+                Dim Current As ITorrentManagerFile = Manager.Files(Gone.Key)
                 Dim Restored As String = IO.Path.GetFullPath(IO.Path.Combine(Folder, Gone.Value))
                 ' The file is already at its saved name, compared without case, so there is
                 ' nothing to move.
-                If String.Equals(Restored, Dancer.DownloadCompleteFullPath, StringComparison.OrdinalIgnoreCase) Then Continue For
+                If String.Equals(Restored, Current.DownloadCompleteFullPath, StringComparison.OrdinalIgnoreCase) Then Continue For
                 ' What is on disk is put back before the move, for both the complete file and its
                 ' .!mt partial.
-                PutBack(Restored, Dancer.DownloadCompleteFullPath)
-                PutBack(Restored & ".!mt", Dancer.DownloadIncompleteFullPath)
+                PutBack(Restored, Current.DownloadCompleteFullPath)
+                PutBack(Restored & ".!mt", Current.DownloadIncompleteFullPath)
                 IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(Restored))
-                Await Manager.MoveFileAsync(Dancer, Restored).ConfigureAwait(False)
+                Await Manager.MoveFileAsync(Current, Restored).ConfigureAwait(False)
             Catch
             End Try
         Next
