@@ -109,13 +109,13 @@ Public Class SpamCan
 
         For Each Item In Items
 
-            Using Qill As New Pen(Tint, Item.Weight)
+            Using Quill As New Pen(Tint, Item.Weight)
 
-                Qill.StartCap = LineCap.Round
-                Qill.EndCap = LineCap.Round
-                Qill.LineJoin = LineJoin.Round
+                Quill.StartCap = LineCap.Round
+                Quill.EndCap = LineCap.Round
+                Quill.LineJoin = LineJoin.Round
 
-                G.DrawPath(Qill, Item.Path_)
+                G.DrawPath(Quill, Item.Path_)
 
             End Using
 
