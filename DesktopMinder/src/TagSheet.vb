@@ -170,14 +170,14 @@ Partial Public Class TagSheet
                 HelperSettings.Width, HelperSettings.Height)
             Top = TopMargin + LineHeight + 4
         End If
-        Dim AvaliableWidth = ClientSize.Width - SideMargin * 2 - Between
+        Dim AvailableWidth = ClientSize.Width - SideMargin * 2 - Between
         Dim Height = ClientSize.Height - Top - TopMargin
         ' A page that is too small keeps its last layout rather than giving the boxes negative
         ' sizes.
-        If AvaliableWidth <= NarrowestCover OrElse Height <= 60 Then Return
+        If AvailableWidth <= NarrowestCover OrElse Height <= 60 Then Return
         'The cover box is never narrower than NarrowestCover
-        Dim CoverWidth = Math.Max(NarrowestCover, AvaliableWidth \ 2)
-        Dim MetadataWidth = AvaliableWidth - CoverWidth
+        Dim CoverWidth = Math.Max(NarrowestCover, AvailableWidth \ 2)
+        Dim MetadataWidth = AvailableWidth - CoverWidth
         MetadataBox.SetBounds(SideMargin, Top, MetadataWidth, Height)
         CoverBox.SetBounds(SideMargin + MetadataWidth + Between, Top, CoverWidth, Height)
         'The bits inside them
