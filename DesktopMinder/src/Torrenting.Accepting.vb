@@ -107,9 +107,9 @@ Partial Public NotInheritable Class Torrenting
             End If
             '  Let go of everything that is not wanted.
             Say($"Accepting {Folderless}: letting go of the files...", False)
-            Dim LetGoreason As String = Await LetGoForAcceptAsync(Folder)
-            If LetGoreason <> "" Then
-                ThisAccept.Why = $"The download engine would not let go of it ({LetGoreason})."
+            Dim LetGoReason As String = Await LetGoForAcceptAsync(Folder)
+            If LetGoReason <> "" Then
+                ThisAccept.Why = $"The download engine would not let go of it ({LetGoReason})."
                 Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
