@@ -517,10 +517,10 @@ Public NotInheritable Class SettingsShortcuts
 
             ' At 0.46 of Side, a 256 icon gets a 117.76-pixel glyph. That fits within the
             ' 198-pixel valley circle, so the teeth stay visible.
-            Using Drawnfont As New Font(GlyphFace, Side * 0.46F, FontStyle.Regular, GraphicsUnit.Pixel),
+            Using GlyphFont As New Font(GlyphFace, Side * 0.46F, FontStyle.Regular, GraphicsUnit.Pixel),
                 Alignment As New StringFormat(StringFormat.GenericTypographic) With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center},
                 Pencil As New SolidBrush(Ink)
-                Graphic.DrawString(Glyph, Drawnfont, Pencil, New RectangleF(0.0F, 0.0F, Side, Side), Alignment)
+                Graphic.DrawString(Glyph, GlyphFont, Pencil, New RectangleF(0.0F, 0.0F, Side, Side), Alignment)
             End Using
         End Using
 
