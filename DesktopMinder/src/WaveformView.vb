@@ -525,10 +525,10 @@ Public NotInheritable Class WaveformView
   ''' aligned when positions change.
   ''' </summary>
   Private Shared Function ExcludeBox(ByVal Top As Integer) As Rectangle
-    Return New Rectangle(8, Top + RulerHeight, 62, 20)
+    Return New Rectangle(8, Top + 26, 62, 20)
   End Function
   Private Shared Function IncludeBox(ByVal Top As Integer) As Rectangle
-    Return New Rectangle(76, Top + RulerHeight, 62, 20)
+    Return New Rectangle(76, Top + 26, 62, 20)
   End Function
   Private Shared Function VolumeBar(ByVal Top As Integer) As Rectangle
     Return New Rectangle(10, Top + 64, 124, 12)
@@ -551,7 +551,7 @@ Public NotInheritable Class WaveformView
       G.DrawLine(Groove, Bar.X, Mid, Bar.Right, Mid)
     End Using
     Dim At As Integer = Bar.X + CInt(Math.Max(0, Math.Min(1, Where)) * Bar.Width)
-    Using Knob As New SolidBrush(Color.FromArgb(70, LeastLayerHeight, 170))
+    Using Knob As New SolidBrush(Color.FromArgb(70, 110, 170))
       G.FillRectangle(Knob, At - 4, Bar.Y, 8, Bar.Height)
     End Using
   End Sub
@@ -569,7 +569,7 @@ Public NotInheritable Class WaveformView
       Using Block As New SolidBrush(Color.FromArgb(232, 240, 250))
         G.FillRectangle(Block, FirstPixel, Top, LastPixel - FirstPixel + 1, LaneBottom)
       End Using
-      Using Edges As New Pen(Color.FromArgb(LeastLayerHeight, 140, 185))
+      Using Edges As New Pen(Color.FromArgb(110, 140, 185))
         ' An edge line is drawn only where the clip really ends, not where the clamp cut it.
         If XOf(At) >= HeaderWidth Then G.DrawLine(Edges, FirstPixel, Top, FirstPixel, Top + LaneBottom)
         If XOf(At + One.Length) <= ClientSize.Width Then G.DrawLine(Edges, LastPixel, Top, LastPixel, Top + LaneBottom)
