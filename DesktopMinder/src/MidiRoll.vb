@@ -904,7 +904,7 @@ Public Class MidiRoll : Inherits Control
             FirstTick As Long = Timing_.SecondsToTick(Math.Max(0, _View.Start)),
             LastTick As Long = Timing_.SecondsToTick(Math.Max(0, _View.Finish)) + 1,
             Grid As Long = GridTicks
-        Using Every As New Pen(Color.FromArgb(96, 96, KeyWidth)),
+        Using Every As New Pen(Color.FromArgb(96, 96, 104)),
               Every8 As New Pen(Color.FromArgb(60, 60, 66)),
               Every16 As New Pen(Color.FromArgb(44, 44, 50))
             For Each R As (Tick As Long, Beat As Boolean, Half As Boolean) In
