@@ -702,7 +702,7 @@ Public Class MidiStaves
         ' With no score or no parts, only the message and an empty ruler are drawn.
         If Now_ Is Nothing OrElse Layout_.Parts.Count = 0 Then
             TextRenderer.DrawText(G, If(Now_ Is Nothing, "There is no score.", "There are no notes in this score."), Font,
-                                  New Rectangle(HeaderWidth + 8, 32, Math.Max(10, LaneWidth - 16), RulerHeight), Color.DimGray,
+                                  New Rectangle(HeaderWidth + 8, 32, Math.Max(10, LaneWidth - 16), 20), Color.DimGray,
                                   TextFormatFlags.NoPrefix)
             DrawRuler(G, Now_)
             Return
@@ -763,7 +763,7 @@ Public Class MidiStaves
         Using Swatch As New SolidBrush(MidiRoll.ChannelColor(Part.Channel))
             G.FillEllipse(Swatch, 4, Top + 4, 7, 7)
         End Using
-        TextRenderer.DrawText(G, Part.Name, Font, New Rectangle(14, Top, Math.Max(40, ClientSize.Width - RulerHeight), NameHeight),
+        TextRenderer.DrawText(G, Part.Name, Font, New Rectangle(14, Top, Math.Max(40, ClientSize.Width - 20), NameHeight),
                               Color.FromArgb(70, 70, 70), TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix Or TextFormatFlags.VerticalCenter)
     End Sub
 
