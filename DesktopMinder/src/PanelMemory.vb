@@ -65,18 +65,18 @@ Friend NotInheritable Class PanelMemory
     Public Function Opened(ByVal Host As Document_Host) As Boolean
 
         If Host Is Nothing Then Return False
-        Dim Held1 As StrongBox(Of Boolean) = Nothing
+        Dim Box As StrongBox(Of Boolean) = Nothing
         ' Once a page has been asked or remembered, the held value answers and the settings are
         ' not read again.
-        If Me.Held.TryGetValue(Host, Held1) Then Return Held1.Value
-        Dim OnBook1 As Boolean = False
-        Dim Name1 As String = KeyFor(Host)
+        If Me.Held.TryGetValue(Host, Box) Then Return Box.Value
+        Dim IsOpen As Boolean = False
+        Dim Key As String = KeyFor(Host)
         ' Only a stored "1" counts as open; any other value, or none, reads as closed.
-        If Name1 <> "" Then OnBook1 = New Desktop_Store(
-            DesktopOf(Host).DesktopFolderPath).Value(Name1) = "1"
+        If Key <> "" Then IsOpen = New Desktop_Store(
+            DesktopOf(Host).DesktopFolderPath).Value(Key) = "1"
         ' Add throws on a key already present; the TryGetValue above found none.
-        Me.Held.Add(Host, New StrongBox(Of Boolean)(OnBook1))
-        Return OnBook1
+        Me.Held.Add(Host, New StrongBox(Of Boolean)(IsOpen))
+        Return IsOpen
 
     End Function
 
@@ -87,19 +87,19 @@ Friend NotInheritable Class PanelMemory
     Public Sub Remember(ByVal Host As Document_Host, ByVal Open As Boolean)
 
         If Host Is Nothing Then Return
-        Dim Held1 As StrongBox(Of Boolean) = Nothing
-        If Me.Held.TryGetValue(Host, Held1) Then
+        Dim Box As StrongBox(Of Boolean) = Nothing
+        If Me.Held.TryGetValue(Host, Box) Then
             ' Changed in place, so the table entry is never replaced.
-            Held1.Value = Open
+            Box.Value = Open
         Else
             Me.Held.Add(Host, New StrongBox(Of Boolean)(Open))
         End If
         ' A page in no desktop folder is held only in memory, for as long as the page exists.
-        Dim Name1 As String = KeyFor(Host)
-        If Name1 <> "" Then
+        Dim Key As String = KeyFor(Host)
+        If Key <> "" Then
             Dim Store As New Desktop_Store(DesktopOf(Host).DesktopFolderPath)
             Store.Save(
-                New Dictionary(Of String, String) From {{Name1, If(Open, "1", "0")}},
+                New Dictionary(Of String, String) From {{Key, If(Open, "1", "0")}},
                 New Dictionary(Of String, String))
         End If
 
