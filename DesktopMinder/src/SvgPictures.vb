@@ -188,15 +188,15 @@ Public NotInheritable Class SvgPictures
       Dim H As Double = LengthOf(Document.Root.Attribute("height"))
       ' Width 2048 and height 600 give Fit = Min(0.5, 1) = 0.5, so 1024 by 300.
       If W > 0 AndAlso H > 0 AndAlso (W > 1024 OrElse H > 600) Then
-        Dim Is1 As CultureInfo = CultureInfo.InvariantCulture
+        Dim Invariant As CultureInfo = CultureInfo.InvariantCulture
         If Document.Root.Attribute("viewBox") Is Nothing Then
           ' Without a viewBox the smaller size would crop the drawing instead of scaling it.
-          Document.Root.SetAttributeValue("viewBox", "0 0 " & W.ToString(Is1) & " " & H.ToString(Is1))
+          Document.Root.SetAttributeValue("viewBox", "0 0 " & W.ToString(Invariant) & " " & H.ToString(Invariant))
         End If
         Dim Fit As Double = Math.Min(1024 / W, 600 / H)
         ' At least 1, so a very thin picture does not end at 0.
-        Document.Root.SetAttributeValue("width", Math.Max(1, CInt(W * Fit)).ToString(Is1))
-        Document.Root.SetAttributeValue("height", Math.Max(1, CInt(H * Fit)).ToString(Is1))
+        Document.Root.SetAttributeValue("width", Math.Max(1, CInt(W * Fit)).ToString(Invariant))
+        Document.Root.SetAttributeValue("height", Math.Max(1, CInt(H * Fit)).ToString(Invariant))
       End If
       Return Document.ToString(SaveOptions.DisableFormatting)
     Catch Ex As Exception
@@ -235,11 +235,11 @@ Public NotInheritable Class SvgPictures
     Why = Refusal
 
     ' ResourceLimits apply to the whole process, so the old values are put back in Finally.
-    Dim Memory1 As ULong = ResourceLimits.Memory
-    Dim Time1 As ULong = ResourceLimits.Time
-    Dim Width1 As ULong = ResourceLimits.Width
-    Dim Height1 As ULong = ResourceLimits.Height
-    Dim Disk1 As ULong = ResourceLimits.Disk
+    Dim OldMemory As ULong = ResourceLimits.Memory
+    Dim OldTime As ULong = ResourceLimits.Time
+    Dim OldWidth As ULong = ResourceLimits.Width
+    Dim OldHeight As ULong = ResourceLimits.Height
+    Dim OldDisk As ULong = ResourceLimits.Disk
     Try
       ResourceLimits.Memory = 512UL * 1024 * 1024          '512 MB
       ResourceLimits.Time = 20UL                           'seconds
@@ -274,11 +274,11 @@ Public NotInheritable Class SvgPictures
     Finally
       ' Its own Try, so a failure to restore a limit cannot replace the result.
       Try
-        ResourceLimits.Memory = Memory1
-        ResourceLimits.Time = Time1
-        ResourceLimits.Width = Width1
-        ResourceLimits.Height = Height1
-        ResourceLimits.Disk = Disk1
+        ResourceLimits.Memory = OldMemory
+        ResourceLimits.Time = OldTime
+        ResourceLimits.Width = OldWidth
+        ResourceLimits.Height = OldHeight
+        ResourceLimits.Disk = OldDisk
       Catch Ex As Exception
       End Try
     End Try
