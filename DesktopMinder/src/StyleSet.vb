@@ -162,17 +162,17 @@ Friend NotInheritable Class StyleSet
                             ByRef ClassName As String)
 
         ' Nothing is read as "", giving tag "" and class "".
-        Dim Selector1 As String = (If(Selector, "")).Trim
+        Dim Trimmed As String = (If(Selector, "")).Trim
         ' The selector is split at its first period only: "P.note.big" gives tag "p" and class
         ' "note big", and ".Left" gives tag "" and class "Left".
-        Dim F As Integer = Selector1.IndexOf(CChar("."))
+        Dim F As Integer = Trimmed.IndexOf(CChar("."))
         If F < 0 Then
-            Tag = Selector1.ToLowerInvariant
+            Tag = Trimmed.ToLowerInvariant
             ClassName = ""
         Else
-            Tag = Selector1.Substring(0, F).ToLowerInvariant
+            Tag = Trimmed.Substring(0, F).ToLowerInvariant
             ' Every backslash is dropped before the periods become spaces.
-            ClassName = Selector1.Substring(F + 1).Replace("\", "").Replace(CChar("."), CChar(" "))
+            ClassName = Trimmed.Substring(F + 1).Replace("\", "").Replace(CChar("."), CChar(" "))
         End If
 
     End Sub
@@ -190,17 +190,17 @@ Friend NotInheritable Class StyleSet
         For Each X As StyleChoice In All
             If X.Matches(Tag, ClassName) Then Return X
         Next
-        Dim Class1 As String = (If(ClassName, "")).Trim
+        Dim TrimmedClass As String = (If(ClassName, "")).Trim
         ' The tag is lowered but the class kept as given, so tag "DIV" with class "note big" is
         ' kept as "div.note.big", apart from "div.Note.big".
         Dim Key As String = (If(Tag, "")).ToLowerInvariant &
-            If(Class1 = "", "", "." & Class1.Replace(" ", "."))
+            If(TrimmedClass = "", "", "." & TrimmedClass.Replace(" ", "."))
         ' Looking up and adding under the one lock means two pages asking at once for one key get
         ' back the same object.
         SyncLock Made
             Dim Y As StyleChoice = Nothing
             If Made.TryGetValue(Key, Y) Then Return Y
-            Y = New StyleChoice(CaptionOf(Tag, Class1), Tag, Class1, GroupOther,
+            Y = New StyleChoice(CaptionOf(Tag, TrimmedClass), Tag, TrimmedClass, GroupOther,
                 KindOf(Tag), False,
                 "A style this page uses that the editor has no name for.")
             ' Nothing here removes an entry, so the same tag and class give back the same object
