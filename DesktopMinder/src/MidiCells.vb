@@ -291,31 +291,31 @@ Friend NotInheritable Class MidiCells
                                      Tick As Long, Channel As Integer) As String
         ' The tick is clamped up to 0 and the channel into 1 to 16. For example, a channel of 0
         ' becomes 1 and 20 becomes 16.
-        Dim New1 As MidiItem = New MidiItem() With {.Kind = Kind, .Tick = Math.Max(0L, Tick),
+        Dim Item As MidiItem = New MidiItem() With {.Kind = Kind, .Tick = Math.Max(0L, Tick),
                                                     .Channel = Math.Max(1, Math.Min(16, Channel))}
         Select Case Kind
             Case MidiItemKind.Note
                 ' The length is read at the clamped tick, so BeatAt never sees a negative tick.
-                New1.Number = 60 : New1.Value = 100 : New1.Length = Score.BeatAt(New1.Tick)
+                Item.Number = 60 : Item.Value = 100 : Item.Length = Score.BeatAt(Item.Tick)
             Case MidiItemKind.ControlChange
-                New1.Number = 7 : New1.Value = 100
+                Item.Number = 7 : Item.Value = 100
             Case MidiItemKind.ChannelPressure
-                New1.Value = 64
+                Item.Value = 64
             Case MidiItemKind.Tempo
                 ' Math.Round rounds halves to even, so 97.6 becomes 98, 97.5 becomes 98 and 96.5
                 ' becomes 96.
-                New1.BeatsPerMinute = Math.Round(Score.Timing().BeatsPerMinuteAt(New1.Tick))
+                Item.BeatsPerMinute = Math.Round(Score.Timing().BeatsPerMinuteAt(Item.Tick))
             Case MidiItemKind.Text
                 ' The new text starts as its kind's name, for example "Lyric".
-                New1.TextType = TextType : New1.Text = MidiCells.TextCalled(TextType)
+                Item.TextType = TextType : Item.Text = MidiCells.TextCalled(TextType)
                 ' Only a track name keeps the clamped channel. Other text gets 0, which its
                 ' Channel cell shows as blank.
-                If TextType <> 3 Then New1.Channel = 0
+                If TextType <> 3 Then Item.Channel = 0
             Case MidiItemKind.ProgramChange, MidiItemKind.PitchBend, MidiItemKind.KeyPressure
                 ' These keep their defaults.
         End Select
         ' The event is added only after every field is set.
-        Score.Add(New1)
+        Score.Add(Item)
         Return ""
     End Function
 
