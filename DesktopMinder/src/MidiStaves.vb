@@ -1017,8 +1017,8 @@ Public Class MidiStaves
                 End If
                 Using Flag As New Pen(Color.FromArgb(24, 24, 24), Math.Max(1.4F, 0.28F * Width))
                     For I As Integer = 0 To Flags - 1
-                        Dim Sign1 As Single = If(Sign.StemUp, 1, -1), Base As Single = Other + Sign1 * I * 0.8F * Width
-                        G.DrawBezier(Flag, StemX, Base, StemX + 0.15F * Width, Base + Sign1 * 1 * Width, StemX + 1.2F * Width, Base + Sign1 * 1.3F * Width, StemX + 0.9F * Width, Base + Sign1 * 2.6F * Width)
+                        Dim Direction As Single = If(Sign.StemUp, 1, -1), Base As Single = Other + Direction * I * 0.8F * Width
+                        G.DrawBezier(Flag, StemX, Base, StemX + 0.15F * Width, Base + Direction * 1 * Width, StemX + 1.2F * Width, Base + Direction * 1.3F * Width, StemX + 0.9F * Width, Base + Direction * 2.6F * Width)
                     Next
                 End Using
                 If Sign.Value.Triplet Then Three(G, X, If(Sign.StemUp, Other - 0.4F * Width, Furthest - 1.6F * Width))
