@@ -183,19 +183,19 @@ Public NotInheritable Class SiteColors
             ' The line break is kept in the note so HeadingOf can tell the comment's first line
             ' from the rest.
             If InComment Then Note.Append(ControlChars.Lf)
-            Dim Text2 = Stripped.ToString
+            Dim Plain = Stripped.ToString
             If Not InRoot Then
                 ' Only the first :root whose opening brace is on the same line opens the block.
                 ' Declarations on that line itself are not read.
-                If RootLine Is Nothing AndAlso Text2.Contains(":root") AndAlso Text2.Contains("{") Then
+                If RootLine Is Nothing AndAlso Plain.Contains(":root") AndAlso Plain.Contains("{") Then
                     InRoot = True
                     RootLine = Line
                 End If
-            ElseIf Text2.TrimStart.StartsWith("}", StringComparison.Ordinal) Then
+            ElseIf Plain.TrimStart.StartsWith("}", StringComparison.Ordinal) Then
                 Finished = True
             Else
                 Dim Indentation = Line.Text.Substring(0, Line.Text.Length - Line.Text.TrimStart.Length)
-                For Each Match As Match In Declaration.Matches(Text2)
+                For Each Match As Match In Declaration.Matches(Plain)
                     Dim Value = Match.Groups("value")
                     ' An empty value, as in "--x: ;", is not a variable.
                     If Value.Length = 0 Then Continue For
