@@ -196,15 +196,15 @@ Friend NotInheritable Partial Class ProcessLoopbackCapture
 
     ' A program's sound has no fixed shape, so one of two very common ones is agreed:
     ' 32-bit float first, 16-bit second.
-    Dim Wanted2 As NAudio.Wave.WaveFormat() = {
+    Dim Shapes As NAudio.Wave.WaveFormat() = {
       NAudio.Wave.WaveFormat.CreateIeeeFloatWaveFormat(48000, 2),
       New NAudio.Wave.WaveFormat(44100, 16, 2)}
 
     Dim Why As System.Exception = Nothing
-    For Each Format2 As NAudio.Wave.WaveFormat In Wanted2
+    For Each Shape As NAudio.Wave.WaveFormat In Shapes
       Try
-        Client.Initialize(NAudio.CoreAudioApi.AudioClientShareMode.Shared, Mode, 0, 0, Format2, System.Guid.Empty)
-        Format = Format2
+        Client.Initialize(NAudio.CoreAudioApi.AudioClientShareMode.Shared, Mode, 0, 0, Shape, System.Guid.Empty)
+        Format = Shape
       Catch Trouble As System.Exception
         Why = Trouble
         Continue For
