@@ -252,10 +252,10 @@ Public NotInheritable Class TextConversion
 
   Public Function Said(Words As String) As Run
    ' A copy of this look, carrying the given words.
-   Dim Copy1 As Run = Copy()
-   Copy1.Text = Words
-   Copy1.IsBreak = False
-   Return Copy1
+   Dim Copied As Run = Copy()
+   Copied.Text = Words
+   Copied.IsBreak = False
+   Return Copied
   End Function
   
   Public Function LooksLike(Other As Run) As Boolean
