@@ -42,10 +42,10 @@ Partial Friend NotInheritable Class SelectSidebar
     Dim Tools As New FlowLayoutPanel With {.AutoSize = True, .WrapContents = False, .Margin = New Padding(0)}
     For Each Way In {PictureCanvas.Pointing.Box, PictureCanvas.Pointing.Freehand, PictureCanvas.Pointing.Brush}
       ' Each Click lambda captures its own copy of the tool for its button.
-      Dim Way1 As PictureCanvas.Pointing = Way
-      Dim Button As CheckBox = Toggle(ToolGlyph(Way1), Said(Way1).Word, Said(Way1).Hint)
-      AddHandler Button.Click, Sub() Choose(Way1)
-      Ways.Add((Way1, Button))
+      Dim ThisWay As PictureCanvas.Pointing = Way
+      Dim Button As CheckBox = Toggle(ToolGlyph(ThisWay), Said(ThisWay).Word, Said(ThisWay).Hint)
+      AddHandler Button.Click, Sub() Choose(ThisWay)
+      Ways.Add((ThisWay, Button))
       Tools.Controls.Add(Button)
     Next
     Stand.Controls.Add(Tools)
