@@ -217,10 +217,10 @@ Public NotInheritable Class Mp3Gain
         If Data(At) = &H49 AndAlso Data(At + 1) = &H44 AndAlso Data(At + 2) = &H33 Then Return True
 
         'See if the next frame is found at the 'at' byte
-        Dim Next1 As Frame
+        Dim Following As Frame
         ' MPEG-2 and 2.5 both have Mpeg1 false, so only the sample rate tells them apart here.
-        Return Header(Data, At, Next1) AndAlso
-            Next1.Mpeg1 = One.Mpeg1 AndAlso Next1.Rate = One.Rate
+        Return Header(Data, At, Following) AndAlso
+            Following.Mpeg1 = One.Mpeg1 AndAlso Following.Rate = One.Rate
     End Function
     Private Shared Function Silent(ByVal Data() As Byte, ByVal One As Frame,
         ByVal SideAt As Integer, ByVal SideLength As Integer) As Boolean
