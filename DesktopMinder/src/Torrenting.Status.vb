@@ -354,10 +354,10 @@ Partial Public NotInheritable Class Torrenting
         Dim Number = 0
         For Each Track In One.Files
             Dim Left = Track.Length - Track.Done
-            Dim Setbacks = Skipped.Contains(Number)
+            Dim IsSkipped = Skipped.Contains(Number)
             Dim RowWanted As New RowInfo With {.Name = Track.Name, .Length = Track.Length,
-            .Done = Track.Done, .FullPath = Track.FullPath, .Skipped = Setbacks, .BytesPerSecond = If(Moving AndAlso Left > 0 AndAlso Not Setbacks, Track.Rate.BytesPerSecond, 0R)}
-            If Setbacks Then
+            .Done = Track.Done, .FullPath = Track.FullPath, .Skipped = IsSkipped, .BytesPerSecond = If(Moving AndAlso Left > 0 AndAlso Not IsSkipped, Track.Rate.BytesPerSecond, 0R)}
+            If IsSkipped Then
                 RowWanted.State = UncheckedState
             ElseIf Track.Length = 0 OrElse Left <= 0 Then
                 RowWanted.State = "Done"
