@@ -668,20 +668,20 @@ Public NotInheritable Class WaveformView
   End Sub
 
   Private Sub PaintSelection(ByVal G As Graphics)
-    Dim Laneheight As Integer = LayerHeight()
+    Dim LaneHeight As Integer = LayerHeight()
     If SelTo > SelFrom Then
       Dim From As Single = Math.Max(HeaderWidth, XOf(SelFrom))
       Dim Till As Single = Math.Min(ClientSize.Width, XOf(SelTo))
       If Till <= From Then Return
       Using Paint As New SolidBrush(Color.FromArgb(70, 0, 120, 215))
         For Each Layer As Integer In Chosen
-          G.FillRectangle(Paint, From, TopOf(Layer), Till - From, Laneheight)
+          G.FillRectangle(Paint, From, TopOf(Layer), Till - From, LaneHeight)
         Next
       End Using
       Using Edge As New Pen(Color.FromArgb(0, 120, 215))
         For Each Layer As Integer In Chosen
-          If XOf(SelFrom) >= HeaderWidth Then G.DrawLine(Edge, XOf(SelFrom), TopOf(Layer), XOf(SelFrom), TopOf(Layer) + Laneheight)
-          If XOf(SelTo) <= ClientSize.Width Then G.DrawLine(Edge, XOf(SelTo), TopOf(Layer), XOf(SelTo), TopOf(Layer) + Laneheight)
+          If XOf(SelFrom) >= HeaderWidth Then G.DrawLine(Edge, XOf(SelFrom), TopOf(Layer), XOf(SelFrom), TopOf(Layer) + LaneHeight)
+          If XOf(SelTo) <= ClientSize.Width Then G.DrawLine(Edge, XOf(SelTo), TopOf(Layer), XOf(SelTo), TopOf(Layer) + LaneHeight)
         Next
       End Using
     Else
