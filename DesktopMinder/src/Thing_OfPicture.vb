@@ -41,7 +41,7 @@ Public MustInherit Class Thing_OfPicture
   Friend Shared Function ReshapesPicture(Op As Operation) As Boolean
     Dim Change As Operation_Change = TryCast(Op, Operation_Change)
     ' Anything that is not a change never reshapes.
-    Return CBool(Change IsNot Nothing AndAlso Change.Reshapes)
+    Return Change IsNot Nothing AndAlso Change.Reshapes
   End Function
 
   ''' <summary>Adds the operations to the block, those sharing a heading grouped under it.</summary>
