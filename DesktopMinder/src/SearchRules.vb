@@ -189,10 +189,10 @@ Public NotInheritable Class SearchRules
             If IsEngineSearch(Template, Address) Then Return SearchWay.Stay
             ' A user click opens in the viewer, while a navigation without a click stays in
             ' the window.
-            Return CType(If(IsClick, SearchWay.ToView, SearchWay.Stay), SearchWay)
+            Return If(IsClick, SearchWay.ToView, SearchWay.Stay)
         Catch Ex As Exception
             ' Any failure falls back to the same click rule.
-            Return CType(If(IsClick, SearchWay.ToView, SearchWay.Stay), SearchWay)
+            Return If(IsClick, SearchWay.ToView, SearchWay.Stay)
         End Try
     End Function
 
