@@ -23,7 +23,7 @@ Public NotInheritable Class VideoLayer
         ' The moments are copied into a new list, so later changes to the caller's sequence never
         ' reach the layer. Nothing gives an empty collection.
         Me.Moments = New ReadOnlyCollection(Of VideoMoment)(
-            If(Moments, CType(Array.Empty(Of VideoMoment)(), VideoMoment())).ToList)
+            If(Moments, Array.Empty(Of VideoMoment)()).ToList)
         Me.Kept = Kept
     End Sub
 
@@ -32,7 +32,7 @@ Public NotInheritable Class VideoLayer
         ' copied the same way as in New.
         Dim Renewed As VideoLayer = MemberwiseClone()
         Renewed._Moments = New ReadOnlyCollection(Of VideoMoment)(
-            If(NewMoments, CType(Array.Empty(Of VideoMoment)(), VideoMoment())).ToList)
+            If(NewMoments, Array.Empty(Of VideoMoment)()).ToList)
         Return Renewed
     End Function
 
