@@ -855,7 +855,7 @@ Private NotInheritable Class RtfReader
   
   ' The state for a new group; a pending \* does not carry into it.
   Public Function Copy() As State
-   Dim Copy1 As State = CType(Me.MemberwiseClone, State) : Copy1.Ignorable = False : Return Copy1
+   Dim Copied As State = CType(Me.MemberwiseClone, State) : Copied.Ignorable = False : Return Copied
   End Function
  End Class
  
