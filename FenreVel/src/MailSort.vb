@@ -46,7 +46,7 @@ Public Class SortReport
 End Class
 
 ''' <summary>
-''' Tidy a mailbox (Task 126). Mail that arrives from now on is filed as it comes; this
+''' Tidy a mailbox. Mail that arrives from now on is filed as it comes; this
 ''' goes through the mail already there: the messages in Unknown Senders, the Newsletters
 ''' and the Inbox, and gives each its place again.
 ''' </summary>
@@ -90,14 +90,14 @@ Public NotInheritable Class MailSort
                     If Only <> "" AndAlso Not String.Equals(row.FromAddress, Only, StringComparison.OrdinalIgnoreCase) Then Continue For
                     ' Rows with this flag bit set are skipped here and in Rejudge alike.
                     If (row.Flags And &H80S) <> 0 Then Continue For
-                    ' A mail to the owner from the owner themselves is never doubtful (Task 231).
+                    ' A mail to the owner from the owner themselves is never doubtful.
                     Dim mine = Judged.Account IsNot Nothing AndAlso Judged.Account.Mine(row.FromAddress)
                     ' First a cheap check with no verdict, before any file is read; a sender who
                     ' fails even this is skipped without being counted.
                     If Not mine AndAlso Judged.Vouched(row.FromAddress, "") = "" Then Continue For
                     If Not row.Present OrElse row.Path = "" Then Continue For
                     ' The sender must still be vouched for under the host's verdict on
-                    ' this very mail (Task 198).
+                    ' this very mail.
                     Dim full As String = Path.Combine(Box.Root, row.Path)
                     ' The same sender is checked again, now with the host's verdict read from this
                     ' mail's file.
@@ -121,8 +121,8 @@ Public NotInheritable Class MailSort
 
     ''' <summary>
     ''' Give every message already in Unknown Senders, the Newsletters and the Inbox its
-    ''' place again (Task 126), with the account's own choices on reading bulk and feeds
-    ''' applied (Task 176). Where Prints is given, only those messages are looked at.
+    ''' place again, with the account's own choices on reading bulk and feeds
+    ''' applied. Where Prints is given, only those messages are looked at.
     ''' </summary>
     Public Shared Function Rejudge(Box As Mailbox, Judged As MailJudgment, Optional Prints As ICollection(Of String) = Nothing) As SortReport
         Dim report As New SortReport()
@@ -205,9 +205,9 @@ Public NotInheritable Class MailSort
         If Heads.Basket = MailBasket.Inbox Then Return MailBasket.Inbox
         ' A mail already in the Inbox stays there.
         If Current = MailBasket.Inbox Then Return MailBasket.Inbox
-        ' The mail scores as spam (Task 171).
+        ' The mail scores as spam.
         If Heads.Basket = MailBasket.Spam OrElse Heads.SpamScore + content.Points >= Judged.Filter.SpamAt Then Return MailBasket.Spam
-        ' A newsletter in Unknown Senders is filed, not spammed (Task 197).
+        ' A newsletter in Unknown Senders is filed, not spammed.
         If Current = MailBasket.Unknown AndAlso MailKind.Newsletter(Heads) Then Return MailBasket.Newsletters
         ' A known sender whose mail the host calls forged, left in Unknown Senders, is counted as doubtful.
         If Current = MailBasket.Unknown AndAlso Judged.KnowsSender(Heads.FromAddress) AndAlso MailAuth.Forged(Heads.Verdict) Then Report.Doubtful += 1
