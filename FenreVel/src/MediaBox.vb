@@ -332,13 +332,13 @@ Partial Public Class MediaBox : Inherits UserControl
             If Player IsNot Nothing AndAlso (Player.IsPlaying OrElse Player.State = VLCState.Paused OrElse Player.Media IsNot Nothing) Then
                 ' A paused player is muted for the Stop and then given back its earlier mute
                 ' state. A playing one is stopped as it is.
-                Dim seguro As Boolean = Player.State = VLCState.Paused, muyte As Boolean = Player.Mute
-                If seguro Then
+                Dim wasPaused As Boolean = Player.State = VLCState.Paused, wasMuted As Boolean = Player.Mute
+                If wasPaused Then
                     Try : Player.Mute = True : Catch ex As Exception : End Try
                 End If
                 Player.Stop()
-                If seguro Then
-                    Try : Player.Mute = muyte : Catch ex As Exception : End Try
+                If wasPaused Then
+                    Try : Player.Mute = wasMuted : Catch ex As Exception : End Try
                 End If
             End If
         Catch ex As Exception
