@@ -383,17 +383,17 @@ Partial Public Class MediaBox : Inherits UserControl
         Moves_ += 1
         RaiseEvent MovedOn()
 
-        Dim showpark As Long = StillAt : StillAt = -1
+        Dim pausedAt As Long = StillAt : StillAt = -1
         If Parked >= 0 Then
             ' clean is True when the parked picture sits at a different place from where playing
             ' was paused, for example after stepping. Only then is the player moved to the parked
             ' place.
-            Dim examine As Long = Parked, clean As Boolean = examine <> showpark
+            Dim parkedAt As Long = Parked, clean As Boolean = parkedAt <> pausedAt
             Unpark()
             If clean Then
                 ' ResumeAt has Report repeat this seek once the player is playing.
-                ResumeAt = examine
-                Try : Player.Time = examine : Catch ex As Exception : End Try
+                ResumeAt = parkedAt
+                Try : Player.Time = parkedAt : Catch ex As Exception : End Try
             End If
         End If
 
