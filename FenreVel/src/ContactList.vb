@@ -190,8 +190,8 @@ Public Class ContactList
                 Dumped += 1
             End If
         Next
-        Dim harsh As New HashSet(Of String)(StringComparer.CurrentCultureIgnoreCase)
-        Dumped += Card.Categories.RemoveAll(Function(C) Not harsh.Add(C))
+        Dim seen As New HashSet(Of String)(StringComparer.CurrentCultureIgnoreCase)
+        Dumped += Card.Categories.RemoveAll(Function(C) Not seen.Add(C))
 
         Return Dumped > 0
     End Function
