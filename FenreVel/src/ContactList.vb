@@ -315,8 +315,8 @@ Public Class ContactList
                     Dim Across As New Dictionary(Of String, Contact)(StringComparer.OrdinalIgnoreCase)
                     For Each Card In _Contacts.ToArray()
                         For Each Email In Card.Emails.ToArray()
-                            Dim addy As String = Bare(Email.Value)
-                            If addy <> "" AndAlso Not Across.ContainsKey(addy) Then Across(addy) = Card
+                            Dim Address As String = Bare(Email.Value)
+                            If Address <> "" AndAlso Not Across.ContainsKey(Address) Then Across(Address) = Card
                         Next
                     Next
                     Fresh = Across
