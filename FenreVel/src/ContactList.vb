@@ -651,8 +651,8 @@ Public Class ContactList
             ElseIf Path.IsPathRooted(Photo) Then
                 Return Photo
             Else
-                Dim hereIams As String = If(IsBook, FullPath, Path.GetDirectoryName(FullPath))
-                Return Path.GetFullPath(Path.Combine(hereIams, Photo.Replace("/"c, Path.DirectorySeparatorChar)))
+                Dim baseFolder As String = If(IsBook, FullPath, Path.GetDirectoryName(FullPath))
+                Return Path.GetFullPath(Path.Combine(baseFolder, Photo.Replace("/"c, Path.DirectorySeparatorChar)))
             End If
         Catch ex As Exception
             Return ""
