@@ -943,10 +943,10 @@ Public Class ContactList
     ' A file name made from a vCard UID.
     ' -------------------------------------------
     Private Shared Function SafeName(Uid As String) As String
-        Dim safes = Uid
-        If safes.StartsWith("urn:uuid:", StringComparison.OrdinalIgnoreCase) Then safes = safes.Substring(9)
+        Dim bareUid = Uid
+        If bareUid.StartsWith("urn:uuid:", StringComparison.OrdinalIgnoreCase) Then bareUid = bareUid.Substring(9)
         Dim text As New StringBuilder()
-        For Each letter As Char In safes
+        For Each letter As Char In bareUid
             If Char.IsLetterOrDigit(letter) OrElse letter = "-"c OrElse letter = "_"c Then
                 text.Append(letter)
             Else
