@@ -519,14 +519,14 @@ Public NotInheritable Class MidiScore
             At = Math.Max(At, One.AbsoluteTime)
             Dim [When] As Long = One.AbsoluteTime
             If TypeOf One Is NoteEvent Then
-                Dim NUT = DirectCast(One, NoteEvent)
+                Dim NoteMessage = DirectCast(One, NoteEvent)
                 ' The key is unique for each channel and note, since note numbers run 0 to 127;
                 ' channel 2, note 60 gives 316.
-                Dim Key As Integer = One.Channel * 128 + NUT.NoteNumber
-                If One.CommandCode = MidiCommandCode.NoteOn AndAlso NUT.Velocity > 0 Then
+                Dim Key As Integer = One.Channel * 128 + NoteMessage.NoteNumber
+                If One.CommandCode = MidiCommandCode.NoteOn AndAlso NoteMessage.Velocity > 0 Then
                     Dim Note = Add(New MidiItem With {.Kind = MidiItemKind.Note,
-                        .Tick = [When], .Channel = One.Channel, .Number = NUT.NoteNumber,
-                        .Value = NUT.Velocity, .Length = -1})
+                        .Tick = [When], .Channel = One.Channel, .Number = NoteMessage.NoteNumber,
+                        .Value = NoteMessage.Velocity, .Length = -1})
                     Dim Stack As Queue(Of MidiItem) = Nothing
                     If Not Sounding.TryGetValue(Key, Stack) Then
                         Stack = New Queue(Of MidiItem)
@@ -542,12 +542,12 @@ Public NotInheritable Class MidiScore
                         Dim Began = Stack.Dequeue
                         Began.Length = [When] - Began.Tick   ' a zero length is a chord
                         Began.OffVelocity = If(One.CommandCode = MidiCommandCode.NoteOff,
-                            NUT.Velocity, 0)
+                            NoteMessage.Velocity, 0)
                     End If
                 ElseIf One.CommandCode = MidiCommandCode.KeyAfterTouch Then
                     Add(New MidiItem With {.Kind = MidiItemKind.KeyPressure,
-                        .Tick = [When], .Channel = One.Channel, .Number = NUT.NoteNumber,
-                        .Value = NUT.Velocity})
+                        .Tick = [When], .Channel = One.Channel, .Number = NoteMessage.NoteNumber,
+                        .Value = NoteMessage.Velocity})
                 Else              ' unknown channel messages survive whole
                     Add(New MidiItem With {.Kind = MidiItemKind.Other,
                         .Tick = [When], .Channel = One.Channel, .Raw = One})
