@@ -326,32 +326,32 @@ Public NotInheritable Class MailSweep
             Box.Index.Hosted(Row.Print, 0)
         End If
 
-        Dim At2 = Port.Identify(Row.ServerUid)
-        If At2 Is Nothing Then
+        Dim Summary = Port.Identify(Row.ServerUid)
+        If Summary Is Nothing Then
             ' No answer for a UID the host still lists means the message is looked at again next
             ' run. It is not treated as gone.
             Return If(Live IsNot Nothing AndAlso Live.Contains(Row.ServerUid), Unchecking, "not on the host")
         End If
-        If Not String.Equals(At2.MessageId, Known.MessageId, StringComparison.OrdinalIgnoreCase) Then
+        If Not String.Equals(Summary.MessageId, Known.MessageId, StringComparison.OrdinalIgnoreCase) Then
             ' The stored name is cleared only when the host gave a different, non-empty
             ' Message-Id.
-            If At2.MessageId <> "" Then Box.Index.Unnamed(Row.Print)
+            If Summary.MessageId <> "" Then Box.Index.Unnamed(Row.Print)
             Return "different message"
         End If
-        Dim AtFrom As String = At2.FromAddress
+        Dim AtFrom As String = Summary.FromAddress
         Dim KnownFrom As String = Row.FromAddress
         If KnownFrom <> "" AndAlso AtFrom <> "" AndAlso Not String.Equals(KnownFrom, AtFrom, StringComparison.OrdinalIgnoreCase) Then Return "different message"
         ' Dates must agree within two seconds. A date that is missing on either side is not
         ' compared.
-        If Row.Sent <> DateTime.MinValue AndAlso At2.Date <> DateTime.MinValue Then
-            If Math.Abs((Row.Sent - At2.Date).TotalSeconds) > 2 Then Return "different message"
+        If Row.Sent <> DateTime.MinValue AndAlso Summary.Date <> DateTime.MinValue Then
+            If Math.Abs((Row.Sent - Summary.Date).TotalSeconds) > 2 Then Return "different message"
         End If
         ' With no size from the host, the message cannot be checked.
-        If At2.Bytes <= 0 Then Return Unchecking
+        If Summary.Bytes <= 0 Then Return Unchecking
         ' The size may differ by 3% or 256 bytes, whichever is larger. For example, a host size of
         ' 20,000 allows 600 bytes either way, and a host size of 4,000 allows 256.
-        Dim bytes As Long = Math.Max(256, CType(At2.Bytes * 0.03, Long))
-        Return If(Math.Abs(New FileInfo(Where).Length - At2.Bytes) <= bytes, "", "different message")
+        Dim bytes As Long = Math.Max(256, CType(Summary.Bytes * 0.03, Long))
+        Return If(Math.Abs(New FileInfo(Where).Length - Summary.Bytes) <= bytes, "", "different message")
     End Function
 
 
