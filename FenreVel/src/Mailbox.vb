@@ -386,19 +386,19 @@ Public Class Mailbox : Implements IDisposable
     Private Function Placed(ByVal Source As String, ByVal Into As MailBasket) As String
         Dim Destination As String = Path.Combine(Root, MailStore.Folder(Into))
         Directory.CreateDirectory(Destination)
-        Dim Try1 As String = Path.GetFileName(Source)
+        Dim FileName As String = Path.GetFileName(Source)
         ' At most nine names are tried: the plain name, then Spaced's numbered forms for 2 to 9.
         ' When all nine exist, the result is empty.
-        For Try2 As Integer = 1 To 9
-            Dim Try3 As String = If(Try2 = 1, Path.Combine(Destination, Try1), MailStore.Spaced(Path.Combine(Destination, Try1), Try2))
-            If Not File.Exists(Try3) Then
+        For Attempt As Integer = 1 To 9
+            Dim Target As String = If(Attempt = 1, Path.Combine(Destination, FileName), MailStore.Spaced(Path.Combine(Destination, FileName), Attempt))
+            If Not File.Exists(Target) Then
                 Try
                     ' Overwrite is False, so an existing file is never replaced.
-                    File.Move(Source, Try3)
-                    Return Try3
+                    File.Move(Source, Target)
+                    Return Target
                 Catch Ex As IOException
                     ' The source is still there and the name still free: the move itself failed
-                    If File.Exists(Source) AndAlso Not File.Exists(Try3) Then Return ""
+                    If File.Exists(Source) AndAlso Not File.Exists(Target) Then Return ""
                     ' Otherwise another process took the name in between; try the next one
                 Catch Ex As UnauthorizedAccessException
                     ' Access is denied for the move itself, and another name would not help.
