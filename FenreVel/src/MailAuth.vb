@@ -130,11 +130,11 @@ Public NotInheritable Class MailAuth
             End If
 
             'Alignment with the From domain: SPF on the envelope sender, DKIM on the signers.
-            Dim B0 = RegistrableOf(MailAddresses.OnHeader(Headers, MimeKit.HeaderId.From))
-            Dim B1 = RegistrableOf(MailAddresses.Only(If(Headers("Return-Path"), "")))
-            If B0 <> "" Then
+            Dim FromDomain = RegistrableOf(MailAddresses.OnHeader(Headers, MimeKit.HeaderId.From))
+            Dim ReturnDomain = RegistrableOf(MailAddresses.Only(If(Headers("Return-Path"), "")))
+            If FromDomain <> "" Then
                 ' An absent Return-Path gives "", which never matches a non-empty From domain.
-                If Kept.Any(Function(S) S.Key = "spf" AndAlso S.Value = "pass") AndAlso B1 = B0 Then Kept.Add(New KeyValuePair(Of String, String)("align", "spf"))
+                If Kept.Any(Function(S) S.Key = "spf" AndAlso S.Value = "pass") AndAlso ReturnDomain = FromDomain Then Kept.Add(New KeyValuePair(Of String, String)("align", "spf"))
                 If Kept.Any(Function(S) S.Key = "dkim" AndAlso S.Value = "pass") Then
                     Dim Sign As New List(Of String)
                     For Each H In Headers
@@ -142,7 +142,7 @@ Public NotInheritable Class MailAuth
                     Next
                     ' Every signature must fold to the From domain; one foreign or d=-less
                     ' signature withholds DKIM alignment.
-                    If Sign.Count > 0 AndAlso Sign.All(Function(D) D = B0) Then Kept.Add(New KeyValuePair(Of String, String)("align", "dkim"))
+                    If Sign.Count > 0 AndAlso Sign.All(Function(D) D = FromDomain) Then Kept.Add(New KeyValuePair(Of String, String)("align", "dkim"))
                 End If
             End If
             If Kept.Count = 0 Then Return ""
