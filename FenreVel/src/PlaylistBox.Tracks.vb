@@ -527,8 +527,8 @@ Partial Public Class PlaylistBox
             Dim Tidy As New Regex("^\s*[\[\(]?\d{1,3}[\]\)]?\s*[-.\s]\s*")
             ' "12 - Song" and "(3) Song" both become "Song". If stripping leaves nothing, the name
             ' is kept whole.
-            Dim Tep = Tidy.Replace(Name, "") 'remove leading track numbers such as "1." or "12 - "
-            Return If(Tep.Trim = "", Name, Tep.Trim)
+            Dim Stripped = Tidy.Replace(Name, "") 'remove leading track numbers such as "1." or "12 - "
+            Return If(Stripped.Trim = "", Name, Stripped.Trim)
 
         Catch Ex As Exception
             Return FullPath
