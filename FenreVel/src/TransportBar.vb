@@ -19,7 +19,7 @@ Partial Friend Class TransportBar
 
     'Remember
     Private _Queue As Boolean = False, _Looping As Integer = 0
-    Private Playing As Boolean = False, Sofar As Long = 0, Whole As Long = 0
+    Private Playing As Boolean = False, SoFar As Long = 0, Whole As Long = 0
     Private Level As Integer = 80, Silent As Boolean = False
 
     ''' <summary>
@@ -323,14 +323,14 @@ Partial Friend Class TransportBar
     Public Sub Reset()
         ' Reset leaves Caption in place, so a set caption keeps showing.
         Playing = False
-        Sofar = 0
+        SoFar = 0
         Whole = 0
         Shown()
     End Sub
 
     Public Sub Show_(IsPlaying As Boolean, At As Long, Length As Long)
         Playing = IsPlaying
-        Sofar = Math.Max(0, At)
+        SoFar = Math.Max(0, At)
         Whole = Math.Max(0, Length)
         Shown()
     End Sub
@@ -354,9 +354,9 @@ Partial Friend Class TransportBar
             Knob.Image = If(Playing, My.Resources.button_pause, My.Resources.button_play)
 
             'Caption and fraction
-            Clock.Text = If(_Caption <> "", _Caption, Said(Sofar) & " / " & Said(Whole))
+            Clock.Text = If(_Caption <> "", _Caption, Said(SoFar) & " / " & Said(Whole))
             ' An unknown length of 0 leaves the seek rail empty instead of dividing by zero.
-            Seek.Fraction = If(Whole > 0, Sofar / Whole, 0)
+            Seek.Fraction = If(Whole > 0, SoFar / Whole, 0)
 
             'Volume
             Horn.Image = If(Silent, My.Resources.button_unmute, My.Resources.button_mute)
