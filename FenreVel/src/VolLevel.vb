@@ -245,12 +245,12 @@ Public Class VolLevel : Inherits ToolStripItem
     End Sub
 
     '' Keeps the thumb trailing the cursor while the button stays held.
-    Protected Overrides Sub OnMouseMove(ByVal mea As MouseEventArgs)
-        MyBase.OnMouseMove(mea)
+    Protected Overrides Sub OnMouseMove(ByVal e As MouseEventArgs)
+        MyBase.OnMouseMove(e)
 
         '' Movement only levels the thumb while the drag is held and the
         '' primary button is still down.
-        If Dragging AndAlso (Control.MouseButtons And MouseButtons.Left) = MouseButtons.Left Then Value = LevelAt(mea.X)
+        If Dragging AndAlso (Control.MouseButtons And MouseButtons.Left) = MouseButtons.Left Then Value = LevelAt(e.X)
     End Sub
 
     Protected Overrides Sub OnMouseUp(ByVal e As MouseEventArgs)
