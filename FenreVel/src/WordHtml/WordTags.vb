@@ -285,8 +285,8 @@ Namespace WordHtml
         Private Shared Sub AddFacts(facts As List(Of WordFact), core As XDocument,
                                     app As XDocument, pkg As DocxPackage)
             Dim add As Action(Of String, String, String) =
-                Sub(groep As String, caption As String, value As String) _
-                    If value <> "" Then facts.Add(New WordFact(groep, caption, value))
+                Sub(group As String, caption As String, value As String) _
+                    If value <> "" Then facts.Add(New WordFact(group, caption, value))
 
             If core IsNot Nothing Then
                 add("Document", "Created", Shown(core.Root.Element(DCTerms + "created")?.Value))
