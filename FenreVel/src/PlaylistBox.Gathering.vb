@@ -92,7 +92,7 @@ Partial Public Class PlaylistBox
         AddHandler Bar.Turned, AddressOf SetLoudness
         AddHandler Bar.Hushed, AddressOf ToggleMute
         AddHandler Bar.Rewound, Sub() Nudge(-5000)
-        AddHandler Bar.Restarted, Sub() Nudge(-1099511627776)
+        AddHandler Bar.Restarted, Sub() Nudge(-TransportBar.RestartBy)
         AddHandler Bar.Forwarded, Sub() Nudge(5000)
         AddHandler Bar.StepAsked,
             Sub(Forward As Boolean)
