@@ -378,7 +378,7 @@ Partial Public Class PlaylistBox
     End Property
 
     Private Sub Shown_()
-        'Show the settings on the host's controls. [V232]
+        'Show the settings on the host's controls.
         If Not Quiet_ Then
             Quiet_ = True
             Try
@@ -423,7 +423,7 @@ Partial Public Class PlaylistBox
         'How many seconds, if any, the next track joins over the current.
         Dim Which As Integer = Following(At)
         If Which < 0 Then Return 0
-        If Which = At Then Return Rejoin() 'Back onto this track. [V224]
+        If Which = At Then Return Rejoin() 'Back onto this track.
         Return OverlapTo(Which)
     End Function
 
@@ -436,7 +436,7 @@ Partial Public Class PlaylistBox
         If Which < 0 OrElse Which >= Queue.Count _
                 OrElse Which = At Then Return 0       'Nothing to come in over it.
         If FilmAt(At) OrElse FilmAt(Which) Then Return 0   'A film plays out in the full, stopping every clock.
-        If Fades = Crossings.Always Then Return Join  'Always mix. [V187]
+        If Fades = Crossings.Always Then Return Join  'Always mix.
         Dim Cur As String = Queue(At), Nxt As String = Queue(Which)
         If Crossing.Allows(Cur, Nxt, GenreOf(Cur), GenreOf(Nxt), Calls(Cur), Calls(Nxt)) Then Return Join 'Auto.
         Return 0
@@ -449,7 +449,7 @@ Partial Public Class PlaylistBox
     <Browsable(False), DesignerSerializationVisibility(DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property OnDecks() As String
         Get
-            '"|"-joined files currently sounded by the player. [V226]
+            '"|"-joined files currently sounded by the player.
             Try
                 If Engine Is Nothing Then Return ""
                 ' Empty decks are dropped, so a single file gives no stray "|".
@@ -520,7 +520,7 @@ Partial Public Class PlaylistBox
     Private Sub Begin_(ByVal Which As Integer, ByVal Seconds As Double, Optional From As Single = 0)
         If Which < 0 OrElse Which >= Queue.Count _
                 OrElse Seconds <= 0 Then Return
-        If Crossing_ Then Return 'Already onto one. [V90]
+        If Crossing_ Then Return 'Already onto one.
         If Wake Then
             ' The next track can't sound on the spare deck, so fall back to a hard change with no
             ' crossing.
@@ -648,7 +648,7 @@ Partial Public Class PlaylistBox
             Dim Length As Double = Rejoin()
             ' While a join onto this track is allowed, a seek replays the track on the other deck
             ' from Place and crosses into it, rather than jumping.
-            If Length > 0 AndAlso Not Crossing_ AndAlso Engine.IsPlaying(Side) Then 'Mid-track seek onto a join. [V224]
+            If Length > 0 AndAlso Not Crossing_ AndAlso Engine.IsPlaying(Side) Then 'Mid-track seek onto a join.
                 Cue.Stop()
                 Begin_(At, Length, Place)
                 Return
@@ -660,10 +660,10 @@ Partial Public Class PlaylistBox
     End Sub
 
     Private Function Rejoin() As Double
-        'The join we'd make back onto the track we're on. [V224]
+        'The join we'd make back onto the track we're on.
         If Join <= 0 OrElse Fades = Crossings.Never OrElse At < 0 OrElse At >= Queue.Count Then Return 0
         If FilmAt(At) Then Return 0
-        If Fades = Crossings.Always Then Return Join 'Always mix. [V187]
+        If Fades = Crossings.Always Then Return Join 'Always mix.
         Dim Cur As String = Queue(At)
         ' Auto mode asks Crossing.Allows with the current track on both sides.
         Return If(Crossing.Allows(Cur, Cur, GenreOf(Cur), GenreOf(Cur), Calls(Cur), Calls(Cur)), Join, 0)
