@@ -103,17 +103,17 @@ Public NotInheritable Class PictureConvert
 
 		Try
 
-			Dim Island = KindOf(Target)
+			Dim Wanted = KindOf(Target)
 			' An unknown suffix returns False before Source is opened, so nothing is written.
-			If Island Is Nothing Then Return False
+			If Wanted Is Nothing Then Return False
 			Using Stack As New MagickImage(Source)
 				If Strip Then Stack.Strip()
 				' Quality is clamped to 1..100, so 0 becomes 1 and 150 becomes 100; lossless
 				' formats never set it.
-				If Island.Lossy Then Stack.Quality = CUInt(Math.Max(1, Math.Min(100, Quality)))
+				If Wanted.Lossy Then Stack.Quality = CUInt(Math.Max(1, Math.Min(100, Quality)))
 				Dim Part = Target & ".part"
 				' The format is passed explicitly because the ".part" suffix would not select it.
-				Stack.Write(Part, Island.Format)
+				Stack.Write(Part, Wanted.Format)
 				' Overwriting is allowed, so an existing Target is replaced in one move.
 				Net48.MoveFile(Part, Target, True)
 			End Using
