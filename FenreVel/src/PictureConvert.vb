@@ -136,8 +136,8 @@ Public NotInheritable Class PictureConvert
 
 			' Sizes outside 1..256 and duplicates are dropped and the rest sorted largest first,
 			' so {16, 300, 16, 48} becomes {48, 16}.
-			Dim Orbits = (If(Sizes, IconSizes).Where(Function(S) S >= 1 AndAlso S <= 256).Distinct().OrderByDescending(Function(S) S)).ToList()
-			If Orbits.Count = 0 Then Return False
+			Dim Sides = (If(Sizes, IconSizes).Where(Function(S) S >= 1 AndAlso S <= 256).Distinct().OrderByDescending(Function(S) S)).ToList()
+			If Sides.Count = 0 Then Return False
 			Using Stack As New MagickImageCollection(Source)
 				If Stack.Count = 0 Then Return False
 				' Only the first frame is used; the clone can be edited and disposed apart from
@@ -154,13 +154,13 @@ Public NotInheritable Class PictureConvert
 					' rows above and below.
 					If Atom.Width <> Atom.Height Then Atom.Extent(Square, Square, Gravity.Center)
 					Using Icon As New MagickImageCollection()
-						For Each Orbit In Orbits
+						For Each Side In Sides
 							' Each size clones the padded square, so every size comes from the
 							' full image and never from a smaller result.
 							Dim Edge = Atom.Clone()
 							Edge.FilterType = FilterType.Lanczos
-							' The input is square, so the result is exactly Orbit by Orbit.
-							Edge.Resize(CUInt(Orbit), CUInt(Orbit))
+							' The input is square, so the result is exactly Side by Side.
+							Edge.Resize(CUInt(Side), CUInt(Side))
 							Edge.Depth = 8
 							Icon.Add(Edge)
 						Next
