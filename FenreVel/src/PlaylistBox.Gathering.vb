@@ -211,12 +211,12 @@ Partial Public Class PlaylistBox
     End Function
 
     Private Function Chosen(Gathered As List(Of String)) As List(Of String)
-        Dim Ic = Choosing
-        If Ic Is Nothing Then Return Gathered
+        Dim Chooser = Choosing
+        If Chooser Is Nothing Then Return Gathered
         Try
             ' The chooser gets a copy, so it cannot change Gathered. If it returns Nothing or
             ' throws, the full list is used.
-            Return If(Ic(New List(Of String)(Gathered)), Gathered)
+            Return If(Chooser(New List(Of String)(Gathered)), Gathered)
         Catch ex As Exception
             Return Gathered
         End Try
