@@ -232,12 +232,12 @@ Partial Public Class PlaylistBox
     End Function
 
     Private Function Stood(Path_ As String) As String
-        Dim Iu = Unfolds
-        If Iu Is Nothing OrElse String.IsNullOrEmpty(Path_) Then
+        Dim Unfold = Unfolds
+        If Unfold Is Nothing OrElse String.IsNullOrEmpty(Path_) Then
             Return Path_
         Else
             Try
-                Dim Unfolded = Iu(Path_)
+                Dim Unfolded = Unfold(Path_)
                 ' If unfolding gives nothing or fails, the path is kept as it was.
                 Return If(String.IsNullOrEmpty(Unfolded), Path_, Unfolded)
             Catch ex As Exception
