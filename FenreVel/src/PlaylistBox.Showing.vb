@@ -459,7 +459,7 @@ Partial Public Class PlaylistBox
             Sleeve.Image = NoCover : Exit Sub
         End If
         Try
-            Dim Embedded As Image = Kindly(Track)
+            Dim Embedded As Image = EmbeddedArt(Track)
             If Embedded IsNot Nothing Then
                 Sleeve.Image = Embedded : Exit Sub
             End If
@@ -479,10 +479,10 @@ Partial Public Class PlaylistBox
         End Try
     End Sub
 
-    ' ----- Kindly -----
+    ' ----- EmbeddedArt -----
     ' The embedded artwork of a track, through the host. Nothing on no host, no
     ' art, or any bad data
-    Private Function Kindly(ByVal Track As String) As Image
+    Private Function EmbeddedArt(ByVal Track As String) As Image
         ' Read once into a local, so the check and the call use the same delegate. Within this
         ' function the local Sleeve shadows the Sleeve control.
         Dim Sleeve As Func(Of String, Image) = Sleeves
