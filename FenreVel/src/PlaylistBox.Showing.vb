@@ -408,7 +408,7 @@ Partial Public Class PlaylistBox
                                          Back()
                                      End If
                                  End Sub
-        AddHandler New_.FormClosed, AddressOf sn
+        AddHandler New_.FormClosed, AddressOf StageClosed
         ' Stored before Show, so IsFullScreen already holds while the window opens.
         Stage_ = New_
         ' Shown owned by the form, so it stays in front of it.
@@ -416,7 +416,7 @@ Partial Public Class PlaylistBox
     End Sub
 
     ' The stage window has closed, so the next full screen makes a new one
-    Private Sub sn(ByVal sender As Object, ByVal e As FormClosedEventArgs)
+    Private Sub StageClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs)
         Stage_ = Nothing
     End Sub
 
