@@ -409,11 +409,11 @@ Namespace WordHtml
 
                 ' -- the fact sheet --
                 Dim fact = Sub(group As String, caption As String, comName As String)
-                               Dim textOfTheFactIsTheValue As String = Builtin(doc, comName)
+                               Dim value As String = Builtin(doc, comName)
                                ' An empty value and "0" are both left out, so zero counts never
                                ' show as facts.
-                               If textOfTheFactIsTheValue <> "" AndAlso textOfTheFactIsTheValue <> "0" Then
-                                   facts.Add(New WordFact(group, caption, textOfTheFactIsTheValue))
+                               If value <> "" AndAlso value <> "0" Then
+                                   facts.Add(New WordFact(group, caption, value))
                                End If
                            End Sub
                 fact("Document", "Created", "Creation date")
