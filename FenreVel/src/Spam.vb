@@ -181,7 +181,7 @@ Public NotInheritable Class DomainFold
         ' and are kept.
         For Each NewChar As Char In Domain
             Dim Category = CharUnicodeInfo.GetUnicodeCategory(NewChar)
-            If Category = UnicodeCategory.Format OrElse Category = UnicodeCategory.Control OrElse NewChar = ChrW(CInt(&HAD)) Then
+            If Category = UnicodeCategory.Format OrElse Category = UnicodeCategory.Control OrElse NewChar = ChrW(&HAD) Then
                 Marks.Invisible = True
                 ' Each kind is listed once, however often it occurs.
                 If Not Marks.Hidden.Contains(Named(NewChar)) Then Marks.Hidden.Add(Named(NewChar))
@@ -197,11 +197,11 @@ Public NotInheritable Class DomainFold
     ' ==============================================================================================
     Private Shared Function Named(ByVal Letter As Char) As String
         Select Case AscW(Letter)
-            Case CInt(&H200B) : Return "a zero-width space"
-            Case CInt(&H200C), CInt(&H200D) : Return "a zero-width joiner"
-            Case CInt(&HAD) : Return "a soft hyphen"
-            Case CInt(&HFEFF) : Return "a byte-order mark"
-            Case CInt(&H200E), CInt(&H200F), CInt(&H202A) To CInt(&H202E) : Return "a text-direction mark"
+            Case &H200B : Return "a zero-width space"
+            Case &H200C, &H200D : Return "a zero-width joiner"
+            Case &HAD : Return "a soft hyphen"
+            Case &HFEFF : Return "a byte-order mark"
+            Case &H200E, &H200F, &H202A To &H202E : Return "a text-direction mark"
             Case Else : Return "an invisible character"
         End Select
     End Function
@@ -389,21 +389,21 @@ Public NotInheritable Class DomainFold
     ''' </summary>
     Public Shared Function ScriptOf(ByVal Letter As Char) As String
         Select Case AscW(Letter)
-            Case CInt(&H41) To CInt(&H5A), CInt(&H61) To CInt(&H7A), CInt(&HC0) To CInt(&H24F), CInt(&H1E00) To CInt(&H1EFF) : Return "Latin"
-            Case CInt(&H370) To CInt(&H3FF), CInt(&H1F00) To CInt(&H1FFF) : Return "Greek"
-            Case CInt(&H400) To CInt(&H52F), CInt(&H2DE0) To CInt(&H2DFF), CInt(&HA640) To CInt(&HA69F) : Return "Cyrillic"
-            Case CInt(&H530) To CInt(&H58F) : Return "Armenian"
-            Case CInt(&H590) To CInt(&H5FF) : Return "Hebrew"
-            Case CInt(&H600) To CInt(&H6FF), CInt(&H750) To CInt(&H77F) : Return "Arabic"
-            Case CInt(&H900) To CInt(&H97F) : Return "Devanagari"
-            Case CInt(&HE00) To CInt(&HE7F) : Return "Thai"
-            Case CInt(&H10A0) To CInt(&H10FF) : Return "Georgian"
-            Case CInt(&H13A0) To CInt(&H13FF) : Return "Cherokee"
-            Case CInt(&H3040) To CInt(&H309F) : Return "Hiragana"
-            Case CInt(&H30A0) To CInt(&H30FF), CInt(&H31F0) To CInt(&H31FF) : Return "Katakana"
-            Case CInt(&H3100) To CInt(&H312F) : Return "Bopomofo"
-            Case CInt(&H1100) To CInt(&H11FF), CInt(&H3130) To CInt(&H318F), CInt(&HAC00) To CInt(&HD7AF) : Return "Hangul"
-            Case CInt(&H3400) To CInt(&H4DBF), CInt(&H4E00) To CInt(&H9FFF), CInt(&HF900) To CInt(&HFAFF) : Return "Han"
+            Case &H41 To &H5A, &H61 To &H7A, &HC0 To &H24F, &H1E00 To &H1EFF : Return "Latin"
+            Case &H370 To &H3FF, &H1F00 To &H1FFF : Return "Greek"
+            Case &H400 To &H52F, &H2DE0 To &H2DFF, &HA640 To &HA69F : Return "Cyrillic"
+            Case &H530 To &H58F : Return "Armenian"
+            Case &H590 To &H5FF : Return "Hebrew"
+            Case &H600 To &H6FF, &H750 To &H77F : Return "Arabic"
+            Case &H900 To &H97F : Return "Devanagari"
+            Case &HE00 To &HE7F : Return "Thai"
+            Case &H10A0 To &H10FF : Return "Georgian"
+            Case &H13A0 To &H13FF : Return "Cherokee"
+            Case &H3040 To &H309F : Return "Hiragana"
+            Case &H30A0 To &H30FF, &H31F0 To &H31FF : Return "Katakana"
+            Case &H3100 To &H312F : Return "Bopomofo"
+            Case &H1100 To &H11FF, &H3130 To &H318F, &HAC00 To &HD7AF : Return "Hangul"
+            Case &H3400 To &H4DBF, &H4E00 To &H9FFF, &HF900 To &HFAFF : Return "Han"
             Case Else : Return ""
         End Select
     End Function
