@@ -82,10 +82,10 @@ Public NotInheritable Class DomainFold
     ''' </summary>
     Public Shared Function Registrable(ByVal Host As String) As String
         If String.IsNullOrWhiteSpace(Host) Then Return ""
-        Dim NewChar As String = Host.Trim().TrimEnd("."c)
-        If NewChar = "" Then Return ""
-        Dim Parts As String() = NewChar.Split("."c)
-        If Parts.Length <= 2 Then Return NewChar
+        Dim Name As String = Host.Trim().TrimEnd("."c)
+        If Name = "" Then Return ""
+        Dim Parts As String() = Name.Split("."c)
+        If Parts.Length <= 2 Then Return Name
         Dim LastParts As String = Parts(Parts.Length - 2) & "." & Parts(Parts.Length - 1)
         If TwoPart.Contains(LastParts) Then Return Parts(Parts.Length - 3) & "." & LastParts
         Return LastParts
@@ -105,9 +105,9 @@ Public NotInheritable Class DomainFold
     ' ==============================================================================================
     Public Shared Function HostOf(ByVal Address As String) As String
         If String.IsNullOrWhiteSpace(Address) Then Return ""
-        Dim NewChar As Integer = Address.LastIndexOf("@"c)
-        If NewChar < 0 OrElse NewChar = Address.Length - 1 Then Return ""
-        Return Address.Substring(NewChar + 1).Trim().TrimEnd("."c)
+        Dim At As Integer = Address.LastIndexOf("@"c)
+        If At < 0 OrElse At = Address.Length - 1 Then Return ""
+        Return Address.Substring(At + 1).Trim().TrimEnd("."c)
     End Function
 
     Private Shared Function BuildForeign() As Dictionary(Of Char, Char)
@@ -127,22 +127,22 @@ Public NotInheritable Class DomainFold
     Public Shared Function Canon(ByVal Domain As String, ByVal Marks As FoldFlags) As String
         If Domain Is Nothing Then Return ""
         If Marks Is Nothing Then Marks = New FoldFlags()
-        Dim NewChar As String = Domain.Trim().TrimEnd("."c)
-        If NewChar = "" Then Return ""
+        Dim Folded As String = Domain.Trim().TrimEnd("."c)
+        If Folded = "" Then Return ""
         ' Punycode is decoded first so the decoded letters pass through every later step.
-        NewChar = Decoded(NewChar, Marks)
-        NewChar = Visible(NewChar, Marks)
+        Folded = Decoded(Folded, Marks)
+        Folded = Visible(Folded, Marks)
         ' Compatibility folding turns full-width and styled forms into plain ones; it runs after
         ' invisible characters are gone and before lowercasing.
-        Dim NewCharNormalised = NewChar.Normalize(NormalizationForm.FormKC)
-        If NewCharNormalised <> NewChar Then Marks.Compatible = True
-        NewChar = NewCharNormalised
-        NewChar = NewChar.ToLowerInvariant()
-        NewChar = Plain(NewChar, Marks)
+        Dim Normalised = Folded.Normalize(NormalizationForm.FormKC)
+        If Normalised <> Folded Then Marks.Compatible = True
+        Folded = Normalised
+        Folded = Folded.ToLowerInvariant()
+        Folded = Plain(Folded, Marks)
         ' Accents come off before the foreign table is read, so a look-alike carrying a mark is
         ' still mapped.
-        NewChar = Latinised(NewChar, Marks)
-        Return NewChar
+        Folded = Latinised(Folded, Marks)
+        Return Folded
     End Function
 
     ' ==============================================================================================
@@ -260,8 +260,8 @@ Public NotInheritable Class DomainFold
             Seeds.Add(Letter)
         End If
         Dim Found As New HashSet(Of String)(StringComparer.Ordinal)
-        For Each NewChar In Seeds
-            For Each [Variant] As FoldVariant In Spread(NewChar)
+        For Each Seed In Seeds
+            For Each [Variant] As FoldVariant In Spread(Seed)
                 ' The first reading of a text wins; later duplicates are dropped.
                 If Found.Add([Variant].Text) Then Result.Add([Variant])
                 If Result.Count >= Ceiling Then Exit For
