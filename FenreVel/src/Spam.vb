@@ -336,9 +336,9 @@ Public NotInheritable Class DomainFold
         End If
         ' Each spot counts in its own base, one more than its readings, since 0 keeps it. "g00gle"
         ' has two spots of base 2, giving g00gle, g0ogle, go0gle and google.
-        Dim Spoken(Spots.Count - 1) As Integer
+        Dim Bases(Spots.Count - 1) As Integer
         For Number As Integer = 0 To Spots.Count - 1
-            Spoken(Number) = Ambiguous(Spots(Number).Item2).Length + 1
+            Bases(Number) = Ambiguous(Spots(Number).Item2).Length + 1
         Next
         Dim Code(Spots.Count - 1) As Integer
         Dim Place As Integer
@@ -350,7 +350,7 @@ Public NotInheritable Class DomainFold
             Place = Spots.Count - 1
             Do While Place >= 0
                 Code(Place) += 1
-                If Code(Place) < Spoken(Place) Then Exit Do
+                If Code(Place) < Bases(Place) Then Exit Do
                 Code(Place) = 0
                 Place -= 1
             Loop
