@@ -361,7 +361,7 @@ Public NotInheritable Class DomainFold
     Private Shared Function Woven(ByVal Seed As FoldVariant, ByVal Spots As List(Of Tuple(Of Integer, String)), ByVal Picks As Integer()) As FoldVariant
         Dim Text As New StringBuilder()
         ' A copy, so the seed's own swaps are left as they were.
-        Dim The As New List(Of String)(Seed.Swaps)
+        Dim Swaps As New List(Of String)(Seed.Swaps)
         Dim From As Integer = 0
         For Number As Integer = 0 To Spots.Count - 1
             Dim At As Integer = Spots(Number).Item1
@@ -373,13 +373,13 @@ Public NotInheritable Class DomainFold
             Else
                 Dim Pick As String = Ambiguous(Letters)(Picks(Number) - 1)
                 Text.Append(Pick)
-                The.Add(Spoken(Letters) & " for " & Pick)
+                Swaps.Add(Spoken(Letters) & " for " & Pick)
             End If
             From = At + Letters.Length
         Next
         Text.Append(Seed.Text.Substring(From))
         Dim NewVariant As New FoldVariant(Text.ToString())
-        NewVariant.Swaps.AddRange(The)
+        NewVariant.Swaps.AddRange(Swaps)
         Return NewVariant
     End Function
 
