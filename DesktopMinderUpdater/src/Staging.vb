@@ -366,11 +366,11 @@ Public NotInheritable Class Staging
                   ' silent gap, not on the whole download. A slow but steady download of a large
                   ' zip still finishes.
                   Borrow.CancelAfter(StallTimeout)
-                  Dim Cameraman As Integer = Await Stream.ReadAsync(Buffer, 0, Buffer.Length, Borrow.Token).ConfigureAwait(False)
-                  If Cameraman = 0 Then Exit Do
-                  Poured.AppendData(Buffer, 0, Cameraman)
-                  Await Kept.WriteAsync(Buffer, 0, Cameraman, Borrow.Token).ConfigureAwait(False)
-                  Moved += Cameraman
+                  Dim Came As Integer = Await Stream.ReadAsync(Buffer, 0, Buffer.Length, Borrow.Token).ConfigureAwait(False)
+                  If Came = 0 Then Exit Do
+                  Poured.AppendData(Buffer, 0, Came)
+                  Await Kept.WriteAsync(Buffer, 0, Came, Borrow.Token).ConfigureAwait(False)
+                  Moved += Came
                   ' This cap holds even when the website sent no Content-Length.
                   If Moved > MaxZipBytes Then Return C.Zip & " is far bigger than expected."
                   ' Progress is reported at most every 200 ms.
