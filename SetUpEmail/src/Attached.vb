@@ -75,7 +75,7 @@ Public NotInheritable Class Attached
       ' Location is only honoured under Manual.
       Box.StartPosition = FormStartPosition.Manual
       Box.Location = New Point(CenterX, CenterY)
-    Catch SylDies As Exception
+    Catch Unplaced As Exception
     End Try
   End Sub
 
