@@ -31,7 +31,7 @@ Public Module Program
         Dim Command As String = ""
         Dim Restart As Boolean = False
         Dim Continuing As Boolean = False
-        Dim WithLook As Boolean = False
+        Dim Anywhere As Boolean = False
         Dim Gate As String = "Local\DesktopMinder.SingleInstance"
         Dim OwnKey As String = ""
 
@@ -52,7 +52,7 @@ Public Module Program
             ElseIf String.Equals(Argument, "/continue", StringComparison.OrdinalIgnoreCase) Then
                 Continuing = True
             ElseIf String.Equals(Argument, "/anywhere", StringComparison.OrdinalIgnoreCase) Then
-                WithLook = True
+                Anywhere = True
             ElseIf Argument.StartsWith("/", StringComparison.Ordinal) Then
                 ' Any other slash argument becomes the command, and the last one wins: "/check
                 ' /apply" applies. An unknown one reaches Case Else.
@@ -77,7 +77,7 @@ Public Module Program
         End If
         Dim Place As New Workplace(Install)
         ' /anywhere skips this check for an uninstaller beside the program.
-        If Not WithLook AndAlso (Not Directory.Exists(Install) OrElse Directory.GetFiles(Install, "unins*.exe").Length = 0) Then
+        If Not Anywhere AndAlso (Not Directory.Exists(Install) OrElse Directory.GetFiles(Install, "unins*.exe").Length = 0) Then
             Result("Failed", "This copy was not put here by Setup, so it is not updated.")
             Return Failure(Command)
         End If
