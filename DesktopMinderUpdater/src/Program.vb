@@ -179,13 +179,13 @@ Public Module Program
                 If Restart Then StartProgram(Place)
                 Return 1
             End If
-            Dim NewESelf As String = Path.Combine(Place.Install, "Desktop Minder Updater.exe")
+            Dim NewUpdater As String = Path.Combine(Place.Install, "Desktop Minder Updater.exe")
             ' If the new Updater is not there, this run goes on and puts the program's pieces
             ' in place itself.
-            If File.Exists(NewESelf) Then
+            If File.Exists(NewUpdater) Then
                 ' Each argument is quoted, so paths with spaces reach the new Updater intact.
                 ' /restart travels along with the rest.
-                Dim Next_ As New ProcessStartInfo(NewESelf) With {.UseShellExecute = False, .CreateNoWindow = True}
+                Dim Next_ As New ProcessStartInfo(NewUpdater) With {.UseShellExecute = False, .CreateNoWindow = True}
                 Next_.Arguments = String.Join(" ", Args.Concat({"/continue"}).Select(AddressOf Quoted))
                 ' This run ends at once with success. The result line and any restart come
                 ' from the new process.
