@@ -156,7 +156,7 @@ Public Module Program
     Private Function Putting(Place As Workplace, Restart As Boolean, Continuing As Boolean, Gate As String, Args As String()) As Integer
         If Not Applying.WaitForProgram(120, Gate) Then
             Result("Failed", "Desktop Minder is still running, so it was not updated now.")
-            Return 1
+            Return AppliedNot
         End If
         ' The state in the middle of a putting is set straight, even if the run had
         ' otherwise been abandoned, before another run is carried out.
@@ -167,7 +167,7 @@ Public Module Program
         ' nothing waiting.
         If Plan Is Nothing OrElse (Plan.Files.Count = 0 AndAlso Plan.Remove.Count = 0) Then
             Result("Failed", "There is nothing waiting to be put in place.")
-            Return 1
+            Return AppliedNot
         End If
 
         ' In the first run only the Updater's own components are put in place, and then the
@@ -177,7 +177,7 @@ Public Module Program
             If Problem <> "" Then
                 Result("Failed", Problem)
                 If Restart Then StartProgram(Place)
-                Return 1
+                Return AppliedNot
             End If
             Dim NewUpdater As String = Path.Combine(Place.Install, "Desktop Minder Updater.exe")
             ' If the new Updater is not there, this run goes on and puts the program's pieces
@@ -204,7 +204,7 @@ Public Module Program
             ' With /restart, the program is started again even after a failure, so it is not
             ' left closed.
             If Restart Then StartProgram(Place)
-            Return 1
+            Return AppliedNot
         End If
         ' Finish runs before the result is written, so "Applied" is only reported once it has
         ' returned.
