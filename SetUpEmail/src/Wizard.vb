@@ -298,7 +298,7 @@ Public Class Wizard
         Try
             Dim Length As Integer = 256
             Dim Name As New StringBuilder(Length)
-            If GetUserNameEx(3, Name, Length) AndAlso Name.ToString.Trim <> "" Then Return Name.ToString.Trim
+            If GetUserNameEx(NameDisplay, Name, Length) AndAlso Name.ToString.Trim <> "" Then Return Name.ToString.Trim
         Catch
         End Try
         Try
