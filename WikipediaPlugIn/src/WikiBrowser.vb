@@ -60,9 +60,9 @@ Public NotInheritable Class WikiBrowser
         cmd_Ahead.Text = ChrW(&HE72A)
         cmd_Ahead.Dock = DockStyle.Left
         cmd_Ahead.Enabled = False
-        cmd_History.Text = ChrW(&HE70D)
+        cmd_History.Text = HistoryGlyph
         cmd_History.Dock = DockStyle.Right
-        cmd_View.Text = ChrW(&HE8A7)
+        cmd_View.Text = ViewGlyph
         cmd_View.Dock = DockStyle.Right
 
         Tips.SetToolTip(cmd_Back, "Back")
