@@ -11,7 +11,7 @@ Public NotInheritable Class MemePage
     Public Const LeastFit As Double = 3.0
     Public Const MostFit As Double = 12.0
 
-    Public Shared ReadOnly Measure As String = MeasureFrom(12)
+    Public Shared ReadOnly Measure As String = MeasureFrom(MostFit)
     ''' <summary>
     ''' Reports '' without a document and 'none' without a picture. Reports 'deep' when the picture
     ''' is wrapped more than one level down, 'first' when nothing needs doing, and 'moved' after
@@ -38,11 +38,11 @@ Public NotInheritable Class MemePage
     ''' <summary> Builds the Measure script for a given starting size: it tries sizes down to three and
     '''       reports the first one at which the words fit. </summary>
     Public Shared Function MeasureFrom(StartCqw As Double) As String
-        ' Starting sizes are held between 3 and MostFit. The loop steps down by 0.5 and stops at
+        ' Starting sizes are held between LeastFit and MostFit. The loop steps down by 0.5 and stops at
         ' the first size where no word block is wider than itself and the lowest block ends within
         ' the body height, with one pixel of slack for rounding. If even LeastFit does not fit,
         ' the loop runs out and the script reports 2.5.
-        Dim Start As Double = Math.Max(3.0, Math.Min(MostFit, StartCqw))
+        Dim Start As Double = Math.Max(LeastFit, Math.Min(MostFit, StartCqw))
         ' The script gives an empty string when the frame has no document, no words or no size, or
         ' when the body lacks the layout's overflow and container rules, because the sizes only
         ' mean something in that layout. Sizes are set inline as s percent of the body width, so s
