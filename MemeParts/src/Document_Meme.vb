@@ -965,7 +965,7 @@ Public Class Document_Meme
             ' When no fit has been set (Fit is 0 or less), the default of 9 is compared instead.
             ' For example, Fit 0 and Measured 9.1 differ by less than 0.25, so the stylesheet is
             ' left alone and the page is not marked dirty.
-            If Math.Abs(Measured - If(Look.Fit > 0.0, Look.Fit, 9.0)) < 0.25 Then Exit Try
+            If Math.Abs(Measured - If(Look.Fit > 0.0, Look.Fit, MemePage.StandardFit)) < 0.25 Then Exit Try
             Look.Fit = Measured
             Await Box.SetStylesheetAsync(MemePage.WithLook(Sheet, Look))
             MarkDirty()
