@@ -937,7 +937,7 @@ Public Class Document_Meme
             If Look.Wraps() AndAlso (Await Box.Probe(MemePage.PictureFirst)).Trim(""""c) = "moved" Then MarkDirty()
             ' The share starts at 12 and is lowered to the smallest font size found for the
             ' heading and the text.
-            Dim Share As Double = 12.0
+            Dim Share As Double = MemePage.MostFit
             Dim Width As Double = 0.0
             Dim Probed As String = If(Await Box.Probe("String(document.getElementById('doc').contentDocument.body.clientWidth)"), "")
             ' If the width cannot be read, it stays 0.
@@ -957,7 +957,7 @@ Public Class Document_Meme
             End If
             ' A measure of 12 or more is taken to mean the page is not laid out yet, and it is
             ' tried again. After 12 tries that measure is accepted as it is.
-            If Measured >= 12.0 AndAlso FitTries < 12 Then
+            If Measured >= MemePage.MostFit AndAlso FitTries < 12 Then
                 Again = True
                 Exit Try
             End If
