@@ -163,7 +163,7 @@ Public NotInheritable Class WikiBrowser
         If StartAt <> "" Then
             Wanted = StartAt
         ElseIf Wanted = "" Then
-            Wanted = If(Topics.Last <> "", Topics.Last, "https://en.wikipedia.org/wiki/Main_Page")
+            Wanted = If(Topics.Last <> "", Topics.Last, WikiRules.Home)
         End If
         Startup()
     End Sub
