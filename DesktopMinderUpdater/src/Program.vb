@@ -32,7 +32,7 @@ Public Module Program
         Dim Restart As Boolean = False
         Dim Continuing As Boolean = False
         Dim Anywhere As Boolean = False
-        Dim Gate As String = "Local\DesktopMinder.SingleInstance"
+        Dim Gate As String = Applying.ProgramGate
         Dim OwnKey As String = ""
 
         For Each Argument As String In Args
