@@ -135,7 +135,7 @@ Public Module Program
             .Install = Place.Install,
             .ListAddress = ListAt,
             .LookOnly = LookOnly,
-            .PublicKey = If(OwnKey <> "", OwnKey, "b2tw8AH5b6INqOcGjC/O09i3ncGPSYalgOJX9IEWnE/E0HBwBFTBQBF3PWawM2GbhEOwnlALagLOaSl6fzskAw=="),
+            .PublicKey = If(OwnKey <> "", OwnKey, UpdateKeys.PublicKey),
             .Progress = Sub(Percent As Integer, Words As String)
                             ' LastPercent starts at -1, so the first report is always written.
                             ' After that, a line is written only when the percent changes,

@@ -11,7 +11,7 @@ Public NotInheritable Class UpdateOptions
         Install = ""
         Key = "Desktop_Minder"
         ' Default signing key, kept as text. Setting PublicKey replaces it for this run.
-        PublicKey = "b2tw8AH5b6INqOcGjC/O09i3ncGPSYalgOJX9IEWnE/E0HBwBFTBQBF3PWawM2GbhEOwnlALagLOaSl6fzskAw=="
+        PublicKey = UpdateKeys.PublicKey
     End Sub
 
     Public Property Install As String
