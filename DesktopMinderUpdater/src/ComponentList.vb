@@ -53,7 +53,7 @@ Public NotInheritable Class ComponentList
         If String.Equals(EntryPath.Split("/"c)(0), ComponentList.WorkFolder, StringComparison.OrdinalIgnoreCase) Then
             Return "a place the Updater keeps for itself, " & EntryPath
         End If
-        If EntryPath.EndsWith(".upd-old", StringComparison.OrdinalIgnoreCase) Then
+        If EntryPath.EndsWith(Applying.AsideEnding, StringComparison.OrdinalIgnoreCase) Then
             Return "a name used for files set aside, " & EntryPath
         End If
         Return ""
