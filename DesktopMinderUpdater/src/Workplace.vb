@@ -65,7 +65,7 @@ Public NotInheritable Class Workplace
     'The three folders and the files created there for later use
     Public Sub New(InstallFolder As String)
         _Install = IO.Path.GetFullPath(InstallFolder).TrimEnd(IO.Path.DirectorySeparatorChar)
-        _Work = IO.Path.Combine(Install, "Update")
+        _Work = IO.Path.Combine(Install, ComponentList.WorkFolder)
         _Downloads = IO.Path.Combine(Work, "download")
         _Stage = IO.Path.Combine(Work, "stage")
         _ReadyFile = IO.Path.Combine(Work, "ready.json")
