@@ -238,7 +238,7 @@ Friend NotInheritable Class GmailHelper
 
   /* One look at the POP section from nothing. Answers a string when it cannot be sure, else what it found. */
   function look() {
-    var st, ask, sels, rs, nm, grp, all, pick, rx, idx = -1, on, radio = null, formB, i;
+    var st, ask, sels, rs, nm, grp, all, pick, rx, idx = -1, on, radio = null, forAll, i;
     memo.clear();
     styles.clear();
     read();
@@ -248,7 +248,7 @@ Friend NotInheritable Class GmailHelper
     /* Whether POP is on is what the status line says, never what the radios show: on an account switched on
        years ago none of them is checked, and clicking the first would serve all the old mail again. */
     on = st[0].w.toLowerCase() === 'enabled';
-    formB = /^\s*for\s*all\s*mail(?!\s*that)/i.test(flat.slice(st[0].e, st[0].e + 40));
+    forAll = /^\s*for\s*all\s*mail(?!\s*that)/i.test(flat.slice(st[0].e, st[0].e + 40));
 
     /* The POP list stands right after its words, with next to nothing said between. */
     sels = [].slice.call(doc.querySelectorAll('select')).filter(function (s) {
@@ -279,7 +279,7 @@ Friend NotInheritable Class GmailHelper
     /* Save Changes saves the radios too. Where POP is on and one of them stands, by whatever hand, so that
        saving would switch POP off, or on for all the old mail of an account that serves only what came since
        a date, nothing is saved. */
-    return { on: on, pick: pick, idx: idx, radio: radio, ticked: on && grp.some(function (r) { return r.checked && !(formB && all.indexOf(r) >= 0); }) };
+    return { on: on, pick: pick, idx: idx, radio: radio, ticked: on && grp.some(function (r) { return r.checked && !(forAll && all.indexOf(r) >= 0); }) };
   }
 
   try {
