@@ -69,8 +69,8 @@ Public NotInheritable Class MemeArt
                         Try
                             ' Stride can exceed vw*4 through row padding, so pixels are found by
                             ' Stride, not by width.
-                            Dim row(Math.Abs(locked.Stride) * vh - 1) As Byte
-                            Marshal.Copy(locked.Scan0, row, 0, row.Length)
+                            Dim pixels(Math.Abs(locked.Stride) * vh - 1) As Byte
+                            Marshal.Copy(locked.Scan0, pixels, 0, pixels.Length)
                             Dim cleared(8) As Integer, seen(8) As Integer, clearAll As Integer = 0
                             For y = 0 To vh - 1
                                 ' Rows fall into thirds: with vh = 96, y = 31 is in part row 0 and
@@ -81,7 +81,7 @@ Public NotInheritable Class MemeArt
                                     Dim part = row3 * 3 + col : seen(part) += 1
                                     ' In 32bpp ARGB the bytes run B, G, R, A, so offset 3 is
                                     ' alpha; below 128 counts as clear.
-                                    If row(y * locked.Stride + x * 4 + 3) < 128 Then
+                                    If pixels(y * locked.Stride + x * 4 + 3) < 128 Then
                                         cleared(part) += 1 : clearAll += 1
                                     End If
                                 Next
