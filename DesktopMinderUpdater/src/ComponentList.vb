@@ -87,7 +87,7 @@ Public NotInheritable Class ComponentList
                     Why = "Version is not dotted numbers"
                     Return Nothing
                 End If
-                Dim Names As New List(Of ListedComponent)()
+                Dim Pieces As New List(Of ListedComponent)()
                 Dim Taken As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
                 ' Seen spans every component, so one path cannot belong to two components, and
                 ' "a.dll" and "A.DLL" count as the same path.
@@ -155,7 +155,7 @@ Public NotInheritable Class ComponentList
                         If Written > Built Then Built = Written
                     Next
                     ' ZipSize is not among the checked fields. It is -1 when it is missing.
-                    Names.Add(New ListedComponent(Component, Zip, Whole(Entry, "ZipSize"), ZipHash, Files))
+                    Pieces.Add(New ListedComponent(Component, Zip, Whole(Entry, "ZipSize"), ZipHash, Files))
                 Next
                 Dim Made As DateTime = DateTime.MinValue
                 ' Made is optional. It stays MinValue when it is absent or unreadable, and
@@ -171,7 +171,7 @@ Public NotInheritable Class ComponentList
                         If Name.ValueKind = JsonValueKind.String Then Updater.Add(Name.GetString())
                     Next
                 End If
-                Return New ComponentList(Version, Built, Made, Said(Root, "FullSetupRequired"), Updater, Names, Source)
+                Return New ComponentList(Version, Built, Made, Said(Root, "FullSetupRequired"), Updater, Pieces, Source)
             End Using
         Catch
             Why = "the list could not be read as JSON"
