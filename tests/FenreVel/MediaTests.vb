@@ -295,7 +295,7 @@ Public Class MediaTests
             Assert.Equal({"First", "Second"}, Layer.Clips().Select(Function(C) C.Text).ToArray())
 
             Dim Grip As StretchGrip
-            Dim Middle = CInt(Layer.ItemRect(First).Top + Layer.ItemRect(First).Height \ 2)
+            Dim Middle = Layer.ItemRect(First).Top + Layer.ItemRect(First).Height \ 2
             Dim At = Function(Seconds As Double) Layer.HitTest(New Point(CInt(Layer.ToPixel(Seconds)), Middle), Grip)
             Assert.Same(First, At(5))
             Assert.Null(At(15))
