@@ -66,7 +66,7 @@ Public Class TextDocumentTests
         Using Bench As New DocumentBench
             Dim Notes = Bench.Made("fruit.txt", "apple pie, pineapple and Apple")
             Dim Doc = Bench.Open(Notes)
-            Dim Finding = CType(CType(Doc.Toolbar, MenuStrip).Items.OfType(Of ToolStripMenuItem).First(Function(M) M.Text = "Find"), ToolStripMenuItem)
+            Dim Finding = CType(Doc.Toolbar, MenuStrip).Items.OfType(Of ToolStripMenuItem).First(Function(M) M.Text = "Find")
             Dim Replacing = Finding.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(M) M.Text = "Replace...")
             Assert.False(Replacing.Enabled)
             Bench.Host.ClickTab("Edit")
@@ -114,7 +114,7 @@ Public Class TextDocumentTests
             Dim Notes = Bench.Made("long.txt", "    " & Words & vbCrLf & "short" & vbCrLf)
             Dim Doc = Bench.Open(Notes)
             Bench.Host.ClickTab("Edit")
-            Dim View = CType(CType(Doc.Toolbar, MenuStrip).Items.OfType(Of ToolStripMenuItem).First(Function(M) M.Text = "View"), ToolStripMenuItem)
+            Dim View = CType(Doc.Toolbar, MenuStrip).Items.OfType(Of ToolStripMenuItem).First(Function(M) M.Text = "View")
             View.DropDownItems.OfType(Of ToolStripMenuItem).First(Function(M) M.Text = "Break Long Lines").PerformClick()
             Bench.Close()
 
