@@ -5,7 +5,7 @@ Imports MimeKit
 Imports Xunit
 
 ''' <summary>
-''' FenreVel's mail, spam, contacts and password book (jobs J41-J45, J47), on mailboxes, messages,
+''' FenreVel's mail, spam, contacts and password book, on mailboxes, messages,
 ''' cards and books made in a temporary folder.
 ''' </summary>
 Public Class MailTests
@@ -122,7 +122,7 @@ Public Class MailTests
         Return Box
     End Function
 
-    ' ---- J41: a check collects new mail, classifies it and files it in its basket ----
+    ' ---- A check collects new mail, classifies it and files it in its basket ----
 
     <Fact>
     Public Sub CheckFilesCollectedMailByTheJudgment()
@@ -229,7 +229,7 @@ Public Class MailTests
         End Using
     End Sub
 
-    ' ---- J44: the spam filter's rules ----
+    ' ---- The spam filter's rules ----
 
     <Fact>
     Public Sub FilterMarksBySpamMarkAndClearsByAllowlist()
@@ -277,7 +277,7 @@ Public Class MailTests
         Assert.Equal(New List(Of String), LookalikeProbe.Run())
     End Sub
 
-    ' ---- J45: contacts ----
+    ' ---- Contacts ----
 
     <Fact>
     Public Sub VcfKeepsFieldsAddressesAndLinks()
@@ -391,7 +391,7 @@ Public Class MailTests
         Assert.Equal({"Ann Lee", "Bo Chen"}, Read.Contacts.Select(Function(C) C.DisplayName).OrderBy(Function(N) N).ToArray())
     End Sub
 
-    ' ---- J47: the password book ----
+    ' ---- The password book ----
 
     <Fact>
     Public Sub PasswordBookOpensWhatItSavedAndRefusesAWrongPassphrase()

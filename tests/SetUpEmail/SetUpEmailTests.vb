@@ -7,7 +7,7 @@ Imports SetUpEmail
 Imports Xunit
 
 ''' <summary>
-''' Set Up Email (job J5): the wizard's form driven as a person would, against the local POP3
+''' Set Up Email: the wizard's form driven as a person would, against the local POP3
 ''' server that .ci/mailserver runs on 127.0.0.1 (minder@localhost, minder-secret; POP3 on 1110
 ''' with STLS, POP3S on 1995, its certificate made out to localhost). Mail's house is made in a
 ''' temporary folder: the Desktop folder the wizard sees is one there.

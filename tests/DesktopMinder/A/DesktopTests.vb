@@ -6,7 +6,7 @@ Imports FenreVel
 Imports Xunit
 
 ''' <summary>
-''' The desktops (jobs J6, J7, J9, J15): made on the + page, renamed, closed and deleted from the
+''' The desktops: made on the + page, renamed, closed and deleted from the
 ''' tab menu, their panes and folders, their Desktop Settings, and an unsaved picture kept across
 ''' a restart. Each test runs in a home of its own (Minder) with the window as the start makes it.
 ''' </summary>

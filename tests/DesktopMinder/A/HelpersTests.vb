@@ -7,7 +7,7 @@ Imports FenreVel
 Imports Xunit
 
 ''' <summary>
-''' The helper tools (job J13): Settings > Helpers fetches ffmpeg from its site, here a folder on
+''' The helper tools: Settings > Helpers fetches ffmpeg from its site, here a folder on
 ''' this computer, checks the zip against the site's hash list and puts it on the shelf.
 ''' </summary>
 Public Class HelpersTests

@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Hosted programs (job J10): a program opened in a view from its menu, and the Claude drawer's
+''' Hosted programs: a program opened in a view from its menu, and the Claude drawer's
 ''' chat moved into a view on the desktop in front and back to its drawer. (A program's window,
 ''' Claude's own, the Calculator and Store apps are reached through user32; here the view or the
 ''' drawer holds what it says instead.)

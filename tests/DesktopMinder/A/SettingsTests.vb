@@ -5,7 +5,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' The Settings page (jobs J8, J12, J14): its sections and what they keep, the window's colours,
+''' The Settings page: its sections and what they keep, the window's colours,
 ''' starting with Windows as its shell, and F1's help page. Each test runs in a home of its own.
 ''' </summary>
 Public Class SettingsTests

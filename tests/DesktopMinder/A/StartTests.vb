@@ -5,7 +5,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Desktop Minder's start (job J1): the program as its own start runs it, through the VB
+''' Desktop Minder's start: the program as its own start runs it, through the VB
 ''' application framework's Main, My.Application's Startup and the Frame it makes.
 ''' </summary>
 Public Class StartTests

@@ -7,7 +7,7 @@ Imports FenreVel
 Imports Xunit
 
 ''' <summary>
-''' Desktop Minder's own update check (job J4): Check Now runs the real Updater beside the
+''' Desktop Minder's own update check: Check Now runs the real Updater beside the
 ''' program against a signed list of pieces served on 127.0.0.1, and asks about what it found.
 ''' </summary>
 Public Class UpdatingTests

@@ -5,7 +5,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' The picture viewer and editor (J31) and its operations (J32), as a user reaches them: a PNG opened
+''' The picture viewer and editor and its operations, as a user reaches them: a PNG opened
 ''' in a view, its Edit tab, a right-click on the picture and the menu's entries.
 ''' </summary>
 Public Class PictureEditorTests

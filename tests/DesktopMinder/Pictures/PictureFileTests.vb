@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' What a picture's menu does to its file (J33): Convert to another kind, an icon, Convert with
+''' What a picture's menu does to its file: Convert to another kind, an icon, Convert with
 ''' options, Set as Desktop Background.
 ''' </summary>
 Public Class PictureFileTests

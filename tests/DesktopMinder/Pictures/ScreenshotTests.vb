@@ -5,7 +5,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' A screenshot (J11): the screen as a PNG in Pictures\Screenshots, on the clipboard, and the note that
+''' A screenshot: the screen as a PNG in Pictures\Screenshots, on the clipboard, and the note that
 ''' says where it went.
 ''' </summary>
 Public Class ScreenshotTests

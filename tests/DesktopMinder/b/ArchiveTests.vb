@@ -5,7 +5,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Compress and Uncompress (J19) as the item menu starts them, and Normalize > Filename (J20).
+''' Compress and Uncompress as the item menu starts them, and Normalize > Filename.
 ''' </summary>
 Public Class ArchiveTests
 

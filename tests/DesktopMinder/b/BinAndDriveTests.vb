@@ -5,7 +5,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' The Recycle Bin and This PC (J21): a delete from the item menu goes to the bin, the bin lists it
+''' The Recycle Bin and This PC: a delete from the item menu goes to the bin, the bin lists it
 ''' with where it came from, and Restore puts it back; a picture renamed into another kind leaves its
 ''' original there; the drives come with their space.
 ''' </summary>

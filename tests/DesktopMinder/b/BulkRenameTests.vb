@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Bulk Rename (J18): the panel the folder view pulls out, set up as a user ticks and types,
+''' Bulk Rename: the panel the folder view pulls out, set up as a user ticks and types,
 ''' shows the new names, renames, and puts the names back; keys typed in its boxes stay there.
 ''' </summary>
 Public Class BulkRenameTests

@@ -5,7 +5,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' The folder view (J16): a folder made for the try opens in Document_Folder, as a desktop opens
+''' The folder view: a folder made for the try opens in Document_Folder, as a desktop opens
 ''' it, its listing follows the view's settings, and a press after a drop is taken as a press.
 ''' </summary>
 Public Class FolderViewTests

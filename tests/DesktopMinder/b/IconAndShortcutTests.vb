@@ -5,8 +5,8 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Icons (J22): a picture brought into the icon library and put on a folder, and a library of
-''' icons made from a folder of them; shortcut editors (J23); cloud badges (J24).
+''' Icons: a picture brought into the icon library and put on a folder, and a library of
+''' icons made from a folder of them; shortcut editors; cloud badges.
 ''' </summary>
 Public Class IconAndShortcutTests
 

@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' The item menu (J17): Copy, Cut and Paste as the menu's commands do them, through the clipboard,
+''' The item menu: Copy, Cut and Paste as the menu's commands do them, through the clipboard,
 ''' with clashes at the target handled; and Create Shortcut.
 ''' </summary>
 Public Class ItemMenuTests

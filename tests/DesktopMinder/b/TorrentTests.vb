@@ -6,7 +6,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Torrents (J53): a .torrent and a magnet link each make a download folder that shows the
+''' Torrents: a .torrent and a magnet link each make a download folder that shows the
 ''' torrent's name, files and sizes; Pause All and Remove change the list of all torrents; the
 ''' VPN-only guard holds a download back.
 ''' </summary>

@@ -6,7 +6,7 @@ Imports Xunit
 Imports W = DocumentFormat.OpenXml.Wordprocessing
 
 ''' <summary>
-''' Web pages (J27) and Word letters (J28). Their pages are drawn by WebView2, whose engine
+''' Web pages and Word letters. Their pages are drawn by WebView2, whose engine
 ''' cannot start here: each still opens, and what needs no drawing is done.
 ''' </summary>
 Public Class PageDocumentTests

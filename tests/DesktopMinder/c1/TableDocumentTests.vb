@@ -6,8 +6,8 @@ Imports Xunit
 Imports X = DocumentFormat.OpenXml.Spreadsheet
 
 ''' <summary>
-''' Tables (J29): a delimited file in the grid, a spreadsheet, a table page; and the history
-''' of changes a table keeps for Undo and Redo (J30).
+''' Tables: a delimited file in the grid, a spreadsheet, a table page; and the history
+''' of changes a table keeps for Undo and Redo.
 ''' </summary>
 Public Class TableDocumentTests
 

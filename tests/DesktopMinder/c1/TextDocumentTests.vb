@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' Plain text (J25), its Find and Replace, and rich text (J26), opened in a desktop's view.
+''' Plain text, its Find and Replace, and rich text, opened in a desktop's view.
 ''' </summary>
 Public Class TextDocumentTests
 

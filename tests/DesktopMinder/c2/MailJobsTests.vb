@@ -8,7 +8,7 @@ Imports MimeKit
 Imports Xunit
 
 ''' <summary>
-''' Mail (J41-J44) as Desktop Minder does it, against the local mail server that .ci/mailserver runs
+''' Mail as Desktop Minder does it, against the local mail server that .ci/mailserver runs
 ''' on 127.0.0.1: POP3S on 1995 and SMTP on 1025, accounts other@localhost (the mailbox here) and
 ''' minder@localhost (its correspondent). Mail's house is in a temporary folder: the Desktop folder
 ''' the program sees is one there. Each run marks its messages with a word of its own, and takes

@@ -6,7 +6,7 @@ Imports FenreVel
 Imports Xunit
 
 ''' <summary>
-''' Contacts, the calendar and the password book (J45-J47), opened in a view as the program opens
+''' Contacts, the calendar and the password book, opened in a view as the program opens
 ''' them. The PIM folder is in a temporary folder: the Desktop folder the program sees is one there.
 ''' </summary>
 Public Class PimJobsTests

@@ -8,7 +8,7 @@ Imports Xunit
 
 ''' <summary>
 ''' The search drawer, bookmarks, website folders, their pages, colors and search, a page's own
-''' look, and Upload (J48-J52), as the program does them. A website is made in a temporary folder
+''' look, and Upload, as the program does them. A website is made in a temporary folder
 ''' for each test: a Visual Basic web project with a Contents folder of pages.
 ''' </summary>
 Public Class WebJobsTests

@@ -6,7 +6,7 @@ Imports NAudio.Wave
 Imports Xunit
 
 ''' <summary>
-''' J34, the audio editor: a recording opened in the editor as the recording document opens it,
+''' The audio editor: a recording opened in the editor as the recording document opens it,
 ''' changed through the editor's own verbs, and its changes accepted into the file.
 ''' </summary>
 <Collection("Desktop Minder")>

@@ -6,7 +6,7 @@ Imports FenreVel
 Imports Xunit
 
 ''' <summary>
-''' J39, watching a film: a film opened by the film document plays, steps a frame, copies the
+''' Watching a film: a film opened by the film document plays, steps a frame, copies the
 ''' frame, remembers where it stopped when put down, and is renamed and tagged in the film dialog.
 ''' </summary>
 <Collection("Desktop Minder")>

@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' J38, the jukebox: tracks put on the one queue through the recordings' Play menu, played, and
+''' The jukebox: tracks put on the one queue through the recordings' Play menu, played, and
 ''' the queue kept for the next start.
 ''' </summary>
 <Collection("Desktop Minder")>

@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' J37, the music library: a folder of artists scanned through Scan Music Library, then listed
+''' The music library: a folder of artists scanned through Scan Music Library, then listed
 ''' in the Artists and Albums panes a library root gets, and opened as a library.
 ''' </summary>
 <Collection("Desktop Minder")>

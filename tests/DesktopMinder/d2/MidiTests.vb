@@ -6,7 +6,7 @@ Imports NAudio.Midi
 Imports Xunit
 
 ''' <summary>
-''' J36, MIDI: a score opened by the MIDI document, shown in the piano roll and on staves, and
+''' MIDI: a score opened by the MIDI document, shown in the piano roll and on staves, and
 ''' recorded to FLAC by FluidSynth through the document's Convert to FLAC.
 ''' </summary>
 <Collection("Desktop Minder")>

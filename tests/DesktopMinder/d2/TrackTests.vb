@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' J35, the track commands: tags edited in the tags dialog and written by TagLib, copied from one
+''' The track commands: tags edited in the tags dialog and written by TagLib, copied from one
 ''' track and pasted into another through the recordings' Tags menu, a folder's tracks numbered
 ''' in Set Track Numbers, and their loudness written as ReplayGain.
 ''' </summary>

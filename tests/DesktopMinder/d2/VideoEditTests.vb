@@ -6,7 +6,7 @@ Imports FenreVel
 Imports Xunit
 
 ''' <summary>
-''' J40, the video editor: + New Video makes a project, a film dropped on its layer becomes a
+''' The video editor: + New Video makes a project, a film dropped on its layer becomes a
 ''' moment, the moment's own commands split and delete it, its edge is trimmed, and Accept Changes
 ''' renders the film, whose length ffprobe tells.
 ''' </summary>

@@ -4,7 +4,7 @@ Imports DesktopMinder
 Imports Xunit
 
 ''' <summary>
-''' The plug-ins (J54-J57): each is put in its folder under the user's Plugins folder, switched on or
+''' The plug-ins: each is put in its folder under the user's Plugins folder, switched on or
 ''' off as Settings does, and taken in by the program's own loader (PlugIns.Added); then its part is
 ''' worked through its own classes. The user's folders are under a temp folder (the OneDrive variable
 ''' the program reads), the preferences file with them.
