@@ -739,20 +739,20 @@ Public NotInheritable Class AspxPage
                 Newline & Head.Substring(Block.InnerEnd)
         End If
 
-        Dim InSound = Block.InnerStart + (Inner.Length - Inner.TrimStart().Length)
-        Dim LineStart = Head.LastIndexOf(ControlChars.Lf, InSound - 1) + 1
-        Dim PropertyLineIndent = Head.Substring(LineStart, InSound - LineStart)
+        Dim FirstContent = Block.InnerStart + (Inner.Length - Inner.TrimStart().Length)
+        Dim LineStart = Head.LastIndexOf(ControlChars.Lf, FirstContent - 1) + 1
+        Dim PropertyLineIndent = Head.Substring(LineStart, FirstContent - LineStart)
         If PropertyLineIndent.Trim() = "" Then
             ' The first content starts its own line: the style takes its indentation.
-            Return Head.Substring(0, InSound) & StyleElementText(Css, PropertyLineIndent) &
-                Newline & Newline & PropertyLineIndent & Head.Substring(InSound)
+            Return Head.Substring(0, FirstContent) & StyleElementText(Css, PropertyLineIndent) &
+                Newline & Newline & PropertyLineIndent & Head.Substring(FirstContent)
         End If
 
         ' When the first content shares a line with the opening tag, the style goes on a new line
         ' before it. That content then moves to its own line after a blank line.
-        Return Head.Substring(0, InSound) & Newline &
+        Return Head.Substring(0, FirstContent) & Newline &
             PropertyBeforeIndent & StyleElementText(Css, PropertyBeforeIndent) &
-            Newline & Newline & PropertyBeforeIndent & Head.Substring(InSound)
+            Newline & Newline & PropertyBeforeIndent & Head.Substring(FirstContent)
     End Function
 
     ''' <summary>
