@@ -147,8 +147,8 @@ Public Class Document_Tags
         Try
             ' BeginInvoke needs a live handle, so a sheet without one takes no update.
             If Sheet Is Nothing OrElse Sheet.IsDisposed OrElse Not Sheet.IsHandleCreated Then Return
-            Dim Rooms As IReadOnlyList(Of String) = Sheet.Recordings
-            If Paths.Any(Function(P) Rooms.Any(Function(M) String.Equals(M, P, StringComparison.OrdinalIgnoreCase))) Then
+            Dim Recordings As IReadOnlyList(Of String) = Sheet.Recordings
+            If Paths.Any(Function(P) Recordings.Any(Function(M) String.Equals(M, P, StringComparison.OrdinalIgnoreCase))) Then
                 Sheet.BeginInvoke(New Action(Sub()
                                                  Try
                                                      ' This is checked again on the sheet's thread, since
