@@ -412,9 +412,9 @@ Public NotInheritable Class HelperFetch
             Told("Checking what came down...")
             ' The hash is checked before Vet and Unpack, so an unverified zip is never opened as
             ' an archive.
-            Dim Roast As String = Await HelperFetch.Sha256Async(ZipPath, Cancel).ConfigureAwait(False)
+            Dim ZipHash As String = Await HelperFetch.Sha256Async(ZipPath, Cancel).ConfigureAwait(False)
             ' The zip is good if and only if its sha 256 is the site's
-            If Not String.Equals(Roast, Hash, StringComparison.OrdinalIgnoreCase) Then
+            If Not String.Equals(ZipHash, Hash, StringComparison.OrdinalIgnoreCase) Then
                 Return New Outcome With {.Why = "What came down is not what the site says it published (its SHA-256 does not match). It " &
                     "has been thrown away and nothing was changed."}
             End If
