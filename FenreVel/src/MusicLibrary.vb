@@ -59,8 +59,8 @@ Public NotInheritable Class MusicLibrary
     ''' </summary>
     Friend Shared Function IsArtist(Folder As String) As Boolean
         Try
-            For Each Sub1 In IO.Directory.EnumerateDirectories(Folder)
-                If Not Overlooked(Sub1) AndAlso AlbumArt.HoldsMusic(Sub1) Then Return True
+            For Each Subfolder In IO.Directory.EnumerateDirectories(Folder)
+                If Not Overlooked(Subfolder) AndAlso AlbumArt.HoldsMusic(Subfolder) Then Return True
             Next
         Catch ex As Exception
         End Try
