@@ -31,18 +31,18 @@ Public NotInheritable Class TempoMap
                     Dim NewSecond As Double = Seconds(I) + (Math.Max(C.Key, Ticks(I)) - Ticks(I)) * PerTick(I)
                     ' Converts microseconds per beat to seconds per tick: 500000 at 480 gives
                     ' 0.5/480.
-                    Dim NewSeconds As Double = C.Value / 1000000.0 / Ppq
+                    Dim NewPerTick As Double = C.Value / 1000000.0 / Ppq
 
                     ' A change at or before the last start, including at tick 0 or a negative
                     ' tick, only replaces the rate because that segment's start time is unchanged.
                     If C.Key <= Ticks(I) Then
                         'The change is simultaneous with this tick, so change this segment.
-                        PerTick(I) = NewSeconds
+                        PerTick(I) = NewPerTick
                     Else
                         'The change comes after this one, so add a new segment.
                         Ticks.Add(C.Key)
                         Seconds.Add(NewSecond)
-                        PerTick.Add(NewSeconds)
+                        PerTick.Add(NewPerTick)
                     End If
                 End If
             Next
