@@ -501,8 +501,8 @@ Public NotInheritable Class AspxPage
     Private Shared Function DateText(Raw As String) As String
         Dim Hashed = PlainHashed.Match(Raw)
         If Hashed.Success Then Return Hashed.Groups(1).Value
-        Dim ThouShaltNot = PlainQuoted.Match(Raw)
-        If ThouShaltNot.Success Then Return ThouShaltNot.Groups(1).Value
+        Dim Quoted = PlainQuoted.Match(Raw)
+        If Quoted.Success Then Return Quoted.Groups(1).Value
         Return Nothing
     End Function
 
