@@ -837,10 +837,10 @@ Public NotInheritable Class AspxPage
     ' outside tags, a brace token inside them) and collects the blocks in Codes.
     Public Shared Function Shielded(Html As String, Codes As List(Of String)) As String
         Dim NewString = New StringBuilder(Html.Length)
-        ' Open is True while the scan is inside a tag. Guilty holds the quote character of the
+        ' Open is True while the scan is inside a tag. Quote holds the quote character of the
         ' attribute value being read, or NullChar.
         Dim Open As Boolean = False
-        Dim Guilty As Char = ControlChars.NullChar
+        Dim Quote As Char = ControlChars.NullChar
         Dim Start = 0
         Do While Start < Html.Length
             Dim One = Html(Start)
@@ -863,10 +863,10 @@ Public NotInheritable Class AspxPage
             Else
                 If Open Then
                     ' Inside a quoted attribute value a > does not end the tag.
-                    If Guilty <> ControlChars.NullChar Then
-                        If One = Guilty Then Guilty = ControlChars.NullChar
+                    If Quote <> ControlChars.NullChar Then
+                        If One = Quote Then Quote = ControlChars.NullChar
                     ElseIf One = """"c OrElse One = "'"c Then
-                        Guilty = One
+                        Quote = One
                     ElseIf One = ">"c Then
                         Open = False
                     End If
