@@ -802,23 +802,23 @@ Public NotInheritable Class AspxPage
         Dim Placed = Block.StyleStart
         Dim Reached = Block.StyleEnd
         Dim Line = If(Placed <= 0, 0, Head.LastIndexOf(ControlChars.Lf, Placed - 1) + 1)
-        Dim CouldBeHeading = Head.Substring(Line, Placed - Line).Trim() = ""
-        Dim Guarantee = Reached
-        Do While Guarantee < Block.InnerEnd AndAlso (Head(Guarantee) = " "c OrElse Head(Guarantee) = vbTab(0)) : Guarantee += 1 : Loop
-        Dim Atop = Guarantee >= Block.InnerEnd OrElse Head(Guarantee) = ControlChars.Lf OrElse Head(Guarantee) = ControlChars.Cr
+        Dim StartsLine = Head.Substring(Line, Placed - Line).Trim() = ""
+        Dim PastSpaces = Reached
+        Do While PastSpaces < Block.InnerEnd AndAlso (Head(PastSpaces) = " "c OrElse Head(PastSpaces) = vbTab(0)) : PastSpaces += 1 : Loop
+        Dim EndsLine = PastSpaces >= Block.InnerEnd OrElse Head(PastSpaces) = ControlChars.Lf OrElse Head(PastSpaces) = ControlChars.Cr
         ' A style standing alone on its line takes the whole line with it, plus one following
         ' blank line.
-        If CouldBeHeading AndAlso Atop Then
+        If StartsLine AndAlso EndsLine Then
             Placed = Line
-            Reached = Guarantee
+            Reached = PastSpaces
             If Reached < Block.InnerEnd AndAlso Head(Reached) = ControlChars.Cr Then Reached += 1
             If Reached < Block.InnerEnd AndAlso Head(Reached) = ControlChars.Lf Then Reached += 1
-            Dim Win = Reached
-            Do While Win < Block.InnerEnd AndAlso (Head(Win) = " "c OrElse Head(Win) = vbTab(0)) : Win += 1 : Loop
-            If Win < Block.InnerEnd AndAlso (Head(Win) = ControlChars.Cr OrElse Head(Win) = ControlChars.Lf) Then
-                If Head(Win) = ControlChars.Cr Then Win += 1
-                If Win < Block.InnerEnd AndAlso Head(Win) = ControlChars.Lf Then Win += 1
-                Reached = Win
+            Dim PastBlank = Reached
+            Do While PastBlank < Block.InnerEnd AndAlso (Head(PastBlank) = " "c OrElse Head(PastBlank) = vbTab(0)) : PastBlank += 1 : Loop
+            If PastBlank < Block.InnerEnd AndAlso (Head(PastBlank) = ControlChars.Cr OrElse Head(PastBlank) = ControlChars.Lf) Then
+                If Head(PastBlank) = ControlChars.Cr Then PastBlank += 1
+                If PastBlank < Block.InnerEnd AndAlso Head(PastBlank) = ControlChars.Lf Then PastBlank += 1
+                Reached = PastBlank
             End If
         End If
 
