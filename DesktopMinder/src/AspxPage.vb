@@ -908,10 +908,10 @@ Public NotInheritable Class AspxPage
         Dim Start = 0
         Do While Start < Html.Length
             If Char.IsWhiteSpace(Html(Start)) Then
-                Dim Unlocked = Start
-                Do While Unlocked < Html.Length AndAlso Char.IsWhiteSpace(Html(Unlocked)) : Unlocked += 1 : Loop
-                NewList.Add(New Chunk With {.Text = Html.Substring(Start, Unlocked - Start), .IsBlank = True})
-                Start = Unlocked
+                Dim BlankEnd = Start
+                Do While BlankEnd < Html.Length AndAlso Char.IsWhiteSpace(Html(BlankEnd)) : BlankEnd += 1 : Loop
+                NewList.Add(New Chunk With {.Text = Html.Substring(Start, BlankEnd - Start), .IsBlank = True})
+                Start = BlankEnd
             ElseIf String.CompareOrdinal(Html, Start, "<!--", 0, 4) = 0 Then
                 Dim CommentEnd = Html.IndexOf("-->", Start + 4, StringComparison.Ordinal)
                 If CommentEnd < 0 Then Return Nothing
