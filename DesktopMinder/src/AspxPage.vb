@@ -1119,7 +1119,7 @@ Public NotInheritable Class AspxPage
         ' Until some block has been kept, new blocks are separated by the spacing that followed
         ' the first original block.
         Dim BlockEnd As String = If(Former.Count > 0, Former(0).Trailing, Newline)
-        Dim Symbol = IndentOf(Lead)
+        Dim Indent = IndentOf(Lead)
         Dim BeforeIndex As Integer = 0, AfterIndex As Integer = 0
         ' This walk makes the same choices as the first walk. So every Before block it skips is
         ' one already queued in AtRest, including those left over after After runs out.
@@ -1127,7 +1127,7 @@ Public NotInheritable Class AspxPage
             If BeforeIndex < BeforeCount AndAlso AfterIndex < AfterCount AndAlso
                Before(BeforeIndex) = After(AfterIndex) Then
                 NewString.Append(Former(BeforeIndex).Text).Append(Former(BeforeIndex).Trailing)
-                BlockEnd = Former(BeforeIndex).Trailing : Symbol = IndentOf(BlockEnd)
+                BlockEnd = Former(BeforeIndex).Trailing : Indent = IndentOf(BlockEnd)
                 BeforeIndex += 1
                 AfterIndex += 1
             Else
@@ -1145,9 +1145,9 @@ Public NotInheritable Class AspxPage
                 Else
                     ' A new block gets the file's line end and the indentation that follows the
                     ' previous separator.
-                    NewString.Append(Indented(After(AfterIndex).Replace(vbLf, Newline), Symbol)).Append(BlockEnd)
+                    NewString.Append(Indented(After(AfterIndex).Replace(vbLf, Newline), Indent)).Append(BlockEnd)
                 End If
-                Symbol = IndentOf(BlockEnd)
+                Indent = IndentOf(BlockEnd)
                 AfterIndex += 1
             End If
         Loop
@@ -1172,11 +1172,11 @@ Public NotInheritable Class AspxPage
         Dim Former = Pieces(Original, Lead)
         Dim Follow = If(Former IsNot Nothing AndAlso Former.Count > 0, Former(Former.Count - 1).Trailing, Newline)
         If Former Is Nothing Then Lead = Newline & Newline & vbTab
-        Dim Symbol = IndentOf(Lead)
+        Dim Indent = IndentOf(Lead)
         Dim NewString As New StringBuilder(Lead)
         For Index = 0 To After.Count - 1
-            NewString.Append(Indented(After(Index).Replace(vbLf, Newline), Symbol))
-            NewString.Append(If(Index = After.Count - 1, Follow, Newline & Newline & Symbol))
+            NewString.Append(Indented(After(Index).Replace(vbLf, Newline), Indent))
+            NewString.Append(If(Index = After.Count - 1, Follow, Newline & Newline & Indent))
         Next
         Return NewString.ToString()
     End Function
