@@ -1199,16 +1199,16 @@ Public NotInheritable Class AspxPage
         ' An empty indent leaves the block exactly as written, with no wrapping either.
         If Indent = "" Then Return Block
         Dim Newline = If(Block.Contains(vbCrLf), vbCrLf, vbLf)
-        Dim Shift = Block.Replace(vbCrLf, vbLf).Split(vbLf(0)).ToList()
+        Dim Lines = Block.Replace(vbCrLf, vbLf).Split(vbLf(0)).ToList()
         ' BodyLine marks the lines this call indented. Only those may take a wrapped remainder at
         ' their start.
         Dim BodyLine As New List(Of Boolean) From {False}
-        For Index = 1 To Shift.Count - 1
-            Dim One = Shift(Index)
+        For Index = 1 To Lines.Count - 1
+            Dim One = Lines(Index)
             If One.Trim() = "" OrElse One.StartsWith(Indent, StringComparison.Ordinal) Then
                 BodyLine.Add(False)
             Else
-                Shift(Index) = Indent & One
+                Lines(Index) = Indent & One
                 BodyLine.Add(True)
             End If
         Next
@@ -1217,25 +1217,25 @@ Public NotInheritable Class AspxPage
         ' significant.
         If Not Regex.IsMatch(Block, "<(pre|textarea|script|style)\b", RegexOptions.IgnoreCase) Then
             Dim At As Integer = 0
-            Do While At < Shift.Count
+            Do While At < Lines.Count
                 ' The first line is written after the indent already in the output, so the
                 ' indent's width is counted for it alone. The other lines carry the indent in
                 ' their own text.
                 Dim HangingIndent = If(At = 0, Columns(Indent), 0)
                 ' Example: with a one-tab indent (4 columns), a first line of 90 columns measures
                 ' 94. It breaks at the last space outside a tag that sits at column 80 or less.
-                Dim Break = If(HangingIndent + Columns(Shift(At)) > SourceWidth,
-                               BreakAt(Shift(At), HangingIndent), -1)
+                Dim Break = If(HangingIndent + Columns(Lines(At)) > SourceWidth,
+                               BreakAt(Lines(At), HangingIndent), -1)
                 If Break >= 0 Then
-                    Dim Tail = Shift(At).Substring(Break + 1).TrimStart()
-                    Shift(At) = Shift(At).Substring(0, Break).TrimEnd()
+                    Dim Tail = Lines(At).Substring(Break + 1).TrimStart()
+                    Lines(At) = Lines(At).Substring(0, Break).TrimEnd()
                     If Tail <> "" Then
-                        If At + 1 < Shift.Count AndAlso BodyLine(At + 1) Then
-                            Shift(At + 1) = Indent & Tail & " " & Shift(At + 1).TrimStart()
+                        If At + 1 < Lines.Count AndAlso BodyLine(At + 1) Then
+                            Lines(At + 1) = Indent & Tail & " " & Lines(At + 1).TrimStart()
                         Else
                             ' An inserted remainder line is itself checked on the next pass, so a
                             ' very long line becomes several lines.
-                            Shift.Insert(At + 1, Indent & Tail)
+                            Lines.Insert(At + 1, Indent & Tail)
                             BodyLine.Insert(At + 1, True)
                         End If
                     End If
@@ -1243,7 +1243,7 @@ Public NotInheritable Class AspxPage
                 At += 1
             Loop
         End If
-        Return String.Join(Newline, Shift)
+        Return String.Join(Newline, Lines)
     End Function
 
     ''' <summary>
