@@ -698,9 +698,9 @@ Public NotInheritable Class AspxPage
             ' The self-closed tag's ending becomes >, and a closing tag is written after the
             ' style.
             Dim OpenText = Regex.Replace(One.Open.Value, "\s*/>$", ">")
-            Dim OpenedActions = OpenText & Newline & Indent & vbTab &
+            Dim OpenedBlock = OpenText & Newline & Indent & vbTab &
                 StyleElementText(NewCss, Indent & vbTab) & Newline & Indent & ContentClose
-            NewHead = Head.Substring(0, One.Open.Index) & OpenedActions &
+            NewHead = Head.Substring(0, One.Open.Index) & OpenedBlock &
                 Head.Substring(One.CloseEnd)
         Else
             NewHead = HeadWithStyleAdded(One, NewCss)
