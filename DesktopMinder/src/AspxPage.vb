@@ -1261,8 +1261,8 @@ Public NotInheritable Class AspxPage
     ' line still fits SourceWidth (counting a tab as four columns from Start);
     ' -1 when there is none.
     Private Shared Function BreakAt(Line As String, Start As Integer) As Integer
-        Dim Codes = 0
-        Do While Codes < Line.Length AndAlso (Line(Codes) = " "c OrElse Line(Codes) = vbTab(0)) : Codes += 1 : Loop
+        Dim IndentEnd = 0
+        Do While IndentEnd < Line.Length AndAlso (Line(IndentEnd) = " "c OrElse Line(IndentEnd) = vbTab(0)) : IndentEnd += 1 : Loop
         Dim Broken = -1, Column = Start, Tags = False
         For At = 0 To Line.Length - 1
             Dim One = Line(At)
@@ -1270,7 +1270,7 @@ Public NotInheritable Class AspxPage
             If One = ">"c Then Tags = False
             ' Spaces within the leading indentation and inside <...> are never break points. The
             ' tag test only toggles on < and >.
-            If One = " "c AndAlso Not Tags AndAlso At > Codes Then
+            If One = " "c AndAlso Not Tags AndAlso At > IndentEnd Then
                 ' Column is the width before this space, so a break leaves at most SourceWidth
                 ' columns on the line.
                 If Column > SourceWidth Then Exit For
