@@ -1263,14 +1263,14 @@ Public NotInheritable Class AspxPage
     Private Shared Function BreakAt(Line As String, Start As Integer) As Integer
         Dim IndentEnd = 0
         Do While IndentEnd < Line.Length AndAlso (Line(IndentEnd) = " "c OrElse Line(IndentEnd) = vbTab(0)) : IndentEnd += 1 : Loop
-        Dim Broken = -1, Column = Start, Tags = False
+        Dim Broken = -1, Column = Start, InTag = False
         For At = 0 To Line.Length - 1
             Dim One = Line(At)
-            If One = "<"c Then Tags = True
-            If One = ">"c Then Tags = False
+            If One = "<"c Then InTag = True
+            If One = ">"c Then InTag = False
             ' Spaces within the leading indentation and inside <...> are never break points. The
             ' tag test only toggles on < and >.
-            If One = " "c AndAlso Not Tags AndAlso At > IndentEnd Then
+            If One = " "c AndAlso Not InTag AndAlso At > IndentEnd Then
                 ' Column is the width before this space, so a break leaves at most SourceWidth
                 ' columns on the line.
                 If Column > SourceWidth Then Exit For
