@@ -49,16 +49,16 @@ Partial Public NotInheritable Class CustomizeCss
 
         ' Line feeds in the trailing whitespace decide the gap: none adds two newlines, one adds
         ' one, and two or more already leave a blank line.
-        Dim Justify As Integer = 0
+        Dim LineFeeds As Integer = 0
         Dim Cursor As Integer = Text.Length - 1
         While Cursor >= 0 AndAlso (Text(Cursor) = ControlChars.Lf OrElse
                                    Text(Cursor) = ControlChars.Cr OrElse
                                    Text(Cursor) = " "c OrElse Text(Cursor) = ControlChars.Tab)
-            If Text(Cursor) = ControlChars.Lf Then Justify += 1
+            If Text(Cursor) = ControlChars.Lf Then LineFeeds += 1
             Cursor -= 1
         End While
         Dim Gap As String
-        Select Case Justify
+        Select Case LineFeeds
             Case 1
                 Gap = Sheet.Newline
             Case 0
