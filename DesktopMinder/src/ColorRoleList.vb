@@ -144,7 +144,7 @@ Friend NotInheritable Class ColorRoleList
         Dim Swatch As Integer = Height - 8
         ' The name column takes 45 percent of the width beside the swatch; the meaning takes the rest.
         Dim NameWidth As Integer = Math.Max(40, (Width - Swatch - 40) * 45 \ 100)
-        Dim Stack As TextFormatFlags = TextFormatFlags.Left Or TextFormatFlags.VerticalCenter Or
+        Dim Flags As TextFormatFlags = TextFormatFlags.Left Or TextFormatFlags.VerticalCenter Or
                                        TextFormatFlags.SingleLine Or TextFormatFlags.NoPrefix Or
                                        TextFormatFlags.EndEllipsis
         ' Paints only the rows that cross the window. The upper bound includes a row that is only
@@ -158,7 +158,7 @@ Friend NotInheritable Class ColorRoleList
                 End Using
                 TextRenderer.DrawText(G, Item.Heading, HeadingFont,
                     New Rectangle(Band.X + 6, Band.Y, Band.Width - 12, Band.Height),
-                    SystemColors.ControlText, Stack)
+                    SystemColors.ControlText, Flags)
             Else
                 ' Every row whose name equals the mark is highlighted, so duplicate role names all
                 ' light up.
@@ -194,12 +194,12 @@ Friend NotInheritable Class ColorRoleList
                 ' The name leads, then the meaning.
                 TextRenderer.DrawText(G, Item.Role.Part.Replace("_"c, " "c), Font,
                     New Rectangle(Beside, Band.Y, NameWidth, Band.Height),
-                    If(FixedField, Grey, Ink), Stack)
+                    If(FixedField, Grey, Ink), Flags)
                 ' The meaning column stops one row height short of the right edge, which leaves
                 ' room for the badge, and it is never narrower than 10 px.
                 TextRenderer.DrawText(G, ColorPanel.Describe(Item.Role), Font,
                     New Rectangle(Beside + NameWidth, Band.Y, Math.Max(10, Band.Right - Beside - NameWidth - Height), Band.Height),
-                    If(IsSelected, Ink, Grey), Stack)
+                    If(IsSelected, Ink, Grey), Flags)
 
                 If Item.Trouble IsNot Nothing Then
                     ' Antialiasing is switched on only for the round badge. It is restored at 192
