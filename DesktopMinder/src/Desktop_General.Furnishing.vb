@@ -261,7 +261,7 @@ Partial Public Class Desktop_General
     ''' </summary>
     Private Sub Refit()
         ' We first recover the former covering.
-        Dim Dispose = Covered
+        Dim Former = Covered
         ' We stop showing it soon.
         Covered = Nothing
         Dim Size = Wanted()
@@ -284,7 +284,7 @@ Partial Public Class Desktop_General
         Try
             ' The old covering is disposed only after the new one is assigned to the base image,
             ' so the control never holds a disposed bitmap.
-            If Dispose IsNot Nothing Then Dispose.Dispose()
+            If Former IsNot Nothing Then Former.Dispose()
         Catch ex As Exception
             ' Pffft!
         End Try
