@@ -52,7 +52,7 @@ Public Class DesktopDefinitions
     Private Function ReadFrom(Document As XDocument) As Boolean
         If Document.Root Is Nothing Then Return False
 
-        Dim web As New List(Of DesktopDefinition)
+        Dim Found As New List(Of DesktopDefinition)
 
         For Each xd In Document.Root.Elements("Desktop")
             Dim t = If(CStr(xd.Attribute("Title")), "").Trim
@@ -61,7 +61,7 @@ Public Class DesktopDefinitions
             ' Entries missing a title or folder are skipped. The element's text is the
             ' description.
             If t <> "" AndAlso f <> "" Then
-                web.Add(New DesktopDefinition(t,
+                Found.Add(New DesktopDefinition(t,
                                               xd.Value.Trim,
                                               f,
                                               If(CStr(xd.Attribute("Background")), "").Trim))
@@ -69,9 +69,9 @@ Public Class DesktopDefinitions
         Next
         ' Contents are replaced only when at least one valid entry was read. A file with none
         ' counts as not loaded, so the next fallback runs.
-        If web.Count > 0 Then
+        If Found.Count > 0 Then
             Me.Clear()
-            Me.AddRange(web)
+            Me.AddRange(Found)
             Return True
         Else
             Return False
