@@ -84,14 +84,14 @@ Public Class Document_AudioProject
         ' if the FullPath is not a project folder, the shell gives us its picture directly.
         ' otherwise we look for the project's playable recording (or its original) to take the picture from.
 
-        Dim ThisProperlyGetsPlayable As String = ""
+        Dim Playable As String = ""
         Try
             ' ok, if the folder is a recording folder, give us that thumbnail now.
             If Directory.Exists(FullPath) AndAlso Document_AudioProject.ClaimsFolder(FullPath) Then
 
-                ' ok so whatsplayable is the playable file, or else the original.
-                ThisProperlyGetsPlayable = AudioFolder.PlayableOf(FullPath)
-                If ThisProperlyGetsPlayable = "" Then ThisProperlyGetsPlayable = AudioFolder.OriginalOf(FullPath)
+                ' ok so Playable is the playable file, or else the original.
+                Playable = AudioFolder.PlayableOf(FullPath)
+                If Playable = "" Then Playable = AudioFolder.OriginalOf(FullPath)
 
             Else
                 Return FileItem.ShellPicture(FullPath, Side, OrIcon)
@@ -99,7 +99,7 @@ Public Class Document_AudioProject
         Catch ex As Exception
             ' A failed check leaves no recording, so the result falls back to a disc picture or
             ' the badge, never the shell picture.
-            ThisProperlyGetsPlayable = ""
+            Playable = ""
         End Try
 
         ' a disc picture for the folder, if there is one, comes first
@@ -108,10 +108,10 @@ Public Class Document_AudioProject
             If Disc IsNot Nothing Then Return New Bitmap(Disc)
         End If
 
-        If ThisProperlyGetsPlayable = "" Then Return Badge(Side)
+        If Playable = "" Then Return Badge(Side)
 
         ' (Document_Audio_Recording.thumbnail this playable path.)
-        Dim ThisSalvaged As Image = MyBase.Thumbnail(ThisProperlyGetsPlayable, Side, OrIcon)
+        Dim ThisSalvaged As Image = MyBase.Thumbnail(Playable, Side, OrIcon)
 
         If ThisSalvaged Is Nothing Then Return Badge(Side)
 
