@@ -851,9 +851,9 @@ Public Class Document_Audio_Recording
         'Listening works over nothing older than what the editor reads
         Dim My_Project = If(Session_ IsNot Nothing, Session_.Project, Instructions)
         If My_Project Is Nothing OrElse Not My_Project.HasSound Then Say("Nothing recorded yet.") : Return True
-        Dim Wav = IO.Path.Combine(Folder, "Build.flac")
+        Dim BuildPath = IO.Path.Combine(Folder, "Build.flac")
         ' A build that is current for this project is played as it is, without rebuilding.
-        If AudioBuild.IsCurrent(Folder, My_Project) Then Say("") : Dress(Wav) : Return Await PresentFile(Wav)
+        If AudioBuild.IsCurrent(Folder, My_Project) Then Say("") : Dress(BuildPath) : Return Await PresentFile(BuildPath)
         CancelBuild()
         ' The turn is read after CancelBuild has raised it, so this build owns the current turn.
         ' Any later CancelBuild, from ShowEdit or another listen, makes the check after the await
@@ -872,7 +872,7 @@ Public Class Document_Audio_Recording
         If IsDisposed OrElse My_Turn <> ListenTurn OrElse Mode_ = DocumentMode.Edit Then Return True
         ' Words from the build mean it failed; they are shown instead of playing.
         If Made <> "" Then Say(Made) : Return True
-        Say("") : Dress(Wav) : Return Await PresentFile(Wav)
+        Say("") : Dress(BuildPath) : Return Await PresentFile(BuildPath)
     End Function
 
     'Opens the recording's project folder: reads its instructions, opens
