@@ -949,14 +949,14 @@ Public Class Document_Audio_Recording
     Private Async Function NormalizeProject(Target As Double) As Task(Of String)
         Dim My_Session = Session_
         If My_Session Is Nothing OrElse Folder = "" Then Return "The recording has no project to hear yet."
-        Dim Taken As String = Folder, Wav = IO.Path.Combine(Taken, "Build.flac")
+        Dim Taken As String = Folder, BuildPath = IO.Path.Combine(Taken, "Build.flac")
         If Not AudioBuild.IsCurrent(Taken, My_Session.Project) Then
             PublishTells("Getting the sound ready...")
             Dim Made As String = Await AudioBuild.MakeAsync(My_Session.Project, Function(One) ProjectFolders.SourcePath(Taken, One.Name), Taken, Threading.CancellationToken.None)
             If Made <> "" Then Return Made
         End If
         PublishTells("Measuring the loudness...")
-        Dim Fields = Await Loudness.TagsForAsync(Wav, Target, Threading.CancellationToken.None)
+        Dim Fields = Await Loudness.TagsForAsync(BuildPath, Target, Threading.CancellationToken.None)
         If Fields Is Nothing Then Return "The loudness could not be heard: there is nothing in the recording but silence, or it could not be read."
         ' The measuring took a while. If the document closed or the session was replaced in that
         ' time, the tags would go to a session no longer shown. An empty answer then clears the
