@@ -504,10 +504,10 @@ Partial Public Class Document_Folder
 			' Calmed posts back through this context when the listing is done.
 			FlatContext = Threading.SynchronizationContext.Current
 			' A background thread does not keep the process alive at exit.
-			Dim Pool As New Threading.Thread(Sub() StartListing(Counted, Mine, Deliberate)) With {.IsBackground = True, .Name = "Relisting"}
+			Dim Lister As New Threading.Thread(Sub() StartListing(Counted, Mine, Deliberate)) With {.IsBackground = True, .Name = "Relisting"}
 			' This has to be set before Start. It cannot be changed once the thread is running.
-			Pool.SetApartmentState(Threading.ApartmentState.STA)
-			Pool.Start()
+			Lister.SetApartmentState(Threading.ApartmentState.STA)
+			Lister.Start()
 
 		End If
 
