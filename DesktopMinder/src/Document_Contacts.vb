@@ -663,8 +663,8 @@ Public Class Document_Contacts
             Grid.ClearSelection()
             For Each ARow As DataGridViewRow In Grid.Rows
 
-                Dim AndCard As FenreVel.Contact = TryCast(ARow.Tag, FenreVel.Contact)
-                If AndCard IsNot Nothing AndAlso WasChosen.Contains(AndCard.Uid) Then ARow.Selected = True
+                Dim Card As FenreVel.Contact = TryCast(ARow.Tag, FenreVel.Contact)
+                If Card IsNot Nothing AndAlso WasChosen.Contains(Card.Uid) Then ARow.Selected = True
 
             Next
             Grid.ResumeLayout()
