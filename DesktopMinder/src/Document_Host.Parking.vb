@@ -236,7 +236,7 @@ Partial Public Class Document_Host
 
         ' With five views that are not kept apart, the first one added is disposed and four are
         ' left. Views kept apart do not count toward the limit.
-        Do While Parked.Where(Function(Held) Not Held.KeptApart).Count > 4
+        Do While Parked.Where(Function(Held) Not Held.KeptApart).Count > Kept
             ' A view kept apart is never dropped here
             Dim Abandoned = Parked.First(Function(Held) Not Held.KeptApart)
             Parked.Remove(Abandoned)
