@@ -84,7 +84,7 @@ Partial Public Class Document_Host
 			.Width = 30
 			.Name = "Back"
 			.AccessibleName = "Back"
-			.Text = ChrW(&HE72B)
+			.Text = BackGlyph
 			.Font = New Font(SettingsShortcuts.GlyphFace(), 10, FontStyle.Regular, GraphicsUnit.Point)
 			.TextAlign = ContentAlignment.MiddleCenter
 			.FlatStyle = FlatStyle.Flat
@@ -99,7 +99,7 @@ Partial Public Class Document_Host
 			.Width = 30
 			.Name = "BackDocument"
 			.AccessibleName = UpToPreviousName
-			.Text = ChrW(&HE74A)
+			.Text = BackDocumentGlyph
 			.Font = New Font(SettingsShortcuts.GlyphFace(), 10, FontStyle.Regular, GraphicsUnit.Point)
 			.TextAlign = ContentAlignment.MiddleCenter
 			.FlatStyle = FlatStyle.Flat
@@ -115,7 +115,7 @@ Partial Public Class Document_Host
 			.Width = 30
 			.Name = "Ahead"
 			.AccessibleName = "Ahead"
-			.Text = ChrW(&HE72A)
+			.Text = AheadGlyph
 			.Font = New Font(SettingsShortcuts.GlyphFace(), 10, FontStyle.Regular, GraphicsUnit.Point)
 			.TextAlign = ContentAlignment.MiddleCenter
 			.FlatStyle = FlatStyle.Flat
