@@ -25,7 +25,7 @@ Partial Public Class Document_Folder
             .Width = 30
             .Name = "Up"
             .AccessibleName = "Up"
-            .Text = ChrW(&HE74A)
+            .Text = UpGlyph
             .Font = New Font(SettingsShortcuts.GlyphFace(), 10.0F, FontStyle.Regular, GraphicsUnit.Point)
             .TextAlign = ContentAlignment.MiddleCenter
             .FlatStyle = FlatStyle.Flat
