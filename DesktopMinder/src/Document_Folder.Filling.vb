@@ -463,7 +463,7 @@ Partial Public Class Document_Folder
 			If Keep.Any(Function(K) Gone.Contains(K) = False) Then Return False ' something new came in
 			' When no rows are dropped, this returns True only within 4 seconds of the last
 			' removal made in place. Otherwise it returns False.
-			If Drop.Count = 0 Then Return (DateTime.UtcNow - InPlaceAt).TotalSeconds < 4 ' nothing taken away
+			If Drop.Count = 0 Then Return (DateTime.UtcNow - InPlaceAt).TotalSeconds < EchoSeconds ' nothing taken away
 
 			CType(List, ListView).BeginUpdate()
 			Try
