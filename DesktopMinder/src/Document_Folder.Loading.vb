@@ -153,7 +153,7 @@ Partial Public Class Document_Folder
 
     Protected Overrides Sub Displayed()
         Me.Translucent = False
-        Me.Opacity = 62
+        Me.Opacity = SeeThroughOpacity
     End Sub
 
 
