@@ -578,10 +578,10 @@ Public Class FindDialog
                 Return
             End If
             ' Every replacement is built from the unchanged text, one per hit and in the same
-            ' order, so Builts(i) belongs to Found(i).
-            Dim Builts As New List(Of String)(Found.Count)
+            ' order, so Replacements(i) belongs to Found(i).
+            Dim Replacements As New List(Of String)(Found.Count)
             For Each S In Found
-                Builts.Add(Look.Replacement(Text, S, ReplaceWith.Text))
+                Replacements.Add(Look.Replacement(Text, S, ReplaceWith.Text))
             Next
 
             Dim Span = Await Editor.SelectionAsync()
@@ -594,7 +594,7 @@ Public Class FindDialog
             Rewriting = True
             Try
                 Using Busy As New FenreVel.Busy(False)
-                    Done = Await Editor.ReplaceAllAsync(Found, Builts, Keep)
+                    Done = Await Editor.ReplaceAllAsync(Found, Replacements, Keep)
                 End Using
             Finally
                 Rewriting = False
