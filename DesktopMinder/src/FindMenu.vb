@@ -108,8 +108,7 @@ Public NotInheritable Class FindMenu
 	''' </summary>
 	''' <remarks>For a shared (not tabbed) FindDialog toolbar</remarks>
 	Public Shared Function NewBar() As MenuStrip
-		Dim Bar As New MenuStrip With {.AutoSize = False, .GripStyle = ToolStripGripStyle.Hidden, .BackColor = Color.White, .Font = New Font("Segoe UI", 9), .Padding = New Padding(0)}
-		Return Bar
+		Return New MenuStrip With {.AutoSize = False, .GripStyle = ToolStripGripStyle.Hidden, .BackColor = Color.White, .Font = New Font("Segoe UI", 9), .Padding = New Padding(0)}
 	End Function
 
 	''' <summary>
