@@ -488,7 +488,7 @@ Public NotInheritable Class IconDll
                 W.Write(CUInt(0))
                 W.Write(CUInt(0))
                 W.Write(CUInt(0))
-                W.Write(CUInt(&H40000040UI))
+                W.Write(&H40000040UI)
                 ' Pads the headers out to the file offset where the section begins.
                 While M.Length < &H200
                     W.Write(CByte(0))
