@@ -432,7 +432,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
                 Hit.Moment = One
                 ' A grip is at most 5 pixels and at most half the clip, so the two grips never
                 ' overlap. A clip 6 pixels wide has grips of 3.
-                Dim Edge As Integer = Math.Min(5, Block.Width \ 2)
+                Dim Edge As Integer = Math.Min(EdgeWidth, Block.Width \ 2)
                 ' Since Edge is at most half the width, a point in the left grip always passes the
                 ' next test as well, so it keeps -1 and leaves the loop.
                 If At.X < Block.Left + Edge Then
@@ -459,11 +459,11 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
                    At.Y >= Block.Top AndAlso At.Y < Block.Bottom Then
                     ' Reaches up to 5 pixels outside the right edge or the left edge, on the same
                     ' lane height as the clip.
-                    If At.X >= Block.Right AndAlso At.X < Block.Right + 5 Then
+                    If At.X >= Block.Right AndAlso At.X < Block.Right + EdgeWidth Then
                         Hit.Moment = One
                         Hit.Edge = 1
                         Exit For
-                    ElseIf At.X < Block.Left AndAlso At.X >= Block.Left - 5 Then
+                    ElseIf At.X < Block.Left AndAlso At.X >= Block.Left - EdgeWidth Then
                         Hit.Moment = One
                         Hit.Edge = -1
                         Exit For
