@@ -240,7 +240,7 @@ Public NotInheritable Class FolderColumns
             FolderColumn.Shell("FileDescription", "Description", "File description", 12, HorizontalAlignment.Left, 200, False, FileKind.Application),
             FolderColumn.Shell("ProductName", "Product", "Product name", 14, HorizontalAlignment.Left, 160, False, FileKind.Application),
             FolderColumn.Shell("Company", "Company", "Company", 20, HorizontalAlignment.Left, 150, False, FileKind.Application),
-            FolderColumn.Shell("FileVersion", "File version", "File version", 240, HorizontalAlignment.Left, 100, False, FileKind.Application),
+            FolderColumn.Shell("FileVersion", "File version", "File version", RankVersion, HorizontalAlignment.Left, 100, False, FileKind.Application),
             FolderColumn.Shell("ProductVersion", "Product version", "Product version", 242, HorizontalAlignment.Left, 100, False, FileKind.Application)}}}
 
     ''' <summary>The universal columns and those each present kind declares, each key once (a shown column taking the place of a hidden one), ordered by rank.</summary>
