@@ -169,18 +169,18 @@ Public NotInheritable Class FrameStack
 
             Dim Box As New Size(Math.Max(16, CInt(One.Area.Width * Scale_)),
                                 Math.Max(16, CInt(One.Area.Height * Scale_)))
-            Dim Icing As FrameStretch = Await Fetcher.FetchAsync(Path, Moments, Box, Cancel,
+            Dim Fetched As FrameStretch = Await Fetcher.FetchAsync(Path, Moments, Box, Cancel,
                                                                  ProcessPriorityClass.Normal).ConfigureAwait(False)
 
-            If Icing Is Nothing OrElse Cancel.IsCancellationRequested Then Return Layer
+            If Fetched Is Nothing OrElse Cancel.IsCancellationRequested Then Return Layer
             Dim Ticks As New List(Of Instant)
-            For C As Integer = 0 To Icing.Count - 1
-                Ticks.Add(Icing.TimeOf(C))
+            For C As Integer = 0 To Fetched.Count - 1
+                Ticks.Add(Fetched.TimeOf(C))
             Next
             ' A negative index means none of the fetched frames belongs at N.
             Dim At As Integer = Planner.FrameShown(Section, Stretch, Project.Rate, N, Ticks)
             If At < 0 Then Return Layer
-            Return New Layered With {.Picture = Fetcher.CopyOf(Icing, At),
+            Return New Layered With {.Picture = Fetcher.CopyOf(Fetched, At),
                                      .Area = One.Area}
         Catch
             Return Layer
