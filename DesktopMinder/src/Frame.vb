@@ -570,9 +570,9 @@ Public Class Frame
         If keyData = Keys.F5 Then
             ' When there is no formatted document in front, F5 falls through to the base handling.
             If TypeOf Desktops.SelectedTab Is Desktop_General Then
-                Dim Leafy = TryCast(CType(Desktops.SelectedTab, Desktop_General).ActiveView?.CurrentDocument, Document_Formatted)
-                If Leafy IsNot Nothing Then
-                    Leafy.Reload()
+                Dim Formatted = TryCast(CType(Desktops.SelectedTab, Desktop_General).ActiveView?.CurrentDocument, Document_Formatted)
+                If Formatted IsNot Nothing Then
+                    Formatted.Reload()
                     Return True
                 End If
             End If
