@@ -18,7 +18,7 @@ Partial Public Class Document_Video
             End If
             ' This is read before the forget runs, so the wording describes the project as it
             ' was.
-            Dim ex = Not IO.File.Exists(ProjectFolders.FileOf(Root))
+            Dim Alone = Not IO.File.Exists(ProjectFolders.FileOf(Root))
             ' Once the forget is agreed the timed save stops, so it cannot write the session
             ' meanwhile; a cleared project lets go of what was kept for making its film.
             Dim Outcome = Await Publishing.ForgetProjectAsync(Root,
@@ -27,7 +27,7 @@ Partial Public Class Document_Video
                 End Sub,
                 If(Mine, New Action(Of String)(AddressOf PublishTells), Nothing),
                 Sub() RenderQueue.Unmade(Root))
-            Dim Words = ForgottenWords(Outcome.Item4, ex)
+            Dim Words = ForgottenWords(Outcome.Item4, Alone)
             ' An error shows a dialog only when Item2 is set, and otherwise reaches just the
             ' open session.
             If Outcome.Item1 <> "" AndAlso Outcome.Item2 Then
