@@ -442,11 +442,11 @@ Public NotInheritable Class LibraryChart
             Return If(Depth >= 3, Boxes(Groups, 3), Boxes(Groups, Depth + 1))
          End If
 
-         For Each car As KeyValuePair(Of String, List(Of Group)) In order
+         For Each bin As KeyValuePair(Of String, List(Of Group)) In order
             ' The children of a letter node are split at one letter more if there are still too
             ' many of them. The tip reads like "12 of them, 340 tracks".
-            nodes.Add(New ChartNode(car.Key) With {.Tag = New Letters With {.Groups = car.Value, .Depth = Depth + 1}, .HasChildren = True,
-                                                   .Tip = $"{car.Value.Count :N0} of them, {car.Value.Sum(Function(G As LibraryChart.Group) G.Items.Count) :N0} tracks"})
+            nodes.Add(New ChartNode(bin.Key) With {.Tag = New Letters With {.Groups = bin.Value, .Depth = Depth + 1}, .HasChildren = True,
+                                                   .Tip = $"{bin.Value.Count :N0} of them, {bin.Value.Sum(Function(G As LibraryChart.Group) G.Items.Count) :N0} tracks"})
          Next
       End If
       Return nodes
