@@ -266,7 +266,7 @@ Public NotInheritable Class DropPlan
         Dim Picked As New List(Of Item)
 
         ' The names given out in this drop, so no two new links share one.
-        Dim Named2Use As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim Taken As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         ' Taken once and counted on locally, so each new asset in this drop gets its own id.
         Dim FirstAsset = NextNumber(Video, "a")
 
@@ -377,7 +377,7 @@ Public NotInheritable Class DropPlan
                     If Not Known = "" Then
                         AssetName = Known
                     Else
-                        AssetName = AssetFiles.NameFor(Item.Target, If(Folder, ""), Named2Use)
+                        AssetName = AssetFiles.NameFor(Item.Target, If(Folder, ""), Taken)
                         ' The length is written in seconds with up to three decimals, in invariant
                         ' culture: 12.5 seconds gives "12.5", and 3 gives "3".
                         Item.Link = New LinkWrite(AssetName, Item.Target,
