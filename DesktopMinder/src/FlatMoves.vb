@@ -926,15 +926,15 @@ Public NotInheritable Class FlatMoves
             If Not Roots.Contains(Path.GetDirectoryName(Root) & "") Then Deleting.Add(Root)
         Next
         Deleting.Sort(StringComparer.OrdinalIgnoreCase)
-        Dim Kept_folder As New List(Of String)
+        Dim StillEmpty As New List(Of String)
         For Each Service In Deleting
             ' Each folder is looked at again just before it is deleted, because something may have
             ' come into it since it was read. A hidden item or a link counts as work here, so such
             ' a folder is kept.
-            If OnlyHousekeeping(Service) Then Kept_folder.Add(Service) Else _
+            If OnlyHousekeeping(Service) Then StillEmpty.Add(Service) Else _
                 Report.Kept.Add(New KeyValuePair(Of String, String)(Service, "was given something new to hold"))
         Next
-        Deleting = Kept_folder
+        Deleting = StillEmpty
         If Deleting.Count = 0 Then Return
         ' Ours now holds the folders to delete, so Esc can stop this deletion.
         SyncLock Ours : Ours.Clear() : For Each T In Deleting : Ours.Add(T) : Next : End SyncLock
