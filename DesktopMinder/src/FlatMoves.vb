@@ -927,12 +927,12 @@ Public NotInheritable Class FlatMoves
         Next
         Deleting.Sort(StringComparer.OrdinalIgnoreCase)
         Dim StillEmpty As New List(Of String)
-        For Each Service In Deleting
+        For Each Folder In Deleting
             ' Each folder is looked at again just before it is deleted, because something may have
             ' come into it since it was read. A hidden item or a link counts as work here, so such
             ' a folder is kept.
-            If OnlyHousekeeping(Service) Then StillEmpty.Add(Service) Else _
-                Report.Kept.Add(New KeyValuePair(Of String, String)(Service, "was given something new to hold"))
+            If OnlyHousekeeping(Folder) Then StillEmpty.Add(Folder) Else _
+                Report.Kept.Add(New KeyValuePair(Of String, String)(Folder, "was given something new to hold"))
         Next
         Deleting = StillEmpty
         If Deleting.Count = 0 Then Return
@@ -940,15 +940,15 @@ Public NotInheritable Class FlatMoves
         SyncLock Ours : Ours.Clear() : For Each T In Deleting : Ours.Add(T) : Next : End SyncLock
         Desktop_General.Discarding(Deleting)
         Await ShellFiles.Perform(Handle, ShellFiles.Operations.DeleteItems, Deleting, "", Not Quietly, False, True, False, Nothing, False)
-        For Each Service In Deleting
+        For Each Folder In Deleting
             ' A folder that is still there after the Shell's delete is listed as kept, and none of
             ' the folders inside it are counted as deleted.
-            If Directory.Exists(Service) Then Report.Kept.Add(New KeyValuePair(Of String, String)(Service, "could not be deleted")) : Continue For
+            If Directory.Exists(Folder) Then Report.Kept.Add(New KeyValuePair(Of String, String)(Folder, "could not be deleted")) : Continue For
             ' A deleted folder counts for itself and for every emptied folder under it. Deleting
             ' A\B, with A\B\C also emptied, adds 2 to Deleted.
             For Each Inner In Roots
-                If Inner.Equals(Service, StringComparison.OrdinalIgnoreCase) OrElse
-                   Inner.StartsWith(Service & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
+                If Inner.Equals(Folder, StringComparison.OrdinalIgnoreCase) OrElse
+                   Inner.StartsWith(Folder & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase) Then
                     Report.Deleted += 1 : Vanished.Add(Inner)
                 End If
             Next
