@@ -214,11 +214,11 @@ Public NotInheritable Class HostUploadVerbs
                HostUpload.Finish(Going)
                ' Names at most four files, relative to the site. With 6 built files it shows four
                ' and ", and 2 more".
-               Dim What2 As String = String.Join(", ", Built.Take(4).Select(Function(One As String) FenreVel.Net48.GetRelativePath(Site, One))) &
+               Dim NamedFiles As String = String.Join(", ", Built.Take(4).Select(Function(One As String) FenreVel.Net48.GetRelativePath(Site, One))) &
                                      If(Built.Count > 4, ", and " & CStr(Built.Count - 4) & " more", "")
                Return Await UploadWithCodeAsync(Over, Site,
                                                 If(Last > DateTime.MinValue,
-                                                   "changed: " & What2,
+                                                   "changed: " & NamedFiles,
                                                    "no record of a last sending"), HandOn).ConfigureAwait(True)
             End If
          End If
