@@ -398,7 +398,7 @@ Public NotInheritable Class DropPlan
         ' The first clip with a picture sets the frame and the rate of a
         ' video that has none set yet.
         Dim sets = False, setsRate = False
-        Dim THERate = Video.Rate
+        Dim ToRate = Video.Rate
         If Not somethingMoving Is Nothing Then
             If Video.FrameSetBy = "" AndAlso somethingMoving.Facts.Width > 0 AndAlso somethingMoving.Facts.Height > 0 Then
                 sets = True
@@ -408,9 +408,9 @@ Public NotInheritable Class DropPlan
             ' The rate is only taken from the clip while the video has no moments yet, since
             ' moments already there were placed at the old rate.
             If Video.RateSetBy = "" AndAlso Not Video.HasMoments AndAlso somethingMoving.Facts.Rate > Instant.Zero Then
-                THERate = Snapped(somethingMoving.Facts.Rate)
+                ToRate = Snapped(somethingMoving.Facts.Rate)
                 setsRate = True
-                videoNow = videoNow.WithRate(THERate, "FirstClip")
+                videoNow = videoNow.WithRate(ToRate, "FirstClip")
             End If
         End If
 
@@ -440,7 +440,7 @@ Public NotInheritable Class DropPlan
             frameStretches.Add(Math.Max(1L, Planner.EndFrame(placed, Planner.StretchOf(videoNow, placed), videoNow.Rate)))
         Next
 
-        Dim rateChanges As Boolean = setsRate AndAlso THERate <> Video.Rate
+        Dim rateChanges As Boolean = setsRate AndAlso ToRate <> Video.Rate
         ' A negative Frame is taken as 0.
         Dim where As Long = Math.Max(0, Frame)
         ' When the rate changes, the drop frame is moved into the new rate by way of time: frame
@@ -531,7 +531,7 @@ Public NotInheritable Class DropPlan
         If setsRate Then
             plan.SetsRate = True
             plan.FromRate = Video.Rate : plan.FromRateSetBy = Video.RateSetBy
-            plan.ToRate = THERate
+            plan.ToRate = ToRate
         End If
         ' Try the step on the video; a step that cannot be done is refused.
         Dim applied = plan.Apply(Video)
