@@ -308,12 +308,12 @@ Public Class Document_Web
     ''' </summary>
     Public Shared Function Declines(FullPath As String) As Boolean
         Try
-            Dim The_ As String = AddressIn(FullPath)
+            Dim AddressText As String = AddressIn(FullPath)
             ' An empty or unparsable address is not declined. Only a valid absolute address with
             ' another scheme is, e.g. "mailto:x@y".
-            If The_ = "" Then Return False
+            If AddressText = "" Then Return False
             Dim Address As Uri = Nothing
-            If Not Uri.TryCreate(The_, UriKind.Absolute, Address) Then Return False
+            If Not Uri.TryCreate(AddressText, UriKind.Absolute, Address) Then Return False
             Return Not IsWeb(Address)
         Catch
             Return False
