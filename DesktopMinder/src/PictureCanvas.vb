@@ -901,13 +901,13 @@ Friend NotInheritable Class PictureCanvas : Inherits Panel
             ' Grips reach 7 pixels outside the frame. Inside, they reach at most a third of its
             ' size, so a small frame keeps a middle for moving. For example, a frame 15 pixels
             ' wide gives GripX 5.
-            Dim Across As Boolean = At_X >= LT.X - 7 AndAlso At_X <= RB.X + 7
-            Dim Across_Y As Boolean = At_Y >= LT.Y - 7 AndAlso At_Y <= RB.Y + 7
-            Dim GripX As Single = Math.Min(7, (RB.X - LT.X) / 3)
-            Dim GripY As Single = Math.Min(7, (RB.Y - LT.Y) / 3)
+            Dim Across As Boolean = At_X >= LT.X - Near AndAlso At_X <= RB.X + Near
+            Dim Across_Y As Boolean = At_Y >= LT.Y - Near AndAlso At_Y <= RB.Y + Near
+            Dim GripX As Single = Math.Min(Near, (RB.X - LT.X) / 3)
+            Dim GripY As Single = Math.Min(Near, (RB.Y - LT.Y) / 3)
             If Across_Y Then
                 Dim Left As Single = At_X - LT.X, Right As Single = RB.X - At_X
-                Dim L As Boolean = Left >= -7 AndAlso Left <= GripX, R As Boolean = Right >= -7 AndAlso Right <= GripX
+                Dim L As Boolean = Left >= -Near AndAlso Left <= GripX, R As Boolean = Right >= -Near AndAlso Right <= GripX
                 ' When both edges are in reach, the nearer one wins, and Left wins a tie.
                 If L AndAlso (Not R OrElse Math.Abs(Left) <= Math.Abs(Right)) Then
                     Grip = Grip Or CropGrip.Left
@@ -917,7 +917,7 @@ Friend NotInheritable Class PictureCanvas : Inherits Panel
             End If
             If Across Then
                 Dim Top As Single = At_Y - LT.Y, Bottom As Single = RB.Y - At_Y
-                Dim T As Boolean = Top >= -7 AndAlso Top <= GripY, B As Boolean = Bottom >= -7 AndAlso Bottom <= GripY
+                Dim T As Boolean = Top >= -Near AndAlso Top <= GripY, B As Boolean = Bottom >= -Near AndAlso Bottom <= GripY
                 If T AndAlso (Not B OrElse Math.Abs(Top) <= Math.Abs(Bottom)) Then
                     Grip = Grip Or CropGrip.Top
                 ElseIf B Then
