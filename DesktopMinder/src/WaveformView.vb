@@ -514,7 +514,7 @@ Public NotInheritable Class WaveformView
     Dim Pan As Double = If(SliderLayer = Layer AndAlso SliderIsPan, SliderValue, That.Pan)
     ' Volume 0 to 2 and pan -1 to 1 map to 0 to 1 along the bar; volume 1 and pan 0 sit in the
     ' middle.
-    PaintSlider(G, VolumeBar(Top), Volume / 2, "Volume")
+    PaintSlider(G, VolumeBar(Top), Volume / LoudestVolume, "Volume")
     ' The pan slider is drawn only with more than one channel; HeaderDown checks the same thing
     ' before grabbing it.
     If Project_.Channels > 1 Then PaintSlider(G, PanBar(Top), (Pan + 1) / 2, "Pan")
@@ -829,7 +829,7 @@ Public NotInheritable Class WaveformView
     If VolumeBar(Head).Contains(e.Location) OrElse (e.Y >= VolumeBar(Head).Y - 4 AndAlso e.Y <= VolumeBar(Head).Bottom + 4 AndAlso e.X >= VolumeBar(Head).X - 4 AndAlso e.X <= VolumeBar(Head).Right + 4) Then
       SliderLayer = Layer
       SliderIsPan = False
-      SliderValue = Slid(VolumeBar(Head), e.X, 0, 2)
+      SliderValue = Slid(VolumeBar(Head), e.X, 0, LoudestVolume)
       Capture = True
       Invalidate()
       Return
@@ -891,7 +891,7 @@ Public NotInheritable Class WaveformView
     ' A slider drag only changes the shown value; MixAsked is raised on release.
     If SliderLayer >= 0 Then
       Dim Head As Integer = TopOf(SliderLayer)
-      SliderValue = If(SliderIsPan, Slid(PanBar(Head), e.X, -1, 1), Slid(VolumeBar(Head), e.X, 0, 2))
+      SliderValue = If(SliderIsPan, Slid(PanBar(Head), e.X, -1, 1), Slid(VolumeBar(Head), e.X, 0, LoudestVolume))
       Invalidate() : Return
     End If
     If TrimLayer >= 0 Then DragEdge(e.X) : Return
