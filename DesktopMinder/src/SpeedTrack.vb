@@ -363,7 +363,7 @@ Public Class SpeedTrack
 	Private Sub DrawLine(G As Graphics, Index As Integer, Words As String, Ink As Color, Flags As TextFormatFlags)
 		Dim step1 = LineStep()
 		Using face As Font = CaptionFont(Words, Font)
-			TextRenderer.DrawText(G, Words, face, New Rectangle(6, 28 + Index * step1, 94, step1 - 2), Ink, Flags)
+			TextRenderer.DrawText(G, Words, face, New Rectangle(6, 28 + Index * step1, 94, step1 - LinePad), Ink, Flags)
 		End Using
 	End Sub
 
@@ -383,7 +383,7 @@ Public Class SpeedTrack
 	End Function
 
 	Private Function LineStep() As Integer
-		Return Math.Max(16, TextRenderer.MeasureText("Ag", Font, New Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPadding Or TextFormatFlags.SingleLine).Height) + 2
+		Return Math.Max(16, TextRenderer.MeasureText("Ag", Font, New Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPadding Or TextFormatFlags.SingleLine).Height) + LinePad
 	End Function
 
 	''' <summary>The height that the name and the speeds on the wall need.</summary>
