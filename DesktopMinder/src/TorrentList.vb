@@ -256,7 +256,7 @@ Public Class TorrentList
         End If
 
         Dim PackUp As Handover = Handover.OfFiles(Paths, DragFrom, Nothing)
-        PackUp.Limit = DragDropEffects.Copy
+        PackUp.Limit = DragOutMay
         Return PackUp
 
     End Function
@@ -303,7 +303,7 @@ Public Class TorrentList
 
         Dim Handing As Handover = LoadFor(RowsDragged(TryCast(e.Item, ListViewItem)))
         If Handing IsNot Nothing Then
-            Handover.Begin(Me, Handing, DragDropEffects.Copy)
+            Handover.Begin(Me, Handing, DragOutMay)
         End If
 
     End Sub
