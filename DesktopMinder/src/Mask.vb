@@ -340,7 +340,7 @@ Public NotInheritable Class Mask
         Dim Made As New Mask(Width, Height)
         For I = 0 To Cover.Length - 1
             ' The result is hard-edged; the old mask's part cover is lost.
-            Made.Cover(I) = If(Distance(I) <= Reach, CByte(255), CByte(0))
+            Made.Cover(I) = If(Distance(I) <= Reach, Full, CByte(0))
         Next
         Return Made
     End Function
@@ -362,7 +362,7 @@ Public NotInheritable Class Mask
                 ' reach is 4: a pixel at X 1 has an edge depth of 4 and is dropped, one at X 2 has
                 ' 9 and is kept.
                 Dim Depth = Math.Min(Distance(Where), CDbl(ToEdge) * ToEdge)
-                Made.Cover(Where) = If(Depth > Reach, CByte(255), CByte(0))
+                Made.Cover(Where) = If(Depth > Reach, Full, CByte(0))
             Next
         Next
         Return Made
