@@ -232,9 +232,9 @@ Public NotInheritable Class Mp3Gain
         If "Xing" = Tag OrElse "Info" = Tag Then Return True
 
         ' VBRI sits a fixed 32 bytes after the header, whatever the side info size.
-        Dim Fake As Integer = One.At + 36
-        Return Fake + 4 <= Data.Length AndAlso
-            System.Text.Encoding.ASCII.GetString(Data, Fake, 4) = "VBRI"
+        Dim VbriAt As Integer = One.At + 36
+        Return VbriAt + 4 <= Data.Length AndAlso
+            System.Text.Encoding.ASCII.GetString(Data, VbriAt, 4) = "VBRI"
     End Function
     Private Shared Function ReadBits(ByVal Data() As Byte, ByVal From As Integer,
         ByVal Bit As Integer, ByVal Count As Integer) As Integer
