@@ -204,8 +204,8 @@ Public Class SpeedTrack
 		If Value <= floor Then Return floor
 		' For 37000 the power of ten is 10000; 1 and 2 times it fall short, so 50000 is given.
 		Dim ten = Math.Pow(10, Math.Floor(Math.Log10(Value)))
-		For Each step1 In New Double() {1, 2, 5, 10}
-			If step1 * ten >= Value Then Return step1 * ten
+		For Each multiple In New Double() {1, 2, 5, 10}
+			If multiple * ten >= Value Then Return multiple * ten
 		Next
 		Return 10 * ten
 	End Function
@@ -361,9 +361,9 @@ Public Class SpeedTrack
 	End Sub
 
 	Private Sub DrawLine(G As Graphics, Index As Integer, Words As String, Ink As Color, Flags As TextFormatFlags)
-		Dim step1 = LineStep()
+		Dim spacing = LineStep()
 		Using face As Font = CaptionFont(Words, Font)
-			TextRenderer.DrawText(G, Words, face, New Rectangle(6, 28 + Index * step1, 94, step1 - LinePad), Ink, Flags)
+			TextRenderer.DrawText(G, Words, face, New Rectangle(6, 28 + Index * spacing, 94, spacing - LinePad), Ink, Flags)
 		End Using
 	End Sub
 
