@@ -448,7 +448,7 @@ Public NotInheritable Class PictureProject
                 If MadeFolder Then
                     Try
                         If Not File.Exists(Yet) Then Directory.Delete(Folder, True)
-                    Catch expt As Exception
+                    Catch ex2 As Exception
                         ' nothing more to do
                     End Try
                 End If
