@@ -1,7 +1,7 @@
 Public NotInheritable Class Thing_Step
     Inherits Thing_Base
 
-    '15.7.1: a single undoable step on the Advanced Setup's Undo/Redo list, to look inside and manage one step at a time
+    ' A single undoable step on the Advanced Setup's Undo/Redo list, to look inside and manage one step at a time
     Private ReadOnly Owner As IHistoryOwner
     Private _Index As Int32
     Public ReadOnly Property Index As Int32
@@ -15,7 +15,7 @@ Public NotInheritable Class Thing_Step
         _Index = Index
     End Sub
 
-    '15.7.1: the owner's current list, if that list still holds the step
+    ' The owner's current list, if that list still holds the step
     Private ReadOnly Property Listed As IHistory
         Get
             Dim History As IHistory = Owner.History
@@ -29,7 +29,7 @@ Public NotInheritable Class Thing_Step
         End Get
     End Property
 
-    '15.7.1: true when this step lies beyond the list end, the Undo-ed part
+    ' True when this step lies beyond the list end, the Undo-ed part
     Public ReadOnly Property Undone As Boolean
         Get
             Dim History As IHistory = Owner.History
@@ -57,7 +57,7 @@ Public NotInheritable Class Thing_Step
     Protected Overrides Sub Declare_Commands(Declared As Menu_Commands)
         MyBase.Declare_Commands(Declared)
 
-        '15.7.1: go back to exactly this step; redo if it is on the Undone side
+        ' Go back to exactly this step; redo if it is on the Undone side
         Declared.Document_Commands.Add_With("Go Back to Here",
                 Sub(S As Menu_Selection) Owner.Rewind(Index + 1),
                 Function(S As Menu_Selection) Listed IsNot Nothing).
@@ -66,7 +66,7 @@ Public NotInheritable Class Thing_Step
                           ' Rewind takes a step count, so Index 2 rewinds to 3 steps; when Count
                           ' already equals that, this step is the latest one in force.
                           If Index + 1 = History.Count Then
-                              '15.7.1: already here, so the title reports where the Setup is instead of offering a no-op
+                              ' Already here, so the title reports where the Setup is instead of offering a no-op
                               Made.Caption = "This Is Where the " & Owner.Subject & " Is"
                               Made.Enabled = False
                           ElseIf Undone Then
@@ -74,12 +74,12 @@ Public NotInheritable Class Thing_Step
                           End If
                       End Sub
 
-        '15.7.1: take this one step out of the list without going back to it first
+        ' Take this one step out of the list without going back to it first
         Declared.Document_Commands.Add_With("Take This Step Out",
                 Sub(S As Menu_Selection) Owner.TakeOut(Index),
                 Function(S As Menu_Selection) Listed IsNot Nothing).
             Refresh = Sub(S, Made)
-                          '15.7.1: the tip carries the reason from the shared check
+                          ' The tip carries the reason from the shared check
                           Dim Objected As String = Listed.WhyNotRemove(Index)
                           ' An empty reason allows removal; any text disables the command and
                           ' becomes its tip.
