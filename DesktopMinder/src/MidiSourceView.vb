@@ -205,8 +205,8 @@ Public Class MidiSourceView
         End If
         ' The Id the score gives next is read before the step takes it. Read after, it would point
         ' past the new event.
-        Dim Zero = Score.NextIdToGive, Result = Take(MidiCells.Making(Kind, TextType, Moment, Channel))
-        If Result = "" Then Choose(Zero)
+        Dim NewId = Score.NextIdToGive, Result = Take(MidiCells.Making(Kind, TextType, Moment, Channel))
+        If Result = "" Then Choose(NewId)
         Return Result
     End Function
     'The events by their ids, each once, deleted in one change.
