@@ -180,7 +180,7 @@ Public NotInheritable Class TagClipboard
             .Where(Function(P) Not String.IsNullOrEmpty(P)) _
             .ToList()
 
-        Dim Tuned As Integer = 0
+        Dim Missed As Integer = 0
         ' Pairs up to the shorter list: 3 held files and 5 paths write only the first 3 paths.
         ' Empty paths were dropped first, so {"a", "", "b"} pairs "b" with the second held file.
         Dim Over As Integer = Math.Min(Waiting.Count, Sheets.Count)
@@ -201,7 +201,7 @@ Public NotInheritable Class TagClipboard
             Dim Wrote As Boolean = False
             Dim Bad As Integer = Pasted(Sheets(At), Waiting(At), Broken, Wrote)
             ' A file can add up to 2 failures here, one for the fields and one for the cover.
-            Tuned += Bad
+            Missed += Bad
             If (Bad > 0) AndAlso (Reasons IsNot Nothing) Then Reasons.Add(Broken)
             ' A file is told of when something was written to it, even if another write failed.
             If Wrote Then Done.Add(Waiting(At))
@@ -210,7 +210,7 @@ Public NotInheritable Class TagClipboard
         ' Tell listeners which files had their tags changed
         Announce(Done)
 
-        Return Tuned
+        Return Missed
 
     End Function
 
@@ -242,34 +242,34 @@ Public NotInheritable Class TagClipboard
         Dim Missed As Integer = 0
 
         ' The fields to write
-        Dim Count As New List(Of KeyValuePair(Of String, String))()
+        Dim ToWrite As New List(Of KeyValuePair(Of String, String))()
 
         Dim Broken As Exception = Nothing
 
         ' The target's gain fields are cleared
-        Dim Held As Dictionary(Of String, String) = If(TagFields.Read(FullPath), New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase))
+        Dim Existing As Dictionary(Of String, String) = If(TagFields.Read(FullPath), New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase))
         ' The key list is copied before the loop. Gain keys come first in the list, the copied
         ' fields after them.
-        For Each Gone As String In Held.Keys.Where(Function(K) IsGain(K)).ToList()
+        For Each Gone As String In Existing.Keys.Where(Function(K) IsGain(K)).ToList()
 
-            Count.Add(New KeyValuePair(Of String, String)(Gone, ""))
+            ToWrite.Add(New KeyValuePair(Of String, String)(Gone, ""))
         Next
 
         For Each Field As KeyValuePair(Of String, String) In Held_.Fields
-            Dim Mean As String = ""
+            Dim Had As String = ""
 
             ' TITLE and TRACK only when the target has none
-            If Not (Ones.Contains(Field.Key, StringComparer.OrdinalIgnoreCase) AndAlso Held.TryGetValue(Field.Key, Mean) AndAlso (Mean.Trim() <> "")) Then Count.Add(Field)
+            If Not (Ones.Contains(Field.Key, StringComparer.OrdinalIgnoreCase) AndAlso Existing.TryGetValue(Field.Key, Had) AndAlso (Had.Trim() <> "")) Then ToWrite.Add(Field)
         Next
 
         ' Write is skipped when nothing needs writing. Write fills Broken when it fails.
-        If (Count.Count > 0) AndAlso Not TagFields.Write(FullPath, Count, Broken) Then
+        If (ToWrite.Count > 0) AndAlso Not TagFields.Write(FullPath, ToWrite, Broken) Then
 
             Missed += 1
 
             ' Only the first reason is kept.
             If Why = "" Then Why = ReasonOf(Broken, FullPath)
-        ElseIf Count.Count > 0 Then
+        ElseIf ToWrite.Count > 0 Then
             Wrote = True
         End If
 
