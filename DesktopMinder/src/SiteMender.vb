@@ -206,8 +206,8 @@ Public NotInheritable Class SiteMender
         Try
             Dim VsFolder As String = IO.Path.Combine(Root, ".vs")
             If IO.Directory.Exists(VsFolder) Then
-                For Each Counter As String In IO.Directory.GetDirectories(VsFolder)
-                    Dim SettingsFile As String = IO.Path.Combine(Counter, "config", "applicationhost.config")
+                For Each SubFolder As String In IO.Directory.GetDirectories(VsFolder)
+                    Dim SettingsFile As String = IO.Path.Combine(SubFolder, "config", "applicationhost.config")
                     If IO.File.Exists(SettingsFile) Then Files.Add(SettingsFile)
                 Next
             End If
