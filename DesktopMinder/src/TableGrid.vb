@@ -99,10 +99,10 @@ Public Class TableGrid
         ' The row header font, or the grid's font when none is set
         Dim Head As Font = If(Me.RowHeadersDefaultCellStyle.Font, Me.Font)
         ' Keeps 6 pixels clear at the right edge; the width never drops below 1.
-        Dim Pro As New Rectangle(e.RowBounds.Left, e.RowBounds.Top, Math.Max(1, Me.RowHeadersWidth - 6), e.RowBounds.Height)
+        Dim Area As New Rectangle(e.RowBounds.Left, e.RowBounds.Top, Math.Max(1, Me.RowHeadersWidth - 6), e.RowBounds.Height)
         ' RowIndex is zero-based, so row 0 shows as 1; NoPrefix keeps an ampersand from being read
         ' as a mnemonic.
-        TextRenderer.DrawText(e.Graphics, (e.RowIndex + 1).ToString(), Head, Pro, SystemColors.GrayText, TextFormatFlags.Right Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPrefix)
+        TextRenderer.DrawText(e.Graphics, (e.RowIndex + 1).ToString(), Head, Area, SystemColors.GrayText, TextFormatFlags.Right Or TextFormatFlags.VerticalCenter Or TextFormatFlags.NoPrefix)
     End Sub
 
 End Class
