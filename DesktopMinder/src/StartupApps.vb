@@ -48,13 +48,13 @@ Public NotInheritable Class StartupApps
 
                     ' A value that is missing or not text reads as empty and is skipped, so every
                     ' entry kept has a command line.
-                    Dim Whatever As String = If(Reads.GetValue(Named)?.ToString(), "").Trim()
+                    Dim Command As String = If(Reads.GetValue(Named)?.ToString(), "").Trim()
 
-                    If Whatever = "" Then Continue For
+                    If Command = "" Then Continue For
 
                     ' Run once has no approved list of its own, so its entries always count as on;
                     ' the Run keys ask the approved key under the same root.
-                    Into.Add(New Entry With {.Name = Named, .CommandLine = Whatever, .Source = Source,
+                    Into.Add(New Entry With {.Name = Named, .CommandLine = Command, .Source = Source,
                              .Enabled = (Approved = "" OrElse IsApproved(Root, Approved, Named))})
                 Next
             End Using
