@@ -95,9 +95,9 @@ Public NotInheritable Class NewLayerStep
             End If
 
             ' The resolution is taken from the bottom layer
-            Dim TopA = Before.Layers(Before.Count - 1).Picture
+            Dim BottomPicture = Before.Layers(Before.Count - 1).Picture
             ' Before.Layers is never empty, and its last entry is the bottom layer.
-            Pixels.TakeResolution(Picture, TopA)
+            Pixels.TakeResolution(Picture, BottomPicture)
 
             ' A new layer is fully opaque and unmarked. Added clamps At.
             Dim After = Before.Added(New PictureLayer(LayerId, Name, Picture, 1, False, False), At)
