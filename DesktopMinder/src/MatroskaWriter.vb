@@ -478,13 +478,13 @@ Public NotInheritable Class MatroskaWriter
             If TitleTouched Then
                 Try
                     Using Working As TagLib.File = TagLib.File.Create(FullPath, TagLib.ReadStyle.None)
-                        Dim World As String = If(Working.Tag?.Title, "")
+                        Dim ReadBack As String = If(Working.Tag?.Title, "")
                         ' Characters that XML cannot carry are dropped and the ends trimmed, as
                         ' the title written through XML would read back. The comparison is exact,
                         ' with case.
                         Dim Said As String = New String(Title.Where(AddressOf XmlConvert.IsXmlChar).ToArray()).Trim()
-                        If Not String.Equals(World, Said, StringComparison.Ordinal) Then
-                            Return "the film's title is """ + World + """, not """ + Said + """."
+                        If Not String.Equals(ReadBack, Said, StringComparison.Ordinal) Then
+                            Return "the film's title is """ + ReadBack + """, not """ + Said + """."
                         End If
                     End Using
                 Catch ex As Exception
