@@ -338,11 +338,11 @@ Friend NotInheritable Class PictureFile
                 ' A color profile goes over only when it is made for RGB, as the pixels written are.
                 Dim icc = source.GetProfile("icc")
                 If icc IsNot Nothing Then
-                    Dim seeing As Byte() = icc.ToByteArray()
+                    Dim data As Byte() = icc.ToByteArray()
                     ' Bytes 16 to 19 of an ICC header name its color space; RGB is written with a
                     ' trailing space.
-                    If seeing IsNot Nothing AndAlso seeing.Length >= 20 _
-                            AndAlso Text.Encoding.ASCII.GetString(seeing, 16, 4) = "RGB " Then _
+                    If data IsNot Nothing AndAlso data.Length >= 20 _
+                            AndAlso Text.Encoding.ASCII.GetString(data, 16, 4) = "RGB " Then _
                             Made.SetProfile(icc)
                 End If
                 Dim xmp = source.GetXmpProfile()
