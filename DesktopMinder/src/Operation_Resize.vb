@@ -39,12 +39,12 @@ Public NotInheritable Class Operation_Resize
             Draw.CompositingMode = CompositingMode.SourceCopy
             Draw.InterpolationMode = InterpolationMode.HighQualityBicubic
             Draw.PixelOffsetMode = PixelOffsetMode.HighQuality
-            Using The As New Imaging.ImageAttributes()
+            Using Attributes As New Imaging.ImageAttributes()
                 ' Mirrored tiling gives the bicubic filter real pixels past the edges instead of
                 ' transparent ones, so no faded border forms.
-                The.SetWrapMode(WrapMode.TileFlipXY)
+                Attributes.SetWrapMode(WrapMode.TileFlipXY)
                 Draw.DrawImage(Picture, New Rectangle(0, 0, Width, Height),
-                    0, 0, Picture.Width, Picture.Height, GraphicsUnit.Pixel, The)
+                    0, 0, Picture.Width, Picture.Height, GraphicsUnit.Pixel, Attributes)
             End Using
         End Using
         ' This is a new bitmap; Picture itself is left as it was.
@@ -86,10 +86,10 @@ Public NotInheritable Class Operation_ResizeTo
             Draw.CompositingMode = CompositingMode.SourceCopy
             Draw.InterpolationMode = InterpolationMode.HighQualityBicubic
             Draw.PixelOffsetMode = PixelOffsetMode.HighQuality
-            Using The As New Imaging.ImageAttributes()
-                The.SetWrapMode(WrapMode.TileFlipXY)
+            Using Attributes As New Imaging.ImageAttributes()
+                Attributes.SetWrapMode(WrapMode.TileFlipXY)
                 Draw.DrawImage(Picture, New Rectangle(0, 0, Width, Height),
-                    0, 0, Picture.Width, Picture.Height, GraphicsUnit.Pixel, The)
+                    0, 0, Picture.Width, Picture.Height, GraphicsUnit.Pixel, Attributes)
             End Using
         End Using
         Return Result
