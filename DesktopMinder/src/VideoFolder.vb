@@ -111,10 +111,10 @@ Public NotInheritable Class VideoFolder
                 ' built film.
                 Dim Called = IO.Path.GetFileNameWithoutExtension(Instructions)
                 For Each ThePath In IO.Directory.EnumerateFiles(Folder)
-                    Dim Called1 = IO.Path.GetFileName(ThePath)
-                    If Not String.Equals(Called1, BuildName, StringComparison.OrdinalIgnoreCase) AndAlso
-                       IsFilmName(Called1) AndAlso
-                       String.Equals(Called1, Called, StringComparison.OrdinalIgnoreCase) Then
+                    Dim FileName = IO.Path.GetFileName(ThePath)
+                    If Not String.Equals(FileName, BuildName, StringComparison.OrdinalIgnoreCase) AndAlso
+                       IsFilmName(FileName) AndAlso
+                       String.Equals(FileName, Called, StringComparison.OrdinalIgnoreCase) Then
                         Return ThePath
                     End If
                 Next
