@@ -391,12 +391,12 @@ Public NotInheritable Class WebSite_VisualStudio2022 : Inherits WebSite_Basic
         ' Placed just before the closing line. The group sits two spaces inside the project's
         ' indentation and the item two more.
         After = ProjectCloseLine - 1
-        Dim Step1 As String = IndentOf(Lines(ProjectCloseLine)) & "  "
-        Drawn = ElementLines(Change, Step1 & "  ")
+        Dim GroupIndent As String = IndentOf(Lines(ProjectCloseLine)) & "  "
+        Drawn = ElementLines(Change, GroupIndent & "  ")
         ' Each change with no fitting group gets a group of its own, even when several fall back
         ' in one write.
-        Drawn.Insert(0, Step1 & "<ItemGroup>")
-        Drawn.Add(Step1 & "</ItemGroup>")
+        Drawn.Insert(0, GroupIndent & "<ItemGroup>")
+        Drawn.Add(GroupIndent & "</ItemGroup>")
       End If
 
       Dim Joining As List(Of String) = Nothing
