@@ -290,13 +290,13 @@ Public NotInheritable Class TorrentFaces
         ' consecutive arcs with the straight edges and CloseFigure adds the left one. The caller
         ' disposes the path.
         Dim Diameter As Single = Radius * 2.0F
-        Dim Be As New GraphicsPath
-        Be.AddArc(Box.X, Box.Y, Diameter, Diameter, 180.0F, 90.0F)
-        Be.AddArc(Box.Right - Diameter, Box.Y, Diameter, Diameter, 270.0F, 90.0F)
-        Be.AddArc(Box.Right - Diameter, Box.Bottom - Diameter, Diameter, Diameter, 0.0F, 90.0F)
-        Be.AddArc(Box.X, Box.Bottom - Diameter, Diameter, Diameter, 90.0F, 90.0F)
-        Be.CloseFigure()
-        Return Be
+        Dim Shape As New GraphicsPath
+        Shape.AddArc(Box.X, Box.Y, Diameter, Diameter, 180.0F, 90.0F)
+        Shape.AddArc(Box.Right - Diameter, Box.Y, Diameter, Diameter, 270.0F, 90.0F)
+        Shape.AddArc(Box.Right - Diameter, Box.Bottom - Diameter, Diameter, Diameter, 0.0F, 90.0F)
+        Shape.AddArc(Box.X, Box.Bottom - Diameter, Diameter, Diameter, 90.0F, 90.0F)
+        Shape.CloseFigure()
+        Return Shape
     End Function
 
 #End Region
