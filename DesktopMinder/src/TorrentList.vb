@@ -969,15 +969,15 @@ Public Class TorrentList
 
             Dim Result As Integer
             Select Case Column
-                Case 1 ' Size
+                Case SizeColumn
                     Result = One.Length.CompareTo(Two.Length)
-                Case 2 ' Progress
+                Case ProgressColumn
                     Result = One.Fraction.CompareTo(Two.Fraction)
-                Case 3 ' State
+                Case StateColumn
                     Result = String.Compare(One.State, Two.State, StringComparison.CurrentCultureIgnoreCase)
-                Case 4 ' Speed
+                Case SpeedColumn
                     Result = One.BytesPerSecond.CompareTo(Two.BytesPerSecond)
-                Case 5 ' ETA
+                Case EtaColumn
                     ' A missing ETA sorts before any value when ascending.
                     Result = Nullable.Compare(One.Eta, Two.Eta)
                 Case Else ' Name
