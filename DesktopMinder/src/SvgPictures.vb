@@ -84,7 +84,7 @@ Public NotInheritable Class SvgPictures
     If Bytes Is Nothing OrElse Bytes.Length = 0 Then Return Nothing
     If Bytes.Length > MostBytes Then
       ' 2097152 \ 1048576 is 2, so this reads "more than 2 MB".
-      Why = "This SVG is more than " & CInt(MostBytes \ 1048576) &
+      Why = "This SVG is more than " & (MostBytes \ 1048576) &
           " MB of text, which is more than a picture needs, so it was not brought in."
       Return Nothing
     End If
