@@ -724,9 +724,9 @@ Public Class MidiStaves
             ' Every part is taken to have at least one staff.
             Dim TopStaff As NotesStaff = Part.Staves(0), BottomStaff As NotesStaff = Part.Staves(Part.Staves.Count - 1)
             Dim Above As Integer = TopOf(TopStaff), Below As Integer = TopOf(BottomStaff) + 4 * _Space
-            ' A part is skipped when its bottom line, plus a margin of LinesLeft spaces for low
+            ' A part is skipped when its bottom line, plus a margin of 12 spaces for low
             ' ledger notes, is above the ruler, or when its name row is below the control.
-            If Below + LinesLeft * _Space < RulerHeight OrElse At > ClientSize.Height Then Continue For
+            If Below + 12 * _Space < RulerHeight OrElse At > ClientSize.Height Then Continue For
             G.SetClip(New Rectangle(0, RulerHeight, ClientSize.Width, Lane.Height))
             DrawName(G, Part, At)
             ' A brace joins the staves only for a part with more than one.
@@ -773,7 +773,7 @@ Public Class MidiStaves
         Using Pen As New Pen(Color.FromArgb(120, 120, 120), 1)
             For Line As Integer = 0 To 4
                 Dim Y As Single = Top + Line * _Space
-                G.DrawLine(Pen, 12, Y, ClientSize.Width, Y)
+                G.DrawLine(Pen, LinesLeft, Y, ClientSize.Width, Y)
             Next
         End Using
     End Sub
