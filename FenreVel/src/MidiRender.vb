@@ -607,7 +607,7 @@ Public NotInheritable Class MidiRender
             For Each Recording In Recordings : Readers.Add(New NAudio.Wave.WaveFileReader(Recording)) : Next
             ' MixingSampleProvider needs every input in the same format. All groups come from the
             ' same synthesizer with the same -r 44100. The mix runs until the longest group ends.
-            Dim Mix As New NAudio.Wave.SampleProviders.MixingSampleProvider(Readers.Select(Function(R) DirectCast(R.ToSampleProvider(), NAudio.Wave.ISampleProvider)))
+            Dim Mix As New NAudio.Wave.SampleProviders.MixingSampleProvider(Readers.Select(Function(R) R.ToSampleProvider()))
             ' SampleToWaveProvider gives float samples, so a sum of groups above full scale is
             ' kept as it is. Normalized then scales it down into 16-bit, which is why mixing comes
             ' before leveling.
