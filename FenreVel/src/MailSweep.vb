@@ -92,7 +92,7 @@ Public NotInheritable Class MailSweep
     Private Shared Function Counted(ByVal Said As String) As Integer
         ' Text that is not a whole number counts as zero strikes.
         If Not Integer.TryParse(Said, Nothing) Then Return 0
-        Return CInt(Int32.Parse(Said))
+        Return Int32.Parse(Said)
     End Function
 
 
