@@ -45,10 +45,10 @@ Public NotInheritable Class MailSweep
             Dim Confirmed As Integer = 0
             For Each R In Asked
                 If R.ServerUid <> "" AndAlso Not Live.Contains(R.ServerUid) Then
-                    Box.Index.Hosted(R.Print, 2)
+                    Box.Index.Hosted(R.Print, HostState.Gone)
                     Confirmed += 1
                 Else
-                    Box.Index.Hosted(R.Print, 0)
+                    Box.Index.Hosted(R.Print, HostState.Held)
                 End If
             Next
             Report.Confirmed = Confirmed
@@ -237,11 +237,11 @@ Public NotInheritable Class MailSweep
             ' asked. A run that stops part way still leaves a record of each message that was
             ' going to be asked.
             Intended(Box, R, Where)
-            Box.Index.Hosted(R.Print, 1)
+            Box.Index.Hosted(R.Print, HostState.Asked)
             ' A refusal puts the row back to state 0 and uncounts it. Only a HostCount below zero
             ' tells a lost connection apart from a refusal.
             If Not Port.Mark(R.ServerUid) Then
-                Box.Index.Hosted(R.Print, 0)
+                Box.Index.Hosted(R.Print, HostState.Held)
                 Asked -= 1
                 If Port.HostCount() < 0 Then
                     Report.Note = "The connection to the host was lost part way, so nothing more was asked of it."
@@ -287,13 +287,13 @@ Public NotInheritable Class MailSweep
             ' mark is dropped and the rows go back to state 0. No host deletion is counted for
             ' this run.
             Port.Abandon()
-            For Each R In Marked : Box.Index.Hosted(R.Print, 0) : Next
+            For Each R In Marked : Box.Index.Hosted(R.Print, HostState.Held) : Next
             Report.Asked = 0
             Report.Note = "A message changed on this computer while the host was being asked, so nothing was deleted from the host this time."
         Catch ex As Exception
             Try
                 Port.Abandon()
-                For Each R In Marked : Box.Index.Hosted(R.Print, 0) : Next
+                For Each R In Marked : Box.Index.Hosted(R.Print, HostState.Held) : Next
                 Report.Asked = 0
                 Report.Note = "Could not check the messages again before the host was asked, so nothing was deleted from it."
             Catch
@@ -318,12 +318,12 @@ Public NotInheritable Class MailSweep
 
         ' State 3 rows are fetched whole and hashed. The hash must match the stored Sha before the
         ' header checks run.
-        If Row.ServerState = 3 Then
+        If Row.ServerState = HostState.Learned Then
             Dim At As String = Digest(Port, Row.ServerUid)
             If At Is Nothing Then Return "not on the host"
             If At = "" Then Return Unchecking
             If Not String.Equals(At, Known.Sha, StringComparison.OrdinalIgnoreCase) Then Return "different message"
-            Box.Index.Hosted(Row.Print, 0)
+            Box.Index.Hosted(Row.Print, HostState.Held)
         End If
 
         Dim Summary = Port.Identify(Row.ServerUid)
