@@ -89,7 +89,7 @@ Public NotInheritable Class MailSort
                     ' An empty Only means every sender; the comparison ignores case.
                     If Only <> "" AndAlso Not String.Equals(row.FromAddress, Only, StringComparison.OrdinalIgnoreCase) Then Continue For
                     ' Rows with this flag bit set are skipped here and in Rejudge alike.
-                    If (row.Flags And &H80S) <> 0 Then Continue For
+                    If (row.Flags And MailMark.Cleared) <> 0 Then Continue For
                     ' A mail to the owner from the owner themselves is never doubtful.
                     Dim mine = Judged.Account IsNot Nothing AndAlso Judged.Account.Mine(row.FromAddress)
                     ' First a cheap check with no verdict, before any file is read; a sender who
@@ -148,7 +148,7 @@ Public NotInheritable Class MailSort
                     For Each row In Box.Index.Rows(basket, "").ToList()
                         ' Nothing means every message; an empty collection means none.
                         If Prints IsNot Nothing AndAlso Not Prints.Contains(row.Print) Then Continue For
-                        If Not row.Present OrElse row.Path = "" OrElse (row.Flags And &H80S) <> 0 Then Continue For
+                        If Not row.Present OrElse row.Path = "" OrElse (row.Flags And MailMark.Cleared) <> 0 Then Continue For
                         Dim full = Path.Combine(Box.Root, row.Path)
                         Dim heads = MailStore.HeadsOf(full, host)
                         ' A mail whose headers cannot be read is skipped and not counted as stuck.
