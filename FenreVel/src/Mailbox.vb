@@ -517,11 +517,11 @@ Public Class Mailbox : Implements IDisposable
             Dim Folder As String = Path.GetDirectoryName(FullPath)
             ' Like Placed, nine names are tried. When all are taken, or the move fails, the file
             ' keeps its old name and path.
-            For Try2 As Integer = 1 To 9
-                Dim Try3 As String = If(Try2 = 1, Path.Combine(Folder, Made), MailStore.Spaced(Path.Combine(Folder, Made), Try2))
-                If Not File.Exists(Try3) Then
-                    File.Move(FullPath, Try3)
-                    Return Try3
+            For Attempt As Integer = 1 To 9
+                Dim Target As String = If(Attempt = 1, Path.Combine(Folder, Made), MailStore.Spaced(Path.Combine(Folder, Made), Attempt))
+                If Not File.Exists(Target) Then
+                    File.Move(FullPath, Target)
+                    Return Target
                 End If
             Next
         Catch Ex As Exception : End Try
@@ -781,18 +781,18 @@ Public Class Mailbox : Implements IDisposable
             Dim Aside As String = Path.Combine(Root, MailStore.Folder(Basket))
             Directory.CreateDirectory(Aside)
             Dim Use As String = MailStore.Sound(Path.GetFileName(Source))
-            For Try2 As Integer = 1 To 9
-                Dim Try3 As String = If(Try2 = 1, Path.Combine(Aside, Use), MailStore.Spaced(Path.Combine(Aside, Use), Try2))
-                If File.Exists(Try3) Then
+            For Attempt As Integer = 1 To 9
+                Dim Target As String = If(Attempt = 1, Path.Combine(Aside, Use), MailStore.Spaced(Path.Combine(Aside, Use), Attempt))
+                If File.Exists(Target) Then
                     ' A file with the same hash already under this name counts as landed. Source
                     ' is then not moved and stays where it was.
-                    If MailStore.Hashed(Try3) <> MailStore.Hashed(Source) Then Continue For  ' A different file holds the name
-                    Return Try3
+                    If MailStore.Hashed(Target) <> MailStore.Hashed(Source) Then Continue For  ' A different file holds the name
+                    Return Target
                 End If
                 ' Overwrite is False, so a name taken in the meantime throws, and the Catch
                 ' returns empty.
-                File.Move(Source, Try3)
-                Return Try3
+                File.Move(Source, Target)
+                Return Target
             Next
         Catch : End Try
         Return ""
