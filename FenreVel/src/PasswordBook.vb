@@ -851,12 +851,12 @@ Public NotInheritable Class PasswordBook
             Chosen.Add(All(RandomInt(All.Length)))
         End While
         ' A Fisher-Yates shuffle, so the four sure characters are not always at the front.
-        ' GetInt32's bound is exclusive, hence Step1 + 1.
-        For Step1 As Integer = Chosen.Count - 1 To 1 Step -1
-            Dim Step2 As Integer = RandomInt(Step1 + 1)
-            Dim HeldAway As Char = Chosen(Step1)
-            Chosen(Step1) = Chosen(Step2)
-            Chosen(Step2) = HeldAway
+        ' GetInt32's bound is exclusive, hence Last + 1.
+        For Last As Integer = Chosen.Count - 1 To 1 Step -1
+            Dim Pick As Integer = RandomInt(Last + 1)
+            Dim HeldAway As Char = Chosen(Last)
+            Chosen(Last) = Chosen(Pick)
+            Chosen(Pick) = HeldAway
         Next
         Return New String(Chosen.ToArray())
     End Function
