@@ -74,11 +74,11 @@ Public NotInheritable Class MailIndex
         SyncLock Gate
             ' A batch inside a batch joins the one already open.
             If Current IsNot Nothing Then Work() : Return
-            Using Step1 As SqliteTransaction = Link.BeginTransaction()
-                Current = Step1
+            Using Transaction As SqliteTransaction = Link.BeginTransaction()
+                Current = Transaction
                 Try
                     Work()
-                    Step1.Commit()
+                    Transaction.Commit()
                 Finally
                     Current = Nothing
                 End Try

@@ -176,11 +176,11 @@ Public NotInheritable Class MusicLibrary
         ' every album Stamp is emptied in one transaction, so all three changes land together
         ' or not at all.
         If Not HasColumn("Composer") Then
-            Using Step1 As SqliteTransaction = Link.BeginTransaction()
+            Using Transaction As SqliteTransaction = Link.BeginTransaction()
                 Run("ALTER TABLE Tracks ADD COLUMN Composer TEXT NOT NULL DEFAULT ''")
                 Run("ALTER TABLE Tracks ADD COLUMN Performer TEXT NOT NULL DEFAULT ''")
                 Run("UPDATE Albums SET Stamp = ''")
-                Step1.Commit()
+                Transaction.Commit()
             End Using
         End If
 
