@@ -137,7 +137,7 @@ Public NotInheritable Class MailSort
                 Dim acct = Judged.Account
                 Dim host = If(acct Is Nothing, "", acct.Host)
                 ' With no account, bulk is counted and the scam feeds are consulted.
-                Dim scams = (acct Is Nothing OrElse acct.SpamBitcoin)
+                Dim countBitcoin = (acct Is Nothing OrElse acct.SpamBitcoin)
                 Dim blocks As ScamFeeds = If(acct Is Nothing OrElse acct.SpamFeeds, Judged.Feeds, Nothing)
                 ' Each basket's rows are read only when its turn comes, so a mail moved into
                 ' Newsletters or the Inbox earlier in this pass is judged again there, may move a
@@ -157,7 +157,7 @@ Public NotInheritable Class MailSort
                         ' mail then stays where it is.
                         If row.FromAddress = "" AndAlso heads.FromAddress <> "" Then Box.Index.Addressed(row.Print, heads.FromName, heads.FromAddress)
                         ' Decide may add to Doubtful in the report itself.
-                        Dim target As MailBasket = Decide(Judged, heads, basket, full, scams, blocks, report)
+                        Dim target As MailBasket = Decide(Judged, heads, basket, full, countBitcoin, blocks, report)
                         If target = basket Then Continue For        ' Nothing has changed its mind here.
                         If Box.Move(row.Print, target) Then
                             Select Case target
@@ -183,7 +183,7 @@ Public NotInheritable Class MailSort
     ''' as spam goes to Spam, a newsletter in Unknown Senders is filed in Newsletters, and
     ''' anything else stays where it is.
     ''' </summary>
-    Private Shared Function Decide(Judged As MailJudgment, Heads As MailSummary, Current As MailBasket, Full As String, Counting As Boolean, Feeds As ScamFeeds, Report As SortReport) As MailBasket
+    Private Shared Function Decide(Judged As MailJudgment, Heads As MailSummary, Current As MailBasket, Full As String, CountBitcoin As Boolean, Feeds As ScamFeeds, Report As SortReport) As MailBasket
         ' Classify runs first: the checks below read the Basket, Decisive and SpamScore it leaves
         ' on Heads.
         Judged.Filter.Classify(Heads)
@@ -194,7 +194,7 @@ Public NotInheritable Class MailSort
         Try
             ' Only a mail of a manageable size is scanned; the script and language checks
             ' apply to Unknown Senders alone, where the account has them switched on.
-            If New FileInfo(Full).Length <= TooBigToRead Then content = MailContent.Scan(Full, Counting, Feeds, Judged.Brands, If(Current = MailBasket.Unknown AndAlso (Judged.Account Is Nothing OrElse Judged.Account.SpamScripts), Judged.Scripts, Nothing), Judged.Marks, If(Current = MailBasket.Unknown AndAlso (Judged.Account Is Nothing OrElse Judged.Account.SpamScripts), Judged.Languages, Nothing))
+            If New FileInfo(Full).Length <= TooBigToRead Then content = MailContent.Scan(Full, CountBitcoin, Feeds, Judged.Brands, If(Current = MailBasket.Unknown AndAlso (Judged.Account Is Nothing OrElse Judged.Account.SpamScripts), Judged.Scripts, Nothing), Judged.Marks, If(Current = MailBasket.Unknown AndAlso (Judged.Account Is Nothing OrElse Judged.Account.SpamScripts), Judged.Languages, Nothing))
         Catch
         End Try
         ' A scam in the content outranks both the filter's Inbox choice and a mail already
