@@ -346,24 +346,24 @@ Public NotInheritable Class MidiRender
     Public Shared Function PlanFor(Score As MidiScore) As MidiFontPlan
         Dim Plan As New MidiFontPlan With {.Score = Score, .Usual = SoundFont}
         If Score Is Nothing Then Return Plan
-        Dim ForFH = Score.FontFor(0)
-        If ForFH <> "" Then
+        Dim ScoreFont = Score.FontFor(0)
+        If ScoreFont <> "" Then
             ' Chooses is set even when the font is not found, so ShelfPath adds the plan's Stamp
             ' for every score that asks for a soundfont of its own.
             Plan.Chooses = True
-            Dim Found = FindFont(ForFH)               ' for the whole score
-            If Found <> "" Then Plan.Usual = Found Else Plan.Missing.Add(ForFH)
+            Dim Found = FindFont(ScoreFont)               ' for the whole score
+            If Found <> "" Then Plan.Usual = Found Else Plan.Missing.Add(ScoreFont)
         End If
         For Each Use In Score.Channels()
-            Dim AskStr = Score.FontFor(Use)
+            Dim AskedFont = Score.FontFor(Use)
             ' If Usual is "", the group's key is "" and PlayedWith fails for it.
             Dim FontForUse = Plan.Usual    ' a channel whose own soundfont is not found plays with the usual one
-            If AskStr <> "" Then
+            If AskedFont <> "" Then
                 Plan.Chooses = True
-                Dim Found = FindFont(AskStr)
+                Dim Found = FindFont(AskedFont)
                 ' A channel's missing font is listed once, ignoring case, even when the
                 ' whole-score entry named it already.
-                If Found <> "" Then FontForUse = Found Else If Not Plan.Missing.Contains(AskStr, StringComparer.OrdinalIgnoreCase) Then Plan.Missing.Add(AskStr)
+                If Found <> "" Then FontForUse = Found Else If Not Plan.Missing.Contains(AskedFont, StringComparer.OrdinalIgnoreCase) Then Plan.Missing.Add(AskedFont)
             End If
             ' Groups are keyed by the resolved path, ignoring case, in the order their first
             ' channel appears. Played uses that index in its temp file names.
