@@ -172,9 +172,9 @@ Public NotInheritable Class LayerMixer
                 ' A clip that starts partway through this window is placed at its own frame.
                 ' With Position 1000, iStart 1200 and Offset 0, it lands at sample 400.
                 Dim DestAt As Integer = Offset + CInt(FirstHere - Me._Position) * 2
-                For n1 As Integer = 0 To Got - 1
-                    Buffer(DestAt + n1 * 2) += CSng(Me.Scratch(n1 * 2) * Fader * LeftMul)
-                    Buffer(DestAt + n1 * 2 + 1) += CSng(Me.Scratch(n1 * 2 + 1) * Fader * RightMul)
+                For Frame As Integer = 0 To Got - 1
+                    Buffer(DestAt + Frame * 2) += CSng(Me.Scratch(Frame * 2) * Fader * LeftMul)
+                    Buffer(DestAt + Frame * 2 + 1) += CSng(Me.Scratch(Frame * 2 + 1) * Fader * RightMul)
                 Next
             Next
         Next
