@@ -214,7 +214,7 @@ Public Class Mailbox : Implements IDisposable
         Index.Remember(Summary, Result.RelativePath, True, Result.Sha, Result.ThreadKey)
         ' Written now, so any earlier trouble is cleared
         Index.Run("UPDATE Messages SET Trouble = '' WHERE Print = @0", Summary.Print)
-        If Result.HasAttachment Then Index.Mark(Summary.Print, 16, True)
+        If Result.HasAttachment Then Index.Mark(Summary.Print, MailMark.HasAttachment, True)
         Shelved(Summary.Print, Path.Combine(Root, Result.RelativePath))
         Return Result
     End Function
@@ -938,7 +938,7 @@ Public Class Mailbox : Implements IDisposable
             ' lowering, so "<AbC@Host>" gives "abc@host". A missing Message-ID gives an empty key.
             Dim ThreadKey As String = (If(Loaded.MessageId, "").Trim().Trim("<"c, ">"c)).ToLowerInvariant()
             Index.Remember(Summary, Rel, True, Sha, ThreadKey)
-            If Loaded.Attachments IsNot Nothing AndAlso Loaded.Attachments.Any() Then Index.Mark(Summary.Print, 16, True)  ' The message has attachments
+            If Loaded.Attachments IsNot Nothing AndAlso Loaded.Attachments.Any() Then Index.Mark(Summary.Print, MailMark.HasAttachment, True)  ' The message has attachments
             ' Shelved does nothing until the shelf is built.
             Shelved(Summary.Print, FullPath)
             Return Summary.Print
