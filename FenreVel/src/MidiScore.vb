@@ -86,7 +86,7 @@ Public NotInheritable Class MidiScore
             Case MidiItemKind.Tempo, MidiItemKind.TimeSignature,
                  MidiItemKind.KeySignature : Return 1
             ' Text type 3 is the track name, which comes before everything else at its tick.
-            Case MidiItemKind.Text : Return If(Item.TextType = 3, 0, 4)
+            Case MidiItemKind.Text : Return If(Item.TextType = MidiItem.TextTrackName, 0, 4)
             Case Else : Return 6
         End Select
     End Function
@@ -624,7 +624,7 @@ Public NotInheritable Class MidiScore
             Dim T = TrackFor(Kept.Key, False)
             If T Is Nothing Then Continue For
             Dim Was = T.Items.FirstOrDefault(Function(I) I.Kind = MidiItemKind.Text AndAlso
-                I.TextType = 4 AndAlso I.Tick = 0 AndAlso I.Text = Kept.Value)
+                I.TextType = MidiItem.TextInstrument AndAlso I.Tick = 0 AndAlso I.Text = Kept.Value)
             If Was IsNot Nothing Then T.Items.Remove(Was)
         Next Kept
         ' Names are matched only against the track just read, so they are cleared before the next
@@ -663,7 +663,7 @@ Public NotInheritable Class MidiScore
                 ' No instrument name is written when the track already has an instrument-name text
                 ' at tick 0.
                 Dim Was = If(Track.Items.Any(Function(I) I.Kind = MidiItemKind.Text AndAlso
-                    I.TextType = 4 AndAlso I.Tick = 0), "", Instrument(Track.Channel))
+                    I.TextType = MidiItem.TextInstrument AndAlso I.Tick = 0), "", Instrument(Track.Channel))
                 If Was <> "" OrElse FontFor(Track.Channel) <> "" Then
                     Words.Add(New KeyValuePair(Of Integer, MidiEvent)(0, NorbeniaMeta(Track.Channel, FontFor(Track.Channel), Was)))
                 End If
