@@ -435,7 +435,7 @@ Public Class MailAccount
         ' The old default of 30 days maps to the current default rather than to 720 hours. Days
         ' are multiplied as Long, so huge counts cap at 87600 instead of overflowing. For example,
         ' 7 days gives 168 hours, and 5000 days gives 87600.
-        If old >= 0 AndAlso old <> 30 Then Return CInt(Math.Min(87600L, old * 24L))
+        If old >= 0 AndAlso old <> 30 Then Return CInt(Math.Min(MailAccount.MostSpamKeepHours, old * 24L))
 
         Return MailAccount.DefaultSpamKeepHours
 
