@@ -62,7 +62,7 @@ Public Class TimeView
 
     Public Sub SetRange(NewStart As Double, NewFinish As Double)
         ' Whether Fit moved the range is not needed here; Fit raises Changed itself.
-        Dim Much = Fit(NewStart, NewFinish)
+        Fit(NewStart, NewFinish)
     End Sub
     Private _Start As Double = 0.0
     Private _Finish As Double = 60.0
