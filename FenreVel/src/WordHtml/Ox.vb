@@ -4,7 +4,7 @@ Imports System.Xml.Linq
 
 Namespace WordHtml
 
-    ''' <summary>Namespaces der WordprocessingML-Welt und kleine XML-Helfer.</summary>
+    ''' <summary>The namespaces of the WordprocessingML world, and small XML helpers.</summary>
     Friend Module Ox
 
         Public Const RelImage      As String = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/image"
@@ -40,21 +40,21 @@ Namespace WordHtml
         Public ReadOnly Xmlns_ As XNamespace = CType("http://www.w3.org/2000/xmlns/", XNamespace)
 
 
-        ''' <summary>w:val eines Elements als String (leer wenn nicht vorhanden).</summary>
+        ''' <summary>An element's w:val as a string (empty when it is absent).</summary>
         Public Function Val(el As XElement) As String
             If el Is Nothing Then Return ""
             Dim a = el.Attribute(W + "val")
             Return If(a Is Nothing, "", a.Value)
         End Function
 
-        ''' <summary>Generisches w:xxx-Attribut als String.</summary>
+        ''' <summary>Any w:xxx attribute as a string.</summary>
         Public Function WAttr(el As XElement, name As String) As String
             If el Is Nothing Then Return ""
             Dim a = el.Attribute(W + name)
             Return If(a Is Nothing, "", a.Value)
         End Function
 
-        ''' <summary>OOXML-Toggle-Auswertung für b, i, u, strike: 1 = an, -1 = aus, 0 = nicht gesetzt.</summary>
+        ''' <summary>The OOXML toggle reading for b, i, u, strike: 1 = on, -1 = off, 0 = not set.</summary>
         Public Function Toggle(el As XElement) As Integer
             If el Is Nothing Then Return 0
             Dim v = Val(el)
@@ -65,7 +65,7 @@ Namespace WordHtml
             End Select
         End Function
 
-        ''' <summary>Twips → Punktmaß-String ("12", "10.5").</summary>
+        ''' <summary>Twips → a string in points ("12", "10.5").</summary>
         Public Function Pt(twips As Double) As String
             Return Math.Round(twips / 20.0, 2).ToString("0.##", CultureInfo.InvariantCulture)
         End Function
