@@ -3,11 +3,11 @@ Imports System.Xml.Linq
 Namespace WordHtml
 
     ''' <summary>
-    ''' Word-Listennummerierung nach Zählermodell aufgelöst
+    ''' Word list numbering, worked out by the counter model
     ''' </summary>
     ''' <remarks>
-    ''' Bullets und stabile Nummern ohne doppelte Zähllogik.
-    ''' Reine Datenstruktur, keine Renderer-Abhängigkeit.
+    ''' Bullets and stable numbers without counting logic twice over.
+    ''' A plain data structure, with no tie to the renderer.
     ''' </remarks>
     Friend NotInheritable Class NumberingBook
 
@@ -18,7 +18,7 @@ Namespace WordHtml
         Private ReadOnly Counters As New Dictionary(Of Integer, Integer())()
         Private ReadOnly Applied As New HashSet(Of Long)()
 
-        ''' <summary>Wurzelelement der numbering.xml des Pakets.</summary>
+        ''' <summary>The root element of the package's numbering.xml.</summary>
         Public ReadOnly Property Root As XElement
 
         Private Shared Function KeyOf(a As Integer, lvl As Integer) As Long
