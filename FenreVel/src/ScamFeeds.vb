@@ -147,9 +147,9 @@ Public Class ScamFeeds
         Try
             ' Writing to a side file and then moving it means a failed write never leaves a half
             ' list under the real name.
-            Dim Wait = File_ & ".part"
-            File.WriteAllText(Wait, Got)
-            MoveFile(Wait, File_, True)
+            Dim Part = File_ & ".part"
+            File.WriteAllText(Part, Got)
+            MoveFile(Part, File_, True)
             ' The stamp is written after the move. If writing the stamp fails, the list counts as
             ' old next time and is fetched again.
             File.WriteAllText(Stamp, Date.UtcNow.Ticks.ToString)
