@@ -60,14 +60,14 @@ Public NotInheritable Class SetupUpdates
             ' A key is only a name, never a path like "../Other".
             If Key.IndexOfAny({"/"c, "\"c, ":"c, "?"c, "#"c, "."c, " "c}) >= 0 Then Return Nothing
 
-            Dim Addressfolder = If(BaseAddress, "").Trim()
-            If Addressfolder = "" Then Return Nothing
+            Dim AddressFolder = If(BaseAddress, "").Trim()
+            If AddressFolder = "" Then Return Nothing
 
             ' The address always ends with "/" no matter what was put in to it.
-            If Not Addressfolder.EndsWith("/", StringComparison.Ordinal) Then Addressfolder &= "/"
+            If Not AddressFolder.EndsWith("/", StringComparison.Ordinal) Then AddressFolder &= "/"
 
             Dim Address As Uri = Nothing
-            If Not Uri.TryCreate(Addressfolder & Uri.EscapeDataString(Key) & ".json", UriKind.Absolute, Address) Then Return Nothing
+            If Not Uri.TryCreate(AddressFolder & Uri.EscapeDataString(Key) & ".json", UriKind.Absolute, Address) Then Return Nothing
 
             ' Only https, or plain http to this computer for tests.
             If Address.Scheme = Uri.UriSchemeHttps OrElse (Address.Scheme = Uri.UriSchemeHttp AndAlso Address.IsLoopback) Then Return Address
