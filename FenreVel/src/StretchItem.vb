@@ -19,11 +19,11 @@ Public Class StretchItem
 	End Sub
 
 	Public Overridable Function Copy() As StretchItem
-		Dim Newitem As StretchItem = DirectCast(MemberwiseClone(), StretchItem)
+		Dim NewItem As StretchItem = DirectCast(MemberwiseClone(), StretchItem)
 		' The copy starts detached from any container; being shallow, it shares Tag with the
 		' original.
-		Newitem._Owner = Nothing
-		Return Newitem
+		NewItem._Owner = Nothing
+		Return NewItem
 	End Function
 
 	Public Sub New(ByVal NewStart As Double, ByVal NewFinish As Double, Optional ByVal NewText As String = "")
