@@ -161,7 +161,7 @@ Public Class Pop3Service
     ''' tried; if that fails too, the fetch gives up.</remarks>
     Public Function FetchSummaries(Optional Known As ICollection(Of String) = Nothing) As List(Of MailSummary)
         Dim Total As New List(Of MailSummary)
-        Dim Slow = 0
+        Dim Failures = 0
         Dim Read = -1 ' Last place known to give its headers
         _Unreadable = 0
         If Held IsNot Nothing Then Reopen()
@@ -183,15 +183,15 @@ Public Class Pop3Service
                         Total.Add(Summarized(Client, I, Uid, Host))
                         ' A success ends the run of failures and marks this place as one that
                         ' answers.
-                        Slow = 0
+                        Failures = 0
                         Read = I
                     Catch Ex As Exception
                         ' A lost connection is not counted as unreadable: every later read
                         ' would fail too, so it is thrown at once.
                         If Not Client.IsConnected Then Throw
                         _Unreadable += 1
-                        Slow += 1
-                        If Slow >= GivingUp Then
+                        Failures += 1
+                        If Failures >= GivingUp Then
                             ' The probe prefers the last place that answered this round, then
                             ' the first already known UID, then the last message if not yet
                             ' reached.
@@ -200,7 +200,7 @@ Public Class Pop3Service
                             ' If the probe answers, the failed messages stay counted in
                             ' Unreadable and reading goes on.
                             If At >= 0 AndAlso Answers(Client, At) Then
-                                Slow = 0 : Read = At
+                                Failures = 0 : Read = At
                             Else
                                 ' Throwing discards the summaries gathered so far in this
                                 ' call.
