@@ -808,9 +808,9 @@ Public Class SlideBox
     Private Sub ApplyOpenState()
         ' Checked before Laying shows the panels, so it catches open panels that have never been
         ' shown.
-        Dim Handler As Boolean = MyOpen.Any(Function(I As Integer) Not MyPanels(I).IsHandleCreated)
+        Dim NeverShown As Boolean = MyOpen.Any(Function(I As Integer) Not MyPanels(I).IsHandleCreated)
         Using Watch = Ledger.Timing("strip opened or closed")
-            Using If(Handler, New Busy(False), Nothing)
+            Using If(NeverShown, New Busy(False), Nothing)
                 Using If(Dragging, Nothing, New Held(Me))
                     Laying()
                 End Using
