@@ -886,11 +886,11 @@ Public Class SlideBox
 
     Friend Sub Refit(ByVal Panel As SlidePanel)
         If Not MyOpen.Any(Function(I As Integer) MyPanels(I) Is Panel) Then Return
-        Dim Was1 = _PanelExtent
+        Dim WasExtent = _PanelExtent
         Dim WasMulti = _MultiPanelExtent
         ApplyOpenState()
         ' Resized is raised only when laying out changed a stored width.
-        If _PanelExtent <> Was1 OrElse _MultiPanelExtent <> WasMulti Then
+        If _PanelExtent <> WasExtent OrElse _MultiPanelExtent <> WasMulti Then
             RaiseEvent Resized()
         End If
     End Sub
