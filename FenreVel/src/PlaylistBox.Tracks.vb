@@ -213,10 +213,10 @@ Partial Public Class PlaylistBox
     Private Sub Retrimmed() 'Effects or ReplayGain changed: make both decks pick up the new gains and tempo right now
 
         ' Engine is captured so the task uses the deck set that exists now.
-        Dim Busy_ = Engine
-        If Busy_ Is Nothing Then Exit Sub
+        Dim Engine_ = Engine
+        If Engine_ Is Nothing Then Exit Sub
         Task.Run(Sub()
-                     For Deck = 0 To 1 : Busy_.Retrim(Deck, InAlbum(Busy_.FileOn(Deck))) : Next
+                     For Deck = 0 To 1 : Engine_.Retrim(Deck, InAlbum(Engine_.FileOn(Deck))) : Next
                  End Sub)
 
     End Sub
