@@ -272,9 +272,9 @@ Partial Public Class Desktop_General
             Wallpaper.Width <= 0 OrElse Wallpaper.Height <= 0 Then MyBase.BackgroundImage = Wallpaper : Exit Try
             ' When the background name has its own color, the style is forced to Fill, whatever
             ' BackgroundStyle says.
-            Dim Now = CType(If(DesktopDefinition.ColorOf(BackgroundImageName).IsEmpty, _BackgroundStyle, PictureStyle.Fill), PictureStyle)
+            Dim Style = CType(If(DesktopDefinition.ColorOf(BackgroundImageName).IsEmpty, _BackgroundStyle, PictureStyle.Fill), PictureStyle)
             ' We ate the color already.
-            Dim New_ = PictureStyles.Laid(Wallpaper, Size, Now, SystemColors.Control)
+            Dim New_ = PictureStyles.Laid(Wallpaper, Size, Style, SystemColors.Control)
             ' Covered keeps the fitted bitmap so the next Refit can dispose it.
             Covered = New_ : MyBase.BackgroundImage = New_
         Catch ex As Exception
