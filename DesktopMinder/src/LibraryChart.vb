@@ -194,10 +194,10 @@ Public NotInheritable Class LibraryChart
                   g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
                   ' The largest square of the middle of the cover, for a
                   ' square thumbnail out of a cover of any shape.
-                  Dim come As Integer = Math.Min(source.Width, source.Height)
+                  Dim side As Integer = Math.Min(source.Width, source.Height)
                   ' For example, a 600x400 cover gives a 400-pixel square at (100, 0), which is
                   ' then scaled to the icon size.
-                  Dim at As New Rectangle((source.Width - come) \ 2, (source.Height - come) \ 2, come, come)
+                  Dim at As New Rectangle((source.Width - side) \ 2, (source.Height - side) \ 2, side, side)
                   g.DrawImage(source, New Rectangle(0, 0, IconSize, IconSize), at, GraphicsUnit.Pixel)
                End Using
                ' The whole cache is dropped at once rather than trimmed. Thumbnails already put on
