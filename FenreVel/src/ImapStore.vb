@@ -4,5 +4,5 @@ Imports System.Collections.Concurrent
 Imports MailKit.Net.Imap
 Imports MailKit
 Imports MimeKit
-Imports Magick
+Imports ImageMagick
 Imports System.Security.Cryptography
