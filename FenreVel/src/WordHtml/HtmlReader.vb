@@ -1163,8 +1163,8 @@ Namespace WordHtml
             For Each id In Side.CommentsAtOpen.Keys
                 Dim gone As Boolean = Not texts.ContainsKey(id)
                 ' A comment that had no markers at opening is kept as long as its text is.
-                Dim stillKilled As Boolean = Side.HadMarkers.Contains(id) AndAlso Not MarkersNow.Contains(id)
-                If gone OrElse stillKilled Then removed.Add(id)
+                Dim markersGone As Boolean = Side.HadMarkers.Contains(id) AndAlso Not MarkersNow.Contains(id)
+                If gone OrElse markersGone Then removed.Add(id)
             Next
 
             ' Replies go with the comment they answer.
