@@ -272,7 +272,7 @@ Partial Public Class Desktop_General
             Wallpaper.Width <= 0 OrElse Wallpaper.Height <= 0 Then MyBase.BackgroundImage = Wallpaper : Exit Try
             ' When the background name has its own color, the style is forced to Fill, whatever
             ' BackgroundStyle says.
-            Dim Style = CType(If(DesktopDefinition.ColorOf(BackgroundImageName).IsEmpty, _BackgroundStyle, PictureStyle.Fill), PictureStyle)
+            Dim Style = If(DesktopDefinition.ColorOf(BackgroundImageName).IsEmpty, _BackgroundStyle, PictureStyle.Fill)
             ' We ate the color already.
             Dim New_ = PictureStyles.Laid(Wallpaper, Size, Style, SystemColors.Control)
             ' Covered keeps the fitted bitmap so the next Refit can dispose it.
