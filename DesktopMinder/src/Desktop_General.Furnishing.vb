@@ -591,13 +591,13 @@ Partial Public Class Desktop_General
         ' The walk stops at the first Desktop_General. A Document_Host on the way wins; otherwise
         ' that desktop's active view is used, or Nothing when no desktop is reached.
         Do While Whom IsNot Nothing AndAlso Not TypeOf Whom Is Desktop_General
-            Dim Head = TryCast(Whom, Document_Host)
-            If Head IsNot Nothing Then Return Head
+            Dim Host = TryCast(Whom, Document_Host)
+            If Host IsNot Nothing Then Return Host
             Whom = Whom.Parent
         Loop
         ' When we reached a desktop, its active view.
-        Dim Left = TryCast(Whom, Desktop_General)
-        Return If(Left Is Nothing, Nothing, Left.ActiveView)
+        Dim Desktop = TryCast(Whom, Desktop_General)
+        Return If(Desktop Is Nothing, Nothing, Desktop.ActiveView)
     End Function
     ''' <summary>
     ''' Whether one of my views, other than Except, shows the given file.
