@@ -205,13 +205,13 @@ Public Class Document_Compose : Inherits Document_Base
             End If
 
             ' Drafted is given the old print and returns the new one; "" means the save failed.
-            Dim Head As String = Mine.Drafted(MailCompose.Build(AsTyped(), Domain(), True), MailBasket.Outbox, DraftPrint)
-            If Head = "" Then
+            Dim NewPrint As String = Mine.Drafted(MailCompose.Build(AsTyped(), Domain(), True), MailBasket.Outbox, DraftPrint)
+            If NewPrint = "" Then
                 Sheet.Say("The message could not be saved in the Outbox.")
                 Return False
             End If
 
-            DraftPrint = Head
+            DraftPrint = NewPrint
             Sheet.MarkSaved()
             Return True
           End Using
@@ -489,13 +489,13 @@ Public Class Document_Compose : Inherits Document_Base
 
                 ' The draft under DraftPrint is replaced rather than kept next to the message. ""
                 ' means the message could not be filed.
-                Dim Head As String = Mine.Drafted(Letter, MailBasket.Outbox, DraftPrint)
-                If Head = "" Then
+                Dim NewPrint As String = Mine.Drafted(Letter, MailBasket.Outbox, DraftPrint)
+                If NewPrint = "" Then
                     Sheet.Say("The message could not be put in the Outbox.")
                     Return False
                 End If
 
-                Mine.Staged(Head, SendStage.Queued, "")
+                Mine.Staged(NewPrint, SendStage.Queued, "")
 
                 ' The print now belongs to a message waiting to be sent, not to a draft. It is
                 ' cleared so nothing treats it as this message's draft again.
