@@ -102,9 +102,9 @@ Partial Public Class Document_Folder
     ''' example, a 48-pixel icon at side 256 is drawn at offset 104. Images that are already wide
     ''' enough, and any failure, return the original.
     ''' </summary>
-    Private Function Enlarged(Kind As Image) As Image
-        If Kind Is Nothing OrElse _Side <= MediumSide Then Return Kind
-        If Kind.Width >= BigSide() Then Return Kind
+    Private Function Enlarged(Icon As Image) As Image
+        If Icon Is Nothing OrElse _Side <= MediumSide Then Return Icon
+        If Icon.Width >= BigSide() Then Return Icon
         Dim Enlarge As Bitmap = Nothing
         Try
             '    16:14:27.046729  7000 Desktop_Minder.rte ERROR:     System.ArgumentException: Parameter is not valid.
@@ -114,13 +114,13 @@ Partial Public Class Document_Folder
 
             Enlarge = New Bitmap(BigSide(), BigSide())
             Using g = System.Drawing.Graphics.FromImage(Enlarge)
-                g.DrawImage(Kind, (Enlarge.Width - Kind.Width) \ 2, (Enlarge.Height - Kind.Height) \ 2, Kind.Width, Kind.Height)
+                g.DrawImage(Icon, (Enlarge.Width - Icon.Width) \ 2, (Enlarge.Height - Icon.Height) \ 2, Icon.Width, Icon.Height)
             End Using
             Return Enlarge
 
         Catch ex As Exception
             If Enlarge IsNot Nothing Then Enlarge.Dispose()
-            Return Kind
+            Return Icon
         End Try
     End Function
 
