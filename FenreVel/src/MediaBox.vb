@@ -114,7 +114,7 @@ Partial Public Class MediaBox : Inherits UserControl
         AddHandler Bar.Rewound, Sub() Nudge(-5000)
         ' Nudge clamps the result at 0, so any amount larger than the current place goes back to
         ' the beginning.
-        AddHandler Bar.Restarted, Sub() Nudge(-1099511627776L)
+        AddHandler Bar.Restarted, Sub() Nudge(-TransportBar.RestartBy)
         AddHandler Bar.Forwarded, Sub() Nudge(5000)
         AddHandler Bar.StepAsked, AddressOf Stepping
         AddHandler Screen_.SizeChanged, Sub() RaiseEvent PictureResized()
