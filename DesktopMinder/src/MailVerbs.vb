@@ -564,7 +564,7 @@ Public NotInheritable Class MailVerbs
                     Total += 1
                     ' Flag 128 is set only after a successful move. It is the flag Swept and
                     ' SweptText skip, so mail brought back this way is not swept to Spam again.
-                    Box.Mark(Row.Print, 128, True)
+                    Box.Mark(Row.Print, MailMark.Cleared, True)
                 Next
             Next
         Catch Ex As Exception
@@ -638,7 +638,7 @@ Public NotInheritable Class MailVerbs
                             ' A failed Mark does not undo the move or the count. By_Hand is False
                             ' for Spam and Unknown Senders, so a message filed there loses flag
                             ' 128 and the sweeps can take it again.
-                            Box.Mark(Was, 128, By_Hand)
+                            Box.Mark(Was, MailMark.Cleared, By_Hand)
                         Catch Ex As Exception
                         End Try
 
@@ -750,7 +750,7 @@ Public NotInheritable Class MailVerbs
                     ' Clearing flag 128 after the move means a later sweep is not stopped by that
                     ' flag if the message is filed back into a basket the sweeps walk. Swept and
                     ' SweptText skip any row that has this flag.
-                    If Moved Then Box.Mark(Print, 128, False)
+                    If Moved Then Box.Mark(Print, MailMark.Cleared, False)
                 End If
 
                 Swept_ = Swept(Box, Judged)
@@ -817,7 +817,7 @@ Public NotInheritable Class MailVerbs
                     ' ListId. A mailing-list mark therefore sweeps nothing here, which is why the
                     ' Ml wording points to Sort Mail.
                     If Judged.Marks.Matched(Row.FromAddress, Row.Subject, "", Row.FromName) Is Nothing _
-                         OrElse (Row.Flags And 128) <> 0 Then Continue For
+                         OrElse (Row.Flags And MailMark.Cleared) <> 0 Then Continue For
 
                     ' The verdict needs the file itself. A row whose file is not present is judged
                     ' with "", and is still moved when no vouch matches.
@@ -852,7 +852,7 @@ Public NotInheritable Class MailVerbs
             For Each Where As MailBasket In {MailBasket.Inbox, MailBasket.Unknown, MailBasket.Newsletters}
 
                 For Each Row As MailRow In Box.Index.Rows(Where, "").ToList()
-                    If (Row.Flags And 128) <> 0 Then Continue For
+                    If (Row.Flags And MailMark.Cleared) <> 0 Then Continue For
                     If Not Row.Present OrElse Row.Path = "" Then Continue For
 
                     Dim File_ As String = Path.Combine(Box.Root, Row.Path)
@@ -930,7 +930,7 @@ Public NotInheritable Class MailVerbs
                 Dim Print As String = PrintOf(Box, File_)
                 If Print <> "" Then
                     Moved = Box.Move(Print, MailBasket.Inbox)
-                    If Moved Then Box.Mark(Print, 128, True)
+                    If Moved Then Box.Mark(Print, MailMark.Cleared, True)
                 End If
                 ' The sender's other mail is moved along, and the sender trusted, only after this
                 ' message really reached the Inbox and only when it has a sender address.
