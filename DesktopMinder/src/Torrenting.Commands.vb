@@ -25,7 +25,7 @@ Partial Public NotInheritable Class Torrenting
 
         Public Shared Property FilesAtOnce As Integer = 3
 
-        Public Shared Property Port As Integer = 6881
+        Public Shared Property Port As Integer = DownloadSettings.DefaultPort
 
         Public Shared Property FindPeersWidely As Boolean = True
 
