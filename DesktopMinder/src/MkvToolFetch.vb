@@ -148,8 +148,8 @@ Public NotInheritable Class MkvToolFetch
             If Download <> "" Then Return New HelperFetch.Outcome With {.Why = Download}
 
             Told("Checking what came down...")
-            Dim Roast As String = Await HelperFetch.Sha256Async(ArchivePath, Cancel).ConfigureAwait(False)
-            If Not String.Equals(Roast, Hash, StringComparison.OrdinalIgnoreCase) Then
+            Dim ZipHash As String = Await HelperFetch.Sha256Async(ArchivePath, Cancel).ConfigureAwait(False)
+            If Not String.Equals(ZipHash, Hash, StringComparison.OrdinalIgnoreCase) Then
                 Return New HelperFetch.Outcome With {.Why = "What came down is not what the site says it published (its SHA-256 does not match). It " &
                     "has been thrown away and nothing was changed."}
             End If
