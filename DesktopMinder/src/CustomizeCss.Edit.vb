@@ -406,22 +406,22 @@ Partial Public NotInheritable Class CustomizeCss
             If Nested OrElse Colon <= Whence Then Continue While
 
             Dim Ends As Integer = Math.Min(At, One.Close)
-            Dim Face As Integer = Colon + 1
-            While Face < Ends AndAlso Char.IsWhiteSpace(Text(Face))
-                Face += 1
+            Dim ValueStart As Integer = Colon + 1
+            While ValueStart < Ends AndAlso Char.IsWhiteSpace(Text(ValueStart))
+                ValueStart += 1
             End While
-            Dim Done As Integer = Ends
-            While Done > Face AndAlso Char.IsWhiteSpace(Text(Done - 1))
-                Done -= 1
+            Dim ValueEnd As Integer = Ends
+            While ValueEnd > ValueStart AndAlso Char.IsWhiteSpace(Text(ValueEnd - 1))
+                ValueEnd -= 1
             End While
 
             Dim Decl As New Declaration With {
                 .Name = Text.Substring(Whence, Colon - Whence).Trim().ToLowerInvariant(),
                 .Start = Whence,
-                .ValueStart = Face,
-                .ValueEnd = Done,
+                .ValueStart = ValueStart,
+                .ValueEnd = ValueEnd,
                 .Semicolon = If(Ends < One.Close AndAlso Text(Ends) = ";"c, Ends, -1),
-                .Important = Regex.IsMatch(Text.Substring(Face, Done - Face),
+                .Important = Regex.IsMatch(Text.Substring(ValueStart, ValueEnd - ValueStart),
                                            "!\s*important\s*$", RegexOptions.IgnoreCase)
             }
             One.Declarations.Add(Decl)
