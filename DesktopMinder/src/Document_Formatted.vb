@@ -295,9 +295,9 @@ Public MustInherit Class Document_Formatted
 		' F5 is kept by the page and never handed to the main window.
 		If e.KeyCode = Keys.F5 Then Reload() : Return
 		Try
-			Dim Title As Frame = TryCast(Browser.FindForm(), Frame)
-			Dim Evt As Keys = e.KeyData
-			If Title IsNot Nothing Then Browser.BeginInvoke(Sub() Title.Pressed(Evt))
+			Dim MainWindow As Frame = TryCast(Browser.FindForm(), Frame)
+			Dim Pressed As Keys = e.KeyData
+			If MainWindow IsNot Nothing Then Browser.BeginInvoke(Sub() MainWindow.Pressed(Pressed))
 		Catch ex As Exception
 		End Try
 	End Sub
