@@ -391,7 +391,7 @@ Public NotInheritable Class AspxPage
         Else
             If Value = "" Then Return Me
             Dim Lines As List(Of Match) = Me.Lines()
-            Dim Name2 As String = CanonicalName(Name)
+            Dim Canonical As String = CanonicalName(Name)
 
             If Lines.Count = 0 Then
                 ' No member line yet: the line goes just before the end of the block.
@@ -400,7 +400,7 @@ Public NotInheritable Class AspxPage
                 ' The first member line is indented one tab deeper than the With line.
                 Dim Indentation As String = Regex.Match(Opened.Value, "^[ \t]*").Value & vbTab
                 ' Closed.Index is the start of the End With line.
-                NewHead = Head.Insert(Closed.Index, Indentation & ".Properties." & Name2 &
+                NewHead = Head.Insert(Closed.Index, Indentation & ".Properties." & Canonical &
                                       " = " & Value & Newline)
                 Return New AspxPage(NewHead, Body, Tail, Newline, Preamble)
             End If
@@ -409,7 +409,7 @@ Public NotInheritable Class AspxPage
             ' not in Order never anchor a ranked member. A member not in Order has rank -1 and
             ' follows the last line. Example: adding Author to the lines Title, Description,
             ' Pinned puts it after Description and ahead of Pinned.
-            Dim Sought As Integer = Array.IndexOf(Order, Name2)
+            Dim Sought As Integer = Array.IndexOf(Order, Canonical)
             Dim WhereBeforeIt As Match = Nothing
             For Each Element In Lines
                 Dim Standing = Array.IndexOf(Order, CanonicalName(Element.Groups(2).Value))
@@ -419,7 +419,7 @@ Public NotInheritable Class AspxPage
             If WhereBeforeIt Is Nothing AndAlso Sought >= 0 Then
                 ' Ahead of every member on the page: placed before the first line.
                 Dim Head0 = Lines(0)
-                NewHead = Head.Insert(Head0.Index, Head0.Groups(1).Value & ".Properties." & Name2 &
+                NewHead = Head.Insert(Head0.Index, Head0.Groups(1).Value & ".Properties." & Canonical &
                                       " = " & Value & Newline)
             Else
                 If WhereBeforeIt Is Nothing Then WhereBeforeIt = Lines(Lines.Count - 1)
@@ -429,7 +429,7 @@ Public NotInheritable Class AspxPage
                 ' When the anchor does not end in a line feed, a line end goes first so the new
                 ' statement starts its own line.
                 Dim PrecedingNewline = If(Opens > 0 AndAlso Head(Opens - 1) <> ControlChars.Lf, Newline, "")
-                NewHead = Head.Insert(Opens, PrecedingNewline & Pin & ".Properties." & Name2 &
+                NewHead = Head.Insert(Opens, PrecedingNewline & Pin & ".Properties." & Canonical &
                                       " = " & Value & Newline)
             End If
         End If
