@@ -418,8 +418,8 @@ Public NotInheritable Class AspxPage
 
             If WhereBeforeIt Is Nothing AndAlso Sought >= 0 Then
                 ' Ahead of every member on the page: placed before the first line.
-                Dim Head0 = Lines(0)
-                NewHead = Head.Insert(Head0.Index, Head0.Groups(1).Value & ".Properties." & Canonical &
+                Dim FirstLine = Lines(0)
+                NewHead = Head.Insert(FirstLine.Index, FirstLine.Groups(1).Value & ".Properties." & Canonical &
                                       " = " & Value & Newline)
             Else
                 If WhereBeforeIt Is Nothing Then WhereBeforeIt = Lines(Lines.Count - 1)
