@@ -778,14 +778,14 @@ Public NotInheritable Class AspxPage
         Dim Common As String = ""
         ' An empty style takes one tab more than the indentation of its own line.
         If Tidied(RawCss, Common) = "" Then Common = StyleLineIndent & vbTab
-        Dim Lead0 = Regex.Match(RawCss, "\A[ \t]*\r?\n")
-        Dim Trail0 = Regex.Match(RawCss, "\r?\n[ \t]*\z")
+        Dim LeadBreak = Regex.Match(RawCss, "\A[ \t]*\r?\n")
+        Dim TrailBreak = Regex.Match(RawCss, "\r?\n[ \t]*\z")
         Dim NewCss = String.Join(Newline, Css.Split(vbLf(0)).Select(Function(One) If(One = "", "", Common & One)))
         Dim Replaced As String
         If RawCss.Trim() = "" Then
             Replaced = Newline & NewCss & Newline & StyleLineIndent
-        ElseIf Lead0.Success AndAlso Trail0.Success AndAlso Trail0.Index >= Lead0.Length Then
-            Replaced = Lead0.Value & NewCss & Trail0.Value
+        ElseIf LeadBreak.Success AndAlso TrailBreak.Success AndAlso TrailBreak.Index >= LeadBreak.Length Then
+            Replaced = LeadBreak.Value & NewCss & TrailBreak.Value
         ElseIf Css.Contains(vbLf) Then
             Replaced = Newline & String.Join(Newline, Css.Split(vbLf(0)).Select(Function(One) If(One = "", "", StyleLineIndent & vbTab & One))) &
                 Newline & StyleLineIndent
