@@ -826,8 +826,8 @@ Public NotInheritable Class AspxPage
         ' When only spacing would remain, the block becomes self-closed, and its inner text and
         ' closing tag are dropped.
         If Interior.Trim() = "" Then
-            Dim Open0 = Regex.Replace(Block.Open.Value, "\s*>$", " />")
-            Return Head.Substring(0, Block.Open.Index) & Open0 & Head.Substring(Block.CloseEnd)
+            Dim SelfClosing = Regex.Replace(Block.Open.Value, "\s*>$", " />")
+            Return Head.Substring(0, Block.Open.Index) & SelfClosing & Head.Substring(Block.CloseEnd)
         End If
 
         Return Head.Substring(0, Placed) & Head.Substring(Reached)
