@@ -918,11 +918,11 @@ Public NotInheritable Class AspxPage
                 NewList.Add(New Chunk With {.Text = Html.Substring(Start, CommentEnd + 3 - Start), .IsBlock = True})
                 Start = CommentEnd + 3
             Else
-                Dim Start1 = TagStart.Match(Html, Start)
+                Dim Tag = TagStart.Match(Html, Start)
                 ' A closing tag with no opener at this level is treated as text.
-                If Start1.Success AndAlso Start1.Index = Start AndAlso
-                   Start1.Groups(1).Value = "" Then
-                    Dim Name = Start1.Groups(2).Value
+                If Tag.Success AndAlso Tag.Index = Start AndAlso
+                   Tag.Groups(1).Value = "" Then
+                    Dim Name = Tag.Groups(2).Value
                     Dim Ended = ElementEnd(Html, Start, Name)
                     If Ended < 0 Then Return Nothing
                     NewList.Add(New Chunk With {.Text = Html.Substring(Start, Ended - Start),
