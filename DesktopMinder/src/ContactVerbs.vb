@@ -269,19 +269,19 @@ Public NotInheritable Class ContactVerbs
       If Book Is Nothing Then Return 0
 
       Try
-         Dim Name0 As String = If(Name, "").Trim
-         Dim OnCard As List(Of Contact) = (From C In Book.Contacts Where C.HasCategory(Name0)).ToList
+         Dim OldName As String = If(Name, "").Trim
+         Dim OnCard As List(Of Contact) = (From C In Book.Contacts Where C.HasCategory(OldName)).ToList
          ' The book's rename is only tried when some card has the category. A 0 from it after that
          ' means the new name was refused, which the message below says.
-         Dim Changed As Integer = If(OnCard.Count = 0, 0, Book.RenameCategory(Name0, If(NewName, "")))
+         Dim Changed As Integer = If(OnCard.Count = 0, 0, Book.RenameCategory(OldName, If(NewName, "")))
          If Changed = 0 Then
-            MailChecks.Tell("Could not rename " & Name0 & ": " & If(OnCard.Count = 0, "no contact is in it.",
+            MailChecks.Tell("Could not rename " & OldName & ": " & If(OnCard.Count = 0, "no contact is in it.",
                                                                   "that is not a name a category can have."))
             Return 0
          End If
          ' Only the cards that had the old name are forgotten. They were listed before the rename.
          For Each Card In OnCard : ContactFacts.Forget(Card.FilePath) : Next
-         MailChecks.Tell("Category " & Name0 & " is now " & Contact.Capitalized(NewName) & " on " & Changed & If(Changed = 1, " contact.", " contacts."))
+         MailChecks.Tell("Category " & OldName & " is now " & Contact.Capitalized(NewName) & " on " & Changed & If(Changed = 1, " contact.", " contacts."))
          If AfterChange IsNot Nothing Then AfterChange()
          Return Changed
       Catch Ex As Exception
@@ -313,12 +313,12 @@ Public NotInheritable Class ContactVerbs
       If Book Is Nothing Then Return 0
 
       Try
-         Dim Name0 As String = If(Name, "").Trim
-         Dim OnCard As List(Of Contact) = (From C In Book.Contacts Where C.HasCategory(Name0)).ToList
-         Dim Changed As Integer = If(OnCard.Count = 0, 0, Book.DeleteCategory(Name0))
-         If Changed = 0 Then MailChecks.Tell("No contact is in " & Name0 & ".") : Return 0
+         Dim CategoryName As String = If(Name, "").Trim
+         Dim OnCard As List(Of Contact) = (From C In Book.Contacts Where C.HasCategory(CategoryName)).ToList
+         Dim Changed As Integer = If(OnCard.Count = 0, 0, Book.DeleteCategory(CategoryName))
+         If Changed = 0 Then MailChecks.Tell("No contact is in " & CategoryName & ".") : Return 0
          For Each Card In OnCard : ContactFacts.Forget(Card.FilePath) : Next
-         MailChecks.Tell("Category " & Name0 & " taken off " & Changed & If(Changed = 1, " contact.", " contacts."))
+         MailChecks.Tell("Category " & CategoryName & " taken off " & Changed & If(Changed = 1, " contact.", " contacts."))
          If AfterChange IsNot Nothing Then AfterChange()
          Return Changed
       Catch Ex As Exception
