@@ -55,11 +55,11 @@ Partial Public Class Desktop_Add
         Me.PageTitle.Text = "New Desktop"
         Me.Controls.Add(Me.PageTitle)
         '
-        ' Label2
+        ' TitleLabel
         '
-        Me.Label2.AutoSize = True
-        Me.Label2.Size = New Size(39, 15)
-        Me.Label2.Text = "Title"
+        Me.TitleLabel.AutoSize = True
+        Me.TitleLabel.Size = New Size(39, 15)
+        Me.TitleLabel.Text = "Title"
         '
         ' cmb_DesktopTitle
         '
@@ -83,13 +83,13 @@ Partial Public Class Desktop_Add
             .Enabled = False
         End With
         ToolTips.SetToolTip(Me.cmd_DeleteDesktop, "Forget this desktop: removes its Desktop.dmini. The folder and what is in it stay.")
-        MyLayout.Position(Me.Label2, Me.cmb_DesktopTitle, Me.cmd_DeleteDesktop)
+        MyLayout.Position(Me.TitleLabel, Me.cmb_DesktopTitle, Me.cmd_DeleteDesktop)
         '
-        ' Label3
+        ' DescriptionLabel
         '
-        Me.Label3.AutoSize = True
-        Me.Label3.Size = New Size(67, 15)
-        Me.Label3.Text = "Description"
+        Me.DescriptionLabel.AutoSize = True
+        Me.DescriptionLabel.Size = New Size(67, 15)
+        Me.DescriptionLabel.Text = "Description"
         '
         ' txt_Description
         '
@@ -100,13 +100,13 @@ Partial Public Class Desktop_Add
             .TabIndex = 3
         End With
         FindKeys.Attach(Me.txt_Description, True)
-        MyLayout.Position(Me.Label3, Me.txt_Description, 0.0)
+        MyLayout.Position(Me.DescriptionLabel, Me.txt_Description, 0.0)
         ' 
-        ' Label3a 
+        ' FolderLabel 
         ' 
-        Me.Label3a.AutoSize = True
-        Me.Label3a.Size = New Size(67, 15)
-        Me.Label3a.Text = "Desktop Folder"
+        Me.FolderLabel.AutoSize = True
+        Me.FolderLabel.Size = New Size(67, 15)
+        Me.FolderLabel.Text = "Desktop Folder"
         ' 
         ' txt_DesktopFolder 
         ' 
@@ -122,13 +122,13 @@ Partial Public Class Desktop_Add
             .AutoSize = False
             .UseVisualStyleBackColor = True
         End With
-        MyLayout.Position(Me.Label3a, Me.txt_DesktopFolderPath, Me.BrowseDesktopFolderPath)
+        MyLayout.Position(Me.FolderLabel, Me.txt_DesktopFolderPath, Me.BrowseDesktopFolderPath)
         '
-        ' Label4
+        ' PictureLabel
         '
-        Me.Label4.AutoSize = True
-        Me.Label4.Size = New Size(67, 15)
-        Me.Label4.Text = ""
+        Me.PictureLabel.AutoSize = True
+        Me.PictureLabel.Size = New Size(67, 15)
+        Me.PictureLabel.Text = ""
         '
         ' Picker
         ' 
@@ -136,7 +136,7 @@ Partial Public Class Desktop_Add
             .Name = "Picker"
             .TabIndex = 5
         End With
-        MyLayout.Position(Me.Label4, Me.Picker, 0.0)
+        MyLayout.Position(Me.PictureLabel, Me.Picker, 0.0)
         Me.Picker.Size = New Size(530, 284)
         ' 
         ' cmd_AddDesktop
