@@ -253,10 +253,10 @@ Public NotInheritable Class AudioPublish
                 Tell(Report, "Accepting changes... making the final recording")
                 ' Staging blocks on the loudness task with GetResult, so it runs on a pool
                 ' thread rather than the UI thread.
-                Dim Wrong2 = Await Task.Run(Function() Staging(Folder, Staged, Wanted, Project))
-                If Wrong2 <> "" Then
+                Dim StagingWrong = Await Task.Run(Function() Staging(Folder, Staged, Wanted, Project))
+                If StagingWrong <> "" Then
                     Discard(Staged)
-                    Return Wrong2
+                    Return StagingWrong
                 End If
 
             Catch ex As Exception
