@@ -311,14 +311,14 @@ Public NotInheritable Class ConvertPlan
         If Fields.Length < 12 Then Return Plan
 
         Try
-            Dim Cult As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
+            Dim Invariant As System.Globalization.CultureInfo = System.Globalization.CultureInfo.InvariantCulture
 
             If Shapes.Contains(Fields(0)) Then Plan.Shape = Fields(0)
             Plan.FixedWidth = Math.Max(0, Math.Min(LargestSide, Integer.Parse(Fields(1))))
             Plan.FixedHeight = Math.Max(0, Math.Min(LargestSide, Integer.Parse(Fields(2))))
             Plan.Fill = (Fields(3) = "1")
-            Plan.KeepX = Math.Max(0, Math.Min(1, Double.Parse(Fields(4), Cult)))
-            Plan.KeepY = Math.Max(0, Math.Min(1, Double.Parse(Fields(5), Cult)))
+            Plan.KeepX = Math.Max(0, Math.Min(1, Double.Parse(Fields(4), Invariant)))
+            Plan.KeepY = Math.Max(0, Math.Min(1, Double.Parse(Fields(5), Invariant)))
             If Formats.Any(Function(F) F.Item2 = Fields(6)) Then Plan.Extension = Fields(6)
             ' Stored quality is floored at 10, above the floor of 1 used when applying.
             Plan.Quality = Math.Max(10, Math.Min(100, Integer.Parse(Fields(7))))
