@@ -312,7 +312,7 @@ Private Sub Wire(Lane As AudioEditLayer)
     ' Each handler reads Lane.Layer when the event fires, so it follows the renumbering done in
     ' Show_.
     AddHandler Lane.ItemChanged, Sub(Item, Grip) ClipChanged(Lane, Item, Grip)
-    AddHandler DirectCast(Lane, StretchableContainer).ItemChanging, Sub(Item, Grip) If Not Quiet Then RaiseEvent Said(Item.Text & "   " & LayerBasic.TimeText(Item.Start, 0.01) & " to " & LayerBasic.TimeText(Item.Finish, 0.01))
+    AddHandler Lane.ItemChanging, Sub(Item, Grip) If Not Quiet Then RaiseEvent Said(Item.Text & "   " & LayerBasic.TimeText(Item.Start, 0.01) & " to " & LayerBasic.TimeText(Item.Finish, 0.01))
     AddHandler Lane.Refused, Sub(Item, Why) If Not Quiet Then RaiseEvent Said(Why)
     AddHandler Lane.DropChecked, Sub(Item, Why) RaiseEvent Said(If(Why = "", "", "Cannot go there: " & Why))
     AddHandler Lane.SelectionChanged, Sub() If Not Quiet Then RaiseEvent SelectionChanged()
@@ -321,7 +321,7 @@ Private Sub Wire(Lane As AudioEditLayer)
     AddHandler Lane.VolumeChanged, Sub() MixChanged(True)
     AddHandler Lane.PanChanged, Sub() MixChanged(True)
     AddHandler Lane.FilesLetGo, Sub(Paths, At) RaiseEvent FilesDropped(Paths, Lane.Layer, Frames(At))
-    AddHandler DirectCast(Lane, StretchableContainer).ItemOpened, Sub(Item) ClipOpened(Lane, Item)
+    AddHandler Lane.ItemOpened, Sub(Item) ClipOpened(Lane, Item)
     AddHandler Lane.MouseDown, Sub(S, E) CurrentLayer = Lane.Layer
     AddHandler Lane.MouseUp, Sub(S, E) Pointed(Lane, E)
 
