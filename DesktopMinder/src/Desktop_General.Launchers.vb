@@ -213,12 +213,12 @@ Partial Public Class Desktop_General
     Private Function GetFocusedPane() As Control
         For Each Pane As FileViewer In AllPanes
             ' ContainsFocus also counts focus held by a child control of the pane.
-            If (DirectCast(Pane, Control).Focused OrElse DirectCast(Pane, Control).ContainsFocus) Then Return Pane
+            If (Pane.Focused OrElse Pane.ContainsFocus) Then Return Pane
         Next
         ' Standard panes are checked before folder tabs.
         For Each Tab As SlidePanel In FolderPanes.Values
             For Each Pane As FileViewer In Tab.Controls.OfType(Of FileViewer)
-                If (DirectCast(Pane, Control).Focused OrElse DirectCast(Pane, Control).ContainsFocus) Then Return Pane
+                If (Pane.Focused OrElse Pane.ContainsFocus) Then Return Pane
             Next
         Next
         Return Nothing
