@@ -2,14 +2,14 @@ Option Explicit On
 
 Imports System.Windows.Forms
 
-''' <summary>The as-document view of the Claude chat (CHAT.md r3.41): <b>not</b> a
+''' <summary>The as-document view of the Claude chat: <b>not</b> a
 ''' copy of the chat - the same live chat, <b>moved</b> here (the Calendar precedent).
 ''' This document is a thin host: it takes the one app-owned chat (via
 ''' <see cref="ClaudePane.Expand(Control)"/>), docks it into its own surface, and never
 ''' copies a message or the session. Closing / switching away <b>gives the chat back</b>
 ''' to the Home (via <see cref="Quieten"/> / <see cref="Dispose"/>); a clean re-Expand
 ''' re-attaches the same live chat. Because Claude <i>is</i> an interactware Document
-''' always available at Home, this is what lets the window open at Claude (r3.40): the
+''' always available at Home, this is what lets the window open at Claude: the
 ''' placement bar drives <c>Theater.ShowDocument("Claude", Document, MakeTheTab:=False)</c>,
 ''' simply loading this view instead of (or over) another document.</summary>
 ''' <remarks>A DocumentRoom plain View (Claude stays interactware - tab, no placement-bar
@@ -20,7 +20,7 @@ Partial Public Class Document_Claude
     Inherits Document_Base
 
     ''' <summary>The host surface - the live docked chat is moved INTO this control by the
-    ''' Home (CHAT.md r3.41). Owned by the view; given back via the Document's Dispose chain
+    ''' Home. Owned by the view; given back via the Document's Dispose chain
     ''' (it is the control passed to <see cref="ClaudePane.Expand(Control)"/> as host).</summary>
     Private Surface As ClaudeSurface = Nothing
 
@@ -77,7 +77,7 @@ Partial Public Class Document_Claude
             ' when it is disposed, even if this document's own GiveBack never ran.
             Surface.Home = Home1
 
-            '' Ask-to-return (CHAT.md r3.41): the Home's host (the placement bar) collapses
+            '' Ask-to-return: the Home's host (the placement bar) collapses
             '' the doc. The action is the bar's, not the chat's - it just asks.
             AddHandler Home1.ContractAsked, AddressOf Asked
             ' The handler is added only after a successful lend, so Asked never fires for a
@@ -89,7 +89,7 @@ Partial Public Class Document_Claude
     End Function
 
     Private Sub Asked()
-        '' The Pane asked to return the chat (CHAT.md r3.41). Only ASK the host (the
+        '' The Pane asked to return the chat. Only ASK the host (the
         '' placement bar) to collapse this doc - never reach into the window and alter its
         '' mode ourselves. Guarded to the Claude doc actually holding the chat.
         If Surface Is Nothing OrElse Home Is Nothing OrElse Not Home.IsLentTo(Surface) Then Return
@@ -116,12 +116,12 @@ Partial Public Class Document_Claude
     End Property
 
     ''' <summary>Live is live - no save. Return True so the Room proceeds (never blocks,
-    ''' never asks Save/Don't-Save for Claude, r3.35 quieten discards).</summary>
+    ''' never asks Save/Don't-Save for Claude; quieten discards).</summary>
     Public Overrides Function SaveDocument() As Boolean
         Return True
     End Function
 
-    ''' <summary>Discard that kind of change quietly (r3.27): give the chat back to
+    ''' <summary>Discard that kind of change quietly: give the chat back to
     ''' the Home (the only thing this view holds).</summary>
     Public Overrides Sub Quieten()
         ' Quieten and Dispose both reach GiveBack. A second call does nothing, because
@@ -158,7 +158,7 @@ Partial Public Class Document_Claude
 End Class
 
 ''' <summary>The host surface for the moved chat - a plain UserControl the chat docks INTO;
-''' on dispose it gives the live chat back to the Home (CHAT.md r3.41).</summary>
+''' on dispose it gives the live chat back to the Home.</summary>
 Friend Class ClaudeSurface
     Inherits System.Windows.Forms.UserControl
 
