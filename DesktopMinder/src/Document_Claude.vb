@@ -65,21 +65,21 @@ Partial Public Class Document_Claude
                 Return Threading.Tasks.Task.FromResult(False)
             End If
 
-            Dim Home1 As ClaudePane = ClaudePane.Existing
+            Dim NewHome As ClaudePane = ClaudePane.Existing
             ' On a refused lend, Home stays unset here and on the surface, so Holding stays
             ' False and neither GiveBack path calls Contract.
-            If Home1 Is Nothing OrElse Not Home1.Expand(Surface) Then
+            If NewHome Is Nothing OrElse Not NewHome.Expand(Surface) Then
                 Return Threading.Tasks.Task.FromResult(False)
             End If
 
-            Me.Home = Home1
+            Me.Home = NewHome
             ' Recording the Home on the surface too lets the surface return the chat by itself
             ' when it is disposed, even if this document's own GiveBack never ran.
-            Surface.Home = Home1
+            Surface.Home = NewHome
 
             '' Ask-to-return: the Home's host (the placement bar) collapses
             '' the doc. The action is the bar's, not the chat's - it just asks.
-            AddHandler Home1.ContractAsked, AddressOf Asked
+            AddHandler NewHome.ContractAsked, AddressOf Asked
             ' The handler is added only after a successful lend, so Asked never fires for a
             ' surface the chat never entered.
             Return Threading.Tasks.Task.FromResult(True)
