@@ -111,13 +111,13 @@ Public Class Document_AudioProject
         If Playable = "" Then Return Badge(Side)
 
         ' (Document_Audio_Recording.thumbnail this playable path.)
-        Dim ThisSalvaged As Image = MyBase.Thumbnail(Playable, Side, OrIcon)
+        Dim Picture As Image = MyBase.Thumbnail(Playable, Side, OrIcon)
 
-        If ThisSalvaged Is Nothing Then Return Badge(Side)
+        If Picture Is Nothing Then Return Badge(Side)
 
         Try
             ' A new Bitmap gives the caller an image of its own.
-            Return New Bitmap(ThisSalvaged)
+            Return New Bitmap(Picture)
         Catch ex As Exception
             Return Badge(Side)
         End Try
