@@ -1001,11 +1001,11 @@ Public MustInherit Class Document_Audio : Inherits Document_Media
       Dim Resized As Dictionary(Of Integer, Image) = Nothing
       ' The key must cover everything that chose Source: "SFX" or the quality's name, plus "x"
       ' while editing. For example, an unknown quality being edited gives "Unknownx".
-      Dim SourceHash As String = String.Concat(If(Effect, "SFX", Quality.ToString()), If(MyEditing, "x", ""))
+      Dim SourceKey As String = String.Concat(If(Effect, "SFX", Quality.ToString()), If(MyEditing, "x", ""))
       SyncLock Discs
-        If Not Discs.TryGetValue(SourceHash, Resized) Then
+        If Not Discs.TryGetValue(SourceKey, Resized) Then
           Resized = New Dictionary(Of Integer, Image)
-          Discs(SourceHash) = Resized
+          Discs(SourceKey) = Resized
         End If
       End SyncLock
 
