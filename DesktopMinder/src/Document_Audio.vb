@@ -804,37 +804,37 @@ Public MustInherit Class Document_Audio : Inherits Document_Media
     ' With neither a length nor a title, there is nothing to show.
     If Facts.Seconds <= 0 AndAlso Facts.Title = "" Then Exit Sub
 
-    Dim Of_MyGroup As PropertyGroup = Sheet.GroupNamed("Recording")
+    Dim RecordingGroup As PropertyGroup = Sheet.GroupNamed("Recording")
 
     If Facts.TrackText <> "" Then _
-      Of_MyGroup.Add("Track", Facts.TrackText)
+      RecordingGroup.Add("Track", Facts.TrackText)
     If Facts.Title <> "" Then _
-      Of_MyGroup.Add("Title", Facts.Title)
+      RecordingGroup.Add("Title", Facts.Title)
     If Facts.Artist <> "" Then _
-      Of_MyGroup.Add("Artist", Facts.Artist)
+      RecordingGroup.Add("Artist", Facts.Artist)
     If Facts.Album <> "" Then _
-      Of_MyGroup.Add("Album", Facts.Album)
+      RecordingGroup.Add("Album", Facts.Album)
     ' The album artist is shown only when it differs from the artist.
     If Facts.AlbumArtist <> "" AndAlso Facts.AlbumArtist <> Facts.Artist Then _
-      Of_MyGroup.Add("Album artist", Facts.AlbumArtist)
+      RecordingGroup.Add("Album artist", Facts.AlbumArtist)
     If Facts.YearText <> "" Then _
-      Of_MyGroup.Add("Year", Facts.YearText)
+      RecordingGroup.Add("Year", Facts.YearText)
     If Facts.Genre <> "" Then _
-      Of_MyGroup.Add("Genre", Facts.Genre)
+      RecordingGroup.Add("Genre", Facts.Genre)
 
     ' The sound itself.
     If Facts.LengthText <> "" Then _
-      Of_MyGroup.Add("Length", Facts.LengthText)
+      RecordingGroup.Add("Length", Facts.LengthText)
     If Facts.BitrateText <> "" Then _
-      Of_MyGroup.Add("Bit rate", Facts.BitrateText)
+      RecordingGroup.Add("Bit rate", Facts.BitrateText)
     If Facts.FrequencyText <> "" Then _
-      Of_MyGroup.Add("Frequency", Facts.FrequencyText)
+      RecordingGroup.Add("Frequency", Facts.FrequencyText)
     If Facts.BitDepthText <> "" Then _
-      Of_MyGroup.Add("Bit depth", Facts.BitDepthText)
+      RecordingGroup.Add("Bit depth", Facts.BitDepthText)
     If Facts.ChannelsText <> "" Then _
-      Of_MyGroup.Add("Channels", Facts.ChannelsText)
+      RecordingGroup.Add("Channels", Facts.ChannelsText)
     If Facts.QualityText <> "" Then _
-      Of_MyGroup.Add("Quality", Facts.QualityText & If(Facts.Lossless, " (lossless)", ""))
+      RecordingGroup.Add("Quality", Facts.QualityText & If(Facts.Lossless, " (lossless)", ""))
   End Sub
 
   ''' <summary>
