@@ -38,10 +38,10 @@ Partial Public Class Document_Host : Inherits Panel : Implements IHelpTopic
                 Where = Trail(Trail.Count - 1)
                 Trail.RemoveAt(Trail.Count - 1)
                 If Not Showable(Where) Then Continue Do
-                Dim Rest As Outcome = Await Attempt(ItemFor(Where), True, Where)
+                Dim Result As Outcome = Await Attempt(ItemFor(Where), True, Where)
                 ' Failed has no case, so that entry is dropped and the loop tries the next older
                 ' one.
-                Select Case Rest
+                Select Case Result
                     Case Outcome.Arrived
                         If Page <> "" Then
                             Onward.Add(Page)
@@ -166,8 +166,8 @@ Partial Public Class Document_Host : Inherits Panel : Implements IHelpTopic
                 Where = Onward(Onward.Count - 1)
                 Onward.RemoveAt(Onward.Count - 1)
                 If Not Showable(Where) Then Continue Do
-                Dim Rest As Outcome = Await Attempt(ItemFor(Where), False, Where)
-                Select Case Rest
+                Dim Result As Outcome = Await Attempt(ItemFor(Where), False, Where)
+                Select Case Result
                     Case Outcome.Arrived
                         Refit()
                         Return True
@@ -200,13 +200,13 @@ Partial Public Class Document_Host : Inherits Panel : Implements IHelpTopic
             Dim Item As String = NextItem()
             If Item = "" Then Return False
             Stepping = True
-            Dim Rest As Outcome
+            Dim Result As Outcome
             Try
-                Rest = Await Attempt(ItemFor(Item), False, Item)
+                Result = Await Attempt(ItemFor(Item), False, Item)
             Finally
                 Stepping = False
             End Try
-            Select Case Rest
+            Select Case Result
                 ' Here a different page arriving also counts as success.
                 Case Outcome.Arrived, Outcome.Elsewhere
                     Refit()
