@@ -256,16 +256,16 @@ Partial Public Class Document_Host
             String.IsNullOrEmpty(Item.FullName) Then Return Nothing
             ' Scanned down to get the most recently kept
             For i = Parked.Count - 1 To 0 Step -1
-                Dim Published = Parked(i)
+                Dim Held = Parked(i)
                 ' Removed if no longer viewable
-                If Published.IsDisposed OrElse Published.Item Is Nothing Then
+                If Held.IsDisposed OrElse Held.Item Is Nothing Then
                     Parked.RemoveAt(i)
                 Else
-                    If Keeps(Published, Item) Then
+                    If Keeps(Held, Item) Then
                         ' Taken out before it is returned, so a second call cannot hand out the
                         ' same view again.
                         Parked.RemoveAt(i)
-                        Return Published
+                        Return Held
                     End If
                 End If
             Next
