@@ -399,8 +399,8 @@ Partial Public Class Document_Folder
         AddHandler Extensions.Click, AddressOf ToggleExtensions
         Arrange_.DropDownItems.Add(Extensions)
 
-        Dim Was As ToolStripMenuItem = WatchedMenu()
-        Arrange_.DropDownItems.Add(Was)
+        Dim WatchedItem As ToolStripMenuItem = WatchedMenu()
+        Arrange_.DropDownItems.Add(WatchedItem)
 
         Arrange_.DropDownItems.Add(FlattenItem())
         Arrange_.DropDownItems.Add(BulkMenuItem())
