@@ -39,8 +39,8 @@ Partial Public Class Document_Folder
 		If _ShowHidden Then Return ' they are in
 		Everything.Hidden += Everything.RemoveAll(Function(E) Not Worth(E)) ' hidden, unlisted and bookkeeping entries
 		' RemoveAll returns how many it removed, which is added to Hidden.
-		Dim Left = Everything.RemoveAll(Function(E) TypeOf (E) Is DirectoryInfo AndAlso FileNames.IsShadowedProject(E.FullName))
-		Everything.Hidden += Left ' counted as hidden items
+		Dim Shadowed = Everything.RemoveAll(Function(E) TypeOf (E) Is DirectoryInfo AndAlso FileNames.IsShadowedProject(E.FullName))
+		Everything.Hidden += Shadowed ' counted as hidden items
 
 	End Sub
 
