@@ -306,10 +306,10 @@ Public NotInheritable Class Document_Type_Registry
             Dim Owner As Type = Nothing
             If Not MadeFolderKinds().TryGetValue(Ext, Owner) Then Return False
 
-            For Each JK As KeyValuePair(Of Type, Func(Of String, Boolean)) In Judges
+            For Each Judge As KeyValuePair(Of Type, Func(Of String, Boolean)) In Judges
                 ' Only the judge of the owner that makes this extension decides; other judges
                 ' are not asked.
-                If JK.Key Is Owner Then Return JK.Value(FullPath)
+                If Judge.Key Is Owner Then Return Judge.Value(FullPath)
             Next
         Catch Ex As Exception
             ' a failing judgment means it is not a document folder
@@ -395,9 +395,9 @@ Public NotInheritable Class Document_Type_Registry
 
         ' The first claiming judge wins, most recently learned first. A throwing judge counts
         ' as not claiming.
-        For Each JK As KeyValuePair(Of Type, Func(Of String, Boolean)) In Judges
+        For Each Judge As KeyValuePair(Of Type, Func(Of String, Boolean)) In Judges
             Try
-                If JK.Value(FullPath) Then Return JK.Key
+                If Judge.Value(FullPath) Then Return Judge.Key
             Catch Ex As Exception
                 ' a folder-opener's judgment must never bring down the host
             End Try
@@ -461,9 +461,9 @@ Public NotInheritable Class Document_Type_Registry
 
         ' Then the file judgment.
         If Not Kind = FenreVel.FileKind.None AndAlso Not String.IsNullOrEmpty(FullPath) Then
-            For Each FJ As KeyValuePair(Of Type, Func(Of String, Boolean)) In FileJudges
+            For Each Judge As KeyValuePair(Of Type, Func(Of String, Boolean)) In FileJudges
                 Try
-                    If FJ.Value(FullPath) Then Return FJ.Key
+                    If Judge.Value(FullPath) Then Return Judge.Key
                 Catch Ex As Exception
                     ' a file judge's failure must not bring down the judgment
                 End Try
