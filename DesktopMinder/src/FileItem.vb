@@ -341,8 +341,8 @@ Partial Public Class FileItem
                 ' GetIcon throws, or the thread would never try faces again.
                 InFaces = True
                 Try
-                    Dim Laid2 As Image = DocumentFaces.GetIcon(New DirectoryInfo(Path), Side, "")
-                    If Laid2 IsNot Nothing Then Return New Bitmap(Laid2)
+                    Dim Face As Image = DocumentFaces.GetIcon(New DirectoryInfo(Path), Side, "")
+                    If Face IsNot Nothing Then Return New Bitmap(Face)
                 Finally
                     InFaces = False
                 End Try
