@@ -1134,9 +1134,9 @@ Public Class Frame
                 TrayIcon.Icon = SystemIcons.Application
             End Try
             Dim Hand As New ContextMenuStrip()
-            Dim Return1 As New ToolStripMenuItem("Return to Desktop Minder")
-            AddHandler Return1.Click, AddressOf OnRestoreFromTray
-            Hand.Items.Add(Return1)
+            Dim ReturnItem As New ToolStripMenuItem("Return to Desktop Minder")
+            AddHandler ReturnItem.Click, AddressOf OnRestoreFromTray
+            Hand.Items.Add(ReturnItem)
             TrayIcon.ContextMenuStrip = Hand
         End If
         TrayIcon.Visible = True
