@@ -1346,9 +1346,9 @@ Public NotInheritable Class FilmRender
         If Piece.Pan <> 0 Then
             ' Positive pan lowers the left channel and negative pan the right. For example,
             ' pan 0.5 gives left 0.5 and right 1, and pan −1 gives left 1 and right 0.
-            Dim Sum As Double = Math.Min(1, 1 - Piece.Pan), Diff As Double = Math.Min(1, 1 + Piece.Pan)
+            Dim LeftGain As Double = Math.Min(1, 1 - Piece.Pan), RightGain As Double = Math.Min(1, 1 + Piece.Pan)
 
-            Text.Append("pan=stereo|c0=").Append(Level(Sum)).Append("*c0|c1=").Append(Level(Diff)).Append("*c1,")
+            Text.Append("pan=stereo|c0=").Append(Level(LeftGain)).Append("*c0|c1=").Append(Level(RightGain)).Append("*c1,")
         End If
         ' A constant volume is folded into one gain, with no filter at all when the gain is 1.
         If Piece.Volume.IsConstant(Flat) Then
