@@ -242,12 +242,12 @@ Public NotInheritable Class FilmNames
         Dim Said As String
         Dim After As String
 
-        out.Title = ""
-        out.Year = 0
-        out.Resolution = ""
-        out.Season = 0
-        out.Episode = 0
-        out.IsEpisode = false
+        Out.Title = ""
+        Out.Year = 0
+        Out.Resolution = ""
+        Out.Season = 0
+        Out.Episode = 0
+        Out.IsEpisode = false
 
         try
             Real = Path.GetFileNameWithoutExtension(FullPath)
@@ -296,7 +296,7 @@ Public NotInheritable Class FilmNames
         ' Only the first resolution in the name counts; '2160P' is kept as '2160p'.
         Resolved = Regex.Match(Working, "(?<!\d)(\d{3,4})(p|i)(?!\w)", RegexOptions.IgnoreCase)
         If Resolved.Success Then
-            out.Resolution = Resolved.Groups(1).Value & Resolved.Groups(2).Value.ToLowerInvariant
+            Out.Resolution = Resolved.Groups(1).Value & Resolved.Groups(2).Value.ToLowerInvariant
         End If
 
         'The title comes before the year.
@@ -336,10 +336,10 @@ Public NotInheritable Class FilmNames
         ' one word through them and is never split at its dots.
         Said = Said.Replace(Held, "."c)
         Said = Regex.Replace(Said, "\s+", " ").Trim
-        out.Title = Cased(Said)
+        Out.Title = Cased(Said)
 
         'Cutting may leave nothing of a title; then the whole name is used.
-        If out.Title = ""
+        If Out.Title = ""
             ' Only the dots of the file name become spaces here; underscores and brackets stay.
             Out.Title = Cased(Real.Replace(".", " ")) ' Name uses '.' as a space.
         End If
@@ -528,7 +528,7 @@ Public NotInheritable Class FilmNames
         End If
 
         'A leading article goes to the end when the style asks for it.
-        If How.ArticleLast Then AlsoKept = ArticleMoved(alsokept)
+        If How.ArticleLast Then AlsoKept = ArticleMoved(AlsoKept)
 
         'An episode is marked with its season and episode.
         If Series = True
@@ -545,11 +545,11 @@ Public NotInheritable Class FilmNames
         End If
 
         If How.WithResolution = true
-            If If(Resolution, "").Trim <> "" then alsokept &= " [" & Resolution.Trim & "]"
+            If If(Resolution, "").Trim <> "" then AlsoKept &= " [" & Resolution.Trim & "]"
         end if
 
         'Stray spaces go, and doubled full stops before the extension become one.
-        Filed = Regex.Replace(alsokept, "\s+", " ").Trim
+        Filed = Regex.Replace(AlsoKept, "\s+", " ").Trim
         ' Extension is expected to bring its own leading dot, so 'S.W.A.T.' and '.mkv' would give
         ' 'S.W.A.T..mkv', which this turns into 'S.W.A.T.mkv'. Any run of dots elsewhere in the
         ' name is cut to one as well.
@@ -582,7 +582,7 @@ Public NotInheritable Class FilmNames
             ' Relocated only once it has succeeded.
             FileChanges.LettingGo(FullPath)
             try
-                File.Move(FullPath, newlynamed)
+                File.Move(FullPath, NewlyNamed)
             Catch ex As Exception
                 FileChanges.Kept(FullPath)
                 ' The rethrow reaches the outer handler, so a failed move also returns ''.
