@@ -257,10 +257,10 @@ Public NotInheritable Class FilmNames
         If Real = "" Then Return Out
 
         'Initials such as 'S.W.A.T.' keep their dots, held aside while the other dots become spaces.
-        working = Regex.Replace(Real, "\b(?:[A-Za-z]\.){2,}",
+        Working = Regex.Replace(Real, "\b(?:[A-Za-z]\.){2,}",
             Function(M As Match) M.Value.Replace("."c, Held) & " ")
 
-        working = working.Replace("."c, " "c).Replace("_"c, " "c)
+        Working = Working.Replace("."c, " "c).Replace("_"c, " "c)
         ' This must be tested before the next line blanks out the brackets, since after it '(2020)
         ' Example' and '2020 Example' can no longer be told apart.
         NameLed = Regex.IsMatch(Working, "^\s*[\(\[]\s*(18[89]\d|19\d\d|20\d\d)\s*[\)\]]")
@@ -276,7 +276,7 @@ Public NotInheritable Class FilmNames
         Spoken = Regex.Matches(Working, "(?<!\d)(18[89]\d|19\d\d|20\d\d)(?!\d)")
         ' -1 means no year was taken; Start is only 0 or more when one was, so Spoken is never
         ' empty where Start is used.
-        start = -1
+        Start = -1
 
         If Spoken.Count > 0 Then
             Dim YearSpoken As Match = If(NameLed, Spoken(0), Spoken(Spoken.Count - 1))
@@ -307,7 +307,7 @@ Public NotInheritable Class FilmNames
             Said = TitleAfter(Working, If(NameLed, Spoken(0), Spoken(Spoken.Count - 1)))
 
         Else 'With no year, the whole name is worked on.
-            Said = working
+            Said = Working
         End If
 
         Said = Cut(Said)
@@ -366,10 +366,10 @@ Public NotInheritable Class FilmNames
         Season = Integer.Parse(Spoken.Groups(1).Value)
         Episode = Integer.Parse(Spoken.Groups(2).Value)
         'What follows the mark is the episode's title.
-        After = Said.Substring(spoken.Index + spoken.Length).TrimStart(" "c, "-"c, "_"c, ":"c, "."c, ","c).TrimEnd
+        After = Said.Substring(Spoken.Index + Spoken.Length).TrimStart(" "c, "-"c, "_"c, ":"c, "."c, ","c).TrimEnd
 
         'Nothing after the mark: what stands before it is used instead.
-        If After = "" then after = Said.Substring(0, spoken.Index).Trim(" "c, "-"c, "_"c, ":"c, ","c)
+        If After = "" then After = Said.Substring(0, Spoken.Index).Trim(" "c, "-"c, "_"c, ":"c, ","c)
         Return True
     End Function
 
@@ -461,7 +461,7 @@ Public NotInheritable Class FilmNames
                 Loop
 
                 If Letter < Worded.Length Then
-                    worded = Worded.Substring(0, Letter) & Char.ToUpperInvariant(Worded(Letter)) & Worded.Substring(Letter + 1)
+                    Worded = Worded.Substring(0, Letter) & Char.ToUpperInvariant(Worded(Letter)) & Worded.Substring(Letter + 1)
                 end if
             End If
 
@@ -516,11 +516,11 @@ Public NotInheritable Class FilmNames
         ' An article already filed last is brought to the front first, so ArticleMoved can find it
         ' and a name is never filed twice, and a style without ArticleLast gets 'The Example'
         ' back.
-        filed = ArticleRestored(Title)
+        Filed = ArticleRestored(Title)
         AlsoKept = TrackNames.Filed(Filed)
         ' An empty name here gives an empty result, which Renamed takes as nothing to rename.
         If AlsoKept = "" then return ""
-        If How Is Nothing then how = new Style
+        If How Is Nothing then How = new Style
 
         'A name ending in initials keeps the last one's full stop.
         If Regex.IsMatch(Filed, "(?:[A-Za-z]\.){2,}$") AndAlso AlsoKept.EndsWith(".") = false
