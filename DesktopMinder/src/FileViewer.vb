@@ -724,12 +724,12 @@ Public Class FileViewer
 
   ''' <summary>Points the watching ears at the current folder and branch flavor.</summary>
   Private Sub Listen()
-    Dim DegreeBranch = (ViewMode = PaneView.Tree)
+    Dim Deep = (ViewMode = PaneView.Tree)
     ' The ears are re-aimed only when the folder or the Tree flag differs from what they last got,
     ' so repeated rebuilds keep the same watch.
-    If Ears.Hearing <> SourcePath OrElse HeardDeep <> DegreeBranch Then
-      Ears.Watch(SourcePath, DegreeBranch)
-      HeardDeep = DegreeBranch
+    If Ears.Hearing <> SourcePath OrElse HeardDeep <> Deep Then
+      Ears.Watch(SourcePath, Deep)
+      HeardDeep = Deep
     End If
   End Sub
 
