@@ -774,7 +774,7 @@ Public NotInheritable Class FlatMoves
         End Try
         MailChecks.Working("")
         If Found.Abandoned Then MailChecks.Tell("Move All was canceled before anything was changed.") : Return Nothing
-        If Found.Truncated Then MailChecks.Tell("Nothing was moved: some folders inside " & Name & " are nested more than " & CStr(64) & " levels deep, so Move All cannot see everything below it.") : Return Nothing
+        If Found.Truncated Then MailChecks.Tell("Nothing was moved: some folders inside " & Name & " are nested more than " & CStr(FlatTree.MostDepth) & " levels deep, so Move All cannot see everything below it.") : Return Nothing
         Dim Plan As MovePlan = Found.Plan
         If Plan.Movers.Count = 0 AndAlso Plan.Emptying = 0 Then MailChecks.Tell("There is nothing in the folders inside " & Name & " to move.") : Return Nothing
         ' Confirming can be set to something else, for example to go ahead without asking.
