@@ -209,7 +209,7 @@ Partial Public NotInheritable Class Dressing
         ' failure from overwriting the roll with a list holding only this item.
         If List Is Nothing Then Return
         ' Skips the write when the item is already listed as it should be.
-        If CType(List.Any(Function(One As String) SamePath(One, FullPath)), Boolean) = Wearing_ Then Return
+        If List.Any(Function(One As String) SamePath(One, FullPath)) = Wearing_ Then Return
         If Wearing_ Then
           List.Add(FullPath)
         Else
