@@ -265,11 +265,11 @@ Public NotInheritable Class HelperFetch
             'There is no web in the never never land of local folders and file copies. But we still need
             'to check against the hashlist. Here we do that
             If HelperFetch.Local() Then
-                Dim Pool As String = Path.Combine(HelperFetch.Source, HashList)
+                Dim ListPath As String = Path.Combine(HelperFetch.Source, HashList)
                 ' A missing local hash list returns no hash, and the caller then refuses the
                 ' download.
-                If Not File.Exists(Pool) Then Return ""
-                Checksums = Await Task.Run(Function() File.ReadAllText(Pool), Cancel).ConfigureAwait(False)
+                If Not File.Exists(ListPath) Then Return ""
+                Checksums = Await Task.Run(Function() File.ReadAllText(ListPath), Cancel).ConfigureAwait(False)
             Else
                 ' if the input is not local, read the hash list off the site
                 Checksums = Await Web.GetStringAsync(HelperFetch.Source & HashList).ConfigureAwait(False)
