@@ -459,17 +459,17 @@ Public NotInheritable Class LibraryChart
    ''' </summary>
    Private Shared Function Beginning(Name As String, Letters_ As Integer) As String
       ' Leading brackets, quotes and dots are skipped, so "'Round Midnight" files under "R".
-      Dim call_ As String = If(Name, "").Trim.TrimStart("("c, "["c, """"c, "'"c, "."c)
-      If call_ = "" Then Return "#"
-      If Not Char.IsLetterOrDigit(call_(0)) Then Return "#"
+      Dim Trimmed As String = If(Name, "").Trim.TrimStart("("c, "["c, """"c, "'"c, "."c)
+      If Trimmed = "" Then Return "#"
+      If Not Char.IsLetterOrDigit(Trimmed(0)) Then Return "#"
 
       ' At one letter, every name that begins with a digit shares "0-9". Deeper, the digits are
       ' kept, so "2Pac" at two letters gives "2p".
-      If Char.IsDigit(call_(0)) AndAlso Letters_ = 1 Then Return "0-9"
+      If Char.IsDigit(Trimmed(0)) AndAlso Letters_ = 1 Then Return "0-9"
 
-      Dim hack As String = call_.Substring(0, Math.Min(Letters_, call_.Length))
+      Dim Front As String = Trimmed.Substring(0, Math.Min(Letters_, Trimmed.Length))
       ' For example, "beatles" at two letters gives "Be".
-      Return Char.ToUpperInvariant(hack(0)) & hack.Substring(1).ToLowerInvariant()
+      Return Char.ToUpperInvariant(Front(0)) & Front.Substring(1).ToLowerInvariant()
    End Function
 
    ''' <summary>
