@@ -903,7 +903,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
         Snapped.Add(_Playhead)
         ' Along is the raw mouse shift in frames, rounded by CLng. For example, 50 pixels right at
         ' 20 pixels a second and 30 frames a second is 2.5 s, so 75 frames.
-        Dim Along2 As Long = Along
+        Dim SnappedAlong As Long = Along
         Dragging.Snapped = Nothing
         Dim Best As Long? = Nothing
         ' snap on the edge which comes closest to a snap point
@@ -919,11 +919,11 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
                 Dragging.Snapped = Where.Value
             End If
         Next
-        If Best IsNot Nothing Then Along2 = Along + Best.Value
+        If Best IsNot Nothing Then SnappedAlong = Along + Best.Value
         ' A shift that would put the earliest start before frame 0 is held at exactly 0. The snap
         ' mark is dropped then, because the clips no longer sit on it.
-        If First + Along2 < 0 Then
-            Along2 = -First
+        If First + SnappedAlong < 0 Then
+            SnappedAlong = -First
             Dragging.Snapped = Nothing
         End If
 
@@ -946,9 +946,9 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
             Depths = Math.Max(-TopLayer, Math.Min(_Project.Layers.Count - 1 - BottomLayer, Depths))
         End If
 
-        Dragging.MoveFrames = Along2
+        Dragging.MoveFrames = SnappedAlong
         Dragging.MoveLayers = Depths
-        Dragging.Plan = MomentVerbs.Dragged(_Project, Dragging.Ids, Along2, Depths)
+        Dragging.Plan = MomentVerbs.Dragged(_Project, Dragging.Ids, SnappedAlong, Depths)
     End Sub
 
     ' An edge of a clip being dragged, trimming or lengthening the clip.
