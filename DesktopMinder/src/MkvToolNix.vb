@@ -94,12 +94,12 @@ Public NotInheritable Class MkvToolNix
             End If
         End If
 
-        Dim Envoy As String = Search()
+        Dim Exe As String = Search()
         ' FoundAt is also set on success, but it is only read for a cached "".
         FoundAt = DateTime.UtcNow
-        Found = Envoy
+        Found = Exe
 
-        Return Envoy
+        Return Exe
     End Function
 
     ''' <summary>
@@ -138,8 +138,8 @@ Public NotInheritable Class MkvToolNix
     Private Shared Function Folders(Expand As Boolean) As List(Of String)
         Dim Suggests As New List(Of String)
         Try
-            Dim Envoy As String = Helpers.Chosen(PropEditExe)
-            If Envoy <> "" Then Suggests.Add(Path.GetDirectoryName(Envoy))
+            Dim Exe As String = Helpers.Chosen(PropEditExe)
+            If Exe <> "" Then Suggests.Add(Path.GetDirectoryName(Exe))
         Catch
         End Try
 
