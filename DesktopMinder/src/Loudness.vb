@@ -137,8 +137,8 @@ Public NotInheritable Class Loudness
         ' The relative gate sits 10 dB below the energy mean of the blocks that passed the
         ' absolute gate. With blocks of -20 and -40, the mean is about -23.0 and the gate about
         ' -33.0, so -40 drops out and the result is -20.
-        Dim Ungate As Double = Mean(Live) + RelativeGate
-        Dim Heard = Live.Where(Function(B) B > Ungate).ToList
+        Dim Threshold As Double = Mean(Live) + RelativeGate
+        Dim Heard = Live.Where(Function(B) B > Threshold).ToList
         If Heard.Count = 0 Then Return Double.NaN
         Return Mean(Heard)
     End Function
