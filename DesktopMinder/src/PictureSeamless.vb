@@ -194,9 +194,9 @@ Friend NotInheritable Class PictureSeamless
         Parallel.For(0, Rows,
             Sub(Y As Integer)
                 Dim From As Integer = (Y Mod Tall) * Wide,
-                    Intent As Integer = Y * Pack
+                    Onto As Integer = Y * Pack
                 For Index As Integer = 0 To Over - 1
-                    Array.Copy(Source, From, Result, Intent + Index * Wide, Wide)
+                    Array.Copy(Source, From, Result, Onto + Index * Wide, Wide)
                 Next
             End Sub)
 
