@@ -935,7 +935,7 @@ Friend NotInheritable Class PictureCanvas : Inherits Panel
         Return CropGrip.None
     End Function
     Private Shared Function CursorFor(Grip As CropGrip) As Cursor
-        Select Case CType(Grip And (CropGrip.Left Or CropGrip.Top Or CropGrip.Right Or CropGrip.Bottom), CropGrip)
+        Select Case Grip And (CropGrip.Left Or CropGrip.Top Or CropGrip.Right Or CropGrip.Bottom)
             Case CropGrip.Left Or CropGrip.Top, CropGrip.Right Or CropGrip.Bottom : Return Cursors.SizeNWSE
             Case CropGrip.Top Or CropGrip.Right, CropGrip.Left Or CropGrip.Bottom : Return Cursors.SizeNESW
             Case CropGrip.Left, CropGrip.Right : Return Cursors.SizeWE
