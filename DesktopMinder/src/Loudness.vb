@@ -408,8 +408,8 @@ Public NotInheritable Class Loudness
                     ' Boosts come in whole 1.5 dB steps, rounded down so they never pass Asked.
                     ' Asked can already be the headroom cap. For example, 4.0 dB gives 2 steps,
                     ' which is 3.0 dB.
-                    Dim Frames As Integer = CInt(Asked / 1.5)
-                    While Frames > 0 AndAlso Frames * 1.5 > Asked + 0.0001
+                    Dim Frames As Integer = CInt(Asked / Mp3Gain.StepDb)
+                    While Frames > 0 AndAlso Frames * Mp3Gain.StepDb > Asked + 0.0001
                         Frames -= 1
                     End While
                     If Frames = 0 Then Return Outcome
@@ -422,7 +422,7 @@ Public NotInheritable Class Loudness
                         Return Outcome
                     End If
                     ' Reports the steps actually moved, which may be fewer than asked.
-                    Outcome.Db = FramesMoved * 1.5
+                    Outcome.Db = FramesMoved * Mp3Gain.StepDb
                 Case Ways.OpusHeader
                     Dim Moved = OpusGain.Shift(FullPath, Temporary, Asked)
                     If Moved = 0.0 Then TryDelete(Temporary) : Return Outcome
