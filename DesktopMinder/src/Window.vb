@@ -542,37 +542,37 @@ Public NotInheritable Class TextBoxFindTarget
 
         ' Where the edited region ends in the old text and in the new one, and
         ' how much longer the new text is.
-        Dim StayL = Before.Length - Last, StayI = Now.Length - Last, Grew = Now.Length - Before.Length
+        Dim OldEnd = Before.Length - Last, NewEnd = Now.Length - Last, Grew = Now.Length - Before.Length
 
-        ' For example, "abcd" edited to "abXcd" gives First 2, Last 2, StayL 2, StayI 3 and Grew
+        ' For example, "abcd" edited to "abXcd" gives First 2, Last 2, OldEnd 2, NewEnd 3 and Grew
         ' 1. A stain on d at 3 moves to 4, a stain on bc from 1 grows to cover bXc, and the new X
         ' at 2 becomes a stain of its own. The loop runs from the end so that RemoveAt skips no
         ' stain.
         For Number = Painted.Count - 1 To 0 Step -1
 
-            Dim StayL_ = Painted(Number).Start, StayI_ = Painted(Number).Start + Painted(Number).Length
+            Dim StainStart = Painted(Number).Start, StainEnd = Painted(Number).Start + Painted(Number).Length
 
             ' A stain that ends before the edit stays where it is.
-            If StayI_ <= First Then Continue For
+            If StainEnd <= First Then Continue For
 
-            If StayL_ >= StayL Then
+            If StainStart >= OldEnd Then
 
                 ' A stain after the edited region moves with it.
-                StayL_ += Grew
-                StayI_ += Grew
+                StainStart += Grew
+                StainEnd += Grew
 
             Else
 
                 ' A stain that reaches into the edited region is cut to fit.
-                StayL_ = Math.Min(StayL_, First)
-                StayI_ = If(StayI_ >= StayL, StayI_ + Grew, StayI)
+                StainStart = Math.Min(StainStart, First)
+                StainEnd = If(StainEnd >= OldEnd, StainEnd + Grew, NewEnd)
             End If
 
-            StayL_ = Math.Max(0, Math.Min(StayL_, Now.Length))
-            StayI_ = Math.Max(StayL_, Math.Min(StayI_, Now.Length))
+            StainStart = Math.Max(0, Math.Min(StainStart, Now.Length))
+            StainEnd = Math.Max(StainStart, Math.Min(StainEnd, Now.Length))
 
-            Painted(Number).Start = StayL_
-            Painted(Number).Length = StayI_ - StayL_
+            Painted(Number).Start = StainStart
+            Painted(Number).Length = StainEnd - StainStart
 
             ' A stain with nothing left under it is dropped.
             If Painted(Number).Length = 0 Then Painted.RemoveAt(Number)
@@ -581,16 +581,16 @@ Public NotInheritable Class TextBoxFindTarget
 
         ' The new text of the edited region is kept as a stain of its own,
         ' joined to the last stain where that one has no color and touches it.
-        If StayI > First Then
-            Dim Last_ = If(Painted.Count > 0, Painted(Painted.Count - 1), Nothing)
-            If Last_ IsNot Nothing AndAlso Last_.Was.IsEmpty AndAlso
-               Last_.Start <= First AndAlso Last_.Start + Last_.Length >= First Then
-                Last_.Length = Math.Max(Last_.Start + Last_.Length, StayI) - Last_.Start
+        If NewEnd > First Then
+            Dim LastStain = If(Painted.Count > 0, Painted(Painted.Count - 1), Nothing)
+            If LastStain IsNot Nothing AndAlso LastStain.Was.IsEmpty AndAlso
+               LastStain.Start <= First AndAlso LastStain.Start + LastStain.Length >= First Then
+                LastStain.Length = Math.Max(LastStain.Start + LastStain.Length, NewEnd) - LastStain.Start
             Else
                 Dim LaidDown As New Stain
                 With LaidDown
                     .Start = First
-                    .Length = StayI - First
+                    .Length = NewEnd - First
                     .Was = Color.Empty
                 End With
                 Painted.Add(LaidDown)
