@@ -466,9 +466,9 @@ Public NotInheritable Class VideoFolder
             Try
                 ' Only the making folder is removed, and never the project folder or the film.
                 If Project <> "" AndAlso IO.Directory.Exists(Project) Then IO.Directory.Delete(Project, True)
-            Catch Caught1 As Exception
+            Catch CleanupCaught As Exception
                 Remains = " (" & IO.Path.GetFileName(Project) & ", which was being made, could not be removed: " &
-                    Caught1.Message & ")"
+                    CleanupCaught.Message & ")"
             End Try
             Return "The film was not made into a video, and is as it was: " & Why & Remains
         End Try
@@ -507,7 +507,7 @@ Public NotInheritable Class VideoFolder
         Catch Caught As Exception
             Try
                 If IO.Directory.Exists(Temporary) Then IO.Directory.Delete(Temporary, True)
-            Catch Caught1 As Exception
+            Catch CleanupCaught As Exception
             End Try
             ' A failure to clean up is swallowed so that the first exception is the one rethrown.
             Throw
