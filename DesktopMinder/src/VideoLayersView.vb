@@ -551,12 +551,12 @@ Public NotInheritable Class VideoLayersView
             Case StretchGrip.Body
 
                 ' A moment shown on more than one row is COPIED to the row it was dragged to.
-                Dim AllN = Layers.Sum(Function(L) L.Items.OfType(Of VideoEditClip)().Count(
+                Dim Showings = Layers.Sum(Function(L) L.Items.OfType(Of VideoEditClip)().Count(
                 Function(C) C.MomentId = EditOnClip.MomentId))
 
                 Dim At As Long = FrameNear(EditOnClip.Start)
 
-                If AllN > 1 Then
+                If Showings > 1 Then
 
                     Dim Copied = MomentVerbs.Copied(_Project, EditOnClip.MomentId, At, Layer.Index)
                     ' The new moment is selected only when the copy rolled forward. On a
