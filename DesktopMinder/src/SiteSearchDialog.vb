@@ -239,13 +239,13 @@ Public NotInheritable Class SiteSearchDialog
             End If
             Dim Owner = Doc.ChartControl()
             Dim W As Rectangle = Screen.FromControl(Owner).WorkingArea
-            Dim At2 As Rectangle = Owner.RectangleToScreen(Owner.ClientRectangle)
+            Dim Chart As Rectangle = Owner.RectangleToScreen(Owner.ClientRectangle)
             ' Otherwise it goes 24 pixels inside the chart's top-right, clamped to the working
             ' area. Example: chart right edge at 1500 and width 780 give X = 696, unless that
             ' would pass W.Right - 780.
             Location = New Point(
-                Math.Max(W.Left, Math.Min(At2.Right - Width - 24, W.Right - Width)),
-                Math.Max(W.Top, Math.Min(At2.Top + 24, W.Bottom - Height)))
+                Math.Max(W.Left, Math.Min(Chart.Right - Width - 24, W.Right - Width)),
+                Math.Max(W.Top, Math.Min(Chart.Top + 24, W.Bottom - Height)))
         Catch ex As Exception
             StartPosition = FormStartPosition.CenterParent
         End Try
