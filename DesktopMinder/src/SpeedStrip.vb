@@ -29,7 +29,7 @@ Public Class SpeedStrip
 
 	''' <summary>The height that the ruler and the track need together.</summary>
 	Private Sub FitHeight()
-		Dim needs = CType(Zoom, Control).Height + Math.Max(112, Layer.HeaderNeeds) + 2
+		Dim needs = Zoom.Height + Math.Max(112, Layer.HeaderNeeds) + 2
 		MinimumSize = New Size(0, needs)
 		' The height only grows here; MinimumSize keeps it from being set below the need.
 		If Height < needs Then Height = needs
