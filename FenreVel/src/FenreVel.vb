@@ -361,15 +361,15 @@ Public Class InitializationBox
         Dim From As Integer = Bar.Value
         ' The bar is held until Appeared plus MinimumDisplay, and always for at least 250 ms
         ' more. If the form never appeared or the minimum is zero, only those 250 ms are used.
-        Dim Norming As Date = If(Appeared = Date.MinValue OrElse MinimumDisplay <= TimeSpan.Zero, Date.Now, Appeared.Add(MinimumDisplay))
-        If Norming < Date.Now.AddMilliseconds(250) Then Norming = Date.Now.AddMilliseconds(250)
+        Dim EndsAt As Date = If(Appeared = Date.MinValue OrElse MinimumDisplay <= TimeSpan.Zero, Date.Now, Appeared.Add(MinimumDisplay))
+        If EndsAt < Date.Now.AddMilliseconds(250) Then EndsAt = Date.Now.AddMilliseconds(250)
 
         Dim Start As Date = Date.Now
         ' The bar fills linearly from its current value to 100 over the remaining time. For
         ' example, at 40 with 500 ms left it shows 70 after 250 ms. The 1 ms floor avoids
         ' dividing by zero.
-        Dim Span As Double = Math.Max(1.0, (Norming - Start).TotalMilliseconds)
-        Do While Date.Now < Norming
+        Dim Span As Double = Math.Max(1.0, (EndsAt - Start).TotalMilliseconds)
+        Do While Date.Now < EndsAt
             Dim Fraction As Double = Math.Min(1.0, (Date.Now - Start).TotalMilliseconds / Span)
             Show_(From + CInt((Bar.Maximum - From) * Fraction))
             ' This loop blocks the splash thread, so DoEvents keeps the form painting while it
