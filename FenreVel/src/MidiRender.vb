@@ -142,10 +142,10 @@ Public NotInheritable Class MidiRender
 
     Private Shared Sub Look()
         SyncLock Gate
-            Dim Worth = _Synth <> "" AndAlso _SoundFont <> ""
+            Dim BothFound = _Synth <> "" AndAlso _SoundFont <> ""
             ' Once both are found, no look is taken again until LookAgain. While either is
             ' missing, a new look is taken at most once per RetryAfter.
-            If Looked AndAlso (Worth OrElse (Date.UtcNow - LookedAt) < RetryAfter) Then Return
+            If Looked AndAlso (BothFound OrElse (Date.UtcNow - LookedAt) < RetryAfter) Then Return
             Looked = True : LookedAt = Date.UtcNow
             Dim SynthOld = _Synth, SoundFontOld = _SoundFont
             _Synth = FindSynth()
