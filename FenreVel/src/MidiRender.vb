@@ -367,8 +367,8 @@ Public NotInheritable Class MidiRender
             End If
             ' Groups are keyed by the resolved path, ignoring case, in the order their first
             ' channel appears. Played uses that index in its temp file names.
-            Dim Sameness = Plan.Groups.FindIndex(Function(G) String.Equals(G.Key, FontForUse, StringComparison.OrdinalIgnoreCase))
-            If Sameness < 0 Then Plan.Groups.Add(New KeyValuePair(Of String, List(Of Integer))(FontForUse, New List(Of Integer) From {Use})) Else Plan.Groups(Sameness).Value.Add(Use)
+            Dim GroupIndex = Plan.Groups.FindIndex(Function(G) String.Equals(G.Key, FontForUse, StringComparison.OrdinalIgnoreCase))
+            If GroupIndex < 0 Then Plan.Groups.Add(New KeyValuePair(Of String, List(Of Integer))(FontForUse, New List(Of Integer) From {Use})) Else Plan.Groups(GroupIndex).Value.Add(Use)
         Next
         Return Plan
     End Function
