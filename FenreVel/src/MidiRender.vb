@@ -596,7 +596,7 @@ Public NotInheritable Class MidiRender
         Catch
             Return False
         Finally
-            For Each Minded In Recordings : Tidy(Minded) : Next
+            For Each Recording In Recordings : Tidy(Recording) : Next
         End Try
     End Function
 
