@@ -245,16 +245,16 @@ Public Class BrandWatch
                 ' A name in the sender or subject counts on a single hit.
                 Dim InHead As Boolean = BrandWatch.Matches(B.Named, HeadText) > 0 OrElse BrandWatch.Matches(B.Named, HeadCloaked) > 0
                 ' A name only in the body counts when the brand allows it and it is named at least twice
-                Dim AimedLure As Boolean = B.BodyCounts AndAlso
+                Dim InBody As Boolean = B.BodyCounts AndAlso
                     Not Math.Max(BrandWatch.Matches(B.Named, BodyText), BrandWatch.Matches(B.Named, BodyCloaked)) < 2
-                If Not (InHead OrElse AimedLure) Then Continue For
+                If Not (InHead OrElse InBody) Then Continue For
 
                 Dim Points As Double = 0
                 Dim Why As New List(Of String)()
                 ' For example, a name in the subject (2.5), twice in the body (1.5), a notice
                 ' (1.5), a list header (1) and a known company (2) give 8.5.
                 If InHead Then Points += 2.5
-                If AimedLure Then Points += 1.5
+                If InBody Then Points += 1.5
                 ' An official body is judged by the lures alone; any other brand by every notice word
                 If If(B.Official, Called, Noticed) Then
                     Points += 1.5
