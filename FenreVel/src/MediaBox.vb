@@ -167,9 +167,9 @@ Partial Public Class MediaBox : Inherits UserControl
                                     ' Present calls Quiet, which clears StartingAt. A
                                     ' place asked for with StartAt while the engine was
                                     ' starting is kept and put back after the repeat.
-                                    Dim patience As Long = StartingAt
+                                    Dim keptStart As Long = StartingAt
                                     Present(FullPath)
-                                    If patience >= 0 Then StartingAt = patience
+                                    If keptStart >= 0 Then StartingAt = keptStart
                                 End Sub, TaskScheduler.FromCurrentSynchronizationContext())
             ' True here means the file exists and will be opened once the engine is up, not that
             ' it is open yet.
