@@ -19,17 +19,17 @@ Public Class ArtistCredits
 
     ' '(feat. X)', '[ft X]', '(with X)' and the like, in brackets.
     Private Shared ReadOnly Bracketed As New Regex(
-        "\s*[\(\[\{]\s*(?:feat\.?|featuring|ft\.?|with|duet\s+with|w/)\s+([^\)\]\}]+?)\s*[\)\]\}]",
+        "\s*[\(\[\{]\s*" & CreditWord & "\s+([^\)\]\}]+?)\s*[\)\]\}]",
         RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     ' A bare 'feat. X' at the end of a title.
     Private Shared ReadOnly TitleTrailing As New Regex(
-        "\s+(?:feat\.?|featuring|ft\.?|w/)\s+(.+?)\s*$",
+        "\s+" & BareCreditWord & "\s+(.+?)\s*$",
         RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     ' A bare 'feat.' between names in an artist tag.
     Private Shared ReadOnly ArtistCreditSplit As New Regex(
-        "\s+(?:feat\.?|featuring|ft\.?|w/)\s+",
+        "\s+" & BareCreditWord & "\s+",
         RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 
     ' Separators that always divide names in a tag.
