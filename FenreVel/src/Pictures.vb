@@ -153,10 +153,10 @@ Friend Module Pictures
                Using Font As New Font("Segoe UI", 15, FontStyle.Bold, GraphicsUnit.Pixel)
                   G.DrawString("T", Font, Brushes.DimGray, 2, 3)
                End Using
-               Dim [As] As New Pen(Color.FromArgb(200, 40, 40), 3)
-               [As].StartCap = LineCap.Round
-               [As].EndCap = LineCap.Round
-               Using Cross As Pen = [As]
+               Dim Red As New Pen(Color.FromArgb(200, 40, 40), 3)
+               Red.StartCap = LineCap.Round
+               Red.EndCap = LineCap.Round
+               Using Cross As Pen = Red
                   G.DrawLine(Cross, 17, 16, 28, 28)
                   G.DrawLine(Cross, 28, 16, 17, 28)
                End Using
