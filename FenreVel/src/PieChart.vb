@@ -159,11 +159,11 @@ Public Class PieChart
     Private Shared Sub DrawOverlay(Implement As Graphics, Overlay As Image, Rect As Rectangle)
 
         ' Matrix33 scales alpha; the rest stays identity, so the overlay keeps its colours.
-        Dim Dither As New Drawing.Imaging.ColorMatrix
-        Dither.Matrix33 = OverlayOpacity
+        Dim Fade As New Drawing.Imaging.ColorMatrix
+        Fade.Matrix33 = OverlayOpacity
 
         Using ImageAttr As New Drawing.Imaging.ImageAttributes()
-            ImageAttr.SetColorMatrix(Dither, Drawing.Imaging.ColorMatrixFlag.Default, Drawing.Imaging.ColorAdjustType.Bitmap)
+            ImageAttr.SetColorMatrix(Fade, Drawing.Imaging.ColorMatrixFlag.Default, Drawing.Imaging.ColorAdjustType.Bitmap)
             Using Path As New Drawing2D.GraphicsPath()
                 Path.AddEllipse(Rect)
                 ' The state is restored in Finally so the ellipse clip does not outlive this call.
