@@ -246,8 +246,8 @@ Public Class RingGauge : Inherits Control
                     If small IsNot Nothing Then
                         ' The sub caption is drawn 45% of the way from the text colour towards the
                         ' background, so it reads as secondary.
-                        Using kit As New SolidBrush(Blend(ForeColor, BackColorBehind(), 0.45F))
-                            Surface.DrawString(SubCaption, small, kit, Ring.Left + (Ring.Width - hint.Width) / 2,
+                        Using pale As New SolidBrush(Blend(ForeColor, BackColorBehind(), 0.45F))
+                            Surface.DrawString(SubCaption, small, pale, Ring.Left + (Ring.Width - hint.Width) / 2,
                                                upper + extent.Height)
                         End Using
                     End If
