@@ -132,16 +132,16 @@ Public Class Pop3Service
         If Held IsNot Nothing Then
             Reopen()
             ' This is the listing taken when the held connection was opened, not a fresh one.
-            Return Setted(HeldUids)
+            Return AsSet(HeldUids)
         End If
         Using Client = Connected()
-            Dim Current = Setted(ListedUids(Client))
+            Dim Current = AsSet(ListedUids(Client))
             Client.Disconnect(quit:=True)
             Return Current
         End Using
     End Function
 
-    Private Shared Function Setted(Uids As IList(Of String)) As HashSet(Of String)
+    Private Shared Function AsSet(Uids As IList(Of String)) As HashSet(Of String)
         If Uids Is Nothing Then Return Nothing
         ' Empty UIDs are dropped and duplicates collapse; the comparison is ordinal, so UIDs
         ' differing only in case stay apart.
