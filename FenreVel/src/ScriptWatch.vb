@@ -159,7 +159,7 @@ Public Class ScriptWatch
         End Try
         Dim Learned As New HashSet(Of Script) From {Script.Latin}
         For Each Has In Mail
-            If Has.Value >= 2 Then Learned.Add(Has.Key)
+            If Has.Value >= LeastMessages Then Learned.Add(Has.Key)
         Next
         Try
             For Each One In If(Cleared, {})
