@@ -84,24 +84,24 @@ Friend Class SlideTab
       Return If(Me.Hot AndAlso Not Me._Selected, _
                 Mixed(S, Color.White, 0.3), S)
     End If
-    Dim SN As Color = If(Me.Owner IsNot Nothing, _
+    Dim Face As Color = If(Me.Owner IsNot Nothing, _
         Me.Owner.TabFace, SystemColors.Menu)
-    Dim CL As Color = If(Me.Panel Is Nothing, _
+    Dim Tint As Color = If(Me.Panel Is Nothing, _
         SystemColors.Control, _
         If(Me.Panel.TabColor.IsEmpty, _
            Me.Panel.BackColor, Me.Panel.TabColor))
     ' Panels left at Control colour, or fully transparent ones, get system colours instead of a
     ' tint. ARGB values are compared, so a named colour and an equal raw colour match.
-    If CL.ToArgb = SystemColors.Control.ToArgb OrElse CL.A = 0 Then
+    If Tint.ToArgb = SystemColors.Control.ToArgb OrElse Tint.A = 0 Then
       Return If(Me._Selected, SystemColors.Window, _
-                If(Me.Hot, SystemColors.ControlLight, SN))
+                If(Me.Hot, SystemColors.ControlLight, Face))
     End If
     If Me._Selected Then
-      Return CL
+      Return Tint
     ElseIf Me.Hot Then
-      Return Mixed(CL, Color.White, 0.3)
+      Return Mixed(Tint, Color.White, 0.3)
     Else
-      Return Mixed(CL, SN, 0.45)
+      Return Mixed(Tint, Face, 0.45)
     End If
   End Function
   ''' <summary>
@@ -129,7 +129,7 @@ Friend Class SlideTab
     Dim OnRight As Boolean = _
         Me.Owner IsNot Nothing AndAlso Me.Owner.Edge = SlideBox.Edges.Right
     ' Smoothing is restored at the end, since the tab changes it on the shared Graphics.
-    Dim BestQuality = e.Graphics.SmoothingMode
+    Dim WasSmoothing = e.Graphics.SmoothingMode
     e.Graphics.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
     ' The right edge reads top to bottom and the other edges read bottom to top. Each translate
     ' moves the origin to the corner the text starts from.
@@ -154,7 +154,7 @@ Friend Class SlideTab
     End Using
     ' The rotation is undone so later drawing on this Graphics is not turned.
     e.Graphics.ResetTransform()
-    e.Graphics.SmoothingMode = BestQuality
+    e.Graphics.SmoothingMode = WasSmoothing
   End Sub
 
 End Class
