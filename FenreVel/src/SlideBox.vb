@@ -546,7 +546,7 @@ Public Class SlideBox
         End If
 
         ' The open panels are captured as objects, because the indices change with the move.
-        Dim WasIdx As List(Of SlidePanel) = MyOpen _
+        Dim WasOpen As List(Of SlidePanel) = MyOpen _
             .Where(Function(I As Integer) I >= 0 AndAlso I < MyPanels.Count) _
             .Select(Function(I As Integer) MyPanels(I)).ToList()
         MyPanels.Remove(Panel)
@@ -561,7 +561,7 @@ Public Class SlideBox
         ' A move by hand becomes the arrangement.
         WantedTop = TopCaptions()
         WantedBottom = EndCaptions()
-        Reopen(WasIdx)
+        Reopen(WasOpen)
         LayOutTabs()
         RaiseEvent Reordered()
         Return True
@@ -904,12 +904,12 @@ Public Class SlideBox
     Private Sub LayOutTabs()
         Dim Y As Integer = 4
         Dim Opening As Boolean = DragTab IsNot Nothing
-        ' Turn is the height of the gap left for the carried tab.
-        Dim Turn As Integer = If(Opening, DragTab.Height + 4, 0)
+        ' Gap is the height left for the carried tab.
+        Dim Gap As Integer = If(Opening, DragTab.Height + 4, 0)
         Dim Slot As Integer = 0
         For Each P As SlidePanel In MyPanels.Where(Function(X As SlidePanel) X.OnStrip AndAlso Not X.AtEnd AndAlso Not X.Tab Is DragTab)
             ' The gap goes above the tab now in the drop slot.
-            If Opening AndAlso Not DragToEnd AndAlso Slot = DragSlot Then Y += Turn
+            If Opening AndAlso Not DragToEnd AndAlso Slot = DragSlot Then Y += Gap
             With P.Tab
                 ' The 2 px on each side inside the strip matches the location's X of 2.
                 .Width = _StripThickness - 4
@@ -920,11 +920,11 @@ Public Class SlideBox
             Slot += 1
         Next
         ' The gap is at the foot of the top group when the slot is past its last tab.
-        If Opening AndAlso Not DragToEnd AndAlso DragSlot >= Slot Then Y += Turn
+        If Opening AndAlso Not DragToEnd AndAlso DragSlot >= Slot Then Y += Gap
         Dim Bottom As Integer = Math.Max(Y, Strip.ClientSize.Height - 4)
         Dim Ends As List(Of SlidePanel) = MyPanels.Where(Function(X As SlidePanel) X.OnStrip AndAlso X.AtEnd AndAlso Not X.Tab Is DragTab).ToList()
         ' A slot past the last bottom tab puts the gap at the very bottom.
-        If Opening AndAlso DragToEnd AndAlso DragSlot >= Ends.Count Then Bottom -= Turn
+        If Opening AndAlso DragToEnd AndAlso DragSlot >= Ends.Count Then Bottom -= Gap
         For I As Integer = Ends.Count - 1 To 0 Step -1
             With Ends(I).Tab
                 .Width = _StripThickness - 4
@@ -932,7 +932,7 @@ Public Class SlideBox
                 .Location = New Point(2, Bottom - .Height)
             End With
             Bottom -= Ends(I).Tab.Height + 4
-            If Opening AndAlso DragToEnd AndAlso DragSlot = I Then Bottom -= Turn
+            If Opening AndAlso DragToEnd AndAlso DragSlot = I Then Bottom -= Gap
         Next
     End Sub
 
