@@ -394,14 +394,14 @@ Public Class StretchableContainer
     ''' </summary>
     Public Function ItemRect(Item As StretchItem) As Rectangle
         Dim Lane As Rectangle = LaneBounds
-        Dim Left1 As Integer = Px(ToPixel(Item.Start))
+        Dim Left As Integer = Px(ToPixel(Item.Start))
         ' An item of zero or negative length still gets one pixel of width, and its band at least
         ' one pixel of height.
-        Dim Right1 As Integer = Math.Max(Left1 + 1, Px(ToPixel(Item.Finish)))
+        Dim Right As Integer = Math.Max(Left + 1, Px(ToPixel(Item.Finish)))
 
         Dim Band = ItemBand(Item, Lane)
 
-        Return Rectangle.FromLTRB(Left1, Band.Item1, Right1, Math.Max(Band.Item1 + 1, Band.Item2))
+        Return Rectangle.FromLTRB(Left, Band.Item1, Right, Math.Max(Band.Item1 + 1, Band.Item2))
     End Function
 
 
