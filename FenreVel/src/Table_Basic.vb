@@ -515,11 +515,11 @@ Public NotInheritable Class Table_Basic
         Dim Result As String = Regex.Replace(Text.ToString, " *\n *", ControlChars.Lf)
         ' U+E000 marks a <br>. It survives the trimming of spaces and soft line breaks, and only
         ' becomes a newline at the end.
-        Result = Regex.Replace(Result, " *" & ChrW(&HE000) & " *", ChrW(&HE000))
+        Result = Regex.Replace(Result, " *" & HardBreak & " *", HardBreak)
         Result = Result.Trim(" "c, ControlChars.Lf)
         ' A cell holding just a no-break space is read as empty.
-        If Result = ChrW(160) Then Return ""
-        Return Result.Replace(ChrW(&HE000), ControlChars.Lf).Replace(ChrW(160), " "c)
+        If Result = NoBreakSpace Then Return ""
+        Return Result.Replace(HardBreak, ControlChars.Lf).Replace(NoBreakSpace, " "c)
     End Function
 
     Private Shared Sub Gather(Parent As INode, Text As StringBuilder, Keeping As Boolean)
@@ -534,7 +534,7 @@ Public NotInheritable Class Table_Basic
             ElseIf Child.NodeType = NodeType.Element Then
                 Dim Tag As String = DirectCast(Child, IElement).LocalName
                 If Tag.Equals("br", StringComparison.OrdinalIgnoreCase) Then
-                    Text.Append(ChrW(&HE000))
+                    Text.Append(HardBreak)
                 ElseIf Not (Tag.Equals("script", StringComparison.OrdinalIgnoreCase) OrElse Tag.Equals("style", StringComparison.OrdinalIgnoreCase)) Then
                     If BlockTags.Contains(Tag) Then
                         BreakLine(Text)
@@ -542,7 +542,7 @@ Public NotInheritable Class Table_Basic
                         BreakLine(Text)
                     ElseIf Tag.Equals("td", StringComparison.OrdinalIgnoreCase) OrElse Tag.Equals("th", StringComparison.OrdinalIgnoreCase) Then
                         ' A space separates the text of neighbouring cells in a nested table.
-                        If Text.Length > 0 AndAlso Text(Text.Length - 1) <> " "c AndAlso Text(Text.Length - 1) <> ControlChars.Lf AndAlso Text(Text.Length - 1) <> ChrW(&HE000) Then Text.Append(" "c)
+                        If Text.Length > 0 AndAlso Text(Text.Length - 1) <> " "c AndAlso Text(Text.Length - 1) <> ControlChars.Lf AndAlso Text(Text.Length - 1) <> HardBreak Then Text.Append(" "c)
                         Gather(Child, Text, Keeping)
                     Else
                         Dim Style As String = DirectCast(Child, IElement).GetAttribute("style")
@@ -557,7 +557,7 @@ Public NotInheritable Class Table_Basic
 
     Private Shared Sub BreakLine(Text As StringBuilder)
         ' No line break is added at the start, or after another break.
-        If Text.Length > 0 AndAlso Text(Text.Length - 1) <> ControlChars.Lf AndAlso Text(Text.Length - 1) <> ChrW(&HE000) Then Text.Append(ControlChars.Lf)
+        If Text.Length > 0 AndAlso Text(Text.Length - 1) <> ControlChars.Lf AndAlso Text(Text.Length - 1) <> HardBreak Then Text.Append(ControlChars.Lf)
     End Sub
 
     Private Const HardBreak As Char = ChrW(&HE000)
