@@ -339,9 +339,7 @@ Partial Friend Class TransportBar
         ' The raw Volume is compared with the clamped Level, so calling again with 150 repaints
         ' each time even though Level stays 100.
         If Level <> Volume OrElse Silent <> Muted Then
-            ' The upper bound here is PlainHeight, which is 100. Changing that constant also
-            ' changes the volume cap.
-            Level = Math.Max(0, Math.Min(PlainHeight, Volume))
+            Level = Math.Max(0, Math.Min(100, Volume))
             Silent = Muted
             Shown()
         End If
