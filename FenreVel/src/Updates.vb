@@ -145,11 +145,11 @@ Public NotInheritable Class UpdateManifest
         If NewText = "" Then Return Nothing
         Dim Parts As String() = NewText.Split("."c)
         If Parts.Length > 8 Then Return Nothing
-        Dim Paired(Parts.Length - 1) As Integer
+        Dim Parsed(Parts.Length - 1) As Integer
         For I As Integer = 0 To Parts.Length - 1
-            If Not Integer.TryParse(Parts(I), Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, Paired(I)) Then Return Nothing
+            If Not Integer.TryParse(Parts(I), Globalization.NumberStyles.None, Globalization.CultureInfo.InvariantCulture, Parsed(I)) Then Return Nothing
         Next
-        Return Paired
+        Return Parsed
     End Function
 
     Public Shared Function IsVersion(ByVal Text As String) As Boolean
