@@ -67,10 +67,10 @@ Public Module WallpaperBackground
                 ' afterwards.
                 Dim PreparedCopy As Bitmap = Prepared(Ancestor)
                 If PreparedCopy Is Nothing Then
-                    Dim Speed As InterpolationMode = e.Graphics.InterpolationMode
+                    Dim WasInterpolation As InterpolationMode = e.Graphics.InterpolationMode
                     e.Graphics.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBicubic
                     e.Graphics.DrawImage(Ancestor.BackgroundImage, Whole)
-                    e.Graphics.InterpolationMode = Speed
+                    e.Graphics.InterpolationMode = WasInterpolation
                 Else
                     ' The cached copy already has the ancestor's client size, so it is drawn
                     ' without scaling.
