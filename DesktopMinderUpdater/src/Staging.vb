@@ -220,8 +220,8 @@ Public NotInheritable Class Staging
       If List.FullSetupRequired <> "" Then
         Return New StageResult(UpdateOutcome.FullSetup, List.FullSetupRequired, Nothing)
       End If
-      Dim Bytes2 As Long = Needed.Sum(Function(C) C.ZipSize)
-      Dim Words As String = "Version " & List.Version & ": " & CStr(Needed.Count) & If(Needed.Count = 1, " piece (", " pieces (") & Megabytes(Bytes2) & ")"
+      Dim NeededBytes As Long = Needed.Sum(Function(C) C.ZipSize)
+      Dim Words As String = "Version " & List.Version & ": " & CStr(Needed.Count) & If(Needed.Count = 1, " piece (", " pieces (") & Megabytes(NeededBytes) & ")"
       Dim Waiting As ReadyPlan = StillWaiting(Place, List)
       If Waiting IsNot Nothing Then
         Return New StageResult(UpdateOutcome.Staged, Words, Waiting)
