@@ -123,18 +123,18 @@ Public NotInheritable Class Staging
       Dim Where As Uri = Options.ListAddress
       If Where Is Nothing Then
         SetupUpdates.PublicKey = Key
-        Dim Right As UpdateAnswer = Await SetupUpdates.CheckAsync(Options.Key, "0", Nothing, Options.Token).ConfigureAwait(False)
-        Select Case Right.State
+        Dim Answer As UpdateAnswer = Await SetupUpdates.CheckAsync(Options.Key, "0", Nothing, Options.Token).ConfigureAwait(False)
+        Select Case Answer.State
           Case UpdateState.Unreachable
-            Return New StageResult(UpdateOutcome.Unreachable, Right.Detail, Nothing)
+            Return New StageResult(UpdateOutcome.Unreachable, Answer.Detail, Nothing)
           ' A missing or unreadable offer is reported as unreachable, not rejected.
           Case UpdateState.NotPosted, UpdateState.Unreadable
-            Return New StageResult(UpdateOutcome.Unreachable, Right.Detail, Nothing)
+            Return New StageResult(UpdateOutcome.Unreachable, Answer.Detail, Nothing)
           Case UpdateState.Unsigned
-            Place.Log("REJECTED: " & Right.Detail)
-            Return New StageResult(UpdateOutcome.Rejected, "UNSIGNED: " & Right.Detail, Nothing)
+            Place.Log("REJECTED: " & Answer.Detail)
+            Return New StageResult(UpdateOutcome.Rejected, "UNSIGNED: " & Answer.Detail, Nothing)
           Case Else
-            Where = Right.Offered.ComponentsAddress
+            Where = Answer.Offered.ComponentsAddress
             If Where Is Nothing Then
               Return New StageResult(UpdateOutcome.FullSetup, "The website offers the full Setup only.", Nothing)
             End If
