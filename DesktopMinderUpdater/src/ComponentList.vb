@@ -122,12 +122,12 @@ Public NotInheritable Class ComponentList
                         Return Nothing
                     End If
                     Dim Files As New List(Of ListedFile)()
-                    Dim This As JsonElement
-                    If Not Entry.TryGetProperty("Files", This) OrElse This.ValueKind <> JsonValueKind.Array OrElse This.GetArrayLength() = 0 Then
+                    Dim FileArray As JsonElement
+                    If Not Entry.TryGetProperty("Files", FileArray) OrElse FileArray.ValueKind <> JsonValueKind.Array OrElse FileArray.GetArrayLength() = 0 Then
                         Why = Component & " holds no files"
                         Return Nothing
                     End If
-                    For Each File As JsonElement In This.EnumerateArray()
+                    For Each File As JsonElement In FileArray.EnumerateArray()
                         Dim Path As String = Said(File, "Path")
                         Dim Refused As String = ComponentList.Unsafe(Path)
                         If Refused <> "" Then
