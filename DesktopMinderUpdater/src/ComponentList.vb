@@ -219,11 +219,11 @@ Public NotInheritable Class ComponentList
     ''' </summary>
     Private Shared Function Whole(Root As JsonElement, Name As String) As Long
         Dim Value As JsonElement
-        Dim Made As Long = -1
+        Dim Number As Long = -1
         If Root.ValueKind = JsonValueKind.Object AndAlso Root.TryGetProperty(Name, Value) Then
-            If Value.ValueKind = JsonValueKind.Number AndAlso Not Value.TryGetInt64(Made) Then Made = -1
+            If Value.ValueKind = JsonValueKind.Number AndAlso Not Value.TryGetInt64(Number) Then Number = -1
         End If
-        Return Made
+        Return Number
     End Function
 
     ''' <summary>
