@@ -667,13 +667,13 @@ Public Class Wizard
     ''' says nothing about the key, so it counts as Unknown, not Refused.
     ''' </summary>
     Friend Shared Function SavedKeyTried(Known As MailAccount, Server As String,
-                                         Which As Integer, Ssl As Boolean, User As String) As KeyState
+                                         Port As Integer, Ssl As Boolean, User As String) As KeyState
         Using Log As New IO.MemoryStream()
             Try
                 Dim Key As String = Known.Secret
                 If Key = "" Then Return KeyState.Unreadable
                 Dim These As New Pop3Service() With {
-                    .Host = Server, .Port = Which, .UseSsl = Ssl,
+                    .Host = Server, .Port = Port, .UseSsl = Ssl,
                     .Username = User, .Password = Key, .Transcript = Log}
                 These.HasUids()
                 Return KeyState.Works
@@ -760,16 +760,16 @@ Public Class Wizard
     ''' <summary>
     ''' Returns "" when the server took the sign-in, otherwise an explanation.
     ''' </summary>
-    Friend Shared Function Tried(Server As String, Which As Integer, Ssl As Boolean, User As String, Secret As String) As String
+    Friend Shared Function Tried(Server As String, Port As Integer, Ssl As Boolean, User As String, Secret As String) As String
         Using Log As New IO.MemoryStream()
             Try
                 Dim These As New Pop3Service() With {
-                    .Host = Server, .Port = Which, .UseSsl = Ssl,
+                    .Host = Server, .Port = Port, .UseSsl = Ssl,
                     .Username = User, .Password = Secret, .Transcript = Log}
                 These.HasUids()
                 Return ""
             Catch ex As Exception
-                Return Explained(ex, Log, Server, Which, Ssl, User, Secret)
+                Return Explained(ex, Log, Server, Port, Ssl, User, Secret)
             End Try
         End Using
     End Function
@@ -780,7 +780,7 @@ Public Class Wizard
     ''' bare exception message is still returned.
     ''' </summary>
     Private Shared Function Explained(Why As Exception, Log As IO.MemoryStream,
-                                      Server As String, Which As Integer, Ssl As Boolean,
+                                      Server As String, Port As Integer, Ssl As Boolean,
                                       User As String, Secret As String) As String
         Dim What As String = Why.Message
         Try
@@ -798,7 +798,7 @@ Public Class Wizard
             Dim Report As String = IO.Path.Combine(Directory, "last-signin.log")
             IO.File.WriteAllText(Report,
                 "Sign-in attempt at " & DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss") & ControlChars.CrLf &
-                "Server  " & Server & ":" & Which.ToString & If(Ssl, "  (encrypted)", "  (NOT encrypted)") & ControlChars.CrLf &
+                "Server  " & Server & ":" & Port.ToString & If(Ssl, "  (encrypted)", "  (NOT encrypted)") & ControlChars.CrLf &
                 "User    " & User & ControlChars.CrLf &
                 "Result  " & Why.GetType.Name & ": " & Why.Message & ControlChars.CrLf & ControlChars.CrLf &
                 "What was said (the password is left out):" & ControlChars.CrLf & Said)
@@ -919,7 +919,7 @@ Public Class Wizard
     ''' </summary>
     Friend Async Function Checking() As Task
         Dim Host As String = txt_Host.Text.Trim
-        Dim Which As Integer = Numbered(txt_Port.Text, 995)
+        Dim Port As Integer = Numbered(txt_Port.Text, 995)
         Dim Ssl As Boolean = chk_Ssl.Checked
         Dim User As String = SignedInAs(txt_Address.Text.Trim)
         Dim Key As Boolean = HasSavedKey()
@@ -939,7 +939,7 @@ Public Class Wizard
         cmd_Check.Enabled = False
         Announce("Knocking on " & Host & "...", Drawing.Color.DimGray)
         ' The knock runs off the UI thread so the form stays responsive.
-        Dim Answer As ProbeResult = Await Task.Run(Function() MailProbe.Knock(Host, Which, Ssl))
+        Dim Answer As ProbeResult = Await Task.Run(Function() MailProbe.Knock(Host, Port, Ssl))
         cmd_Check.Enabled = True
 
         If Answer Is Nothing Then Announce("No answer.", Drawing.Color.Firebrick) : Exit Function
@@ -947,7 +947,7 @@ Public Class Wizard
 
         If Answer.Ok Then
             If Key Then
-                Await SavedKeyChecked(Host, Which, Ssl, User)
+                Await SavedKeyChecked(Host, Port, Ssl, User)
             Else
                 Dim Said As String = "The server answered" & If(Answer.Greeting = "", ".", ": " & Answer.Greeting)
                 ' Expires left at its default means no date was given.
@@ -977,12 +977,12 @@ Public Class Wizard
     ''' Save during the test. Unknown stops here because the key may still be good; Unreadable and
     ''' Refused both go on to make a new key.
     ''' </summary>
-    Private Async Function SavedKeyChecked(Server As String, Which As Integer, Ssl As Boolean, User As String) As Task
+    Private Async Function SavedKeyChecked(Server As String, Port As Integer, Ssl As Boolean, User As String) As Task
         Dim Existing As MailAccount = Me.Existing
         Busy = True
         Working(True)
         Announce("The server answered. Testing the saved App Key...", Drawing.Color.DimGray)
-        Dim State As KeyState = Await Task.Run(Function() SavedKeyTried(Existing, Server, Which, Ssl, User))
+        Dim State As KeyState = Await Task.Run(Function() SavedKeyTried(Existing, Server, Port, Ssl, User))
         Working(False)
         Busy = False
         Select Case State
@@ -1050,13 +1050,13 @@ Public Class Wizard
         ' Sign-in is tested for a new mailbox and whenever a secret is typed. An edit with an
         ' empty box keeps the saved secret untested.
         If Existing Is Nothing OrElse Secret <> "" Then
-            Dim Which As Integer = Numbered(txt_Port.Text, 995)
+            Dim Port As Integer = Numbered(txt_Port.Text, 995)
             Dim Ssl As Boolean = chk_Ssl.Checked
             Dim User As String = SignedInAs(Address)
             Busy = True
             Working(True)
             Announce("Signing in to " & Server & "...", Drawing.Color.DimGray)
-            Answer = Await Task.Run(Function() Tried(Server, Which, Ssl, User, Secret))
+            Answer = Await Task.Run(Function() Tried(Server, Port, Ssl, User, Secret))
             Working(False)
             Busy = False
         End If
