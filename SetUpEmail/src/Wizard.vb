@@ -353,10 +353,10 @@ Public Class Wizard
     Private Sub Note(What As String, ParamArray Links() As String)
         lnk_Note.Text = What
         lnk_Note.Links.Clear()
-        For Ones As Integer = 0 To Links.Length \ 2 - 1
-            Dim ThisOne As String = Links(Ones * 2)
+        For Pair As Integer = 0 To Links.Length \ 2 - 1
+            Dim ThisOne As String = Links(Pair * 2)
             Dim At As Integer = What.IndexOf(ThisOne, StringComparison.Ordinal)
-            If At >= 0 Then lnk_Note.Links.Add(At, ThisOne.Length, Links(Ones * 2 + 1))
+            If At >= 0 Then lnk_Note.Links.Add(At, ThisOne.Length, Links(Pair * 2 + 1))
         Next
     End Sub
 
