@@ -922,7 +922,7 @@ Public Class Wizard
         Dim Port As Integer = Numbered(txt_Port.Text, 995)
         Dim Ssl As Boolean = chk_Ssl.Checked
         Dim User As String = SignedInAs(txt_Address.Text.Trim)
-        Dim Key As Boolean = HasSavedKey()
+        Dim KeySaved As Boolean = HasSavedKey()
 
         If Host = "" Then Announce("Name the server first.", Drawing.Color.Firebrick) : Exit Function
         ' A Gmail account with no key at all gets one made before knocking. Check stays disabled
@@ -946,7 +946,7 @@ Public Class Wizard
         If Not Answer.Reached Then Announce(Answer.Trouble, Drawing.Color.Firebrick) : Exit Function
 
         If Answer.Ok Then
-            If Key Then
+            If KeySaved Then
                 Await SavedKeyChecked(Host, Port, Ssl, User)
             Else
                 Dim Said As String = "The server answered" & If(Answer.Greeting = "", ".", ": " & Answer.Greeting)
