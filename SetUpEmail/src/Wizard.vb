@@ -619,14 +619,14 @@ Public Class Wizard
                     Dim Box As TextBox = Looking.Controls.OfType(Of TextBox)().FirstOrDefault
                     If Box IsNot Nothing Then Goal = Box.Handle
                 End If
-                Dim Mine As UInteger = HostThread()
+                Dim RootThread As UInteger = HostThread()
                 Dim Ours As UInteger = GetCurrentThreadId()
                 ' SetFocus only reaches windows whose thread shares input with the caller. When
                 ' the root window belongs to another thread, the two inputs are joined first and
                 ' parted again afterwards.
-                If Mine <> 0 AndAlso Mine <> Ours Then AttachThreadInput(Ours, Mine, True)
+                If RootThread <> 0 AndAlso RootThread <> Ours Then AttachThreadInput(Ours, RootThread, True)
                 SetFocus(Goal)
-                If Mine <> 0 AndAlso Mine <> Ours Then AttachThreadInput(Ours, Mine, False)
+                If RootThread <> 0 AndAlso RootThread <> Ours Then AttachThreadInput(Ours, RootThread, False)
                 ' Body scrolls, so a control reached by Tab may be off screen.
                 If Body IsNot Nothing Then Body.ScrollControlIntoView(Looking)
                 If TypeOf Looking Is TextBox Then CType(Looking, TextBox).SelectAll()
