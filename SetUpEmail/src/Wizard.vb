@@ -672,10 +672,10 @@ Public Class Wizard
             Try
                 Dim Key As String = Known.Secret
                 If Key = "" Then Return KeyState.Unreadable
-                Dim These As New Pop3Service() With {
+                Dim Service As New Pop3Service() With {
                     .Host = Server, .Port = Port, .UseSsl = Ssl,
                     .Username = User, .Password = Key, .Transcript = Log}
-                These.HasUids()
+                Service.HasUids()
                 Return KeyState.Works
             Catch ex As AuthenticationException
                 Return If(Passing(Log), KeyState.Unknown, KeyState.Refused)
@@ -763,10 +763,10 @@ Public Class Wizard
     Friend Shared Function Tried(Server As String, Port As Integer, Ssl As Boolean, User As String, Secret As String) As String
         Using Log As New IO.MemoryStream()
             Try
-                Dim These As New Pop3Service() With {
+                Dim Service As New Pop3Service() With {
                     .Host = Server, .Port = Port, .UseSsl = Ssl,
                     .Username = User, .Password = Secret, .Transcript = Log}
-                These.HasUids()
+                Service.HasUids()
                 Return ""
             Catch ex As Exception
                 Return Explained(ex, Log, Server, Port, Ssl, User, Secret)
