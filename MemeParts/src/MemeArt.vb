@@ -41,10 +41,10 @@ Public NotInheritable Class MemeArt
             If Not File.Exists(FullPath) Then Return Nothing
             ' The bytes are read in full and the picture built on them, so the file
             ' is not held open.
-            Dim alive = File.ReadAllBytes(FullPath)
+            Dim bytes = File.ReadAllBytes(FullPath)
             ' Image.FromStream needs its stream open for the whole life of the image, so the
             ' stream's Using encloses the picture's.
-            Using stream As New MemoryStream(alive)
+            Using stream As New MemoryStream(bytes)
                 Using picture As Image = Image.FromStream(stream)
                     Dim Look As New MemeArt() With {.Width = picture.Width, .Height = picture.Height}
                     ' The view is just big enough for the see-through parts to be told well.
