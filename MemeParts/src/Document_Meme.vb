@@ -869,12 +869,12 @@ Public Class Document_Meme
         If Busy OrElse Not Bare Then Return
         Busy = True
         Try
-            Dim Look As MemeArt = MemeArt.Analyze(Source)
-            If Look Is Nothing Then Tell.Invoke(Surface_.FindForm(), "Meme", "That picture could not be read.") : Return
+            Dim Art As MemeArt = MemeArt.Analyze(Source)
+            If Art Is Nothing Then Tell.Invoke(Surface_.FindForm(), "Meme", "That picture could not be read.") : Return
             Dim Original As String = "Original" & Path.GetExtension(Source).ToLowerInvariant()
             ' This overwrites an earlier Original with the same extension left in a bare folder.
             File.Copy(Source, Path.Combine(Folder, Original), True)
-            Begin(MemeLook.For_(Look, Original), "")
+            Begin(MemeLook.For_(Art, Original), "")
         Catch ex As Exception
             Tell.Invoke(Surface_.FindForm(), "Meme", "The picture could not be used: " & ex.ToString())
         Finally

@@ -46,7 +46,7 @@ Public NotInheritable Class MemeArt
             ' stream's Using encloses the picture's.
             Using stream As New MemoryStream(bytes)
                 Using picture As Image = Image.FromStream(stream)
-                    Dim Look As New MemeArt() With {.Width = picture.Width, .Height = picture.Height}
+                    Dim Art As New MemeArt() With {.Width = picture.Width, .Height = picture.Height}
                     ' The view is just big enough for the see-through parts to be told well.
                     Dim edge = 192
                     ' The longer side becomes 192 and the other keeps the ratio: 800x400 gives
@@ -89,15 +89,15 @@ Public NotInheritable Class MemeArt
                             For part = 0 To 8
                                 ' A side under 3 pixels leaves some parts with no pixels; they
                                 ' count as 0 clear.
-                                Look.Clear(part) = If(seen(part) = 0, 0.0, cleared(part) / seen(part))
+                                Art.Clear(part) = If(seen(part) = 0, 0.0, cleared(part) / seen(part))
                             Next
                             ' At 192x96, or 18,432 pixels, 93 clear pixels are enough.
-                            Look.Transparent = clearAll / (vw * vh) >= Enough
+                            Art.Transparent = clearAll / (vw * vh) >= Enough
                         Finally
                             small.UnlockBits(locked)
                         End Try
                     End Using
-                    Return Look
+                    Return Art
                 End Using
             End Using
         Catch ex As Exception
