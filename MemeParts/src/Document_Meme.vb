@@ -209,13 +209,13 @@ Public Class Document_Meme
 
     Private Shared Function TheCat() As Image
         Try
-            Dim Loc As System.Reflection.Assembly = GetType(Document_Meme).Assembly
-            Dim Resource As String = Loc.GetManifestResourceNames().FirstOrDefault(
+            Dim Assembly_ As System.Reflection.Assembly = GetType(Document_Meme).Assembly
+            Dim Resource As String = Assembly_.GetManifestResourceNames().FirstOrDefault(
                 Function(N As String) N.EndsWith("Meme.png", StringComparison.OrdinalIgnoreCase))
             If Resource Is Nothing Then Return Nothing
             ' The bitmap is copied so that the stream and the decoded image can be closed. GDI+
             ' needs the stream kept open for as long as an image made from it is used.
-            Using Stream_ As System.IO.Stream = Loc.GetManifestResourceStream(Resource), In_ As Image = Image.FromStream(Stream_)
+            Using Stream_ As System.IO.Stream = Assembly_.GetManifestResourceStream(Resource), In_ As Image = Image.FromStream(Stream_)
                 Return New Bitmap(In_)
             End Using
         Catch ex As Exception
