@@ -761,16 +761,16 @@ Public Class Document_Meme
             Touched()
             Dim Words As String = Photographed(Text_)
             Dim Look As MemeLook = If(MemePage.LookIn(Words), New MemeLook())
-            Dim N As Size = Look.CanvasSize()
+            Dim Canvas As Size = Look.CanvasSize()
             Dim Ask As String = "Accept the changes to """ & NameOfMeme & """?" & vbCrLf & vbCrLf &
-                "Desktop Minder will make the picture, " & N.Width & " pixels wide, beside the Meme, as " & Path.GetFileName(FreeName(ImageBeside(), ".png")) &
+                "Desktop Minder will make the picture, " & Canvas.Width & " pixels wide, beside the Meme, as " & Path.GetFileName(FreeName(ImageBeside(), ".png")) &
                 ". You choose what becomes of the Meme's folder, with the original picture in it: it is kept as it is, so you can go on editing it, or it is deleted once the picture is in place" &
                 If(Binless(Meme), ". This drive has no Recycle Bin, so a folder that is deleted cannot be brought back.", ", to the Recycle Bin.")
             ' Returning here still runs the Finally below, so Busy is cleared and the button comes
             ' back.
             Dim Fate As FolderFate = Publishing.Choose.Invoke(Form_, Ask, Binless(Meme))
             If Fate = FolderFate.Cancel Then Return
-            Dim Shot As Byte() = Await PageShot.RenderAsync(Folder, Words, N.Width, N.Height, Look.SeeThrough())
+            Dim Shot As Byte() = Await PageShot.RenderAsync(Folder, Words, Canvas.Width, Canvas.Height, Look.SeeThrough())
             ' On a single-line If, both statements after Then belong to it: the user is told why,
             ' and the method returns.
             If Shot Is Nothing Then Tell.Invoke(Form_, "Accept Changes", PageShot.LastWhy) : Return
