@@ -759,8 +759,8 @@ Public Class Document_Meme
             ' The mark is lifted so that a folder kept after publishing is never removed later as
             ' fresh.
             Touched()
-            Dim Words As String = Photographed(Text_)
-            Dim Look As MemeLook = If(MemePage.LookIn(Words), New MemeLook())
+            Dim Html As String = Photographed(Text_)
+            Dim Look As MemeLook = If(MemePage.LookIn(Html), New MemeLook())
             Dim Canvas As Size = Look.CanvasSize()
             Dim Ask As String = "Accept the changes to """ & NameOfMeme & """?" & vbCrLf & vbCrLf &
                 "Desktop Minder will make the picture, " & Canvas.Width & " pixels wide, beside the Meme, as " & Path.GetFileName(FreeName(ImageBeside(), ".png")) &
@@ -770,7 +770,7 @@ Public Class Document_Meme
             ' back.
             Dim Fate As FolderFate = Publishing.Choose.Invoke(Form_, Ask, Binless(Meme))
             If Fate = FolderFate.Cancel Then Return
-            Dim Shot As Byte() = Await PageShot.RenderAsync(Folder, Words, Canvas.Width, Canvas.Height, Look.SeeThrough())
+            Dim Shot As Byte() = Await PageShot.RenderAsync(Folder, Html, Canvas.Width, Canvas.Height, Look.SeeThrough())
             ' On a single-line If, both statements after Then belong to it: the user is told why,
             ' and the method returns.
             If Shot Is Nothing Then Tell.Invoke(Form_, "Accept Changes", PageShot.LastWhy) : Return
