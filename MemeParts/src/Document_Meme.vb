@@ -646,7 +646,7 @@ Public Class Document_Meme
     ''' Tries for twenty seconds to dispose of the Meme's folder, and says why
     ''' it could not, with the files still held open.
     ''' </summary>
-    Private Shared Function FolderDeleted(Plain As String) As String
+    Private Shared Function FolderDeleted(Folder_ As String) As String
         Dim LastWhy As String = ""
         ' This makes 40 attempts 500 ms apart, about twenty seconds in all. The collection and the
         ' finalizers run before each attempt so that handles held by objects no longer referenced
@@ -656,7 +656,7 @@ Public Class Document_Meme
             GC.Collect()
             GC.WaitForPendingFinalizers()
             Try
-                Dim Why As String = Disposal.Invoke(Plain)
+                Dim Why As String = Disposal.Invoke(Folder_)
                 ' Disposal returns "" when the folder is gone. Any other text is the reason it was
                 ' not.
                 If Why = "" Then Return ""
@@ -665,14 +665,14 @@ Public Class Document_Meme
                 LastWhy = ex.Message
             End Try
         Next
-        Return "The picture is made, but the Meme's folder was left where it is: " & LastWhy & "." & Holding(Plain)
+        Return "The picture is made, but the Meme's folder was left where it is: " & LastWhy & "." & Holding(Folder_)
     End Function
 
     ''' <summary>The files of a folder still held open.</summary>
-    Private Shared Function Holding(Plain As String) As String
+    Private Shared Function Holding(Folder_ As String) As String
         Dim Names As New List(Of String)()
         Try
-            For Each File_ As String In IO.Directory.GetFiles(Plain, "*", IO.SearchOption.AllDirectories)
+            For Each File_ As String In IO.Directory.GetFiles(Folder_, "*", IO.SearchOption.AllDirectories)
                 Try
                     ' Opening with FileShare.None fails with an IOException while anyone else has
                     ' the file open. Any other exception ends the listing, but the names found so
