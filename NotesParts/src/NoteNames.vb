@@ -13,14 +13,14 @@ Private Sub New
 		' Uses a literal dot because Windows forbids colons in file names. The invariant culture
 		' keeps the digits the same in every locale.
 		Dim Name As String = "Note " & Moment.ToString("yyyy-MM-dd HH'.'mm", CultureInfo.InvariantCulture)
-		Dim Path1 As String = Path.Combine(Folder, Name & Extension), Number As Integer = 2
+		Dim Candidate As String = Path.Combine(Folder, Name & Extension), Number As Integer = 2
 		' Folders are also checked, so a folder with the same name is never returned.
-		While File.Exists(Path1) OrElse Directory.Exists(Path1)
+		While File.Exists(Candidate) OrElse Directory.Exists(Candidate)
 		'	Ensure uniqueness by adding " (#)" before the extension.
 		'	Not thread safe with creation.
-			Path1 = Path.Combine(Folder, Name & " (" & Number & ")" & Extension)
+			Candidate = Path.Combine(Folder, Name & " (" & Number & ")" & Extension)
 			Number += 1
 		End While
-		Return Path1
+		Return Candidate
 	End Function
 End Class
