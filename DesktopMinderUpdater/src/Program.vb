@@ -196,11 +196,11 @@ Public Module Program
 
         ' Other is used when nothing of the Updater is in the plan or it was put in place by
         ' an earlier run. ProgramOnly is used when this same run has just put it in place.
-        Dim Problem2 As String = Applying.Apply(Place, Plan, If(Continuing OrElse Not Plan.ChangesUpdater(), Applying.Subset.Other, Applying.Subset.ProgramOnly))
-        If Problem2 <> "" Then
-            Place.Log("Not applied: " & Problem2)
+        Dim ProgramProblem As String = Applying.Apply(Place, Plan, If(Continuing OrElse Not Plan.ChangesUpdater(), Applying.Subset.Other, Applying.Subset.ProgramOnly))
+        If ProgramProblem <> "" Then
+            Place.Log("Not applied: " & ProgramProblem)
             Staging.ClearStage(Place)
-            Result("Failed", Problem2)
+            Result("Failed", ProgramProblem)
             ' With /restart, the program is started again even after a failure, so it is not
             ' left closed.
             If Restart Then StartProgram(Place)
