@@ -429,7 +429,7 @@ Public NotInheritable Class ContactVerbs
          If Not System.IO.Directory.Exists(Temp) Then System.IO.Directory.CreateDirectory(Temp)
          Dim PagePath As String = System.IO.Path.Combine(Temp, "Google Contacts.url")
          ' An existing shortcut is reused. A failed write gives "", which the next check catches.
-         If Not System.IO.File.Exists(PagePath) Then PagePath = WebShortcuts.Write(Temp, "Google Contacts", "https://contacts.google.com/")
+         If Not System.IO.File.Exists(PagePath) Then PagePath = WebShortcuts.Write(Temp, "Google Contacts", ContactBooks.GoogleContacts)
          If PagePath = "" Then
             MailChecks.Tell("Could not open Google Contacts.")
             Return False
