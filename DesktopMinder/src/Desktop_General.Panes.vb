@@ -506,7 +506,7 @@ Partial Public Class Desktop_General
         Try
             If _DesktopFolder Is Nothing OrElse Not IO.Directory.Exists(_DesktopFolder.FullName) Then Return
             ' Files matching these stems that are not hidden are left in place.
-            For Each Stem In {"Background.*", "Desktop Minder Background.*"}
+            For Each Stem In {"Background.*", OlderKeptName & ".*"}
                 For Each Left As String In IO.Directory.GetFiles(_DesktopFolder.FullName, Stem)
                     Try
                         ' Don't touch the file about to be worn.
