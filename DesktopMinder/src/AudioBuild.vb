@@ -29,7 +29,7 @@ Public NotInheritable Class AudioBuild
     ''' </summary>
     Public Shared Function IsCurrent(Folder As String, Project As AudioProject) As Boolean
         Try
-            Dim Built = Path.Combine(Folder, "Build.flac")
+            Dim Built = Path.Combine(Folder, AudioFolder.BuildName)
             Dim Hashed = Path.Combine(Folder, HashName)
             ' Both the build and its hash have to be there, or it is rebuilt.
             If Not File.Exists(Built) OrElse Not File.Exists(Hashed) Then Return False
@@ -103,7 +103,7 @@ Public NotInheritable Class AudioBuild
                                       Cancel, TimeSpan.FromMinutes(30), ProcessPriorityClass.Normal)
             If Cancel.IsCancellationRequested Then Return "Stopped."
             If Not Result.Succeeded Then Return "The recording could not be made" & If(Result.Messages <> "", ": " & Result.Messages.Trim, ".")
-            Dim ItsName = Path.Combine(Folder, "Build.flac")
+            Dim ItsName = Path.Combine(Folder, AudioFolder.BuildName)
             ' Overwrites the previous build.
             FenreVel.Net48.MoveFile(StagedAt, ItsName, True)
             ' Written last, so the new hash is only there once the new Build.flac is in place.

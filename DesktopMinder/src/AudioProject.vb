@@ -62,7 +62,7 @@ Public NotInheritable Class AudioProject
                                      Layers As IEnumerable(Of AudioLayer), Optional Format As Integer = 1) As VideoProject
 
         Dim Made As VideoProject = VideoProject.Blank("").WithSound(False, Rate, Channels).
-            WithBuildName("Build.flac")
+            WithBuildName(AudioFolder.BuildName)
 
         ' Only formats newer than KnownFormat are recorded on the script.
         If Format > AudioProject.KnownFormat Then Made = Made.WithFormatRead(Format)

@@ -291,7 +291,7 @@ Public NotInheritable Class AudioPublish
             ' Tags are written to this copy, so Build.flac in the project stays as it was
             ' built.
             Dim Flac = IO.Path.Combine(Work, IO.Path.GetFileNameWithoutExtension(ProjectFolders.FileNameOf(Plain(Folder))) & ".flac")
-            Dim Build = IO.Path.Combine(Folder, "Build.flac")
+            Dim Build = IO.Path.Combine(Folder, AudioFolder.BuildName)
             If Not IO.File.Exists(Build) Then Return "The recording has not been made yet."
             IO.File.Copy(Build, Flac, True)
 
