@@ -103,9 +103,9 @@ Public NotInheritable Class AudioBuild
                                       Cancel, TimeSpan.FromMinutes(30), ProcessPriorityClass.Normal)
             If Cancel.IsCancellationRequested Then Return "Stopped."
             If Not Result.Succeeded Then Return "The recording could not be made" & If(Result.Messages <> "", ": " & Result.Messages.Trim, ".")
-            Dim ItsName = Path.Combine(Folder, AudioFolder.BuildName)
+            Dim BuildPath = Path.Combine(Folder, AudioFolder.BuildName)
             ' Overwrites the previous build.
-            FenreVel.Net48.MoveFile(StagedAt, ItsName, True)
+            FenreVel.Net48.MoveFile(StagedAt, BuildPath, True)
             ' Written last, so the new hash is only there once the new Build.flac is in place.
             File.WriteAllText(Path.Combine(Folder, HashName), HashOf(Project))
             Return ""
