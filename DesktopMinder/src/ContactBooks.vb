@@ -39,15 +39,15 @@ Public NotInheritable Class ContactBooks
     Public Shared Function [For](FullPath As String) As ContactList
         If String.IsNullOrWhiteSpace(FullPath) Then Return Nothing
         ' A relative path or one with ".." becomes the same key as the plain full path.
-        Dim IsFull = IO.Path.GetFullPath(FullPath)
+        Dim Full = IO.Path.GetFullPath(FullPath)
         SyncLock Gate
             Dim ListOpen As ContactList = Nothing
-            If Opened.TryGetValue(IsFull, ListOpen) Then Return ListOpen
+            If Opened.TryGetValue(Full, ListOpen) Then Return ListOpen
             Try
                 ' Load runs before the book is stored, so a file that fails to load leaves no
                 ' entry, and the next call tries it again.
-                Dim List As New ContactList(IsFull) : List.Load()
-                Opened(IsFull) = List
+                Dim List As New ContactList(Full) : List.Load()
+                Opened(Full) = List
                 Return List
             Catch ex As Exception
                 Return Nothing
@@ -62,13 +62,13 @@ Public NotInheritable Class ContactBooks
     Public Shared Function Peek(FullPath As String) As ContactList
         If String.IsNullOrWhiteSpace(FullPath) Then Return Nothing
         Try
-            Dim IsFull = IO.Path.GetFullPath(FullPath)
+            Dim Full = IO.Path.GetFullPath(FullPath)
             SyncLock Gate
                 Dim ListOpen As ContactList = Nothing
                 ' A full path still carrying a trailing separator also finds a book stored
                 ' under the bare name.
-                If Opened.TryGetValue(IsFull, ListOpen) _
-                   OrElse Opened.TryGetValue(IsFull.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar), ListOpen) Then Return ListOpen
+                If Opened.TryGetValue(Full, ListOpen) _
+                   OrElse Opened.TryGetValue(Full.TrimEnd(IO.Path.DirectorySeparatorChar, IO.Path.AltDirectorySeparatorChar), ListOpen) Then Return ListOpen
             End SyncLock
         Catch ex As Exception
             '    A path with a character the system will not take.
