@@ -849,9 +849,9 @@ Public Partial Class ContactSheet
                     TakePhoto(AsPng(Picture))
                 End Using
             ElseIf Clipboard.ContainsFileDropList() Then
-                For Each Track As String In Clipboard.GetFileDropList()
-                    If IO.File.Exists(Track) Then
-                        TakePhoto(IO.File.ReadAllBytes(Track))
+                For Each Copied As String In Clipboard.GetFileDropList()
+                    If IO.File.Exists(Copied) Then
+                        TakePhoto(IO.File.ReadAllBytes(Copied))
                         Exit For
                     End If
                 Next
