@@ -102,9 +102,9 @@ Partial Public Class Desktop_General
         If Me.MyDesktops IsNot Nothing AndAlso Not Item.IsShellItem AndAlso Not IsWebPage(Item) Then
 
             'see if the item is already open in a view on any desktop, and if so, bring its view here
-            Dim FromView As Desktop_General = Me.MyDesktops.Holding(Item.FullName, Into)
-            If FromView IsNot Nothing Then
-                Dim DesktopHas As Document_Host = FromView.ViewGiving(Item.FullName, Into)
+            Dim FromDesktop As Desktop_General = Me.MyDesktops.Holding(Item.FullName, Into)
+            If FromDesktop IsNot Nothing Then
+                Dim DesktopHas As Document_Host = FromDesktop.ViewGiving(Item.FullName, Into)
                 If DesktopHas IsNot Nothing Then
 
                     ' LastView points at the target before the await, so it is already set while
@@ -116,12 +116,12 @@ Partial Public Class Desktop_General
                         Remember()
                         ' When the view came from another desktop, both desktops record the
                         ' change.
-                        If FromView IsNot Me Then FromView.Remember()
+                        If FromDesktop IsNot Me Then FromDesktop.Remember()
                         Return True
                     Else
 
                         'the viewer did not take the document; if the other view still shows it we're done, else we open it in full beneath
-                        If FromView.ShowingFile(Item.FullName, Into) Then Return True
+                        If FromDesktop.ShowingFile(Item.FullName, Into) Then Return True
                     End If
                 End If
             End If
