@@ -13,7 +13,7 @@ Partial Public Class Desktop_General
             ' Keys and values are escaped, so a "|" or "=" inside a name cannot break the format.
             ' For example, DesktopItems named "A|B" is stored as "DesktopItems=A%7CB". Keys are
             ' sorted ignoring case, so the same names always give the same string.
-            Dim Delimiter As String = "|"
+            Dim Delimiter As String = Between
             ' And Build it.
             Return String.Join(Delimiter, NamedTabs.OrderBy(Function(P) P.Key, StringComparer.OrdinalIgnoreCase).Select(Function(P) Uri.EscapeDataString(P.Key) & "=" & Uri.EscapeDataString(P.Value)))
         End Get
