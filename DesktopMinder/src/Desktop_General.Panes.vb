@@ -159,10 +159,10 @@ Partial Public Class Desktop_General
     ' Offers each launcher this desktop prefers, and then puts back the drive
     ' launchers it kept, if they are still there.
     Friend Sub ApplyKept()
-        For Each PD In AllPanes
-            If PD IsNot Nothing AndAlso PD.Name <> "" Then
-                Dim Held = PanelFor(PD)
-                If Held IsNot Nothing Then Held.OnStrip = Wants(PD.Name)
+        For Each Pane In AllPanes
+            If Pane IsNot Nothing AndAlso Pane.Name <> "" Then
+                Dim Held = PanelFor(Pane)
+                If Held IsNot Nothing Then Held.OnStrip = Wants(Pane.Name)
             End If
         Next
         For Each K In Kept.ToArray()
