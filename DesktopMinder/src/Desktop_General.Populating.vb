@@ -172,15 +172,15 @@ Partial Public Class Desktop_General
     Public Shared Function SoundfontsFolder(Optional Making As Boolean = False) As String
         Dim Level As String = DesktopDefinition.Level
         If Level = "" Then Return ""
-        Dim W As String = Path.Combine(Level, "Soundfonts")
+        Dim Folder As String = Path.Combine(Level, "Soundfonts")
         If Making Then
             Try
                 ' A failed creation is ignored; the path is returned anyway.
-                Directory.CreateDirectory(W)
+                Directory.CreateDirectory(Folder)
             Catch
             End Try
         End If
-        Return W
+        Return Folder
     End Function
 	''' <summary> Points the pane at the given folder, if that folder exists. </summary>
     Private Shared Sub FillPath(Pane As FileViewer, Where As String)
