@@ -1003,10 +1003,10 @@ Public NotInheritable Class AudioEditView
                 If Surface.SelectedClip = "" Then Return NoClipChosen
             Case "JoinPrevious", "JoinNext"
                 If Joining_ Then Return "A join is being made."
-                Dim Chooser As String = Surface.SelectedClip
-                If Chooser = "" Then Return NoClipChosen
+                Dim Chosen As String = Surface.SelectedClip
+                If Chosen = "" Then Return NoClipChosen
                 ' The join plan's own reason is the answer, and it may be empty.
-                Return MomentVerbs.Joining(Session_.Project.Script, Chooser, Verb = "JoinPrevious").Why
+                Return MomentVerbs.Joining(Session_.Project.Script, Chosen, Verb = "JoinPrevious").Why
         End Select
         Return ""
     End Function
