@@ -933,14 +933,14 @@ ByVal AtDrop As Boolean) As Task
         Dim Failed As New List(Of String)
         Dim Drawings As List(Of PagePicture) = PagePicture.From(Load, Failed)
         Dim At As Point? = Screen
-        Dim ClientX As Boolean = False
+        Dim Following As Boolean = False
         For Each One As PagePicture In Drawings
             ' The first picture goes at the drop point, or at the caret when Screen is Nothing.
             ' Each later one follows at the insertion point, with AtDrop cleared. The first failed
             ' insert stops the rest.
-            If Not Await Box.InsertPictureAsync(One.Bytes, One.Mime, At, One.Alt, ClientX, AtDrop AndAlso Not ClientX) Then Exit For
+            If Not Await Box.InsertPictureAsync(One.Bytes, One.Mime, At, One.Alt, Following, AtDrop AndAlso Not Following) Then Exit For
             At = Nothing
-            ClientX = True
+            Following = True
         Next
         If Failed.Count > 0 Then OnPictureRefused(String.Join(vbCrLf, Failed))
     End Function
