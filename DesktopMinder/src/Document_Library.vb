@@ -492,7 +492,7 @@ Public Class Document_Library : Inherits Document_Base
     End Sub
 
     Private Shared Function Sorted(Rows As List(Of Entry), Key As String, Ascending As Boolean, Optional Whole As Boolean = False) As List(Of Entry)
-        Dim Flow As StringComparer = StringComparer.OrdinalIgnoreCase
+        Dim How As StringComparer = StringComparer.OrdinalIgnoreCase
         ' Whole-library rows are used in the order they were read for the artist key. Ascending is
         ' a copy, descending the reverse, with no sort. Search findings are not in that order, so
         ' callers pass Whole only for Data.Rows.
