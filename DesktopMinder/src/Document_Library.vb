@@ -501,14 +501,14 @@ Public Class Document_Library : Inherits Document_Base
         Select Case Key
             Case "Track" : Slice = Ordering(Rows, Function(E) E.Track.Number, Ascending)
             Case "Disc" : Slice = Ordering(Rows, Function(E) E.Track.Disc, Ascending)
-            Case "Title" : Slice = Ordering(Rows, Function(E) E.Track.Title, Flow, Ascending)
-            Case "Album" : Slice = Ordering(Rows, Function(E) E.Track.Album, Flow, Ascending)
+            Case "Title" : Slice = Ordering(Rows, Function(E) E.Track.Title, How, Ascending)
+            Case "Album" : Slice = Ordering(Rows, Function(E) E.Track.Album, How, Ascending)
             Case "Length" : Slice = Ordering(Rows, Function(E) E.Track.Seconds, Ascending)
-            Case "Genre" : Slice = Ordering(Rows, Function(E) E.Track.Genre, Flow, Ascending)
-            Case "Codec" : Slice = Ordering(Rows, Function(E) E.Track.Codec, Flow, Ascending)
+            Case "Genre" : Slice = Ordering(Rows, Function(E) E.Track.Genre, How, Ascending)
+            Case "Codec" : Slice = Ordering(Rows, Function(E) E.Track.Codec, How, Ascending)
             ' Unknown keys fall back to the artist. Columns read through a FolderColumn have no
             ' Cell and are refused by SortBy before reaching here.
-            Case Else : Slice = Ordering(Rows, Function(E) E.Track.Artist, Flow, Ascending)
+            Case Else : Slice = Ordering(Rows, Function(E) E.Track.Artist, How, Ascending)
         End Select
         Return Slice.ToList
     End Function
@@ -1094,9 +1094,9 @@ Public Class Document_Library : Inherits Document_Base
 
     Private Shared Function Timed(Seconds As Double) As String
         If Seconds <= 0 Then Return ""
-        Dim We As TimeSpan = TimeSpan.FromSeconds(Seconds)
+        Dim Length As TimeSpan = TimeSpan.FromSeconds(Seconds)
         ' 3725 seconds shows as 1:02:05, 245 as 4:05. Zero or negative length shows nothing.
-        Return If(We.TotalHours >= 1, We.ToString("h\:mm\:ss"), We.ToString("m\:ss"))
+        Return If(Length.TotalHours >= 1, Length.ToString("h\:mm\:ss"), Length.ToString("m\:ss"))
     End Function
 
     Private Quiet As Boolean = False
