@@ -500,8 +500,8 @@ Partial Public Class Document_Image : Inherits Document_Base
         If Tools Is Nothing OrElse Canvas Is Nothing Then Exit Sub
         For Each B As Button In Tools
             ' The tool kept in Tag is compared with the canvas's tool by value.
-            Dim Way As Boolean = CInt(B.Tag) = Canvas.Tool
-            B.BackColor = If(Way, Color.FromArgb(204, 228, 247), Color.White)
+            Dim Current As Boolean = CInt(B.Tag) = Canvas.Tool
+            B.BackColor = If(Current, Color.FromArgb(204, 228, 247), Color.White)
         Next
         ' The Select tab follows the canvas's tool and how a stroke adds to what is selected.
         If Selecter IsNot Nothing Then
