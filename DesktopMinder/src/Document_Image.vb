@@ -638,11 +638,11 @@ Partial Public Class Document_Image : Inherits Document_Base
         If _History Is Nothing Then Return False
         ' The Id is taken before the step, so the new layer can be made the one worked on
         ' afterwards.
-        Dim Push As Integer = _History.NewLayerId()
-        Dim Said As String = If(String.IsNullOrWhiteSpace(Name), "Layer " & Push, Name)
+        Dim NewId As Integer = _History.NewLayerId()
+        Dim Said As String = If(String.IsNullOrWhiteSpace(Name), "Layer " & NewId, Name)
         ' At -1 means the new layer goes in at the active layer's index.
-        If Not Stepped(New NewLayerStep(Push, Said, If(At < 0, ActiveIndex, At), Content)) Then Return False
-        _Active = Push
+        If Not Stepped(New NewLayerStep(NewId, Said, If(At < 0, ActiveIndex, At), Content)) Then Return False
+        _Active = NewId
         ' Stepped's After ran while the old layer was still active. This call shows the new layer
         ' as the one worked on.
         After()
@@ -748,12 +748,12 @@ Partial Public Class Document_Image : Inherits Document_Base
         If _History Is Nothing Then Return False
         Dim Shown As PictureLayer = _History.Layers.Find(Id)
         If Shown Is Nothing Then Return False
-        Dim Push As Integer = _History.NewLayerId()
+        Dim NewId As Integer = _History.NewLayerId()
         ' The copy is named after its source, with " copy" added: "Sky" becomes "Sky copy", and an
         ' unnamed layer 3 becomes "Layer 3 copy".
         Dim Said As String = If(Shown.Name <> "", Shown.Name, "Layer " & Shown.Id) & " copy"
-        If Not Stepped(New DuplicateLayerStep(Push, Id, Said)) Then Return False
-        _Active = Push
+        If Not Stepped(New DuplicateLayerStep(NewId, Id, Said)) Then Return False
+        _Active = NewId
         After()
         Return True
     End Function
