@@ -276,8 +276,8 @@ Public NotInheritable Class HelperFetch
             End If
             ' Each line is taken as the hash in its first field and the file name in its last
             ' field. The first line naming Zip wins, and its hash is lowercased.
-            For Each Lines As String In Checksums.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                Dim Fields As String() = Lines.Split({" ", vbTab}, StringSplitOptions.RemoveEmptyEntries)
+            For Each Line As String In Checksums.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                Dim Fields As String() = Line.Split({" ", vbTab}, StringSplitOptions.RemoveEmptyEntries)
                 If Fields.Length >= 2 AndAlso
                    String.Equals(Fields(Fields.Length - 1), Zip, StringComparison.OrdinalIgnoreCase) Then Return Fields(0).Trim().ToLowerInvariant()
             Next
