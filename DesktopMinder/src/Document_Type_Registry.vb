@@ -412,14 +412,14 @@ Public NotInheritable Class Document_Type_Registry
     ' none does.
     Public Shared Function KindTextOf(ByVal FullPath As String) As String
         If String.IsNullOrEmpty(FullPath) Then Return ""
-        For Each JK As KeyValuePair(Of Type, Func(Of String, Boolean)) In Judges
+        For Each Judge As KeyValuePair(Of Type, Func(Of String, Boolean)) In Judges
             ' Judges without their own FolderKindText are skipped before their judgment runs,
             ' so those judgments are never called here.
-            If Not HasWord(JK.Key) Then Continue For
+            If Not HasWord(Judge.Key) Then Continue For
             Try
                 ' A Nothing kind text becomes "". A failure in the judge or in building the
                 ' view object moves on to the next judge.
-                If JK.Value(FullPath) Then Return If(Keep(JK.Key).FolderKindText(), "")
+                If Judge.Value(FullPath) Then Return If(Keep(Judge.Key).FolderKindText(), "")
             Catch
             End Try
         Next
