@@ -397,11 +397,11 @@ Public NotInheritable Class DropPlan
         Dim somethingMoving = Picked.FirstOrDefault(Function(E) E.Facts IsNot Nothing AndAlso E.Facts.HasPicture)
         ' The first clip with a picture sets the frame and the rate of a
         ' video that has none set yet.
-        Dim sets = False, setsRate = False
+        Dim setsFrame = False, setsRate = False
         Dim ToRate = Video.Rate
         If Not somethingMoving Is Nothing Then
             If Video.FrameSetBy = "" AndAlso somethingMoving.Facts.Width > 0 AndAlso somethingMoving.Facts.Height > 0 Then
-                sets = True
+                setsFrame = True
                 videoNow = videoNow.WithFrame(Even(somethingMoving.Facts.Width), Even(somethingMoving.Facts.Height), "FirstClip")
             End If
 
@@ -522,7 +522,7 @@ Public NotInheritable Class DropPlan
         Dim title = If(Picked.Count = 1, "Dropped " & LayerRows.NameOf_(Picked(0).Asset),
                        "Dropped " & Picked.Count.ToString(CultureInfo.InvariantCulture) & " clips")
         Dim plan = New DropStep(newOnes, placedHere, title)
-        If sets Then
+        If setsFrame Then
             plan.SetsFrame = True
             plan.FromWidth = Video.Width : plan.FromHeight = Video.Height
             plan.FromFrameSetBy = Video.FrameSetBy
