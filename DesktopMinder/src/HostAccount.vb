@@ -227,13 +227,13 @@ Public NotInheritable Class HostAccount
         ' stored.
         If At < 0 Then Return Text
         Dim Eol = If(Text.Contains(vbCrLf), vbCrLf, vbLf)
-        Dim Less = Text.LastIndexOf(vbLf, At, StringComparison.Ordinal) + 1
-        Dim Indent = Text.Substring(Less, At - Less)
+        Dim LineStart = Text.LastIndexOf(vbLf, At, StringComparison.Ordinal) + 1
+        Dim Indent = Text.Substring(LineStart, At - LineStart)
         ' When </PropertyGroup> starts its line after blanks ("  "), the new line goes at that
         ' line's start, indented two more ("    "). When other text comes before it, the line
         ' goes just before the closing tag with four spaces.
         Dim [Short] = If(Indent.Trim = "", Indent & "  ", "    ")
-        Dim Mark = If(Indent.Trim = "", Less, At)
+        Dim Mark = If(Indent.Trim = "", LineStart, At)
         Return Text.Insert(Mark, [Short] & "<" & Tag & ">" & Escaped & "</" & Tag & ">" & Eol)
     End Function
 
