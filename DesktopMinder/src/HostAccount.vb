@@ -232,9 +232,9 @@ Public NotInheritable Class HostAccount
         ' When </PropertyGroup> starts its line after blanks ("  "), the new line goes at that
         ' line's start, indented two more ("    "). When other text comes before it, the line
         ' goes just before the closing tag with four spaces.
-        Dim [Short] = If(Indent.Trim = "", Indent & "  ", "    ")
+        Dim NewIndent = If(Indent.Trim = "", Indent & "  ", "    ")
         Dim Mark = If(Indent.Trim = "", LineStart, At)
-        Return Text.Insert(Mark, [Short] & "<" & Tag & ">" & Escaped & "</" & Tag & ">" & Eol)
+        Return Text.Insert(Mark, NewIndent & "<" & Tag & ">" & Escaped & "</" & Tag & ">" & Eol)
     End Function
 
     ' A password encrypted for the *.pubxml.user - readable by the current Windows user alone.
