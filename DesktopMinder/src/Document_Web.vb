@@ -133,11 +133,11 @@ Public Class Document_Web
         ' Only http, https and file addresses are saved. Anything else returns "", and a click
         ' then beeps.
         If Not Uri.TryCreate(Address, UriKind.Absolute, As_) OrElse Not IsWeb(As_) Then Return ""
-        Dim The As String = StarName()
+        Dim Name As String = StarName()
         Try
             ' The shortcut is first written into the temporary folder, so that ShelfFor can be
             ' asked about a real file.
-            Dim Made As String = WebShortcuts.Write(StarFolder, The, Address)
+            Dim Made As String = WebShortcuts.Write(StarFolder, Name, Address)
             If Made = "" Then Return ""
             Dim Wanted As String = ""
             Try
@@ -147,7 +147,7 @@ Public Class Document_Web
             End Try
             ' An empty Wanted means nothing claimed the shortcut. The result is then "", although
             ' the temporary copy is still deleted below.
-            Dim In_ As String = If(Wanted = "", "", WebShortcuts.Write(Wanted, The, Address))
+            Dim In_ As String = If(Wanted = "", "", WebShortcuts.Write(Wanted, Name, Address))
             Try
                 ' The temporary copy goes whether or not the second write worked. Only the copy on
                 ' the shelf remains.
