@@ -146,16 +146,16 @@ Public NotInheritable Class Handover
         ' The hidden transfer format -- the token that lets a drop of our own
         ' re-create the Butterfly without going through a file. Only the first
         ' Butterfly is carried this way.
-        Dim Simple As Document_Base = Butterflies().FirstOrDefault(Function(B As Document_Base) B.IsButterfly)
-        If Simple IsNot Nothing Then
+        Dim FirstButterfly As Document_Base = Butterflies().FirstOrDefault(Function(B As Document_Base) B.IsButterfly)
+        If FirstButterfly IsNot Nothing Then
             Try
                 ' If Snapshot or serialising fails, only the token is lost. The formats each
                 ' Butterfly already wrote stay in Outgoing.
                 Outgoing.SetData(ButterflyFormat, System.Text.Json.JsonSerializer.SerializeToUtf8Bytes(
                     New Dictionary(Of String, String) From {
-                        {"Name", Simple.ButterflyName},
-                        {"Origin", Simple.Origin},
-                        {"Data", Convert.ToBase64String(Simple.Snapshot())}}))
+                        {"Name", FirstButterfly.ButterflyName},
+                        {"Origin", FirstButterfly.Origin},
+                        {"Data", Convert.ToBase64String(FirstButterfly.Snapshot())}}))
             Catch Ex As Exception
                 ' A Butterfly that will not give its bytes rides without the token.
             End Try
