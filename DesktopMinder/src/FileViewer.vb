@@ -1042,23 +1042,23 @@ Public Class FileViewer
       Dim Shows = Document_Folder.WatchedOf(Folder)
       ' Film is built at most once per folder, and only when a video needs checking.
       Dim Film As Folder_Settings = Nothing ' only when the folder shows the watched shows
-      For Each Attrib In New IO.DirectoryInfo(Folder).GetFileSystemInfos()
-        If Not Worth(Attrib) Then Continue For ' if file is worth looking at add it
+      For Each Entry In New IO.DirectoryInfo(Folder).GetFileSystemInfos()
+        If Not Worth(Entry) Then Continue For ' if file is worth looking at add it
 
         ' This applies only to video files when the folder is not set to All. Only keeps finished
         ' videos; any other setting keeps only unfinished ones. Folders and other files are never
         ' filtered here.
-        If Shows <> Document_Folder.WatchedShows.All AndAlso TypeOf Attrib Is IO.FileInfo AndAlso FileKinds.KindOf(Attrib.FullName, False) = FileKind.Videos Then
+        If Shows <> Document_Folder.WatchedShows.All AndAlso TypeOf Entry Is IO.FileInfo AndAlso FileKinds.KindOf(Entry.FullName, False) = FileKind.Videos Then
           If Film Is Nothing Then Film = New Folder_Settings(Folder)
-          If FilmMemory.IsFinished(Attrib.FullName, Film) <> (Shows = Document_Folder.WatchedShows.Only) Then Continue For
+          If FilmMemory.IsFinished(Entry.FullName, Film) <> (Shows = Document_Folder.WatchedShows.Only) Then Continue For
         End If
 
-        If Not _ShowHidden AndAlso TypeOf Attrib Is IO.DirectoryInfo AndAlso FileNames.IsShadowedProject(Attrib.FullName) Then Continue For
-        If UnWant IsNot Nothing AndAlso UnWant(Attrib) Then Continue For ' a playlist un-shows the items it doesn't list
-        If RootFolder <> "" AndAlso Not _ShowHidden AndAlso Mailboxes.Bookkeeping(Attrib.Name, Both) Then Continue For ' in a mailbox the bookkeeping folder, the "." drafts and the unread markers un-show
+        If Not _ShowHidden AndAlso TypeOf Entry Is IO.DirectoryInfo AndAlso FileNames.IsShadowedProject(Entry.FullName) Then Continue For
+        If UnWant IsNot Nothing AndAlso UnWant(Entry) Then Continue For ' a playlist un-shows the items it doesn't list
+        If RootFolder <> "" AndAlso Not _ShowHidden AndAlso Mailboxes.Bookkeeping(Entry.Name, Both) Then Continue For ' in a mailbox the bookkeeping folder, the "." drafts and the unread markers un-show
 
         ' Accepts runs last, after every other filter has had its say.
-        If Accepts(Attrib) Then Entries.Add(Attrib)
+        If Accepts(Entry) Then Entries.Add(Entry)
       Next
     Catch ex As Exception
     End Try
