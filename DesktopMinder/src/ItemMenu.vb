@@ -851,9 +851,9 @@ Public NotInheritable Class ItemMenu
         Dim IsAudio As Boolean = ProjectFolders.IsAudioProjectName(Project)
         ' This is True when the user renamed the project entry. The new name is then turned into
         ' the carried file's name.
-        Dim UserNamedTheCarried As Boolean = ProjectFolders.IsProjectName(FullPath)
+        Dim UserNamedTheProject As Boolean = ProjectFolders.IsProjectName(FullPath)
         Dim Name As String = NowCalled
-        If UserNamedTheCarried Then Name = ProjectFolders.FileNameOf(If(ProjectFolders.IsProjectName(NowCalled),
+        If UserNamedTheProject Then Name = ProjectFolders.FileNameOf(If(ProjectFolders.IsProjectName(NowCalled),
                 NowCalled, ProjectFolders.TypedName(Project, Preferences.ShowExtensions, NowCalled)))
 
         ' An unchanged name (exact case) returns False without a message.
@@ -928,7 +928,7 @@ Public NotInheritable Class ItemMenu
         ' The entry the user acted on is reported first. A renamed project, or a folder whose file
         ' is missing, relocates the folder before the file. A renamed file relocates itself before
         ' its folder.
-        If UserNamedTheCarried OrElse Not CarryWasThere Then
+        If UserNamedTheProject OrElse Not CarryWasThere Then
             FileChanges.Relocated(Project, LandingProject)
             If CarryWasThere Then FileChanges.Relocated(Carry, Landing)
         Else
