@@ -495,9 +495,9 @@ Public NotInheritable Class PictureProject
     Friend Shared Sub Tidied(Folder As String, Layers As PictureLayers)
 
         Try
-            Dim KeepOfThem As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Dim Keep As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             For Each Layer_ As PictureLayer In Layers.Layers
-                KeepOfThem.Add(FileOf(Layer_))
+                Keep.Add(FileOf(Layer_))
             Next
             ' A layer named by the instructions last accepted is kept too, so that they can still be read.
             Dim Accepted As String = AcceptedCopy(Folder)
@@ -509,13 +509,13 @@ Public NotInheritable Class PictureProject
                 ' Descendants finds Layer elements at any depth, and a missing File attribute adds
                 ' "", which matches no file.
                 For Each Layer_ As XElement In Root.Descendants("Layer")
-                    KeepOfThem.Add(Text_(Layer_, "File"))
+                    Keep.Add(Text_(Layer_, "File"))
                 Next
             End If
             ' Only .png files at the top of the folder are looked at, and names are compared
             ' ignoring case. ".part" files are left alone.
             For Each Pixels_ As String In Directory.GetFiles(Folder, "*.png")
-                If Not KeepOfThem.Contains(Path.GetFileName(Pixels_)) Then
+                If Not Keep.Contains(Path.GetFileName(Pixels_)) Then
                     Try
                         File.Delete(Pixels_)
                     Catch ex2 As Exception
