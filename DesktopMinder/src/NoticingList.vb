@@ -128,12 +128,12 @@ Friend Class NoticingList
         ' An lParam of -1 means the menu was asked for from the keyboard and carries no position,
         ' so the badge-free corner 8,8 of the list stands in, turned to screen coordinates.
         If Value = -1L OrElse Value = &HFFFFFFFFL Then Return PointToScreen(New Point(8, 8))
-        Dim GraceX As Integer = CInt(Value And &HFFFFL)
-        Dim GraceY As Integer = CInt((Value >> 16) And &HFFFFL)
+        Dim ScreenX As Integer = CInt(Value And &HFFFFL)
+        Dim ScreenY As Integer = CInt((Value >> 16) And &HFFFFL)
         ' Each 16-bit half is signed, since screens left of or above the main one have negative
         ' coordinates; 0xFFF6 becomes 65526, then -10.
-        If GraceX > 32767 Then GraceX -= 65536
-        If GraceY > 32767 Then GraceY -= 65536
-        Return New Point(GraceX, GraceY)
+        If ScreenX > 32767 Then ScreenX -= 65536
+        If ScreenY > 32767 Then ScreenY -= 65536
+        Return New Point(ScreenX, ScreenY)
     End Function
 End Class
