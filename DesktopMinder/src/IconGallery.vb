@@ -247,8 +247,8 @@ Public Class IconGallery
     Private Sub cmd_Remove_Click(sender As Object, e As EventArgs) Handles cmd_Remove.Click
         Dim This_ As String = Me.Picked
         If This_ = "" OrElse IconLibrary.IsShipped(This_) Then Exit Sub
-        Dim Folder As String = IO.Path.GetFileNameWithoutExtension(This_)
-        If MessageBox.Show(Me, "Take " & Folder & " out of your icons?" & vbCrLf & vbCrLf & "Anything already wearing it keeps the copy it was given.", "Remove icon", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Exit Sub
+        Dim IconName As String = IO.Path.GetFileNameWithoutExtension(This_)
+        If MessageBox.Show(Me, "Take " & IconName & " out of your icons?" & vbCrLf & vbCrLf & "Anything already wearing it keeps the copy it was given.", "Remove icon", MessageBoxButtons.YesNo, MessageBoxIcon.Question) <> DialogResult.Yes Then Exit Sub
         Me.Icons.Items.Clear
         Me.Pictures.Images.Clear
         IconLibrary.Drop(This_)
@@ -329,18 +329,18 @@ Public Class IconGallery
         ' A result equal to One, ordinally, means nothing moved, so the list is left alone. A
         ' change only in case still counts as a rename.
         If Made = "" OrElse String.Equals(Made, One, StringComparison.Ordinal) Then Return Made
-        Dim Folder As String = IO.Path.GetFileNameWithoutExtension(Made)
+        Dim IconName As String = IO.Path.GetFileNameWithoutExtension(Made)
         ' The rows are copied first because rows may be removed during the loop.
         For Each Row As ListViewItem In Me.Icons.Items.Cast(Of ListViewItem)().ToList
             Dim File As String = TryCast(Row.Tag, String)
             If String.Equals(File, One, StringComparison.OrdinalIgnoreCase) Then
-                Row.Text = Folder
+                Row.Text = IconName
                 Row.Tag = Made
-            ElseIf IconLibrary.IsShipped(File) AndAlso Row.Text.Equals(Folder, StringComparison.OrdinalIgnoreCase) Then
+            ElseIf IconLibrary.IsShipped(File) AndAlso Row.Text.Equals(IconName, StringComparison.OrdinalIgnoreCase) Then
                 Me.Icons.Items.Remove(Row)
             End If
         Next
-        Me.Uncovered(IO.Path.GetFileNameWithoutExtension(One), Folder)
+        Me.Uncovered(IO.Path.GetFileNameWithoutExtension(One), IconName)
         Me.Mind
         Return Made
     End Function
