@@ -409,7 +409,7 @@ Public Class IconGallery
     ''' selected, and say which could not be added.</summary>
     Private Sub Took(Paths As IEnumerable(Of String))
         Dim Newest As String = ""
-        Dim Seen As New List(Of String)
+        Dim Failed As New List(Of String)
         Using New FenreVel.Busy(False)
             Try
                 ' A Nothing argument is taken as no pictures.
@@ -417,7 +417,7 @@ Public Class IconGallery
                     Dim Said As String = ""
                     Dim Made As String = IconLibrary.Bring(Path, "", Said)
                     If Made = "" Then
-                        Seen.Add(IO.Path.GetFileName(Path) & If(Said = "", "", " -- " & Said))
+                        Failed.Add(IO.Path.GetFileName(Path) & If(Said = "", "", " -- " & Said))
                     Else
                         ' The last picture that went in is the one selected. Fill matches it by
                         ' name without extension.
@@ -427,12 +427,12 @@ Public Class IconGallery
             Catch ex As Exception
                 ' An exception stops the remaining files. Those already added stay and are still
                 ' shown.
-                Seen.Add("the drop could not be finished -- " & ex.Message)
+                Failed.Add("the drop could not be finished -- " & ex.Message)
             End Try
         End Using
         ' The list is only refilled when something was added.
         If Newest <> "" Then Me.Fill(Newest)
-        If Seen.Count > 0 Then MessageBox.Show(Me, "This could not be added to your icons:" & vbCrLf & vbCrLf & String.Join(vbCrLf, Seen), "Choose Icon", MessageBoxButtons.OK, MessageBoxIcon.Information)
+        If Failed.Count > 0 Then MessageBox.Show(Me, "This could not be added to your icons:" & vbCrLf & vbCrLf & String.Join(vbCrLf, Failed), "Choose Icon", MessageBoxButtons.OK, MessageBoxIcon.Information)
     End Sub
 
 End Class
