@@ -235,12 +235,12 @@ Public Class IconGallery
     End Sub
 
     Private Sub cmd_Add_Click(sender As Object, e As EventArgs) Handles cmd_Add.Click
-        Using Pictures As New OpenFileDialog
-            Pictures.Title = "Add a picture to the icons"
-            Pictures.Multiselect = True
-            Pictures.Filter = "Pictures and icons|*.ico;*.png;*.jpg;*.jpeg;*.bmp;*.gif;*.webp;*.tif;*.tiff;*.avif;*.heic|All files|*.*"
-            If Pictures.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
-            Me.Took(Pictures.FileNames)
+        Using Chooser As New OpenFileDialog
+            Chooser.Title = "Add a picture to the icons"
+            Chooser.Multiselect = True
+            Chooser.Filter = "Pictures and icons|*.ico;*.png;*.jpg;*.jpeg;*.bmp;*.gif;*.webp;*.tif;*.tiff;*.avif;*.heic|All files|*.*"
+            If Chooser.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
+            Me.Took(Chooser.FileNames)
         End Using
     End Sub
 
