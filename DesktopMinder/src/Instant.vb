@@ -83,13 +83,13 @@ Public Structure Instant
             If Minus OrElse Body.StartsWith("+") Then Body = Body.Substring(1)
             Dim Dot As Integer = Body.IndexOf("."c)
             Dim Whole As String = If(Dot < 0, Body, Body.Substring(0, Dot))
-            Dim Tenths As String = If(Dot < 0, "", Body.Substring(Dot + 1))
+            Dim Fraction As String = If(Dot < 0, "", Body.Substring(Dot + 1))
             ' The count of fraction digits sets the power of ten below. For example, "-1.25" gives
             ' 125 over 100, stored as -5/4. "1." reads 1, ".5" reads 1/2, and "." fails.
-            Dim Digits As String = Whole & Tenths
+            Dim Digits As String = Whole & Fraction
             If Digits = "" OrElse Not Digits.All(Function(C As Char) C >= "0"c AndAlso C <= "9"c) Then Return False
             Dim Over As BigInteger = BigInteger.Parse(Digits, CultureInfo.InvariantCulture)
-            Value = Made(If(Minus, BigInteger.Negate(Over), Over), BigInteger.Pow(10, Tenths.Length))
+            Value = Made(If(Minus, BigInteger.Negate(Over), Over), BigInteger.Pow(10, Fraction.Length))
             Return True
         Catch Ex As Exception
             ' A result too large for Long lands here. On any failure, Value is Zero.
