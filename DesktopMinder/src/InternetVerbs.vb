@@ -103,9 +103,9 @@ Public NotInheritable Class InternetVerbs
             Dim Folder = IO.Path.Combine(IO.Path.GetTempPath, "Desktop Minder")
             If Not IO.Directory.Exists(Folder) Then IO.Directory.CreateDirectory(Folder)
             '   The name is from the address itself, the place first and the parts on after.
-            Dim K = New Uri(Address)
-            Dim Parts = New List(Of String) From {K.Authority}
-            Parts.AddRange(K.AbsolutePath.Split("/"c).
+            Dim Link = New Uri(Address)
+            Dim Parts = New List(Of String) From {Link.Authority}
+            Parts.AddRange(Link.AbsolutePath.Split("/"c).
                            Where(Function(One) One <> "").Select(Function(One) Uri.UnescapeDataString(One)))
             Dim Name = String.Join(" - ", Parts)
             ' This also covers the ':' of a port, so "example.com:8080" becomes
