@@ -181,10 +181,10 @@ Public NotInheritable Class MailContacts
         Function(S) Said(S) IsNot Nothing)
         Do_.Refresh = _
         Sub(S, Made)
-            Dim Picture As String() = Said(S)
-            If Picture Is Nothing Then Return
-            Made.Caption = Picture(0)
-            Made.Tip = Picture(1)
+            Dim Words As String() = Said(S)
+            If Words Is Nothing Then Return
+            Made.Caption = Words(0)
+            Made.Tip = Words(1)
             ' The item is shown but disabled while mail is collected.
             Made.Enabled = Not MailChecks.IsRunning(MailVerbs.MailboxFor(S))
         End Sub
