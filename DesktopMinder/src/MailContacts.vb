@@ -210,10 +210,10 @@ Public NotInheritable Class MailContacts
             Dim Root As String = MailVerbs.MailboxFor(S)
             If String.IsNullOrWhiteSpace(Root) Then Return Nothing
             For Each File_ In S.Paths
-                Dim X = MailVerbs.BasketOf(File_)
+                Dim Basket = MailVerbs.BasketOf(File_)
                 ' Every message must be in Inbox, Trash or Spam; one message elsewhere, or with no
                 ' basket, leaves the item off.
-                If Not X.HasValue OrElse (X.Value <> MailBasket.Inbox AndAlso X.Value <> MailBasket.Deleted AndAlso X.Value <> MailBasket.Spam) Then Return Nothing
+                If Not Basket.HasValue OrElse (Basket.Value <> MailBasket.Inbox AndAlso Basket.Value <> MailBasket.Deleted AndAlso Basket.Value <> MailBasket.Spam) Then Return Nothing
             Next
             Dim Book As ContactList = BookOf(Root)
             If Book Is Nothing Then Return Nothing
