@@ -481,9 +481,9 @@ Public NotInheritable Class MailVerbs
         ' basket's unread set exactly as given, so the set must hold paths in the same full form.
         For Each Basket As IGrouping(Of String, String) In Paths.GroupBy(Function(F) Path.GetDirectoryName(F),
                                                                          StringComparer.OrdinalIgnoreCase)
-            Dim Seen As HashSet(Of String) = MailReading.Unread(Basket.Key)
+            Dim Unread As HashSet(Of String) = MailReading.Unread(Basket.Key)
             ' When a basket's unread set cannot be had, the selection counts as not all read.
-            If Seen Is Nothing OrElse Basket.Any(Function(F) Seen.Contains(F)) Then Return False
+            If Unread Is Nothing OrElse Basket.Any(Function(F) Unread.Contains(F)) Then Return False
         Next
 
         Return True
