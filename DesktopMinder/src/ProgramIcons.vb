@@ -145,12 +145,12 @@ Public NotInheritable Partial Class ProgramIcons
 
       ' 0x20B is a 64-bit header, 0x10B a 32-bit one: the data directories start at a
       ' different place.
-      Dim LayerOffset As Integer = If(BitConverter.ToUInt16([Optional], 0) = &H20B, 112, 96)
-      If [Optional].Length < LayerOffset + 24 Then Exit Sub
+      Dim DirectoriesAt As Integer = If(BitConverter.ToUInt16([Optional], 0) = &H20B, 112, 96)
+      If [Optional].Length < DirectoriesAt + 24 Then Exit Sub
 
       ' Entry 2 of the data directories is the resource directory,
       ' IMAGE_DIRECTORY_ENTRY_RESOURCE.
-      ResourceRva = BitConverter.ToUInt32([Optional], LayerOffset + 16)
+      ResourceRva = BitConverter.ToUInt32([Optional], DirectoriesAt + 16)
       If ResourceRva = 0 Then Exit Sub
 
       Dim RawSections As Byte() = Read(AfterDos + 24 + SizeOfOptional, CountSections * 40)
