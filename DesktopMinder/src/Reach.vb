@@ -118,8 +118,8 @@ Public NotInheritable Class Reach
                 ' Waits only for what is left of the first asker's patience. With Patience 1500
                 ' and a question started 400 ms ago, that is 1100 ms; after 2000 ms it is zero.
                 ' Math.Min keeps CInt from overflowing on a very old question.
-                Dim SnatchIn = Math.Max(0, Patience - CInt(Math.Min(Integer.MaxValue, FenreVel.Net48.TickCount64 - Awaiting.Started)))
-                If Awaiting.Done.Wait(SnatchIn) = False Then Return Found.Unreachable
+                Dim PatienceLeft = Math.Max(0, Patience - CInt(Math.Min(Integer.MaxValue, FenreVel.Net48.TickCount64 - Awaiting.Started)))
+                If Awaiting.Done.Wait(PatienceLeft) = False Then Return Found.Unreachable
                 If Awaiting.Result = Found.Unreachable Then Return Found.Unreachable
                 ' The computer answers, so this location is asked about
                 ' in its own right
