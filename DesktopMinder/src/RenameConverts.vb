@@ -70,14 +70,14 @@ Public NotInheritable Class RenameConverts
 
         Dim Folder as String = Path.GetDirectoryName( Wanted )
         Dim Stem   as String = Path.GetFileNameWithoutExtension( Wanted )
-        Dim Kind   as String = Path.GetExtension( Wanted )
+        Dim Extension as String = Path.GetExtension( Wanted )
         ' Numbering starts at 2, so "a.png" becomes "a (2).png". The loop stops at 10000.
         Dim Spare  as Integer = 2
 
-        Dim Alternative as String = Path.Combine( Folder, Stem & " (" & Spare & ")" & Kind )
+        Dim Alternative as String = Path.Combine( Folder, Stem & " (" & Spare & ")" & Extension )
         Do While ( File.Exists( Alternative ) OrElse Directory.Exists( Alternative ) ) AndAlso Spare < 10000
             Spare += 1
-            Alternative = Path.Combine( Folder, Stem & " (" & Spare & ")" & Kind )
+            Alternative = Path.Combine( Folder, Stem & " (" & Spare & ")" & Extension )
         Loop
         Return Alternative
     End Function
