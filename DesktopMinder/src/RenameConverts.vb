@@ -91,16 +91,16 @@ Public NotInheritable Class RenameConverts
         ' Disposing Busy ends the busy state even when Work throws.
         Using Busy As New Busy( True )
             Try
-                Dim Log as Task( Of Boolean ) = Task.Run( Work )
+                Dim Doing as Task( Of Boolean ) = Task.Run( Work )
                 ' Pumping messages keeps the window responsive, and other event handlers can
                 ' run during the wait. The 15 ms sleep keeps the loop from spinning a core.
-                Do While Not Log.IsCompleted
+                Do While Not Doing.IsCompleted
                     Application.DoEvents( )
                     Thread.Sleep( 15 )
                 Loop
                 ' Result rethrows a failure from Work as an exception, and the Catch turns it
                 ' into False.
-                Return Log.Result
+                Return Doing.Result
             Catch ex as Exception
                 Return False
             End Try
