@@ -228,9 +228,9 @@ Public NotInheritable Class ProjectFile
                                         New XElement(MomentElement))
           MomentAs.Add(Moment.WithVolume(CurveOf(MomentElement.Element("Volume"))))
         Next
-        ' Despite its name, this holds whether the layer is excluded: either Exclude is true or
+        ' This holds whether the layer is excluded: either Exclude is true or
         ' Plays is false. Include or Solo makes it included.
-        Dim Plays As Boolean = Truth(LayerElement, "Exclude", False) OrElse
+        Dim Excluded As Boolean = Truth(LayerElement, "Exclude", False) OrElse
                                Not Truth(LayerElement, "Plays", True)
         Dim Included As Boolean = Truth(LayerElement, "Include", False) OrElse
                                   Truth(LayerElement, "Solo", False)
@@ -241,7 +241,7 @@ Public NotInheritable Class ProjectFile
           If MomentAs.Any(Function(Said) Said.Picture) Then
             If Truth(LayerElement, "Plays", True) Then LayerVolume = 0
           Else
-            Plays = True
+            Excluded = True
           End If
         End If
         Dim Layer As New VideoLayer(Words(LayerElement, "Id"),
@@ -249,7 +249,7 @@ Public NotInheritable Class ProjectFile
                                     New XElement(LayerElement))
         Layers.Add(Layer.WithName(Words(LayerElement, "Name")).
                           WithMix(LayerVolume, Number(LayerElement, "Pan", 0)).
-                          WithExclusion(Plays, Included))
+                          WithExclusion(Excluded, Included))
       Next
     End If
     Dim BackgroundColor As Color = Color.Black
