@@ -67,51 +67,51 @@ Public NotInheritable Class TableFaces
 
         ' One square slate of the requested side, at least 8 pixels, 32 bit ARGB so the corners stay transparent
         Dim Slate As New Bitmap(Math.Max(8, Side), Math.Max(8, Side), Imaging.PixelFormat.Format32bppArgb)
-        Using Brush As Graphics = Graphics.FromImage(Slate)
+        Using Canvas As Graphics = Graphics.FromImage(Slate)
 
             ' Smooth edges and predictable results at every size
-            Brush.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
-            Brush.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
+            Canvas.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
+            Canvas.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
 
             ' The page with a small margin all about
             Dim Whole As Single = Slate.Width
             Dim Page As New RectangleF(Whole * 0.1F, Whole * 0.1F, Whole * 0.8F, Whole * 0.8F)
 
             ' Line width - at least a hairline
-            Dim Fringe As Single = Math.Max(1.0F, Whole / 40.0F)
+            Dim LineWidth As Single = Math.Max(1.0F, Whole / 40.0F)
 
             ' A third of the page height
-            Dim Flap As Single = Page.Height / 3.0F
+            Dim Third As Single = Page.Height / 3.0F
 
             ' The white page
             Using Stock As New SolidBrush(Color.White)
-                Brush.FillRectangle(Stock, Page)
+                Canvas.FillRectangle(Stock, Page)
             End Using
 
             ' The coloured header band at the top
-            Using Coverboard As New SolidBrush(Color.FromArgb(46, 125, 168))
-                Brush.FillRectangle(Coverboard, Page.X, Page.Y, Page.Width, Flap * 0.8F)
+            Using Band As New SolidBrush(Color.FromArgb(46, 125, 168))
+                Canvas.FillRectangle(Band, Page.X, Page.Y, Page.Width, Third * 0.8F)
             End Using
 
-            Using Line As New Pen(Color.FromArgb(120, 130, 140), Fringe)
+            Using Line As New Pen(Color.FromArgb(120, 130, 140), LineWidth)
 
                 ' Two vertical column rules
                 For At As Integer = 1 To 2
                     ' At side 32 the rules fall at about 11.7 and 20.3, the page thirds.
                     Dim Rule As Single = Page.X + (Page.Width * At / 3.0F)
-                    Brush.DrawLine(Line, Rule, Page.Y, Rule, Page.Bottom)
+                    Canvas.DrawLine(Line, Rule, Page.Y, Rule, Page.Bottom)
                 Next
 
                 ' Two horizontal row rules below the header band
-                Brush.DrawLine(Line, Page.X, Page.Y + (Flap * 0.8F), Page.Right, Page.Y + (Flap * 0.8F))
+                Canvas.DrawLine(Line, Page.X, Page.Y + (Third * 0.8F), Page.Right, Page.Y + (Third * 0.8F))
                 ' The second rule sits halfway between the header band's bottom and the page
                 ' bottom.
-                Brush.DrawLine(Line, Page.X, Page.Y + (Flap * 0.8F) + ((Page.Height - (Flap * 0.8F)) / 2.0F), Page.Right, Page.Y + (Flap * 0.8F) + ((Page.Height - (Flap * 0.8F)) / 2.0F))
+                Canvas.DrawLine(Line, Page.X, Page.Y + (Third * 0.8F) + ((Page.Height - (Third * 0.8F)) / 2.0F), Page.Right, Page.Y + (Third * 0.8F) + ((Page.Height - (Third * 0.8F)) / 2.0F))
             End Using
 
             ' The page edge, a touch heavier than the rules
-            Using Edge As New Pen(Color.FromArgb(60, 70, 80), Fringe * 1.4F)
-                Brush.DrawRectangle(Edge, Page.X, Page.Y, Page.Width, Page.Height)
+            Using Edge As New Pen(Color.FromArgb(60, 70, 80), LineWidth * 1.4F)
+                Canvas.DrawRectangle(Edge, Page.X, Page.Y, Page.Width, Page.Height)
             End Using
         End Using
         ' The bitmap is not disposed here; the dictionary owns it, so callers must not dispose
