@@ -37,14 +37,14 @@ Partial Public NotInheritable Class Torrenting
         '  Only one Accept at a time is let work on a given folder: letting go of the files and
         '  deleting them are not things that are safe to do twice to the same folder at once.
 
-        Dim Folderless As String = IO.Path.GetFileName(Folder)   '  What the folder reports.
+        Dim FolderName As String = IO.Path.GetFileName(Folder)   '  What the folder reports.
         ThisAccept.Folder = Folder
         ' This check stays outside the Try. The Finally removes the folder from Accepting, so a
         ' second Accept turned away here must not reach it, or it would free the entry the first
         ' one still holds.
         SyncLock Accepting
             If Not Accepting.Add(Folder) Then
-                ThisAccept.Why = $"{Folderless} is being accepted already."
+                ThisAccept.Why = $"{FolderName} is being accepted already."
                 Say(ThisAccept.Why, True)
                 Return ThisAccept
             End If
@@ -57,7 +57,7 @@ Partial Public NotInheritable Class Torrenting
             '  Is this a download folder?
             If Not TorrentFolder.IsDownloadFolder(Folder) Then
                 ThisAccept.Why = "This is not a Download folder."
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
 
@@ -69,7 +69,7 @@ Partial Public NotInheritable Class Torrenting
             Dim Saved As Torrent = If(Recipe = "", Nothing, Await Task.Run(Function() Torrenting.Recipe(Recipe)))
             If Saved Is Nothing Then
                 ThisAccept.Why = "The torrent file in it cannot be read, so there is no telling which files are which."
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
 
@@ -79,7 +79,7 @@ Partial Public NotInheritable Class Torrenting
             End SyncLock
             If Renaming Then
                 ThisAccept.Why = "A rename of it is not finished yet. Try again in a moment."
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
 
@@ -93,7 +93,7 @@ Partial Public NotInheritable Class Torrenting
             ' torrent with no files would be reported as having nothing wanted.
             If Saved.Files.Count > 0 AndAlso Enumerable.Range(0, Saved.Files.Count).All(Function(I) NotWanted.Contains(I)) Then
                 ThisAccept.Why = NothingWanted
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
 
@@ -102,15 +102,15 @@ Partial Public NotInheritable Class Torrenting
             Dim WhyNot As String = WhyNotWhole(Folder, Saved, NotWanted, Names)
             If WhyNot <> "" Then
                 ThisAccept.Why = WhyNot
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
             '  Let go of everything that is not wanted.
-            Say($"Accepting {Folderless}: letting go of the files...", False)
+            Say($"Accepting {FolderName}: letting go of the files...", False)
             Dim LetGoReason As String = Await LetGoForAcceptAsync(Folder)
             If LetGoReason <> "" Then
                 ThisAccept.Why = $"The download engine would not let go of it ({LetGoReason})."
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
 
@@ -121,7 +121,7 @@ Partial Public NotInheritable Class Torrenting
                 ' This is the only failure that sets IsAgain. Every earlier return happens before
                 ' the engine lets go, so the download is still running then.
                 IsAgain = True
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
 
@@ -133,7 +133,7 @@ Partial Public NotInheritable Class Torrenting
 
                 DonePieces += 1
 
-                Say($"Accepting {Folderless}: deleting the files you unchecked ({DonePieces.ToString} of {ToDelete.Count.ToString})...", False)
+                Say($"Accepting {FolderName}: deleting the files you unchecked ({DonePieces.ToString} of {ToDelete.Count.ToString})...", False)
 
                 '  The file can be where the folder's own names put it, or where the torrent puts it.
                 Dim Where As List(Of String) = New List(Of String) From {
@@ -151,7 +151,7 @@ Partial Public NotInheritable Class Torrenting
                         '  Cannot delete the file.
                         If StillPartial <> "" Then
                             ThisAccept.Why = $"{StillPartial} The folder is still a download: choose Accept Downloads again once that is free."
-                            Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                            Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                             Return ThisAccept
                         End If
                         If WasDeleted Then Deleted = True
@@ -167,7 +167,7 @@ Partial Public NotInheritable Class Torrenting
             Next
 
             '  Now that the only files to let go of are gone, delete the torrent file.
-            Say($"Accepting {Folderless}: removing the torrent file...", False)
+            Say($"Accepting {FolderName}: removing the torrent file...", False)
             Dim TorrentFile As String = IO.Path.Combine(Folder, "Download.dm")
             Dim File_Gone As String = Await Task.Run(Function() TryDelete(TorrentFile))
             ' The resume data is only touched once the torrent file is gone. If that fails, both
@@ -182,7 +182,7 @@ Partial Public NotInheritable Class Torrenting
             End If
             If File_Gone <> "" Then
                 ThisAccept.Why = $"{File_Gone} The folder is still a download: choose Accept Downloads again once that is free."
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
 
@@ -194,18 +194,18 @@ Partial Public NotInheritable Class Torrenting
                 Dim FileGone As String = Await Task.Run(Function() TryDelete(Name, NameDeleted))  '  If it cannot get deleted, say why.
                 If FileGone <> "" Then
                     ThisAccept.Why = $"{FileGone} The folder is still a download: choose Accept Downloads again once that is free."
-                    Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                    Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                     Return ThisAccept
                 End If
             Next
-            Say($"Accepting {Folderless}: making it an ordinary folder...", False)
+            Say($"Accepting {FolderName}: making it an ordinary folder...", False)
             Dim Unpinned As Boolean = False
             ' Removing the folder marker comes last. Any failure before this leaves the folder
             ' still marked as a download, as the messages say.
             Dim Gone As String = Await Task.Run(Function() TryDelete(IO.Path.Combine(Folder, TorrentFolder.NoteName), Unpinned))
             If Gone <> "" Then
                 ThisAccept.Why = Gone
-                Say($"Did not accept {Folderless}: {ThisAccept.Why}", True)
+                Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                 Return ThisAccept
             End If
             ' The remembered facts and names are dropped only after the marker is gone.
@@ -215,12 +215,12 @@ Partial Public NotInheritable Class Torrenting
 
             ThisAccept.Accepted = True
             ' For example, Deleted = 1 gives ", and 1 unchecked file was deleted."
-            Say($"Accepted {Folderless}: it is an ordinary folder now{If(ThisAccept.Deleted > 0, $", and {ThisAccept.Deleted.ToString} unchecked {If(ThisAccept.Deleted = 1, "file was", "files were")} deleted.", ".")}", True)
+            Say($"Accepted {FolderName}: it is an ordinary folder now{If(ThisAccept.Deleted > 0, $", and {ThisAccept.Deleted.ToString} unchecked {If(ThisAccept.Deleted = 1, "file was", "files were")} deleted.", ".")}", True)
             Return ThisAccept
 
         Catch Bad As Exception
             ThisAccept.Why = Bad.Message
-            Say($"Did not accept {Folderless}: {Bad.Message}", True)
+            Say($"Did not accept {FolderName}: {Bad.Message}", True)
             Return ThisAccept
         Finally
             SyncLock Accepting
