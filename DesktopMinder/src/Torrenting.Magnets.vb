@@ -66,9 +66,9 @@ Partial Public NotInheritable Class Torrenting
             Using CurrentToken As CancellationTokenSource = CancellationTokenSource.CreateLinkedTokenSource(Token, FetchStopToken())
                 CurrentToken.CancelAfter(FindingTimeout)
                 Dim WhatWeGot As Byte() = Await MetadataFetcher(Magnet, CurrentToken.Token).ConfigureAwait(False)
-                Dim Batch As Torrent = If(WhatWeGot Is Nothing, Nothing, RecipeFrom(WhatWeGot))
-                If Batch Is Nothing Then Return New KeyValuePair(Of Torrent, Byte())(Nothing, Nothing)
-                Return New KeyValuePair(Of Torrent, Byte())(Batch, WhatWeGot)
+                Dim Recipe As Torrent = If(WhatWeGot Is Nothing, Nothing, RecipeFrom(WhatWeGot))
+                If Recipe Is Nothing Then Return New KeyValuePair(Of Torrent, Byte())(Nothing, Nothing)
+                Return New KeyValuePair(Of Torrent, Byte())(Recipe, WhatWeGot)
             End Using
         Catch
             ' Timeout, cancellation and bad data all give (Nothing, Nothing).
