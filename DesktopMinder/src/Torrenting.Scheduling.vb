@@ -68,8 +68,8 @@ Partial Public NotInheritable Class Torrenting
         Dim Release As Boolean = False
         Try
             Dim Retry As PeerNudging.Fact
-            Dim Ready As MonoTorrent.Client.TorrentState = One.Manager.State
-            Retry.Running = Not One.Soft AndAlso Not One.Stopped AndAlso Not One.Noted AndAlso (Ready = MonoTorrent.Client.TorrentState.Downloading OrElse Ready = MonoTorrent.Client.TorrentState.Seeding)
+            Dim State As MonoTorrent.Client.TorrentState = One.Manager.State
+            Retry.Running = Not One.Soft AndAlso Not One.Stopped AndAlso Not One.Noted AndAlso (State = MonoTorrent.Client.TorrentState.Downloading OrElse State = MonoTorrent.Client.TorrentState.Seeding)
             Retry.Blocked = HeldWhy() <> "" OrElse WaitingForConnection <> ""
             Retry.InFlight = (Volatile.Read(One.Nudging) = 1)
             Dim Wall As DateTime = AskClock()
