@@ -111,22 +111,22 @@ Public NotInheritable Class ImageColors
 		' to divide by. For example, a 4000 by 3000 photo gives a ratio of 120/4000 = 0.03 and
 		' is read at 120 by 90. A picture already within 120 keeps a ratio of 1 and is read as
 		' it stands.
-		Dim Originally As Integer = Math.Max(1, Picture.Width)
+		Dim Wide As Integer = Math.Max(1, Picture.Width)
 		Dim Tall As Integer = Math.Max(1, Picture.Height)
-		Dim Ratio As Double = Math.Min(1.0, LongSide / Math.Max(Originally, Tall))
-		Dim Plain As Integer = Math.Max(1, CInt(Originally * Ratio))
-		Dim Low As Integer = Math.Max(1, CInt(Tall * Ratio))
+		Dim Ratio As Double = Math.Min(1.0, LongSide / Math.Max(Wide, Tall))
+		Dim ReadWide As Integer = Math.Max(1, CInt(Wide * Ratio))
+		Dim ReadTall As Integer = Math.Max(1, CInt(Tall * Ratio))
 		Dim Shrunk As Bitmap = Nothing
 		Dim From As Bitmap = Picture
 		Try
 			' The picture is copied only when it must shrink. Smaller pictures are read in
 			' place, so the caller's bitmap is never redrawn.
 			If Ratio < 1.0 Then
-				Shrunk = New Bitmap(Plain, Low, PixelFormat.Format32bppArgb)
+				Shrunk = New Bitmap(ReadWide, ReadTall, PixelFormat.Format32bppArgb)
 				Using Drawer As Graphics = Graphics.FromImage(Shrunk)
 					Drawer.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
 					Drawer.PixelOffsetMode = Drawing2D.PixelOffsetMode.HighQuality
-					Drawer.DrawImage(Picture, New Rectangle(0, 0, Plain, Low))
+					Drawer.DrawImage(Picture, New Rectangle(0, 0, ReadWide, ReadTall))
 				End Using
 				From = Shrunk
 			End If
