@@ -157,14 +157,14 @@ Public NotInheritable Class ImageColors
 	''' <param name="Count">The most colors to return.</param>
 	''' <returns>The color standing left after the vote.</returns>
 	Private Shared Function ColorPeaks(Pixels As List(Of Sample), Count As Integer) As List(Of HslColor)
-		Dim Heaviest As Double() = New Double(Bins - 1) {}
+		Dim Votes As Double() = New Double(Bins - 1) {}
 		Dim Total As Double = 0.0
 		For Each One As Sample In Pixels
 			' The Mod folds a hue of exactly 360 back into bin 0, so the index stays within 0
 			' to 71. A hue of 357.4 lands in bin 71. Each vote weighs its saturation, so vivid
 			' pixels outweigh dull ones.
 			Dim Bin As Integer = CInt(Math.Floor(One.Hue / BinDegrees)) Mod Bins
-			Heaviest(Bin) += One.Saturation
+			Votes(Bin) += One.Saturation
 			Total += One.Saturation
 		Next
 		Dim Smooth As Double() = New Double(Bins - 1) {}
@@ -174,7 +174,7 @@ Public NotInheritable Class ImageColors
 				' VB Mod keeps the sign of the left side, so -1 Mod 72 is -1, and adding Bins
 				' before the second Mod wraps it to 71. Bin 0 therefore draws from bins 70,
 				' 71, 0, 1 and 2 with weights 1, 2, 3, 2, 1.
-				Smooth(Bin) += Heaviest(((Bin + Offset) Mod Bins + Bins) Mod Bins) * Weights(Offset + 2)
+				Smooth(Bin) += Votes(((Bin + Offset) Mod Bins + Bins) Mod Bins) * Weights(Offset + 2)
 			Next
 		Next
 		Dim Crests As New List(Of Integer)
