@@ -40,11 +40,11 @@ Public NotInheritable Class PasswordEntry
     Public Shared Function HostOf(Address As String) As String
         Try
             ' Nothing is treated the same as empty.
-            Dim Turned = If(Address, "").Trim
-            If Turned = "" Then Return ""
+            Dim Trimmed = If(Address, "").Trim
+            If Trimmed = "" Then Return ""
             Dim Site As Uri = Nothing
-            If Not Uri.TryCreate(Turned, UriKind.Absolute, Site) OrElse Site.Host = "" Then
-                If Not Uri.TryCreate("https://" & Turned, UriKind.Absolute, Site) OrElse Site.Host = "" Then Return ""
+            If Not Uri.TryCreate(Trimmed, UriKind.Absolute, Site) OrElse Site.Host = "" Then
+                If Not Uri.TryCreate("https://" & Trimmed, UriKind.Absolute, Site) OrElse Site.Host = "" Then Return ""
             End If
             Dim Host = Site.Host.ToLowerInvariant
             Return If(Host.StartsWith("www.", StringComparison.Ordinal) AndAlso Host.Length > 4,
