@@ -701,10 +701,10 @@ Public NotInheritable Class NumberFormats
             Dim Separator As String = Culture.NumberFormat.NumberGroupSeparator
             ' integer digits fill the placeholders right to left up to the point (or exponent); the leftmost
             ' placeholder takes any digits left over
-            Dim Carriers As Integer = If(Use.PointAt >= 0, Use.PointAt, If(Use.ExponentAt >= 0, Use.ExponentAt, Tokens.Count)) - 1
+            Dim LastIntegerToken As Integer = If(Use.PointAt >= 0, Use.PointAt, If(Use.ExponentAt >= 0, Use.ExponentAt, Tokens.Count)) - 1
             Dim DigitI As Integer = IntegerDigits.Length - 1 ' Start with the physically LAST digit.
             Dim DigitsPrinted As Integer = 0
-            For I As Integer = Carriers To 0 Step -1
+            For I As Integer = LastIntegerToken To 0 Step -1
                 Dim Piece As New Text.StringBuilder()
                 Select Case Tokens(I).Kind
                     Case TokenKind.Digit
