@@ -527,19 +527,19 @@ Public NotInheritable Class MidiScore
                     Dim Note = Add(New MidiItem With {.Kind = MidiItemKind.Note,
                         .Tick = [When], .Channel = One.Channel, .Number = NoteMessage.NoteNumber,
                         .Value = NoteMessage.Velocity, .Length = -1})
-                    Dim Stack As Queue(Of MidiItem) = Nothing
-                    If Not Sounding.TryGetValue(Key, Stack) Then
-                        Stack = New Queue(Of MidiItem)
-                        Sounding(Key) = Stack
+                    Dim Queued As Queue(Of MidiItem) = Nothing
+                    If Not Sounding.TryGetValue(Key, Queued) Then
+                        Queued = New Queue(Of MidiItem)
+                        Sounding(Key) = Queued
                     End If
                     ' Each channel and note keeps a first-in, first-out queue, so overlapping
                     ' notes of one pitch end in the order they began.
-                    Stack.Enqueue(Note)
+                    Queued.Enqueue(Note)
                 ElseIf One.CommandCode = MidiCommandCode.NoteOff OrElse
                         One.CommandCode = MidiCommandCode.NoteOn Then
-                    Dim Stack As Queue(Of MidiItem) = Nothing
-                    If Sounding.TryGetValue(Key, Stack) AndAlso Stack.Count > 0 Then
-                        Dim Began = Stack.Dequeue
+                    Dim Queued As Queue(Of MidiItem) = Nothing
+                    If Sounding.TryGetValue(Key, Queued) AndAlso Queued.Count > 0 Then
+                        Dim Began = Queued.Dequeue
                         Began.Length = [When] - Began.Tick   ' a zero length is a chord
                         Began.OffVelocity = If(One.CommandCode = MidiCommandCode.NoteOff,
                             NoteMessage.Velocity, 0)
