@@ -58,8 +58,8 @@ Partial Public Class HtmlBox
         Dim id = Guid.NewGuid.ToString("N")
         ' RunContinuationsAsynchronously stops whoever completes this source from running the
         ' rest of this method inline inside its own call.
-        Dim LostPayload As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
-        Placing(id) = LostPayload
+        Dim done As New TaskCompletionSource(Of Boolean)(TaskCreationOptions.RunContinuationsAsynchronously)
+        Placing(id) = done
 
         Try
             ' The literal null goes into the script when there is no point, and the page then
@@ -81,7 +81,7 @@ Partial Public Class HtmlBox
             Marked = Nothing
 
             ' The outcome arrives as an event. We'll wait 60 seconds.
-            Return ReferenceEquals(Await Task.WhenAny(LostPayload.Task, Task.Delay(60000)), LostPayload.Task) AndAlso LostPayload.Task.Result
+            Return ReferenceEquals(Await Task.WhenAny(done.Task, Task.Delay(60000)), done.Task) AndAlso done.Task.Result
         Catch
             ' A script failure or any other exception counts as not inserted.
             Return False
