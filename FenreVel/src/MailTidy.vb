@@ -72,12 +72,12 @@ Public NotInheritable Class MailTidy
         Dim Name = If(FromName, "").Trim.ToLowerInvariant
         ' The bar sits before a name and after an address, so the two kinds of key never match.
         If Name <> "" Then Return "|" & Name
-        Dim Pointer = Mail.LastIndexOf("@"c)
-        If Pointer > 0 Then
-            Dim Editor = Mail.IndexOf("+"c)
+        Dim AtSign = Mail.LastIndexOf("@"c)
+        If AtSign > 0 Then
+            Dim Plus = Mail.IndexOf("+"c)
             ' The part from + to @ is dropped, so name+tag@domain and name@domain share a key; a
             ' leading + is kept.
-            If Editor > 0 AndAlso Editor < Pointer Then Mail = Mail.Substring(0, Editor) & Mail.Substring(Pointer)
+            If Plus > 0 AndAlso Plus < AtSign Then Mail = Mail.Substring(0, Plus) & Mail.Substring(AtSign)
         End If
         Return Mail & "|" & Name
     End Function
