@@ -124,14 +124,14 @@ Public NotInheritable Class MailTidy
         ' A negative keep time turns purging off; zero purges everything already filed.
         If KeepHours < 0 Then Return 0
         Dim Lost = 0
-        Dim Gap = Date.Now.AddHours(-KeepHours)
+        Dim Cutoff = Date.Now.AddHours(-KeepHours)
         ' ToList fixes the rows before deletions change the index.
         For Each Row In Box.Index.Rows(MailBasket.Spam, "").ToList
             If Not Row.Present OrElse Row.Path = "" Then Continue For
             ' Age counts from the later of Filed and Received: with KeepHours 48, a message
             ' received five days ago but filed one day ago stays one more day.
             If Loose(Row) AndAlso HostLetGo(Row, Account) AndAlso
-               If(Row.Filed > Row.Received, Row.Filed, Row.Received) <= Gap AndAlso DeletedOne(Box, Row, Remove) _
+               If(Row.Filed > Row.Received, Row.Filed, Row.Received) <= Cutoff AndAlso DeletedOne(Box, Row, Remove) _
                 Then Lost += 1
         Next
         Return Lost
