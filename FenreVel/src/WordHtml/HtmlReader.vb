@@ -1032,23 +1032,23 @@ Namespace WordHtml
                 Dim share As Integer = 9000 \ maxCols
                 For c As Integer = 1 To maxCols : widths.Add(share) : Next
             End If
-            Dim g2 As New XElement(W + "tblGrid")
+            Dim newGrid As New XElement(W + "tblGrid")
             For Each width In widths
-                g2.Add(New XElement(W + "gridCol", New XAttribute(W + "w", width)))
+                newGrid.Add(New XElement(W + "gridCol", New XAttribute(W + "w", width)))
             Next
-            t.Add(g2)
+            t.Add(newGrid)
 
             ' pending maps a column to how many more rows a rowspan still covers; penSpan maps it
             ' to that cell's colspan.
             Dim pending As New Dictionary(Of Integer, Integer)
             Dim penSpan As New Dictionary(Of Integer, Integer)
             For Each row In rows
-                Dim u2 As Unit = Claim(row, UnitKind.Row)
+                Dim rowUnit As Unit = Claim(row, UnitKind.Row)
                 Dim tr As New XElement(W + "tr")
-                If u2 IsNot Nothing Then
+                If rowUnit IsNot Nothing Then
                     ' A claimed row keeps its attributes and its non-cell children, such as trPr.
-                    For Each attr As XAttribute In u2.Xml.Attributes() : tr.Add(New XAttribute(attr)) : Next
-                    For Each child In u2.Xml.Elements()
+                    For Each attr As XAttribute In rowUnit.Xml.Attributes() : tr.Add(New XAttribute(attr)) : Next
+                    For Each child In rowUnit.Xml.Elements()
                         If child.Name <> W + "tc" Then tr.Add(New XElement(child))
                     Next
                 End If
@@ -1286,33 +1286,33 @@ Namespace WordHtml
             End If
 
             Dim src As XDocument = If(Pkg.Has(partName), Pkg.Xml(partName), Parts.NewNotesDoc(isFoot))
-            Dim r2 As New XElement(src.Root.Name, src.Root.Attributes())
+            Dim newRoot As New XElement(src.Root.Name, src.Root.Attributes())
             Dim sawNote As New HashSet(Of Integer)
 
             ' Separators and other special notes are copied; a normal note is kept
             ' while the body still refers to it, or when it was never referred to.
             For Each el In src.Root.Elements()
                 If el.Name <> tag Then
-                    r2.Add(New XElement(el))
+                    newRoot.Add(New XElement(el))
                 Else
                     Dim id As Integer = ToInt(WAttr(el, "id"), -999)
                     sawNote.Add(id)
                     ' Separators and other typed notes are copied whatever the body refers to.
                     If WAttr(el, "type") <> "" AndAlso WAttr(el, "type") <> "normal" Then
-                        r2.Add(New XElement(el))
+                        newRoot.Add(New XElement(el))
                     ElseIf Not here.Contains(id) OrElse refs.Contains(id) Then
                         kept.Add(id)
-                        r2.Add(If(texts.ContainsKey(id), texts(id), New XElement(el)))
+                        newRoot.Add(If(texts.ContainsKey(id), texts(id), New XElement(el)))
                     End If
                 End If
             Next
 
             For Each id In fresh
                 ' New notes not already in the part are added at the end, in id order.
-                If Not sawNote.Contains(id) Then kept.Add(id) : r2.Add(texts(id))
+                If Not sawNote.Contains(id) Then kept.Add(id) : newRoot.Add(texts(id))
             Next
 
-            Parts.SetXml(partName, New XDocument(src.Declaration, r2))
+            Parts.SetXml(partName, New XDocument(src.Declaration, newRoot))
         End Sub
 
 #End Region

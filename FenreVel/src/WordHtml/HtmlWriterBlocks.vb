@@ -183,9 +183,9 @@ Private Sub Table(tbl As XElement, sb As StringBuilder, lead As List(Of XNode))
     Dim skel As New StringBuilder
     For r As Integer = 0 To rows.Count - 1
         Dim rowEl = rows(r)
-        Dim u2 = Side.Add("r", UnitKind.Row, rowEl)
-        u2.RowIndex = r
-        sb.Append("<tr data-w=""").Append(u2.Key).Append(""">").Append(vbLf)
+        Dim rowUnit = Side.Add("r", UnitKind.Row, rowEl)
+        rowUnit.RowIndex = r
+        sb.Append("<tr data-w=""").Append(rowUnit.Key).Append(""">").Append(vbLf)
         skel.Append("R")
         Dim cells = rowEl.Elements(Ox.W + "tc").ToList()
         For c = 0 To cells.Count - 1
@@ -207,20 +207,20 @@ Private Sub Table(tbl As XElement, sb As StringBuilder, lead As List(Of XNode))
                     rowspan += 1
                 Next
             End If
-            Dim u3 = Side.Add("c", UnitKind.Cell, tc)
+            Dim cellUnit = Side.Add("c", UnitKind.Cell, tc)
             ' CellIndex counts source cells, including skipped continuations.
-            u3.RowIndex = r : u3.CellIndex = c
+            cellUnit.RowIndex = r : cellUnit.CellIndex = c
             ' A cell spanning 2 columns and 3 rows adds "key/2x3;". A row adds "R" even when all
             ' its cells are skipped.
-            skel.Append(u3.Key).Append("/").Append(colspan).Append("x").Append(rowspan).Append(";")
-            sb.Append("<td data-w=""").Append(u3.Key).Append("""")
+            skel.Append(cellUnit.Key).Append("/").Append(colspan).Append("x").Append(rowspan).Append(";")
+            sb.Append("<td data-w=""").Append(cellUnit.Key).Append("""")
             If colspan > 1 Then sb.Append(" colspan=""").Append(colspan).Append("""")
             If rowspan > 1 Then sb.Append(" rowspan=""").Append(rowspan).Append("""")
             Dim cellStyle = CellCss(tcPr)
             If cellStyle <> "" Then sb.Append(" style=""").Append(Ox.EscAttr(cellStyle)).Append("""")
             sb.Append(">")
             Dim cellKids = tc.Elements().Where(Function(e) e.Name <> Ox.W + "tcPr").ToList()
-            Blocks(cellKids, sb, u3.Strays, False)
+            Blocks(cellKids, sb, cellUnit.Strays, False)
             sb.Append("</td>").Append(vbLf)
         Next
         sb.Append("</tr>").Append(vbLf)
