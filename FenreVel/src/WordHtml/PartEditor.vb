@@ -255,12 +255,12 @@ Namespace WordHtml
             Dim maxAb = -1, maxNum = 0
             For Each a As XElement In NumberingDoc.Root.Elements(W + "abstractNum") : maxAb = Math.Max(maxAb, ToInt(WAttr(a, "abstractNumId"), 0)) : Next
             For Each n In NumberingDoc.Root.Elements(W + "num") : maxNum = Math.Max(maxNum, ToInt(WAttr(n, "numId"), 0)) : Next
-            Dim ab2 = New XElement(W + "abstractNum", New XAttribute(W + "abstractNumId", maxAb + 1), New XElement(W + "multiLevelType", New XAttribute(W + "val", "hybridMultilevel")))
+            Dim abstractNum = New XElement(W + "abstractNum", New XAttribute(W + "abstractNumId", maxAb + 1), New XElement(W + "multiLevelType", New XAttribute(W + "val", "hybridMultilevel")))
             ' Nine levels are built, 0 to 8. Ordered lists cycle decimal, lowerLetter, lowerRoman,
             ' with text "%1.", "%2." and so on. Bullets alternate between U+2022 and "o". Indent
             ' is 720 twips per level with a 360 hanging indent, so level 2 gets left 2160.
             For i = 0 To 8
-                ab2.Add(New XElement(W + "lvl", New XAttribute(W + "ilvl", i), New XElement(W + "start", New XAttribute(W + "val", "1")),
+                abstractNum.Add(New XElement(W + "lvl", New XAttribute(W + "ilvl", i), New XElement(W + "start", New XAttribute(W + "val", "1")),
                     New XElement(W + "numFmt", New XAttribute(W + "val", If(ordered, If(i Mod 3 = 0, "decimal", If(i Mod 3 = 1, "lowerLetter", "lowerRoman")), "bullet"))),
                     New XElement(W + "lvlText", New XAttribute(W + "val", If(ordered, "%" & (i + 1) & ".", If(i Mod 2 = 0, ChrW(&H2022).ToString(), "o")))),
                     New XElement(W + "lvlJc", New XAttribute(W + "val", "left")),
@@ -270,7 +270,7 @@ Namespace WordHtml
             ' existing abstractNum. A new num likewise goes before numIdMacAtCleanup, which must
             ' stay last.
             Dim anchor = NumberingDoc.Root.Elements(W + "abstractNum").LastOrDefault()
-            If anchor IsNot Nothing Then anchor.AddAfterSelf(ab2) Else NumberingDoc.Root.AddFirst(ab2)
+            If anchor IsNot Nothing Then anchor.AddAfterSelf(abstractNum) Else NumberingDoc.Root.AddFirst(abstractNum)
             Dim num = New XElement(W + "num", New XAttribute(W + "numId", maxNum + 1), New XElement(W + "abstractNumId", New XAttribute(W + "val", maxAb + 1)))
             Dim m = NumberingDoc.Root.Element(W + "numIdMacAtCleanup")
             If m IsNot Nothing Then m.AddBeforeSelf(num) Else NumberingDoc.Root.Add(num)
