@@ -41,7 +41,7 @@ Public NotInheritable Class SmtpTransport
         Me.Security = If(Security, "StartTls")
         Me.User = User
         Me.Password = Password
-        ' Can't have the server just sitting there (Task 264):
+        ' Can't have the server just sitting there:
         Client.Timeout = 30000
         ' The domain of the sign-in address is the name given to the server when saying hello:
         Dim at = If(User, "").LastIndexOf("@"c)
@@ -62,7 +62,7 @@ Public NotInheritable Class SmtpTransport
     End Function
     ''' <summary>
     ''' Connect to the server. A network failure and a failed secure handshake are each
-    ''' turned into an exception with a message for the user (Task 90).
+    ''' turned into an exception with a message for the user.
     ''' </summary>
     Public Sub Connect() Implements ISmtpPort.Connect
         ' Thrown before any network work is done, with no inner exception.
@@ -117,13 +117,13 @@ Public NotInheritable Class SmtpTransport
     ''' disconnected, so calling this twice is harmless.
     ''' </summary>
     Public Sub Disconnect() Implements ISmtpPort.Disconnect
-        ' Say goodbye to the server properly (Task 96):
+        ' Say goodbye to the server properly:
         If Client.IsConnected Then Client.Disconnect(True)
     End Sub
 
     ''' <summary>
     ''' A failure that comes not from the server's word but from the connection with it
-    ''' being cut or timing out (Task 90).
+    ''' being cut or timing out.
     ''' </summary>
     Private Shared Function Network(ex As Exception) As Boolean
         ' SmtpProtocolException counts as a network failure, so Connect and Authenticate report it

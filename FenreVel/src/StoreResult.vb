@@ -1,6 +1,6 @@
 Imports System.IO
 ''' <summary>
-''' The answer a stored mail file gives when asked what happened here (Task 90): where
+''' The answer a stored mail file gives when asked what happened here: where
 ''' it was stored, its size and hash, the id and thread it was stamped with, whether it
 ''' carries an attachment, what it says in words, and whether anything went wrong.
 ''' </summary>
