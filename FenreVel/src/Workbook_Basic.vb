@@ -560,19 +560,19 @@ Public NotInheritable Class Workbook_Basic
         Dim Shown = ""
         If Kind = 1 Then
             Shown = Styles.Show(Number, Style, Date1904)
-            Flag = 2
+            Flag = WorkbookSheet.RightFlag
         ElseIf Kind = 2 Then
             Shown = Value
         ElseIf Kind >= 3 Then
             Shown = Value
-            Flag = 4
+            Flag = WorkbookSheet.CenterFlag
         End If
         If Formula IsNot Nothing Then
             HeldText = "=" & Formula
             ShownText = Shown
-            Flag = Flag Or CByte(1)
+            Flag = Flag Or WorkbookSheet.FormulaFlag
             If Raw IsNot Nothing Then
-                Flag = Flag Or CByte(8)
+                Flag = Flag Or WorkbookSheet.ResultFlag
             End If
             Return True
         End If
