@@ -410,7 +410,7 @@ Partial Public Class PlaylistBox
 
 
     Private WithEvents Ticks As New Timer
-    Private WithEvents Rest As New Timer    'The quiet between tracks when there's a gap. [VGAP]
+    Private WithEvents Rest As New Timer    'The quiet between tracks when there's a gap.
 
     Private ReadOnly Property Gap() As Double
         Get
