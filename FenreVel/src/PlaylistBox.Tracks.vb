@@ -406,7 +406,7 @@ Partial Public Class PlaylistBox
 
         Dim Gone As List(Of Integer) = Enumerable.Range(0, Queue.Count).Where(Function(P) FileChanges.Within(Queue(P), FullPath)).ToList
         If Gone.Count = 0 Then Exit Sub
-        Dim GoneAt = Gone.Contains(At), WasAt = GoneAt AndAlso IsPlaying, [Resume] = If(GoneAt, At, -1)
+        Dim GoneAt = Gone.Contains(At), WasPlaying = GoneAt AndAlso IsPlaying, [Resume] = If(GoneAt, At, -1)
 
         If GoneAt Then Quiet()
         ' Rows are removed from the highest index down so the lower indexes stay valid. At and the
@@ -419,7 +419,7 @@ Partial Public Class PlaylistBox
         Redraw()
         ' Resume still holds the removed row's index, which now holds the track that followed it.
         ' If the removed track was last, nothing plays.
-        If WasAt = True Then If [Resume] >= 0 AndAlso [Resume] < Queue.Count Then PlayAt([Resume])
+        If WasPlaying = True Then If [Resume] >= 0 AndAlso [Resume] < Queue.Count Then PlayAt([Resume])
 
     End Sub
 
@@ -466,8 +466,8 @@ Partial Public Class PlaylistBox
     Public Sub RemoveSelected()
         Dim InQueue = SelectedRows.Where(Function(R) R >= 0 AndAlso R < Queue.Count).ToList
         If InQueue.Count = 0 Then Exit Sub
-        Dim WasAt = InQueue.Contains(At)
-        If WasAt Then Quiet()
+        Dim GoneAt = InQueue.Contains(At)
+        If GoneAt Then Quiet()
         For Each Row In InQueue.OrderByDescending(Function(R) R)
             Queue.RemoveAt(Row)
             If At > Row Then At -= 1
