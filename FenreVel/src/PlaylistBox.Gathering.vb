@@ -361,14 +361,14 @@ Partial Public Class PlaylistBox
     End Sub
 
     Private Sub Landed(Found As List(Of String), Where As Integer, ThenPlay As Boolean)
-        ' This local At is the clamped insert position, not the playing index. PlayLast's
+        ' Place is the clamped insert position, not the playing index. PlayLast's
         ' Integer.MaxValue becomes Queue.Count (append), and a negative Where becomes 0.
-        Dim At = Math.Max(0, Math.Min(Queue.Count, Where))
-        Dim Was = Queue.Count
-        Keep(Found, At)
+        Dim Place = Math.Max(0, Math.Min(Queue.Count, Where))
+        Dim Before = Queue.Count
+        Keep(Found, Place)
         ' Plays only if Keep actually added something. PlayAt gets the insert position, which is
         ' where the first new track landed.
-        If ThenPlay AndAlso Queue.Count > Was Then PlayAt(At)
+        If ThenPlay AndAlso Queue.Count > Before Then PlayAt(Place)
     End Sub
 
     Public Sub PlayNow(Paths As IEnumerable(Of String))
