@@ -268,27 +268,27 @@ Friend NotInheritable Class HtmlCanon
     Private Shared Sub Attrs(el As IElement, sb As StringBuilder, isRoot As Boolean)
         Dim A As List(Of IAttr) = el.Attributes.OrderBy(Function(x As IAttr) x.Name, StringComparer.Ordinal).ToList
 
-        For Each A0 As IAttr In A
-            If Ignored.Contains(A0.Name) Then Continue For
+        For Each at As IAttr In A
+            If Ignored.Contains(at.Name) Then Continue For
 
             ' data-w is ignored only on the block handed to SigOf. Nested elements and BodySig
             ' keep it.
-            If isRoot AndAlso A0.Name = "data-w" Then Continue For
+            If isRoot AndAlso at.Name = "data-w" Then Continue For
 
-            Dim v As String = A0.Value
+            Dim v As String = at.Value
 
-            If A0.Name = "style" Then
+            If at.Name = "style" Then
                 v = NormalStyle(v)
                 ' A style that normalises to nothing is omitted, the same as having no style.
                 If v = "" Then Continue For
-            ElseIf A0.Name = "class" Then
+            ElseIf at.Name = "class" Then
                 ' Class tokens are split on whitespace and sorted ordinally, so "b  a" becomes "a
                 ' b". Repeated tokens are kept.
                 v = String.Join(" ", v.Split({" "c, ControlChars.Tab, ControlChars.Lf, ControlChars.Cr}, StringSplitOptions.RemoveEmptyEntries).OrderBy(Function(t) t, StringComparer.Ordinal))
                 If v = "" Then Continue For
             End If
 
-            sb.Append(" "c).Append(A0.Name).Append("=""").Append(Ox.EscAttr(v)).Append(""""c)
+            sb.Append(" "c).Append(at.Name).Append("=""").Append(Ox.EscAttr(v)).Append(""""c)
         Next
     End Sub
 
