@@ -1237,7 +1237,7 @@ Namespace WordHtml
 
         Private Sub RebuildNotes(isFoot As Boolean)
 
-            Dim pkgU As String = If(isFoot, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/footnotes",
+            Dim relType As String = If(isFoot, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/footnotes",
                                     "http://schemas.openxmlformats.org/officeDocument/2006/relationships/endnotes")
             Dim tag As XName = W + If(isFoot, "footnote", "endnote")
             Dim word As String = If(isFoot, "footnote", "endnote")
@@ -1271,7 +1271,7 @@ Namespace WordHtml
                 texts(id) = n
             Next
 
-            Dim partName As String = Pkg.RelatedPart(Side.MainPart, pkgU)
+            Dim partName As String = Pkg.RelatedPart(Side.MainPart, relType)
             Dim fresh As List(Of Integer) = texts.Keys.Where(Function(k) refs.Contains(k)).OrderBy(Function(k) k).ToList()
             If partName = "" Then
                 ' There is no notes part; one is made only when a referenced note needs it.
