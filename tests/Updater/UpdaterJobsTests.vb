@@ -92,7 +92,7 @@ Public Class UpdaterJobsTests
         End Using
     End Sub
 
-    Private Shared Function Hex(Bytes As Byte()) As String
+    Private Shared Function Sha256Hex(Bytes As Byte()) As String
         Using Sha As SHA256 = SHA256.Create()
             Return BitConverter.ToString(Sha.ComputeHash(Bytes)).Replace("-", "").ToLowerInvariant()
         End Using
@@ -111,8 +111,8 @@ Public Class UpdaterJobsTests
 
     Friend Shared Function Component(Name As String, Zip As String, Bytes As Byte(), FileName As String, Text As String) As String
         Dim Content As Byte() = Encoding.UTF8.GetBytes(Text)
-        Return "{""Name"": """ & Name & """, ""Zip"": """ & Zip & """, ""ZipSize"": " & Bytes.Length & ", ""ZipSha256"": """ & Hex(Bytes) &
-            """, ""Files"": [{""Path"": """ & FileName & """, ""Size"": " & Content.Length & ", ""Sha256"": """ & Hex(Content) &
+        Return "{""Name"": """ & Name & """, ""Zip"": """ & Zip & """, ""ZipSize"": " & Bytes.Length & ", ""ZipSha256"": """ & Sha256Hex(Bytes) &
+            """, ""Files"": [{""Path"": """ & FileName & """, ""Size"": " & Content.Length & ", ""Sha256"": """ & Sha256Hex(Content) &
             """, ""Written"": ""2030-01-01T00:00:00Z""}]}"
     End Function
 
