@@ -253,7 +253,7 @@ Public Class Wizard
             ' Keeps the gap that was between the last control and the buttons. The spam group ends
             ' at 856, so the margin is 3.
             Body.AutoScrollMargin = New Size(0, Math.Max(0,
-                DialogSpace - CInt(Body.Controls.Cast(Of Control)().Max(Function(C) C.Bottom))))
+                DialogSpace - Body.Controls.Cast(Of Control)().Max(Function(C) C.Bottom)))
 
             Controls.Add(Body)
             Controls.Add(Foot)
