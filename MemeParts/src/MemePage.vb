@@ -144,7 +144,7 @@ Public NotInheritable Class MemePage
         Dim HeightPct As Double = Canvas.Height / Canvas.Width * 100.0 ' canvas height as percentage of width
         ' Pos is read as the row and then the column of a three by three grid, so 5 is the middle
         ' row, right column. A Pos outside 0 to 8 makes the array lookups below throw.
-        Dim By As Integer = Look.Pos \ 3
+        Dim Down As Integer = Look.Pos \ 3
         Dim Across As Integer = Look.Pos Mod 3
         Dim Anchor As String = {"left", "center", "right"}(Across)
         Dim Backing As String = "transparent"
@@ -180,7 +180,7 @@ Public NotInheritable Class MemePage
             Dim Side As String = If(Across = 0, "right", "left")
             ' Drops of 2, 28 or 56 percent of the canvas height, turned into cqw: 28 on a 4:3
             ' canvas is 21cqw.
-            Dim Drop As Double = {2.0, 28.0, 56.0}(By) * HeightPct / 100.0
+            Dim Drop As Double = {2.0, 28.0, 56.0}(Down) * HeightPct / 100.0
             One.AppendLine("body { display: flow-root; }")
             ' Margin counts tenths of a cqw, so 15 gives a shape margin of 1.5cqw.
             One.AppendLine("img.art { float: " & Side & "; width: " & Cq(W) & "; height: " & Cq(H) &
@@ -194,7 +194,7 @@ Public NotInheritable Class MemePage
             One.AppendLine(":where(" & Words & ") { position: relative; z-index: 1; margin: 0 4cqw; text-align: " & Anchor & "; }")
         Else
             ' Words over the picture, as a set of stacked bars each anchored vertically and horizontally
-            Dim Height As String = {"flex-start", "center", "flex-end"}(By)
+            Dim Height As String = {"flex-start", "center", "flex-end"}(Down)
             Dim SideFlex As String = {"flex-start", "center", "flex-end"}(Across)
             One.AppendLine("body { display: flex; flex-direction: column; justify-content: " & Height & "; align-items: " & SideFlex & "; }")
             Dim Fit As String = If(Look.Whole, "contain", "cover")
