@@ -76,18 +76,18 @@ Public NotInheritable Class MemePage
     Public Shared Function SizeAsShare(Said As String, BodyWidthPx As Double) As Double?
         If String.IsNullOrWhiteSpace(Said) Then Return Nothing
         Dim Lowered As String = Said.Trim().ToLowerInvariant()
-        Dim By As Double
+        Dim Amount As Double
         For Each Mark In {"cqw", "pt", "px"}
             If Lowered.EndsWith(Mark, StringComparison.Ordinal) _
                 AndAlso Double.TryParse(Lowered.Substring(0, Lowered.Length - Mark.Length).Trim(),
-                                        NumberStyles.Float, CultureInfo.InvariantCulture, By) Then
+                                        NumberStyles.Float, CultureInfo.InvariantCulture, Amount) Then
                 Select Case Mark
-                    Case "cqw" : Return By
+                    Case "cqw" : Return Amount
                     ' Points become pixels at 96 per 72, then a share of the width: 12pt on an
                     ' 800px body is 16px, which is 2cqw. A width of zero or less gives Nothing for
                     ' pt and px, while cqw needs no width.
-                    Case "pt" : Return If(BodyWidthPx > 0, CType(By * 96.0 / 72.0 / BodyWidthPx * 100.0, Double?), Nothing)
-                    Case Else : Return If(BodyWidthPx > 0, CType(By / BodyWidthPx * 100.0, Double?), Nothing)
+                    Case "pt" : Return If(BodyWidthPx > 0, CType(Amount * 96.0 / 72.0 / BodyWidthPx * 100.0, Double?), Nothing)
+                    Case Else : Return If(BodyWidthPx > 0, CType(Amount / BodyWidthPx * 100.0, Double?), Nothing)
                 End Select
             End If
         Next
