@@ -194,9 +194,9 @@ Public NotInheritable Class MemePage
             One.AppendLine(":where(" & Words & ") { position: relative; z-index: 1; margin: 0 4cqw; text-align: " & Anchor & "; }")
         Else
             ' Words over the picture, as a set of stacked bars each anchored vertically and horizontally
-            Dim Height As String = {"flex-start", "center", "flex-end"}(Down)
+            Dim DownFlex As String = {"flex-start", "center", "flex-end"}(Down)
             Dim SideFlex As String = {"flex-start", "center", "flex-end"}(Across)
-            One.AppendLine("body { display: flex; flex-direction: column; justify-content: " & Height & "; align-items: " & SideFlex & "; }")
+            One.AppendLine("body { display: flex; flex-direction: column; justify-content: " & DownFlex & "; align-items: " & SideFlex & "; }")
             Dim Fit As String = If(Look.Whole, "contain", "cover")
             One.AppendLine("img.art { position: absolute; left: 0; top: 0; width: 100%; height: 100%; object-fit: " & Fit & "; z-index: 0; pointer-events: none; }")
             One.AppendLine("h1, p { font-size: " & Share & " !important; }")
