@@ -520,16 +520,16 @@ Friend MustInherit Class AdjustSidebar : Inherits UserControl
 	''' <see cref="OnlyLooks" />.
 	''' </summary>
 	Private Sub Remember()
-		Dim Controls As New Dictionary(Of String, Double)
+		Dim Values As New Dictionary(Of String, Double)
 		For Each One In Rows
 			' Rows that only change the view are not stored, so Bring leaves them as they are.
 			If OnlyLooks(One.Name) Then Continue For
-			Controls(One.Name) = ValueOf(One)
+			Values(One.Name) = ValueOf(One)
 		Next
 
 		' The whole set for this heading is replaced. Sidebars sharing a title share the stored
 		' values.
-		LastUsed(Heading) = Controls
+		LastUsed(Heading) = Values
 	End Sub
 
 	''' <summary>
