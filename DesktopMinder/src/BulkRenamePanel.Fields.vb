@@ -348,11 +348,11 @@ Partial Public NotInheritable Class BulkRenamePanel
     ' Whether each button can be pushed: an empty reason, or what stands in the way.
     Private Sub Grayed()
 
-        Dim Right As Integer = ChosenCount()
+        Dim Selected As Integer = ChosenCount()
         Dim Busy As Boolean = BulkRenameRun.IsWorking
 
         Gray("Preview", If(Busy, "Still renaming.",
-                           If(Right = 0, "Nothing is selected in the list.",
+                           If(Selected = 0, "Nothing is selected in the list.",
                               If(Not _Rules.Says, "No group is ticked.", ""))),
              "Show the new names; nothing is renamed.")
         ' Reset is grayed only when the rules' text is empty.
@@ -363,7 +363,7 @@ Partial Public NotInheritable Class BulkRenamePanel
                           If(LastDone.Count = 0, "There is nothing to revert yet: no rename has been made on this panel.", "")),
              "Put back the names the last Rename changed.")
         Gray("Rename", If(Busy, "Still renaming.",
-                          If(Right = 0, "Nothing is selected in the list.",
+                          If(Selected = 0, "Nothing is selected in the list.",
                              If(Not _Rules.Says, "No group is ticked, so there is nothing to rename by.", ""))),
              "Rename the selected items by the rules.")
     End Sub
