@@ -238,12 +238,12 @@ Public NotInheritable Class CropShape
         If Not Resizable Then Return Was
         ' Only the four side flags count; a grip with none of them leaves the frame unchanged.
         Dim Sides = Grip And (CropGrip.Left Or CropGrip.Top Or CropGrip.Right Or CropGrip.Bottom)
-        If CInt(Sides) = 0 Then Return Was
+        If Sides = CropGrip.None Then Return Was
         ' The mouse is clamped to 0..Width and 0..Height inclusive, because Right and Bottom are
         ' exclusive and may equal the picture size.
         Dim X = Math.Max(0, Math.Min(Picture.Width, To_.X)), Y = Math.Max(0, Math.Min(Picture.Height, To_.Y))
 
-        If CInt(Kind) = 0 Then
+        If Kind = CropKind.Free Then
             Dim L = Was.Left, T = Was.Top, R = Was.Right, B = Was.Bottom
             ' Each side stays at least one pixel from the opposite one, and Right is computed from
             ' the new Left, so crossing over gives a 1-pixel frame instead of a flipped one.
