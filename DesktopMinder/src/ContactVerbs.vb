@@ -61,13 +61,13 @@ Public NotInheritable Class ContactVerbs
       Dim Made As New Menu_List
 
       For Each Name As String In Merge.Book.CategoryNames
-         ' With 3 cards and 2 in the category, IsIn is 2, so the item shows Indeterminate. At 0 it
+         ' With 3 cards and 2 in the category, Had is 2, so the item shows Indeterminate. At 0 it
          ' shows Unchecked, and at 3 it shows Checked.
-         Dim IsIn As Integer = (From C In Merge.Cards Where C.HasCategory(Name)).Count
+         Dim Had As Integer = (From C In Merge.Cards Where C.HasCategory(Name)).Count
          ' Name is the loop's own variable, so each item's action keeps the category it was made
          ' for.
          Made.Add(Name, Sub() ToggleCategory(S.Paths, Name, S.After_Change), True, "").Check_State =
-            If(IsIn = 0, CheckState.Unchecked, If(IsIn = Merge.Cards.Count, CheckState.Checked, CheckState.Indeterminate))
+            If(Had = 0, CheckState.Unchecked, If(Had = Merge.Cards.Count, CheckState.Checked, CheckState.Indeterminate))
       Next
 
       ' With no categories the menu holds only "New Category...", with no separator above it.
