@@ -57,17 +57,17 @@ Public NotInheritable Class ContactVerbs
    'The categories of the book, each checked when all of the chosen cards are in it, unchecked when none are, and
    'indeterminate when some are; choosing one puts the cards in it or takes them out.  Last comes a new category.
    Private Shared Function Categories_Of(ByVal S As Menu_Selection) As IEnumerable(Of Menu_Item)
-      Dim Merge = Cards_Held(S)
+      Dim Held = Cards_Held(S)
       Dim Made As New Menu_List
 
-      For Each Name As String In Merge.Book.CategoryNames
+      For Each Name As String In Held.Book.CategoryNames
          ' With 3 cards and 2 in the category, Had is 2, so the item shows Indeterminate. At 0 it
          ' shows Unchecked, and at 3 it shows Checked.
-         Dim Had As Integer = (From C In Merge.Cards Where C.HasCategory(Name)).Count
+         Dim Had As Integer = (From C In Held.Cards Where C.HasCategory(Name)).Count
          ' Name is the loop's own variable, so each item's action keeps the category it was made
          ' for.
          Made.Add(Name, Sub() ToggleCategory(S.Paths, Name, S.After_Change), True, "").Check_State =
-            If(Had = 0, CheckState.Unchecked, If(Had = Merge.Cards.Count, CheckState.Checked, CheckState.Indeterminate))
+            If(Had = 0, CheckState.Unchecked, If(Had = Held.Cards.Count, CheckState.Checked, CheckState.Indeterminate))
       Next
 
       ' With no categories the menu holds only "New Category...", with no separator above it.
