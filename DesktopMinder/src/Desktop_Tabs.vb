@@ -865,11 +865,11 @@ Partial Public Class Desktop_Tabs
         Dim Tab As Rectangle = GetTabRect(Index)
         Dim Origin As Point = Parent.PointToClient(PointToScreen(Tab.Location))
         ' Ten pixels are added to the measured text for the box's own margins.
-        Dim Names As Integer = TextRenderer.MeasureText(NameBox.Text, StripFont, New Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPadding).Width + 10
+        Dim TextWidth As Integer = TextRenderer.MeasureText(NameBox.Text, StripFont, New Size(Integer.MaxValue, Integer.MaxValue), TextFormatFlags.NoPadding).Width + 10
         ' A tab 80 wide whose text measures 120 gets 130, but never more than the parent has to
         ' the right of the tab, and never less than the tab.
         Dim Largest As Integer = Math.Max(Tab.Width, Parent.ClientSize.Width - Origin.X)
-        Dim Wide As Integer = Math.Min(Math.Max(Tab.Width, Names), Largest)
+        Dim Wide As Integer = Math.Min(Math.Max(Tab.Width, TextWidth), Largest)
         NameHost.SetBounds(Origin.X, Origin.Y, Wide, Tab.Height)
         Dim Area As Size = NameHost.ClientSize
         NameBox.Width = Math.Max(10, Area.Width - 4)
