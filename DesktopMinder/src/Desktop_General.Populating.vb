@@ -402,7 +402,7 @@ Partial Public Class Desktop_General
     ''' </summary>
     ''' <returns> True if some view closed it. </returns>
     Public Function Releasing(FullPath As String) As Boolean
-        Dim Hosts As Boolean = False
+        Dim Closed As Boolean = False
         ' A copy is iterated, so views closing cannot disturb the loop.
         For Each Host As Document_Host In ViewList.ToList
             ' Every view forgets the path, even one not showing it.
@@ -413,10 +413,10 @@ Partial Public Class Desktop_General
                 ' Lent is set for the close and put back when the view declines, so it stays set
                 ' only on views that closed.
                 Host.Lent = True
-                If Host.CloseDocument(False) Then Hosts = True Else Host.Lent = False
+                If Host.CloseDocument(False) Then Closed = True Else Host.Lent = False
 			End If
         Next
-        Return Hosts
+        Return Closed
     End Function
     ''' <summary> Opens the item in this Desktop's active view. </summary>
     Public Overrides Function TryOpenInline(Item As FileItem) As Task(Of Boolean)
