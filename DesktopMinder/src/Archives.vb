@@ -461,17 +461,17 @@ Public NotInheritable Class Archives
             SyncLock LogGate
                 Dim LogFile As String = LogPath()
                 Directory.CreateDirectory(Path.GetDirectoryName(LogFile))
-                Dim Month As New List(Of String)
+                Dim Lines As New List(Of String)
                 If File.Exists(LogFile) Then
-                    Month.AddRange(File.ReadAllLines(LogFile))
+                    Lines.AddRange(File.ReadAllLines(LogFile))
                     ' The hidden attribute is lifted before writing: rewriting a hidden file with
                     ' File.WriteAllLines fails with UnauthorizedAccessException.
                     File.SetAttributes(LogFile, FileAttributes.Normal)
                 End If
-                Month.Add($"{Date.Now:yyyy-MM-dd HH:mm:ss}  {Line}")
+                Lines.Add($"{Date.Now:yyyy-MM-dd HH:mm:ss}  {Line}")
                 ' Only the newest 300 lines are kept. With 301 lines, the oldest is dropped.
-                If Month.Count > 300 Then Month.RemoveRange(0, Month.Count - 300)
-                File.WriteAllLines(LogFile, Month)
+                If Lines.Count > 300 Then Lines.RemoveRange(0, Lines.Count - 300)
+                File.WriteAllLines(LogFile, Lines)
                 File.SetAttributes(LogFile, FileAttributes.Hidden)
             End SyncLock
         Catch
