@@ -33,7 +33,7 @@ Partial Public Class Document_Reference
         cmd_Browse = New Button()
         cmd_Search = New Button()
 
-        Dim Right As New DocumentSurface() With {
+        Dim Surface As New DocumentSurface() With {
             .Padding = New Padding(16, 14, 16, 14)}
         With Says
             .Dock = DockStyle.Top : .AutoSize = False : .Height = 48
@@ -65,11 +65,11 @@ Partial Public Class Document_Reference
         Row.Controls.Add(Target) : Row.Controls.Add(cmd_Search) : Row.Controls.Add(cmd_Browse)
         ' The last one added docks topmost. The caption ends up above the row, and Says sits below
         ' it.
-        Right.Controls.Add(Says)
-        Right.Controls.Add(Row)
-        Right.Controls.Add(MoveTitle)
+        Surface.Controls.Add(Says)
+        Surface.Controls.Add(Row)
+        Surface.Controls.Add(MoveTitle)
         ' A file dropped on this page becomes the link's target.
-        DropSite.Attach(Right, New Thing_Taker("The link's target",
+        DropSite.Attach(Surface, New Thing_Taker("The link's target",
             Function(Load As Handover) If(Load.Files().Count > 0,
                                           Landing.Yes(DragDropEffects.Link, ""),
                                           Landing.No("A link points at a file")),
@@ -78,7 +78,7 @@ Partial Public Class Document_Reference
                 ' files are dropped, only the first becomes the target.
                 Pointed(Load.Files()(0))
             End Sub), Nothing, Nothing, Nothing, Nothing)
-        Return Right
+        Return Surface
     End Function
 
     ''' <summary>
