@@ -121,23 +121,23 @@ Public Class Document_Spreadsheet : Inherits Document_Table
     ''' </summary>
     Public Overrides Function Facets() As IList(Of Facet)
         'No spreadsheet read yet?
-        Dim ReturnIt As New List(Of Facet)
-        If Book Is Nothing Then Return ReturnIt
+        Dim Found As New List(Of Facet)
+        If Book Is Nothing Then Return Found
 
         For At As Integer = 0 To Book.Sheets.Count - 1
             ' The Facet key is the sheet's index in the workbook, not its place in this list, so
             ' ApplyFacet can index Histories directly.
             If Book.Sheets(At).IsWorksheet AndAlso Not Book.Sheets(At).Hidden Then _
-                ReturnIt.Add(New Facet(At.ToString(CultureInfo.InvariantCulture), Book.Sheets(At).Name, ""))
+                Found.Add(New Facet(At.ToString(CultureInfo.InvariantCulture), Book.Sheets(At).Name, ""))
         Next
 
         'All Hidden? Add the one we show
-        If ReturnIt.Count = 0 AndAlso Book.Sheets.Count > 0 Then
+        If Found.Count = 0 AndAlso Book.Sheets.Count > 0 Then
             Dim At As Integer = FirstToShow(Book.Sheets)
-            ReturnIt.Add(New Facet(At.ToString(CultureInfo.InvariantCulture), Book.Sheets(At).Name, ""))
+            Found.Add(New Facet(At.ToString(CultureInfo.InvariantCulture), Book.Sheets(At).Name, ""))
         End If
 
-        Return ReturnIt
+        Return Found
     End Function
 
     ''' <summary>
