@@ -893,13 +893,13 @@ Imports FenreVel
         If Book.HasMachineKey("Hello", Nothing) OrElse Book.HasMachineKey("Windows", Nothing) Then
             Return
         End If
-        Dim Theirs = Await HelloKey(True)
-        If Theirs IsNot Nothing AndAlso Book.AddMachineKey("Hello", Theirs, Nothing) Then
+        Dim HelloBytes = Await HelloKey(True)
+        If HelloBytes IsNot Nothing AndAlso Book.AddMachineKey("Hello", HelloBytes, Nothing) Then
             WriteBook(Book, Owner)
             Return
         End If
-        Dim System = WindowsKey(True)
-        If System IsNot Nothing AndAlso Book.AddMachineKey("Windows", System, Nothing) Then
+        Dim WindowsBytes = WindowsKey(True)
+        If WindowsBytes IsNot Nothing AndAlso Book.AddMachineKey("Windows", WindowsBytes, Nothing) Then
             WriteBook(Book, Owner)
         End If
     End Function
