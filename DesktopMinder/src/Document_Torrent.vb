@@ -685,12 +685,12 @@ Public Class Document_Torrent
             Dim Path As String = Picked.FullPath
             Dim Finished As Boolean = File.Exists(Path)
             'A file still arriving sits under its name with ".!mt" added.
-            Dim Is_A_Tag As String = Path & ".!mt"
+            Dim Arriving As String = Path & ".!mt"
             ' While a file is still arriving, Show in File Explorer points at its ".!mt" file
             ' instead.
-            Dim Tagged As Boolean = (Not Finished AndAlso File.Exists(Is_A_Tag))
+            Dim Tagged As Boolean = (Not Finished AndAlso File.Exists(Arriving))
             Bar.Items.Add(ItemMenu.Verb("Open", Sub() RaiseActivated(New FileItem(Path)), Finished AndAlso Picked.Complete, If(Finished AndAlso Picked.Complete, "", "The file has not all arrived yet.")))
-            Bar.Items.Add(ItemMenu.Verb("Show in File Explorer", Sub() ItemMenu.ShowInExplorer(If(Finished, Path, Is_A_Tag)),
+            Bar.Items.Add(ItemMenu.Verb("Show in File Explorer", Sub() ItemMenu.ShowInExplorer(If(Finished, Path, Arriving)),
                                         Finished OrElse Tagged, ""))
             Bar.Items.Add(ItemMenu.Verb("Rename", Sub() Rows.BeginRename, Folder <> "", If(Folder <> "", "Call the file something else; it goes on arriving under the new name.", "The files have not been given a folder yet.")))
         Catch ex As Exception
