@@ -714,12 +714,12 @@ Public Class Document_Torrent
             ' the typed name repeats that same folder, the folder is cut off so only the leaf goes
             ' to the engine. "Season 1\ep01.mkv" and "ep01.mkv" both give "ep01.mkv". The folder
             ' match ignores case.
-            Dim Made As Integer = Row.Name.LastIndexOf("\"c)
-            Dim Inside As String = If(Made >= 0, Row.Name.Substring(0, Made + 1), "")
+            Dim Slash As Integer = Row.Name.LastIndexOf("\"c)
+            Dim Inside As String = If(Slash >= 0, Row.Name.Substring(0, Slash + 1), "")
             Dim Tail As String = If(Inside <> "" AndAlso Leaf.StartsWith(Inside, StringComparison.OrdinalIgnoreCase), Leaf.Substring(Inside.Length), Leaf)
             ' A non-empty answer is the reason the rename did not happen.
-            Dim Mine As String = Torrenting.RenameFile(Folder, Index, Tail)
-            If Mine <> "" Then Torrenting.Say.Invoke("Did not rename " & Row.Name & ": " & Mine, True)
+            Dim Why As String = Torrenting.RenameFile(Folder, Index, Tail)
+            If Why <> "" Then Torrenting.Say.Invoke("Did not rename " & Row.Name & ": " & Why, True)
             ' The refresh below runs only after this wait, and it also runs when the rename failed
             ' or threw.
             Await Torrenting.Settled()
