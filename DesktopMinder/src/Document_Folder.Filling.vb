@@ -62,7 +62,7 @@ Partial Public Class Document_Folder
 	Private Sub Filled_(Everything As List(Of FileSystemInfo))
 
 		' The items to select: those selected now, unless something else is to be chosen.
-		Dim Before = (From R As ListViewItem In CType(List, ListView).SelectedItems Select TryCast(R.Tag, String)).Where(Function(P) Not String.IsNullOrEmpty(P)).ToHashSet(StringComparer.OrdinalIgnoreCase)
+		Dim Before = (From R As ListViewItem In List.SelectedItems Select TryCast(R.Tag, String)).Where(Function(P) Not String.IsNullOrEmpty(P)).ToHashSet(StringComparer.OrdinalIgnoreCase)
 		' In Visual Basic a String compared with Nothing also equals "", so this reads
 		' "ChooseAfter is not empty". The same pattern appears wherever "= Nothing = False" tests
 		' a string.
@@ -126,8 +126,8 @@ Partial Public Class Document_Folder
 		_Qualifier = FaceQualifier() ' the current filter, worked out just once
 		Context = Threading.SynchronizationContext.Current
 
-		CType(List, ListView).BeginUpdate() ' suspend redraw
-		CType(List, ListView).Items.Clear()
+		List.BeginUpdate() ' suspend redraw
+		List.Items.Clear()
 		Icons.Images.Clear()
 		Big.Images.Clear()
 		Slots.Clear()
@@ -172,11 +172,11 @@ Partial Public Class Document_Folder
 		Next
 
 		' Add all list view items in one go.
-		CType(List, ListView).Items.AddRange(Sorted.ToArray)
+		List.Items.AddRange(Sorted.ToArray)
 		Spoken(Sorted.Count = 0)
 		ShowSortIndicator() ' the arrow on the sort column
 
-		CType(List, ListView).EndUpdate() ' resume redraw
+		List.EndUpdate() ' resume redraw
 
 		FitList() ' size the list's columns to fit
 
@@ -202,20 +202,20 @@ Partial Public Class Document_Folder
 	Private Function Standing() As String
 		' This folder's posture: the path at the top of the view (in Details view), the focused path and the selected paths, one per line.
 		Try
-			If List Is Nothing OrElse CType(List, ListView).Items.Count = 0 Then Return "" ' no items, nothing to keep
+			If List Is Nothing OrElse List.Items.Count = 0 Then Return "" ' no items, nothing to keep
 			Dim First As String = ""
-			If CType(List, ListView).View = View.Details Then
+			If List.View = View.Details Then
 				Try
-					First = If(TryCast(CType(List, ListView).TopItem?.Tag, String), "") ' the TopItem could throw while the list redraws
+					First = If(TryCast(List.TopItem?.Tag, String), "") ' the TopItem could throw while the list redraws
 				Catch Ex As Exception
 				End Try
 			End If
-			Dim Active As String = If(TryCast(CType(List, ListView).FocusedItem?.Tag, String), "") ' the path of the focused item, if any
-			Dim Selected As List(Of String) = (From R As ListViewItem In CType(List, ListView).Items Where R.Selected Select TryCast(R.Tag, String)).Where(Function(P) Not String.IsNullOrEmpty(P)).ToList ' the selected items
+			Dim Active As String = If(TryCast(List.FocusedItem?.Tag, String), "") ' the path of the focused item, if any
+			Dim Selected As List(Of String) = (From R As ListViewItem In List.Items Where R.Selected Select TryCast(R.Tag, String)).Where(Function(P) Not String.IsNullOrEmpty(P)).ToList ' the selected items
 			If Selected.Count = 0 AndAlso Active = "" Then ' nothing selected or focused
 				' With nothing selected or focused and the view at its start, "" is returned so
 				' Stored forgets the folder.
-				If First = "" OrElse First = TryCast(CType(List, ListView).Items(0).Tag, String) Then Return "" ' the view at its start: nothing to remember
+				If First = "" OrElse First = TryCast(List.Items(0).Tag, String) Then Return "" ' the view at its start: nothing to remember
 			End If
 			' This always gives at least two lines, even when the top or focused path is empty, so
 			' a stored posture meets the Stand.Length >= 2 test. For example, "a" & vbLf & "b" &
@@ -259,7 +259,7 @@ Partial Public Class Document_Folder
 		' Restore the focused item and the top item, and bring the focused or a selected item into view.
 		Try
 			' This may run later, after the list has gone.
-			If List Is Nothing OrElse CType(List, Control).IsDisposed Then Return
+			If List Is Nothing OrElse List.IsDisposed Then Return
 			Dim Find = Function(Path As String) As ListViewItem
 						   If String.IsNullOrEmpty(Path) Then Return Nothing
 						   ' Rows are matched only while they still belong to this list, since
@@ -270,9 +270,9 @@ Partial Public Class Document_Folder
 			Dim Focused = Find(Stood(1))
 			If Focused Is Nothing = False Then Focused.Focused = True ' bring back the focused item
 			Dim TopRow = Find(Stood(0)) ' the item that was at the top of the view
-			If TopRow Is Nothing = False AndAlso CType(List, ListView).View = View.Details Then
+			If TopRow Is Nothing = False AndAlso List.View = View.Details Then
 				Try
-					CType(List, ListView).TopItem = TopRow
+					List.TopItem = TopRow
 				Catch Ex As Exception
 				End Try
 			End If
@@ -287,7 +287,7 @@ Partial Public Class Document_Folder
 	Private Sub ShownRow(Wanted As String, Rows As List(Of ListViewItem))
 		' Focus and show a newcomer item, if it is among the rows.
 		Try
-			If List Is Nothing OrElse CType(List, Control).IsDisposed Then Return
+			If List Is Nothing OrElse List.IsDisposed Then Return
 			Dim Item = Rows.FirstOrDefault(Function(R) String.Equals(R.Tag, Wanted, StringComparison.OrdinalIgnoreCase))
 			If Item Is Nothing Then Return
 			Item.Focused = True
@@ -301,14 +301,14 @@ Partial Public Class Document_Folder
 		' Our foothold: the first item in view, where it stands, and the paths from there on and back.
 		Try
 			' GetItemRect needs a created handle.
-			If List Is Nothing OrElse CType(List, ListView).IsHandleCreated = False OrElse CType(List, ListView).Items.Count = 0 Then Return Nothing
+			If List Is Nothing OrElse List.IsHandleCreated = False OrElse List.Items.Count = 0 Then Return Nothing
 			Dim Index As Integer = -1
-			If CType(List, ListView).View = View.Details Then ' in Details view, the top item
-				Index = If(CType(List, ListView).TopItem Is Nothing, -1, CType(List, ListView).TopItem.Index)
+			If List.View = View.Details Then ' in Details view, the top item
+				Index = If(List.TopItem Is Nothing, -1, List.TopItem.Index)
 			Else ' in the others, the first item in view
-				Dim Visible = CType(List, Control).ClientRectangle
-				For I = 0 To CType(List, ListView).Items.Count - 1
-					If CType(List, ListView).GetItemRect(I).IntersectsWith(Visible) Then
+				Dim Visible = List.ClientRectangle
+				For I = 0 To List.Items.Count - 1
+					If List.GetItemRect(I).IntersectsWith(Visible) Then
 						Index = I
 						Exit For
 					End If
@@ -318,15 +318,15 @@ Partial Public Class Document_Folder
 			If Index < 0 Then Return Nothing
 			Dim Titles As New List(Of String)
 			' The paths from the foothold on, then those before it, nearest first.
-			For I = Index To CType(List, ListView).Items.Count - 1
-				Titles.Add(TryCast(CType(List, ListView).Items(I).Tag, String))
+			For I = Index To List.Items.Count - 1
+				Titles.Add(TryCast(List.Items(I).Tag, String))
 			Next
 			For I = Index - 1 To 0 Step -1
-				Titles.Add(TryCast(CType(List, ListView).Items(I).Tag, String))
+				Titles.Add(TryCast(List.Items(I).Tag, String))
 			Next
 			Return New Footing With {
 				.Paths = Titles,
-				.Spot = CType(List, ListView).GetItemRect(Index).Location}
+				.Spot = List.GetItemRect(Index).Location}
 		Catch Ex As Exception
 			Return Nothing
 		End Try
@@ -337,7 +337,7 @@ Partial Public Class Document_Folder
 		' The same folder again: scroll so that the foothold item stands where it stood.
 		Try
 			If Foot Is Nothing OrElse Rows.Count = 0 Then Return
-			If List Is Nothing OrElse CType(List, ListView).IsHandleCreated = False Then Return
+			If List Is Nothing OrElse List.IsHandleCreated = False Then Return
 			Dim Names As New Dictionary(Of String, ListViewItem)(StringComparer.OrdinalIgnoreCase) ' the rows by path
 			For Each Row In Rows
 				Dim Title = TryCast(Row.Tag, String)
@@ -349,11 +349,11 @@ Partial Public Class Document_Folder
 				Spotted = Nothing
 			Next
 			If Spotted Is Nothing Then Return
-			Dim Spot = CType(List, ListView).GetItemRect(Spotted.Index)
+			Dim Spot = List.GetItemRect(Spotted.Index)
 			Dim DX = Spot.X - Foot.Spot.X  ' how far it has moved
 			Dim DY = Spot.Y - Foot.Spot.Y
-			If CType(List, ListView).View = View.List Then ' List view scrolls by whole columns
-				Dim ColumnWidth = SendMessage(CType(List, Control).Handle, LVM_GETCOLUMNWIDTH, IntPtr.Zero, IntPtr.Zero).ToInt32
+			If List.View = View.List Then ' List view scrolls by whole columns
+				Dim ColumnWidth = SendMessage(List.Handle, LVM_GETCOLUMNWIDTH, IntPtr.Zero, IntPtr.Zero).ToInt32
 				' Guards against a zero or negative width reported by the control.
 				Dim StepX = Math.Max(1, ColumnWidth)
 				' List view moves by whole columns, so one scroll may overshoot or fall short. The
@@ -361,12 +361,12 @@ Partial Public Class Document_Folder
 				' half a column. With a column width of 120, that means less than 60 pixels off.
 				For Loops = 1 To 5 ' at most 5 tries
 					If Math.Abs(DX) < Math.Max(1, StepX \ 2) Then Exit For
-					SendMessage(CType(List, Control).Handle, LVM_SCROLL, New IntPtr(DX), IntPtr.Zero)
-					DX = CType(List, ListView).GetItemRect(Spotted.Index).X - Foot.Spot.X
+					SendMessage(List.Handle, LVM_SCROLL, New IntPtr(DX), IntPtr.Zero)
+					DX = List.GetItemRect(Spotted.Index).X - Foot.Spot.X
 				Next Loops
 			Else
 				If DX <> 0 OrElse DY <> 0 Then
-					SendMessage(CType(List, Control).Handle, LVM_SCROLL, New IntPtr(DX), New IntPtr(DY))
+					SendMessage(List.Handle, LVM_SCROLL, New IntPtr(DX), New IntPtr(DY))
 				End If
 			End If
 		Catch Ex As Exception
@@ -445,13 +445,13 @@ Partial Public Class Document_Folder
 	Private Function SettledInPlace(Found As List(Of FileSystemInfo)) As Boolean
 		' A relist in place: when the new contents only lose items, remove those rows and keep the rest as they stand.
 		Try
-			If Found Is Nothing OrElse List Is Nothing OrElse CType(List, Control).IsHandleCreated = False OrElse CurrentFolder Is Nothing Then Return False
-			If CType(List, ListView).Items.Count = 0 Then Return False ' nothing on screen to reuse
+			If Found Is Nothing OrElse List Is Nothing OrElse List.IsHandleCreated = False OrElse CurrentFolder Is Nothing Then Return False
+			If List.Items.Count = 0 Then Return False ' nothing on screen to reuse
 			If String.Equals(ListedFrom, CurrentFolder.FullName, StringComparison.OrdinalIgnoreCase) = False Then Return False ' another folder
 			Dim Keep As HashSet(Of String) = Found.Select(Function(F) F.FullName).ToHashSet(StringComparer.OrdinalIgnoreCase) ' those who stay
 			Dim Gone As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) ' the paths listed now
 			Dim Drop As New List(Of ListViewItem) ' rows to remove
-			For Each Row As ListViewItem In CType(List, ListView).Items
+			For Each Row As ListViewItem In List.Items
 				Dim Where = TryCast(Row.Tag, String)
 				' A row without a path cannot be matched, so the whole folder is listed again.
 				If String.IsNullOrEmpty(Where) Then Return False
@@ -465,19 +465,19 @@ Partial Public Class Document_Folder
 			' removal made in place. Otherwise it returns False.
 			If Drop.Count = 0 Then Return (DateTime.UtcNow - InPlaceAt).TotalSeconds < EchoSeconds ' nothing taken away
 
-			CType(List, ListView).BeginUpdate()
+			List.BeginUpdate()
 			Try
 				For Each Row In Drop
-					CType(List, ListView).Items.Remove(Row)
+					List.Items.Remove(Row)
 				Next
 			Finally
-				CType(List, ListView).EndUpdate()
+				List.EndUpdate()
 			End Try
 			InPlaceAt = DateTime.UtcNow
 
 			_HiddenHere = If(TryCast(Found, Gathering)?.Hidden, 0)
 			Roomed()
-			Spoken(CType(List, ListView).Items.Count = 0)
+			Spoken(List.Items.Count = 0)
 			FitList()
 
 			Reckoned() ' the item count
