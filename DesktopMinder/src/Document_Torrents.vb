@@ -89,7 +89,7 @@ Partial Public Class Document_Torrents
         AddHandler Rows.SelectedIndexChanged, Sub() RaiseTallyChanged()
         AddHandler Rows.RenameAsked, AddressOf Rows_RenameAsked
         Rows.ContextMenuStrip = New ContextMenuStrip
-        AddHandler CType(Rows.ContextMenuStrip, ToolStripDropDown).Opening,
+        AddHandler Rows.ContextMenuStrip.Opening,
             AddressOf RowMenu_Opening
 
         ' The bar holds one button: Download, or Pause while something is going.
