@@ -896,25 +896,25 @@ Public Class Frame
         Dim Follower = TryCast(Desktops.SelectedTab, Desktop_General)
         ' The buttons follow the document band of the desktop in front, in
         ' frame coordinates.
-        Dim DocWidth = ClientRectangle
+        Dim DocBounds = ClientRectangle
         If Follower IsNot Nothing Then
             Dim Page = Follower.DocumentBand
             If Page.Width > 100 Then
                 ' RectangleToClient takes screen coordinates, so DocumentBand is taken to be in
                 ' screen coordinates. A band 100 px wide or narrower is ignored, and the whole
                 ' client area is used.
-                DocWidth = RectangleToClient(Page)
-                DocWidth.Width -= Follower.DocumentArea.Padding.Right
+                DocBounds = RectangleToClient(Page)
+                DocBounds.Width -= Follower.DocumentArea.Padding.Right
             End If
         End If
         ' The buttons sit centered in the button row at the bottom.
-        Dim ButtonY = DocWidth.Bottom - ButtonRowHeight + (ButtonRowHeight - cmd_Exit.Height) \ 2
-        PlaceAt(cmd_Exit, New Point(DocWidth.Right - cmd_Exit.Width, ButtonY))
+        Dim ButtonY = DocBounds.Bottom - ButtonRowHeight + (ButtonRowHeight - cmd_Exit.Height) \ 2
+        PlaceAt(cmd_Exit, New Point(DocBounds.Right - cmd_Exit.Width, ButtonY))
         PlaceAt(cmd_About, New Point(cmd_Exit.Left - cmd_About.Width - 8, ButtonY))
         ' The clock and the bottom-band labels live on the desktop in front,
         ' left of the buttons.
         If Follower Is Nothing OrElse Clock.IsDisposed Then Exit Sub
-        Dim Floor = DocWidth.Left
+        Dim Floor = DocBounds.Left
         Dim Room = cmd_About.Left - 8 - Floor
         For Each Shown As Control In New Control() {Clock, TransferBar, Tallied, Pointed}
             ' Each shared band control moves to the desktop in front. A control can have only one
