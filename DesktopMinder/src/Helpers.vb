@@ -173,7 +173,7 @@ Public NotInheritable Class Helpers
         .Locate = Function() ImageResizer.Tool
     },
     New Helper With {
-        .Key = "webdeploy",
+        .Key = HostTools.WebDeployKey,
         .Name = "Web Deploy",
         .Unlocks = "Upload to Host: sending pages, pictures and style sheets of a website to its web host",
         .Exe = "msdeploy.exe",
@@ -186,7 +186,7 @@ Public NotInheritable Class Helpers
         .Locate = Function() HostTools.WebDeploy()
     },
     New Helper With {
-        .Key = "msbuild",
+        .Key = HostTools.MsBuildKey,
         .Name = "MSBuild with web tools",
         .Unlocks = "Upload Site with Code: building a website's code and sending it all, as Visual Studio's Publish does",
         .Exe = "MSBuild.exe",
