@@ -176,7 +176,7 @@ Public NotInheritable Class Helpers
         .Key = HostTools.WebDeployKey,
         .Name = "Web Deploy",
         .Unlocks = "Upload to Host: sending pages, pictures and style sheets of a website to its web host",
-        .Exe = "msdeploy.exe",
+        .Exe = HostTools.WebDeployExe,
         .Note = "Microsoft's free Web Deploy (msdeploy.exe), which is how Visual Studio sends a site too. " &
             "It installs itself and wants an administrator once; Desktop Minder only runs it. " &
             "Choose the Web Deploy 4.0 installer (about 6 MB).",
@@ -189,7 +189,7 @@ Public NotInheritable Class Helpers
         .Key = HostTools.MsBuildKey,
         .Name = "MSBuild with web tools",
         .Unlocks = "Upload Site with Code: building a website's code and sending it all, as Visual Studio's Publish does",
-        .Exe = "MSBuild.exe",
+        .Exe = HostTools.MsBuildExe,
         .Note = "Comes with Visual Studio or its free Build Tools, with the " &
             """ASP.NET and web development"" part ticked; only a site's code needs it, " &
             "pages and pictures do not. " &
