@@ -154,10 +154,10 @@ Public NotInheritable Class FilmRender
 
     ''' <summary>Which source changed since the film was made from it, when one did.</summary>
     Private Shared Function ChangedSource(Plan As Staging) As String
-        For Each IsPair As KeyValuePair(Of String, String) In Plan.Stamps
+        For Each Pair As KeyValuePair(Of String, String) In Plan.Stamps
             ' A source that can no longer be read stamps as empty, so it counts as changed
             ' unless its first stamp was empty too.
-            If StampOf(IsPair.Key) <> IsPair.Value Then Return Path.GetFileName(IsPair.Key) & " changed while the film was being made."
+            If StampOf(Pair.Key) <> Pair.Value Then Return Path.GetFileName(Pair.Key) & " changed while the film was being made."
         Next
 
         Return ""
@@ -499,14 +499,14 @@ Public NotInheritable Class FilmRender
         'Each of the film's files is asked about once, in the order of the timeline.
         Dim Sources As New Dictionary(Of String, Source)
 
-        For Each IsPiece As RenderPiece In Formula.Pieces
+        For Each Piece As RenderPiece In Formula.Pieces
 
-            If Sources.ContainsKey(IsPiece.Asset.Id) Then Continue For
+            If Sources.ContainsKey(Piece.Asset.Id) Then Continue For
 
-            Dim Full As String = SourcePathOf(VideoFolder, IsPiece.Asset)
+            Dim Full As String = SourcePathOf(VideoFolder, Piece.Asset)
 
             If Full = "" OrElse Not File.Exists(Full) Then
-                Said.Why = "Cannot find " & IsPiece.Asset.Name
+                Said.Why = "Cannot find " & Piece.Asset.Name
 
                 Return Said
             End If
@@ -521,20 +521,20 @@ Public NotInheritable Class FilmRender
 
             If Cancel.IsCancellationRequested Then Return Stopped(Said)
             If These Is Nothing Then
-                Said.Why = "Cannot read " & IsPiece.Asset.Name
+                Said.Why = "Cannot read " & Piece.Asset.Name
 
                 Return Said
             End If
             ' Every piece of this asset must end within the source's end plus 1/10 s. For
             ' example, a source ending at 12.0 s accepts pieces out to 12.1 s.
-            If Formula.Pieces.Where(Function(One As RenderPiece) One.Asset.Id = IsPiece.Asset.Id).Max(Function(One As RenderPiece) One.Out) > These.Ends + New Instant(1, 10) Then
-                Said.Why = IsPiece.Asset.Name & " has become shorter than the video needs."
+            If Formula.Pieces.Where(Function(One As RenderPiece) One.Asset.Id = Piece.Asset.Id).Max(Function(One As RenderPiece) One.Out) > These.Ends + New Instant(1, 10) Then
+                Said.Why = Piece.Asset.Name & " has become shorter than the video needs."
 
                 Return Said
             End If
 
             ' The stamp is taken now and compared again just before the film is put in place.
-            Sources(IsPiece.Asset.Id) = New Source With {
+            Sources(Piece.Asset.Id) = New Source With {
                 .FullPath = Full, .Facts = These,
                 .Stamp = StampOf(Full)
             }
@@ -659,8 +659,8 @@ Public NotInheritable Class FilmRender
         Dim Ready As New Staging With {.Staged = Staged, .Target = Target, .Work = WorkDir, .Kept = SpanFile}
 
         'The film is put in place only if its sources are unchanged since they were read.
-        For Each IsPair As KeyValuePair(Of String, Source) In Sources
-            Ready.Stamps(IsPair.Value.FullPath) = IsPair.Value.Stamp
+        For Each Pair As KeyValuePair(Of String, Source) In Sources
+            Ready.Stamps(Pair.Value.FullPath) = Pair.Value.Stamp
         Next
         If Wanted.Hold Then
             Dim Holding As String = Held(Ready, Said)
@@ -779,14 +779,14 @@ Public NotInheritable Class FilmRender
 
         Dim Sources As New Dictionary(Of String, Source)
 
-        For Each IsPiece As RenderPiece In Pieces
+        For Each Piece As RenderPiece In Pieces
 
-            If Sources.ContainsKey(IsPiece.Asset.Id) Then Continue For
+            If Sources.ContainsKey(Piece.Asset.Id) Then Continue For
 
-            Dim Full As String = SourcePathOf(ProjectFolder, IsPiece.Asset)
+            Dim Full As String = SourcePathOf(ProjectFolder, Piece.Asset)
 
             If Full = "" OrElse Not File.Exists(Full) Then
-                Plan.Why = "Cannot find " & IsPiece.Asset.Name
+                Plan.Why = "Cannot find " & Piece.Asset.Name
                 Return Plan
             End If
             If String.Equals(Path.GetFullPath(Full), Path.GetFullPath(Target), StringComparison.OrdinalIgnoreCase) Then
@@ -802,16 +802,16 @@ Public NotInheritable Class FilmRender
                 Return Plan
             End If
             If These Is Nothing Then
-                Plan.Why = "Cannot read " & IsPiece.Asset.Name
+                Plan.Why = "Cannot read " & Piece.Asset.Name
                 Return Plan
             End If
-            If Pieces.Where(Function(One As RenderPiece) One.Asset.Id = IsPiece.Asset.Id).Max(Function(One As RenderPiece) One.Out) > These.Ends + New Instant(1, 10) Then
-                Plan.Why = IsPiece.Asset.Name & " has become shorter than the script needs."
+            If Pieces.Where(Function(One As RenderPiece) One.Asset.Id = Piece.Asset.Id).Max(Function(One As RenderPiece) One.Out) > These.Ends + New Instant(1, 10) Then
+                Plan.Why = Piece.Asset.Name & " has become shorter than the script needs."
                 Return Plan
             End If
 
-            Sources(IsPiece.Asset.Id) = New Source With {.FullPath = Full, .Facts = These, .Stamp = StampOf(Full)}
-            Plan.Stamps(Full) = Sources(IsPiece.Asset.Id).Stamp
+            Sources(Piece.Asset.Id) = New Source With {.FullPath = Full, .Facts = These, .Stamp = StampOf(Full)}
+            Plan.Stamps(Full) = Sources(Piece.Asset.Id).Stamp
         Next
 
         Dim Length As Instant = Instant.Zero
@@ -998,18 +998,18 @@ Public NotInheritable Class FilmRender
                 Dim Streams As JsonElement
 
                 If Whole.RootElement.TryGetProperty("streams", Streams) Then
-                    For Each IsStream As JsonElement In Streams.EnumerateArray()
-                        Select Case WordsOf(IsStream, "codec_type")
+                    For Each Stream As JsonElement In Streams.EnumerateArray()
+                        Select Case WordsOf(Stream, "codec_type")
                             Case "video"
                                 ' Only the first video stream that is not a cover picture is
                                 ' used.
-                                If Not Facts.HasPicture AndAlso Not IsCover(IsStream) Then
+                                If Not Facts.HasPicture AndAlso Not IsCover(Stream) Then
                                     Facts.HasPicture = True
-                                    Facts.TimeBase = TimeOf(IsStream, "time_base", New Instant(1, 1))
-                                    Facts.Rate = TimeOf(IsStream, "r_frame_rate", Instant.Zero)
+                                    Facts.TimeBase = TimeOf(Stream, "time_base", New Instant(1, 1))
+                                    Facts.Rate = TimeOf(Stream, "r_frame_rate", Instant.Zero)
                                     ' PQ and HLG transfers mark HDR.
-                                    Facts.Hdr = {"smpte2084", "arib-std-b67"}.Contains(WordsOf(IsStream, "color_transfer"))
-                                    Shown(IsStream, Facts)
+                                    Facts.Hdr = {"smpte2084", "arib-std-b67"}.Contains(WordsOf(Stream, "color_transfer"))
+                                    Shown(Stream, Facts)
                                 End If
                             Case "audio"
                                 ' Only the first audio stream is used. A missing channel count
@@ -1018,7 +1018,7 @@ Public NotInheritable Class FilmRender
                                     Facts.HasSound = True
                                     Dim AudioChannels As JsonElement
 
-                                    If IsStream.TryGetProperty("channels", AudioChannels) AndAlso AudioChannels.ValueKind = JsonValueKind.Number Then Facts.Channels = AudioChannels.GetInt32()
+                                    If Stream.TryGetProperty("channels", AudioChannels) AndAlso AudioChannels.ValueKind = JsonValueKind.Number Then Facts.Channels = AudioChannels.GetInt32()
                                 End If
 
                         End Select
@@ -1075,10 +1075,10 @@ Public NotInheritable Class FilmRender
 
         ' Sources are checked after writing and before replacing, so a recording of files that
         ' changed meanwhile is never put in place.
-        For Each IsPair As KeyValuePair(Of String, String) In Plan.Stamps
-            If StampOf(IsPair.Key) <> IsPair.Value Then
+        For Each Pair As KeyValuePair(Of String, String) In Plan.Stamps
+            If StampOf(Pair.Key) <> Pair.Value Then
                 SideFile.Tidy(Working)
-                Said.Why = Path.GetFileName(IsPair.Key) & " changed while the recording was being made."
+                Said.Why = Path.GetFileName(Pair.Key) & " changed while the recording was being made."
                 Return Said
             End If
         Next
@@ -1136,8 +1136,8 @@ Public NotInheritable Class FilmRender
         Dim Heard As New List(Of String)
         Dim Given As Integer = 0
 
-        For Each IsPiece As RenderPiece In Span.Pieces
-            Dim Piece_ As RenderPiece = IsPiece
+        For Each Piece As RenderPiece In Span.Pieces
+            Dim Piece_ As RenderPiece = Piece
             Dim At As Instant = Planner.Max(Piece_.Start, SpanT0)
             Dim Till As Instant = Planner.Min(Piece_.Ends, Ends)
 
@@ -1198,11 +1198,11 @@ Public NotInheritable Class FilmRender
     Private Shared Function LonePicture(Recipe As RenderRecipe, Span As RenderSpan, Sources As Dictionary(Of String, Source)) As RenderPiece
         Dim Found As RenderPiece = Nothing
 
-        For Each IsPiece As RenderPiece In Span.Pieces
-            If IsPiece.Picture Then
+        For Each Piece As RenderPiece In Span.Pieces
+            If Piece.Picture Then
                 If Found IsNot Nothing Then Return Nothing
 
-                Found = IsPiece
+                Found = Piece
             End If
         Next
         If Found Is Nothing Then Return Nothing
@@ -1378,8 +1378,8 @@ Public NotInheritable Class FilmRender
         ' before the range check.
         Dim Tick As BigInteger = BigInteger.One
 
-        For Each IsPart As Instant In {TimeBase, TimeBase * Stretch, [In], [In] * Stretch, Shift}
-            Dim Part As BigInteger = New BigInteger(IsPart.Denominator)
+        For Each Term As Instant In {TimeBase, TimeBase * Stretch, [In], [In] * Stretch, Shift}
+            Dim Part As BigInteger = New BigInteger(Term.Denominator)
 
             Tick = Tick / BigInteger.GreatestCommonDivisor(Tick, Part) * Part
         Next
@@ -1436,18 +1436,18 @@ Public NotInheritable Class FilmRender
         'The project's own upper-case fields are written as they are.
         Dim OwnFields As New List(Of KeyValuePair(Of String, String))
 
-        For Each IsField In Project.Tags
+        For Each Field In Project.Tags
             Dim Known As Boolean = False
 
             For Index As Integer = 0 To TagNames.GetLength(0) - 1
-                If String.Equals(TagNames(Index, 0), IsField.Key, StringComparison.OrdinalIgnoreCase) Then Known = True
+                If String.Equals(TagNames(Index, 0), Field.Key, StringComparison.OrdinalIgnoreCase) Then Known = True
             Next
             ' Only an upper-case key that is not one of the known fields, with a non-blank
             ' value, is written. It also goes into Dropped, so the project's value wins over
             ' the old film's.
-            If Not Known AndAlso IsField.Key = IsField.Key.ToUpperInvariant() AndAlso Not String.IsNullOrWhiteSpace(IsField.Value) Then
-                Dropped.Add(IsField.Key)
-                OwnFields.Add(New KeyValuePair(Of String, String)(IsField.Key, IsField.Value.Trim()))
+            If Not Known AndAlso Field.Key = Field.Key.ToUpperInvariant() AndAlso Not String.IsNullOrWhiteSpace(Field.Value) Then
+                Dropped.Add(Field.Key)
+                OwnFields.Add(New KeyValuePair(Of String, String)(Field.Key, Field.Value.Trim()))
             End If
         Next
 
@@ -1456,25 +1456,25 @@ Public NotInheritable Class FilmRender
 
         ' A file that FrameStack reports as cloud-only is not read.
         If From <> "" AndAlso File.Exists(From) AndAlso Not FrameStack.IsCloudOnly(From) Then
-            For Each IsField In TagFields.Read(From)
-                If Not Dropped.Contains(IsField.Key) Then Carried.Add(IsField)
+            For Each Field In TagFields.Read(From)
+                If Not Dropped.Contains(Field.Key) Then Carried.Add(Field)
             Next
         End If
 
         For Index As Integer = 0 To TagNames.GetLength(0) - 1
 
-            Dim IsValue As String = Project.Tag(TagNames(Index, 0)).Trim()
+            Dim Value As String = Project.Tag(TagNames(Index, 0)).Trim()
 
-            If IsValue = "" Then
+            If Value = "" Then
                 Continue For
             ElseIf TagNames(Index, 1) = "TRACK" OrElse TagNames(Index, 1) = "YEAR" Then
                 Dim AsNumber As UInteger
-                If Not UInteger.TryParse(IsValue, AsNumber) Then
+                If Not UInteger.TryParse(Value, AsNumber) Then
                     Continue For
                 End If
             End If
 
-            Carried.Add(New KeyValuePair(Of String, String)(TagNames(Index, 1), IsValue))
+            Carried.Add(New KeyValuePair(Of String, String)(TagNames(Index, 1), Value))
         Next
 
         ' The order is carried fields, then known fields, then the project's own upper-case
@@ -1593,19 +1593,19 @@ Public NotInheritable Class FilmRender
     ''' <summary>Empties a work folder, except for its owner file and the spans to keep.</summary>
     Private Shared Sub Tidy(Work As String, Keep As List(Of String), Optional OnlyParts As Boolean = False)
         Try
-            For Each IsFile As String In Directory.GetFiles(Work)
-                If String.Equals(Path.GetFileName(IsFile), OwnerFile, StringComparison.OrdinalIgnoreCase) Then Continue For
+            For Each FilePath As String In Directory.GetFiles(Work)
+                If String.Equals(Path.GetFileName(FilePath), OwnerFile, StringComparison.OrdinalIgnoreCase) Then Continue For
 
                 ' Partial files are anything with ".part" in its name, graph files and the
                 ' join listing.
-                Dim [Partial] As Boolean = Path.GetFileName(IsFile).IndexOf(".part", StringComparison.OrdinalIgnoreCase) >= 0 OrElse IsFile.EndsWith(".graph", StringComparison.OrdinalIgnoreCase) OrElse IsFile.EndsWith(".txt", StringComparison.OrdinalIgnoreCase)
+                Dim [Partial] As Boolean = Path.GetFileName(FilePath).IndexOf(".part", StringComparison.OrdinalIgnoreCase) >= 0 OrElse FilePath.EndsWith(".graph", StringComparison.OrdinalIgnoreCase) OrElse FilePath.EndsWith(".txt", StringComparison.OrdinalIgnoreCase)
 
                 If OnlyParts AndAlso Not [Partial] Then Continue For
                 'The spans to keep are left alone.
-                If Not [Partial] AndAlso Keep IsNot Nothing AndAlso Keep.Contains(IsFile, StringComparer.OrdinalIgnoreCase) Then Continue For
+                If Not [Partial] AndAlso Keep IsNot Nothing AndAlso Keep.Contains(FilePath, StringComparer.OrdinalIgnoreCase) Then Continue For
 
                 ' A file that cannot be deleted is left for a later tidy.
-                Try : File.Delete(IsFile) : Catch : End Try
+                Try : File.Delete(FilePath) : Catch : End Try
             Next
         Catch
         End Try
@@ -1636,12 +1636,12 @@ Public NotInheritable Class FilmRender
         Dim Turn As Boolean = False, Gone As JsonElement
 
         If Stream.TryGetProperty("side_data_list", Gone) AndAlso Gone.ValueKind = JsonValueKind.Array Then
-            For Each IsEntry As JsonElement In Gone.EnumerateArray()
+            For Each Entry As JsonElement In Gone.EnumerateArray()
                 Dim Degrees As JsonElement
 
                 ' A rotation of ±90 or ±270 swaps width and height. When several entries
                 ' exist, the last one wins.
-                If IsEntry.TryGetProperty("rotation", Degrees) AndAlso Degrees.ValueKind = JsonValueKind.Number Then Turn = Math.Abs(Degrees.GetDouble()) Mod 180 = 90
+                If Entry.TryGetProperty("rotation", Degrees) AndAlso Degrees.ValueKind = JsonValueKind.Number Then Turn = Math.Abs(Degrees.GetDouble()) Mod 180 = 90
             Next
         End If
 
