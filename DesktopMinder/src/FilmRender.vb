@@ -1106,16 +1106,16 @@ Public NotInheritable Class FilmRender
 
         'When one full-screen picture is everything the span shows, no background is made.
         Dim Background As Drawing.Color = Recipe.Background
-        Dim Span_ As RenderPiece = If(FastPath, LonePicture(Recipe, Span, Sources), Nothing)
+        Dim Lone As RenderPiece = If(FastPath, LonePicture(Recipe, Span, Sources), Nothing)
 
         ' This counts graphs, not finished spans. A span whose graph is built again on the
         ' second, software attempt is counted twice.
-        If Span_ IsNot Nothing Then Interlocked.Increment(_FastSpans)
+        If Lone IsNot Nothing Then Interlocked.Increment(_FastSpans)
 
 
         Dim Text As New StringBuilder()
 
-        If Span_ Is Nothing Then
+        If Lone Is Nothing Then
             Text.Append("color=c=0x").Append(Background.R.ToString("X2")).Append(Background.G.ToString("X2")).Append(Background.B.ToString("X2"))
             Text.Append(":s=").Append(Recipe.Width).Append("x").Append(Recipe.Height).Append(":r=").Append(FrameRate)
             ' trim end_frame makes the background exactly Count frames long, and that length
@@ -1132,7 +1132,7 @@ Public NotInheritable Class FilmRender
         ' On the fast path no base exists yet. The lone picture's own label becomes the
         ' current one, and since LonePicture allows only one picture piece, no overlay ever
         ' reads the empty label.
-        Dim Current As String = If(Span_ Is Nothing, "base", "")
+        Dim Current As String = If(Lone Is Nothing, "base", "")
         Dim Heard As New List(Of String)
         Dim Given As Integer = 0
 
@@ -1161,7 +1161,7 @@ Public NotInheritable Class FilmRender
             If Piece_.Picture Then
                 Text.Append(PictureChain(Piece_, From.Facts, Index, Rate, FrameRate, Span, SpanT0, After, Given)).Append(";").Append(vbLf)
 
-                If Piece_ Is Span_ Then
+                If Piece_ Is Lone Then
                     Current = "p" & Given
                 Else
                     ' Overlays stack in the order of Span.Pieces, so a later piece lies on
