@@ -33,18 +33,18 @@ Public NotInheritable Class MergeDownStep
         Implements IEditStep(Of PictureLayers).Apply
         ' The upper layer sits at this index and the layer beneath it at the next, so the last
         ' index has nothing under it.
-        Dim BelowIndex = Before.IndexOf(LayerId)
-        If BelowIndex < 0 Then Return EditResult(Of PictureLayers).Lost("the layer is no longer there")
-        If BelowIndex >= Before.Count - 1 Then _
+        Dim UpperIndex = Before.IndexOf(LayerId)
+        If UpperIndex < 0 Then Return EditResult(Of PictureLayers).Lost("the layer is no longer there")
+        If UpperIndex >= Before.Count - 1 Then _
             Return EditResult(Of PictureLayers).Lost("there is no layer beneath it")
 
-        Dim Below = Before.Layers(BelowIndex)
-        Dim Beneath = Before.Layers(BelowIndex + 1)
+        Dim Upper = Before.Layers(UpperIndex)
+        Dim Beneath = Before.Layers(UpperIndex + 1)
         ' A LowerId of zero skips this check; otherwise the layer beneath must still be the
         ' one recorded.
         If LowerId <> 0 AndAlso Beneath.Id <> LowerId Then _
             Return EditResult(Of PictureLayers).Lost("the layer beneath it is not the one it was merged onto")
-        If Not Before.Takes(Below) OrElse Not Before.Takes(Beneath) Then _
+        If Not Before.Takes(Upper) OrElse Not Before.Takes(Beneath) Then _
             Return EditResult(Of PictureLayers).Lost("a layer that is left out of the picture is not merged")
 
         Dim CompositeCopy As Bitmap = Nothing
@@ -55,7 +55,7 @@ Public NotInheritable Class MergeDownStep
             ' Composite (the merged pixels) from just the two layers, not the whole
             ' picture in between.
             BelowOnly = PictureLayers.Assembled({
-                New PictureLayer(Below.Id, Below.Name, Below.Bits, Below.Opacity, False,
+                New PictureLayer(Upper.Id, Upper.Name, Upper.Bits, Upper.Opacity, False,
                                  False, Nothing),
                 New PictureLayer(Beneath.Id, Beneath.Name, Beneath.Bits, Beneath.Opacity, False,
                                  False, Nothing)})
@@ -75,7 +75,7 @@ Public NotInheritable Class MergeDownStep
             ' The composite already used both layers' opacities, so keeping the old opacity
             ' would apply it a second time.
             Opaque = BlendedBelow.WithOpacity(Beneath.Id, 1.0#)
-            Dim Collapsed = Opaque?.Removed(Below.Id)
+            Dim Collapsed = Opaque?.Removed(Upper.Id)
             If Collapsed Is Nothing Then
                 Return EditResult(Of PictureLayers).Lost("the layers could not be merged")
             End If
