@@ -917,8 +917,8 @@ Public Class MidiRoll : Inherits Control
     End Sub
 
     Private Sub DrawNotes(G As Graphics)
-        Dim Bottom As Size = ClientSize,
-            Low As Integer = PitchAt(Bottom.Height), High As Integer = PitchAt(RulerHeight),
+        Dim Client As Size = ClientSize,
+            Low As Integer = PitchAt(Client.Height), High As Integer = PitchAt(RulerHeight),
             Smoothing As SmoothingMode = G.SmoothingMode
         G.SmoothingMode = SmoothingMode.None
         'The other channels', behind this channel's notes, which you may see but not touch.
