@@ -849,12 +849,12 @@ Public Class MidiStaves
         Dim Width As Single = _Space
         Using Line As New Pen(Color.FromArgb(70, 70, 70), 1)
             Using Pale As New SolidBrush(Color.FromArgb(110, 110, 110))
-                ' KeyAt starts at the opening key, so the first bar never redraws it. TempoAt
+                ' KeyAt starts at the opening key, so the first bar never redraws it. MeterAt
                 ' starts empty, so the first bar's meter is never redrawn either.
-                Dim KeyAt As Integer = Layout_.KeyAt(0), TempoAt As String = ""
+                Dim KeyAt As Integer = Layout_.KeyAt(0), MeterAt As String = ""
                 For I As Integer = 0 To Layout_.Bars.Count - 1
                     Dim Bar As NotesBar = Layout_.Bars(I), BarKey As Integer = Layout_.KeyAt(Bar.Start)
-                    Dim Tempo As String = Bar.Numerator & "/" & Bar.Denominator
+                    Dim Meter As String = Bar.Numerator & "/" & Bar.Denominator
                     Dim X As Single = XAt(Map, Bar.Start)
                     ' No barline is drawn at tick 0, and only bars on or near screen are drawn.
                     If X >= HeaderWidth - 2 AndAlso X <= ClientSize.Width + 2 AndAlso Bar.Start > 0 Then G.DrawLine(Line, X, Upper, X, Lower)
@@ -865,13 +865,13 @@ Public Class MidiStaves
                             ' A key change is drawn only where the key differs from the bar
                             ' before, and the meter goes right after it.
                             If BarKey <> KeyAt AndAlso Staff.Clef <> ClefKind.Percussion Then AtX = DrawKey(G, Staff, KeyX, BarKey, KeyAt, Pale)
-                            If Tempo <> TempoAt AndAlso TempoAt <> "" Then DrawMeter(G, Staff, AtX + 0.2F * Width, Bar.Numerator, Bar.Denominator, Pale)
+                            If Meter <> MeterAt AndAlso MeterAt <> "" Then DrawMeter(G, Staff, AtX + 0.2F * Width, Bar.Numerator, Bar.Denominator, Pale)
                         Next
                     End If
                     ' The previous key and meter are tracked for every bar, including bars off
                     ' screen. This keeps the change marks correct after scrolling.
                     KeyAt = BarKey
-                    TempoAt = Tempo
+                    MeterAt = Meter
                 Next
                 ' The final double bar is a thin line half a space before Finish and a bold one at
                 ' Finish.
