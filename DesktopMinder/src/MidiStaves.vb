@@ -791,8 +791,8 @@ Public Class MidiStaves
             X = 12 + 2.8F * Width
             ' Percussion staves have no key signature. The meter follows straight after the clef.
             If Staff.Clef <> ClefKind.Percussion Then X = DrawKey(G, Staff, X, Layout_.KeyAt(FirstTick), Nothing, Ink)
-            Dim Beat As NotesBar = Layout_.BarAt(FirstTick)
-            DrawMeter(G, Staff, X + 0.3F * Width, Beat.Numerator, Beat.Denominator, Ink)
+            Dim Bar As NotesBar = Layout_.BarAt(FirstTick)
+            DrawMeter(G, Staff, X + 0.3F * Width, Bar.Numerator, Bar.Denominator, Ink)
         End Using
     End Sub
 
