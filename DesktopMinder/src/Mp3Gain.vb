@@ -110,26 +110,26 @@ Public NotInheritable Class Mp3Gain
             Found += 1
 
             ' Side info follows the 4-byte header, plus the 2-byte crc when there is one.
-            ' SideLength is the channel count and Sides the side info size in bytes.
+            ' Channels is the channel count and SideBytes the side info size in bytes.
             Dim Side As Integer = One.At + 4 + If(One.Crc, 2, 0)
-            Dim SideLength As Integer = If(One.Mono, 1, 2)
-            Dim Sides As Integer = If(One.Mpeg1, If(One.Mono, 17, 32),
+            Dim Channels As Integer = If(One.Mono, 1, 2)
+            Dim SideBytes As Integer = If(One.Mpeg1, If(One.Mono, 17, 32),
                 If(One.Mono, 9, 17))
             'The encoder's information frame carries none of the music,
             'so its gain bits are left as they were written
-            If Not Silent(Data, One, Side, Sides) Then
+            If Not Silent(Data, One, Side, SideBytes) Then
                 Dim Granules As Integer = If(One.Mpeg1, 2, 1)
                 ' Bit offset of the first granule and channel block. MPEG-1 has 9 bits of
                 ' main_data_begin, 5 or 3 private bits and 4 scfsi bits per channel (stereo: 9+3+8
                 ' = 20). MPEG-2 has 8 bits and 1 or 2 private bits.
-                Dim Gains As Integer = If(One.Mpeg1, 9 + If(One.Mono, 5, 3) + 4 * SideLength, 8 + If(One.Mono, 1, 2))
+                Dim Gains As Integer = If(One.Mpeg1, 9 + If(One.Mono, 5, 3) + 4 * Channels, 8 + If(One.Mono, 1, 2))
                 ' A block is 59 bits in MPEG-1 and 63 in MPEG-2, whose scalefac_compress is 9 bits
                 ' instead of 4.
                 Dim [Each] As Integer = If(One.Mpeg1, 59, 63)
                 For Granule As Integer = 0 To Granules - 1
-                    For Channel As Integer = 0 To SideLength - 1
+                    For Channel As Integer = 0 To Channels - 1
                         'The global_gain is at bit 21 of a granule's channel's side info
-                        Dim At2 As Integer = Gains + (Granule * SideLength + Channel) * [Each] + 21
+                        Dim At2 As Integer = Gains + (Granule * Channels + Channel) * [Each] + 21
                         Dim Gain As Integer = ReadBits(Data, Side, At2, 8)
                         If 0 = Gain Then
                             'Mp3gain leaves such a frame or channel alone
@@ -147,7 +147,7 @@ Public NotInheritable Class Mp3Gain
                 If Edit AndAlso One.Crc Then
                     'A frame with an error protection carries a crc of its side 
                     'info and a player won't believe a frame whose crc is wrong
-                    Dim Check As UShort = Crc16(Data, One.At + 2, 2, Side, Sides)
+                    Dim Check As UShort = Crc16(Data, One.At + 2, 2, Side, SideBytes)
                     Data(One.At + 4) = CByte(Check >> 8)
                     Data(One.At + 5) = CByte(Check And &HFF)
                 End If
