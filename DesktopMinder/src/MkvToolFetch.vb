@@ -68,9 +68,9 @@ Public NotInheritable Class MkvToolFetch
     Private Shared Async Function HashOf(Version As String, Archive As String, Cancel As CancellationToken) As Task(Of String)
         Dim Checksums As String
         If HelperFetch.IsLocal(Source) Then
-            Dim Pool As String = Path.Combine(Source, Version, HashList)
-            If Not File.Exists(Pool) Then Return ""
-            Checksums = File.ReadAllText(Pool)
+            Dim HashFile As String = Path.Combine(Source, Version, HashList)
+            If Not File.Exists(HashFile) Then Return ""
+            Checksums = File.ReadAllText(HashFile)
         Else
             Using Asked As Net.Http.HttpResponseMessage = Await HelperFetch.Web.GetAsync(Source & Version & "/" & HashList, Cancel).ConfigureAwait(False)
                 If Not Asked.IsSuccessStatusCode Then Return ""
