@@ -343,12 +343,12 @@ Public NotInheritable Class MomentVerbs
     ''' <summary>The picture moment and the sound moment among the moments with the Ids, in that order; or <c>Nothing</c> when they are not exactly one picture moment and one sound moment.</summary>
     Public Shared Function Pair(Project As VideoProject, Ids As IEnumerable(Of String)) As VideoMoment()
         Dim Where As Integer = 0
-        Dim Picture = Ids.Select(Function(OneId) MomentVerbs.Locate(Project, OneId, Where)).Where(Function(One) Not One Is Nothing).ToList()
+        Dim Found = Ids.Select(Function(OneId) MomentVerbs.Locate(Project, OneId, Where)).Where(Function(One) Not One Is Nothing).ToList()
         ' Ids of no moment are dropped before counting. The same Id given twice counts twice
         ' but can never be both a picture and a sound, so the result is Nothing.
-        If Picture.Count <> 2 Then Return Nothing
-        Dim First = Picture.FirstOrDefault(Function(One) One.Picture AndAlso Not One.Sound)
-        Dim Second = Picture.FirstOrDefault(Function(One) One.Sound AndAlso Not One.Picture)
+        If Found.Count <> 2 Then Return Nothing
+        Dim First = Found.FirstOrDefault(Function(One) One.Picture AndAlso Not One.Sound)
+        Dim Second = Found.FirstOrDefault(Function(One) One.Sound AndAlso Not One.Picture)
         If First Is Nothing OrElse Second Is Nothing Then Return Nothing
         Return New VideoMoment() {First, Second}
     End Function
