@@ -341,12 +341,12 @@ Public NotInheritable Class NotePreview
                         Dim Number As String = ""
                         If Position < Source.Length AndAlso
                                 (Source(Position) = "-"c OrElse Char.IsDigit(Source(Position))) Then
-                            Dim Mark0 As Integer = Position
+                            Dim NumberStart As Integer = Position
                             Position += 1
                             While Position < Source.Length AndAlso Char.IsDigit(Source(Position))
                                 Position += 1
                             End While
-                            Number = Source.Substring(Mark0, Position - Mark0)
+                            Number = Source.Substring(NumberStart, Position - NumberStart)
                         End If
                         ' The blank at its end goes with the mark, not the words.
                         If Position < Source.Length AndAlso Source(Position) = " "c Then Position += 1
