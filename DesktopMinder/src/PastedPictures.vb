@@ -387,9 +387,9 @@ Public NotInheritable Class PastedPictures
                 If Ending < 0 OrElse Not Src.Substring(0, Ending).EndsWith(";base64", StringComparison.OrdinalIgnoreCase) Then _
                     Return (Nothing, "A picture that came with the paste is damaged and could not be read.")
                 ' A body that is not base64 throws FormatException, which the last Catch reports.
-                Dim By As Byte() = Convert.FromBase64String(Src.Substring(Ending + 1))
-                If By.Length > MostBytes Then Return (Nothing, TooBig(By.Length))
-                Return (By, "")
+                Dim Decoded As Byte() = Convert.FromBase64String(Src.Substring(Ending + 1))
+                If Decoded.Length > MostBytes Then Return (Nothing, TooBig(Decoded.Length))
+                Return (Decoded, "")
             End If
             ' Clip.Image is tied to no one src, so it is taken only when the paste holds this
             ' picture alone; otherwise the address is downloaded.
