@@ -419,9 +419,9 @@ Public NotInheritable Class TextBoxFindTarget
         Dim Drawn As Boolean = Rich.Modified
 
         ' The change notification is turned off while the colors change.
-        Dim Mark_ = If(Rich.IsHandleCreated, SendMessage(Rich.Handle, EM_GETEVENTMASK, IntPtr.Zero, IntPtr.Zero), IntPtr.Zero)
+        Dim EventMask = If(Rich.IsHandleCreated, SendMessage(Rich.Handle, EM_GETEVENTMASK, IntPtr.Zero, IntPtr.Zero), IntPtr.Zero)
 
-        If Rich.IsHandleCreated Then SendMessage(Rich.Handle, EM_SETEVENTMASK, IntPtr.Zero, New IntPtr(Mark_.ToInt64() And Not ENM_CHANGE))
+        If Rich.IsHandleCreated Then SendMessage(Rich.Handle, EM_SETEVENTMASK, IntPtr.Zero, New IntPtr(EventMask.ToInt64() And Not ENM_CHANGE))
 
         ' Painting makes Box_TextChanged ignore the selecting and coloring done here, so no stain
         ' moves and no TextEdited is raised for them.
@@ -478,8 +478,8 @@ Public NotInheritable Class TextBoxFindTarget
         Finally
             Stilled(False)
             ' The event mask is restored in Finally, so an exception while painting never leaves
-            ' the change notification off. Mark_ is Zero without a handle and is then never sent.
-            If Rich.IsHandleCreated Then SendMessage(Rich.Handle, EM_SETEVENTMASK, IntPtr.Zero, Mark_)
+            ' the change notification off. EventMask is Zero without a handle and is then never sent.
+            If Rich.IsHandleCreated Then SendMessage(Rich.Handle, EM_SETEVENTMASK, IntPtr.Zero, EventMask)
             Rich.Modified = Drawn
             Painting = False
         End Try
