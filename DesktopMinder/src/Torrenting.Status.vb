@@ -119,16 +119,16 @@ Partial Public NotInheritable Class Torrenting
                 Dim Kept As KeyValuePair(Of Long, Torrent) = Nothing
                 If Recipes.TryGetValue(FullPath, Kept) AndAlso Kept.Key = Side Then Return Kept.Value
             End SyncLock
-            Dim Cast As Torrent = Nothing
+            Dim Loaded As Torrent = Nothing
             ' A file that does not load is not kept, so it is read again on every call.
-            If Not Torrent.TryLoad(FullPath, Cast) Then Return Nothing
+            If Not Torrent.TryLoad(FullPath, Loaded) Then Return Nothing
             SyncLock Recipes
                 ' Past 256 files the whole cache is dropped, not one entry. The next reads of each
                 ' file go to the disk again.
                 If Recipes.Count > 256 Then Recipes.Clear()
-                Recipes(FullPath) = New KeyValuePair(Of Long, Torrent)(Side, Cast)
+                Recipes(FullPath) = New KeyValuePair(Of Long, Torrent)(Side, Loaded)
             End SyncLock
-            Return Cast
+            Return Loaded
         Catch ex As Exception
             Return Nothing
         End Try
