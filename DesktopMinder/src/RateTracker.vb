@@ -384,10 +384,10 @@ Public NotInheritable Class TorrentTiles
 
     Private Sub Answer(ByVal Where As String)
         ' If any call fails, the defaults mean the folder is treated as not a download.
-        Dim Is_ As Boolean = False, Working As Boolean = False, Seen As Torrenting.Summary = Nothing
+        Dim Download As Boolean = False, Working As Boolean = False, Seen As Torrenting.Summary = Nothing
         Try
-            Is_ = IsDownload.Invoke(Where)
-            If Is_ Then
+            Download = IsDownload.Invoke(Where)
+            If Download Then
                 Working = AtWork.Invoke(Where)
                 Seen = Summarize.Invoke(Where)
             End If
@@ -395,7 +395,7 @@ Public NotInheritable Class TorrentTiles
 
         End Try
         If Inline Then
-            Heard(Where, Is_, Working, Seen)
+            Heard(Where, Download, Working, Seen)
             Return
         End If
         Try
@@ -404,7 +404,7 @@ Public NotInheritable Class TorrentTiles
                 Release(Where)
                 Return
             End If
-            Pane.BeginInvoke(Sub() Heard(Where, Is_, Working, Seen))
+            Pane.BeginInvoke(Sub() Heard(Where, Download, Working, Seen))
         Catch ex As Exception
             Release(Where)
         End Try
@@ -425,19 +425,19 @@ Public NotInheritable Class TorrentTiles
         Return New TileProgress(CDbl(Seen.TotalDone) / CDbl(Total), Seen.Running)
     End Function
 
-    Private Sub Heard(ByVal Where As String, ByVal Is_ As Boolean, ByVal Working As Boolean, ByVal Seen As Torrenting.Summary)
+    Private Sub Heard(ByVal Where As String, ByVal Download As Boolean, ByVal Working As Boolean, ByVal Seen As Torrenting.Summary)
         Try
             Dim Note As Place = PlaceOf(Where)
             ' Cleared first so the folder can be asked again even when Gone.
             Note.InFlight = False
             If Gone Then Return
             ' Compared before the fields are overwritten.
-            Dim Changed As Boolean = Not Note.Known OrElse Note.Download <> Is_ OrElse Note.Finished <> (Is_ AndAlso Seen IsNot Nothing AndAlso Not Seen.WantedLeft)
+            Dim Changed As Boolean = Not Note.Known OrElse Note.Download <> Download OrElse Note.Finished <> (Download AndAlso Seen IsNot Nothing AndAlso Not Seen.WantedLeft)
             Note.Known = True
-            Note.Download = Is_
+            Note.Download = Download
             Note.WasAtWork = Working
-            Note.Finished = Is_ AndAlso Seen IsNot Nothing AndAlso Not Seen.WantedLeft
-            Note.Shown = If(Is_, ProgressOf(Seen), TileProgress.None)
+            Note.Finished = Download AndAlso Seen IsNot Nothing AndAlso Not Seen.WantedLeft
+            Note.Shown = If(Download, ProgressOf(Seen), TileProgress.None)
             Dim Group As List(Of FileItemControl) = Nothing
             If Candidates.TryGetValue(Where, Group) Then
                 For Each Tile As FileItemControl In Group
