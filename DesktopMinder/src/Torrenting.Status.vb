@@ -575,12 +575,10 @@ Partial Public NotInheritable Class Torrenting
                                           End Function) Then Return True
                 End SyncLock
                 SyncLock Commands
-                    If Commands.Keys.Any(Function(Negative)
-                                             ' Inside the lambda, Lock names the value from
-                                             ' SplitNegative, not the shared lock.
-                                             Dim Lock = SplitNegative.Lock(Negative)
-                                             Return Lock IsNot Nothing AndAlso (Lock = One OrElse
-                          FileName(One).Equals(Lock, StringComparison.OrdinalIgnoreCase))
+                    If Commands.Keys.Any(Function(Key)
+                                             Dim Held = CommandKey.HeldFolder(Key)
+                                             Return Held IsNot Nothing AndAlso (Held = One OrElse
+                          FileName(One).Equals(Held, StringComparison.OrdinalIgnoreCase))
                                          End Function) Then Return True
                 End SyncLock
             Next
@@ -601,11 +599,11 @@ Partial Public NotInheritable Class Torrenting
     ''' <summary>
     ''' A command's key is the folder it holds, or "*" for every folder at once.
     ''' </summary>
-    Private NotInheritable Class SplitNegative
+    Private NotInheritable Class CommandKey
         ''' <summary>
         ''' The folder the command holds; Nothing for the command on every folder.
         ''' </summary>
-        Public Shared Function Lock(Key As String) As String
+        Public Shared Function HeldFolder(Key As String) As String
             Return If(Key = EveryDownload, Nothing, Key)
         End Function
     End Class
