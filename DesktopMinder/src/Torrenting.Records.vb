@@ -223,7 +223,7 @@ Partial Public NotInheritable Class Torrenting
         ''' <summary>
         ''' A path the shell is working on inside it right now, or "".
         ''' </summary>
-        Public Attack As String = ""
+        Public ShellWorkPath As String = ""
         ''' <summary>
         ''' Whether the path is its folder, lies in it, or holds it.
         ''' </summary>

@@ -569,7 +569,7 @@ Partial Public NotInheritable Class Torrenting
                                               ' FileName of the path, gives the path back, case
                                               ' ignored. With an empty folder only FileName is
                                               ' compared.
-                                              Return E.Attack = One OrElse
+                                              Return E.ShellWorkPath = One OrElse
                                (If(Gone = "", "", Gone & IO.Path.DirectorySeparatorChar) &
                                 FileName(One)).Equals(One, StringComparison.OrdinalIgnoreCase)
                                           End Function) Then Return True
