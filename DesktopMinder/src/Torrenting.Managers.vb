@@ -67,7 +67,7 @@ Start:
         ' Door is held only while getting the engine, and is released even if EngineNow throws.
         Try : Running = EngineNow() : Finally : Door.Release() : End Try
 
-        Dim R = Await AddClearingAsync(Running, SelfMagnet.InfoHashes, Function() Running.AddAsync(SelfMagnet, BatchCoordinator(SelfMagnet.InfoHashes))).ConfigureAwait(False)
+        Dim R = Await AddClearingAsync(Running, SelfMagnet.InfoHashes, Function() Running.AddAsync(SelfMagnet, FindingFolder(SelfMagnet.InfoHashes))).ConfigureAwait(False)
 
         Dim Bytes As Byte() = Nothing
         ' Any failure from here on leaves Bytes as Nothing, yet R is still released below.
@@ -91,7 +91,7 @@ Start:
     ''' The folder a manager fetching only a magnet link's metadata is given: a place of its own in
     ''' the engine's cache, as nothing is downloaded into it.
     ''' </summary>
-    Private Shared Function BatchCoordinator(Hashes As InfoHashes) As String
+    Private Shared Function FindingFolder(Hashes As InfoHashes) As String
         Dim Settings As EngineSettings = CurrentEngine?.Settings
         Dim Cache As String = If(Settings Is Nothing OrElse Settings.CacheDirectory = "", System.IO.Path.GetTempPath(), Settings.CacheDirectory)
         Return System.IO.Path.Combine(Cache, "Finding", Hashes.V1OrV2.ToHex())
