@@ -232,10 +232,10 @@ Partial Public NotInheritable Class Torrenting
         ' place, and the folder goes only if it holds nothing but the note.
         Try
 
-          Dim Split = Path.Combine(WantToFolder, FromName)
-          If File.Exists(Split) AndAlso Not File.Exists(Source) Then
-            File.Move(Split, Source)
-            FileChanges.Relocated(Split, Source)
+          Dim Inside = Path.Combine(WantToFolder, FromName)
+          If File.Exists(Inside) AndAlso Not File.Exists(Source) Then
+            File.Move(Inside, Source)
+            FileChanges.Relocated(Inside, Source)
           End If
 
           ' Anything that does not end in Download.dm keeps the folder from being deleted.
