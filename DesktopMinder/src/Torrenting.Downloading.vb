@@ -17,14 +17,14 @@ Partial Public NotInheritable Class Torrenting
 
     Dim W = Manager.WaitForMetadataAsync(Token)
     Dim Cancel As New TaskCompletionSource(Of Boolean)
-    Dim RegOut = Token.Register(Sub() Cancel.SetResult(False))
+    Dim Registration = Token.Register(Sub() Cancel.SetResult(False))
 
     Try
       If Await Task.WhenAny(W, Cancel.Task).ConfigureAwait(False) Is Cancel.Task Then
         Return False
       End If
     Finally
-      RegOut.Dispose()
+      Registration.Dispose()
     End Try
 
     ' W has already finished here, so awaiting it again only passes on any exception it ended
