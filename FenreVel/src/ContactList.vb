@@ -914,9 +914,9 @@ Public Class ContactList
             Dim folder As String = ImagesFolder
             If Not Directory.Exists(folder) Then Directory.CreateDirectory(folder)
             If Card.Uid = "" Then Card.Uid = Contact.NewUid()
-            Dim print = SafeName(Card.Uid) & "." & ext
-            File.WriteAllBytes(Path.Combine(folder, print), Card.PhotoBytes)
-            Card.Photo = ImagesFolderName & "/" & print
+            Dim photoName = SafeName(Card.Uid) & "." & ext
+            File.WriteAllBytes(Path.Combine(folder, photoName), Card.PhotoBytes)
+            Card.Photo = ImagesFolderName & "/" & photoName
             Card.PhotoBytes = Nothing : Card.PhotoType = ""
             Return True
         Catch ex As Exception
