@@ -522,9 +522,9 @@ Public NotInheritable Class MailContent
                 Next
             End If
 
-            Dim Money_Words = Appeal(Message, Words, Verdict.Links)
-            If Money_Words > 0 Then
-                Verdict.Points += Money_Words
+            Dim AppealPoints = Appeal(Message, Words, Verdict.Links)
+            If AppealPoints > 0 Then
+                Verdict.Points += AppealPoints
                 Verdict.Reason = "it is a fundraising appeal"
             End If
 
