@@ -142,7 +142,7 @@ Public NotInheritable Class MailContent
     ''' Subject tags and price teasers that raise a Goods hit from 3 to 5 points. This is distinct
     ''' from Bracketed, which finds unfilled fields.
     ''' </summary>
-    Private Shared ReadOnly Bracketed_ As Regex = Wording("\[(limited\s+time\s+offer|sale|ad|advert|promo|special\s+offer|urgent|exclusive|final\s+hours?)\]|\bstarting\s+(at|from)\s+(just\s+)?[$£€]\s?\d+|\b\d+%\s+off\b")
+    Private Shared ReadOnly SaleTags As Regex = Wording("\[(limited\s+time\s+offer|sale|ad|advert|promo|special\s+offer|urgent|exclusive|final\s+hours?)\]|\bstarting\s+(at|from)\s+(just\s+)?[$£€]\s?\d+|\b\d+%\s+off\b")
 
     ''' <summary>
     ''' Zero-width space, word joiner or BOM placed between two letters, digits or dots; at least
@@ -569,7 +569,7 @@ Public NotInheritable Class MailContent
             Try
                 Dim Sold = If(Message.Subject, "")
                 If Goods.IsMatch(Sold) Then
-                    Verdict.Points += If(Bracketed_.IsMatch(Sold), 5, 3)
+                    Verdict.Points += If(SaleTags.IsMatch(Sold), 5, 3)
                     Verdict.Reason &= If(Verdict.Reason = "", "", "; ") & "its subject is an advertisement for what spam sells"
                 End If
             Catch
