@@ -53,14 +53,14 @@ Public NotInheritable Class MailAuth
             Dim Name As New HashSet(Of String)
             Dim I = Headers.Count
             Dim C = 0
-            Dim B = False
-            Dim F = ""
+            Dim Stamped = False
+            Dim Stamp = ""
             If TrustedHost <> "" Then Name.Add(DomainFold.Registrable(TrustedHost))
             For Each H In Headers
                 ' Only a SmarterMail stamp above the cutoff counts, and only the first such one.
-                If Not B AndAlso I = Headers.Count AndAlso H.Field.Equals("X-SmarterMail-Spam", StringComparison.OrdinalIgnoreCase) Then
-                    B = True
-                    F = H.Value
+                If Not Stamped AndAlso I = Headers.Count AndAlso H.Field.Equals("X-SmarterMail-Spam", StringComparison.OrdinalIgnoreCase) Then
+                    Stamped = True
+                    Stamp = H.Value
                 End If
                 If I = Headers.Count AndAlso H.Field.Equals("Received", StringComparison.OrdinalIgnoreCase) Then
                     Dim M = Text.RegularExpressions.Regex.Match(H.Value, "\bby\s+([A-Za-z0-9][A-Za-z0-9\-]*(?:\.[A-Za-z0-9\-]+)+)", Text.RegularExpressions.RegexOptions.IgnoreCase)
@@ -78,7 +78,7 @@ Public NotInheritable Class MailAuth
                 End If
                 C += 1
             Next
-            If B Then I = 0
+            If Stamped Then I = 0
 
             'The first Authentication-Results within the trusted hops written by a trusted host
             C = 0
@@ -116,15 +116,15 @@ Public NotInheritable Class MailAuth
             End If
 
             'The top X-SmarterMail-Spam header within the trusted hops fills in SPF and DKIM when nothing else gave them.
-            If F <> "" Then
+            If Stamp <> "" Then
                 If Not Kept.Any(Function(S) S.Key = "spf") Then
-                    Dim Spf = Text.RegularExpressions.Regex.Match(F, "\bSPF_([A-Za-z]+)")
+                    Dim Spf = Text.RegularExpressions.Regex.Match(Stamp, "\bSPF_([A-Za-z]+)")
                     If Spf.Success Then Kept.Add(New KeyValuePair(Of String, String)("spf", Spf.Groups(1).Value.ToLowerInvariant))
                 End If
                 If Not Kept.Any(Function(S) S.Key = "dkim") Then
                     ' Only Pass or None is taken, so a stamp such as "DKIM_Fail" adds no dkim
                     ' entry.
-                    Dim Dkim = Text.RegularExpressions.Regex.Match(F, "\bDKIM_(Pass|None)\b")
+                    Dim Dkim = Text.RegularExpressions.Regex.Match(Stamp, "\bDKIM_(Pass|None)\b")
                     If Dkim.Success Then Kept.Add(New KeyValuePair(Of String, String)("dkim", Dkim.Groups(1).Value.ToLowerInvariant))
                 End If
             End If
