@@ -50,12 +50,12 @@ Public NotInheritable Class MailAuth
 
             'Find the first Received hop that lies outside the trusted hosts.
             Dim Took = ""
-            Dim Name As New HashSet(Of String)
+            Dim Trusted As New HashSet(Of String)
             Dim I = Headers.Count
             Dim C = 0
             Dim Stamped = False
             Dim Stamp = ""
-            If TrustedHost <> "" Then Name.Add(DomainFold.Registrable(TrustedHost))
+            If TrustedHost <> "" Then Trusted.Add(DomainFold.Registrable(TrustedHost))
             For Each H In Headers
                 ' Only a SmarterMail stamp above the cutoff counts, and only the first such one.
                 If Not Stamped AndAlso I = Headers.Count AndAlso H.Field.Equals("X-SmarterMail-Spam", StringComparison.OrdinalIgnoreCase) Then
@@ -68,12 +68,12 @@ Public NotInheritable Class MailAuth
                         Dim Folded = DomainFold.Registrable(M.Groups(1).Value)
                         If Took = "" Then
                             Took = M.Groups(1).Value
-                            Name.Add(Folded)
+                            Trusted.Add(Folded)
                         End If
                         ' A hop whose registrable domain is neither the first receiver's nor the
                         ' trusted host's cuts off everything from its own index down, unless
                         ' Speaks vouches for it.
-                        If Not Name.Contains(Folded) AndAlso Not Speaks(M.Groups(1).Value, TrustedHost, Took) Then I = C
+                        If Not Trusted.Contains(Folded) AndAlso Not Speaks(M.Groups(1).Value, TrustedHost, Took) Then I = C
                     End If
                 End If
                 C += 1
