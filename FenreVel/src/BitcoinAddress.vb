@@ -123,14 +123,14 @@ Public NotInheritable Class BitcoinAddress
             Expanded.Add(AscW(C) And 31)
         Next
         Expanded.AddRange(Data)
-        Dim Write As UInteger = Polymod(Expanded)
+        Dim Checksum As UInteger = Polymod(Expanded)
         ' Version 0 must give the bech32 constant 1. Versions 1 to 16 must give the bech32m
         ' constant.
         Select Case Data(0)
             Case 0
-                Return Write = 1
+                Return Checksum = 1
             Case 1 To 16
-                Return Write = &H2BC830A3UI
+                Return Checksum = &H2BC830A3UI
             Case Else
                 Return False
         End Select
