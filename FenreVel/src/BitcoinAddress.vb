@@ -137,16 +137,16 @@ Public NotInheritable Class BitcoinAddress
     End Function
 
     Private Shared Function Polymod(Values As List(Of Integer)) As UInteger
-        Dim Where As UInteger = 1
+        Dim Checksum As UInteger = 1
         For Each V As Integer In Values
-            Dim Write As UInteger = Where >> 25
+            Dim Top As UInteger = Checksum >> 25
             ' Keeps the low 25 bits and shifts the next 5-bit value in.
-            Where = ((Where And &H1FFFFFFUI) << 5) Xor CUInt(V)
+            Checksum = ((Checksum And &H1FFFFFFUI) << 5) Xor CUInt(V)
             For I As Integer = 0 To 4
-                If ((Write >> I) And 1UI) <> 0 Then Where = Where Xor Generator(I)
+                If ((Top >> I) And 1UI) <> 0 Then Checksum = Checksum Xor Generator(I)
             Next
         Next
-        Return Where
+        Return Checksum
     End Function
 
 End Class
