@@ -90,7 +90,7 @@ Public NotInheritable Class WordBackups
     Public Shared Function Restore(documentPath As String, version As WordBackup) As WordWriteResult
         ' The temporary file sits next to the document so that File.Replace works on one volume.
         ' The 8 random hex characters keep two restores apart.
-        Dim lent As String = Path.Combine(Path.GetDirectoryName(documentPath),
+        Dim temp As String = Path.Combine(Path.GetDirectoryName(documentPath),
             "~" & Path.GetFileName(documentPath) & "." & Guid.NewGuid().ToString("N").Substring(0, 8) & ".tmp")
         Try
             If version Is Nothing OrElse Not File.Exists(version.FullName) Then _
@@ -98,16 +98,16 @@ Public NotInheritable Class WordBackups
             ' The current document is backed up before anything is overwritten. If this step
             ' throws, the document has not been touched.
             Dim made As String = SafeSave.MakeBackup(documentPath, Folder)
-            File.Copy(version.FullName, lent, True)
+            File.Copy(version.FullName, temp, True)
             ' File.Replace throws when the document itself is missing, so a deleted document
             ' cannot be restored this way.
-            File.Replace(lent, documentPath, Nothing)
+            File.Replace(temp, documentPath, Nothing)
             Return New WordWriteResult(True, "", False, made)
         Catch ex As Exception
             Try
                 ' Any leftover temporary copy is removed. An error while removing it is ignored so
                 ' that the first error is the one reported.
-                If File.Exists(lent) Then File.Delete(lent)
+                If File.Exists(temp) Then File.Delete(temp)
             Catch
             End Try
             Return New WordWriteResult(False, "The earlier version could not be put back, " &
