@@ -212,9 +212,9 @@ Public NotInheritable Class DomainFold
     Private Shared Function Plain(ByVal Domain As String, ByVal Marks As FoldFlags) As String
         ' FormD splits a letter from its marks, so é becomes e plus a combining acute; FormC then
         ' recomposes whatever is left.
-        Dim Decompose = Domain.Normalize(NormalizationForm.FormD)
+        Dim Decomposed = Domain.Normalize(NormalizationForm.FormD)
         Dim Result As New StringBuilder()
-        For Each NewChar As Char In Decompose
+        For Each NewChar As Char In Decomposed
             If CharUnicodeInfo.GetUnicodeCategory(NewChar) = UnicodeCategory.NonSpacingMark Then
                 Marks.Accent = True
             Else
