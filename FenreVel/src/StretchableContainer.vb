@@ -48,7 +48,7 @@ Public Class StretchableContainer
 #Region "Set"
 
     ''' <summary>The largest pixel value an item edge is drawn at.</summary>
-    Private Const Edge As Integer = 30000
+    Private Const FarEdge As Integer = 30000
 
     ''' <summary>Close enough to call level.</summary>
     Private Const Tiny As Double = 0.000000001
@@ -383,9 +383,9 @@ Public Class StretchableContainer
     ''' </summary>
     Private Shared Function Px(Value As Single) As Integer
         ' CInt cannot convert NaN or values beyond Integer. NaN becomes 0, and any other value is
-        ' held to plus or minus Edge before the conversion.
+        ' held to plus or minus FarEdge before the conversion.
         If Single.IsNaN(Value) Then Return 0
-        Return CInt(Math.Max(-Edge, Math.Min(Edge, Value)))
+        Return CInt(Math.Max(-FarEdge, Math.Min(FarEdge, Value)))
     End Function
 
 
