@@ -125,7 +125,7 @@ Friend NotInheritable Class DocxPackage
       Dim rels As XDocument = Xml("_rels/.rels")
       If rels Is Nothing Then Return "word/document.xml"
       Dim officeDocRelType As String =
-         "http://schemas.openxmlformats.org/officeDocument/2006/relationships/officeDocument"
+         Ox.RelOfficeDocument
       For Each relElement As XElement In rels.Root.Elements(Ox.PkgRel + "Relationship")
          ' The Type match is ordinal and case-sensitive, and the first officeDocument relationship
          ' wins.

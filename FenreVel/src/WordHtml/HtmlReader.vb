@@ -1179,7 +1179,7 @@ Namespace WordHtml
                 Next
             End While
 
-            Dim partName As String = Pkg.RelatedPart(Side.MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/comments")
+            Dim partName As String = Pkg.RelatedPart(Side.MainPart, RelComments)
             ' A new comment is written only when a marker for it was read, and new comments go in
             ' id order.
             Dim fresh As List(Of Integer) = texts.Keys.Where(Function(k) Not Side.CommentsAtOpen.ContainsKey(k) AndAlso MarkersNow.Contains(k)) _
@@ -1237,8 +1237,8 @@ Namespace WordHtml
 
         Private Sub RebuildNotes(isFoot As Boolean)
 
-            Dim relType As String = If(isFoot, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/footnotes",
-                                    "http://schemas.openxmlformats.org/officeDocument/2006/relationships/endnotes")
+            Dim relType As String = If(isFoot, RelFootnotes,
+                                    RelEndnotes)
             Dim tag As XName = W + If(isFoot, "footnote", "endnote")
             Dim word As String = If(isFoot, "footnote", "endnote")
             Dim attrib As String = If(isFoot, "data-footnote-id", "data-endnote-id")
@@ -1637,9 +1637,9 @@ Namespace WordHtml
         ' Numbered ids stay as Word gave them; an id the editor made up gets the
         ' next number after the highest in its part.
         Private Sub PreScan()
-            Dim fMax As Integer = Parts.MaxId("http://schemas.openxmlformats.org/officeDocument/2006/relationships/footnotes", "footnote")
-            Dim eMax As Integer = Parts.MaxId("http://schemas.openxmlformats.org/officeDocument/2006/relationships/endnotes", "endnote")
-            Dim cMax As Integer = Parts.MaxId("http://schemas.openxmlformats.org/officeDocument/2006/relationships/comments", "comment")
+            Dim fMax As Integer = Parts.MaxId(RelFootnotes, "footnote")
+            Dim eMax As Integer = Parts.MaxId(RelEndnotes, "endnote")
+            Dim cMax As Integer = Parts.MaxId(RelComments, "comment")
 
             For Each el In Doc.QuerySelectorAll("[data-footnote-id]")
                 Assign(el.GetAttribute("data-footnote-id"), NewFootIds, fMax, Side.Units, el)

@@ -54,9 +54,9 @@ Partial Friend NotInheritable Class HtmlWriter
         Me.Opts = If(opts, New WordOpenOptions())
         MainPart = side.MainPart
         Rels = side.RelsAtOpen
-        Dim stylesPath = pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/styles")
-        Dim numberingPath = pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/numbering")
-        Dim themePath = pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/theme")
+        Dim stylesPath = pkg.RelatedPart(MainPart, Ox.RelStyles)
+        Dim numberingPath = pkg.RelatedPart(MainPart, Ox.RelNumbering)
+        Dim themePath = pkg.RelatedPart(MainPart, Ox.RelTheme)
         ' RelatedPart gives "" when the main part has no such relationship. The book is then built
         ' from Nothing rather than from a part at an empty path.
         Styles = New StyleBook(If(stylesPath <> "", pkg.Xml(stylesPath), Nothing))
@@ -133,7 +133,7 @@ Partial Friend NotInheritable Class HtmlWriter
         ' the language from the document's own style default (rPrDefault/lang)
         Dim lang = ""
         Dim stylesDoc As XDocument = Nothing
-        Dim stylesPath = Pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/styles")
+        Dim stylesPath = Pkg.RelatedPart(MainPart, Ox.RelStyles)
         If stylesPath <> "" Then stylesDoc = Pkg.Xml(stylesPath)
         If stylesDoc IsNot Nothing Then
             Dim l = stylesDoc.Root.Element(Ox.W + "docDefaults")?.Element(Ox.W + "rPrDefault")?.Element(Ox.W + "rPr")?.Element(Ox.W + "lang")

@@ -12,8 +12,8 @@ Partial Friend NotInheritable Class HtmlWriter
 
 ' The footnotes and endnotes of the document; separators and continuation notices are skipped.
 Private Sub LoadNotes(pkg As DocxPackage)
-    Dim footnotesPath = pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/footnotes")
-    Dim endnotesPath = pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/endnotes")
+    Dim footnotesPath = pkg.RelatedPart(MainPart, Ox.RelFootnotes)
+    Dim endnotesPath = pkg.RelatedPart(MainPart, Ox.RelEndnotes)
     If footnotesPath <> "" Then
         For Each note In pkg.Xml(footnotesPath).Root.Elements(Ox.W + "footnote")
             ' Only notes with no type or type "normal" are kept. A missing id becomes 0, and a
@@ -34,7 +34,7 @@ End Sub
 
 ' The comments, with their reply links and done state from the commentsExtended part.
 Private Sub LoadComments(pkg As DocxPackage)
-    Dim commentsPath = pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/comments")
+    Dim commentsPath = pkg.RelatedPart(MainPart, Ox.RelComments)
     If commentsPath = "" Then Return
     Dim cdoc = pkg.Xml(commentsPath)
     ' This maps w15:paraId to the parent paraId and the done flag.
@@ -71,7 +71,7 @@ End Sub
 ' the format, start and restart rule of the section or else of the settings.
 Private Sub PrepareNoteLabels(body As XElement)
     Dim settings As XDocument = Nothing
-    Dim settingsPath = Pkg.RelatedPart(MainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/settings")
+    Dim settingsPath = Pkg.RelatedPart(MainPart, Ox.RelSettings)
     If settingsPath <> "" Then settings = Pkg.Xml(settingsPath)
 
     ' the section properties in document order; the body's own comes last

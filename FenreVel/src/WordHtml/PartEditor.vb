@@ -37,9 +37,9 @@ Namespace WordHtml
         Private DrawingCounter As Integer = -1
         Public Sub New(pkg As DocxPackage, mainPart As String)
             _pkg = pkg : _mainPart = mainPart
-            StylesPart = pkg.RelatedPart(mainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/styles")
-            NumberingPart = pkg.RelatedPart(mainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/numbering")
-            Dim themePart = pkg.RelatedPart(mainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/theme")
+            StylesPart = pkg.RelatedPart(mainPart, RelStyles)
+            NumberingPart = pkg.RelatedPart(mainPart, RelNumbering)
+            Dim themePart = pkg.RelatedPart(mainPart, RelTheme)
             ' Parts the main part does not reference leave their document Nothing. The style and
             ' heading functions then return "".
             If StylesPart <> "" Then StylesDoc = pkg.Xml(StylesPart)
@@ -106,9 +106,9 @@ Namespace WordHtml
             ' An existing external hyperlink with exactly the same target is reused rather than
             ' duplicated.
             For Each e In Rels().Root.Elements()
-                If e.Attribute("Type")?.Value = "http://schemas.openxmlformats.org/officeDocument/2006/relationships/hyperlink" AndAlso e.Attribute("Target")?.Value = href AndAlso e.Attribute("TargetMode")?.Value = "External" Then Return e.Attribute("Id")?.Value
+                If e.Attribute("Type")?.Value = RelHyperlink AndAlso e.Attribute("Target")?.Value = href AndAlso e.Attribute("TargetMode")?.Value = "External" Then Return e.Attribute("Id")?.Value
             Next
-            Return AddRel("http://schemas.openxmlformats.org/officeDocument/2006/relationships/hyperlink", href, True)
+            Return AddRel(RelHyperlink, href, True)
         End Function
 
         ''' <summary>
@@ -124,7 +124,7 @@ Namespace WordHtml
             Binary(name) = bytes : EnsureDefault(ext, "image/" & ext)
             ' The target is relative to the main part's folder and matches word/media only when
             ' the main part sits in word/.
-            Return AddRel("http://schemas.openxmlformats.org/officeDocument/2006/relationships/image", "media/" & Path.GetFileName(name), False)
+            Return AddRel(RelImage, "media/" & Path.GetFileName(name), False)
         End Function
 
         ''' <summary>
@@ -247,7 +247,7 @@ Namespace WordHtml
             If NumberingDoc Is Nothing Then
                 NumberingPart = "word/numbering.xml"
                 NumberingDoc = New XDocument(New XElement(W + "numbering", New XAttribute(XNamespace.Xmlns + "w", W.NamespaceName)))
-                AddRel("http://schemas.openxmlformats.org/officeDocument/2006/relationships/numbering", "numbering.xml", False) : EnsureOverride(NumberingPart, "application/vnd.openxmlformats-officedocument.wordprocessingml.numbering+xml")
+                AddRel(RelNumbering, "numbering.xml", False) : EnsureOverride(NumberingPart, ContentNumbering)
             End If
             ' New ids are one past the current maximum. maxAb starts at -1, so the first
             ' abstractNum gets 0, while numId starts at 1. For example, abstractNums 0 and 3 with
@@ -291,7 +291,7 @@ Namespace WordHtml
         ''' supplied separately through SetXml.
         ''' </summary>
         Public Function CreateCommentsPart() As String
-            AddRel("http://schemas.openxmlformats.org/officeDocument/2006/relationships/comments", "comments.xml", False) : EnsureOverride("word/comments.xml", "application/vnd.openxmlformats-officedocument.wordprocessingml.comments+xml")
+            AddRel(RelComments, "comments.xml", False) : EnsureOverride("word/comments.xml", ContentComments)
             Return "word/comments.xml"
         End Function
 
@@ -309,8 +309,8 @@ Namespace WordHtml
         Public Function CreateNotesPart(isFoot As Boolean) As String
             Dim one = If(isFoot, "footnote", "endnote")
             Dim part = "word/" & one & "s.xml"
-            AddRel(If(isFoot, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/footnotes", "http://schemas.openxmlformats.org/officeDocument/2006/relationships/endnotes"), one & "s.xml", False) : EnsureOverride(part, If(isFoot, "application/vnd.openxmlformats-officedocument.wordprocessingml.footnotes+xml", "application/vnd.openxmlformats-officedocument.wordprocessingml.endnotes+xml"))
-            Dim se = _pkg.RelatedPart(_mainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/settings")
+            AddRel(If(isFoot, RelFootnotes, RelEndnotes), one & "s.xml", False) : EnsureOverride(part, If(isFoot, ContentFootnotes, ContentEndnotes))
+            Dim se = _pkg.RelatedPart(_mainPart, RelSettings)
             ' When the main part has no settings relationship, the settings step is skipped and
             ' only the rel and override are added.
             If se <> "" Then
@@ -404,7 +404,7 @@ Namespace WordHtml
             If StylesDirty Then Output(StylesPart) = DocxPackage.ToBytes(StylesDoc)
             If NumberingDirty Then Output(NumberingPart) = DocxPackage.ToBytes(NumberingDoc)
             ' The settings part name is resolved again here because it is not stored.
-            If SettingsDirty Then Output(_pkg.RelatedPart(_mainPart, "http://schemas.openxmlformats.org/officeDocument/2006/relationships/settings")) = DocxPackage.ToBytes(SettingsDoc)
+            If SettingsDirty Then Output(_pkg.RelatedPart(_mainPart, RelSettings)) = DocxPackage.ToBytes(SettingsDoc)
             If RelsDirty Then Output(DocxPackage.RelsNameOf(_mainPart)) = DocxPackage.ToBytes(RelsDoc)
             If TypesDirty Then Output("[Content_Types].xml") = DocxPackage.ToBytes(TypesDoc)
             If RootRelsDirty Then Output("_rels/.rels") = DocxPackage.ToBytes(RootRelsDoc)
