@@ -20,9 +20,9 @@ Friend NotInheritable Class TagEdit
         _editor = editor
         ' Each part name comes from the package relationship of that type, so a package that keeps
         ' its metadata at a non-standard path is edited in place.
-        CoreName = Pick("http://schemas.openxmlformats.org/package/2006/relationships/metadata/core-properties", "docProps/core.xml")
-        AppName = Pick("http://schemas.openxmlformats.org/officeDocument/2006/relationships/extended-properties", "docProps/app.xml")
-        CustomName = Pick("http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties", "docProps/custom.xml")
+        CoreName = Pick(WordTags.RelCore, "docProps/core.xml")
+        AppName = Pick(WordTags.RelExtended, "docProps/app.xml")
+        CustomName = Pick(WordTags.RelCustom, "docProps/custom.xml")
         ' Each part is loaded once, here. Every edit in the batch works on these in-memory
         ' documents, and Commit writes them back.
         If pkg.Has(CoreName) Then CoreDoc = pkg.Xml(CoreName)
@@ -152,7 +152,7 @@ Friend NotInheritable Class TagEdit
                 nextPid = Math.Max(nextPid, Ox.ToInt(CStr(p.Attribute("pid")), 0))
             Next
             doc.Root.Add(New XElement(WordTags.CUST + "property",
-                New XAttribute("fmtid", "{D5CDD505-2E9C-101B-9397-08002B2CF9AE}"),
+                New XAttribute("fmtid", WordTags.CustomFmtId),
                 New XAttribute("pid", nextPid + 1),
                 New XAttribute("name", name),
                 val))
@@ -233,15 +233,15 @@ Friend NotInheritable Class TagEdit
         ' made here, since an existing part already has its content type and relationship.
         If CoreTouched AndAlso CoreDoc IsNot Nothing Then
             _editor.SetXml(CoreName, CoreDoc)
-            If CoreMade Then _editor.EnsurePackagePart(CoreName, "application/vnd.openxmlformats-package.core-properties+xml", "http://schemas.openxmlformats.org/package/2006/relationships/metadata/core-properties")
+            If CoreMade Then _editor.EnsurePackagePart(CoreName, WordTags.CtCore, WordTags.RelCore)
         End If
         If AppTouched AndAlso AppDoc IsNot Nothing Then
             _editor.SetXml(AppName, AppDoc)
-            If AppMade Then _editor.EnsurePackagePart(AppName, "application/vnd.openxmlformats-officedocument.extended-properties+xml", "http://schemas.openxmlformats.org/officeDocument/2006/relationships/extended-properties")
+            If AppMade Then _editor.EnsurePackagePart(AppName, WordTags.CtExtended, WordTags.RelExtended)
         End If
         If CustomTouched AndAlso CustomDoc IsNot Nothing Then
             _editor.SetXml(CustomName, CustomDoc)
-            If CustomMade Then _editor.EnsurePackagePart(CustomName, "application/vnd.openxmlformats-officedocument.custom-properties+xml", "http://schemas.openxmlformats.org/officeDocument/2006/relationships/custom-properties")
+            If CustomMade Then _editor.EnsurePackagePart(CustomName, WordTags.CtCustom, WordTags.RelCustom)
         End If
     End Sub
 
