@@ -541,14 +541,13 @@ Partial Public Class PlaylistBox
             ' Ticks and Engine_Ended stop it once the crossing is over.
             Coming = Side
             Side = 1 - Side
-            ' This local shadows the field of the same name. It is false when rejoining the same
-            ' track, so the words aren't reloaded then.
-            Dim FromTop As Boolean = (At <> Which)
+            ' NewTrack is false when rejoining the same track, so the words aren't reloaded then.
+            Dim NewTrack As Boolean = (At <> Which)
             At = Which
             Crossing_ = True
             Redraw()
             Cover()
-            If FromTop Then LoadWords(Queue(Which))
+            If NewTrack Then LoadWords(Queue(Which))
             ' Plus 100 ms, so the outgoing fade has reached silence before its deck is stopped.
             Ticks.Interval = Over + 100
             Ticks.Start()
