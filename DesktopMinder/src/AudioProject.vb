@@ -136,11 +136,11 @@ Public NotInheritable Class AudioProject
 
         For Level As Integer = 0 To _Script.Layers.Count - 1
 
-            Dim Rows As VideoLayer = _Script.Layers(Level)
+            Dim Row As VideoLayer = _Script.Layers(Level)
 
             ' A layer named Silence reads back under the default name for its level.
-            Kept.Add(New AudioLayer(If(Rows.Name = Silence, AudioLayer.DefaultName(Level), Rows.Name),
-                                    ClipsOf(Rows), Rows.Volume, Rows.Pan, Rows.Excluded, Rows.Included))
+            Kept.Add(New AudioLayer(If(Row.Name = Silence, AudioLayer.DefaultName(Level), Row.Name),
+                                    ClipsOf(Row), Row.Volume, Row.Pan, Row.Excluded, Row.Included))
         Next
 
         Return New ReadOnlyCollection(Of AudioLayer)(Kept)
