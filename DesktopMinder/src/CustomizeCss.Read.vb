@@ -79,9 +79,9 @@ Partial Public NotInheritable Class CustomizeCss
     End Function
 
     Private Shared Function UrlIn(Value As String) As String
-        Dim Reach = UrlToken.Match(Value)
-        If Not Reach.Success Then Return ""
-        Return (Reach.Groups("d").Value & Reach.Groups("s").Value & Reach.Groups("u").Value).Trim()
+        Dim Token = UrlToken.Match(Value)
+        If Not Token.Success Then Return ""
+        Return (Token.Groups("d").Value & Token.Groups("s").Value & Token.Groups("u").Value).Trim()
     End Function
 
     Private Shared Function Resolved(Site As String, Folder As String, Address As String) As String
