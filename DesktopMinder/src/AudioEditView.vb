@@ -843,9 +843,8 @@ Public NotInheritable Class AudioEditView
         ' Normalize brings the loudest sound of each chosen layer up to full
         Dim Raised As New ToolStripMenuItem("Normalize Layer  (loudest sound to full)")
         Raised.ToolTipText = "Bring the loudest sound of each layer chosen up to full, over the whole layer, whatever part of it is selected."
-        Dim Set_ As ToolStripMenuItem = Raised
-        AddHandler Set_.Click, Sub() Normalize()
-        Items.Add(Set_)
+        AddHandler Raised.Click, Sub() Normalize()
+        Items.Add(Raised)
         Dim WhyNormalize = WhyNot("Normalize")
         ' The loudness is measured by the owner and written in the tags;
         ' the sound itself is not changed
@@ -853,9 +852,8 @@ Public NotInheritable Class AudioEditView
             .Enabled = Loudness.Ready AndAlso WhyNormalize = ""}
         Measured.ToolTipText = If(Not Loudness.Ready, "Needs " & AudioConvert.Missing,
             If(WhyNormalize <> "", WhyNormalize, "Hear the whole recording and write its loudness into the tags, aimed at a loudness you choose; a player then levels it. The sound itself is not changed."))
-        Dim MeasureLoudness As ToolStripMenuItem = Measured
-        AddHandler MeasureLoudness.Click, Sub() RaiseEvent LoudnessAsked()
-        Items.Add(MeasureLoudness)
+        AddHandler Measured.Click, Sub() RaiseEvent LoudnessAsked()
+        Items.Add(Measured)
         Return Items
     End Function
 
