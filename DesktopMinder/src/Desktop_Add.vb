@@ -192,7 +192,7 @@ Partial Public Class Desktop_Add
 
             ' Clearing Listed loses the selection, so the typed title is kept to find the same
             ' entry again afterwards.
-            Dim MoveOn As String = cmb_DesktopTitle.Text
+            Dim TypedTitle As String = cmb_DesktopTitle.Text
 
             'Folder paths (first to match a new desktop as a continuation)
             Dim DesktopPaths As IEnumerable(Of String) = Enumerable.Empty(Of String)()
@@ -216,12 +216,12 @@ Partial Public Class Desktop_Add
                 Listed.Add(E)
             Next
 
-            Dim InList As DesktopDefinition = Listed.FirstOrDefault(Function(D) D.Title.Equals(MoveOn, StringComparison.InvariantCultureIgnoreCase))
+            Dim InList As DesktopDefinition = Listed.FirstOrDefault(Function(D) D.Title.Equals(TypedTitle, StringComparison.InvariantCultureIgnoreCase))
             If InList IsNot Nothing Then
                 cmb_DesktopTitle.SelectedItem = InList
                 CurrentDefinition = InList
-            ElseIf Listed.Count > 0 AndAlso (Defs.Any(Function(D) D.Title.Equals(MoveOn, StringComparison.InvariantCultureIgnoreCase)) OrElse
-                    (MyDesktops IsNot Nothing AndAlso MyDesktops.HasDesktop(MoveOn))) Then
+            ElseIf Listed.Count > 0 AndAlso (Defs.Any(Function(D) D.Title.Equals(TypedTitle, StringComparison.InvariantCultureIgnoreCase)) OrElse
+                    (MyDesktops IsNot Nothing AndAlso MyDesktops.HasDesktop(TypedTitle))) Then
                 ' The title was a definition's, or a desktop's now on the strip: the page moves on to
                 ' the first entry, its fields with it, and keeps no folder of an open desktop.
                 Dim D As DesktopDefinition = Listed.Item(0)
