@@ -488,11 +488,11 @@ Imports FenreVel
     ''' <summary> Writes a book, and says so when that fails; the change is kept in
     ''' memory until it can be written. </summary>
     Public Shared Function WriteBook(Book As PasswordBook, Owner As Control) As Boolean
-        Dim Whynot As String = ""
-        If Book.Save(Whynot) Then
+        Dim WhyNot As String = ""
+        If Book.Save(WhyNot) Then
             Return True
         End If
-        Teller.Invoke(Owner, Whynot & vbCrLf & vbCrLf & "Your change is kept for now; it will be written when the file can be.")
+        Teller.Invoke(Owner, WhyNot & vbCrLf & vbCrLf & "Your change is kept for now; it will be written when the file can be.")
         Return False
     End Function
 
@@ -504,9 +504,9 @@ Imports FenreVel
             If Book Is Nothing OrElse Not Book.IsUnlocked OrElse Surface Is Nothing OrElse Surface.IsDisposed Then
                 Return
             End If
-            Dim Whynot As String = ""
+            Dim WhyNot As String = ""
             ' The listing is refreshed only when the write succeeds.
-            If Book.Save(Whynot) Then
+            If Book.Save(WhyNot) Then
                 FillRows()
             End If
         Catch
@@ -713,13 +713,13 @@ Imports FenreVel
             If Theirs Is Nothing Then
                 Return False
             End If
-            Dim Whynot As String = ""
+            Dim WhyNot As String = ""
             ' A passphrase the book refuses is explained and asked for again; giving up returns
             ' False with nothing written.
-            If Book.ChangePassphrase(Theirs, Whynot) Then
+            If Book.ChangePassphrase(Theirs, WhyNot) Then
                 Exit Do
             End If
-            Teller.Invoke(Surface, Whynot)
+            Teller.Invoke(Surface, WhyNot)
         Loop
         SaveNow()
         Teller.Invoke(Surface, "Your passphrase is changed.")
@@ -758,10 +758,10 @@ Imports FenreVel
                 Wipe.Dispose()
                 If Book IsNot Nothing Then
                     If Book.IsUnlocked AndAlso Book.IsDirty Then
-                        Dim Whynot As String = ""
+                        Dim WhyNot As String = ""
                         ' Save is called directly rather than through WriteBook, so no dialog is
                         ' shown during disposal.
-                        Book.Save(Whynot)
+                        Book.Save(WhyNot)
                     End If
                     Book.Dispose()
                 End If
@@ -832,12 +832,12 @@ Imports FenreVel
             End If
         End If
         ' The wording depends on whether this PC was ever given a key to the book.
-        Dim Whynot As String = If(Book.HasMachineKey("Hello", Nothing) OrElse Book.HasMachineKey("Windows", Nothing),
+        Dim WhyNot As String = If(Book.HasMachineKey("Hello", Nothing) OrElse Book.HasMachineKey("Windows", Nothing),
             "Type your passphrase to open your passwords.",
             "This PC has not opened these passwords before. Type your passphrase; it is asked for once on each PC.")
         Dim Theirs As String
         Do
-            Theirs = Phraser(Owner, Whynot)
+            Theirs = Phraser(Owner, WhyNot)
             If Theirs Is Nothing Then
                 Return False
             End If
@@ -845,7 +845,7 @@ Imports FenreVel
             If Book.UnlockWith(Theirs) Then
                 Exit Do
             End If
-            Whynot = "That is not the passphrase. Try again."
+            WhyNot = "That is not the passphrase. Try again."
         Loop
         ' A Hello key that this PC produced but that did not open the book is stored again only
         ' now, after the passphrase has proved the right to it, so the next unlock on this PC
@@ -871,13 +871,13 @@ Imports FenreVel
                 ShowLocked()
                 Return False
             End If
-            Dim Whynot As String = ""
+            Dim WhyNot As String = ""
             ' Refused passphrases loop the same way. Giving up leaves the book with no keys and
             ' the locked page showing.
-            If Book.Start(Theirs, Whynot) Then
+            If Book.Start(Theirs, WhyNot) Then
                 Exit Do
             End If
-            Teller.Invoke(Surface, Whynot)
+            Teller.Invoke(Surface, WhyNot)
         Loop
         ' GiveKeyAsync writes only when it adds a key; SaveNow writes the book either way.
         Await GiveKeyAsync(Book, Surface)
