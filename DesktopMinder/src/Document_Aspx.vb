@@ -1228,19 +1228,19 @@ Partial Public Class Document_Aspx
             ' The open pages are gathered under the lock and renamed outside it, so no page's work
             ' holds the shared list locked.
             SyncLock Live
-                For Each In_ As WeakReference(Of Document_Aspx) In Live
+                For Each Weak As WeakReference(Of Document_Aspx) In Live
                     Dim Doc As Document_Aspx = Nothing
-                    If In_.TryGetTarget(Doc) AndAlso Not Doc.IsDisposed Then Pages.Add(Doc)
+                    If Weak.TryGetTarget(Doc) AndAlso Not Doc.IsDisposed Then Pages.Add(Doc)
                 Next
             End SyncLock
-            For Each Do_ As Document_Aspx In Pages
-                If Do_.Page IsNot Nothing AndAlso Not String.IsNullOrEmpty(Do_.PageFolder) AndAlso
-                   String.Equals(IO.Path.GetFullPath(Do_.PageFolder).TrimEnd(IO.Path.DirectorySeparatorChar),
+            For Each Doc As Document_Aspx In Pages
+                If Doc.Page IsNot Nothing AndAlso Not String.IsNullOrEmpty(Doc.PageFolder) AndAlso
+                   String.Equals(IO.Path.GetFullPath(Doc.PageFolder).TrimEnd(IO.Path.DirectorySeparatorChar),
                    NewDir.TrimEnd(IO.Path.DirectorySeparatorChar), StringComparison.OrdinalIgnoreCase) Then
-                    Do_.FileRenamed(OldName, NewName)
+                    Doc.FileRenamed(OldName, NewName)
                     ' Found records whether the folder's Default.aspx is one of the open pages; if
                     ' it is not, its file is rewritten on disk instead.
-                    If String.Equals(IO.Path.GetFullPath(Do_.PageFile), Ours, StringComparison.OrdinalIgnoreCase) _
+                    If String.Equals(IO.Path.GetFullPath(Doc.PageFile), Ours, StringComparison.OrdinalIgnoreCase) _
                         Then Found = True
                 End If
             Next
