@@ -271,9 +271,9 @@ Public Class Document_Contacts
                                Landing.Yes(DragDropEffects.Copy, ""),
                                Landing.No("The contacts take vCard files")),
                            Sub(Load As Handover)
-                               For Each Add In Load.Files().
+                               For Each VcfPath In Load.Files().
                                                   Where(Function(P) IO.File.Exists(P) AndAlso FenreVel.ContactList.IsVCard(P))
-                                   BringIn(Add)
+                                   BringIn(VcfPath)
                                Next
                            End Sub), Nothing, Nothing, Nothing, Nothing)
 
