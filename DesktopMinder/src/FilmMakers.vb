@@ -150,13 +150,13 @@ Public NotInheritable Class FilmMakers
                     Dim SingleFingerprint = Known(SingleLocation)
                     Known.Remove(SingleLocation)
                     Order.Remove(SingleLocation)
-                    Dim SingleNewplace = KeyOf(FenreVel.FileChanges.Rebased(SingleLocation, KeyOf(Was), KeyOf(Now_)))
+                    Dim SingleNewPlace = KeyOf(FenreVel.FileChanges.Rebased(SingleLocation, KeyOf(Was), KeyOf(Now_)))
                     ' A moved entry replaces whatever was already saved at its new place, and that
                     ' entry keeps its old place in Order.
-                    If Not Known.ContainsKey(SingleNewplace) Then
-                        Order.Add(SingleNewplace)
+                    If Not Known.ContainsKey(SingleNewPlace) Then
+                        Order.Add(SingleNewPlace)
                     End If
-                    Known(SingleNewplace) = SingleFingerprint
+                    Known(SingleNewPlace) = SingleFingerprint
                     Any = True
                 End If
             Next
