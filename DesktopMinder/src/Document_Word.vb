@@ -288,7 +288,7 @@ Public Class Document_Word
     ''' to say, and hidden again when clicked.
     ''' </summary>
     Private Shared Function NewLine(Shade As Color) As Label
-        Dim [Single] = New Label With {
+        Dim Notice = New Label With {
             .Dock = DockStyle.Top,
             .AutoSize = False,
             .Height = 26,
@@ -301,9 +301,9 @@ Public Class Document_Word
             .Visible = False
         }
 
-        AddHandler [Single].Click, Sub() DirectCast([Single], Control).Visible = False
+        AddHandler Notice.Click, Sub() DirectCast(Notice, Control).Visible = False
 
-        Return [Single]
+        Return Notice
     End Function
 
 
@@ -370,10 +370,10 @@ Public Class Document_Word
     Private Sub Refit()
 
         'Inserting is only possible while the open letter is being edited.
-        For Each [Single] In InsertItems
+        For Each InsertItem In InsertItems
             ' Insert is enabled only once a document is loaded and the editor is not
             ' read-only.
-            [Single].Enabled = Loaded AndAlso Box IsNot Nothing AndAlso Not Box.ReadOnly
+            InsertItem.Enabled = Loaded AndAlso Box IsNot Nothing AndAlso Not Box.ReadOnly
 
         Next
 
@@ -411,12 +411,12 @@ Public Class Document_Word
 
         For Each Version In These
             Dim This = Version
-            Dim [Single] As New ToolStripMenuItem(This.Taken.ToString("g") &
+            Dim Choice As New ToolStripMenuItem(This.Taken.ToString("g") &
                 "   (" & Math.Max(1, This.Size \ 1024).ToString("N0") & " KB)")
 
-            AddHandler [Single].Click, Sub() RestoreFrom(This)
+            AddHandler Choice.Click, Sub() RestoreFrom(This)
 
-            RestoreMenu.DropDownItems.Add([Single])
+            RestoreMenu.DropDownItems.Add(Choice)
 
         Next
 
@@ -730,13 +730,13 @@ Public Class Document_Word
         If Changes Is Nothing Then Return
 
         Dim Anything As Boolean = False
-        For Each [Single] In Changes
+        For Each Change In Changes
             ' Keys are matched without regard to case, so a later change to the same tag
             ' replaces the earlier one.
-            Pending([Single].Key) = [Single].Copy
+            Pending(Change.Key) = Change.Copy
             Anything = True
 
-            If String.Equals([Single].Key, "title", StringComparison.OrdinalIgnoreCase) Then
+            If String.Equals(Change.Key, "title", StringComparison.OrdinalIgnoreCase) Then
                 RaiseTitleChanged()
             End If
         Next
@@ -990,8 +990,8 @@ Public Class Document_Word
 
                          End Try
 
-                         For Each [Single] In Rows
-                             Dim This = [Single]
+                         For Each Row In Rows
+                             Dim This = Row
                              Dim Fact = If(Tags Is Nothing, Nothing,
                                  Tags.Facts.FirstOrDefault(Function(F) String.Equals(F.Caption, This.Key,
                                      StringComparison.OrdinalIgnoreCase)))
