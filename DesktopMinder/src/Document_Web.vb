@@ -448,19 +448,19 @@ Public Class Document_Web
     Private Sub OfferLogin()
         Try
             Dim At_, User, Password As String
-            Dim [When] As WebLogins.Offer
+            Dim Offer As WebLogins.Offer
             ' The typed login is taken once and cleared before asking. A later Settle or
             ' "dm-login-gone" therefore does not offer it twice.
             If TypedPassword = "" Then Exit Sub
             At_ = TypedAt : User = TypedUser : Password = TypedPassword
             TypedAt = "" : TypedUser = "" : TypedPassword = ""
-            [When] = WebLogins.Weigh(At_, User, Password)
-            If [When] = WebLogins.Offer.None Then Exit Sub
+            Offer = WebLogins.Weigh(At_, User, Password)
+            If Offer = WebLogins.Offer.None Then Exit Sub
             ' The tab may be closed by the time the question runs, hence the IsDisposed check.
             Later(Async Sub()
                       Try
                           If IsDisposed Then Exit Sub
-                          If Document_Passwords.Asker.Invoke(Browser, WebLogins.Question([When], At_, User)) Then
+                          If Document_Passwords.Asker.Invoke(Browser, WebLogins.Question(Offer, At_, User)) Then
                               Await WebLogins.KeepAsync(At_, User, Password, Browser, "")
                           Else
                               WebLogins.Pass(At_, User)
