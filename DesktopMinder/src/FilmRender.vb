@@ -1228,9 +1228,9 @@ Public NotInheritable Class FilmRender
         ' then. Transport streams get 8 s. For example, a piece needed at 40 s of an .mts file
         ' opens at 32 s.
         Dim Settles As Instant = New Instant(1, 1)
-        Dim Ahead As String = Path.GetExtension(Known.FullPath).ToLowerInvariant()
+        Dim Extension As String = Path.GetExtension(Known.FullPath).ToLowerInvariant()
 
-        If Ahead = ".ts" OrElse Ahead = ".mts" OrElse Ahead = ".m2ts" OrElse Ahead = ".tsv" Then Settles = New Instant(8, 1)
+        If Extension = ".ts" OrElse Extension = ".mts" OrElse Extension = ".m2ts" OrElse Extension = ".tsv" Then Settles = New Instant(8, 1)
 
         ' The new input's zero-based index is the number of "-i" already added. Each piece
         ' gets an input of its own, even from the same file, because each has its own seek
