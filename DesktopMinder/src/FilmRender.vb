@@ -1236,13 +1236,13 @@ Public NotInheritable Class FilmRender
         ' gets an input of its own, even from the same file, because each has its own seek
         ' point.
         Dim Given As Integer = Inputs.Where(Function(One As String) One = "-i").Count()
-        Dim [On] As Instant = Needed - Settles
+        Dim SeekAt As Instant = Needed - Settles
 
         ' With -seek_timestamp 1 the -ss value is an actual timestamp in the file's own time
         ' and is not offset by the file's start time, which matches Start and the piece times.
         ' When the seek point falls at or before the start, the file is simply read from its
         ' beginning.
-        If [On] > Known.Facts.Start Then Inputs.AddRange({"-seek_timestamp", "1", "-ss", [On].ForCommandLine()})
+        If SeekAt > Known.Facts.Start Then Inputs.AddRange({"-seek_timestamp", "1", "-ss", SeekAt.ForCommandLine()})
         ' -noaccurate_seek keeps the frames decoded between the keyframe and the seek point.
         ' The graph's own trims, which work in source time because of -copyts, make the exact
         ' cut.
