@@ -556,26 +556,26 @@ Public NotInheritable Class FrameFetcher
         Dim BaseStart As Instant = Instant.Zero
         Dim BaseEnd As Instant = Instant.Zero
         For Each Match As Match In BaseLine.Matches(Run.Messages)
-            Dim Line As Instant = New Instant(Long.Parse(Match.Groups(2).Value), Long.Parse(Match.Groups(3).Value))
+            Dim TimeBase As Instant = New Instant(Long.Parse(Match.Groups(2).Value), Long.Parse(Match.Groups(3).Value))
             If Match.Groups(1).Value = "0" Then
-                BaseStart = Line
+                BaseStart = TimeBase
             Else
-                BaseEnd = Line
+                BaseEnd = TimeBase
             End If
         Next
 
         Dim Stamp As New Heard
         For Each Match As Match In FrameLine.Matches(Run.Messages)
-            Dim Line As Long = Long.Parse(Match.Groups(2).Value)
+            Dim Ticks As Long = Long.Parse(Match.Groups(2).Value)
             If Match.Groups(1).Value = "0" Then
                 ' The timestamps before the trim give the instant the first
                 ' picture decoded at.
                 If BaseStart <> Instant.Zero Then
-                    Dim Start As Instant = Instant.FromTicks(Line, BaseStart)
+                    Dim Start As Instant = Instant.FromTicks(Ticks, BaseStart)
                     If Not Stamp.FirstDecoded.HasValue OrElse Start < Stamp.FirstDecoded.Value Then Stamp.FirstDecoded = Start
                 End If
             ElseIf BaseEnd <> Instant.Zero Then
-                Stamp.Kept.Add(Instant.FromTicks(Line, BaseEnd))
+                Stamp.Kept.Add(Instant.FromTicks(Ticks, BaseEnd))
             End If
         Next
         Return Stamp
