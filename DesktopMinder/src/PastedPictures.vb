@@ -443,16 +443,16 @@ Public NotInheritable Class PastedPictures
                         ' Array bounds in VB are last indices, so this buffer holds 81920 bytes.
                         ' The size is checked after every read, so a download stops at most one
                         ' buffer past MostBytes.
-                        Dim Trim As Byte() = New Byte(81919) {}
+                        Dim Buffer As Byte() = New Byte(81919) {}
                         Dim Got As Integer
                         Do
                             Try
-                                Got = Await Stream.ReadAsync(Trim, 0, Trim.Length, Limit.Token)
+                                Got = Await Stream.ReadAsync(Buffer, 0, Buffer.Length, Limit.Token)
                             Catch Closed As Exception When Limit.IsCancellationRequested
                                 Throw New OperationCanceledException(Limit.Token)
                             End Try
                             If Got > 0 Then
-                                Held.Write(Trim, 0, Got)
+                                Held.Write(Buffer, 0, Got)
                                 If Held.Length > MostBytes Then _
                                     Throw New InvalidOperationException(TooBig(Held.Length))
                             End If
