@@ -475,7 +475,7 @@ Public NotInheritable Class PictureLayers : Implements IDisposable
         Dim Under = Held.Where(AddressOf Takes).Reverse().ToList()
 
         ' The bottom layer gives the resolution
-        Dim Top = Held(Held.Count - 1).Picture
+        Dim BottomPicture = Held(Held.Count - 1).Picture
 
         ' No layer takes part, so the picture is empty
         If Under.Count = 0 Then
@@ -483,7 +483,7 @@ Public NotInheritable Class PictureLayers : Implements IDisposable
             ' A new picture of the full size with nothing drawn on it. It still carries the
             ' bottom layer's resolution.
             Dim Plain As New Bitmap(Width, Height, Imaging.PixelFormat.Format32bppArgb)
-            Pixels.TakeResolution(Plain, Top)
+            Pixels.TakeResolution(Plain, BottomPicture)
             Return Plain
 
             ' One fully opaque layer is copied as it is
@@ -540,7 +540,7 @@ Public NotInheritable Class PictureLayers : Implements IDisposable
 
         Next Layer
 
-        Return Pixels.Made(Width, Height, Product, Top)
+        Return Pixels.Made(Width, Height, Product, BottomPicture)
 
     End Function
 
