@@ -499,18 +499,18 @@ Friend NotInheritable Class PictureLayerStrip
 
     ' <summary>Draws one row into G, the tint and the highlight stripe for the active one, the thumbnail over a checkered ground, then the name, two boxes and the opacity slider.</summary>
     Private Sub Drawn(G As Graphics, One As Row, Index As Integer, Width_ As Integer, Active As Boolean)
-        Dim Top = New Rectangle(0, Me.TopOf(Index), Width_, Me.RowHeight())
+        Dim RowArea = New Rectangle(0, Me.TopOf(Index), Width_, Me.RowHeight())
         If Active Then
             Using Fill As New SolidBrush(Color.FromArgb(48, SystemColors.Highlight))
-                G.FillRectangle(Fill, Top)
+                G.FillRectangle(Fill, RowArea)
             End Using
             Using Stripe As New SolidBrush(SystemColors.Highlight)
-                G.FillRectangle(Stripe, Top.Left, Top.Top, Math.Max(3, Me.Scaled(3)), Top.Height)
+                G.FillRectangle(Stripe, RowArea.Left, RowArea.Top, Math.Max(3, Me.Scaled(3)), RowArea.Height)
             End Using
         End If
         ' A hairline of the divider's tone along the bottom of every row.
         Using Line As New Pen(SystemColors.ControlLight)
-            G.DrawLine(Line, 0, Top.Bottom - 1, Width_, Top.Bottom - 1)
+            G.DrawLine(Line, 0, RowArea.Bottom - 1, Width_, RowArea.Bottom - 1)
         End Using
 
         Dim Ink = If(One.Takes, Me.ForeColor, SystemColors.GrayText)
