@@ -421,13 +421,13 @@ Public NotInheritable Class PictureProject
                             Layer_.Picture.Save(Slab, Imaging.ImageFormat.Png)
                             Picture = Slab.ToArray()
                         End Using
-                        Dim Cut As String = Path.Combine(Folder, LayerFile)
+                        Dim LayerPath As String = Path.Combine(Folder, LayerFile)
                         ' The picture is written in full under ".part" before SideFile.Swapped
                         ' touches the final name.
-                        Dim Rest As String = Cut & ".part"
-                        Dim Hindered As String = SideFile.Written(Rest, Picture)
+                        Dim LayerPart As String = LayerPath & ".part"
+                        Dim Hindered As String = SideFile.Written(LayerPart, Picture)
                         If Hindered <> "" Then Return "A layer could not be written: " & Hindered
-                        Hindered = SideFile.Swapped(Rest, Cut, "A layer")
+                        Hindered = SideFile.Swapped(LayerPart, LayerPath, "A layer")
                         If Hindered <> "" Then Return Hindered
                         ' StoredAs changes only after the swap succeeds, so a layer that failed is
                         ' written again next time.
