@@ -436,11 +436,11 @@ Public NotInheritable Class PictureProject
                 Next
                 ' The instructions are written only after every layer is in place, so they never
                 ' name a layer that is not yet there.
-                Dim Cut_ As String = Yet & ".part"
-                Dim Rest_ As String = SideFile.Written(Cut_, Instructions(Layers))
-                If Rest_ <> "" Then Return "The instructions could not be written: " & Rest_
-                Rest_ = SideFile.Swapped(Cut_, Yet, "The instructions")
-                If Rest_ <> "" Then Return Rest_
+                Dim InstructionsPart As String = Yet & ".part"
+                Dim Trouble As String = SideFile.Written(InstructionsPart, Instructions(Layers))
+                If Trouble <> "" Then Return "The instructions could not be written: " & Trouble
+                Trouble = SideFile.Swapped(InstructionsPart, Yet, "The instructions")
+                If Trouble <> "" Then Return Trouble
             Catch ex As Exception
                 ' Only a thrown failure reaches here. The returns above that give a reason leave a
                 ' newly made folder as it is. The folder is removed only if no instructions came
