@@ -252,10 +252,10 @@ Public NotInheritable Class PictureProject
             Next
             ' A copy of the root is kept, so that attributes and elements this version does not
             ' know are written back.
-            Dim Searched As PictureLayers = PictureLayers.Assembled(Found, New XElement(Root))
-            If Searched Is Nothing Then Throw New InvalidDataException(
+            Dim Assembled As PictureLayers = PictureLayers.Assembled(Found, New XElement(Root))
+            If Assembled Is Nothing Then Throw New InvalidDataException(
                 "the layers are not all the size of the picture, or two share an Id")
-            Done.Layers = Searched
+            Done.Layers = Assembled
             Return Done
         Catch ex As Exception
             ' On any failure every picture already loaded is disposed, and Layers is left Nothing.
