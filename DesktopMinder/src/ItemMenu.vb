@@ -527,7 +527,7 @@ Public NotInheritable Class ItemMenu
 
             ' Only bit 2 is tested, so a drop effect of 3 (copy and move together) also reads as a
             ' cut. The bytes are read in the order Hold writes them.
-            Return (BitConverter.ToInt32(Effect, 0) And 2) = 2
+            Return (BitConverter.ToInt32(Effect, 0) And EffectMove) = EffectMove
         Catch Ex As Exception
             Return False
         End Try
