@@ -99,7 +99,7 @@ Partial Public NotInheritable Class Torrenting
     End Function
 
     Public Shared Async Function ResumeKnownAsync() As Task(Of Integer)
-        Dim Unavailable As Integer
+        Dim Resumed As Integer
         If HeldWhy() <> "" Then HoldAtStart() : Return 0
         Try
             For Each Path In KnownFolders()
@@ -118,15 +118,15 @@ Partial Public NotInheritable Class Torrenting
                     If Was.Paused Then Continue For
                     If Was.Complete AndAlso (Not Limits.KeepSharing OrElse Was.SharingDone OrElse Limits.Mode = DownloadSettings.ShareModes.Never) Then Continue For
                     If Not Was.Complete AndAlso Not Limits.ResumeUnfinished Then Continue For
-                    Dim Hash = Await StartAsync(Path, False).ConfigureAwait(False)
-                    ' Only starts that return no hash are counted; exceptions are not.
-                    If Hash = "" Then Unavailable += 1
+                    Dim Outcome = Await StartAsync(Path, False).ConfigureAwait(False)
+                    ' Only starts that return no reason are counted; exceptions are not.
+                    If Outcome = "" Then Resumed += 1
                 Catch
                 End Try
             Next
         Catch
         End Try
-        Return Unavailable
+        Return Resumed
     End Function
 
 #End Region
