@@ -56,9 +56,9 @@ Partial Public NotInheritable Class Torrenting
                     Function() Current.AddAsync(Created, Root, New TorrentSettingsBuilder() With {
                         .AllowWebSeeds = True, .CreateContainingDirectory = False
                     }.ToSettings())).ConfigureAwait(False)
-                Dim [Resume] = If(Facts.Shortcut <> "",
+                Dim Magnet = If(Facts.Shortcut <> "",
                     TorrentFolder.MagnetOf(IO.Path.Combine(Root, Facts.Shortcut)), "")
-                Await SpreadTrackersAsync(Manager, [Resume]).ConfigureAwait(False)
+                Await SpreadTrackersAsync(Manager, Magnet).ConfigureAwait(False)
                 Dim CreatedNames = TorrentFolder.ReadNames(Root)
                 Await ApplyNamesAsync(Manager, Root, CreatedNames).ConfigureAwait(False)
                 Entry = New Entry With {
