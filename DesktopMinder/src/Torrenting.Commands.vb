@@ -499,33 +499,31 @@ Partial Public NotInheritable Class Torrenting
     ''' and shows the wait cursor on it while any wait is counted.
     ''' </summary>
     Private Shared Sub Waiting(Cover As Control, On_ As Boolean)
-        Dim FirstCoverSeen As Control = Cover
-
         Try
-            If (FirstCoverSeen Is Nothing) OrElse (FirstCoverSeen.IsDisposed) OrElse (Not GuardsCommands) Then
+            If (Cover Is Nothing) OrElse (Cover.IsDisposed) OrElse (Not GuardsCommands) Then
                 Return
             End If
 
             SyncLock WaitCounts
                 Dim Asked = 0
-                WaitCounts.TryGetValue(FirstCoverSeen, Asked)
+                WaitCounts.TryGetValue(Cover, Asked)
                 ' The count never goes below zero, so an extra "off" without an "on" leaves it at
                 ' 0. At 0 the control is removed, so only controls with a wait stay in WaitCounts.
                 Asked = Math.Max(0, Asked + If(On_, 1, -1))
 
                 If Asked = 0 Then
-                    WaitCounts.Remove(FirstCoverSeen)
+                    WaitCounts.Remove(Cover)
                 Else
-                    WaitCounts(FirstCoverSeen) = Asked
+                    WaitCounts(Cover) = Asked
                 End If
             End SyncLock
 
             ' UseWaitCursor is set on the control's own thread. BeginInvoke posts the change
             ' without blocking this thread.
-            If FirstCoverSeen.IsHandleCreated AndAlso (FirstCoverSeen.InvokeRequired) Then
-                FirstCoverSeen.BeginInvoke(Sub() ShowWaiting(FirstCoverSeen))
+            If Cover.IsHandleCreated AndAlso (Cover.InvokeRequired) Then
+                Cover.BeginInvoke(Sub() ShowWaiting(Cover))
             Else
-                ShowWaiting(FirstCoverSeen)
+                ShowWaiting(Cover)
             End If
         Catch ex As Exception
         End Try
