@@ -102,11 +102,11 @@ Partial Public Class VideoEditView
     End Function
 
     Private Async Function Painted(ByVal Video As VideoProject,
-                                    ByVal Where As Func(Of VideoAsset, String), ByVal Frame As Long,
+                                    ByVal Pathed As Func(Of VideoAsset, String), ByVal Frame As Long,
                                     ByVal Size As Size, ByVal Mine As CancellationTokenSource, ByVal Number As Integer) As Task
         Dim Done As FrameStack.Outcome = Nothing
         Try
-            Done = Await Task.Run(Function() FrameStack.StackAsync(Video, Where, Frame, Size, FrameFetcher.Common, Mine.Token))
+            Done = Await Task.Run(Function() FrameStack.StackAsync(Video, Pathed, Frame, Size, FrameFetcher.Common, Mine.Token))
         Catch Ex As OperationCanceledException
             Done = Nothing
         Catch Ex As Exception
