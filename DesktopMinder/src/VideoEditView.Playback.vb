@@ -154,12 +154,12 @@ Partial Public Class VideoEditView
         Dim Played = Planner.StretchOf(Video, One)
         Dim Home = Planner.SplitInstant(One, Played, Rate, Frame)
         Dim AssetId = One.Asset
-        Dim Where As VideoAsset = Video.AssetById(AssetId)
-        If Where Is Nothing Then Return
+        Dim Asset As VideoAsset = Video.AssetById(AssetId)
+        If Asset Is Nothing Then Return
         Dim Mine = Session_
         ' The path is found off the UI thread with the captured session. The continuation runs on
         ' a pool thread, so the player is set up through BeginInvoke.
-        Dim Finding As Task(Of String) = Task.Run(Function() Mine.PathOf(Where))
+        Dim Finding As Task(Of String) = Task.Run(Function() Mine.PathOf(Asset))
         ' The footage's path found: it is put on the player on the view's thread
         Finding.ContinueWith(Sub(Found As Task(Of String))
                                  Try
