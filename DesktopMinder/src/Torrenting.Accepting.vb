@@ -136,21 +136,21 @@ Partial Public NotInheritable Class Torrenting
                 Say($"Accepting {FolderName}: deleting the files you unchecked ({DonePieces.ToString} of {ToDelete.Count.ToString})...", False)
 
                 '  The file can be where the folder's own names put it, or where the torrent puts it.
-                Dim Where As List(Of String) = New List(Of String) From {
+                Dim Places As List(Of String) = New List(Of String) From {
                     TorrentFolder.PlaceOf(Folder, Saved.Files(NotWantedPiece).Path, NotWantedPiece, Names),
                     TorrentFolder.PlaceOf(Folder, Saved.Files(NotWantedPiece).Path, NotWantedPiece, Nothing)}.Distinct(StringComparer.OrdinalIgnoreCase).ToList
 
                 Dim Deleted As Boolean = False
-                For Each Place As String In Where
+                For Each Place As String In Places
 
                     '  A file not finished can still be on the disc with an unfinished download name.
-                    For Each Wanted As String In {Place, Place & ".!mt"}
+                    For Each Candidate As String In {Place, Place & ".!mt"}
 
                         Dim WasDeleted As Boolean = False
-                        Dim StillPartial As String = Await Task.Run(Function() TryDelete(Wanted, WasDeleted))
+                        Dim Trouble As String = Await Task.Run(Function() TryDelete(Candidate, WasDeleted))
                         '  Cannot delete the file.
-                        If StillPartial <> "" Then
-                            ThisAccept.Why = $"{StillPartial} The folder is still a download: choose Accept Downloads again once that is free."
+                        If Trouble <> "" Then
+                            ThisAccept.Why = $"{Trouble} The folder is still a download: choose Accept Downloads again once that is free."
                             Say($"Did not accept {FolderName}: {ThisAccept.Why}", True)
                             Return ThisAccept
                         End If
