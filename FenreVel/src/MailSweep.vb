@@ -319,10 +319,10 @@ Public NotInheritable Class MailSweep
         ' State 3 rows are fetched whole and hashed. The hash must match the stored Sha before the
         ' header checks run.
         If Row.ServerState = HostState.Learned Then
-            Dim At As String = Digest(Port, Row.ServerUid)
-            If At Is Nothing Then Return "not on the host"
-            If At = "" Then Return Unchecking
-            If Not String.Equals(At, Known.Sha, StringComparison.OrdinalIgnoreCase) Then Return "different message"
+            Dim HostSha As String = Digest(Port, Row.ServerUid)
+            If HostSha Is Nothing Then Return "not on the host"
+            If HostSha = "" Then Return Unchecking
+            If Not String.Equals(HostSha, Known.Sha, StringComparison.OrdinalIgnoreCase) Then Return "different message"
             Box.Index.Hosted(Row.Print, HostState.Held)
         End If
 
