@@ -338,9 +338,9 @@ Public NotInheritable Class MailSweep
             If Summary.MessageId <> "" Then Box.Index.Unnamed(Row.Print)
             Return "different message"
         End If
-        Dim AtFrom As String = Summary.FromAddress
+        Dim HostFrom As String = Summary.FromAddress
         Dim KnownFrom As String = Row.FromAddress
-        If KnownFrom <> "" AndAlso AtFrom <> "" AndAlso Not String.Equals(KnownFrom, AtFrom, StringComparison.OrdinalIgnoreCase) Then Return "different message"
+        If KnownFrom <> "" AndAlso HostFrom <> "" AndAlso Not String.Equals(KnownFrom, HostFrom, StringComparison.OrdinalIgnoreCase) Then Return "different message"
         ' Dates must agree within two seconds. A date that is missing on either side is not
         ' compared.
         If Row.Sent <> DateTime.MinValue AndAlso Summary.Date <> DateTime.MinValue Then
