@@ -350,8 +350,8 @@ Public NotInheritable Class MailSweep
         If Summary.Bytes <= 0 Then Return Unchecking
         ' The size may differ by 3% or 256 bytes, whichever is larger. For example, a host size of
         ' 20,000 allows 600 bytes either way, and a host size of 4,000 allows 256.
-        Dim bytes As Long = Math.Max(256, CType(Summary.Bytes * 0.03, Long))
-        Return If(Math.Abs(New FileInfo(Where).Length - Summary.Bytes) <= bytes, "", "different message")
+        Dim Leeway As Long = Math.Max(256, CType(Summary.Bytes * 0.03, Long))
+        Return If(Math.Abs(New FileInfo(Where).Length - Summary.Bytes) <= Leeway, "", "different message")
     End Function
 
 
