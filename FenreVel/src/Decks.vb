@@ -1018,8 +1018,8 @@ Public Class Decks
             End SyncLock
 
             If Got < Count Then
-                Dim Needed As Integer = Passed.Read(Buffer, Offset + Got, Count - Got)
-                If Needed > 0 Then Got += Needed
+                Dim FromSource As Integer = Passed.Read(Buffer, Offset + Got, Count - Got)
+                If FromSource > 0 Then Got += FromSource
             End If
             ' A read of zero, or any read shorter than asked, makes the mixer drop this input
             ' and raise MixerInputEnded, which is how a file's natural end reaches Arm_Ended.
