@@ -680,13 +680,11 @@ Public Class Mailbox : Implements IDisposable
                     ' Rows that are not present are included, so an old file the index still names
                     ' keeps that row's basket.
                     Dim ByRel As New Dictionary(Of String, MailRow)(StringComparer.OrdinalIgnoreCase)   ' Each old file's row
-                    ' Inside this method the name Adopted means this set, not the Adopted
-                    ' function, and it holds tags, not paths.
-                    Dim Adopted As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)             ' Tags of messages already filed in a basket folder
+                    Dim FiledTags As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)             ' Tags of messages already filed in a basket folder
                     For Each Row In Index.Everything()
                         If Row.Path <> "" Then ByRel(Row.Path) = Row
                         If Row.Present AndAlso MailStore.BasketOf(Row.Path) IsNot Nothing AndAlso IO.File.Exists(Path.Combine(Root, Row.Path)) Then
-                            Adopted.Add(MailStore.TagFor(Row.Print))
+                            FiledTags.Add(MailStore.TagFor(Row.Print))
                         End If
                     Next
                     Index.Batched(Sub()
@@ -700,7 +698,7 @@ Public Class Mailbox : Implements IDisposable
                                 Dim Plate As String = MailStore.TagOf(Path.GetFileName(Sort.Key))
                                 ' The file is skipped and stays in the old folder, which keeps
                                 ' that folder from being swept.
-                                If Plate <> "" AndAlso Adopted.Contains(Plate) Then Continue For ' A copy is already filed in a basket
+                                If Plate <> "" AndAlso FiledTags.Contains(Plate) Then Continue For ' A copy is already filed in a basket
                             End If
                             If Record Is Nothing Then
                                 ' Unknown file: adopt it first, then follow its row
