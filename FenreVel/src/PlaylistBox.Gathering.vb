@@ -43,7 +43,7 @@ Partial Public Class PlaylistBox
     Private _Join As Double = 0
     Private Quiet_ As Boolean = False
     Private Crossing_ As Boolean = False
-    Private Coming As Integer = -1
+    Private Going As Integer = -1
     Private OnFilm As Boolean = False
     Private FilmTrack As String = ""
     Private FilmAsk As Integer = 0

@@ -255,7 +255,7 @@ Partial Public Class PlaylistBox
         Rest.Stop()
         Hush.Stop()
         Crossing_ = False
-        Coming = -1
+        Going = -1
         If Engine IsNot Nothing Then
             ' Both decks are silenced and stopped, since a crossing may have the spare deck
             ' sounding.
@@ -280,9 +280,9 @@ Partial Public Class PlaylistBox
                             If Crossing_ Then
                                 Ticks.Stop()
                                 Crossing_ = False
-                                If Engine IsNot Nothing AndAlso Coming >= 0 Then _
-                                    Engine.Stop_(Coming)
-                                Coming = -1
+                                If Engine IsNot Nothing AndAlso Going >= 0 Then _
+                                    Engine.Stop_(Going)
+                                Going = -1
                             End If
                             Finished()
                         End Sub)
@@ -537,9 +537,9 @@ Partial Public Class PlaylistBox
             Engine.Play(1 - Side)
             Engine.Slide(1 - Side, 1, Over)
             Engine.Slide(Side, 0, Over)
-            ' Coming holds the outgoing deck, the one being faded down, not the incoming one.
+            ' Going holds the outgoing deck, the one being faded down, not the incoming one.
             ' Ticks and Engine_Ended stop it once the crossing is over.
-            Coming = Side
+            Going = Side
             Side = 1 - Side
             ' NewTrack is false when rejoining the same track, so the words aren't reloaded then.
             Dim NewTrack As Boolean = (At <> Which)
@@ -559,9 +559,9 @@ Partial Public Class PlaylistBox
         Ticks.Stop()
         If Crossing_ Then
             Crossing_ = False
-            If Engine IsNot Nothing AndAlso Coming >= 0 Then _
-                Engine.Stop_(Coming)
-            Coming = -1
+            If Engine IsNot Nothing AndAlso Going >= 0 Then _
+                Engine.Stop_(Going)
+            Going = -1
             ' Schedule refuses while Crossing_ is set, so the next join can only be reckoned here.
             Schedule()
         End If
