@@ -483,12 +483,11 @@ Partial Public Class PlaylistBox
     ' The embedded artwork of a track, through the host. Nothing on no host, no
     ' art, or any bad data
     Private Function EmbeddedArt(ByVal Track As String) As Image
-        ' Read once into a local, so the check and the call use the same delegate. Within this
-        ' function the local Sleeve shadows the Sleeve control.
-        Dim Sleeve As Func(Of String, Image) = Sleeves
-        If Sleeve Is Nothing Then Return Nothing
+        ' Read once into a local, so the check and the call use the same delegate.
+        Dim Art As Func(Of String, Image) = Sleeves
+        If Art Is Nothing Then Return Nothing
         Try
-            Return Sleeve(Track)
+            Return Art(Track)
         Catch
             Return Nothing
         End Try
