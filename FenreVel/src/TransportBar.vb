@@ -89,17 +89,17 @@ Partial Friend Class TransportBar
         Get
             Return _Queue
         End Get
-        Set([When] As Boolean)
-            If _Queue <> [When] Then
-                _Queue = [When]
+        Set(Has As Boolean)
+            If _Queue <> Has Then
+                _Queue = Has
 
                 For Each Part As Control In {Loop_, Previous, Next_, Mix, Bin}
-                    Part.Visible = [When]
+                    Part.Visible = Has
                 Next
 
                 ' Changing Height raises OnResize, which also lays out. The explicit Spread below
                 ' still runs when Height ends unchanged.
-                Height = If([When], QueueHeight, PlainHeight)
+                Height = If(Has, QueueHeight, PlainHeight)
                 Spread()
             End If
         End Set
