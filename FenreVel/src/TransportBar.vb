@@ -220,18 +220,18 @@ Partial Friend Class TransportBar
         Dim Right_ As Control() = {StepForward, Forward, Next_}.Where(AddressOf Wanted).ToArray
 
         'Now stick to the middle
-        Dim [Each] As Integer = 6
+        Dim Gap As Integer = 6
         Dim Mid As Integer = (ClientSize.Width - Knob.Width) \ 2
 
         ' Shrink the gap from 6 down to 2 until both side groups fit in the space beside a centred
         ' knob. At width 300 with a 32 knob, each side has 134; three 32 buttons at gap 6 need
         ' 114, so 6 is kept. The gap never drops below 2, even if a side still does not fit.
-        Do While [Each] > 2 AndAlso (Left_.Sum(Function(B) B.Width + [Each]) > Mid OrElse Right_.Sum(Function(B) B.Width + [Each]) > Mid)
-            [Each] -= 1
+        Do While Gap > 2 AndAlso (Left_.Sum(Function(B) B.Width + Gap) > Mid OrElse Right_.Sum(Function(B) B.Width + Gap) > Mid)
+            Gap -= 1
         Loop
 
-        Dim LeftWidth As Integer = Left_.Sum(Function(B) B.Width + [Each])
-        Dim RightWidth As Integer = Right_.Sum(Function(B) B.Width + [Each])
+        Dim LeftWidth As Integer = Left_.Sum(Function(B) B.Width + Gap)
+        Dim RightWidth As Integer = Right_.Sum(Function(B) B.Width + Gap)
 
         Dim At As Integer = Mid
         If At + Knob.Width + RightWidth > ClientSize.Width Then At = ClientSize.Width - Knob.Width - RightWidth
@@ -244,12 +244,12 @@ Partial Friend Class TransportBar
         ' Left parts are placed outward from the knob, so StepBack sits next to it and Previous is
         ' furthest out. On the right, StepForward is nearest and Next_ is furthest.
         For Each Part In Left_
-            Edge -= [Each] + Part.Width
+            Edge -= Gap + Part.Width
             Part.Location = New Point(Edge, Top_)
         Next
         Edge = At + Knob.Width
         For Each Part In Right_
-            Edge += [Each]
+            Edge += Gap
             Part.Location = New Point(Edge, Top_)
             Edge += Part.Width
         Next
