@@ -65,8 +65,8 @@ Friend NotInheritable Class DocxPackage
                      OrElse f.StartsWith("_rels/", StringComparison.OrdinalIgnoreCase) _
                      OrElse f.StartsWith("package/services/metadata/",
                                          StringComparison.OrdinalIgnoreCase)) = True Then
-                  Using s2 As Stream = en.Open(), ms As New MemoryStream
-                     s2.CopyTo(ms)
+                  Using entryStream As Stream = en.Open(), ms As New MemoryStream
+                     entryStream.CopyTo(ms)
                      Entries(en.FullName) = ms.ToArray()
                   End Using
                   Names.Add(en.FullName)
