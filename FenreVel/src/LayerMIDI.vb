@@ -163,15 +163,15 @@ Public Class LayerMIDI : Inherits LayerBasic
         Using NoteBrush As New SolidBrush(Shade(Part.Fill, 50))
             For Each Note As MidiClipNote In Part.Notes
                 If Note.Finish < View.Start OrElse Note.Start > View.Finish Then Continue For
-                ' NoteRight is the start pixel and NoteLeft the finish pixel, kept at least one
+                ' NoteLeft is the start pixel and NoteRight the finish pixel, kept at least one
                 ' pixel apart so very short notes still show.
-                Dim NoteRight As Integer = CInt(ToPixel(Note.Start)), NoteLeft As Integer = Math.Max(NoteRight + 1, CInt(ToPixel(Note.Finish)))
+                Dim NoteLeft As Integer = CInt(ToPixel(Note.Start)), NoteRight As Integer = Math.Max(NoteLeft + 1, CInt(ToPixel(Note.Finish)))
                 ' Both edges are clipped to the lane, and a note left with no width is skipped.
-                NoteRight = Math.Max(NoteRight, Lane.Left) : NoteLeft = Math.Min(NoteLeft, Lane.Right)
-                If NoteLeft <= NoteRight Then Continue For
+                NoteLeft = Math.Max(NoteLeft, Lane.Left) : NoteRight = Math.Min(NoteRight, Lane.Right)
+                If NoteRight <= NoteLeft Then Continue For
                 ' Pitch counts up from Bottom, so LowPitch fills the row just above Bottom.
                 Dim NoteTop As Integer = CInt(Bottom - (Note.Pitch - LowPitch + 1) * RowSize)
-                G.FillRectangle(NoteBrush, NoteRight, NoteTop, NoteLeft - NoteRight, Math.Max(1, CInt(Math.Floor(RowSize))))
+                G.FillRectangle(NoteBrush, NoteLeft, NoteTop, NoteRight - NoteLeft, Math.Max(1, CInt(Math.Floor(RowSize))))
             Next
         End Using
         G.SmoothingMode = Smoothing
