@@ -93,9 +93,9 @@ Public NotInheritable Class MailTidy
                       AndAlso Loose(R) AndAlso IO.File.Exists(IO.Path.Combine(Box.Root, R.Path)) _
                       AndAlso Not MailKind.Transactional(R.Subject)).ToList
         For Each Origin In Bin.GroupBy(Function(R) SourceKey(R.FromAddress, R.FromName))
-            ' First is the latest day in the group. Without NewsletterKeep, every message of that
+            ' Latest is the newest day in the group. Without NewsletterKeep, every message of that
             ' day is kept, however many.
-            Dim First = Origin.Max(Function(R) DayOf(R))
+            Dim Latest = Origin.Max(Function(R) DayOf(R))
             Dim Keep As New HashSet(Of String)
             If Account IsNot Nothing AndAlso Account.NewsletterKeep > 0 Then
                 ' Newest day first, ties broken by Received: with NewsletterKeep 2 and five
@@ -107,7 +107,7 @@ Public NotInheritable Class MailTidy
             For Each Row In Origin
                 If Keep.Count > 0 Then
                     If Keep.Contains(Row.Print) Then Continue For
-                ElseIf DayOf(Row) >= First Then
+                ElseIf DayOf(Row) >= Latest Then
                     Continue For
                 End If
                 ' A message the host still holds is kept; only a file actually deleted is counted.
