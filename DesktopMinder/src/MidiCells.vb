@@ -89,13 +89,13 @@ Friend NotInheritable Class MidiCells
     ''' <summary> What written text of each kind is called. </summary>
     Public Shared Function TextCalled(TextType As Integer) As String
         Select Case TextType
-            Case 1 : Return "Text"
-            Case 2 : Return "Copyright"
-            Case 3 : Return "Track Name"
-            Case 4 : Return "Instrument"
-            Case 5 : Return "Lyric"
-            Case 6 : Return "Marker"
-            Case 7 : Return "Cue Point"
+            Case MidiItem.TextPlain : Return "Text"
+            Case MidiItem.TextCopyright : Return "Copyright"
+            Case MidiItem.TextTrackName : Return "Track Name"
+            Case MidiItem.TextInstrument : Return "Instrument"
+            Case MidiItem.TextLyric : Return "Lyric"
+            Case MidiItem.TextMarker : Return "Marker"
+            Case MidiItem.TextCuePoint : Return "Cue Point"
             ' An unnamed type shows its number, for example "Text (type 9)".
             Case Else : Return "Text (type " & TextType & ")"
         End Select
@@ -310,7 +310,7 @@ Friend NotInheritable Class MidiCells
                 Item.TextType = TextType : Item.Text = MidiCells.TextCalled(TextType)
                 ' Only a track name keeps the clamped channel. Other text gets 0, which its
                 ' Channel cell shows as blank.
-                If TextType <> 3 Then Item.Channel = 0
+                If TextType <> MidiItem.TextTrackName Then Item.Channel = 0
             Case MidiItemKind.ProgramChange, MidiItemKind.PitchBend, MidiItemKind.KeyPressure
                 ' These keep their defaults.
         End Select
