@@ -417,14 +417,14 @@ Partial Public Class Desktop_Add
 
         'Background picture or folder
         Dim BackgroundPath As String = Picker.Value
-        Dim BackgroundFolder As String = ""
+        Dim PictureToCopy As String = ""
         ' A picture inside the desktop folder is used in place. One elsewhere is copied in by
         ' WearCopyOf once the desktop exists.
         If BackgroundPath <> "" AndAlso IO.File.Exists(BackgroundPath) Then
             Dim NewFolder = If(IO.Path.GetDirectoryName(BackgroundPath), "")
             If Not DesktopDefinition.SameFolder(NewFolder, FolderPath) Then
                 'Wallpapered, put into the background as part of the desktop once known
-                BackgroundFolder = BackgroundPath
+                PictureToCopy = BackgroundPath
                 BackgroundPath = ""
             End If
         End If
@@ -441,9 +441,9 @@ Partial Public Class Desktop_Add
             End Using
         End If
         Dim NewDesk As Desktop_General = MyDesktops.AddDesktopAsLeft(NewTitle, Description, FolderPath, BackgroundPath)
-        If BackgroundFolder <> "" Then
+        If PictureToCopy <> "" Then
             'bring along wallbackground
-            NewDesk.WearCopyOf(BackgroundFolder)
+            NewDesk.WearCopyOf(PictureToCopy)
         End If
         ' Fill is the default, so only another style is applied.
         If Picker.StyleOffered AndAlso Picker.Style <> PictureStyle.Fill Then
