@@ -279,11 +279,11 @@ Friend MustInherit Class AdjustSidebar : Inherits UserControl
 		If Blends Then
 			Stack.Controls.Add(BlendHead)
 
-			Dim Transp = Slid("Opacity", 1, 0, "How much of the change is laid over the picture: none of it " &
+			Dim OpacityRow = Slid("Opacity", 1, 0, "How much of the change is laid over the picture: none of it " &
 				"at 0, all of it at 100.")
 			' The Opacity row goes into BlendBody rather than Stack, so it folds with the blending
 			' options.
-			BlendBody.Controls.Add(Transp.Lines(0))
+			BlendBody.Controls.Add(OpacityRow.Lines(0))
 
 			Row_Choice("Mode", "Mode", PictureAdjust.BlendNames, "How the change is laid over the picture. Normal " &
 					"replaces it; the others mix the two as the layer modes of a photo editor do.", BlendBody.Controls)
