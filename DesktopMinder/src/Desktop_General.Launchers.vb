@@ -100,7 +100,7 @@ Partial Public Class Desktop_General
         ' The timer and its handler are made once and reused, so repeated presses don't stack Tick
         ' handlers.
         If InspectWait Is Nothing Then
-            InspectWait = New Timer With {.Interval = PaneOpacity}
+            InspectWait = New Timer With {.Interval = 40}
             AddHandler InspectWait.Tick, AddressOf CheckInspect
         End If
         InspectWait.Start()
