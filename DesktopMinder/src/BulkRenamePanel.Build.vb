@@ -168,7 +168,7 @@ Partial Public NotInheritable Class BulkRenamePanel
         Next
         ' A maximum height of 0 lets the label grow downwards as it wraps. For example, a panel
         ' 400 wide gives a width of 384.
-        Said.MaximumSize = New Size(Math.Max(LiveLimit, ClientSize.Width - 16), 0)
+        Said.MaximumSize = New Size(Math.Max(200, ClientSize.Width - 16), 0)
     End Sub
 
     ''' <summary>Starts a new group of rules: a heading with an arrow that collapses or
