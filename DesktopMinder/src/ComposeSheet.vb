@@ -187,11 +187,11 @@ Public Class ComposeSheet
     ''' <summary>Files dropped onto the body: pictures go into the message's
     ''' words when formatted text is shown; the other files are attached.</summary>
     Private Sub box_Body_FilesDropped(Paths As IReadOnlyList(Of String)) Handles box_Body.FilesDropped
-        Dim Pictures As Handover = Handover.OfFiles(Paths, "", Nothing)
+        Dim Dropped As Handover = Handover.OfFiles(Paths, "", Nothing)
         ' In plain mode no file counts as a picture, so dropped pictures are attached instead.
         Dim IsPicture As Func(Of Document_Base, Boolean) = Function(D) Formatted AndAlso TypeOf D Is Document_Image
-        Dim Files As List(Of String) = Pictures.Documents.Where(Function(D) Not IsPicture(D)).Select(Function(D) D.Item.ItemPath).ToList
-        If Pictures.Documents.Any(IsPicture) Then Place(Pictures, Nothing, True)
+        Dim Files As List(Of String) = Dropped.Documents.Where(Function(D) Not IsPicture(D)).Select(Function(D) D.Item.ItemPath).ToList
+        If Dropped.Documents.Any(IsPicture) Then Place(Dropped, Nothing, True)
         If Files.Count > 0 Then AttachFrom(Handover.OfFiles(Files, "", Nothing))
     End Sub
 
