@@ -387,7 +387,7 @@ Partial Public Class Desktop_General
 	<System.ComponentModel.Browsable(False), System.ComponentModel.DesignerSerializationVisibility(System.ComponentModel.DesignerSerializationVisibility.Hidden)>
     Public ReadOnly Property IsSocial As Boolean
         Get
-            Return Title.Equals("Social", StringComparison.InvariantCultureIgnoreCase)
+            Return Title.Equals(Desktop_Add.SocialTitle, StringComparison.InvariantCultureIgnoreCase)
         End Get
     End Property
     ''' <summary> This Desktop is Home - its tab is titled <c>Home</c>. </summary>
