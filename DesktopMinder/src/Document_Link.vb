@@ -235,8 +235,8 @@ Public Class Document_Link
         Dim Remembered As String = Kept()
         If Remembered <> "" AndAlso SafelyThere(Remembered) Then Return Remembered
 
-        Dim Down As Desktop_General = OnDesktop()
-        If Down IsNot Nothing AndAlso SafelyThere(Down.DesktopFolderPath) Then Return Down.DesktopFolderPath
+        Dim Desktop As Desktop_General = OnDesktop()
+        If Desktop IsNot Nothing AndAlso SafelyThere(Desktop.DesktopFolderPath) Then Return Desktop.DesktopFolderPath
 
         Try
             If Item IsNot Nothing Then
