@@ -380,7 +380,7 @@ Public Class Document_ContactBook
     Public Overrides Function FacetMenu(Key As String) As System.Windows.Forms.ContextMenuStrip
         Dim Book As String = TheBook()
         If Book = "" Then Return MyBase.FacetMenu(Key)
-        Dim Through As New System.Windows.Forms.ContextMenuStrip
+        Dim Menu As New System.Windows.Forms.ContextMenuStrip
         ' A null key is taken as "", which gives a menu with no items. Everyone gets only the
         ' picture verb.
         Dim Bound As String = If(Key, "")
@@ -389,22 +389,22 @@ Public Class Document_ContactBook
             ' Everyone counts web pictures over the whole book; any other key counts that
             ' category's cards.
             Dim Web As Integer = ContactVerbs.WebPictureCount(Book, If(Everybody, "", Bound))
-            If Web > 0 Then Through.Items.Add(ItemMenu.Verb(
+            If Web > 0 Then Menu.Items.Add(ItemMenu.Verb(
             "Bring In " & If(Everybody AndAlso Web > 1, "All ", "") & Web & If(Web = 1, " Picture", " Pictures"),
             Sub() ContactVerbs.BringTabPicturesInAsked(Book, If(Everybody, "", Bound), Onscreen, AddressOf Relisted),
             True, "Fetch the pictures that are only a web address, and put each inside its card."))
         End If
         If Bound <> "" AndAlso Not Everybody Then
             ' A separator only when the picture verb stands above.
-            If Through.Items.Count > 0 Then Through.Items.Add(New System.Windows.Forms.ToolStripSeparator)
-            Through.Items.Add(ItemMenu.Verb("Rename Category...",
+            If Menu.Items.Count > 0 Then Menu.Items.Add(New System.Windows.Forms.ToolStripSeparator)
+            Menu.Items.Add(ItemMenu.Verb("Rename Category...",
                 Sub() ContactVerbs.RenameCategoryAsked(Book, Bound, Sub(NowCalled As String) Followed(Bound, NowCalled)),
                 True, "Give this category another name, on every contact that has it."))
-            Through.Items.Add(ItemMenu.Verb("Delete Category",
+            Menu.Items.Add(ItemMenu.Verb("Delete Category",
                 Sub() ContactVerbs.DeleteCategoryAsked(Book, Bound, Sub() Dropped(Bound)),
                 True, "Take this category off every contact that has it. The contacts stay."))
         End If
-        Return Through
+        Return Menu
     End Function
 
     ''' <summary>
@@ -426,16 +426,16 @@ Public Class Document_ContactBook
         ' The category is taken when the menu is built, so the picture verb works on that category
         ' even if the face changes before it is clicked.
         Dim Chosen As String = CategoryNow()
-        Dim Through As New List(Of System.Windows.Forms.ToolStripItem) From {ItemMenu.Verb("New Contact", Sub() NewContact(),
+        Dim Items As New List(Of System.Windows.Forms.ToolStripItem) From {ItemMenu.Verb("New Contact", Sub() NewContact(),
             True, "Write a new contact. Nothing is kept until something is typed.")}
         Dim Web As Integer = ContactVerbs.WebPictureCount(Book, Chosen)
         ' Here "All" shows for any count above one. For example, 3 pictures gives "Bring In All 3
         ' Pictures", and 1 gives "Bring In 1 Picture".
-        If Web > 0 Then Through.Add(ItemMenu.Verb("Bring In " & If(Web > 1, "All ", "") & Web & If(Web = 1, " Picture", " Pictures"),
+        If Web > 0 Then Items.Add(ItemMenu.Verb("Bring In " & If(Web > 1, "All ", "") & Web & If(Web = 1, " Picture", " Pictures"),
                       Sub() ContactVerbs.BringTabPicturesInAsked(Book, Chosen, Onscreen, AddressOf Relisted),
                       True, "Fetch the pictures that are only a web address, and put each inside its card."))
-        Through.AddRange(GoogleItems())
-        Return Through
+        Items.AddRange(GoogleItems())
+        Return Items
     End Function
 
     ''' <summary>
