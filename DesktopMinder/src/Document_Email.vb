@@ -577,13 +577,13 @@ Public Class Document_Email
             Dim Named As String = IconNameFor(FullPath)
             If Named <> "" Then
                 Dim PictureName As String = IconLibrary.Named(Named)
-                Dim Grown As Image = FolderIcons.ThemedPicture(Named, PictureName, Side)
-                If Grown IsNot Nothing Then Return Grown
+                Dim Themed As Image = FolderIcons.ThemedPicture(Named, PictureName, Side)
+                If Themed IsNot Nothing Then Return Themed
                 ' With no themed picture, the shipped one named by IconLibrary is tried before the
                 ' base thumbnail.
                 If PictureName <> "" Then
-                    Dim Grew As Image = FolderIcons.Pictured(PictureName, Side)
-                    If Grew IsNot Nothing Then Return Grew
+                    Dim Shipped As Image = FolderIcons.Pictured(PictureName, Side)
+                    If Shipped IsNot Nothing Then Return Shipped
                 End If
             End If
         Catch ex As Exception
