@@ -668,20 +668,18 @@ Public Class Document_Torrent
     'The list's own menu, built each time it opens.
     Private Sub RowMenu_Opening(sender As Object, e As System.ComponentModel.CancelEventArgs)
         Try
-            ' This Bar is the context menu and hides the toolbar field of the same name inside
-            ' this method.
-            Dim Bar As ContextMenuStrip = CType(sender, ContextMenuStrip)
-            Bar.Items.Clear()
+            Dim Menu As ContextMenuStrip = CType(sender, ContextMenuStrip)
+            Menu.Items.Clear()
             Dim Picked As Torrenting.RowInfo = Rows.RowsChosen.FirstOrDefault
             ' The Download branch needs both rows and a summary, because DownloadMenuItem reads
             ' _Summary.
-            If Rows.Items.Count > 0 AndAlso Not _Summary Is Nothing Then Bar.Items.Add(DownloadMenuItem)
+            If Rows.Items.Count > 0 AndAlso Not _Summary Is Nothing Then Menu.Items.Add(DownloadMenuItem)
             If Picked Is Nothing Then
                 ' A menu with nothing in it is not opened.
-                If Bar.Items.Count = 0 Then e.Cancel = True
+                If Menu.Items.Count = 0 Then e.Cancel = True
                 Return
             End If
-            If Bar.Items.Count > 0 Then Bar.Items.Add(New ToolStripSeparator)
+            If Menu.Items.Count > 0 Then Menu.Items.Add(New ToolStripSeparator)
             Dim Path As String = Picked.FullPath
             Dim Finished As Boolean = File.Exists(Path)
             'A file still arriving sits under its name with ".!mt" added.
@@ -689,10 +687,10 @@ Public Class Document_Torrent
             ' While a file is still arriving, Show in File Explorer points at its ".!mt" file
             ' instead.
             Dim Tagged As Boolean = (Not Finished AndAlso File.Exists(Arriving))
-            Bar.Items.Add(ItemMenu.Verb("Open", Sub() RaiseActivated(New FileItem(Path)), Finished AndAlso Picked.Complete, If(Finished AndAlso Picked.Complete, "", "The file has not all arrived yet.")))
-            Bar.Items.Add(ItemMenu.Verb("Show in File Explorer", Sub() ItemMenu.ShowInExplorer(If(Finished, Path, Arriving)),
+            Menu.Items.Add(ItemMenu.Verb("Open", Sub() RaiseActivated(New FileItem(Path)), Finished AndAlso Picked.Complete, If(Finished AndAlso Picked.Complete, "", "The file has not all arrived yet.")))
+            Menu.Items.Add(ItemMenu.Verb("Show in File Explorer", Sub() ItemMenu.ShowInExplorer(If(Finished, Path, Arriving)),
                                         Finished OrElse Tagged, ""))
-            Bar.Items.Add(ItemMenu.Verb("Rename", Sub() Rows.BeginRename, Folder <> "", If(Folder <> "", "Call the file something else; it goes on arriving under the new name.", "The files have not been given a folder yet.")))
+            Menu.Items.Add(ItemMenu.Verb("Rename", Sub() Rows.BeginRename, Folder <> "", If(Folder <> "", "Call the file something else; it goes on arriving under the new name.", "The files have not been given a folder yet.")))
         Catch ex As Exception
             e.Cancel = True
         End Try
