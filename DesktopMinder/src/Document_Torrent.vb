@@ -464,8 +464,8 @@ Public Class Document_Torrent
             If Graph IsNot Nothing Then
                 If Graph.Visible <> Going Then Graph.Visible = Going
                 If Going Then
-                    Dim Wanted As SpeedSeries = Torrenting.Speeds(Folder)
-                    If Not Object.ReferenceEquals(Graph.Series, Wanted) Then Graph.Series = Wanted
+                    Dim Speeds As SpeedSeries = Torrenting.Speeds(Folder)
+                    If Not Object.ReferenceEquals(Graph.Series, Speeds) Then Graph.Series = Speeds
                     Graph.Feed()
                 End If
             End If
