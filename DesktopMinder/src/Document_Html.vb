@@ -197,10 +197,10 @@ Public Class Document_Html
     ''' </summary>
     Protected Shared Function FreeName(ByVal Without As String, ByVal Extension As String) As String
         Dim Candidate As String = Without & Extension
-        Dim Tag As Integer = 2
+        Dim Number As Integer = 2
         Do While File.Exists(Candidate) OrElse Directory.Exists(Candidate)
-            Candidate = Without & " (" & Tag & ")" & Extension
-            Tag += 1
+            Candidate = Without & " (" & Number & ")" & Extension
+            Number += 1
         Loop
         Return Candidate
     End Function
@@ -625,12 +625,12 @@ Public Class Document_Html
     Protected Shared Function FreeWebName(ByVal Folder As String, ByVal Safe As String,
     ByVal Extension As String) As String
         Dim Candidate As String = Path.Combine(Folder, Safe & Extension)
-        Dim Tag As Integer = 2
+        Dim Number As Integer = 2
         Do While File.Exists(Candidate) OrElse Directory.Exists(Candidate)
             ' Underscore numbering keeps names web-safe: "about.html", then "about_2.html", then
             ' "about_3.html".
-            Candidate = Path.Combine(Folder, Safe & "_" & Tag & Extension)
-            Tag += 1
+            Candidate = Path.Combine(Folder, Safe & "_" & Number & Extension)
+            Number += 1
         Loop
         Return Candidate
     End Function
