@@ -638,17 +638,17 @@ Public NotInheritable Class FrameFetcher
         Dim BaseStart As Instant = Instant.Zero
         Dim BaseEnd As Instant = Instant.Zero
         For Each Match As Match In BaseLine.Matches(Run.Messages)
-            Dim Line As Instant = New Instant(Long.Parse(Match.Groups(2).Value), Long.Parse(Match.Groups(3).Value))
+            Dim TimeBase As Instant = New Instant(Long.Parse(Match.Groups(2).Value), Long.Parse(Match.Groups(3).Value))
             If Match.Groups(1).Value = "0" Then
-                BaseStart = Line
+                BaseStart = TimeBase
             Else
-                BaseEnd = Line
+                BaseEnd = TimeBase
             End If
         Next
 
         For Each Match As Match In FrameLine.Matches(Run.Messages)
-            Dim Line As Long = Long.Parse(Match.Groups(2).Value)
-            If Match.Groups(1).Value = "0" Then FrameMicros.Add(Line) Else OutputMicros.Add(Line)
+            Dim Ticks As Long = Long.Parse(Match.Groups(2).Value)
+            If Match.Groups(1).Value = "0" Then FrameMicros.Add(Ticks) Else OutputMicros.Add(Ticks)
         Next
 
         Dim Data As List(Of Bitmap) = Bitmaps(Run.Output)
