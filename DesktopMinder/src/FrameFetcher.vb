@@ -633,8 +633,8 @@ Public NotInheritable Class FrameFetcher
                                    ByVal AtStart As Boolean, ByVal ReachesEnd As Boolean,
                                    ByVal Run As FfmpegPipe.Result) As FrameStretch
         ' ffmpeg tells a picture's exact times when the run reads them.
-        Dim FrameMicros As New List(Of Long)
-        Dim OutputMicros As New List(Of Long)
+        Dim FrameTicks As New List(Of Long)
+        Dim OutputTicks As New List(Of Long)
         Dim BaseStart As Instant = Instant.Zero
         Dim BaseEnd As Instant = Instant.Zero
         For Each Match As Match In BaseLine.Matches(Run.Messages)
@@ -648,13 +648,13 @@ Public NotInheritable Class FrameFetcher
 
         For Each Match As Match In FrameLine.Matches(Run.Messages)
             Dim Ticks As Long = Long.Parse(Match.Groups(2).Value)
-            If Match.Groups(1).Value = "0" Then FrameMicros.Add(Ticks) Else OutputMicros.Add(Ticks)
+            If Match.Groups(1).Value = "0" Then FrameTicks.Add(Ticks) Else OutputTicks.Add(Ticks)
         Next
 
         Dim Data As List(Of Bitmap) = Bitmaps(Run.Output)
         ' Bitmaps and kept times that differ in number cannot be paired by index, so everything
         ' written is disposed and Nothing returned.
-        If FrameMicros.Count = 0 OrElse Data.Count <> OutputMicros.Count OrElse BaseStart = Instant.Zero OrElse BaseEnd = Instant.Zero Then
+        If FrameTicks.Count = 0 OrElse Data.Count <> OutputTicks.Count OrElse BaseStart = Instant.Zero OrElse BaseEnd = Instant.Zero Then
             For Each Frame As Image In Data
                 Frame.Dispose()
             Next
@@ -663,13 +663,13 @@ Public NotInheritable Class FrameFetcher
 
         Try
             ' Pictures and times are paired by output order, then sorted together by time.
-            Dim Read = Enumerable.Range(0, OutputMicros.Count).OrderBy(Function(I) OutputMicros(I)).ToList()
-            Dim FirstDecoded As Instant = Instant.FromTicks(FrameMicros.Min(), BaseStart)
+            Dim Read = Enumerable.Range(0, OutputTicks.Count).OrderBy(Function(I) OutputTicks(I)).ToList()
+            Dim FirstDecoded As Instant = Instant.FromTicks(FrameTicks.Min(), BaseStart)
             ' From the film's start, the stretch opens the film when its first kept picture is the
             ' first one decoded.
-            Dim AtWindow As Boolean = AtStart AndAlso Read.Count > 0 AndAlso Instant.FromTicks(OutputMicros(Read(0)), BaseEnd) = FirstDecoded
+            Dim AtWindow As Boolean = AtStart AndAlso Read.Count > 0 AndAlso Instant.FromTicks(OutputTicks(Read(0)), BaseEnd) = FirstDecoded
             Return New FrameStretch(Film, Box, BaseEnd,
-                Read.Select(Function(I) OutputMicros(I)).ToList(),
+                Read.Select(Function(I) OutputTicks(I)).ToList(),
                 Read.Select(Function(I) Data(I)).ToList(),
                 FirstDecoded, From, Till, AtWindow, ReachesEnd)
         Catch
