@@ -610,14 +610,14 @@ Public Class FileItemControl
 
     '   The excerpt's height in whole lines, at most PreviewLines.
     Private Function ExcerptHeight(ByVal Room As Int32) As Int32
-        Dim PetiteLine As Int32 = Math.Max(1, Font.Height)
-        Dim Ceiling As Int32 = PreviewLines * PetiteLine
+        Dim LineHeight As Int32 = Math.Max(1, Font.Height)
+        Dim Ceiling As Int32 = PreviewLines * LineHeight
         Try
             Dim Preferred As Int32 = Excerpt.GetPreferredSize(New Size(Room, 0)).Height
             ' Whole lines are counted by integer division. With a line of 15 and a preferred
             ' height of 38, that is 2 lines, or 30 pixels, and never more than 5 lines.
-            Dim NeedLines As Int32 = Math.Max(1, Preferred \ PetiteLine)
-            Return Math.Min(PreviewLines, NeedLines) * PetiteLine
+            Dim NeedLines As Int32 = Math.Max(1, Preferred \ LineHeight)
+            Return Math.Min(PreviewLines, NeedLines) * LineHeight
         Catch
             ' If measuring fails, the full PreviewLines height is used: 75 at a line of 15.
             Return Ceiling
