@@ -800,10 +800,10 @@ Public Class FileItemControl
             Dim Shown As String = If(Text.Text, "")
             ' An empty name takes the least width.
             If Shown = "" Then Return LeastWide
-            Dim Width As Drawing.Size = TextRenderer.MeasureText(Shown, Text.Font)
+            Dim TextSize As Drawing.Size = TextRenderer.MeasureText(Shown, Text.Font)
             ' A name measuring 120 with an inset of 26 wants 152, which is then held between 84
             ' and Widest.
-            Return Math.Max(LeastWide, Math.Min(_Widest, Width.Width + Inset + 6))
+            Return Math.Max(LeastWide, Math.Min(_Widest, TextSize.Width + Inset + 6))
         Catch
             ' If measuring fails, the line takes the widest it may.
             Return _Widest
