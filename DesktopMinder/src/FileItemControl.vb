@@ -762,10 +762,10 @@ Public Class FileItemControl
 
     '   A thin gray edge around the thumbnail.
     Private Sub PaintThumbnailEdge(ByVal sender As Object, ByVal e As PaintEventArgs)
-        Dim Handle As Control = TryCast(sender, Control)
-        If Handle Is Nothing OrElse Handle.Width < 2 OrElse Handle.Height < 2 Then Exit Sub
+        Dim Painted As Control = TryCast(sender, Control)
+        If Painted Is Nothing OrElse Painted.Width < 2 OrElse Painted.Height < 2 Then Exit Sub
         Using Edge As New Pen(Color.FromArgb(150, 128, 128, 128))
-            e.Graphics.DrawRectangle(Edge, 0, 0, Handle.Width - 1, Handle.Height - 1)
+            e.Graphics.DrawRectangle(Edge, 0, 0, Painted.Width - 1, Painted.Height - 1)
         End Using
     End Sub
 
