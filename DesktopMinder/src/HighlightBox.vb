@@ -174,12 +174,12 @@ Public Class HighlightBox
     ''' measured as a space.</summary>
     ' ------------------------------------------------------------------------------------
     Private Function WidthOf(ByVal Index As Integer, ByVal Canvas As Drawing.Graphics) As Integer
-        ' The local variable Text shadows the property, so the property is reached through Me.
-        Dim Text As Char = Me.Text(Index)
+        ' Letter is the one character at Index, read from the Text property.
+        Dim Letter As Char = Me.Text(Index)
 
         ' A line break counts as a space so a mark ending there still gets a visible width.
         ' NoPadding measures the glyph alone, without the padding TextRenderer adds.
-        Return TextRenderer.MeasureText(Canvas, If(Char.IsControl(Text), " ", Text), Font, Drawing.Size.Empty, TextFormatFlags.NoPadding).Width
+        Return TextRenderer.MeasureText(Canvas, If(Char.IsControl(Letter), " ", Letter), Font, Drawing.Size.Empty, TextFormatFlags.NoPadding).Width
 
     End Function
 
