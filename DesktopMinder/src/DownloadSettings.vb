@@ -328,23 +328,23 @@ Public NotInheritable Class DownloadSettings
     ''' </summary>
     Public Shared Function PortStatus() As String
 
-        Dim free = Port
+        Dim portNumber = Port
         If Not OpenThePort Then
             ' The router is not asked to open the port.
-            Return "Port " & free.ToString() &
+            Return "Port " & portNumber.ToString() &
                 ": the router is not being asked to open it, so downloads are slower unless you opened it yourself."
         End If
 
         ' The router's answer is only consulted when it is being asked to open the port.
         Select Case Torrenting.PortState
             Case Torrenting.PortStates.Open
-                Return "Port " & free.ToString() & ": open through the router."
+                Return "Port " & portNumber.ToString() & ": open through the router."
             Case Torrenting.PortStates.Closed
-                Return "Port " & free.ToString() & ": closed; downloads still work, slower."
+                Return "Port " & portNumber.ToString() & ": closed; downloads still work, slower."
             Case Torrenting.PortStates.Asking
-                Return "Port " & free.ToString() & ": asking the router..."
+                Return "Port " & portNumber.ToString() & ": asking the router..."
             Case Else
-                Return "Port " & free.ToString() & ": not known yet; it is found out while something is downloading."
+                Return "Port " & portNumber.ToString() & ": not known yet; it is found out while something is downloading."
         End Select
 
     End Function
