@@ -296,13 +296,13 @@ Public NotInheritable Class DownloadSettings
         ' NetworkGuard.IsAnyVpn, not by comparing it with AnyVpnChoice.
         If Chosen = AnyVpnChoice Then Return "*Any VPN"
 
-        Dim noted As String = NotConnectedLabel("")
+        Dim suffix As String = NotConnectedLabel("")
         ' The length test stops a bare " (not connected)" from turning into an empty value,
         ' which would mean any connection. Any choice ending in the suffix is stripped, so
         ' "Home (not connected)" is stored as "Home".
-        If Chosen.EndsWith(noted, StringComparison.Ordinal) AndAlso Chosen.Length > noted.Length Then
+        If Chosen.EndsWith(suffix, StringComparison.Ordinal) AndAlso Chosen.Length > suffix.Length Then
             ' A connection not there now, without its label.
-            Return Chosen.Substring(0, Chosen.Length - noted.Length)
+            Return Chosen.Substring(0, Chosen.Length - suffix.Length)
         End If
 
         Return Chosen
