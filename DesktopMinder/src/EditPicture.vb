@@ -66,13 +66,13 @@ Public Class EditPicture
             ' top.
             Dim ByWidth = ClientSize.Width / Shown.Width
             Dim ByHeight = ClientSize.Height / Shown.Height
-            Dim Placed = Math.Min(ByWidth, ByHeight)
+            Dim Factor = Math.Min(ByWidth, ByHeight)
             ' At least one pixel each way, even when the surface has no size.
-            Dim W = Math.Max(1, CInt(Math.Floor(Shown.Width * Placed)))
-            Dim H = Math.Max(1, CInt(Math.Floor(Shown.Height * Placed)))
+            Dim W = Math.Max(1, CInt(Math.Floor(Shown.Width * Factor)))
+            Dim H = Math.Max(1, CInt(Math.Floor(Shown.Height * Factor)))
             ' At exactly one to one the pixels are copied as they are, and any other scale is
             ' smoothed.
-            e.Graphics.InterpolationMode = If(Placed = 1,
+            e.Graphics.InterpolationMode = If(Factor = 1,
                 Drawing2D.InterpolationMode.NearestNeighbor,
                 Drawing2D.InterpolationMode.HighQualityBicubic)
             e.Graphics.DrawImage(Shown,
