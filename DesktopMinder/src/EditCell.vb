@@ -173,7 +173,7 @@ Friend NotInheritable Class EditCell : Inherits Panel
       Told = ""
       Settle()
       Dim Box As ComboBox
-      Dim Gone, Tree As TextBox
+      Dim Gone, TextField As TextBox
       If Row.Kind = RowKind.EditColor Then
          ' A colour row never gets an editor: Editor stays Nothing and Offer raises Reshaped.
          Choose()
@@ -194,10 +194,10 @@ Friend NotInheritable Class EditCell : Inherits Panel
       ElseIf Row.Kind = RowKind.EditDate Then
          Editor = DayPicker()
       Else
-         Tree = New TextBox With {.Dock = DockStyle.Top, .Font = Plain, .Text = Row.Value, .BorderStyle = BorderStyle.FixedSingle}
-         If Row.IsDefault Then FenreVel.Net48.PlaceholderText(Tree) = Row.Default
-         If Row.Secret Then Tree.UseSystemPasswordChar = True
-         Editor = Tree
+         TextField = New TextBox With {.Dock = DockStyle.Top, .Font = Plain, .Text = Row.Value, .BorderStyle = BorderStyle.FixedSingle}
+         If Row.IsDefault Then FenreVel.Net48.PlaceholderText(TextField) = Row.Default
+         If Row.Secret Then TextField.UseSystemPasswordChar = True
+         Editor = TextField
       End If
       AddHandler Editor.KeyDown, AddressOf Editor_KeyDown
       AddHandler Editor.Leave, AddressOf Editor_Leave
