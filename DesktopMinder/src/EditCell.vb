@@ -173,7 +173,7 @@ Friend NotInheritable Class EditCell : Inherits Panel
       Told = ""
       Settle()
       Dim Box As ComboBox
-      Dim Gone, TextField As TextBox
+      Dim TextEditor, TextField As TextBox
       If Row.Kind = RowKind.EditColor Then
          ' A colour row never gets an editor: Editor stays Nothing and Offer raises Reshaped.
          Choose()
@@ -206,8 +206,8 @@ Friend NotInheritable Class EditCell : Inherits Panel
       ' Focus goes to the editor only when it can take it. From then on, leaving the editor
       ' commits.
       If Editor.CanFocus Then Editor.Focus()
-      Gone = TryCast(Editor, TextBox)
-      If Gone IsNot Nothing Then Gone.SelectAll()
+      TextEditor = TryCast(Editor, TextBox)
+      If TextEditor IsNot Nothing Then TextEditor.SelectAll()
       Box = TryCast(Editor, ComboBox)
       ' Dropping the list needs a handle. Without one the list stays closed.
       If Box IsNot Nothing AndAlso Box.IsHandleCreated Then Box.DroppedDown = True
