@@ -1000,9 +1000,9 @@ Public NotInheritable Class ItemMenu
                 ' Folders are skipped, since File.Exists is False for them.
                 If String.IsNullOrEmpty(One) OrElse Not File.Exists(One) Then Continue For
 
-                Dim At As FileAttributes = File.GetAttributes(One)
-                If (At And Queried) = 0 Then Continue For
-                Dim Kept As FileAttributes = At And Not Queried
+                Dim Attributes As FileAttributes = File.GetAttributes(One)
+                If (Attributes And Queried) = 0 Then Continue For
+                Dim Kept As FileAttributes = Attributes And Not Queried
                 ' Normal is valid only alone, so it is set when nothing else is left.
                 ' ReadOnly|Hidden becomes Normal; ReadOnly|Archive becomes Archive.
                 File.SetAttributes(One, If(Kept = 0, FileAttributes.Normal, Kept))
