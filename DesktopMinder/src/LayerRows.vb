@@ -1473,10 +1473,10 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
         Using Tick As New Pen(Color.Silver)
             G.DrawLine(Tick, 0, RulerHeight - 1, ClientSize.Width, RulerHeight - 1)
 
-            Dim Step_Step As Double = TickStep()
+            Dim TickGap As Double = TickStep()
             ' Ticks start at a whole multiple of the step, so their labels stay on the same times
             ' while scrolling. At a scroll of 13.4 with a step of 5, the first tick is at 10.
-            Dim First As Double = Math.Floor(_ScrollX / Step_Step) * Step_Step
+            Dim First As Double = Math.Floor(_ScrollX / TickGap) * TickGap
             Dim Last As Double = _ScrollX + (LaneWidth / _PixelsPerSecond)
 
             ' the ticks stay above the lanes
@@ -1485,7 +1485,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
 
             ' One more step beyond the view draws the tick that is only partly visible. The clip
             ' keeps the ticks over the lanes.
-            For Time As Double = First To Last + Step_Step Step Step_Step
+            For Time As Double = First To Last + TickGap Step TickGap
                 Dim X As Integer = XOfSeconds(Time)
                 G.DrawLine(Tick, X, RulerHeight - 7, X, RulerHeight - 1)
                 TextRenderer.DrawText(G, SecondsText(Time), Font, New Point(X + 2, 3), Color.DimGray,
