@@ -930,7 +930,7 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
         ' The layer under the mouse is clamped into the existing layers before the pressed layer
         ' is taken off. A mouse above the ruler or below the last row still gives a layer within
         ' the stack.
-        Dim Depths As Integer = (Math.Max(0, Math.Min(_Project.Layers.Count - 1,
+        Dim DeltaLayers As Integer = (Math.Max(0, Math.Min(_Project.Layers.Count - 1,
             (At.Y - RulerHeight + _ScrollY) \ RowHeight))) - Dragging.OriginDepth
         Dim TopLayer As Integer = Integer.MaxValue
         Dim BottomLayer As Integer = Integer.MinValue
@@ -943,12 +943,12 @@ Public Class LayerRows : Inherits Control : Implements IVideoSurface
         If TopLayer <> Integer.MaxValue Then
             ' Keeps every dragged clip inside the stack. With 4 layers and clips on layers 1 and
             ' 3, a wish of +2 is cut to 0 (4 - 1 - 3), and a wish of -3 is cut to -1.
-            Depths = Math.Max(-TopLayer, Math.Min(_Project.Layers.Count - 1 - BottomLayer, Depths))
+            DeltaLayers = Math.Max(-TopLayer, Math.Min(_Project.Layers.Count - 1 - BottomLayer, DeltaLayers))
         End If
 
         Dragging.MoveFrames = SnappedAlong
-        Dragging.MoveLayers = Depths
-        Dragging.Plan = MomentVerbs.Dragged(_Project, Dragging.Ids, SnappedAlong, Depths)
+        Dragging.MoveLayers = DeltaLayers
+        Dragging.Plan = MomentVerbs.Dragged(_Project, Dragging.Ids, SnappedAlong, DeltaLayers)
     End Sub
 
     ' An edge of a clip being dragged, trimming or lengthening the clip.
