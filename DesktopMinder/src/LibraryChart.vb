@@ -224,8 +224,8 @@ Public NotInheritable Class LibraryChart
       If Row.Count = 0 Then Exit Sub
 
       Call Threading.ThreadPool.QueueUserWorkItem(Sub(State As Object)
-                                                     Dim went As Integer = Environment.TickCount
-                                                     Dim whether As Boolean = False
+                                                     Dim toldAt As Integer = Environment.TickCount
+                                                     Dim pending As Boolean = False
                                                      For Each cover As KeyValuePair(Of ChartNode, LibraryChart.Group) In Row
                                                         Try
                                                            Dim at As String = CoverPathOf(cover.Value)
@@ -233,19 +233,19 @@ Public NotInheritable Class LibraryChart
                                                            Dim read As Bitmap = LibraryChart.Thumb(at)
                                                            If read Is Nothing Then Continue For
                                                            cover.Key.Picture = read
-                                                           whether = True
+                                                           pending = True
                                                         Catch ex As Exception
                                                         End Try
                                                         ' Pictured is held back while covers keep arriving,
                                                         ' at most one event per 400 ms. The last batch is
                                                         ' announced once after the loop, so covers read in
                                                         ' the final interval are not left unannounced.
-                                                        If whether AndAlso Environment.TickCount - went > 400 Then
-                                                           whether = False : went = Environment.TickCount
+                                                        If pending AndAlso Environment.TickCount - toldAt > 400 Then
+                                                           pending = False : toldAt = Environment.TickCount
                                                            Tell()
                                                         End If
                                                      Next
-                                                     If whether Then Tell()
+                                                     If pending Then Tell()
                                                   End Sub)
    End Sub
 
