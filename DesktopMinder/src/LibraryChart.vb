@@ -296,8 +296,8 @@ Public NotInheritable Class LibraryChart
    Public Function ChildrenOf(Node As ChartNode) As List(Of ChartNode)
       If Node Is Nothing Then Return Nothing
 
-      Dim went As Letters = TryCast(Node.Tag, Letters)
-      If went IsNot Nothing Then Return Boxes(went.Groups, went.Depth)
+      Dim bin As Letters = TryCast(Node.Tag, Letters)
+      If bin IsNot Nothing Then Return Boxes(bin.Groups, bin.Depth)
 
       Dim One As Group = TryCast(Node.Tag, Group)
       ' Track nodes and the last level have nothing below them.
