@@ -334,9 +334,9 @@ Public NotInheritable Class LibraryChart
          Dim what As String = NameOf_(One, Of_)
          ' Albums are binned by id, so two albums with the same title stay apart. Every other
          ' level merges names ignoring case, and the first track met supplies the caption.
-         Dim faces As String = If(Of_ = Kind.Album, One.AlbumId.ToString(), what)
+         Dim key As String = If(Of_ = Kind.Album, One.AlbumId.ToString(), what)
          Dim node As Group = Nothing
-         If Not bins.TryGetValue(faces, node) Then
+         If Not bins.TryGetValue(key, node) Then
             node = New Group With {.Kind = Of_, .Caption = what, .SortKey = what, .Lettered = what, .Items = New List(Of LibraryTrack), .Rest = Then_}
             ' An album reads as its title with the year if there is one,
             ' sorts as "Title YEAR" and tips its artist.
@@ -350,7 +350,7 @@ Public NotInheritable Class LibraryChart
                   node.Tip = album.Artist
                End If
             End If
-            bins(faces) = node
+            bins(key) = node
             nodes.Add(node)
          End If
          node.Items.Add(One)
