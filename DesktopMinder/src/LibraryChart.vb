@@ -381,26 +381,26 @@ Public NotInheritable Class LibraryChart
    End Function
 
    Private Function NameOf_(One As LibraryTrack, Level As Kind) As String
-      Dim call_ As String = ""
+      Dim named As String = ""
       Select Case Level
          Case Kind.Genre
-            call_ = One.Genre
+            named = One.Genre
          Case Kind.AlbumArtist
             Dim album As LibraryAlbum = Nothing
-            If Albums IsNot Nothing AndAlso Albums.TryGetValue(One.AlbumId, album) Then call_ = album.Artist
-            If String.IsNullOrWhiteSpace(call_) Then call_ = One.Artist
+            If Albums IsNot Nothing AndAlso Albums.TryGetValue(One.AlbumId, album) Then named = album.Artist
+            If String.IsNullOrWhiteSpace(named) Then named = One.Artist
          Case Kind.Album
             Dim album As LibraryAlbum = Nothing
-            If Albums IsNot Nothing AndAlso Albums.TryGetValue(One.AlbumId, album) Then call_ = album.Title
-            If String.IsNullOrWhiteSpace(call_) Then call_ = One.Album
+            If Albums IsNot Nothing AndAlso Albums.TryGetValue(One.AlbumId, album) Then named = album.Title
+            If String.IsNullOrWhiteSpace(named) Then named = One.Album
          Case Kind.Composer
-            call_ = One.Composer
+            named = One.Composer
          Case Kind.Artist
-            call_ = If(String.IsNullOrWhiteSpace(One.Performer), One.Artist, One.Performer)
+            named = If(String.IsNullOrWhiteSpace(One.Performer), One.Artist, One.Performer)
       End Select
       ' Blank and whitespace names all meet in one "(none)" group. Other names are trimmed, so
       ' "Rock " and "Rock" share a group.
-      Return If(String.IsNullOrWhiteSpace(call_), "(none)", call_.Trim())
+      Return If(String.IsNullOrWhiteSpace(named), "(none)", named.Trim())
    End Function
 
    ''' <summary>
