@@ -427,10 +427,10 @@ Public NotInheritable Class LibraryChart
          For Each One As Group In Groups
             ' Groups arrive sorted, so the letter nodes come out in the order of their first
             ' members.
-            Dim second As String = Beginning(One.Lettered, Depth + 1)
+            Dim prefix As String = Beginning(One.Lettered, Depth + 1)
             Dim node As List(Of Group) = Nothing
-            If Not bins.TryGetValue(second, node) Then
-               node = New List(Of Group) : bins(second) = node : order.Add(New KeyValuePair(Of String, List(Of Group))(second, node))
+            If Not bins.TryGetValue(prefix, node) Then
+               node = New List(Of Group) : bins(prefix) = node : order.Add(New KeyValuePair(Of String, List(Of Group))(prefix, node))
             End If
             node.Add(One)
          Next
