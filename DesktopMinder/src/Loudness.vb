@@ -253,7 +253,7 @@ Public NotInheritable Class Loudness
             "-loglevel", "error", "-i", FullPath, "-map", "0:a:0", "-vn", "-af", Filtered,
             "-f", "null", "-"}, Cancel, TimeSpan.FromHours(2), ProcessPriorityClass.BelowNormal)
         If Not Result.Succeeded Then Return Nothing
-        Dim Barrel = New Reading With {.Path = FullPath}
+        Dim Measured = New Reading With {.Path = FullPath}
         ' Lines without "=" or a number after it, such as frame headers, are skipped. Trim removes
         ' a trailing carriage return.
         For Each Line In Encoding.ASCII.GetString(Result.Output).Split(ControlChars.Lf)
@@ -266,13 +266,13 @@ Public NotInheritable Class Loudness
             Select Case Line.Substring(0, Equals)
                 Case "lavfi.r128.M"
                     ' Applies the same absolute gate as Integrated.
-                    If Level > AbsoluteGate Then Barrel.Blocks.Add(Level)
+                    If Level > AbsoluteGate Then Measured.Blocks.Add(Level)
                 Case "lavfi.r128.true_peak"
                     ' Keeps the highest peak. Peak starts at 0, so only positive values raise it.
-                    If Level > Barrel.Peak Then Barrel.Peak = Level
+                    If Level > Measured.Peak Then Measured.Peak = Level
             End Select
         Next
-        Return If(Double.IsNaN(Barrel.Integrated), Nothing, Barrel)
+        Return If(Double.IsNaN(Measured.Integrated), Nothing, Measured)
     End Function
 
     ''' <summary>
