@@ -614,14 +614,14 @@ Public NotInheritable Class Loudness
                 If Report IsNot Nothing Then Report(Done, Total, Path.GetFileName(Item))
                 Say("Normalizing loudness " & Done + 1 & " of " & Total & ": " &
                     Path.GetFileName(Item), Done, Total)
-                Dim Net = Await MeasureAsync(Item, Cancel)
+                Dim Measured = Await MeasureAsync(Item, Cancel)
                 ' Stopping mid-album leaves the whole album unwritten.
                 If Cancel.IsCancellationRequested Then Exit For
-                If Net Is Nothing Then
+                If Measured Is Nothing Then
                     Result.Failed.Add(Path.GetFileName(Item))
                     AlbumFailed = True
                 Else
-                    Heard.Add(Net)
+                    Heard.Add(Measured)
                 End If
                 Done += 1
             Next
