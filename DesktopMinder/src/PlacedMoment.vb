@@ -120,12 +120,12 @@ Public NotInheritable Class AssetFiles
         ' The first choice comes from Reference.NameFor and is only numbered when Taken already
         ' has it.
         Dim Chosen = Reference.NameFor(Target, Folder)
-        Dim Seen = 1
+        Dim Number = 1
         ' Numbering starts at 2, so "clip.wav" becomes "clip (2).wav.dmref". After 999 tries the
         ' last numbered name is returned as it is.
-        While Taken IsNot Nothing AndAlso Taken.Contains(Chosen) AndAlso Seen < 1000
-            Seen += 1
-            Chosen = Stem & " (" & Seen.ToString(Globalization.CultureInfo.InvariantCulture) & ")" & Ext & ".dmref"
+        While Taken IsNot Nothing AndAlso Taken.Contains(Chosen) AndAlso Number < 1000
+            Number += 1
+            Chosen = Stem & " (" & Number.ToString(Globalization.CultureInfo.InvariantCulture) & ")" & Ext & ".dmref"
             ' A numbered name already on disk goes into Taken, so the loop moves past it too.
             If File.Exists(Path.Combine(Folder, Chosen)) Then Taken.Add(Chosen)
         End While
