@@ -96,21 +96,21 @@ Public NotInheritable Class Quantizer
         ' At least one, so the divisions below never divide by zero.
         Ppq = Math.Max(1, TicksPerBeat)
         'Beats ruled in three parts when the notes land truer on the triplet than on the straight are read from what was played, not stamped on the score
-        Dim Into As New Dictionary(Of Long, Double)
-        Dim Grid As New Dictionary(Of Long, Double)
+        Dim Straight As New Dictionary(Of Long, Double)
+        Dim Triplet As New Dictionary(Of Long, Double)
         ' No ticks leaves every beat straight.
         For Each Tick As Long In If(Ticks, [Enumerable].Empty(Of Long))
-            Dim Bar As Long = Tick \ Ppq
-            Dim Beat As Double = Tick - (Bar * Ppq)
+            Dim Beat As Long = Tick \ Ppq
+            Dim Into As Double = Tick - (Beat * Ppq)
             ' With Ppq 480, a tick 160 into the beat misses the straight 120 grid by 40 and the
             ' triplet 160 grid by 0.
-            Into(Bar) = If(Into.ContainsKey(Bar), Into(Bar), 0.0) + Miss(Beat, Ppq / 4.0)
-            Grid(Bar) = If(Grid.ContainsKey(Bar), Grid(Bar), 0.0) + Miss(Beat, Ppq / 3.0)
+            Straight(Beat) = If(Straight.ContainsKey(Beat), Straight(Beat), 0.0) + Miss(Into, Ppq / 4.0)
+            Triplet(Beat) = If(Triplet.ContainsKey(Beat), Triplet(Beat), 0.0) + Miss(Into, Ppq / 3.0)
         Next
-        For Each Bar As Long In Into.Keys
-            ' Grid always has the beat, since both totals are filled together; the small margin
+        For Each Beat As Long In Straight.Keys
+            ' Triplet always has the beat, since both totals are filled together; the small margin
             ' keeps a tie straight.
-            If Grid(Bar) + 0.000001 < Into(Bar) Then Threes.Add(Bar)
+            If Triplet(Beat) + 0.000001 < Straight(Beat) Then Threes.Add(Beat)
         Next
     End Sub
 
