@@ -283,31 +283,31 @@ Partial Public NotInheritable Class Torrenting
     ''' How much of each file the resume data of
     ''' the folder holds.
     ''' </summary>
-    ''' <param name="Wanted">The torrent.</param>
+    ''' <param name="Listed">The torrent.</param>
     ''' <param name="Folder">The folder.</param>
     ''' <returns>The bytes held of each file, in order,
     ''' or nothing when the resume data cannot be read.</returns>
-    Private Shared Function HeldFromResume(Wanted As Torrent,
+    Private Shared Function HeldFromResume(Listed As Torrent,
                                         Folder As String) As Long()
         Try
-            Dim FastPath = TorrentFolder.ResumeFileOf(Folder)
-            Dim FastChannel As FastResume = Nothing
-            If Not File.Exists(FastPath) OrElse
-           Not FastResume.TryLoad(FastPath, FastChannel) Then Return Nothing
+            Dim ResumePath = TorrentFolder.ResumeFileOf(Folder)
+            Dim Saved As FastResume = Nothing
+            If Not File.Exists(ResumePath) OrElse
+           Not FastResume.TryLoad(ResumePath, Saved) Then Return Nothing
             ' A bitfield of another length belongs to another torrent or to stale data, so nothing
             ' is taken from it.
-            If FastChannel.Bitfield.Length <> Wanted.PieceCount Then Return Nothing
+            If Saved.Bitfield.Length <> Listed.PieceCount Then Return Nothing
             'The share of each file stands in its pieces
             Dim These As New List(Of Long)
-            For Each TorrentFile In Wanted.Files
+            For Each TorrentFile In Listed.Files
                 Dim Whole As Long = 0
                 ' A piece at the edge of two files counts in full for each of them, and the total
                 ' is then capped at the file length. With pieces of 16384 bytes, a file of 20000
                 ' bytes across two held pieces gives 32768, capped to 20000. So this is an
                 ' estimate and can run high.
                 For Piece = TorrentFile.StartPieceIndex To _
-                    Math.Min(TorrentFile.EndPieceIndex, FastChannel.Bitfield.Length - 1)
-                    If FastChannel.Bitfield(Piece) Then Whole += Wanted.PieceLength
+                    Math.Min(TorrentFile.EndPieceIndex, Saved.Bitfield.Length - 1)
+                    If Saved.Bitfield(Piece) Then Whole += Listed.PieceLength
                 Next
                 These.Add(Math.Min(Whole, TorrentFile.Length))
             Next
