@@ -206,13 +206,13 @@ Partial Public NotInheritable Class Torrenting
             ' Names and skips are matched by position, so the order of Wanted.Files must stay the
             ' same.
             Dim LegacyName = NameFor(TorrentFile.Path, Position, Legacy)
-            Dim Leftover = Skipped.Contains(Position)
+            Dim IsSkipped = Skipped.Contains(Position)
             Seen.Rows.Add(New RowInfo With {
                 .Name = LegacyName,
                 .Length = TorrentFile.Length,
                 .Done = 0,
-                .Skipped = Leftover,
-                .State = If(Leftover, UncheckedState, "Not downloaded"),
+                .Skipped = IsSkipped,
+                .State = If(IsSkipped, UncheckedState, "Not downloaded"),
                 .FullPath = If(Where = "", TorrentFile.Path, Path.Combine(Where, LegacyName))})
             Position += 1
         Next
