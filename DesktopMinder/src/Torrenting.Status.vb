@@ -564,13 +564,13 @@ Partial Public NotInheritable Class Torrenting
                 SyncLock Lock
                     If Entries.Values.Any(Function(E)
                                               If E.Landed IsNot Nothing AndAlso E.Landed.ContainsKey(One) Then Return True
-                                              Dim Gone = E.Folder
+                                              Dim Folder = E.Folder
                                               ' A path also counts when the folder, joined with
                                               ' FileName of the path, gives the path back, case
                                               ' ignored. With an empty folder only FileName is
                                               ' compared.
                                               Return E.ShellWorkPath = One OrElse
-                               (If(Gone = "", "", Gone & IO.Path.DirectorySeparatorChar) &
+                               (If(Folder = "", "", Folder & IO.Path.DirectorySeparatorChar) &
                                 FileName(One)).Equals(One, StringComparison.OrdinalIgnoreCase)
                                           End Function) Then Return True
                 End SyncLock
