@@ -646,7 +646,7 @@ Partial Public NotInheritable Class Torrenting
                             Else
                                 FenreVel.FileChanges.Kept(Folder)
                             End If
-                        Catch ex2 As Exception
+                        Catch ex As Exception
 
                         End Try
                     End If
