@@ -76,8 +76,8 @@ Public NotInheritable Class VisualStudio
                     .Arguments = """" & Target & """",
                     .UseShellExecute = True,
                     .WorkingDirectory = If(Directory.Exists(Target), Target, Path.GetDirectoryName(Target))})
-            Catch Ex2 As Exception
-                Return "Visual Studio would not start: " & Ex2.Message
+            Catch ShellEx As Exception
+                Return "Visual Studio would not start: " & ShellEx.Message
             End Try
 
         Catch Ex As Exception
