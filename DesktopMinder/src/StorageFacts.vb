@@ -423,11 +423,11 @@ Public NotInheritable Class StorageFacts
 			End SyncLock
 
 			' This is slow and happens only once per drive.
-			Dim PerSector As UInteger, BytesPer As UInteger, Free As UInteger, Total As UInteger
+			Dim SectorsPerCluster As UInteger, BytesPerSector As UInteger, Free As UInteger, Total As UInteger
 			Dim Size As Long = 0
 
-			If GetDiskFreeSpaceW(Root, PerSector, BytesPer, Free, Total) Then
-				Size = CLng(PerSector) * CLng(BytesPer)
+			If GetDiskFreeSpaceW(Root, SectorsPerCluster, BytesPerSector, Free, Total) Then
+				Size = CLng(SectorsPerCluster) * CLng(BytesPerSector)
 			End If
 
 			' A failed query is stored as 0 as well, so that drive is not asked again and OnDisk
