@@ -223,16 +223,16 @@ Public NotInheritable Class StorageFacts
 
 		' Only files can carry the mark of having come from another computer,
 		' so folders are left out before asking.
-		Dim Folders As List(Of String) = (From P In Paths Where Not IO.Directory.Exists(P)).ToList
-		' Folders holds only the paths that are not directories, so only those are checked and
+		Dim Files As List(Of String) = (From P In Paths Where Not IO.Directory.Exists(P)).ToList
+		' Files holds only the paths that are not directories, so only those are checked and
 		' counted.
-		Dim Blocked As List(Of String) = Folders.Where(AddressOf Handling.IsBlocked).ToList
+		Dim Blocked As List(Of String) = Files.Where(AddressOf Handling.IsBlocked).ToList
 		Dim Removes As PropertyRow = Nothing
 
 		If Blocked.Count <> 0 Then
 			' If every file is blocked the box is ticked; a partial mix shows an indeterminate
 			' box.
-			Dim AsAWhole As Boolean = (Blocked.Count = Folders.Count)
+			Dim AsAWhole As Boolean = (Blocked.Count = Files.Count)
 			Removes = Group.AddTick("Blocked", If(AsAWhole, True, CType(Nothing, Boolean?)), Sub(Wanted)
 																								' Ticking the box again does nothing; only clearing
 																								' it acts.
