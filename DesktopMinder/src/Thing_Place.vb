@@ -221,7 +221,7 @@ Public Class Thing_Place : Inherits Thing_Base
 
     'Drop Shortcut-like Items - appropriately Linked - into the ToFolder
     Public Shared Sub Linked(ByVal Sources As IEnumerable(Of String), ByVal ToFolder As String)
-        Dim [As] As New List(Of KeyValuePair(Of String, String))
+        Dim Links As New List(Of KeyValuePair(Of String, String))
 
 
         For Each From As String In Sources
@@ -247,10 +247,10 @@ Public Class Thing_Place : Inherits Thing_Base
 
             Dim Link As String = Naming(Launch, ToFolder)
             ' A source that cannot be named gets no link and no message.
-            If Link <> "" Then [As].Add(New KeyValuePair(Of String, String)(Link, Launch))
+            If Link <> "" Then Links.Add(New KeyValuePair(Of String, String)(Link, Launch))
         Next
         'Create the Links whose Name can still be taken
-        If [As].Count > 0 Then Shortcuts.Create([As])
+        If Links.Count > 0 Then Shortcuts.Create(Links)
     End Sub
 
     'Is it a Web shortcut, meaning an Internet Shortcut (An Extension of ".url")?
