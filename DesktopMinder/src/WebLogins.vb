@@ -67,7 +67,7 @@ Public NotInheritable Class WebLogins
                     ' The file changed on disk while the book is unlocked. The held book is saved
                     ' and its stamp taken afresh, so the next call does not treat the file as
                     ' changed again.
-                    Dim NoDoorRaised As String = "" : Held.Save(NoDoorRaised) : HeldStamp = StampOf(FullPath)
+                    Dim Why As String = "" : Held.Save(Why) : HeldStamp = StampOf(FullPath)
                 Else
                     ' A locked book is disposed and read again from the changed file.
                     Held.Dispose() : Held = PasswordBook.Open(FullPath) : HeldStamp = At
