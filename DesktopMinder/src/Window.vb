@@ -646,26 +646,26 @@ Public NotInheritable Class TextBoxFindTarget
         Public Function ToBox(Place As Integer) As Integer
             ' Counts, by a binary search, the pairs that stand before Place in
             ' Flat, and adds one character for each.
-            Dim Words = 0
-            Dim Points = Pairs.Count
+            Dim Low = 0
+            Dim High = Pairs.Count
 
-            While Words < Points
-                Dim Look = (Words + Points) \ 2
+            While Low < High
+                Dim Look = (Low + High) \ 2
                 ' Pairs(Look) - Look is where pair Look stands in Flat, because each pair before
                 ' it lost its carriage return there. For the text a, pair, b, pair, c, Pairs is
                 ' {1, 4}, the flat places are 1 and 3, and ToBox(2) finds one pair before it and
                 ' gives 3, the b. A place on a line break maps to its carriage return.
                 If Pairs(Look) - Look < Place Then
-                    Words = Look + 1
+                    Low = Look + 1
 
                 Else
-                    Points = Look
+                    High = Look
 
                 End If
 
             End While
 
-            Return Place + Words
+            Return Place + Low
 
         End Function
 
@@ -673,26 +673,26 @@ Public NotInheritable Class TextBoxFindTarget
         Public Function FromBox(Place As Integer) As Integer
             ' Counts, by a binary search, the pairs that stand before Place in
             ' the editor's text, and takes one character off for each.
-            Dim Words = 0
-            Dim Points = Pairs.Count
+            Dim Low = 0
+            Dim High = Pairs.Count
 
 
-            While Words < Points
-                Dim Look = (Words + Points) \ 2
+            While Low < High
+                Dim Look = (Low + High) \ 2
                 ' A place on the line feed of a pair counts that pair as before it, so both halves
                 ' of a pair map to the flat place of its one line feed. With Pairs {1, 4},
                 ' FromBox(1) and FromBox(2) both give 1.
                 If Pairs(Look) < Place Then
-                    Words = Look + 1
+                    Low = Look + 1
 
                 Else
-                    Points = Look
+                    High = Look
 
                 End If
 
             End While
 
-            Return Place - Words
+            Return Place - Low
 
         End Function
     End Class
