@@ -416,7 +416,7 @@ Public NotInheritable Class TextBoxFindTarget
         Dim Shown As New TextSpan(Rich.SelectionStart, Rich.SelectionLength)
         ' Coloring a selection can set Modified, so the flag is put back afterwards and marking
         ' never makes the text count as changed.
-        Dim Drawn As Boolean = Rich.Modified
+        Dim WasModified As Boolean = Rich.Modified
 
         ' The change notification is turned off while the colors change.
         Dim EventMask = If(Rich.IsHandleCreated, SendMessage(Rich.Handle, EM_GETEVENTMASK, IntPtr.Zero, IntPtr.Zero), IntPtr.Zero)
@@ -480,7 +480,7 @@ Public NotInheritable Class TextBoxFindTarget
             ' The event mask is restored in Finally, so an exception while painting never leaves
             ' the change notification off. EventMask is Zero without a handle and is then never sent.
             If Rich.IsHandleCreated Then SendMessage(Rich.Handle, EM_SETEVENTMASK, IntPtr.Zero, EventMask)
-            Rich.Modified = Drawn
+            Rich.Modified = WasModified
             Painting = False
         End Try
 
