@@ -105,7 +105,7 @@ Partial Public MustInherit Class Engine_Calendar
                 Dim Report As EngineReport
                 Try
                     Report = Await Task.Run(Function() Pull(FromDay, ToDay, Zone, Squeezed.Token)).ConfigureAwait(False)
-                Catch To_ As OperationCanceledException
+                Catch Stopped As OperationCanceledException
                     Report = Said("", True, Now_)
                 Catch Fail As Exception
                     Report = Said(Fail.Message, False, Now_)
@@ -142,7 +142,7 @@ Partial Public MustInherit Class Engine_Calendar
                     Report = Await Task.Run(Function() Pull(FromDay, ToDay, Zone, Squeezed.Token)).ConfigureAwait(False)
                     If Report Is Nothing Then Report = Said("The source gave no answer.", False, DateTime.Now)
                     Return Report
-                Catch To_ As OperationCanceledException
+                Catch Stopped As OperationCanceledException
                     Return Said("", True, DateTime.Now)
                 Catch Fail As Exception
                     Return Said(Fail.Message, False, DateTime.Now)
