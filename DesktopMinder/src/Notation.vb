@@ -131,12 +131,12 @@ Public NotInheritable Class Quantizer
 
     ''' <summary>The tick rounded to the nearest step within its own beat, on the grid that beat is ruled in.</summary>
     Public Function Snap(Tick As Long) As Long
-        Dim Bar As Long = Tick \ Ppq
-        Dim Grid As Double = If(Threes.Contains(Bar), Ppq / 3.0, Ppq / 4.0)
-        Dim Into As Double = Tick - (Bar * Ppq)
+        Dim Beat As Long = Tick \ Ppq
+        Dim Grid As Double = If(Threes.Contains(Beat), Ppq / 3.0, Ppq / 4.0)
+        Dim Into As Double = Tick - (Beat * Ppq)
         ' A tick late in its beat can land on the next beat's start: 470 with Ppq 480 rounds to 4
         ' * 120 = 480.
-        Return (Bar * Ppq) + CLng(Math.Round(Math.Round(Into / Grid, MidpointRounding.AwayFromZero) * Grid))
+        Return (Beat * Ppq) + CLng(Math.Round(Math.Round(Into / Grid, MidpointRounding.AwayFromZero) * Grid))
     End Function
 
 End Class
