@@ -777,14 +777,14 @@ Public NotInheritable Class VideoLayersView
         If At < View.Start OrElse At > View.Finish Then
 
             Dim Span As Double = View.Span
-            Dim From As Boolean = Quiet
+            Dim Was As Boolean = Quiet
             Quiet = True
             Try
                 ' The playhead is placed 10% in from the left. For example, with a span of 20
                 ' s and the playhead at 50 s, the range is 48 to 68 s.
                 View.SetRange(At - Span * 0.1, At - Span * 0.1 + Span)
             Finally
-                Quiet = From
+                Quiet = Was
             End Try
         End If
     End Sub
