@@ -1395,7 +1395,7 @@ Public Class Document_Contacts
             Dim Page As String = IO.Path.Combine(Folder, "Google Contacts.url")
             ' A shortcut left from before is used again; an empty path from the writer means
             ' it could not be made.
-            If Not IO.File.Exists(Page) Then Page = WebShortcuts.Write(Folder, "Google Contacts", "https://contacts.google.com/")
+            If Not IO.File.Exists(Page) Then Page = WebShortcuts.Write(Folder, "Google Contacts", ContactBooks.GoogleContacts)
             If Page = "" Then Return False
             Said("Waiting for an export to land in Downloads...")
             RaiseActivated(New FileItem(Page))
