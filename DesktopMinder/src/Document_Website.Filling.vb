@@ -9,7 +9,7 @@ Partial Public Class Document_Website
     Private Async Function FillNow(Node As ChartNode) As Task
         ' Opening, Model and the node's info are captured before the await. Opening is compared
         ' afterwards so that results from an older open are dropped.
-        Dim now = Opening, site = Model, info = InfoOf(Node)
+        Dim ticket = Opening, site = Model, info = InfoOf(Node)
         Dim children As List(Of ChartNode)
         Try
             children = Await Task.Run(Function() ChildrenOf(site, info))
@@ -18,7 +18,7 @@ Partial Public Class Document_Website
             children = New List(Of ChartNode)
         End Try
         ' Children are applied only if no newer open began and the form and chart are still alive.
-        If now = Opening AndAlso Not IsDisposed AndAlso Chart IsNot Nothing _
+        If ticket = Opening AndAlso Not IsDisposed AndAlso Chart IsNot Nothing _
         AndAlso Not Chart.IsDisposed Then
             '
             ' Add the children
@@ -35,7 +35,7 @@ Partial Public Class Document_Website
     Private Async Sub Pictured(Nodes As IEnumerable(Of ChartNode))
         Try
             If Nodes Is Nothing OrElse Chart Is Nothing Then Return
-            Dim now = Opening
+            Dim ticket = Opening
             ' This loops over a copy, because the children can be replaced during the awaits.
             For Each probe In Nodes.ToList
                 '
@@ -54,7 +54,7 @@ Partial Public Class Document_Website
                 '
                 ' Show it
                 '
-                If now <> Opening OrElse IsDisposed OrElse Chart Is Nothing _
+                If ticket <> Opening OrElse IsDisposed OrElse Chart Is Nothing _
                 OrElse Chart.IsDisposed Then Return
                 If picture IsNot Nothing Then Chart.SetPicture(probe, picture)
             Next
