@@ -673,14 +673,14 @@ Public Class MidiStaves
         If Inked.Height <= 0 OrElse Inked.Width <= 0 Then Return Nothing
         ' The outline was made at size 100, so this scale maps its ink height to Height. An ink 70
         ' high fitted into 24 px scales by about 0.343.
-        Dim Still As Single = CSng(Height / Inked.Height)
-        Dim Across As Single = If(Width > 0, CSng(Width / Inked.Width), Still)
+        Dim Down As Single = CSng(Height / Inked.Height)
+        Dim Across As Single = If(Width > 0, CSng(Width / Inked.Width), Down)
         Using Done As GraphicsPath = DirectCast(Path.Clone, GraphicsPath)
             Using Move As New Matrix
                 ' Matrix calls prepend by default, so they apply in reverse: the ink's corner
                 ' moves to the origin, then scales, then moves to (X, Top).
                 Move.Translate(X, Top)
-                Move.Scale(Across, Still)
+                Move.Scale(Across, Down)
                 Move.Translate(-Inked.Left, -Inked.Top)
                 Done.Transform(Move)
                 G.FillPath(Ink, Done)
