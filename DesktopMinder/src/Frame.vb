@@ -296,10 +296,10 @@ Public Class Frame
     Public Shared Sub OpenJukebox()
         If Current Is Nothing Then Exit Sub
         ShowSideTab("Jukebox", True)
-        Dim Track = Current.Sidebar.IndexOf(Current.PlaylistPane)
+        Dim Index = Current.Sidebar.IndexOf(Current.PlaylistPane)
         ' IndexOf below zero means the panel is not on the strip. An open drawer is left open.
-        If Track >= 0 AndAlso Not Current.Sidebar.OpenIndices.Contains(Track) Then
-            Current.Sidebar.ToggleOpen(Track)
+        If Index >= 0 AndAlso Not Current.Sidebar.OpenIndices.Contains(Index) Then
+            Current.Sidebar.ToggleOpen(Index)
         End If
     End Sub
 
@@ -374,11 +374,11 @@ Public Class Frame
     ' Opens the chat drawer if it is not open already.
     Private Sub OpenClaudePanel(Panel As FenreVel.SlidePanel)
         Try
-            Dim Channel = Sidebar.IndexOf(Panel)
+            Dim Index = Sidebar.IndexOf(Panel)
             ' Does nothing when the drawer is gone or already open, since ToggleOpen would close
             ' it.
-            If Channel < 0 OrElse Sidebar.OpenIndices.Contains(Channel) Then Exit Sub
-            Sidebar.ToggleOpen(Channel)
+            If Index < 0 OrElse Sidebar.OpenIndices.Contains(Index) Then Exit Sub
+            Sidebar.ToggleOpen(Index)
         Catch ex As Exception
         End Try
     End Sub
@@ -393,9 +393,9 @@ Public Class Frame
             If Await General.OpenClaude() Then
                 ' The index is read after the Await, since the strip may have changed while
                 ' waiting.
-                Dim Channel = Sidebar.IndexOf(Panel)
-                If Channel >= 0 AndAlso Sidebar.OpenIndices.Contains(Channel) Then
-                    Sidebar.ToggleOpen(Channel)
+                Dim Index = Sidebar.IndexOf(Panel)
+                If Index >= 0 AndAlso Sidebar.OpenIndices.Contains(Index) Then
+                    Sidebar.ToggleOpen(Index)
                 End If
             End If
         Catch
@@ -416,9 +416,9 @@ Public Class Frame
         ' Does nothing before HostSearch has run.
         If Current Is Nothing OrElse Current.SearchHome Is Nothing Then Exit Sub
         ShowSideTab("Search", True)
-        Dim Pole = Current.Sidebar.IndexOf(Current.SearchPanel)
-        If Pole >= 0 AndAlso Not Current.Sidebar.OpenIndices.Contains(Pole) Then
-            Current.Sidebar.ToggleOpen(Pole)
+        Dim Index = Current.Sidebar.IndexOf(Current.SearchPanel)
+        If Index >= 0 AndAlso Not Current.Sidebar.OpenIndices.Contains(Index) Then
+            Current.Sidebar.ToggleOpen(Index)
         End If
         ' With no words given, the drawer just opens.
         If Words <> "" Then Current.SearchHome.SearchFor(Words)
