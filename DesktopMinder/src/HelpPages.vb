@@ -40,18 +40,18 @@ Public NotInheritable Class HelpPages
     ' -----------------------------------------------------------------------------
     Public Shared Function AddressOf_(Topic As String) As String
 
-        Dim Voice As String = If(Topic, "")
-        Dim Page As String = ""
-        Dim Site As Integer = Voice.IndexOf("#"c)
+        Dim TopicPath As String = If(Topic, "")
+        Dim Anchor As String = ""
+        Dim HashAt As Integer = TopicPath.IndexOf("#"c)
         ' The "#" part is split off first, so trimming below never touches it.
-        If Site >= 0 Then Page = Voice.Substring(Site) : Voice = Voice.Substring(0, Site)
+        If HashAt >= 0 Then Anchor = TopicPath.Substring(HashAt) : TopicPath = TopicPath.Substring(0, HashAt)
 
         ' Leading and trailing slashes and spaces are dropped. "/Panels/#Calculator" gives Root &
         ' "Panels" & "#Calculator".
-        Voice = Voice.Trim("/"c, " "c)
+        TopicPath = TopicPath.Trim("/"c, " "c)
         ' A topic that is empty, or only an anchor, leads to the root itself.
-        If Voice = "" Then Return Root & Page
-        Return Root & Voice & Page
+        If TopicPath = "" Then Return Root & Anchor
+        Return Root & TopicPath & Anchor
 
     End Function
 
