@@ -172,8 +172,8 @@ Friend NotInheritable Class PictureAdjust
             Dim Gain As Single = CSng(Clarity / 100)
             Parallel.For(0, Height,
                 Sub(Row As Integer)
-                    Dim Spread As Integer = Row * Width
-                    For Offset As Integer = Spread To Spread + Width - 1
+                    Dim RowAt As Integer = Row * Width
+                    For Offset As Integer = RowAt To RowAt + Width - 1
                         ' Weighs the detail by tone: 0.3 at black and white, 1.0 at mid gray,
                         ' since 2.8 times 0.25 is 0.7.
                         Dim Contrast As Single = 0.3F + 2.8F * Light(Offset) * (1 - Light(Offset))
@@ -191,16 +191,16 @@ Friend NotInheritable Class PictureAdjust
             Dim Gain As Single = CSng(Texture / 100 * If(Texture > 0, 1.5, 1))
             Parallel.For(0, Height,
                 Sub(Row As Integer)
-                    Dim Spread As Integer = Row * Width
-                    For Offset As Integer = Spread To Spread + Width - 1
+                    Dim RowAt As Integer = Row * Width
+                    For Offset As Integer = RowAt To RowAt + Width - 1
                         Lift(Offset) += (Light(Offset) - Soft(Offset)) * Gain
                     Next
                 End Sub)
         End If
         Parallel.For(0, Height,
             Sub(Row As Integer)
-                Dim Spread As Integer = Row * Width
-                For Offset As Integer = Spread To Spread + Width - 1
+                Dim RowAt As Integer = Row * Width
+                For Offset As Integer = RowAt To RowAt + Width - 1
                     ' The lift is in units of light, so 0.01 becomes 3 steps. The same steps
                     ' go on all three channels, which keeps the differences between them.
                     Dim Amount As Integer = CInt(Lift(Offset) * 255)
