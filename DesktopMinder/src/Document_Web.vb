@@ -656,12 +656,12 @@ Public Class Document_Web
         Return ""
     End Function
     Private Shared Iterator Function NamesFor(FullPath As String, Address As String) As IEnumerable(Of String)
-        Dim The As String = Path.GetFileNameWithoutExtension(FullPath)
-        Yield The
-        Dim Dash As Integer = The.LastIndexOf("-"c)
+        Dim Stem As String = Path.GetFileNameWithoutExtension(FullPath)
+        Yield Stem
+        Dim Dash As Integer = Stem.LastIndexOf("-"c)
         ' A trailing "-digits" is tried without it, e.g. "News-2" gives "News". "News-" and "-2"
         ' are left alone.
-        If Dash > 0 AndAlso Dash < The.Length - 1 AndAlso The.Substring(Dash + 1).All(AddressOf Char.IsDigit) Then Yield The.Substring(0, Dash)
+        If Dash > 0 AndAlso Dash < Stem.Length - 1 AndAlso Stem.Substring(Dash + 1).All(AddressOf Char.IsDigit) Then Yield Stem.Substring(0, Dash)
         Yield WebShortcuts.StemOf(Address)
     End Function
     Private Shared Function Drawn(Named_ As String, Which As Integer, Side As Integer) As Image
