@@ -38,22 +38,22 @@ Public NotInheritable Class Handling
         '    and so leaves what the others agree on. But a question that does
         '    answer differs from one that did the moment it names another, so the
         '    set is neither
-        Dim Names As Boolean? = Nothing
+        Dim Verdict As Boolean? = Nothing
         Dim Answered As Boolean = False
         For Each Path As String In Paths
             Dim Has As Boolean? = Ask(Path)
             If Has.HasValue = False Then Continue For
             If Answered = False Then
-                Names = Has
+                Verdict = Has
                 Answered = True
-            ElseIf Names.Value <> Has.Value Then
+            ElseIf Verdict.Value <> Has.Value Then
                 Return Nothing
             End If
         Next
 
         ' Answers True, Nothing, True give True, and True then False gives Nothing. An empty set,
         ' or one where none answer, also gives Nothing, the same as a disagreement.
-        Return Names
+        Return Verdict
     End Function
 
     ''' <summary>Whether a file carries the "downloaded from the internet" stream.
