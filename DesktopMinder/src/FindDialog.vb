@@ -535,8 +535,8 @@ Public Class FindDialog
             ' Only a selection that is itself a hit is replaced. Otherwise this just moves to the
             ' next hit, as Find Next would.
             If Span.Length > 0 AndAlso Look.IsHit(Text, Span.Start, Span.Length) Then
-                Dim Been As String = Look.Replacement(Text, Span, ReplaceWith.Text)
-                If Not Await Editor.ReplaceAsync(Span, Been) Then
+                Dim Replacement As String = Look.Replacement(Text, Span, ReplaceWith.Text)
+                If Not Await Editor.ReplaceAsync(Span, Replacement) Then
                     Said("Could not replace: the words are no longer there.")
                     Return
                 End If
