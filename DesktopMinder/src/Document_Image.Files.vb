@@ -404,15 +404,15 @@ Partial Public Class Document_Image
 
     Public Overrides Function Columns() As IEnumerable(Of FolderColumn)
         Return {
-            FolderColumn.Shell("Rating", "Rating", "Rating", 40, HorizontalAlignment.Left, 90, False, FileKind.Picture),
+            FolderColumn.Shell("Rating", "Rating", "Rating", FolderColumns.RankRating, HorizontalAlignment.Left, 90, False, FileKind.Picture),
             FolderColumn.Shell("Tags", "Tags", "Tags", 42, HorizontalAlignment.Left, 140, False, FileKind.Picture),
-            FolderColumn.Shell("DateTaken", "Date taken", "Date taken", 124, HorizontalAlignment.Left, 140, False, FileKind.Picture),
+            FolderColumn.Shell("DateTaken", "Date taken", "Date taken", FolderColumns.RankTaken, HorizontalAlignment.Left, 140, False, FileKind.Picture),
             FolderColumn.Shell("Dimensions", "Dimensions", "Dimensions", 295, HorizontalAlignment.Left, 100, False, FileKind.Picture),
-            Bare(FolderColumn.Shell("FrameWidth", "Width", "Width", 300, HorizontalAlignment.Right, 80, False, FileKind.Picture)),
-            Bare(FolderColumn.Shell("FrameHeight", "Height", "Height", 310, HorizontalAlignment.Right, 80, False, FileKind.Picture)),
+            Bare(FolderColumn.Shell("FrameWidth", "Width", "Width", FolderColumns.RankWidth, HorizontalAlignment.Right, 80, False, FileKind.Picture)),
+            Bare(FolderColumn.Shell("FrameHeight", "Height", "Height", FolderColumns.RankHeight, HorizontalAlignment.Right, 80, False, FileKind.Picture)),
             FolderColumn.Shell("Resolution", "Resolution", "Horizontal resolution", 312, HorizontalAlignment.Right, 80, False, FileKind.Picture),
             FolderColumn.Shell("ColorDepth", "Color depth", "Bit depth", 314, HorizontalAlignment.Right, 80, False, FileKind.Picture),
-            FolderColumn.Shell("CameraMaker", "Camera maker", "Camera maker", 400, HorizontalAlignment.Left, 110, False, FileKind.Picture),
+            FolderColumn.Shell("CameraMaker", "Camera maker", "Camera maker", FolderColumns.RankCamera, HorizontalAlignment.Left, 110, False, FileKind.Picture),
             FolderColumn.Shell("CameraModel", "Camera model", "Camera model", 402, HorizontalAlignment.Left, 130, False, FileKind.Picture),
             ByFigure(FolderColumn.Shell("FStop", "F-stop", "F-stop", 404, HorizontalAlignment.Right, 60, False, FileKind.Picture)),
             ByFigure(FolderColumn.Shell("ExposureTime", "Exposure time", "Exposure time", 406, HorizontalAlignment.Right, 90, False, FileKind.Picture)),
