@@ -50,7 +50,7 @@ Partial Public Class Document_Folder
 			Filled_(Everything)
 		End Using
 		' If flattened and that hit the cap, let the user know the tail got left out.
-		If _FlatOn AndAlso _FlatTruncated AndAlso CurrentFolder IsNot Nothing Then MailChecks.Tell("Showing the first " & 20000.ToString("N0") & " items of " & CurrentFolder.Name & "; its folders hold more.")
+		If _FlatOn AndAlso _FlatTruncated AndAlso CurrentFolder IsNot Nothing Then MailChecks.Tell("Showing the first " & FlatTree.MostRows.ToString("N0") & " items of " & CurrentFolder.Name & "; its folders hold more.")
 		' A failure here does not undo the filled view.
 		Try
 			AfterListing()

@@ -495,7 +495,7 @@ Partial Public Class Document_Folder
 
         Dim Haul As FlatTree.Gathering
         Try
-            Haul = FlatTree.Gather(Folder, ShowHidden, 20000,
+            Haul = FlatTree.Gather(Folder, ShowHidden, FlatTree.MostRows,
                         Function() CausedBy(Read, LeftBehind, ctx),
                         Sub(Done, Place) Gathers(Done, Place, Read, LeftBehind, Named, ctx))
         Finally
@@ -506,7 +506,7 @@ Partial Public Class Document_Folder
 
         ' This counts as truncated only when the cap was actually reached, e.g. 20000 entries with
         ' Truncated set. Fewer entries with Truncated set do not count.
-        _FlatTruncated = Haul.Truncated AndAlso Haul.Entries.Count >= 20000
+        _FlatTruncated = Haul.Truncated AndAlso Haul.Entries.Count >= FlatTree.MostRows
         Return Haul.Entries
     End Function
 
