@@ -944,7 +944,7 @@ Partial Public Class Document_Settings
             .Location = New Point(18, 560)}
 
         Dim Section As New HelpPanel() With {.Name = "dl_Section", .Location = New Point(0, 0), .Size = New Size(540, 570),
-                                             .Topic = "Download/Torrents"}
+                                             .Topic = HelpPages.TorrentsPage}
         Dim Parts As Control() = {DownLead, nud_DownKB, DownUnit, UpLead, nud_UpKB, UpUnit, PortLead, nud_Port,
                                   PortNote, lbl_PortStatus, SharingLead, Ways, chk_KeepSharing, chk_ResumeUnfinished,
                                   chk_FindPeers, chk_Encrypt, chk_OpenPort, AtOnceLead, nud_AtOnce, AtOnceUnit,
