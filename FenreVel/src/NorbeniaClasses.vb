@@ -18,6 +18,9 @@ Public Module UpdateChecker
                     Dim SetupPath As String = Path.Combine(Path.GetTempPath(),
                         Path.GetFileName(New Uri(LatestSetupUrl).LocalPath))
                     Dim bytes As Byte() = Await Client.GetByteArrayAsync(LatestSetupUrl)
+                    ' The installer runs only with its author's signature, from the file beside it.
+                    Dim Signature As Byte() = Await Client.GetByteArrayAsync(UpdateSigning.SignatureAddress(New Uri(LatestSetupUrl)))
+                    If Not UpdateSigning.Verify(bytes, Signature, SetupUpdates.PublicKey) Then Throw New CryptographicException("The installer is not signed by its author.")
 
                     File.WriteAllBytes(SetupPath, bytes)
 
