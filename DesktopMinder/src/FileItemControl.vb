@@ -981,7 +981,7 @@ Public Class FileItemControl
         End If
     End Sub
 
-    Private Sub ItemDisplay_DoubleClick(sender As Object, e As EventArgs) Handles Image.DoubleClick, Text.DoubleClick, MyBase.DoubleClick, MyBase.MouseDoubleClick
+    Private Sub ItemDisplay_DoubleClick(sender As Object, e As EventArgs) Handles Image.DoubleClick, Text.DoubleClick, MyBase.DoubleClick
         RaiseEvent Activated()
         ' With opening off, the double click is handed to listeners instead.
         If OpenOnDoubleClick Then

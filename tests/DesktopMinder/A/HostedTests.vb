@@ -26,8 +26,18 @@ Public Class HostedTests
                                     Return Nothing
                                 End Function
             Try
-                ' The program's Open shows it in a view and starts it; no window of it can be found here.
                 Dim Tile As FileItemControl = Items.Controls.OfType(Of FileItemControl)().Single(Function(T) T.Item.FullName = Program)
+                ' A double click on the tile's own surface, beside its picture and name, is one double click.
+                Tile.OpenOnDoubleClick = False
+                Dim Doubled = 0
+                AddHandler Tile.OnItemDoubleClicked, Sub() Doubled += 1
+                For Each Sent In {&H201, &H202, &H203, &H202}
+                    Dim Pressed = Message.Create(Tile.Handle, Sent, New IntPtr(If(Sent = &H202, 0, 1)), New IntPtr(2 << 16 Or 2))
+                    GetType(Control).GetMethod("WndProc", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Tile, {Pressed})
+                Next
+                Assert.Equal(1, Doubled)
+                Tile.OpenOnDoubleClick = True
+                ' The program's Open shows it in a view and starts it; no window of it can be found here.
                 Items.ItemMenuFor(Tile).Items.OfType(Of ToolStripMenuItem)().Single(Function(I) I.Text = "Open").PerformClick()
                 Assert.True(Minder.Pumped(Function() TypeOf Home.ActiveView.CurrentDocument Is Document_App))
                 Dim Shown As Document_App = DirectCast(Home.ActiveView.CurrentDocument, Document_App)
