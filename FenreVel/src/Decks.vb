@@ -734,7 +734,9 @@ Public Class Decks
         ''' </summary>
         Public Sub Reshape(Wanted As WaveFormat, Target As Layout)
             ' The new chain is built outside the lock and swapped in whole; primed samples are
-            ' dropped because they are in the old shape.
+            ' dropped because they are in the old shape, and the reader goes back to where they
+            ' began, so none of the sound is skipped.
+            Dim Back As Long = Position
             Dim Passed As ISampleProvider = Decoded
             If Not Came.SameAs(Target) Then Passed = New ChannelMap(Passed, Came, Target)
             If Passed.WaveFormat.SampleRate <> Wanted.SampleRate Then
@@ -746,7 +748,7 @@ Public Class Decks
                 Primed = Array.Empty(Of Single)()
                 PrimedAt = 0
             End SyncLock
-            Prime()
+            Moved(Back)
         End Sub
 
         Private Shared Sub OnMta(Work As Action)

@@ -258,6 +258,11 @@ Public Class MediaTests
             Assert.Contains("0 01 First.wav", Seen)
             Assert.Equal(1, CInt(Seen.Last().Split(" "c)(0)))
             Assert.Contains("02 Second.wav", Seen.Last())
+            ' A loaded track waits at its very start: loading skips none of it.
+            Using Deck As New Decks
+                Assert.True(Deck.Load(0, Second))
+                Assert.Equal(0L, Deck.Position(0))
+            End Using
         End Using
     End Sub
 
