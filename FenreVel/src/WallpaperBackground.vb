@@ -58,6 +58,25 @@ Public Module WallpaperBackground
                 '' ancestor's own origin, so in the control's space the
                 '' same image crops off and scrolls with it.
                 e.Graphics.DrawImageUnscaled(Ancestor.BackgroundImage, -Shift, -Drop)
+            ElseIf Ancestor IsNot Nothing AndAlso Ancestor.BackgroundImage IsNot Nothing AndAlso Ancestor.BackgroundImageLayout <> ImageLayout.Stretch Then
+                '' A tiled, centered or zoomed wallpaper is laid as the ancestor
+                '' lays it, over the ancestor's own color.
+                Dim Picture As Image = Ancestor.BackgroundImage
+                Dim Room As Size = Ancestor.ClientSize
+                e.Graphics.Clear(Ancestor.BackColor)
+                Select Case Ancestor.BackgroundImageLayout
+                    Case ImageLayout.Tile
+                        Using Tiles As New TextureBrush(Picture)
+                            Tiles.TranslateTransform(-Shift, -Drop)
+                            e.Graphics.FillRectangle(Tiles, -Shift, -Drop, Room.Width, Room.Height)
+                        End Using
+                    Case ImageLayout.Center
+                        e.Graphics.DrawImage(Picture, -Shift + Math.Max(0, Room.Width - Picture.Width) \ 2, -Drop + Math.Max(0, Room.Height - Picture.Height) \ 2, Picture.Width, Picture.Height)
+                    Case Else
+                        Dim Fit As Double = Math.Min(Room.Width / Picture.Width, Room.Height / Picture.Height)
+                        Dim Wide As Integer = CInt(Picture.Width * Fit), High As Integer = CInt(Picture.Height * Fit)
+                        e.Graphics.DrawImage(Picture, -Shift + (Room.Width - Wide) \ 2, -Drop + (Room.Height - High) \ 2, Wide, High)
+                End Select
             ElseIf Ancestor IsNot Nothing AndAlso Ancestor.BackgroundImage IsNot Nothing Then
                 '' A larger image fills the ancestor's client in the
                 '' control's space before the tint takes the top.

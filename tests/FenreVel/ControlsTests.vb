@@ -203,6 +203,24 @@ Public Class ControlsTests
     End Sub
 
     <Fact>
+    Public Sub AWallpaperPanelShowsItsParentsTiledWallpaperAsTheParentLaysIt()
+        ' A 20 by 20 tile, red on its left half and blue on its right.
+        Using Tile As New Bitmap(20, 20), Parent As New Panel With {.Size = New Size(100, 100), .BackgroundImage = Tile},
+              Pane As New WallpaperPanel With {.Bounds = New Rectangle(0, 0, 100, 100)}, Drawn As New Bitmap(100, 100)
+            Using G = Graphics.FromImage(Tile)
+                G.Clear(Color.Red)
+                G.FillRectangle(Brushes.Blue, 10, 0, 10, 20)
+            End Using
+            Parent.Controls.Add(Pane)
+            Using G = Graphics.FromImage(Drawn)
+                WallpaperBackground.Paint(Pane, New PaintEventArgs(G, Pane.ClientRectangle), 0)
+            End Using
+            ' The second tile's right half is blue; stretched, that spot would be red.
+            Assert.Equal(Color.Blue.ToArgb(), Drawn.GetPixel(35, 5).ToArgb())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FolderTreesCompareEntryByEntry()
         Dim Root As String = Path.Combine(Path.GetTempPath(), "fv-trees-" & Guid.NewGuid().ToString("N"))
         Try
