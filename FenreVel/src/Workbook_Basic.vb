@@ -568,7 +568,8 @@ Public NotInheritable Class Workbook_Basic
             Flag = WorkbookSheet.CenterFlag
         End If
         If Formula IsNot Nothing Then
-            HeldText = "=" & Formula
+            ' The held formula is in the form typed, which TryFormula takes back to the file's.
+            HeldText = "=" & If(CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator = ",", ToInvariantFormula(Formula, True), Formula)
             ShownText = Shown
             Flag = Flag Or WorkbookSheet.FormulaFlag
             If Raw IsNot Nothing Then
@@ -1256,9 +1257,10 @@ Public NotInheritable Class Workbook_Basic
 
     ''' <summary>
     ''' For cultures with a decimal comma, this rewrites typed separators to the invariant form
-    ''' stored in the file. Text inside double or single quotes is copied unchanged.
+    ''' stored in the file, or, Back, a formula stored in the file to the typed form. Text inside
+    ''' double or single quotes is copied unchanged.
     ''' </summary>
-    Private Shared Function ToInvariantFormula(Typed As String) As String
+    Private Shared Function ToInvariantFormula(Typed As String, Optional Back As Boolean = False) As String
         Dim Result As New StringBuilder(Typed.Length)
         Dim Quote As Char = ChrW(0)
         For Index = 0 To Typed.Length - 1
@@ -1271,10 +1273,10 @@ Public NotInheritable Class Workbook_Basic
             ElseIf One = """"c OrElse One = "'"c Then
                 Quote = One
                 Result.Append(One)
-            ElseIf One = ";"c Then
-                Result.Append(","c)
-            ElseIf One = ","c AndAlso Index > 0 AndAlso Index + 1 < Typed.Length AndAlso Char.IsDigit(Typed(Index - 1)) AndAlso Char.IsDigit(Typed(Index + 1)) Then
-                Result.Append("."c)
+            ElseIf One = If(Back, ","c, ";"c) Then
+                Result.Append(If(Back, ";"c, ","c))
+            ElseIf One = If(Back, "."c, ","c) AndAlso Index > 0 AndAlso Index + 1 < Typed.Length AndAlso Char.IsDigit(Typed(Index - 1)) AndAlso Char.IsDigit(Typed(Index + 1)) Then
+                Result.Append(If(Back, ","c, "."c))
             Else
                 Result.Append(One)
             End If

@@ -349,6 +349,24 @@ Public Class WorkbookTests
         Assert.Equal(SheetAlignment.Center, sheet.Alignment(1, 1))
         ' Held text read back as it was written changes nothing.
         Assert.False(Workbook_Basic.Write(file, {sheet}, {sheet.Held.Clone()}))
+
+        ' Where the comma is the decimal mark, a formula from the file is held as it is typed
+        ' there, so editing it keeps its argument commas.
+        held = sheet.Held.Clone()
+        held(1, 0) = "=ROUND(C1,2)"
+        Assert.True(Workbook_Basic.Write(file, {sheet}, {held}))
+        Dim Was = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            sheet = Workbook_Basic.Read(file).Sheets(0)
+            Assert.Equal("=ROUND(C1;2)", sheet.Held(1, 0))
+            held = sheet.Held.Clone()
+            held(1, 0) = sheet.Held(1, 0) & "+1"
+            Assert.True(Workbook_Basic.Write(file, {sheet}, {held}))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Was
+        End Try
+        Assert.Equal("=ROUND(C1,2)+1", Workbook_Basic.Read(file).Sheets(0).Held(1, 0))
     End Sub
 End Class
 
