@@ -185,7 +185,7 @@ Public Class FileViewer
     Dim Worker As New Threading.Thread(Sub()
                                          Dim Into As List(Of IO.FileSystemInfo) = Nothing
                                          Try
-                                           Into = Gather()
+                                           Into = Gather(True)
                                          Catch
                                            Into = Nothing
                                          End Try
@@ -997,9 +997,9 @@ Public Class FileViewer
     End Set
   End Property
 
-  ''' <summary>Makes the list of entries to lay — in the Tree view with the opened subfolders' content.</summary>
-  Private Function Gather() As List(Of IO.FileSystemInfo)
-    Dim From = GatherIn(SourcePath, True)
+  ''' <summary>Makes the list of entries to lay — in the Tree view with the opened subfolders' content. Throwing lets a failed read of the pane's own folder throw.</summary>
+  Private Function Gather(Optional Throwing As Boolean = False) As List(Of IO.FileSystemInfo)
+    Dim From = GatherIn(SourcePath, True, Throwing)
     If _ViewMode <> PaneView.Tree Then Return From
 
     Dim Tree As New List(Of IO.FileSystemInfo)
@@ -1026,7 +1026,7 @@ Public Class FileViewer
   End Sub
 
   ''' <summary>Gathers and sorts the entries of one Folder. Top is the pane's own folder, whose listing a remote path remembers.</summary>
-  Private Function GatherIn(Folder As String, Top As Boolean) As List(Of IO.FileSystemInfo)
+  Private Function GatherIn(Folder As String, Top As Boolean, Optional Throwing As Boolean = False) As List(Of IO.FileSystemInfo)
     Dim Entries As New List(Of IO.FileSystemInfo)
 
     Dim RootFolder = Mailboxes.RootOf(Folder)
@@ -1036,7 +1036,7 @@ Public Class FileViewer
     If RootFolder <> "" Then Mailboxes.Prepare(RootFolder)
 
     ' A failure while enumerating keeps the entries taken so far. An unreadable folder lists empty
-    ' instead of throwing.
+    ' instead of throwing, unless Throwing asks for the failure (a relist then leaves the pane as it is).
     Try
       Dim UnWant = Unwanted ' lets get the delegate out of the WAY to improve performance
       Dim Shows = Document_Folder.WatchedOf(Folder)
@@ -1060,7 +1060,7 @@ Public Class FileViewer
         ' Accepts runs last, after every other filter has had its say.
         If Accepts(Entry) Then Entries.Add(Entry)
       Next
-    Catch ex As Exception
+    Catch ex As Exception When Not Throwing
     End Try
 
     Dim Results = Entries.AsEnumerable
