@@ -1805,11 +1805,13 @@ Public NotInheritable Class AudioEditView
             Case KeyVerb.Play : If Recorder IsNot Nothing Then FinishRecording() Else Play_()
             Case KeyVerb.Record : Record_()
             Case KeyVerb.Monitor : Monitor_()
-            Case KeyVerb.Delete : Delete_()
-            Case KeyVerb.Cut : Cut_()
+            ' The changing verbs ask WhyNot, as their buttons are enabled; a chosen clip's
+            ' deletion asks it in Delete_.
+            Case KeyVerb.Delete : If Surface.Selection.End > Surface.Selection.Start Then Perform("Delete") Else Delete_()
+            Case KeyVerb.Cut : Perform("Cut")
             Case KeyVerb.Copy : Copy_()
-            Case KeyVerb.Paste : Paste_()
-            Case KeyVerb.Silence : Silence_()
+            Case KeyVerb.Paste : Perform("Paste")
+            Case KeyVerb.Silence : Perform("Silence")
             Case KeyVerb.Undo : Undo_()
             Case KeyVerb.Redo : Redo_()
             Case KeyVerb.SelectAll : Surface.SelectAll()

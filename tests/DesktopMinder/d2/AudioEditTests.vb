@@ -38,6 +38,13 @@ Public Class AudioEditTests
             Dim Surface = Workbench.Find(Of AudioLayersView)(Editor)
             Dim Rate = Session.Project.Rate
 
+            ' While the changes are being accepted, the keys change nothing, as the buttons do.
+            Dim Length = Session.Project.Length
+            Editor.Publishing = True
+            Surface.Select_(0, Rate \ 2) : Editor.Keyed(KeyVerb.Delete) : Editor.Keyed(KeyVerb.Cut)
+            Assert.Equal(Length, Session.Project.Length)
+            Editor.Publishing = False
+
             Surface.Select_(0, Rate \ 2) : Editor.Perform("FadeIn")
             Surface.Select_(0, 0) : Editor.Perform("Louder", -1, -6)
             Dim Clips = Function() Session.Project.Script.Layers(0).Moments
