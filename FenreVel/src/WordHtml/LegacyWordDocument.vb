@@ -17,6 +17,9 @@ Namespace WordHtml
         ''' </summary>
         Private ReadOnly Pristine As String
 
+        ''' <summary>Whether a save has written the .doc, after which the opened page no longer says what it holds.</summary>
+        Private Written As Boolean
+
         Public ReadOnly Property Inner As WordHtmlDocument
 
         Private _SourcePath As String
@@ -130,8 +133,9 @@ Namespace WordHtml
             options = If(options, New WordSaveOptions())
 
             ' Skips all work only when there are no tag changes, no forced rebuild and the HTML is
-            ' unchanged. The file is then left untouched and no backup is made.
-            If Not (options.TagChanges IsNot Nothing AndAlso options.TagChanges.Any()) AndAlso Not options.ForceRebuild AndAlso Inner.IsUnchanged(editedHtml) Then
+            ' unchanged from the .doc as opened and never since written. The file is then left
+            ' untouched and no backup is made.
+            If Not Written AndAlso Not (options.TagChanges IsNot Nothing AndAlso options.TagChanges.Any()) AndAlso Not options.ForceRebuild AndAlso Inner.IsUnchanged(editedHtml) Then
                 Return New WordWriteResult(True, "Nothing has been changed.", True, "")
             End If
 
@@ -160,15 +164,20 @@ Namespace WordHtml
                                 False, "")
             End If
 
+            ' File.Replace works within one volume, so saved.doc goes in a copy beside the .doc.
+            Dim near = SourcePath & "." & Guid.NewGuid().ToString("N").Substring(0, 8) & ".tmp"
             Try
                 ' The backup comes first. If it throws, Replace is never reached and the original
                 ' stays as it was.
                 Dim bak = SafeSave.MakeBackup(SourcePath, options.BackupFolder)
-                ' File.Replace needs SourcePath to exist and consumes saved.doc. Any failure lands
+                File.Copy(doc, near)
+                ' File.Replace needs SourcePath to exist and consumes the copy. Any failure lands
                 ' in the catch below.
-                File.Replace(doc, SourcePath, Nothing)
+                File.Replace(near, SourcePath, Nothing)
+                Written = True
                 Return New WordWriteResult(True, "", False, bak)
             Catch ex As Exception
+                Try : File.Delete(near) : Catch : End Try
                 Return New WordWriteResult(False, "The .doc could not be replaced, and the original was left as it was: " & ex.Message, False, "")
             End Try
 
