@@ -1798,7 +1798,8 @@ Public Class FileViewer
 
   ''' <summary>Makes the tile an in-place rename when it can made — a renaming in the panes whose items live elsewhere than the base-user files may be done too.</summary>
   Public Sub RenameInPlace(Tile As FileItemControl)
-    If Tile Is Nothing OrElse Tile.Item Is Nothing OrElse Tile.Item.IsShellItem OrElse
+    ' A tile laid away while its menu was open is disposed, and is not renamed.
+    If Tile Is Nothing OrElse Tile.IsDisposed OrElse Tile.Item Is Nothing OrElse Tile.Item.IsShellItem OrElse
        Not CanRenameItems Then Return
 
     Dim FullPath = Tile.Item.IconPath

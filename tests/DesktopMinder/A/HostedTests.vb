@@ -37,6 +37,12 @@ Public Class HostedTests
                 Next
                 Assert.Equal(1, Doubled)
                 Tile.OpenOnDoubleClick = True
+                ' Rename, picked from a menu whose tile was laid away while it was open, leaves no tile renaming.
+                Dim Stale = Items.ItemMenuFor(Tile)
+                Items.Rebuild()
+                Stale.Items.OfType(Of ToolStripMenuItem)().Single(Function(I) I.Text = "Rename").PerformClick()
+                Assert.False(Tile.IsRenaming)
+                Tile = Items.Controls.OfType(Of FileItemControl)().Single(Function(T) T.Item.FullName = Program)
                 ' The program's Open shows it in a view and starts it; no window of it can be found here.
                 Items.ItemMenuFor(Tile).Items.OfType(Of ToolStripMenuItem)().Single(Function(I) I.Text = "Open").PerformClick()
                 Assert.True(Minder.Pumped(Function() TypeOf Home.ActiveView.CurrentDocument Is Document_App))
