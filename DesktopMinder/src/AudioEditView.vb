@@ -1803,10 +1803,10 @@ Public NotInheritable Class AudioEditView
         Select Case Verb
             ' While a take is going, Play/Pause finishes it.
             Case KeyVerb.Play : If Recorder IsNot Nothing Then FinishRecording() Else Play_()
-            Case KeyVerb.Record : Record_()
+            Case KeyVerb.Record : If WhyNot("Record") = "" Then Record_()
             Case KeyVerb.Monitor : Monitor_()
-            ' The changing verbs ask WhyNot, as their buttons are enabled; a chosen clip's
-            ' deletion asks it in Delete_.
+            ' Record above and the changing verbs below ask WhyNot, as their buttons are
+            ' enabled; a chosen clip's deletion asks it in Delete_.
             Case KeyVerb.Delete : If Surface.Selection.End > Surface.Selection.Start Then Perform("Delete") Else Delete_()
             Case KeyVerb.Cut : Perform("Cut")
             Case KeyVerb.Copy : Copy_()
