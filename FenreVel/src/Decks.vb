@@ -751,6 +751,7 @@ Public Class Decks
             Moved(Back)
         End Sub
 
+        ' Media Foundation decoders are driven off a single-threaded apartment, so priming runs on an MTA thread
         Private Shared Sub OnMta(Work As Action)
             ' Work already on a non-STA thread runs inline; from an STA thread it runs on a
             ' pool thread and the caller waits, with its failures swallowed.
@@ -762,11 +763,6 @@ Public Class Decks
                 Task.Run(Work).Wait()
             Catch ex As Exception
             End Try
-        End Sub
-
-        ' Media Foundation decoders are driven off a single-threaded apartment, so priming runs on an MTA thread
-        Private Sub Prime()
-            OnMta(AddressOf Priming)
         End Sub
 
         Private Sub Priming()
